@@ -1,0 +1,474 @@
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Text.RegularExpressions
+Imports System.Xml
+
+Imports Zenvito.Library.Common
+Imports Zenvito.Library.GuardianClient
+
+''' <summary>
+''' Holds comparison and log-check results in the private fields below, so those results belong
+''' to one instance.
+''' </summary>
+Public Class HandleXML
+
+    ' Enumerations
+    Public Enum PARSEFILETYPE
+        ''' <summary>
+        ''' Values are fixed explicitly, so reordering members does not change the numbers
+        ''' callers test against; PARSE_OK is 0.
+        ''' </summary>
+        PARSE_OK = 0
+        FILE_NOT_FOUND = 1
+        DATA_NOT_INTEGER = 2
+        NODE_MISSING = 3
+        DIRECTORY_NOT_FOUND = 4
+        [EXCEPTION] = 5
+        EXCEPTION_FOUND = 6
+        ERROR_FOUND = 7
+        DATE_TIME_NOT_SET = 8
+    End Enum
+    ''' <summary>
+    ''' No explicit values, so members number from 0 in declaration order (NODE_NOT_FOUND = 0 up
+    ''' to KEYWORD_NOT_IN_META_DATA = 3). Inserting or reordering members changes the numbers.
+    ''' </summary>
+    Public Enum COMPARE_ERROR_TYPE
+        NODE_NOT_FOUND
+        PARSING_ERROR
+        TEXT_ERROR
+        KEYWORD_NOT_IN_META_DATA
+    End Enum
+
+    ' Inner Class
+    Public Class CreateConfigFileItem
+        ''' <summary>
+        ''' One value for a configuration file, with the names of its node and up to four
+        ''' ancestors, nearest first.
+        ''' </summary>
+        Private Property _dataValue As String
+        Private Property _node As String
+        Private Property _parentNode As String
+        Private Property _grandParentNode As String
+        Private Property _greatGrandParentNode As String
+        Private Property _greatGreatGrandParentNode As String
+        Public Sub New(dataValue As String, node As String, parentNode As String, grandParentNode As String, greatGrandParentNode As String, greatGreatGrandParentNode As String)
+
+        End Sub
+        Public Function DataValue() As String
+            Return _dataValue
+        End Function
+        ''' <summary>
+        ''' The only public member that changes a value after construction; the node names have
+        ''' no setter.
+        ''' </summary>
+        Public Sub UpdateDataValue(dataValue As String)
+            _dataValue = dataValue
+        End Sub
+        Public Function Node() As String
+            Return _node
+        End Function
+        Public Function ParentNode() As String
+            Return _parentNode
+        End Function
+        Public Function GrandParentNode() As String
+            Return _grandParentNode
+        End Function
+        Public Function GreatGrandParentNode() As String
+            Return _greatGrandParentNode
+        End Function
+        Public Function GreatGreatGrandParentNode() As String
+            Return _greatGreatGrandParentNode
+        End Function
+    End Class
+
+
+    ''' <summary>
+    ''' Parameters of one meta-data keyword. Length is kept as text, while
+    ''' ObtainMetaDataKeywordParameters hands back separate integer minimum and maximum lengths.
+    ''' </summary>
+    Private Class Keyword
+        Private Property _name As String
+        Private Property _parseFormat As String
+        Private Property _regEx As String
+        Private Property _length As String
+        Private Property _compare As Boolean
+        Private Property _read As Boolean
+        Public Sub New(name As String, parseFormat As String, regEx As String, length As String, compare As Boolean, read As Boolean)
+
+        End Sub
+        Public Function Name() As String
+            Return _name
+        End Function
+        Public Function ParseFormat() As String
+            Return _parseFormat
+        End Function
+        Public Function RegEx() As String
+            Return _regEx
+        End Function
+        Public Function Length() As String
+            Return _length
+        End Function
+        Public Function Compare() As Boolean
+            Return _compare
+        End Function
+        Public Function Read() As Boolean
+            Return _read
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A keyword value with its node, parent and grandparent names. Only two ancestor levels
+    ''' are kept here, against four in CreateConfigFileItem and XmlCompareErrorData.
+    ''' </summary>
+    Public Class ReadData
+        Private Property _name As String
+        Private Property _value As String
+        Private Property _node As String
+        Private Property _parentNode As String
+        Private Property _grandParentNode As String
+        Private Property _parseFormat As String
+        Public Sub New(name As String, value As String, node As String, parentNode As String, grandParentNode As String, parseFormat As String)
+
+        End Sub
+        Public Function Name() As String
+            Return _name
+        End Function
+        Public Function Value() As String
+            Return _value
+        End Function
+        Public Function Node() As String
+            Return _node
+        End Function
+        Public Function ParentNode() As String
+            Return _parentNode
+        End Function
+        Public Function GrandParentNode() As String
+            Return _grandParentNode
+        End Function
+        Public Function ParseFormat() As String
+            Return _parseFormat
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' One difference found by a compare: its type, both file values, the node path up to four
+    ''' ancestors and the parse format. No member changes the fields after the constructor, so
+    ''' an entry cannot be altered once recorded.
+    ''' </summary>
+    Public Class XmlCompareErrorData
+        Private Property _errorType As COMPARE_ERROR_TYPE
+        Private Property _file1Value As String
+        Private Property _file2Value As String
+        Private Property _node As String
+        Private Property _parentNode As String
+        Private Property _grandParentNode As String
+        Private Property _greatGrandParentNode As String
+        Private Property _greatGreatGrandParentNode As String
+        Private Property _parseFormat As String
+
+        Sub New(errorType As COMPARE_ERROR_TYPE, file1Value As String, file2Value As String, node As String, parentNode As String, grandParentNode As String, greatGrandParentNode As String, greatGreatGrandParentNode As String, parseFormat As String)
+            _errorType = errorType
+            _file1Value = file1Value
+            _file2Value = file2Value
+            _node = node
+            _parentNode = parentNode
+            _grandParentNode = grandParentNode
+            _greatGrandParentNode = greatGrandParentNode
+            _greatGreatGrandParentNode = greatGreatGrandParentNode
+            _parseFormat = parseFormat
+        End Sub
+
+        Public Function ErrorType() As COMPARE_ERROR_TYPE
+            Return _errorType
+        End Function
+        Public Function File1Value() As String
+            Return _file1Value
+        End Function
+        Public Function File2Value() As String
+            Return _file2Value
+        End Function
+        Public Function Node() As String
+            Return _node
+        End Function
+        Public Function ParentNode() As String
+            Return _parentNode
+        End Function
+        Public Function GrandParentNode() As String
+            Return _grandParentNode
+        End Function
+        Public Function GreatGrandParentNode() As String
+            Return _greatGrandParentNode
+        End Function
+        Public Function GreatGreatGrandParentNode() As String
+            Return _greatGreatGrandParentNode
+        End Function
+        Public Function ParseFormat() As String
+            Return _parseFormat
+        End Function
+    End Class
+
+    ' Private variables.
+    Private _firstXmlCompareErrorFound As String = ""
+    Private _xmlCompareMatch As Boolean = True
+    Private _metaKeywordsList As New List(Of Keyword)
+    Private _readKeywordDataList As New List(Of ReadData)
+    Private _allXmlCompareErrorsList As New List(Of HandleXML.XmlCompareErrorData)
+    Private _outputXmlFileName As String = ""
+    Private _simulatorTestCaseID As String = ""
+    Private _guardianServerTestCaseID As String = ""
+    Private _transactionInfo As TransactionInfo
+    ''' <summary>
+    ''' Long to match the millisecond Unix times returned by GetUnixDateTimeInMilliSeconds and
+    ''' taken by CheckLogFile.
+    ''' </summary>
+    Private _testStartDateTime As Long = 0
+    Private _checkLogFileErrorMessage As String = ""
+    Private _checkLogFileExceptionMessage As String = ""
+    ''' <summary>
+    ''' An upper bound of -1 gives an empty array rather than Nothing. Length is 0, UBound is
+    ''' -1, and a For loop to UBound runs zero times.
+    ''' </summary>
+    Private _fuelProductInfo(-1) As FuelProductInformation
+    ''' <summary>
+    ''' Results come back through the ByRef arguments, so the caller's variables are the
+    ''' outputs.
+    ''' </summary>
+    Public Function ObtainMetaDataKeywordParameters(name As String, ByRef parseFormat As String, ByRef regEx As String, ByRef minLength As Integer, ByRef maxLength As Integer, ByRef compare As Boolean, ByRef read As Boolean) As Boolean
+
+    End Function
+
+    Public Function SetGuardianServerConfiguration(pathAndFileName As String) As PARSEFILETYPE
+
+    End Function
+    Public Function SetSimulatorConfiguration(pathAndFileName As String) As PARSEFILETYPE
+
+    End Function
+    ''' <summary>
+    ''' configFileItemList is ByRef, so the called code can replace the caller's list itself,
+    ''' not only its items.
+    ''' </summary>
+    Public Function CreateSimulatorXmlFile(path As String, fileName As String, ByRef configFileItemList As List(Of CreateConfigFileItem)) As PARSEFILETYPE
+
+    End Function
+    Private Function FindAttribute(ByRef elementName As String, ByRef attributeName As String, ByRef attributevalue As String) As Boolean
+
+    End Function
+    Private Function AddSimulatorNodes(pathAndFileName As String, ByRef configFileItemList As List(Of CreateConfigFileItem)) As PARSEFILETYPE
+
+    End Function
+
+    Public Sub InitialiseClientLog()
+
+    End Sub
+
+    Public Sub InitialiseLog()
+
+    End Sub
+
+    Public Sub CreateTillInformationNode(ByRef tillInformation As TillInformation, ByRef writer As XmlTextWriter)
+
+    End Sub
+
+    Public Function ReadTillInfo(pathAndFileName As String, ByRef tillInformation As TillInformation, Optional isIfsfFile As Boolean = False) As PARSEFILETYPE
+
+    End Function
+    Public Function ReadFuelInformation(pathAndFileName As String) As PARSEFILETYPE
+
+    End Function
+
+    Public Function ReadFuelInfo(pathAndFileName As String, ByRef fuelProductInfo() As FuelProductInformation, Optional isIfsfFile As Boolean = False) As PARSEFILETYPE
+
+    End Function
+
+    Public Function ReadTransactionParameters(pathAndFileName As String, ByRef transactionParameters As TransactionParameters) As PARSEFILETYPE
+
+    End Function
+
+    Public Function ReadErrorCheckParameters(pathAndFileName As String, ByRef errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
+
+    End Function
+    Public Function UpdateErrorCheckFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
+
+    End Function
+
+    Public Function ReadTransactionParametersFromIfsfFile(pathAndFileName As String, ByRef transactionParameters As TransactionParameters) As PARSEFILETYPE
+
+    End Function
+
+    Public Function UpdateConfigFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef tillInformation As TillInformation, ByRef transactionParameters As TransactionParameters, ByRef fuelProductInfo() As FuelProductInformation) As PARSEFILETYPE
+
+    End Function
+    Public Function ReadSoftwareVersion() As String
+
+    End Function
+
+    Public Function GetDotNetFrameWorkVersion() As String
+
+    End Function
+
+    Private Function CheckFor45PlusVersion(ByVal releaseKey As Integer) As String
+
+    End Function
+
+    Public Function ReadQuestionResponse(pathAndFile As String, message1 As String) As Boolean
+
+    End Function
+
+    Public Function ReadTransactionPromptData(pathAndFile As String, message1 As String) As String
+
+    End Function
+    Public Sub CreateXmlFileWithTillInformation(pathAndFileName As String, tillInformation As TillInformation)
+
+    End Sub
+    Public Sub AddClientInstructionNode(callbackID As Integer, pathAndFile As String, ByRef clientInstruction As ClientInstruction)
+
+    End Sub
+    Public Sub AddTransactionParameterNode(pathAndFile As String, ByRef transactionParameters As TransactionParameters)
+
+    End Sub
+    ''' <summary>
+    ''' Overloaded with the version below. This one takes only the path and returns String; the
+    ''' other takes a TransactionInfo and returns PARSEFILETYPE. Check which result type a call
+    ''' expects.
+    ''' </summary>
+    Public Function AddTransactionInfoNode(pathAndFile As String) As String
+
+    End Function
+    ''' <summary>
+    ''' Overloaded with the next method. This one takes only the path; the other also takes a
+    ''' fuel product array and an optional count that defaults to -1.
+    ''' </summary>
+    Public Function AddFuelParameterNode(pathAndFile As String) As PARSEFILETYPE
+
+    End Function
+    Public Function AddFuelParameterNode(pathAndFile As String, ByRef fuelProductInfo() As FuelProductInformation, Optional fuelProductInfoCount As Integer = -1) As PARSEFILETYPE
+
+    End Function
+    Public Function AddTransactionInfoNode(ByRef transactionInfo As TransactionInfo, pathAndFile As String) As PARSEFILETYPE
+
+    End Function
+    Public Sub AddTestStartTimestamp(pathAndFile As String)
+
+    End Sub
+    Public Sub AddTestFinished(pathAndFile As String, Result As String)
+
+    End Sub
+    Public Function GetDateStamp() As String
+
+    End Function
+    Public Function ReadMaxCallBackID(pathAndFileName As String) As Integer
+
+    End Function
+
+    Public Function PreprocessTemplateFile(templatePathAndFileName As String, ByRef xmlProcessedTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
+
+    End Function
+
+    Public Function CompareXmlFiles(templatePathAndFileName As String, testDataPathAndFileName As String) As Integer
+
+    End Function
+
+    Public Function CompareXmlDocAndFile(ByRef xmlTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
+
+    End Function
+
+    Public Function CompareResultXmlFiles(testData1PathAndFileName As String, testData2PathAndFileName As String, metaDataPathAndFileName As String) As Integer
+
+    End Function
+
+    Public Sub SetTestStartDateTime()
+
+    End Sub
+
+    Public Function CheckForExceptionAndErrorInLogFiles(pathLogFileName As String, Optional pathErrorCheckFileName As String = "") As PARSEFILETYPE
+
+    End Function
+
+    Public Function GetFileName(ByRef fileNameAndPath As String) As String
+
+    End Function
+
+
+    Public Function LogFileErrorsToList(fileLogPathName As String, errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
+
+    End Function
+    ''' <summary>
+    ''' startDateTime and endDateTime are Long, the same type GetUnixDateTimeInMilliSeconds
+    ''' returns.
+    ''' </summary>
+    Public Function CheckLogFile(fileLogPathName As String, startDateTime As Long, endDateTime As Long, Optional errorCheckFile As String = "") As PARSEFILETYPE
+
+    End Function
+    Private Function UnexpectedError(line As String, ByRef errorCheckingParameters As ErrorCheckingParameters, ByRef expectedErrorFound() As Boolean) As Boolean
+
+    End Function
+    Public Function GetCheckLogFileErrorAndException() As String
+
+    End Function
+
+    Public Function GetCheckLogFileException() As String
+    End Function
+
+    Public Function GetUnixDateTimeInMilliSeconds(line As String) As Long
+
+    End Function
+
+    Public Function ObtainRootNodeName(pathAndFileName As String, ByRef rootNodeName As String) As PARSEFILETYPE
+
+    End Function
+
+    Private Function ReadMetaDataFromTemplateFile(ByRef xmlTemplateDoc As XmlDocument) As Integer
+
+    End Function
+
+    ''' <summary>
+    ''' The ByRef outputs are the names of the node and up to four ancestors, the same path that
+    ''' XmlCompareErrorData and CreateConfigFileItem store.
+    ''' </summary>
+    Public Sub ObtainNodeAndAncestorNames(node As XmlNode, ByRef nodeName As String, ByRef parentNodeName As String, ByRef grandParentNodeName As String, ByRef greatGrandParentNodeName As String, ByRef greatGreatGrandParentNodeName As String)
+
+    End Sub
+
+    Private Sub LogTemplateNodeNotFound(templateNode As XmlNode)
+
+    End Sub
+
+    Public Function CompareNodes(templateNode As XmlNode, testDataNode As XmlNode) As Integer
+
+    End Function
+
+    Public Function GetFirstCompareError() As String
+
+    End Function
+
+    Public Function GetReadKeywordDataList() As List(Of ReadData)
+
+    End Function
+
+    Public Function GetAllXmlCompareErrorFoundList() As List(Of XmlCompareErrorData)
+
+    End Function
+
+    Private Sub VerifyDifference(currentTemplateNode As XmlNode, currentTestDataNode As XmlNode)
+
+    End Sub
+
+    Public Function ConvertDateTimeStampFormat(inputDateString As String, fromFormat As String, toFormat As String) As String
+
+    End Function
+
+    ''' <summary>
+    ''' TokenProcess takes a transaction mode, token and expiry date, while Process takes
+    ''' customerPresent instead. Both sets match the fields of TransactionParameters.
+    ''' </summary>
+    Public Function TokenProcess(transactionType As TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE, transactionMode As TokenTransactionHook.TOKENTRANSACTIONHOOK_TRANSACTIONMODE, transactionAmount As Integer, token As String, expiryDate As String, referenceText As String,
+                        ByRef tillInformation As TillInformation, ByRef transactionInfo As TransactionInfo, outputXmlFileName As String) As Boolean
+
+    End Function
+
+    Public Function Process(transactionType As TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE, transactionAmount As Integer, customerPresent As Boolean, referenceText As String, ByRef tillInformation As TillInformation, ByRef transactionInfo As TransactionInfo, outputXmlFileName As String) As Boolean
+
+    End Function
+    Public Sub ProcessRequest(ByRef clientInstruction As ClientInstruction)
+
+    End Sub
+End Class

@@ -1,0 +1,12 @@
+Option Strict On
+Option Explicit On
+
+Public Module PrinterConstants
+    ''' <summary>
+    ''' Members take default values, so GlobalBlue is 0 and Others is 1.
+    ''' </summary>
+    Public Enum BarcodeType
+        GlobalBlue
+        Others
+    End Enum
+End Module

@@ -1,0 +1,85 @@
+Public Class PadExtract
+
+    Public Enum PaddingType
+        LeftJustifiedZeroPadded = 0
+        LeftJustifiedSpacePadded = 1
+        RightJustifiedZeroPadded = 2
+        RightJustifiedSpacePadded = 3
+    End Enum
+
+    ''' <summary>
+    ''' "LeftJustified" keeps the text on the left and appends padding; "RightJustified" puts
+    ''' padding before it. For example, "42" padded to 5 gives "00042" with
+    ''' RightJustifiedZeroPadded and "42   " with LeftJustifiedSpacePadded. Longer input is cut
+    ''' to its first maxBufferLength characters. Nothing returns "".
+    ''' </summary>
+    Public Function PadString(inputBuffer As String, padType As PaddingType, maxBufferLength As Integer) As String
+        Dim PaddedBuffer As System.Text.StringBuilder = New System.Text.StringBuilder("")
+
+        If inputBuffer Is Nothing Then
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Enm_Warning_Condition, "Null value(s) passed", 0, New ErrorInfo(), -1)
+        Else
+            ' maxBufferLength must not be negative, or Substring throws.
+            If inputBuffer.Length >= maxBufferLength Then
+                'No padding required
+                PaddedBuffer.Append(inputBuffer.Substring(0, maxBufferLength))
+            Else
+                Select Case padType
+                    Case PaddingType.LeftJustifiedSpacePadded
+                        PaddedBuffer.Append(Convert.ToChar(&H20), maxBufferLength - inputBuffer.Length)
+                        PaddedBuffer.Insert(0, inputBuffer)
+
+                    Case PaddingType.RightJustifiedSpacePadded
+                        PaddedBuffer.Append(Convert.ToChar(&H20), maxBufferLength - inputBuffer.Length)
+                        PaddedBuffer.Append((inputBuffer))
+
+                    Case PaddingType.LeftJustifiedZeroPadded
+                        PaddedBuffer.Append(Convert.ToChar(&H30), maxBufferLength - inputBuffer.Length)
+                        PaddedBuffer.Insert(0, inputBuffer)
+
+                    ' Any padType value not listed above lands here and is zero-padded on the
+                    ' left.
+                    Case Else   'PaddingType.RightJustifiedZeroPadded
+                        PaddedBuffer.Append(Convert.ToChar(&H30), maxBufferLength - inputBuffer.Length)
+                        PaddedBuffer.Append((inputBuffer))
+
+                End Select
+            End If
+        End If
+
+        Return PaddedBuffer.ToString
+    End Function
+
+    ''' <summary>
+    ''' Trims every padding character from the padded side, including zeros that belong to the
+    ''' data: "00420" with RightJustifiedZeroPadded gives "420", and "00000" gives "". The space
+    ''' cases trim all whitespace, not only spaces. A padType that is not listed returns "".
+    ''' </summary>
+    Public Function StripPadding(padType As PaddingType, inputBuffer As String) As String
+        Dim returnBuffer As System.Text.StringBuilder = New System.Text.StringBuilder("")
+        Dim zeroPaddedCharacter() As Char = {Convert.ToChar(48)}
+
+        If inputBuffer Is Nothing Then
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Enm_Warning_Condition, "Null value(s) passed", 0, New ErrorInfo(), -1)
+        Else
+            If inputBuffer.Length > 0 Then
+                Select Case padType
+                    Case PaddingType.LeftJustifiedSpacePadded
+                        returnBuffer.Append(inputBuffer.TrimEnd())
+
+                    Case PaddingType.RightJustifiedSpacePadded
+                        returnBuffer.Append(inputBuffer.TrimStart())
+
+                    Case PaddingType.LeftJustifiedZeroPadded
+                        returnBuffer.Append(inputBuffer.TrimEnd(zeroPaddedCharacter))
+
+                    Case PaddingType.RightJustifiedZeroPadded
+                        returnBuffer.Append(inputBuffer.TrimStart(zeroPaddedCharacter))
+
+                End Select
+            End If
+        End If
+
+        Return returnBuffer.ToString()
+    End Function
+End Class

@@ -1,0 +1,105 @@
+Option Explicit On
+Option Infer Off
+Option Strict On
+
+Imports System.Xml
+Imports System.IO
+
+Partial Public Class XMLTransactionInfoParameters
+
+    ''' <summary>
+    ''' Returns PARSE_OK even when the step has no CurrentCardReaderStatus entry, in which case
+    ''' nothing is written.
+    ''' </summary>
+    Public Function ReplaceCurrentCardReaderStatusNode(ByVal pathAndFile As String, _
+        ByVal transactionStepName As String, _
+        ByRef currentCardReaderStatus As PayRouterProcessor.CurrentCardReaderStatus, _
+        ByVal childNodeIndex As Integer) As XMLTransactionInfoParameters.PARSEFILETYPE
+
+        Dim nd1 As XmlNode = Nothing
+        Dim nd2 As XmlNode
+        Dim nd3 As XmlNode
+        Dim nd4 As XmlElement
+        Dim parseOK As PARSEFILETYPE = PARSEFILETYPE.PARSE_OK
+        Dim xmlDocument As XmlDocument
+
+        Try
+            If File.Exists(pathAndFile) = True Then
+                ' Cached by the exact path string, so later changes to the file on disk are
+                ' not seen and Save writes the cached copy over them.
+                If _fileXmlDocumentDict.ContainsKey(pathAndFile) = True Then
+                    xmlDocument = _fileXmlDocumentDict(pathAndFile)
+                Else
+                    xmlDocument = New XmlDocument()
+                    xmlDocument.Load(pathAndFile)
+                    _fileXmlDocumentDict.Add(pathAndFile, xmlDocument)
+                End If
+
+                GetDateStamp()
+                ' Only matches a document element named Test_results; otherwise the Nothing
+                ' result throws below and EXCEPTION is returned.
+                nd2 = xmlDocument.SelectSingleNode("Test_results")
+                If childNodeIndex >= 0 Then
+                    ' Item gives Nothing for an index past the end, which is reported as
+                    ' NODE_MISSING.
+                    nd3 = nd2.ChildNodes.Item(childNodeIndex)
+                    If IsNothing(nd3) = True OrElse nd3.Name <> transactionStepName Then
+                        parseOK = PARSEFILETYPE.NODE_MISSING
+                    Else
+                        If NodeFoundGetit(nd3, "CurrentCardReaderStatus", nd1) = True Then
+                            nd2 = xmlDocument.CreateNode("element", "CurrentCardReaderStatus", "")
+
+                            nd4 = xmlDocument.CreateElement("CurrentCardReaderStatusValue")
+                            nd4.InnerText = CInt(currentCardReaderStatus).ToString
+                            nd2.AppendChild(nd4)
+
+                            nd4 = xmlDocument.CreateElement("CurrentCardReaderStatusText")
+                            ' Member name, while the line above writes its number; an
+                            ' undefined value gives the number in both.
+                            nd4.InnerText = currentCardReaderStatus.ToString
+                            nd2.AppendChild(nd4)
+
+                            ' The new entry takes the old one's position among the step's
+                            ' children.
+                            nd3.ReplaceChild(nd2, nd1)
+                            xmlDocument.Save(pathAndFile)
+                        End If
+                    End If
+                Else
+                    parseOK = PARSEFILETYPE.ERROR_FOUND
+                End If
+            Else
+                parseOK = PARSEFILETYPE.FILE_NOT_FOUND
+            End If
+
+        Catch ex As Exception
+            parseOK = PARSEFILETYPE.EXCEPTION
+        End Try
+
+        Return parseOK
+
+    End Function
+
+    ''' <summary>
+    ''' Loads the file directly, bypassing the cache, so a later save of a cached copy restores
+    ''' the removed entries.
+    ''' </summary>
+    Public Sub RemoveChildNodes(ByVal pathAndFile As String, ByVal rootName As String)
+        Dim xmlDocument As XmlDocument
+        Dim nd1 As XmlNode
+
+        xmlDocument = New XmlDocument()
+        If File.Exists(pathAndFile) = True Then
+            xmlDocument.Load(pathAndFile)
+            nd1 = xmlDocument.SelectSingleNode(rootName)
+
+            If IsNothing(nd1) = False Then
+                ' Also removes the element's attributes.
+                nd1.RemoveAll()
+            End If
+            xmlDocument.Save(pathAndFile)
+        End If
+
+    End Sub
+
+End Class

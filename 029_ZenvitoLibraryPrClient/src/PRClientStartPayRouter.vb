@@ -1,0 +1,140 @@
+Option Strict Off
+Option Explicit On
+
+Imports Zenvito.Library.Encryption
+
+''' <summary>
+''' Holds the result of a PayRouter start request: an error message and code, and the response
+''' type decoded from the reply payload.
+''' </summary>
+Public Class PRClientStartPayRouter
+    Public Enum PRSTARTPAYROUTER_RESPONSETYPE
+        PRSTARTPAYROUTER_RT_SUCCEEDED
+        PRSTARTPAYROUTER_RT_DBCONNECTIONFAILED
+        PRSTARTPAYROUTER_RT_PASSWORDEXPIRED
+        PRSTARTPAYROUTER_RT_ALREADYLOGGEDIN
+    End Enum
+
+    Private m_lResponseType As PRSTARTPAYROUTER_RESPONSETYPE 'property
+    Private m_strErrorMessage As String = "" 'property
+    Private m_lErrorCode As Integer 'property
+
+    ''' <summary>
+    ''' Single-letter reply codes. BreakOutPayLoad maps each one to the matching
+    ''' PRSTARTPAYROUTER_RESPONSETYPE value.
+    ''' </summary>
+    Private Const RT_SUCCEEDED As String = "A"
+    Private Const RT_DBCONNCETIONFAILED As String = "D"
+    Private Const RT_PASSWORDEXPIRED As String = "P"
+    Private Const RT_ALREADYLOGGEDIN As String = "M"
+
+
+    Private _session As PRClientSession
+    Private Const FLDID_RSP_RSPTYPE As Short = 0
+    Private Const FLDCNT_PAYLOAD As Short = 1
+
+    Public Function StartPayRouter(ByVal oParms As PRClientParms, ByVal strMerchantID As String, ByVal strClientID As String, ByVal strPassword As String, ByVal strDbUserID As String, ByVal strDbPassword As String, ByVal strPassPhrase As String) As Integer
+
+    End Function
+    ''' <summary>
+    ''' Decodes the reply payload into m_lResponseType. Returns 0 on success and 1 on failure;
+    ''' on failure the reason is left in m_strErrorMessage and m_lErrorCode.
+    ''' </summary>
+    Private Function BreakOutPayLoad(ByVal strPayLoad As String) As Integer
+        Try
+            Const FUNCTION_RETURN_FAILED As Integer = 1
+            Const FUNCTION_RETURN_SUCCESS As Integer = 0
+
+            BreakOutPayLoad = FUNCTION_RETURN_FAILED
+            ' Commas are dropped before trimming, so a payload of " A, " becomes "A" and is
+            ' read as succeeded.
+            strPayLoad = Trim(Replace(strPayLoad, ",", ""))
+
+            ' A payload that is empty after stripping fails with code 30078 and leaves the
+            ' response type unchanged.
+            If Len(strPayLoad) = 0 Then
+                m_strErrorMessage = "Invalid PayRouter Initialisation Response Payload"
+                m_lErrorCode = 30078
+                Exit Function
+            End If
+            BreakOutPayLoad = FUNCTION_RETURN_SUCCESS
+
+            Select Case strPayLoad
+                Case RT_SUCCEEDED
+                    m_lResponseType = PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_SUCCEEDED
+                Case RT_DBCONNCETIONFAILED
+                    m_lResponseType = PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_DBCONNECTIONFAILED
+                Case RT_PASSWORDEXPIRED
+                    m_lResponseType = PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_PASSWORDEXPIRED
+                Case RT_ALREADYLOGGEDIN
+                    m_lResponseType = PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_ALREADYLOGGEDIN
+                ' An unknown code fails without setting a message or code, and the previous
+                ' response type stays in place.
+                Case Else
+                    BreakOutPayLoad = FUNCTION_RETURN_FAILED
+            End Select
+
+        Catch excep As Exception
+            m_strErrorMessage = "PRClientStartPayRouter.StartPayRouter() Failed - " & excep.Message
+            m_lErrorCode = 30000
+            BreakOutPayLoad = 1
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Fills both ByRef strings with a fresh AES key and IV. Codes 30053 and 30054 tell which
+    ''' of the two steps failed.
+    ''' </summary>
+    Private Function GenerateSessionKeyAndIv(ByRef strSessionKey As String, ByRef strIV As String) As Integer
+        Try
+            Dim aesCpt As New Aes
+
+            ' Level 2 encryption passes 0 to GenerateKey. Every other level passes 1.
+            If aesCpt.GenerateKey(IIf(_session.Parameters.lEncryptionType = PRClientParms.PRPARMS_ENCRYPTION.PRPARMS_EC_LEVEL2, 0, 1), strSessionKey) <> 0 Then
+                m_strErrorMessage = aesCpt.ErrorInformation.ErrorMessage
+                m_lErrorCode = 30053
+                Exit Function
+            End If
+
+            If aesCpt.GenerateInitialisationVector(strIV) <> 0 Then
+                m_strErrorMessage = aesCpt.ErrorInformation.ErrorMessage
+                m_lErrorCode = 30054
+                Exit Function
+            End If
+            GenerateSessionKeyAndIv = 0
+
+        Catch excep As Exception
+            m_strErrorMessage = "PRClientStartPayRouter.GenerateSessionKeyAndIv() Failed - " + excep.Message
+            m_lErrorCode = 30000
+            GenerateSessionKeyAndIv = 1
+            Exit Function
+        End Try
+    End Function
+
+    Public ReadOnly Property strErrorMessage() As String
+        Get
+            strErrorMessage = m_strErrorMessage
+        End Get
+    End Property
+
+    Public ReadOnly Property lErrorCode() As Integer
+        Get
+            lErrorCode = m_lErrorCode
+        End Get
+    End Property
+
+    Public ReadOnly Property lResponseType() As PRSTARTPAYROUTER_RESPONSETYPE
+        Get
+            lResponseType = m_lResponseType
+        End Get
+    End Property
+
+    Public Property Session As PRClientSession
+        Get
+            Return _session
+        End Get
+        Set(ByVal value As PRClientSession)
+            _session = value
+        End Set
+    End Property
+End Class

@@ -1,0 +1,6 @@
+namespace Sellaro.IPC.Exceptions
+{
+    using System;
+
+    public class FailedToSendMessageException : Exception {}
+}

@@ -1,0 +1,11 @@
+namespace Sellaro.IPC
+{
+    using System;
+
+    internal class IpcDeadClientException : Exception
+    {
+        public IpcDeadClientException()
+        {
+        }
+    }
+}

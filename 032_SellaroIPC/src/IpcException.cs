@@ -1,0 +1,11 @@
+namespace Sellaro.IPC
+{
+    using System;
+
+    public class IpcException : Exception
+    {
+        public IpcException(string message) : base(message)
+        {
+        }
+    }
+}
