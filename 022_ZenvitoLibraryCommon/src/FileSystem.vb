@@ -33,8 +33,8 @@ Public Class FileSystem
     End Enum
 
     ''' <summary>
-    ''' Only chooses the path separator in the shared path helpers: WindowsDesktop uses "\", all
-    ''' others "/".
+    ''' Only chooses the path separator in the shared path helpers: WindowsDesktop uses this
+    ''' machine's own ("\" on Windows, "/" elsewhere, where its "\" become "/"), all others "/".
     ''' </summary>
     Public Enum OS
         WindowsDesktop = 0
@@ -1428,6 +1428,7 @@ Public Class FileSystem
             Else
                 Select Case os
                     Case FileSystem.OS.WindowsDesktop
+                        pathSeparator = IO.Path.DirectorySeparatorChar : inputPath = inputPath.Replace("\", pathSeparator)
                     Case Else
                         pathSeparator = "/"
                 End Select
@@ -1458,6 +1459,7 @@ Public Class FileSystem
         Else
             Select Case os
                 Case FileSystem.OS.WindowsDesktop
+                    pathSeparator = IO.Path.DirectorySeparatorChar : pathAndFilename = pathAndFilename.Replace("\", pathSeparator)
                 Case Else
                     pathSeparator = "/"
             End Select
@@ -1488,6 +1490,7 @@ Public Class FileSystem
         Else
             Select Case os
                 Case FileSystem.OS.WindowsDesktop
+                    pathSeparator = IO.Path.DirectorySeparatorChar : pathAndFilename = pathAndFilename.Replace("\", pathSeparator)
                 Case Else
                     pathSeparator = "/"
             End Select

@@ -14,7 +14,7 @@ Friend Class LogFile
     ''' 1073741824 bytes is 1024 * 1024 * 1024.
     ''' </summary>
     Const _defaultArchiveLogfileSize As Integer = 1073741824 'Default to 1Gb
-    Const _archiveFolder As String = "old\"
+    ReadOnly _archiveFolder As String = FileSystem.ParsePath("old")
 
     ''' <summary>
     ''' When logFile is Nothing, the c:\temp\ defaults apply and archiving stays on with the 1
