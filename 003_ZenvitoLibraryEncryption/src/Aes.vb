@@ -47,6 +47,21 @@ Public Class Aes
       ''' </summary>
       AesOfb
 
+      ''' <summary>
+      ''' Use AES CBC encryption with PKCS7 padding, output as hex (PayRouter encryption level 2)
+      ''' </summary>
+      AES_CBC_PKCS7_PAD
+
+      ''' <summary>
+      ''' Use AES CBC encryption with PKCS7 padding, output as Base64 (offline transaction file)
+      ''' </summary>
+      AesEncryptAsBase64String
+
+      ''' <summary>
+      ''' Alias of AesCbc: no padding mode, the text is filled by PadInput
+      ''' </summary>
+      AES_CBC_NoPad = AesCbc
+
    End Enum
 
    ''' <summary>
@@ -56,6 +71,8 @@ Public Class Aes
       KeySize128 = 0
       KeySize256
       KeySize512
+      AKS_16_Bytes = KeySize128
+      AKS_32_Bytes = KeySize256
    End Enum
 
 #End Region
@@ -315,6 +332,7 @@ Public Class Aes
       Dim binaryData As Byte() = New Byte(0) {}
 
       Dim hexConverter = New Library.Common.Hex
+      Dim pkcs7Padding = (encryptType = AesEncrytionType.AES_CBC_PKCS7_PAD Or encryptType = AesEncrytionType.AesEncryptAsBase64String)
 
       If aesKey Is Nothing Or aesIv Is Nothing Or inputData Is Nothing Then
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo)
@@ -338,11 +356,12 @@ Public Class Aes
             rijndael.Key = binaryKey
             rijndael.IV = binaryIV
 
-            ' Use cipher block chaining encryption with no padding and 128-bit blocks
+            ' Use cipher block chaining encryption with 128-bit blocks
             rijndael.Mode = CipherMode.CBC
-            ' PadInput already aligns the text to the block size, so no padding mode is applied.
-            ' Decrypt must also use PaddingMode.None and strip the fill with RemoveAesPadding.
-            rijndael.Padding = PaddingMode.None
+            ' Without PKCS7, PadInput already aligns the text to the block size, so no padding
+            ' mode is applied. Decrypt must then also use PaddingMode.None and strip the fill with
+            ' RemoveAesPadding.
+            rijndael.Padding = If(pkcs7Padding, PaddingMode.PKCS7, PaddingMode.None)
             ' PadInput is given this block size, so 128 here means the text is filled to multiples
             ' of 16 characters.
             rijndael.BlockSize = 128
@@ -362,7 +381,7 @@ Public Class Aes
                ' stream.
                Using writer As StreamWriter = New StreamWriter(encryptStream)
                   ' Write all data to the stream.
-                  writer.Write(PadInput(rijndael.BlockSize, inputData))
+                  writer.Write(If(pkcs7Padding, inputData, PadInput(rijndael.BlockSize, inputData)))
                End Using
             End Using
 
@@ -372,8 +391,12 @@ Public Class Aes
             ' Convert the memory stream to a byte array
             binaryData = outputStream.ToArray
 
-            ' Convert the byte array to a hexadecimal string
-            hexConverter.ConvertByteArrayToHexString(binaryData, outputData)
+            ' Convert the byte array to a hexadecimal or Base64 string
+            If encryptType = AesEncrytionType.AesEncryptAsBase64String Then
+               outputData = Convert.ToBase64String(binaryData)
+            Else
+               hexConverter.ConvertByteArrayToHexString(binaryData, outputData)
+            End If
 
             ' Close the memory stream
             outputStream.Close()
@@ -412,6 +435,7 @@ Public Class Aes
       Dim binaryKey As Byte() = New Byte(0) {}
       Dim binaryIV As Byte() = New Byte(0) {}
       Dim binaryData As Byte() = New Byte(0) {}
+      Dim pkcs7Padding = (decryptType = AesEncrytionType.AES_CBC_PKCS7_PAD Or decryptType = AesEncrytionType.AesEncryptAsBase64String)
 
       If aesKey Is Nothing Or aesIv Is Nothing Or inputData Is Nothing Then
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo)
@@ -434,14 +458,18 @@ Public Class Aes
 
             ' Mode and BlockSize are left at their defaults, CBC and 128 bits, which match
             ' Encrypt.
-            rijndael.Padding = PaddingMode.None
+            rijndael.Padding = If(pkcs7Padding, PaddingMode.PKCS7, PaddingMode.None)
 
             ' Create a decryptor to perform the stream transform
             Dim decryptor As ICryptoTransform = rijndael.CreateDecryptor(rijndael.Key, rijndael.IV)
 
-            ' The ciphertext arrives as hex, and with no padding mode its byte count must be a
-            ' multiple of 16.
-            hexConverter.ConvertHexStringToByteArray(inputData, binaryData)
+            ' The ciphertext arrives as hex (Base64 for AesEncryptAsBase64String), and its byte
+            ' count must be a multiple of 16.
+            If decryptType = AesEncrytionType.AesEncryptAsBase64String Then
+               binaryData = Convert.FromBase64String(inputData)
+            Else
+               hexConverter.ConvertHexStringToByteArray(inputData, binaryData)
+            End If
 
             ' Create the streams used for decryption
             Using inputStream As MemoryStream = New MemoryStream(binaryData)
@@ -453,9 +481,9 @@ Public Class Aes
 
                   ' Read the decrypted bytes from the decrypting stream
                   Using reader As StreamReader = New StreamReader(decryptStream)
-                     ' The decrypted text still carries the '-' fill and length field added by
-                     ' PadInput, and RemoveAesPadding strips them.
-                     outputData = RemoveAesPadding(reader.ReadToEnd)
+                     ' Without PKCS7 the decrypted text still carries the '-' fill and length
+                     ' field added by PadInput, and RemoveAesPadding strips them.
+                     outputData = If(pkcs7Padding, reader.ReadToEnd, RemoveAesPadding(reader.ReadToEnd))
                   End Using
 
                End Using

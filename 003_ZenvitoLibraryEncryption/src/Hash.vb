@@ -30,6 +30,15 @@ Public Class Hash
       Md5Hash
       SHA256
       SHA512
+      ' Aliases used by the callers
+      SHA1 = Sha1Hash
+      HashSHA1 = Sha1Hash
+      HASH_SHA1 = Sha1Hash
+      HT_SHA1 = Sha1Hash
+      SHA__1 = Sha1Hash
+      HT_MD5 = Md5Hash
+      HASH_SHA256 = SHA256
+      HASH_SHA512 = SHA512
    End Enum
 
 #End Region

@@ -18,6 +18,11 @@ Public Class CommandLineUtility
         Text
         Folder
         File
+        ' Aliases for the utilities' spellings
+        DIRECTORY_PATH = Folder
+        Path = Folder
+        NUMBER = Numeric
+        [STRING] = Text
     End Enum
 
     ''' <summary>
@@ -424,7 +429,7 @@ Public Class CommandLineUtility
         End If
 
         padRoutine = New PadExtract
-        padChars = padRoutine.PadString(" ", PadExtract.PaddingType.Left, indentCharacterCount)
+        padChars = padRoutine.PadString(" ", PadExtract.PaddingType.LeftJustifiedSpacePadded, indentCharacterCount)
 
         ' The angle brackets count towards the 60-character pieces. A 59-character description
         ' becomes 61 characters, so it prints as a full line followed by a line holding only ">".
@@ -464,7 +469,7 @@ Public Class CommandLineUtility
         End If
 
         padRoutine = New PadExtract
-        padText = padRoutine.PadString(" ", PadExtract.PaddingType.Left, 10)
+        padText = padRoutine.PadString(" ", PadExtract.PaddingType.LeftJustifiedSpacePadded, 10)
 
         ' The text is cut into 60-character pieces, each prefixed with 10 spaces. A 130-character
         ' text gives itemCount 2 and itemLeftOver 10, which produces three lines of 60, 60 and 10
@@ -516,7 +521,7 @@ Public Class CommandLineUtility
         End If
 
         padRoutine = New PadExtract
-        padChars = padRoutine.PadString(" ", PadExtract.PaddingType.Left, indentCharacterCount)
+        padChars = padRoutine.PadString(" ", PadExtract.PaddingType.LeftJustifiedSpacePadded, indentCharacterCount)
         optionString = New System.Text.StringBuilder("")
         optionString.Append("Options: ")
         ' For the provider parameter this prints "<Options: sqlserver OR oleDb OR odbc OR
@@ -1355,7 +1360,7 @@ Public Class CommandLineUtility
         Try
             'build up strings we are going to need
             padRoutine = New PadExtract
-            padChars = padRoutine.PadString(" ", PadExtract.PaddingType.Left, 5)
+            padChars = padRoutine.PadString(" ", PadExtract.PaddingType.LeftJustifiedSpacePadded, 5)
 
             System.Console.WriteLine("Utility Name:")
             System.Console.WriteLine(padChars + _utilityName)
@@ -1791,17 +1796,17 @@ Public Class CommandLineUtility
             For i = 0 To _parameterCount - 1
                 If _parameters(i).Type = CommandLineParameterType.Bool Then
                     If _parameters(i).Value = "1" Then
-                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.Left, maxParameterWidth), "=", "<COMMAND LINE PARAMETER SPECIFIED>"))
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.LeftJustifiedSpacePadded, maxParameterWidth), "=", "<COMMAND LINE PARAMETER SPECIFIED>"))
                     Else
-                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.Left, maxParameterWidth), "="))
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.LeftJustifiedSpacePadded, maxParameterWidth), "="))
                     End If
                 Else
                     ' Sensitive values are masked only when non-empty, so an unset password logs
                     ' as a bare "name=". Bool parameters show a placeholder instead of their "1".
                     If _parameters(i).Sensitive And _parameters(i).Value.Length > 0 Then
-                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.Left, maxParameterWidth), "=", "<SENSITIVE DATA>"))
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.LeftJustifiedSpacePadded, maxParameterWidth), "=", "<SENSITIVE DATA>"))
                     Else
-                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.Left, maxParameterWidth), "=", _parameters(i).Value))
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, Concatenate(padRoutine.PadString(_parameters(i).Name, PadExtract.PaddingType.LeftJustifiedSpacePadded, maxParameterWidth), "=", _parameters(i).Value))
                     End If
                 End If
             Next i

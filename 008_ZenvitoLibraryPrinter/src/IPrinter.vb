@@ -15,4 +15,8 @@ Public Interface IPrinter
     Function PrintNewLine() As Integer
     Function GetNewLineString() As String
     ReadOnly Property ErrorInformation() As Common.ErrorInfo
+
+    Enum IPrinterReturnCode
+        IPRINTER_SUCCESS = 0
+    End Enum
 End Interface

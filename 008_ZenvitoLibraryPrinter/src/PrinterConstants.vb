@@ -8,5 +8,6 @@ Public Module PrinterConstants
     Public Enum BarcodeType
         GlobalBlue
         Others
+        CODE128
     End Enum
 End Module

@@ -21,6 +21,16 @@ Public Enum DeviceType
     BarcodeScanner
     CashierKeyboard
     CashierTerminal
+    ' No device: the target of the Android PED's answers, written on the wire as None.
+    None = 13
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <XmlIgnore> ApplicationScreen = CashierDisplay
+    <XmlIgnore> Display = CashierDisplay
+    <XmlIgnore> PosDevice = CashierKeyboard
+    <XmlIgnore> Keypad = CashierKeyboard
+    <XmlIgnore> Terminal = CashierTerminal
+    <XmlIgnore> CardReceiptPrinter = Printer
+    <XmlIgnore> Docket = Printer
 End Enum
 
 <System.Serializable(),  _
@@ -40,6 +50,32 @@ Public Enum DeviceRequestType
     SecureOutput
     AbortInput
     AbortOutput
+    ' Further request kinds the clients use; written on the wire under these names.
+    Status = 6
+    StatusRequestSupport = 7
+    StatusReport = 8
+    BeginSession = 9
+    EndSession = 10
+    CurrentStatus = 11
+    CurrentError = 12
+    DeviceDisplayMerchantReceipt = 13
+    DeviceDisplayCustomerReceipt = 14
+    DeviceDisplayErrorReceipt = 15
+    DeviceDisplayMessage = 16
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <XmlIgnore> GetString = Input
+    <XmlIgnore> GetNumber = Input
+    <XmlIgnore> GetConfirmation = Input
+    <XmlIgnore> GetData = Input
+    <XmlIgnore> AuthorisationRequest = Input
+    <XmlIgnore> DeviceInput = Input
+    <XmlIgnore> Display = Output
+    <XmlIgnore> Print = Output
+    <XmlIgnore> printOutputText = Output
+    <XmlIgnore> customOutputText = Output
+    <XmlIgnore> CurrentActivity = Output
+    <XmlIgnore> DeviceOutput = Output
+    <XmlIgnore> DeviceAbort = AbortInput
 End Enum
 
 <System.Serializable(),  _
@@ -60,6 +96,25 @@ Public Enum CommandType
     CalculateMAC
     UpdateKeys
     Other
+    ' Further request kinds the clients use; written on the wire under these names.
+    CardNumber = 15
+    AccountNumber = 16
+    Currency = 17
+    displayWarningTonePatternSelection0 = 18
+    displayWarningTonePatternSelection1 = 19
+    displayWarningTonePatternSelection4 = 20
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <XmlIgnore> Numeric = GetDecimals
+    <XmlIgnore> GetCurrencyInput = GetDecimals
+    <XmlIgnore> GetNumber = GetDecimals
+    <XmlIgnore> Alphanumeric = GetChar
+    <XmlIgnore> GetStringInput = GetChar
+    <XmlIgnore> GetString = GetChar
+    <XmlIgnore> Question = GetConfirmation
+    <XmlIgnore> GetIntegerInput = GetConfirmation
+    <XmlIgnore> MsgOk = GetAnyKey
+    <XmlIgnore> GetOKOnly = GetAnyKey
+    <XmlIgnore> GetDisplay = GetAnyKey
 End Enum
 
 ''' <summary>
@@ -115,6 +170,24 @@ Public Enum CardRequestType
     CardStop
     CardBalanceQuery
     RepeatLastMessage
+    ' Further request kinds the clients use; written on the wire under these names.
+    PaymentVoid = 29
+    CashWithdrawal = 30
+    Other = 31
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <XmlIgnore> Purchase = CardPayment
+    <XmlIgnore> CardService = CardPayment
+    <XmlIgnore> AuthorisationRequestAndCompletion = CardPayment
+    <XmlIgnore> Refund = PaymentRefund
+    <XmlIgnore> MerchandiseReturn = PaymentRefund
+    <XmlIgnore> Preauthorisation = CardPreAuthorisation
+    <XmlIgnore> PreAuth = CardPreAuthorisation
+    <XmlIgnore> AuthorisationRequest = CardPreAuthorisation
+    <XmlIgnore> PreauthComplete = CardFinancialAdvice
+    <XmlIgnore> AuthorisationCompletionRequest = CardFinancialAdvice
+    <XmlIgnore> VoidOfLastSale = PaymentVoid
+    <XmlIgnore> CancelTransaction = PaymentVoid
+    <XmlIgnore> FuelBalanceEnquiry = CardBalanceQuery
 End Enum
 
 ''' <summary>
@@ -392,6 +465,9 @@ Public Enum RequestResultType
     ParsingError
     ValidationError
     MissingMandatoryData
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <XmlIgnore> Approved = Success
+    <XmlIgnore> Resolved = Success
 End Enum
 
 <System.Serializable(),  _

@@ -36,6 +36,9 @@ Public Enum RequestResultType1
     ParsingError
     ValidationError
     MissingMandatoryData
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <System.Xml.Serialization.XmlIgnore> Complete = Success
+    <System.Xml.Serialization.XmlIgnore> SystemMalfunction = Failure
 End Enum
 
 
@@ -50,6 +53,9 @@ Public Enum TransactionType
     Credit
     Debit
     CashBack
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <System.Xml.Serialization.XmlIgnore> Purchase = Debit
+    <System.Xml.Serialization.XmlIgnore> Refund = Credit
 End Enum
 
 
@@ -69,6 +75,17 @@ Public Enum ServiceRequestType
     GlobalReconciliation
     GlobalReconciliationWithClosure
     AbortRequest
+    ' Further request kinds the clients use; written on the wire under these names.
+    EndOfDay = 12
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <System.Xml.Serialization.XmlIgnore> LogOn = Login
+    <System.Xml.Serialization.XmlIgnore> request = Login
+    <System.Xml.Serialization.XmlIgnore> ConfigPush = Administration
+    <System.Xml.Serialization.XmlIgnore> XReport = Reconciliation
+    <System.Xml.Serialization.XmlIgnore> InterimReportRequest = Reconciliation
+    <System.Xml.Serialization.XmlIgnore> ZReport = ReconciliationWithClosure
+    <System.Xml.Serialization.XmlIgnore> ReconciliationReport = ReconciliationWithClosure
+    <System.Xml.Serialization.XmlIgnore> PeriodEndRequest = ReconciliationWithClosure
 End Enum
 
 
@@ -92,4 +109,7 @@ Public Enum UnitOfMeasureCode
     LTR
     CL
     KG
+    ' The callers' names for the members above; XmlIgnore keeps the standard names on the wire.
+    <System.Xml.Serialization.XmlIgnore> Litre = LTR
+    <System.Xml.Serialization.XmlIgnore> Litres = LTR
 End Enum

@@ -55,7 +55,7 @@ Public Class IFSFUtils
     ''' </summary>
     Public Function BreakoutPacket( _
       ByVal buffer As String, _
-      ByRef packet As String _
+      Optional ByRef packet As String = "" _
     ) As Integer
 
         Dim schemaName As String = ""
@@ -286,6 +286,11 @@ Public Module IFSFConstants
         ''' Returned for unknown names. It is 7, not 0, so a field never assigned is not none.
         ''' </summary>
         none = 7
+        ' Other spellings of the callers. HeartBeat names a keep-alive that no message maps to.
+        CardRequest = cardServiceRequest
+        CardResponse = cardServiceResponse
+        CardService = cardServiceResponse
+        HeartBeat = 8
     End Enum
 
 End Module

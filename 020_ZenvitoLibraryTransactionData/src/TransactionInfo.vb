@@ -68,6 +68,7 @@ Public Class TransactionInfo
     ''' combined value matches none of their cases.
     ''' </summary>
     Public Enum DataEntryType
+        Unknown = 0
         Keyed = 1
         Swiped = 2
         Chipped = 4
@@ -4084,6 +4085,15 @@ Abort:
                 _cardScheme = TextUtils.ConvertNothingToString(value)
             End If
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The card's name as receipts print it: the scheme name, e.g. "VISA".
+    ''' </summary>
+    Public ReadOnly Property CardName() As String
+        Get
+            Return CardScheme
+        End Get
     End Property
 
   

@@ -6,11 +6,9 @@ Imports System.Runtime.InteropServices
 Imports Zenvito.Library.Database
 
 ''' <summary>
-''' The Guid attribute repeats ClassId, so keep the two equal. Keep all three IDs unchanged, because
+''' ComClass gives the class its ClassId as GUID. Keep all three IDs unchanged, because
 ''' COM clients find the class and its interfaces by these values.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)> _
-<Guid("eaeca989-8614-4433-b56e-478f2e3b8d9e")> _
 <ComClass(TDbAccessor.ClassId, TDbAccessor.InterfaceId, TDbAccessor.EventsId)> _
 Public Class TDbAccessor
     '

@@ -11,6 +11,7 @@ Public Class CheckCharacters
     Public Enum Crc16Type
         Crc16_MSB_LSB = 0
         Crc16_LSB_MSB = 1
+        Standard = Crc16_MSB_LSB
     End Enum
 
 #End Region

@@ -12,6 +12,10 @@ Public Class ErrorInfo
     Private _errorMessage As String = ""
     Private _errorNumber As Integer = 0
 
+    ''' <summary>Integer results of the protocol and listener methods: 0 for success, 1 for failure.</summary>
+    Public Const NoError As Integer = 0
+    Public Const PaymentsError As Integer = 1
+
     ''' <summary>
     ''' Returns a copy of the object
     ''' </summary>
@@ -54,5 +58,25 @@ Public Class ErrorInfo
             _errorNumber = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' Return codes shared by the libraries; each caller's spelling is an alias of the same value.
+    ''' </summary>
+    Public Enum ErrorCodes
+        NO_ERROR = 0
+        OK = 0
+        ERR_NONE = 0
+        ERROR_SUCCESS = 0
+        errorNONE = 0
+        Success = 0
+        GENERAL_ERROR_CODE = 1
+        ERROR_GENERAL = 1
+        ERR_GENERAL = 1
+        errorFAIL = 1
+        Failure = 1
+        GenericError = 1
+        CANCEL_ERROR_CODE = 2
+        SQL_NO_MORE_DATA = 3
+    End Enum
 
 End Class

@@ -5,6 +5,17 @@ Public Class PadExtract
         LeftJustifiedSpacePadded = 1
         RightJustifiedZeroPadded = 2
         RightJustifiedSpacePadded = 3
+        ' Alias: padded on the left with zeros (003 Aes length field, 011 RRN)
+        Left = RightJustifiedZeroPadded
+        ' Alias of 005: two-digit hours, minutes and seconds
+        FrontPad = RightJustifiedZeroPadded
+        ' Aliases of 020: zeros before amounts, form-number parts and the receipt's transaction
+        ' reference; spaces after product codes (padRight) and before receipt columns (padLeft)
+        PadZero = RightJustifiedZeroPadded
+        PadLeadingZeros = RightJustifiedZeroPadded
+        paddingLeft = RightJustifiedZeroPadded
+        padRight = LeftJustifiedSpacePadded
+        padLeft = RightJustifiedSpacePadded
     End Enum
 
     ''' <summary>

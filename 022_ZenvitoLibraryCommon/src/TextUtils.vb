@@ -667,7 +667,7 @@ Public Class TextUtils
     Optional ByVal string9 As String = "", Optional ByVal string10 As String = "", _
     Optional ByVal string11 As String = "", Optional ByVal string12 As String = "", _
     Optional ByVal string13 As String = "", Optional ByVal string14 As String = "", _
-    Optional ByVal string15 As String = "") As String
+    Optional ByVal string15 As String = "", Optional ByVal string16 As String = "") As String
         Const procedureName As String = "TextUtils.Concatenate"
 
         Dim result As New StringBuilder("")
@@ -694,6 +694,7 @@ Public Class TextUtils
             result.Append(string13)
             result.Append(string14)
             result.Append(string15)
+            result.Append(string16)
         End If
 
         Return result.ToString()

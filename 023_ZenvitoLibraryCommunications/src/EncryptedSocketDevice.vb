@@ -110,13 +110,13 @@ Partial Public Class EncryptedSocketDevice
                         ' certificate name is checked against this target host string; a mismatch
                         ' arrives as a policy error, which ValidateServerCertificate rejects, so
                         ' AuthenticationException is caught below.
-                        _sslStream.AuthenticateAsClient("guardian_self_signed", Nothing, Security.Authentication.SslProtocols.Tls12, False)
+                        _sslStream.AuthenticateAsClient("guardian_self_signed", Nothing, System.Security.Authentication.SslProtocols.Tls12, False)
                         ' The OS socket handle doubles as the connection identifier reported by
                         ' GetConnectionIdentifier.
                         _socketNumber = TextUtils.ConvertToInt(CStr(CInt(_socket.Client.Handle)))
 
                         result = 0
-                    Catch exAuth As Security.Authentication.AuthenticationException
+                    Catch exAuth As System.Security.Authentication.AuthenticationException
                         If (exAuth.InnerException IsNot Nothing) Then
                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Inner exception: " & exAuth.InnerException.Message, 0, Nothing, -1)
                         End If
@@ -573,6 +573,12 @@ Partial Public Class EncryptedSocketDevice
 
         Return result
     End Function
+
+    Public ReadOnly Property ErrorInformation As ErrorInfo Implements IDevice.ErrorInformation
+        Get
+            Return If(_errorInfo Is Nothing, New ErrorInfo, _errorInfo.GetCopy)
+        End Get
+    End Property
 
 #End Region ' Public Interface
 

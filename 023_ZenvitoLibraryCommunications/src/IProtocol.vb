@@ -29,3 +29,14 @@ Public Interface IProtocol
     ReadOnly Property ErrorInformation() As ErrorInfo
 
 End Interface
+
+''' <summary>
+''' The ReadPacket results named for the callers. Retry is the XML timeout with nothing read, after
+''' which the caller may read again.
+''' </summary>
+Public Enum ProtocolReadPacketStatus
+    Success = 0
+    [Error] = 1
+    Cancel = 2
+    Retry = 3
+End Enum

@@ -21,6 +21,27 @@ Public Class SerialDeviceParameters : Inherits DeviceParameters
         DataBits6
         DataBits7
         DataBits8
+        ' The spellings of the callers (029, 010, 004), with the same values.
+        bit4 = DataBits4
+        bit5 = DataBits5
+        bit6 = DataBits6
+        bit7 = DataBits7
+        bit8 = DataBits8
+        FourDataBits = DataBits4
+        FiveDataBits = DataBits5
+        SixDataBits = DataBits6
+        SevenDataBits = DataBits7
+        EightDataBits = DataBits8
+        Four = DataBits4
+        Five = DataBits5
+        Six = DataBits6
+        Seven = DataBits7
+        Eight = DataBits8
+        DataBits_4 = DataBits4
+        DataBits_5 = DataBits5
+        DataBits_6 = DataBits6
+        DataBits_7 = DataBits7
+        DataBits_8 = DataBits8
     End Enum 'SerialDataBits
 
     <Serializable()>
@@ -28,6 +49,12 @@ Public Class SerialDeviceParameters : Inherits DeviceParameters
         StopBit1
         StopBit15
         StopBit2
+        One = StopBit1
+        OnePointFive = StopBit15
+        Two = StopBit2
+        StopBits_1 = StopBit1
+        StopBits_1_5 = StopBit15
+        StopBits_2 = StopBit2
     End Enum 'SerialStopBit
 
     <Serializable()>
@@ -36,6 +63,10 @@ Public Class SerialDeviceParameters : Inherits DeviceParameters
         RtsCts
         DtrDsr
         XonXoff
+        FlowControl_None = None
+        FlowControl_Hardware_RTS_CTS = RtsCts
+        FlowControl_RTS = DtrDsr
+        FlowControl_XON_XOFF = XonXoff
     End Enum 'SerialFlowControl
 
     <Serializable()>
@@ -45,6 +76,11 @@ Public Class SerialDeviceParameters : Inherits DeviceParameters
         None
         Space
         Mark
+        Parity_Even = Even
+        Parity_Odd = Odd
+        Parity_None = None
+        Parity_Space = Space
+        Parity_Mark = Mark
     End Enum 'SerialParity
 
 #End Region 'Enumerations

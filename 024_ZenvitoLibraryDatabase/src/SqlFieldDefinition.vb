@@ -32,6 +32,31 @@ Public Class SqlFieldDefinition
         FieldDateTime
         FieldGuid
         FieldBinary
+        ' Aliases for the callers' spellings, with the value of the member of the same meaning.
+        INTEGER_FIELD_TYPE = FieldTypeInteger
+        FT_INTEGER = FieldTypeInteger
+        [INTEGER] = FieldTypeInteger
+        INTEGER_TYPE = FieldTypeInteger
+        FIELD_TYPE_INTEGER = FieldTypeInteger
+        INT_TYP = FieldTypeInteger
+        DBINT = FieldTypeInteger
+        NumberField = FieldTypeInteger
+        numeric = FieldTypeInteger
+        LONG_FIELD_TYPE = FieldTypeLong
+        [CHAR] = FieldTypeChar
+        CHAR_FIELD_TYPE = FieldTypeString
+        FT_STRING = FieldTypeString
+        [STRING] = FieldTypeString
+        FIELD_TYPE_STRING = FieldTypeString
+        FieldString = FieldTypeString
+        StringField = FieldTypeString
+        CHAR_TYP = FieldTypeString
+        CHAR_TYP_MAX = FieldTypeString
+        text = FieldTypeString
+        DOUBLE_FIELD_TYPE = FieldTypeDouble
+        REAL_TYP = FieldTypeDouble
+        datetime = FieldDateTime
+        VARBIN_TYP = FieldBinary
     End Enum
 
     Private _fields() As FieldDefinition
@@ -82,7 +107,7 @@ Public Class SqlFieldDefinition
     ''' Type and maxStringLength are stored as given, without checks. Empty names are accepted,
     ''' unlike QueryParameters.AddParameter.
     ''' </summary>
-    Public Sub AddField(name As String, type As FieldType, maxStringLength As Integer)
+    Public Sub AddField(name As String, type As FieldType, Optional maxStringLength As Integer = 0)
         If name Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, New ErrorInfo())
             Exit Sub

@@ -588,9 +588,9 @@ Friend Class SqlServiceCommand
 
 #Region "Private Functions"
 
-    Private Sub SetProtocolVersion(ByVal protocolVersion As Integer)
+    Private Sub SetProtocolVersion(ByVal version As Integer)
 
-        Select Case protocolVersion
+        Select Case version
 
             Case ApplicationConstants.SqlServiceConstants.VERSION_4_0
 

@@ -148,7 +148,7 @@ Public Class PRClientCardReaderStatus
             Dim oStringHandler As New CSVRecord
             ' Extended protocol replies carry 3 fields (status, failure count, card class); older
             ' ones carry 2. This test must match the one guarding the card class below.
-            If Session.Parameters.lSmProtocolVersion.Version >= TPRProtocolVersion.PRHDRPKT_PV_CARD_READER_STATUS_EX Then
+            If Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_6 Then
                 lExpectedNumberOfFields = CardReaderStatusResponseFieldCount.FieldCount_v96
             Else
                 lExpectedNumberOfFields = CardReaderStatusResponseFieldCount.FieldCount_v36
@@ -208,7 +208,7 @@ Public Class PRClientCardReaderStatus
 
                 ' The card class is read only on the extended protocol. A class letter not matched
                 ' here leaves the previous class in place.
-                If Session.Parameters.lSmProtocolVersion.Version >= TPRProtocolVersion.PRHDRPKT_PV_CARD_READER_STATUS_EX Then
+                If Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_6 Then
                     Select Case strPayLoadArray(FLDID_RSP_CARDCLASS)
                         Case CS_CC_DEBIT
                             m_lCardClass = PRCARDREADERSTATUS_CARDCLASS.PRCARDREADERSTATUS_CC_DEBIT

@@ -237,9 +237,9 @@ Public Class PRClientFuelCardBalance
             ' Session must already be set, since only FuelCardBalance calls this, after its null
             ' check. A version at or above 81 sends 11 fields, one from 55 sends 9, and anything
             ' else sends 6.
-            If (Session.Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.PRCLIENT_PRVERSION_81) Then
+            If (Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_1) Then
                 lRequestCount = BalanceEnquiryRequestCount.FieldCount_v81
-            ElseIf (Session.Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.PRCLIENT_PRVERSION_55) Then
+            ElseIf (Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5) Then
                 lRequestCount = BalanceEnquiryRequestCount.FieldCount_v55
             Else
                 lRequestCount = BalanceEnquiryRequestCount.FieldCount_v36
@@ -259,14 +259,14 @@ Public Class PRClientFuelCardBalance
             strFields(FLDID_REQ_CARDDETAILS2) = ""
             ' Indexes 6 to 8 exist only when the array was sized for version 55 or later. These
             ' version tests must stay in step with the sizing above.
-            If Session.Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.PRCLIENT_PRVERSION_55 Then
+            If Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
                 strFields(FLDID_REQ_TLVDATA) = Session.GetCardHolderTlvData()
                 strFields(FLDID_REQ_SERIALNUMBER) = Session.GetpedSerialNumber()
                 strFields(FLDID_REQ_PTID) = Session.GetpedPtid()
             End If
             ' Expiry date goes in index 9 and the PIN block in 10, the reverse of the order their
             ' constants are declared.
-            If Session.Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.PRCLIENT_PRVERSION_81 Then
+            If Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_1 Then
                 strFields(FLDID_REQ_OPINBLOCK) = Session.GetOPINBlock()
                 strFields(FLDID_REQ_EXPIRYDATE) = strExpiryDate
             End If

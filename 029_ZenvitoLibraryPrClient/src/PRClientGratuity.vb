@@ -218,7 +218,7 @@ Public Class PRClientGratuity
 
                ' From PrProtocolV23 on, the merchant reference number is sent as a sixth field.
                ' Older servers get five fields.
-               If _session.Parameters.lPrProtocolVersion.Version >= TPayRouterProtocolVersion.ePayRouterVersion.PrProtocolV23 Then
+               If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                    nFieldCount = GratuityRequestFieldCount.FieldCount_v56
                Else
                    nFieldCount = GratuityRequestFieldCount.FieldCount_v36
@@ -233,7 +233,7 @@ Public Class PRClientGratuity
                strFieldData(FLDID_REQ_GRATUITYAMT) = m_strGratuityAmount
                strFieldData(FLDID_REQ_TRANAMT) = m_strTransactionAmount
                strFieldData(FLDID_REQ_AUTHCODE) = m_strAuthCode
-               If _session.Parameters.lPrProtocolVersion.Version >= TPayRouterProtocolVersion.ePayRouterVersion.PrProtocolV23 Then
+               If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                    ' Under Option Strict Off the Integer is stored as its decimal text.
                    strFieldData(FLDID_REQ_MERCHANTREFERENCENUMBER) = _merchantReferenceNumber
                End If

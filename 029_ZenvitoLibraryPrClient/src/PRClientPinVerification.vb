@@ -334,7 +334,7 @@ Public Class PRClientPinVerification
 
             lRc = 1
 
-            If _session.Parameters.lSmProtocolVersion.Version >= LowLevelProtocolVersion.Version410 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_1 Then
                 lFieldCount = RequestFieldCount.FieldCount_v41
             Else
                 lFieldCount = RequestFieldCount.FieldCount_v40
@@ -350,7 +350,7 @@ Public Class PRClientPinVerification
             strFields(FLD_REQ_PINBYPASSALLOWED) = CStr(Iif(bAllowPinByPass, PINBYPASS_YES, PINBYPASS_NO))
             strFields(FLD_REQ_PINTIMEOUT) = CStr(lPinTimeout)
 
-            If _session.Parameters.lSmProtocolVersion.Version >= LowLevelProtocolVersion.Version410 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_1 Then
                 strFields(FLD_REQ_MESSAGEID) = ""
             End If
 

@@ -273,7 +273,7 @@ Public Class PRClientProductInfo
         Dim bIsServerCallRequired As Boolean = False
         Try
             Dim LastUpdateTime As Long = 0
-            If Session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0043 And Session.Parameters.bFuelProcessingEnabled And Not Session.Parameters.bIgnoreFuelChecks Then
+            If Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_6 And Session.Parameters.bFuelProcessingEnabled And Not Session.Parameters.bIgnoreFuelChecks Then
                 LastUpdateTime = GetProductInfoLastUpdateTime()
                 If LastUpdateTime <> -1 Then
                     ' The comparison is against midnight today, not against 24 hours ago. A fetch

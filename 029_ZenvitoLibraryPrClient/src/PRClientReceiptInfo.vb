@@ -190,13 +190,13 @@ Public Class PRClientReceiptInfo
             oPayLoad = New CSVRecord
             ' The number of fields we use varies according to the protocol version
 
-            If _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0049 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_2 Then
                 nFieldCount = RequestFieldCount.FieldCount_v82
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0042 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_5 Then
                 nFieldCount = RequestFieldCount.FieldCount_v75
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0023 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                 nFieldCount = RequestFieldCount.FieldCount_v56
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0021 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_4 Then
                 nFieldCount = RequestFieldCount.FieldCount_v54
             Else
                 nFieldCount = RequestFieldCount.FieldCount_v36
@@ -210,11 +210,11 @@ Public Class PRClientReceiptInfo
             strPayloadFields(FLDID_REQ_CLIENTNAME) = strClientName
             strPayloadFields(FLDID_REQ_TRANSREFNO) = CStr(lTransRefNo)
 
-            If _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0021 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_4 Then
                 strPayloadFields(FLDID_REQ_UNIQUECLIENTREFERENCE) = strUniqueClientReference
             End If
 
-            If _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0023 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                 ' Zero or a negative value, including the default 0, is sent as an empty field.
                 If merchantReferenceNumber > 0 Then
                     strPayloadFields(FLDID_REQ_MERCHANTREFERENCENUMBER) = CStr(merchantReferenceNumber)
@@ -223,7 +223,7 @@ Public Class PRClientReceiptInfo
                 End If
             End If
 
-            If _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0042 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_5 Then
                 ' A null or empty value is sent as an empty string, so the field is always filled.
                 If Not String.IsNullOrEmpty(transPRN) Then
                     strPayloadFields(FLDID_REQ_TRANSPRN) = transPRN
@@ -232,7 +232,7 @@ Public Class PRClientReceiptInfo
                 End If
             End If
 
-            If _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.PROTOCOL_VERSION.PROTOCOL_VERSION_0049 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_2 Then
                 If Not String.IsNullOrEmpty(transactionUniqueId) Then
                     strPayloadFields(FLDID_REQ_TRANSACTIONUNIQUEID) = transactionUniqueId
                 Else

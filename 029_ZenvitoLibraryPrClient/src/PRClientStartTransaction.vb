@@ -136,8 +136,8 @@ Public Class PrClientStartTransaction
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
 
-            ElseIf _session.Parameters.lSmProtocolVersion.Version < SmartManagerProtocolVersion.v0_6 Then
-                ' Below v0_6 no request goes to the terminal. The transaction is treated as
+            ElseIf _session.Parameters.lSmProtocolVersion.Version < ProtocolVersion.SupportedVersions.v3_9 Then
+                ' Below v3_9 no request goes to the terminal. The transaction is treated as
                 ' authorised with bitmap 7, so keyed, swiped and dipped are allowed and tapped
                 ' is not.
                 m_lResponseCode = PRSTARTTRANS_RESPONSECODE.PRSTARTTRANS_RC_AUTHORISED
@@ -258,10 +258,10 @@ Public Class PrClientStartTransaction
 
             'Do Gratuity if enabled and transaction is a sale
             If lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SALE And Not Session.Parameters.GratuityPromptType = 0 Then
-                ' The terminal is asked for a gratuity only from v4_0, only while
+                ' The terminal is asked for a gratuity only from v7_3, only while
                 ' GratuityRequestSent is False, and only when the caller passed no gratuity.
                 ' Otherwise the passed amount is stored in the session parameters.
-                If Session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v4_0 AndAlso Not Session.Parameters.GratuityRequestSent AndAlso lGratuityAmount = 0 Then
+                If Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 AndAlso Not Session.Parameters.GratuityRequestSent AndAlso lGratuityAmount = 0 Then
                     Dim prClientPedGratuityRequest As New PRClientPedGratuityRequest(_session)
                     If prClientPedGratuityRequest.GratuityRequest(strCurrencyCode, lSaleAmount.ToString) Then
                         Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Error, "Error occurred calling _prClientPedGratuityRequest.GratuityRequest", 0, Nothing, -1)
@@ -283,8 +283,8 @@ Public Class PrClientStartTransaction
             End If
 
             'Do Donation if enabled and transaction is a sale
-            If lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SALE And Session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v5_8 And donationAmount > 0 AndAlso Not Session.Parameters.DonationRequestSent Then
-                ' The donation prompt runs only for a sale from v5_8, with a positive donation
+            If lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SALE And Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 And donationAmount > 0 AndAlso Not Session.Parameters.DonationRequestSent Then
+                ' The donation prompt runs only for a sale from v9_1, with a positive donation
                 ' amount, while DonationRequestSent is False.
                 Dim prClientPedDonationPrompt As New PrClientPedDonationPrompt(_session)
                 If prClientPedDonationPrompt.DonationPrompt(strCurrencyCode, donationAmount.ToString(), charityName) Then
@@ -303,28 +303,28 @@ Public Class PrClientStartTransaction
             End If
 
             'Build fields
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v6_2 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
                 ' Versions are tested from newest down, so the first match wins. For example,
-                ' v1_2 gives 12 fields, indices 0 to 11, which covers the data entry bitmap
+                ' v4_5 gives 12 fields, indices 0 to 11, which covers the data entry bitmap
                 ' and chip swipe mode but not PED auth data.
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v95
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v5_8 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v91
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v4_7 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_0 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v80
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v4_1 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_4 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v74
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v3_8 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v71
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v2_7 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v60
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v1_3 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v46
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v1_2 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_5 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v45
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v0_9 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_2 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v42
-            ElseIf _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v0_7 Then
+            ElseIf _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_0 Then
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v40
             Else
                 lFieldCount = StartTransactionRequestFieldCount.FieldCount_v36
@@ -343,13 +343,13 @@ Public Class PrClientStartTransaction
             strFields(FLDID_REQ_MERCHNAME) = strMerchantName
             strFields(FLDID_REQ_MERCHADDR) = strMerchantAddress
             ' Force-online is set only in offline mode. When online, the field stays unset.
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v0_7 AndAlso _session.InOfflineMode Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_0 AndAlso _session.InOfflineMode Then
                 strFields(FLDID_REQ_FORCEONLINE) = "N" ' Always try to go online, if offline let SM handle it
             End If
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v0_9 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_2 Then
                 strFields(FLDID_REQ_LANGUAGE) = strLanguage
             End If
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v1_2 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_5 Then
                 ' For example, keyed, chip and tap on a sale give 1 Or 4 Or 8 = 13.
                 lDataEntryBitmap = 0
                 If bKeyedEntry Then lDataEntryBitmap = lDataEntryBitmap Or DE_KEYED
@@ -405,7 +405,7 @@ Public Class PrClientStartTransaction
                     strFields(FLDID_REQ_TRANSTYPE) = "V"
             End Select
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v1_3) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 'Create random data 
                 _session.SetPedAuthenticationData(_session.GetRandomData())
                 ' New random PED auth data is stored in the session before sending. The reply
@@ -414,27 +414,27 @@ Public Class PrClientStartTransaction
                 strFields(FLDID_REQ_KEYSLOTINDEX) = _session.GetKeySlotIndex()
             End If
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v2_7) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0) Then
                 strFields(FLDID_REQ_ONLINEPININDEX) = _session.GetOnlinePinIndex()
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v3_6 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_9 Then
                 strFields(FLDID_REQ_TRANSACTIONSETTINGS) = transactionSettings
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v3_8 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1 Then
                 strFields(FLDID_REQ_SUPPORTEDCARDSCHEMES) = _session.SupportedCardSchemes
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v4_1 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_4 Then
                 strFields(FLDID_REQ_CARDSCHEMEPINSLOT) = _session.CardSchemePinSlots
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v4_7 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_0 Then
                 strFields(FLDID_REQ_PRLOCALEID) = _session.PrLocaleId
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v5_8 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 Then
                 ' The donation amount goes out only if the prompt was authorised or
                 ' DonationAccepted is set. Otherwise the field is sent empty.
                 If (_donationPromptResponseCode = PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_AUTHORISED) Or _session.Parameters.DonationAccepted Then
@@ -444,7 +444,7 @@ Public Class PrClientStartTransaction
                 End If
             End If
 
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v6_2 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
                 ' With no supported data entries in the session, "0" is sent.
                 If Not String.IsNullOrEmpty(_session.SupportedDataEntries) Then
                     strFields(FLDID_REQ_SUPPORTEDDATAENTRIES) = _session.SupportedDataEntries
@@ -467,7 +467,7 @@ Public Class PrClientStartTransaction
     End Function
 
     ''' <summary>
-    ''' Reads the reply into the response code and the data entry bitmap. From v1_3 it also
+    ''' Reads the reply into the response code and the data entry bitmap. From v4_6 it also
     ''' stores the terminal's PED auth data, serial number and PTID in the session. Returns "0"
     ''' or "1" as a String.
     ''' </summary>
@@ -495,7 +495,7 @@ Public Class PrClientStartTransaction
             End If
             ' IsDataEntryTypeSupported checks this bitmap, not the one sent in the request.
             m_lDataEntryTypeBitmap = Common.TextUtils.ConvertToInt(strFields(FLDID_RSP_DATAENTRYTYPE))
-            If _session.Parameters.lSmProtocolVersion.Version >= SmartManagerProtocolVersion.v1_3 Then
+            If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 _session.SetPedAuthenticationData(strFields(FLDID_RSP_PEDAUTHDATA))
                 _session.SetPedSerialNumber(strFields(FLDID_RSP_SERIALNUMBER))
                 _session.SetPedPtid((strFields(FLDID_RSP_PTID)))

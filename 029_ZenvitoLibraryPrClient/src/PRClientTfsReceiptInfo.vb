@@ -252,9 +252,9 @@ Public Class PRClientTfsReceiptInfo
             CsvRec = New CSVRecord
 
             ' get response field count for respective protocol version 
-            If CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_49 Then
+            If CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_9 Then
                 lTotalFieldCount = ResponseFieldCount.FieldCount_v49
-            ElseIf CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_45 Then
+            ElseIf CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_5 Then
                 lTotalFieldCount = ResponseFieldCount.FieldCount_v45
             Else
                 lTotalFieldCount = ResponseFieldCount.FieldCount_v36
@@ -308,7 +308,7 @@ Public Class PRClientTfsReceiptInfo
                 m_lResponseCode = PRTFSRECEIPT_RESPONSECODE.PRTFSRECEIPT_RC_NONE
             End If
             m_lTransactionReference = TextUtils.ConvertToInt(strField(FLD_RSP_TRANSREF))
-            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_45) Then
+            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_5) Then
                 m_strVatRate = strField(FLD_RSP_VATRATE)
                 m_strFormNumber2 = strField(FLD_RSP_FORMNUMBER2)
                 m_strRenderedCheck = strField(FLD_RSP_RENDEREDCHECK)
@@ -322,7 +322,7 @@ Public Class PRClientTfsReceiptInfo
                 End If
             End If
 
-            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_49) Then
+            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_9) Then
                 m_strCardData = strField(FLD_RSP_CARDDATA)
             End If
 
@@ -365,9 +365,9 @@ Public Class PRClientTfsReceiptInfo
             CsvRec = New CSVRecord
 
             ' get request field count for the respective protocol version 
-            If CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_56 Then
+            If CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v5_6 Then
                 numberOfFields = RequestFieldCount.FieldCount_v56
-            ElseIf CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_49 Then
+            ElseIf CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_9 Then
                 numberOfFields = RequestFieldCount.FieldCount_v49
             Else
                 numberOfFields = RequestFieldCount.FieldCount_v48
@@ -382,7 +382,7 @@ Public Class PRClientTfsReceiptInfo
             strField(FLD_REQ_CLIENTID) = strClientId
             strField(FLD_REQ_FORMNUMBER) = strFormNumber
 
-            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_49) Then
+            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v4_9) Then
                 ' The integer and the provider enum are stored as their decimal text through
                 ' implicit conversion.
                 strField(FLD_REQ_TRANSACTIONREFERENCE) = lTransactionReference
@@ -391,7 +391,7 @@ Public Class PRClientTfsReceiptInfo
                 strField(FLD_REQ_TFCLIENTNAME) = strTfClientName
             End If
 
-            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersions.VERSION_56) Then
+            If (CType(_session.Parameters.lPrProtocolVersion.Version, Integer) >= ProtocolVersion.SupportedVersions.v5_6) Then
                 strField(FLD_REQ_TFSPECIALNEEDS) = lTfSpecialNeeds
             End If
 

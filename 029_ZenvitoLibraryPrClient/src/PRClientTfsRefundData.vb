@@ -82,9 +82,9 @@ Public Class PRClientTfsRefundData
 
         ' These version thresholds must stay the same as the ones guarding the optional fields
         ' below. A count larger than the filled fields would send empty trailing fields.
-        If _session.Parameters.lPrProtocolVersion.Version >= PRClientParams.PRCLIENT_VERSION.PRCLIVER_4_90 Then
+        If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_2 Then
             lNumFields = RequestFieldCount.FieldCount_v52
-        ElseIf _session.Parameters.lPrProtocolVersion.Version >= PRClientParams.PRCLIENT_VERSION.PRCLIVER_4_60 Then
+        ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
             lNumFields = RequestFieldCount.FieldCount_v49
         Else
             lNumFields = RequestFieldCount.FieldCount_v48
@@ -99,12 +99,12 @@ Public Class PRClientTfsRefundData
             strField(FLD_REQ_REFUNDID) = CStr(lRefundId)
             strField(FLD_REQ_SERVERPROVIDER) = CStr(lServiceprovider)
 
-        If _session.Parameters.lPrProtocolVersion.Version >= PRClientParams.PRCLIENT_VERSION.PRCLIVER_4_60 Then
+        If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
             strField(FLD_REQ_TFMERCHANTNAME) = strTfMerchantName
             strField(FLD_REQ_TFCLIENTNAME) = strTfClientName
         End If
 
-        If _session.Parameters.lPrProtocolVersion.Version >= PRClientParams.PRCLIENT_VERSION.PRCLIVER_4_90 Then
+        If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_2 Then
             ' This sends the VAT rate held by this instance. It is empty until a response has been
             ' broken out, and after that it is the last response's rate with "0" appended.
             strField(FLD_REQ_VATRATE) = m_strVatRate
@@ -279,7 +279,7 @@ Public Class PRClientTfsRefundData
 
                 ' Before 4.60 the VAT amount is not read, so it keeps whatever was last assigned,
                 ' whether by an earlier reply or through the strVatAmount setter.
-                If _session.Parameters.lPrProtocolVersion.Version >= PRClientParams.PRCLIENT_VERSION.PRCLIVER_4_60 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
                     m_strVatAmount = strField(FLD_RSP_VATAMOUNT)
                 End If
 

@@ -113,7 +113,7 @@ Public Class PRClientTransaction
                 m_lErrorCode = 30258
 
                 'Check this terminal is allowed to work in Dalratix off line mode!
-            ElseIf ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < TPRProtocolVersion.VERSION.PRPROTO_VN_15_2) Or ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And Not _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version >= TPRProtocolVersion.VERSION.PRPROTO_VN_15_2) Then
+            ElseIf ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < ProtocolVersion.SupportedVersions.v6_0) Or ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And Not _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0) Then
                 ' The server-side fuel flag must agree with the protocol version for a petrol
                 ' card. With the flag on, the version must be 15.2 or later. With the flag off, it
                 ' must be earlier than 15.2. Either mismatch rejects the request with 30305 before

@@ -339,19 +339,19 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
     lReturnCode = 1
 
     ' Set the number of fields
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version55 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
       lNewFieldCount = RequestFieldCount.FieldCount_v55
 
-    ElseIf _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version52 Then
+    ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_2 Then
       lNewFieldCount = RequestFieldCount.FieldCount_v52
 
-    ElseIf _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version51 Then
+    ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_1 Then
       lNewFieldCount = RequestFieldCount.FieldCount_v51
 
-    ElseIf _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version49 Then
+    ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
       lNewFieldCount = RequestFieldCount.FieldCount_v49
 
-    ElseIf _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version42 Then
+    ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_2 Then
       lNewFieldCount = RequestFieldCount.FieldCount_v42
     Else
 
@@ -413,7 +413,7 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
 
     ' These version thresholds must match the ones used for lNewFieldCount above, or a field lands
     ' outside the array or is sent as an empty slot.
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version42 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_2 Then
       Select Case m_lTokenLookup
 
         Case PRTFSSAVE_TOKENTYPE.PRTFSSAVE_TOKENTYPE_GLOBALBLUECARD
@@ -436,7 +436,7 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
       strFields(FLD_REQ_OPERATORID) = m_strOperatorID
     End If
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version49 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
       strFields(FLD_REQ_CARDDATA) = m_strCardData
       strFields(FLD_REQ_TFMERCHANTNAME) = m_strTfMerchantName
       strFields(FLD_REQ_TFCLIENTNAME) = m_strTfClientName
@@ -445,17 +445,17 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
       strFields(FLD_REQ_HOSTNAME) = ""
     End If
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version51 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_1 Then
       strFields(FLD_REQ_NUMERICISOCOUNTRYCODE) = m_strIsoCountryCode
     End If
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version52 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_2 Then
 
       strFields(FLD_REQ_TFAMOUNTDATA) = m_strTaxfreeAmountData
 
     End If
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version55 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
       ' From v55 these three fields come from the session, not from properties of this class.
       strFields(FLDID_REQ_CARDHOLDERTLVDATA) = _session.GetCardHolderTlvData()
       strFields(FLDID_REQ_SERIALNUMBER) = _session.GetpedSerialNumber()
@@ -534,7 +534,7 @@ Private Function BreakOutPayload(strPacket As String) As Integer
     m_strFormNumber = strFields(FLD_RSP_FORMNUMBER)
     m_strFormNumber2 = strFields(FLD_RSP_FORMNUMBER2)
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version42 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_2 Then
       ' Every v42 response is expected to carry the rendered form in this field, and it is stored
       ' under the config file location each time.
       m_strRenderedCheck = strFields(FLD_RSP_RENDEREDCHECK)
@@ -544,7 +544,7 @@ Private Function BreakOutPayload(strPacket As String) As Integer
       slip.StoreRenderedImage(_session.Parameters.strConfigFileLocation, m_strRenderedCheck)
     End If
 
-    If _session.Parameters.lPrProtocolVersion.Version >= PrVersion.Version73 Then
+    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 Then
       ' From v73 the server values overwrite the VAT and refund amounts the caller sent; before
       ' v73 these properties keep the request values.
       m_strVatAmount = strFields(FLD_RSP_VATAMOUNT)

@@ -119,13 +119,13 @@ Public Class SqlServicePacket
         ' names and record count. From v1_5 the record count is left out. Older versions hash
         ' only the field list and the salt. When the response carries no record count, it is
         ' set to "1".
-        If version.Version >= ProtocolVersion.SupportedVersions.v1_7_3 Then
+        If version.Version >= ProtocolVersion.SupportedVersions.v4_8 Then
             'Get RecordCount field
             _responseFields(ResponseFields.RecordCount) = fields(ResponseFields.RecordCount)
             _responseFields(ResponseFields.FieldNameList) = fields(ResponseFields.FieldNameList)
             hasher.GenerateHash(Hash.HashType.SHA1, TextUtils.Concatenate(fields(ResponseFields.FieldsList), salt, _
                 fields(ResponseFields.FieldNameList), fields(ResponseFields.RecordCount), "", "", "", "", "", "", "", "", "", "", ""), hashedString)
-        ElseIf version.Version >= ProtocolVersion.SupportedVersions.v1_5 Then
+        ElseIf version.Version >= ProtocolVersion.SupportedVersions.v4_0 Then
             _responseFields(ResponseFields.RecordCount) = "1"
             _responseFields(ResponseFields.FieldNameList) = fields(ResponseFields.FieldNameList)
             hasher.GenerateHash(Hash.HashType.SHA1, TextUtils.Concatenate(fields(ResponseFields.FieldsList), salt, _

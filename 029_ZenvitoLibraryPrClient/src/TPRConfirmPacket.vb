@@ -222,27 +222,27 @@ Friend Class TPrConfirmPacket
                 ' the first match wins.
                 If bConfirmOnPed Then
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv33
-                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_5_0 Then
-                    'if bConfirmOnPed is not true and the protocol is Version 5.0 or higher
+                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_3 Then
+                    'if bConfirmOnPed is not true and the protocol is Version 8.3 or higher
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv83
-                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_6 Then
-                    'if bConfirmOnPed is not true and the protocol is Version 2.6 or higher
+                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_9 Then
+                    'if bConfirmOnPed is not true and the protocol is Version 5.9 or higher
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv59
-                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_3 Then
-                    'if bConfirmOnPed is not true and the protocol is Version 2.3 or higher
+                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
+                    'if bConfirmOnPed is not true and the protocol is Version 5.6 or higher
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv56
-                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_4 Then
-                    'if bConfirmOnPed is not true and the protocol is Version 1.4 or higher
+                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
+                    'if bConfirmOnPed is not true and the protocol is Version 4.7 or higher
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv47
-                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_1 Then
-                    'if bConfirmOnPed is not true and the protocol is Version 1.1 or higher
+                ElseIf [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
+                    'if bConfirmOnPed is not true and the protocol is Version 4.4 or higher
                     lNumOfFields = ConfirmPacketFieldCount.FieldCountv44
                 Else
-                    'if bConfirmOnPed is not true and the protocol is older than Version 1.1
+                    'if bConfirmOnPed is not true and the protocol is older than Version 4.4
                     lNumOfFields = FLDCNT_REQ
                 End If
 
-                ' The upper bound is the count minus one, e.g. 24 fields for version 5.0 gives
+                ' The upper bound is the count minus one, e.g. 24 fields for version 8.3 gives
                 ' indexes 0 to 23.
                 ReDim strReqFields(lNumOfFields - 1)
             End If
@@ -305,20 +305,20 @@ Friend Class TPrConfirmPacket
                 ' These fields exist only in the longer layouts. Writing them for a PED confirm
                 ' would go past the 18-element array, e.g. FLDID_REQ_CLOUDREFERENCE is index 18.
                 If Not bConfirmOnPed Then
-                    If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_1 Then
+                    If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                         ' Protocols 1.1 to 1.3 send "0" here. From 1.4 the next block overwrites
                         ' it with an empty string, so the two blocks must stay in this order.
                         strReqFields(FLDID_REQ_CLOUDREFERENCE) = "0"
                     End If
 
                     'This is Protocol V1.4 data
-                    If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_4 Then
+                    If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
                         strReqFields(FLDID_REQ_CLOUDREFERENCE) = ""
                         strReqFields(FLDID_REQ_EMVISSUERSCRIPTRESULT) = m_oTxInfo.strEmvissuerScriptResult
                     End If
 
                     'This is Protocol V2.3 data
-                    If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_3 Then
+                    If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                         ' A merchant reference of "0" is sent as an empty field.
                         If m_oTxInfo.MerchantReferenceNumber = "0" Then
                             strReqFields(FLDID_REQ_MERCHANTREFERENCENUMBER) = ""
@@ -328,14 +328,14 @@ Friend Class TPrConfirmPacket
                     End If
 
                     'This is Protocol V2.6 data
-                    If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_6 Then
+                    If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_9 Then
                         ' This is sent as the text from TPRPayLoadPacket.GetCvmTypeStr, and
                         ' BreakOutRequestPacket maps it back with GetCvmTypeId.
                         strReqFields(FLDID_REQ_CUSTVERIFICATION) = TPRPayLoadPacket.GetCvmTypeStr(oTxInfo.lCustomerVerification)
                     End If
 
                     'This is Protocol V5.0 data
-                    If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_5_0 Then
+                    If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_3 Then
                         strReqFields(FLDID_REQ_UNIQUECLIENTREFERENCE) = m_oTxInfo.strClientSequenceNumber
                         strReqFields(FLDID_REQ_TRANSACTIONFEATURES) = m_oTxInfo.TransactionFeatures
                     End If
@@ -366,20 +366,20 @@ Friend Class TPrConfirmPacket
                 strReqFields(FLDID_REQ_EMVAIP) = m_oTxInfo.strEmvAip
 
                 'This is Protocol V1.1 data
-                If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_1 Then
+                If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                     ' As in the normal layout, protocol 1.4 and later replace this "0" with an
                     ' empty string.
                     strReqFields(FLDID_REQ_CLOUDREFERENCE) = "0"
                 End If
 
                 'This is Protocol V1.4 data
-                If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_1_4 Then
+                If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
                     strReqFields(FLDID_REQ_CLOUDREFERENCE) = ""
                     strReqFields(FLDID_REQ_EMVISSUERSCRIPTRESULT) = m_oTxInfo.strEmvissuerScriptResult
                 End If
 
                 'This is Protocol V2.3 data
-                If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_3 Then
+                If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                     If m_oTxInfo.MerchantReferenceNumber = "0" Then
                         strReqFields(FLDID_REQ_MERCHANTREFERENCENUMBER) = ""
                     Else
@@ -388,12 +388,12 @@ Friend Class TPrConfirmPacket
                 End If
 
                 'This is Protocol V2.6 data
-                If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_2_6 Then
+                If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_9 Then
                     strReqFields(FLDID_REQ_CUSTVERIFICATION) = TPRPayLoadPacket.GetCvmTypeStr(oTxInfo.lCustomerVerification)
                 End If
 
                 'This is Protocol V5.0 data
-                If [Session].Parameters.lPrProtocolVersion.Version >= PRProtocolVersion.VERSION_5_0 Then
+                If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_3 Then
                     strReqFields(FLDID_REQ_UNIQUECLIENTREFERENCE) = m_oTxInfo.strClientSequenceNumber
                     strReqFields(FLDID_REQ_TRANSACTIONFEATURES) = m_oTxInfo.TransactionFeatures
                 End If

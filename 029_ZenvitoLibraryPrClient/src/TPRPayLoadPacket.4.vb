@@ -394,7 +394,7 @@ Partial Friend Class TPRPayLoadPacket
                 astrPayLoadFields(63) = oTxInfo.strEmvIssuerKeyIndex
 
                 'V4.0 (Security Fields)
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_7 Then
                     ' This block writes indices 64 to 70, so the field count chosen above must be
                     ' at least 70 for any version that reaches it.
                     astrPayLoadFields(64) = "" ' Previous field #61 was disabled
@@ -406,31 +406,31 @@ Partial Friend Class TPRPayLoadPacket
                     astrPayLoadFields(70) = oTxInfo.strExtraFuelInfo
                 End If
                 'V5.0
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 _
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8 _
 	            Then astrPayLoadFields(71) = oTxInfo.strBankNetReference
                 ' Maestro offline
                 'V6.0
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
                     astrPayLoadFields(72) = oTxInfo.strAvailableOfflineSpend
                     astrPayLoadFields(73) = oTxInfo.strCardHolderAuthentication
                 End If
 
                 ' Indices 74 to 76 are all set here, and 74 and 75 are always empty.
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3 Then
                     astrPayLoadFields(76) = oTxInfo.strEmvFormfactor
                     astrPayLoadFields(75) = ""
                     astrPayLoadFields(74) = ""
                 End If
                 
                 ' PAY-2961
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v11_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                     astrPayLoadFields(77) = ""
                 End If
 
 
                 ' Field 80 carries the same TLV data whose presence chose masking over encryption
                 ' for field 14 above.
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v13_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                     ' ApacsTransactionNumber(6), Additional Dcc Info, CardHolder TLV data, Used when there is a Continuation APDU
                     astrPayLoadFields(78) = oTxInfo.strApacs30MessageNumber
                     astrPayLoadFields(79) = oTxInfo.strExtraDccInfo
@@ -440,13 +440,13 @@ Partial Friend Class TPRPayLoadPacket
                 End If
 
                 ' Emv Cust Exc Data, Issuer Script Resuls
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v14_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
                     astrPayLoadFields(83) = oTxInfo.strEmvCustomerExclusiveData
                     astrPayLoadFields(84) = oTxInfo.strEmvissuerScriptResult
                 End If
 
                 ' BatchNumber
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v28_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_1 Then
                     astrPayLoadFields(85) = oTxInfo.BatchNumber
                     astrPayLoadFields(86) = oTxInfo.EmvVisaTTQ
                     astrPayLoadFields(87) = oTxInfo.ClientBatchNumber
@@ -454,7 +454,7 @@ Partial Friend Class TPRPayLoadPacket
 
                 ' Fields 88 to 92 are always sent empty. They need a count of at least 92, which
                 ' only the 93 from the Case Else gives.
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v67_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_0 Then
                     astrPayLoadFields(88) = ""
                     astrPayLoadFields(89) = ""
                     astrPayLoadFields(90) = ""
@@ -493,17 +493,17 @@ Partial Friend Class TPRPayLoadPacket
             cCsv = New Common.CSVRecord
 
             ' Each minimum is one more than the highest index read for that version. For example,
-            ' v31_0 reads index 8 so it needs 9, and v23_0 reads indices 4 and 5 so it needs 6. A
+            ' v6_4 reads index 8 so it needs 9, and v5_6 reads indices 4 and 5 so it needs 6. A
             ' new field read for a version needs its minimum raised in step.
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v31_0 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_4 Then
                 lMinNoOfPayLoadFieldsInResp = 9
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v30_0 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_3 Then
                 lMinNoOfPayLoadFieldsInResp = 8
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v29_0 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                 lMinNoOfPayLoadFieldsInResp = 7
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v23_0 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                 lMinNoOfPayLoadFieldsInResp = 6
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v17_0 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 Then
                 lMinNoOfPayLoadFieldsInResp = 4
             Else
                 lMinNoOfPayLoadFieldsInResp = 3
@@ -526,11 +526,11 @@ Partial Friend Class TPRPayLoadPacket
                 SetPrintingInfo(oTxInfo, astrPayLoadFields(1))
 
                 ' Transaction Instruction trigger
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v17_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 Then
                     oTxInfo.InstructionTrigger = astrPayLoadFields(3)
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v23_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                     ' New as of Adept Alpha Sprint 1
                     ' Transaction Pan replacement token
                     ' Merchant Reference Number
@@ -544,15 +544,15 @@ Partial Friend Class TPRPayLoadPacket
                     End If
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v29_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                     oTxInfo.TransactionUniqueId = astrPayLoadFields(6)
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v30_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_3 Then
                     oTxInfo.TrackingToken = astrPayLoadFields(7)
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v31_0 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_4 Then
                     oTxInfo.HostDateAndTime = astrPayLoadFields(8)
                 End If
 

@@ -27,42 +27,41 @@ Partial Friend Class TPRPayLoadPacket
 
             Dim oCSVProcessor As New CSVRecord
 
-            ' Versions are compared by their order in SupportedVersions, not as decimals, so v3_31
-            ' ranks below v3_4 here. The tests run from newest to oldest and the first match wins,
-            ' so a new version must go above every version it outranks.
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_14 Then
+            ' The tests run from newest to oldest and the first match wins, so a new version must
+            ' go above every version it outranks.
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_0 Then
                 NumFields = 86
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_10 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
                 NumFields = 85
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_2 Then
                 NumFields = 84
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_8 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 Then
                 NumFields = 83
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_15 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_9 Then
                 NumFields = 82
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_14 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1 Then
                 NumFields = 81
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_10 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_5 Then
                 NumFields = 78
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                 NumFields = 77
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_7 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_1 Then
                 NumFields = 75
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_6 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_7 Then
                 NumFields = 72
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_5 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_3 Then
                 NumFields = 71
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_4 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
                 NumFields = 70
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_31 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 NumFields = 69
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_23 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                 NumFields = 64
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_22 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3 Then
                 NumFields = 63
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_18 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
                 NumFields = 60
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_17 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8 Then
                 NumFields = 58
             Else
                 NumFields = 57
@@ -70,7 +69,7 @@ Partial Friend Class TPRPayLoadPacket
 
             ' The array length must match the version guards below: each index from 57 up is
             ' written only under a version check whose ladder entry makes the array long enough.
-            ' For example, v3_17 gives 58 fields, so index 57 exists. Adding a field means raising
+            ' For example, v3_8 gives 58 fields, so index 57 exists. Adding a field means raising
             ' the count here and adding its guard there. Otherwise the write throws, the catch
             ' runs, and RC_FAILED comes back.
             Dim arrFields(NumFields - 1) As String
@@ -249,22 +248,22 @@ Partial Friend Class TPRPayLoadPacket
             arrFields(56) = oTxInfo.OPINBlock
             ' Fields 57, 60, 63, 84 and 85 are sent empty. They hold their positions so that later
             ' fields keep their indexes.
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_17 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8 Then
                 arrFields(57) = ""
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_18 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
                 arrFields(58) = oTxInfo.strEmvTerminalCapabilities
                 arrFields(59) = oTxInfo.strAvailableOfflineSpend
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_22 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3 Then
                 arrFields(60) = ""
                 arrFields(61) = oTxInfo.strEmvFormfactor
                 arrFields(62) = oTxInfo.strEmvCustomerExclusiveData
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_23 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                 arrFields(63) = ""
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_31 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 arrFields(64) = GetDccExtraData(oTxInfo)
                 arrFields(65) = _session.GetCardHolderTlvData()
 
@@ -284,47 +283,47 @@ Partial Friend Class TPRPayLoadPacket
                 arrFields(67) = _session.GetpedSerialNumber()
                 arrFields(68) = _session.GetpedPtid()
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_4 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_7 Then
                 arrFields(69) = oTxInfo.strBankNetReference
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_5 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_3 Then
                 arrFields(70) = oTxInfo.strEmvDfName
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_6 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_7 Then
                 arrFields(71) = oTxInfo.TransactionFeatures
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_7 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_1 Then
                 arrFields(72) = oTxInfo.BatchNumber
                 arrFields(73) = oTxInfo.EmvVisaTTQ
                 arrFields(74) = oTxInfo.ClientBatchNumber
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                 arrFields(75) = GetRecurrringPaymentStr(oTxInfo.RecurringPayment)
                 arrFields(76) = oTxInfo.DigitalWallet
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_10 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_5 Then
                 arrFields(77) = GetCvmTypeStr(oTxInfo.lCustomerVerification)
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_14 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1 Then
                 arrFields(78) = oTxInfo.ThreeDSProtocol
                 ' Positions are fixed by index, not by the order of assignment: 78 is the
                 ' protocol, 79 the exemption indicator, 80 the transaction id.
                 arrFields(80) = oTxInfo.ThreeDSTransactionId
                 arrFields(79) = oTxInfo.ScaExemptionIndicator
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_15 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_9 Then
                 arrFields(81) = GetCardOnFileTransactionInitiatedBy(oTxInfo.CardOnFileTransactionInitiatedBy)
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_8 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 Then
                 arrFields(82) = oTxInfo.DonationAmount
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_2 Then
                 arrFields(83) = oTxInfo.TokenCryptogram
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_10 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
                 arrFields(84) = ""
             End If
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_14 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_0 Then
                 arrFields(85) = ""
             End If
             ' Build the CSV packet
@@ -388,26 +387,26 @@ Partial Friend Class TPRPayLoadPacket
 
             Dim oCSVProcessor As New CSVRecord
 
-            ' The same first-match ladder as the request side. Here v3_53 and v3_43 rank below
-            ' v3_7, and v3_8 is matched by equality, so only that exact version expects 43 fields.
+            ' The same first-match ladder as the request side. v3_8 is matched by equality, so only
+            ' that exact version expects 43 fields.
             ' Any version not listed falls through to 41.
-            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_13 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_8 Then
                 NumFieldsExpected = 54
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_12 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_7 Then
                 NumFieldsExpected = 53
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_92 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_4 Then
                 NumFieldsExpected = 52
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_91 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_3 Then
                 NumFieldsExpected = 51
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                 NumFieldsExpected = 50
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_7 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_1 Then
                 NumFieldsExpected = 49
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_53 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                 NumFieldsExpected = 48
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_43 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 Then
                 NumFieldsExpected = 47
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_18 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
                 NumFieldsExpected = 44
             ElseIf _session.Parameters.lPrProtocolVersion.Version = ProtocolVersion.SupportedVersions.v3_8 Then
                 NumFieldsExpected = FLDID_AUTHRESP_CARDHOLDERAUTHVALUE ' 43
@@ -503,7 +502,7 @@ Partial Friend Class TPRPayLoadPacket
                 oTxInfo.lDccStatus = GetDccStatusID(arrFields(39))
                 oTxInfo.strToken = arrFields(40)
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_17 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8 Then
                     oTxInfo.strBankNetReference = arrFields(41)
                     ' "-1" means no offline spend figure, and it is stored as empty.
                     If arrFields(42) = "-1" Then
@@ -513,14 +512,14 @@ Partial Friend Class TPRPayLoadPacket
                     End If
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_18 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
                     oTxInfo.strCardHolderAuthentication = arrFields(FLDID_AUTHRESP_CARDHOLDERAUTHVALUE)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_43 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 Then
                     oTxInfo.strReceiptData = arrFields(44)
                     oTxInfo.strCountryCode = arrFields(46)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_53 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                     ' "0" means there is no merchant reference, and it is stored as empty.
                     If arrFields(47) = "0" Then
                         oTxInfo.MerchantReferenceNumber = ""
@@ -528,23 +527,23 @@ Partial Friend Class TPRPayLoadPacket
                         oTxInfo.MerchantReferenceNumber = arrFields(47)
                     End If
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_7 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_1 Then
                     oTxInfo.AllowedFuelProducts = arrFields(48)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_9 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
                     oTxInfo.TransactionUniqueId = arrFields(49)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_91 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_3 Then
                     oTxInfo.TrackingToken = arrFields(50)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_92 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_4 Then
                     oTxInfo.HostDateAndTime = arrFields(51)
                 End If
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_12 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_7 Then
                     oTxInfo.strEmvDfName = arrFields(52)
                 End If
 
-                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_13 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_8 Then
                     oTxInfo.ResponseReason = TextUtils.ConvertToInt(arrFields(53))
                 End If
 

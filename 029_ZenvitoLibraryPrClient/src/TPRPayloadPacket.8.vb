@@ -183,10 +183,10 @@ Partial Friend Class TPRPayLoadPacket
             ' Field count depends on the negotiated protocol version: 9 from version 13, 8
             ' from version 7, otherwise 7. The version checks below must stay in step with
             ' these counts, or the array writes go out of range.
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 lNumFields = 9
             Else
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_7) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_0) Then
                     lNumFields = 8
                 Else
                     lNumFields = 7
@@ -210,11 +210,11 @@ Partial Friend Class TPRPayLoadPacket
             ' give "1700". The add amount request sends the three separately.
             vArray(6) = CStr(Zenvito.Library.Common.TextUtils.ConvertToInt(oTxInfo.strSaleAmount) + Zenvito.Library.Common.TextUtils.ConvertToInt(oTxInfo.strCashAmount) + Zenvito.Library.Common.TextUtils.ConvertToInt(oTxInfo.strGratuity)) ' sale+cash+gratuity
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_7) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_0) Then
                 vArray(7) = GetForceOnlineTypeStr(oTxInfo.lForceOnline)
             End If
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 vArray(8) = oTxInfo.strRandomData2
             End If
 
@@ -248,10 +248,10 @@ Partial Friend Class TPRPayLoadPacket
 
             BuildSmAddAmountRequest = 1
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_58) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1) Then
                 lNumFields = 13
             Else
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                     lNumFields = 12
                 Else
                     lNumFields = 11
@@ -280,11 +280,11 @@ Partial Friend Class TPRPayLoadPacket
             ' Local date and time as 14 digits, date first then time, with no separator.
             vArray(10) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd") & VB6Wrapper.Format(DateTime.Now, "HHmmss")
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 vArray(11) = oTxInfo.strRandomData2
             End If
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_58) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1) Then
                 ' Version 58 adds a trailing field that is always sent empty here.
                 vArray(12) = ""
             End If
@@ -378,13 +378,13 @@ Partial Friend Class TPRPayLoadPacket
 
             BuildSmCloseCardRequest = 1
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_38) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1) Then
                 lNumFields = 10
             Else
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_25) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_8) Then
                     lNumFields = 9
                 Else
-                    If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+                    If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                         lNumFields = 4
                     Else
                         lNumFields = 3
@@ -399,13 +399,13 @@ Partial Friend Class TPRPayLoadPacket
             ' codes, the reverse of ConvertFieldIdToVerbose.
             vArray(1) = GetResponseCodeTypeStr(oTxInfo.lResponseCode)
             vArray(2) = GetAuthSourceTypeStr(oTxInfo.lAuthSource)
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 vArray(3) = oTxInfo.strFuelValidationResults
             End If
 
             ' Version 25 adds five fields at once: issuer authentication data, issuer script
             ' data, authorisation code, EMV response code and message.
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_25) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_8) Then
                 vArray(4) = oTxInfo.strEmvIssuerAuthData
                 vArray(5) = oTxInfo.strEmvIssuerScriptData
                 vArray(6) = oTxInfo.strAuthCode
@@ -413,7 +413,7 @@ Partial Friend Class TPRPayLoadPacket
                 vArray(8) = oTxInfo.strMessage
             End If
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_38) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_1) Then
                 ' Version 38 adds a trailing field that is always sent empty here.
                 vArray(9) = ""
             End If
@@ -496,7 +496,7 @@ Partial Friend Class TPRPayLoadPacket
             oTxInfo.strEmvPreferredApplicationLabel = vArray(5)
             oTxInfo.lForceOnline = CType(GetForceOnlineTypeID(vArray(6)), PRClientTransInfo.PRTRANSINFO_FORCEONLINE)
 
-            If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+            If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 ' From version 13, field 7 carries cardholder TLV data, which is handed to the
                 ' session rather than stored on oTxInfo.
                 _session.AddCardHolderTlvData(vArray(7), False)
@@ -570,14 +570,14 @@ Partial Friend Class TPRPayLoadPacket
 
                 ' From version 13, fields 15 and 16 hold the issuer key index and hardware
                 ' info, and field 17 holds cardholder TLV data for the session.
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                     oTxInfo.strEmvIssuerKeyIndex = vArray(15)
                     oTxInfo.strHardwareInfo = vArray(16)
                     _session.AddCardHolderTlvData(vArray(17), False)
                 End If
 
                 ' Version 17 adds the card country code in field 18.
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_17) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0) Then
                     oTxInfo.strCountryCode = vArray(18)
                 End If
 
@@ -622,13 +622,13 @@ Partial Friend Class TPRPayLoadPacket
 
                 oExtraInfo.strIsoCurrCodeNumeric = vArray(13)
 
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_13) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                     oTxInfo.strEmvIssuerKeyIndex = vArray(15)
                     oTxInfo.strHardwareInfo = vArray(16)
                     _session.AddCardHolderTlvData(vArray(17), False)
                 End If
 
-                If (_session.Parameters.lSmProtocolVersion.Version >= PRPAYLOADPACKET_PROTOVER.PRPAYLOADPACKET_PROTVER_17) Then
+                If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0) Then
                     oTxInfo.strCountryCode = vArray(18)
                 End If
 

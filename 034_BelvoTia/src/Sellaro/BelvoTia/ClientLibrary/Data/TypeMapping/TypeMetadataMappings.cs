@@ -72,7 +72,7 @@ namespace Sellaro.BelvoTia.ClientLibrary.Data.TypeMapping
 			{ typeof (ChipAndPinProvider), "Sellaro.Common.ChipAndPin.ChipAndPinProvider, Sellaro.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (ChipAndPinResponseStatus), "Sellaro.Common.ChipAndPin.ChipAndPinResponseStatus, Sellaro.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (SellaroPrinterDpi), "BelvoTia.Common.Data.SellaroPrinterDpi, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
-			{ typeof (BelvoTia.Common.Data.Money), "Sellaro.Common.Money, Sellaro.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
+			{ typeof (global::BelvoTia.Common.Data.Money), "Sellaro.Common.Money, Sellaro.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (MSCashDrawer), "BelvoTia.CashDrawers.MSCashDrawer, BelvoTia, Version=2.1.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (ReceiptVerificationResponse), "BelvoTia.Common.ChipAndPin.ReceiptVerificationResponse, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (CashDrawerStatus), "BelvoTia.Common.Data.CashDrawers.CashDrawerStatus, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },

@@ -1,0 +1,92 @@
+' STAND-IN: a small working replacement for the PayRouter payment switch, which is not in this
+' repository and can't be had. Part 029 (ZenvitoLibraryPrClient), and through it 028 and 024's
+' SqlService provider, is its client. It listens on 127.0.0.1 at the port given on the command
+' line and answers the CSV header packets of 023's PayRouterProtocol framing, in the clear
+' (encryption level 0) or wrapped in "Y" packets: level 1 (003's VisibleCharacter), levels 2 and 3
+' (003's AES under the session key the client sends in an "s" packet, encrypted with this switch's
+' RSA key, which it hands out in "k" packets, also to a client activating with its code):
+'   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
+'   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
+'   B batch and Q batch enquiry, and the SQL_SERVICE packets handed on to a database over ODBC.
+' Anything else gets an E (error) packet. State is kept in memory for the life of the process.
+'
+' Decisions it takes, computed from the request (SwitchLedger):
+'   login     the merchant id, client id and password must be one given with -merchant; the hash
+'             sent must be SHA-512 of (SHA-256 of the password, date, time) -> else "D"; a date and
+'             time more than 5 minutes from this machine's GMT -> "R"; a client already logged in
+'             on another connection -> "M"; else "A" with privileges by client type (P pay
+'             terminal, C COM integrated, R report only, W web).
+'   card      13 to 19 digits with a valid Luhn check digit, else error 2800; scheme by prefix:
+'             4 VISA, 51-55 and 2221-2720 MASTERCARD, 34 and 37 AMEX (credit), 50 and 56-69
+'             MAESTRO (debit), any other prefix error 2801; an expiry (YYMM or YYMMDD) before
+'             this month error 2900.
+'   authorise the card rules above give a decline (not an error); then declined when the
+'             currency is not one of -currencies, when sale + cash + gratuity is 0 or above
+'             -limit (minor units, default 100000), when a CV2 of 000 is sent, or when cash is
+'             asked for on a credit card; else authorised with a 6-digit auth code made from the
+'             transaction reference and amount.
+'   save      matches the authorisation of the same merchant, client, auth code and amount and
+'             captures it; an offline upload (!) is stored as a new transaction unless one with
+'             the same original reference (user reference 4) was stored before.
+'   cancel and confirm find the transaction by reference (error 16500 when there is none).
+'   batch     settles the captured, authorised, not cancelled transactions of the merchant (mode
+'             A: all merchants, O and S: this client; S also closes the client's shift): refunds
+'             are credits, the rest debits.
+'
+' Start:  mono PayRouterSwitch.exe -port 9100 -merchant 1001:1:secret[:ACTIVATIONCODE] [-merchant ...]
+'         [-limit 100000] [-currencies GBP:EUR] [-instruction TYPE:DETAILS]
+'         [-odbc "DSN=...;UID=...;PWD=..."] [-salt SALT]
+' It runs until the process is stopped (Ctrl+C).
+
+Imports System.Threading
+
+Public Class SwitchSettings
+    Public Port As Integer = 0
+    ''' <summary>Key "merchantId:clientId", value the client's password.</summary>
+    Public Merchants As New Dictionary(Of String, String)
+    ''' <summary>Key "merchantId:clientId", value the code the client activates with.</summary>
+    Public ActivationCodes As New Dictionary(Of String, String)
+    Public AmountLimit As Long = 100000
+    Public Currencies As String = "GBP:EUR"
+    ''' <summary>Terminal instruction "TYPE:DETAILS" that each client gets once, announced at login.</summary>
+    Public Instruction As String = ""
+    Public OdbcConnectionString As String = ""
+    Public SqlSalt As String = ""
+
+    Public Sub AddMerchant(ByVal merchantId As String, ByVal clientId As String, ByVal password As String)
+        Merchants(merchantId & ":" & clientId) = password
+    End Sub
+
+    ''' <summary>Reads the command line switches listed at the top of this file.</summary>
+    Public Shared Function FromCommandLine(ByVal args() As String) As SwitchSettings
+        Dim settings As New SwitchSettings
+        Dim i As Integer = 0
+        While i < args.Length - 1
+            Dim value As String = args(i + 1)
+            Select Case args(i).ToLowerInvariant()
+                Case "-port" : settings.Port = CInt(value)
+                Case "-merchant"
+                    Dim parts() As String = value.Split(":"c)
+                    If parts.Length >= 3 Then settings.AddMerchant(parts(0), parts(1), parts(2))
+                    If parts.Length = 4 Then settings.ActivationCodes(parts(0) & ":" & parts(1)) = parts(3)
+                Case "-limit" : settings.AmountLimit = CLng(value)
+                Case "-currencies" : settings.Currencies = value
+                Case "-instruction" : settings.Instruction = value
+                Case "-odbc" : settings.OdbcConnectionString = value
+                Case "-salt" : settings.SqlSalt = value
+            End Select
+            i += 2
+        End While
+        Return settings
+    End Function
+End Class
+
+Public Module PayRouterSwitchProgram
+    Public Sub Main(ByVal args() As String)
+        Dim settings As SwitchSettings = SwitchSettings.FromCommandLine(args)
+        Dim server As New SwitchServer(settings)
+        server.Start()
+        Console.WriteLine("PayRouterSwitch listening on 127.0.0.1:" & server.Port)
+        Thread.Sleep(Timeout.Infinite)
+    End Sub
+End Module
