@@ -1689,10 +1689,10 @@ Public Class CommandLineUtility
             If _haveDatabaseParameters Then index += 11
             If _haveTransactionDatabaseParameters Then index += 11
             If _haveSourceDatabaseParameters Then index += 11
-            If _haveLogfileParameter Then index += 1
+            If _haveLogfileParameter Then index += 3
             If _havePayRouterRegistryParameter Then index += 3
             If _haveTransactionPayRouterRegistryParameter Then index += 3
-            If _haveHelpParameter Then index += 3
+            If _haveHelpParameter Then index += 1
             If _haveChangeProcessOwnerParameter Then index += 1
             If _haveEmailParameters Then index += 10
             ' When the standard groups account for every registered parameter, index equals

@@ -1,5 +1,5 @@
-' STAND-IN PayRouter switch (see PayRouterSwitch.vb): the loopback listener, the packet framing and
-' the per-connection dispatch.
+' STAND-IN PayRouter switch (see PayRouterSwitch.vb): the loopback listener, the packet framing, the
+' encryption levels and the per-connection dispatch.
 
 Imports System.Net
 Imports System.Net.Sockets
@@ -58,13 +58,22 @@ Public Class SwitchPacket
 End Class
 
 Public Class SwitchServer
+    Public Const RSA_KEY_INDEX As String = "1"
+
     Private ReadOnly _settings As SwitchSettings
     Private _listener As TcpListener
     Private ReadOnly _connections As New List(Of TcpClient)
     Private _running As Boolean
+    Private _rsa As System.Security.Cryptography.RSACryptoServiceProvider
 
     Public ReadOnly Property Ledger As SwitchLedger
     Public ReadOnly Property Port As Integer
+
+    Public ReadOnly Property Settings As SwitchSettings
+        Get
+            Return _settings
+        End Get
+    End Property
 
     Public Sub New(ByVal settings As SwitchSettings)
         _settings = settings
@@ -92,6 +101,30 @@ Public Class SwitchServer
         End SyncLock
     End Sub
 
+    ''' <summary>The RSA key pair, made on first use; it lives as long as the process.</summary>
+    Private Function RsaKey() As System.Security.Cryptography.RSACryptoServiceProvider
+        SyncLock Me
+            If _rsa Is Nothing Then _rsa = New System.Security.Cryptography.RSACryptoServiceProvider(2048)
+            Return _rsa
+        End SyncLock
+    End Function
+
+    ''' <summary>"k" answer: public key (.NET XML, as 003's Rsa takes it), key index, expiry, key size.</summary>
+    Friend Function PublicKeyPayload() As String
+        Return SwitchPacket.Csv(RsaKey().ToXmlString(False), RSA_KEY_INDEX, Date.Today.AddYears(1).ToString("yyyyMMdd"), "2048")
+    End Function
+
+    ''' <summary>Undoes 003's Rsa.Encrypt (RSA-OAEP, hex); Nothing when it was made with another key.</summary>
+    Friend Function RsaDecrypt(ByVal hexText As String) As String
+        Try
+            Dim bytes() As Byte = Nothing
+            Call New Hex().ConvertHexStringToByteArray(hexText, bytes)
+            Return Encoding.UTF8.GetString(RsaKey().Decrypt(bytes, True))
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+
     Private Sub AcceptLoop()
         While _running
             Try
@@ -99,7 +132,7 @@ Public Class SwitchServer
                 SyncLock _connections
                     _connections.Add(client)
                 End SyncLock
-                Dim connection As New SwitchConnection(client, Ledger, New SqlServiceGateway(_settings))
+                Dim connection As New SwitchConnection(client, Me, New SqlServiceGateway(_settings))
                 Dim worker As New Thread(AddressOf connection.Run) With {.IsBackground = True}
                 worker.Start()
             Catch ex As SocketException
@@ -113,21 +146,26 @@ End Class
 
 ''' <summary>
 ''' Reads whole packets from one client (the header up to its eighth comma, then as many
-''' characters as its length field says), unwraps level-1 "Y" packets, answers and wraps the
-''' answer the same way.
+''' characters as its length field says), unwraps "Y" packets, answers, and wraps the answer the
+''' same way. Tags: 3 level 1, 4 level 2 (AES with PKCS7 padding), 9 level 3 (AES with 003's own
+''' fill), K an activating client's public key request (AES keyed from its activation code, the
+''' ciphertext sent as characters).
 ''' </summary>
 Friend Class SwitchConnection
     Private Const ENCRYPTED As String = "Y"
-    Private Const LEVEL1_TAG As String = "3"
 
     Private ReadOnly _client As TcpClient
+    Private ReadOnly _server As SwitchServer
     Private ReadOnly _ledger As SwitchLedger
     Private ReadOnly _sql As SqlServiceGateway
     Private ReadOnly _session As New SwitchLedger.ClientSession
+    Private _aesKey As String = ""
+    Private _aesIv As String = ""
 
-    Public Sub New(ByVal client As TcpClient, ByVal ledger As SwitchLedger, ByVal sql As SqlServiceGateway)
+    Public Sub New(ByVal client As TcpClient, ByVal server As SwitchServer, ByVal sql As SqlServiceGateway)
         _client = client
-        _ledger = ledger
+        _server = server
+        _ledger = server.Ledger
         _sql = sql
     End Sub
 
@@ -150,8 +188,7 @@ Friend Class SwitchConnection
                     Dim reply As String = Answer(header, text.Substring(payloadOffset, payloadLength))
                     Dim bytes() As Byte = Encoding.UTF8.GetBytes(reply)
                     stream.Write(bytes, 0, bytes.Length)
-                    Dim used As Integer = Encoding.UTF8.GetByteCount(text.Substring(0, payloadOffset + payloadLength))
-                    received.RemoveRange(0, used)
+                    received.RemoveRange(0, Encoding.UTF8.GetByteCount(text.Substring(0, payloadOffset + payloadLength)))
                     text = Encoding.UTF8.GetString(received.ToArray())
                 End While
             Loop
@@ -169,29 +206,81 @@ Friend Class SwitchConnection
         If request Is Nothing Then Return ""
         If request.Type <> ENCRYPTED Then Return Dispatch(request).Build()
 
-        ' Level 1: the payload is "3," and the whole inner packet in visible-character form.
         Dim comma As Integer = payload.IndexOf(","c)
-        Dim inner As String = ""
-        Dim cipher As New VisibleCharacter
-        If comma < 0 OrElse payload.Substring(0, comma).Trim() <> LEVEL1_TAG OrElse cipher.Decrypt(payload.Substring(comma + 1), inner) <> 0 Then
-            Return request.Reply("E", "Encryption level not supported by this switch", 30068).Build()
+        Dim tag As String = If(comma < 0, "", payload.Substring(0, comma).Trim())
+        Dim key As String = _aesKey, iv As String = _aesIv
+        If tag = "K" AndAlso Not ActivationKey(request, key, iv) Then
+            Return request.Reply("E", "Client activation code not known", 30068).Build()
         End If
+        Dim inner As String = If(comma < 0, Nothing, Unwrap(tag, payload.Substring(comma + 1), key, iv))
         Dim innerLength, innerOffset As Integer
         Dim innerHeader As String = ""
         Dim innerEncrypted As Boolean
-        If CommunicationUtils.ReadHeader(inner, innerLength, innerOffset, innerHeader, innerEncrypted) <> PASS Then
-            Return request.Reply("E", "Unable to break out encrypted packet", 30069).Build()
+        If inner Is Nothing OrElse CommunicationUtils.ReadHeader(inner, innerLength, innerOffset, innerHeader, innerEncrypted) <> PASS Then
+            Return request.Reply("E", "Unable to decrypt packet", 30068).Build()
         End If
         Dim response As String = Dispatch(SwitchPacket.Parse(innerHeader, inner.Substring(innerOffset))).Build()
-        Dim wrapped As String = ""
-        cipher.Encrypt(response, wrapped)
-        Return request.Reply(ENCRYPTED, LEVEL1_TAG & "," & wrapped).Build()
+        Return request.Reply(ENCRYPTED, tag & "," & Wrap(tag, response, key, iv)).Build()
+    End Function
+
+    ''' <summary>The key is the first 32 hex digits of the code's SHA-1, the IV its last 8 and 24 of its MD5.</summary>
+    Private Function ActivationKey(ByVal request As SwitchPacket, ByRef key As String, ByRef iv As String) As Boolean
+        Dim code As String = Nothing
+        If Not _server.Settings.ActivationCodes.TryGetValue(request.MerchantId & ":" & request.ClientId, code) Then Return False
+        Dim sha1 As String = "", md5 As String = ""
+        Dim hasher As New Hash
+        hasher.GenerateHash(Hash.HashType.Sha1Hash, code, sha1)
+        hasher.GenerateHash(Hash.HashType.Md5Hash, code, md5)
+        key = sha1.Substring(0, 32)
+        iv = sha1.Substring(32, 8) & md5.Substring(0, 24)
+        Return True
+    End Function
+
+    Private Shared Function Unwrap(ByVal tag As String, ByVal cipherText As String, ByVal key As String, ByVal iv As String) As String
+        Dim plain As String = ""
+        Dim result As Integer = 1
+        Select Case tag
+            Case "3" : result = New VisibleCharacter().Decrypt(cipherText, plain)
+            Case "4" : result = New Aes().Decrypt(Aes.AesEncrytionType.AES_CBC_PKCS7_PAD, key, iv, cipherText, plain)
+            Case "9" : result = New Aes().Decrypt(Aes.AesEncrytionType.AES_CBC_NoPad, key, iv, cipherText, plain)
+            Case "K"
+                Dim hexText As String = ""
+                Call New Hex().ConvertCharStringToHexString(cipherText, hexText)
+                result = New Aes().Decrypt(Aes.AesEncrytionType.AES_CBC_NoPad, key, iv, hexText, plain)
+        End Select
+        Return If(result = 0, plain, Nothing)
+    End Function
+
+    Private Shared Function Wrap(ByVal tag As String, ByVal plain As String, ByVal key As String, ByVal iv As String) As String
+        Dim cipherText As String = ""
+        Select Case tag
+            Case "3" : Call New VisibleCharacter().Encrypt(plain, cipherText)
+            Case "4" : Call New Aes().Encrypt(Aes.AesEncrytionType.AES_CBC_PKCS7_PAD, key, iv, plain, cipherText)
+            Case "9" : Call New Aes().Encrypt(Aes.AesEncrytionType.AES_CBC_NoPad, key, iv, plain, cipherText)
+            Case "K"
+                Dim hexText As String = ""
+                Call New Aes().Encrypt(Aes.AesEncrytionType.AES_CBC_NoPad, key, iv, plain, hexText)
+                Call New Hex().ConvertHexStringToCharString(hexText, cipherText)
+        End Select
+        Return cipherText
+    End Function
+
+    ''' <summary>"s": IV, AES key under this switch's RSA key, key index. Taken on, it is answered "A".</summary>
+    Private Function SessionKey(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        Dim aesKey As String = If(f.Length >= 3 AndAlso f(2).Trim() = SwitchServer.RSA_KEY_INDEX, _server.RsaDecrypt(f(1)), Nothing)
+        If aesKey Is Nothing Then Return request.Reply("E", "Session key rejected", 30073)
+        _aesKey = aesKey
+        _aesIv = f(0)
+        Return request.Reply("s", "A")
     End Function
 
     Private Function Dispatch(ByVal request As SwitchPacket) As SwitchPacket
         Try
             Select Case request.Type
                 Case "P" : Return request.Reply("P", "")
+                Case "k" : Return request.Reply("k", _server.PublicKeyPayload())
+                Case "s" : Return SessionKey(request)
                 Case "L" : Return _ledger.Login(_session, request)
                 Case "o" : Return _ledger.Logout(_session, request)
                 Case SqlServiceGateway.SQL_SERVICE : Return _sql.Handle(request)

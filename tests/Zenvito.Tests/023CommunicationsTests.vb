@@ -1,0 +1,157 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports System.Threading.Tasks
+Imports Xunit
+Imports Zenvito.Library.Communications
+
+' Each test gets a loopback pair: a client Device connected to a SocketListener, and the Device
+' that the listener handed to its delegate. The read loops call Application.DoEvents: run with
+' DISPLAY set (Xvfb).
+Public Class CommunicationsTests
+    Implements IDisposable
+
+    Private ReadOnly _listener As SocketListener
+    Private ReadOnly _client As Device
+    Private _server As Device
+
+    Public Sub New()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        _listener = New SocketListener(New SocketListenerParameters With {.PortNumber = port}, AddressOf Accept)
+        _listener.StartServer()
+        _client = New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = port}, AddressOf Sanitise)
+        _client.Configure()
+        Assert.Equal(0, _client.Connect())
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(5)
+        While Volatile.Read(_server) Is Nothing AndAlso DateTime.Now < deadline
+            Thread.Sleep(10)
+        End While
+    End Sub
+
+    Private Function Accept(ByRef device As Device) As Integer
+        Volatile.Write(_server, device)
+        Return 0
+    End Function
+
+    Private Shared Function Sanitise(inputPacket As String, ByRef outputPacket As String) As Integer
+        outputPacket = inputPacket
+        Return 0
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _client.Disconnect()
+        If _server IsNot Nothing Then _server.Disconnect()
+        _listener.StopServer()
+    End Sub
+
+    ' Reads count raw bytes from a device, waiting up to 5 seconds.
+    Private Shared Function ReadRaw(device As Device, count As Integer) As Byte()
+        Dim data As New List(Of Byte)
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(5)
+        While data.Count < count AndAlso DateTime.Now < deadline
+            device.Receive()
+            Dim chunk() As Byte = Nothing
+            If device.InputBufferSize > 0 AndAlso device.ReadFromInputBuffer(chunk, Math.Min(device.InputBufferSize, count - data.Count)) = 0 Then
+                data.AddRange(chunk)
+            End If
+            Thread.Sleep(5)
+        End While
+        Return data.ToArray()
+    End Function
+
+    ' Runs protocol.ReadPacket on another thread while the test plays the peer.
+    Private Shared Function ReadInBackground(protocol As IProtocol, received As List(Of String)) As Task(Of Integer)
+        Return Task.Run(Function()
+                            Dim text As String = ""
+                            Dim status As Integer = protocol.ReadPacket(text)
+                            received.Add(text)
+                            Return status
+                        End Function)
+    End Function
+
+    <Fact>
+    Public Sub SocketListenerHandsTheAcceptedConnectionToItsDelegate()
+        Assert.NotNull(_server)
+        Assert.True(_server.Connected())
+        Assert.Equal(0, _client.Send(New Byte() {1, 2, 3}))
+        Assert.Equal(New Byte() {1, 2, 3}, ReadRaw(_server, 3))
+    End Sub
+
+    <Fact>
+    Public Sub PayRouterPacketsAreCutByThePayloadLengthInTheirHeader()
+        Dim first As String = "1,5,N,0,0,0,0,0,HELLO"
+        Dim second As String = "2,3,N,0,0,0,0,0,BYE"
+        Dim reader As New PayRouterProtocol(_server, New PayRouterProtocolParameters With {.ReadPacketTimeout = 5000})
+        Dim packet As String = ""
+
+        Assert.Equal(0, New PayRouterProtocol(_client, New PayRouterProtocolParameters).SendPacket(first & second))
+        Assert.Equal(0, reader.ReadPacket(packet))
+        Assert.Equal(first, packet)
+        Assert.Equal(0, reader.ReadPacket(packet))
+        Assert.Equal(second, packet)
+    End Sub
+
+    <Fact>
+    Public Sub XmlPacketsAreReadWithAndWithoutTheOpiLengthPrefix()
+        Dim xml As String = "<?xml version=""1.0""?><ServiceRequest RequestType=""Login"" />"
+        Dim reader As New XmlProtocol(_server, New XmlProtocolParameters With {.ReadPacketTimeout = 5000})
+        Dim packet As String = ""
+
+        Assert.Equal(0, New XmlProtocol(_client, New XmlProtocolParameters).SendPacket(xml))
+        Assert.Equal(0, reader.ReadPacket(packet))
+        Assert.Equal(xml, packet)
+
+        ' OPI: a 4-byte big-endian length goes first, and the reader drops it.
+        Assert.Equal(0, New XmlProtocol(_client, New XmlProtocolParameters With {.IsOPIImplementation = True}).SendPacket(xml))
+        Dim framed() As Byte = ReadRaw(_server, xml.Length + 4)
+        Assert.Equal(New Byte() {0, 0, 0, CByte(xml.Length), AscW("<"c)}, framed.Take(5).ToArray())
+        _client.Send(framed)
+        Assert.Equal(0, reader.ReadPacket(packet))
+        Assert.Equal(xml, packet)
+    End Sub
+
+    <Fact>
+    Public Sub AReadWithNothingToReadReturnsTheTimeoutCode()
+        Dim packet As String = ""
+        Dim status As Integer = New XmlProtocol(_server, New XmlProtocolParameters With {.ReadPacketTimeout = 200}).ReadPacket(packet)
+        Assert.Equal(CInt(ProtocolReadPacketStatus.Retry), status)
+        Assert.Equal("", packet)
+    End Sub
+
+    <Fact>
+    Public Sub ZontalkNaksABadCrcAndAcksTheResentFrame()
+        Dim received As New List(Of String)
+        Dim read As Task(Of Integer) = ReadInBackground(New ZontalkProtocol(_server, New ZontalkProtocolParameters With {.ReadPacketTimeout = 5000}), received)
+
+        ' 2-byte length, payload "HI", then a CRC that does not fit it: answered by a framed NAK.
+        _client.Send(New Byte() {0, 4, 72, 73, 0, 0})
+        Assert.Equal(New Byte() {0, 1, 21}, ReadRaw(_client, 3))
+
+        ' SendPacket frames "HI" with its CRC and returns 0 only on the framed ACK.
+        Assert.Equal(0, New ZontalkProtocol(_client, New ZontalkProtocolParameters).SendPacket("HI"))
+        Assert.Equal(0, read.Result)
+        Assert.Equal("HI", received.Single())
+    End Sub
+
+    <Fact>
+    Public Sub IsoFramesCarryStxEtxAndLrcAndAreAcknowledged()
+        Dim sent As Task(Of Integer) = Task.Run(Function() New IsoProtocol(_client, New IsoProcotocolParameters, False).SendPacket("HI"))
+        Dim frame() As Byte = ReadRaw(_server, 5)
+        Assert.Equal(New Byte() {2, 72, 73, 3, 72 Xor 73 Xor 3}, frame)
+        _server.Send(New Byte() {6})
+        Assert.Equal(0, sent.Result)
+
+        Dim received As New List(Of String)
+        Dim read As Task(Of Integer) = ReadInBackground(New IsoProtocol(_server, New IsoProcotocolParameters, False), received)
+        _client.Send(New Byte() {2, 72, 73, 3, 0})
+        Assert.Equal(New Byte() {21}, ReadRaw(_client, 1))
+        _client.Send(frame)
+        Assert.Equal(New Byte() {6}, ReadRaw(_client, 1))
+        Assert.Equal(0, read.Result)
+        Assert.Equal("HI", received.Single())
+    End Sub
+
+End Class
