@@ -196,7 +196,7 @@ Public Class DirectPrinter
                                 strDataToSend = ""
                             Next
 
-                            strDataToSend = Me.Cutpaper()
+                            Me.Cutpaper()
                             Me.Print(strDataToSend)
                             strDataToSend = ""
                             ' After a cut the printer is reset so the next receipt does not

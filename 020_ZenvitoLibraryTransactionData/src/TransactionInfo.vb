@@ -14,6 +14,18 @@ Public Class TransactionInfo
         LocalAuthorised
         VoiceAuthorised
         StandinAuthorised
+        ' The callers' other names
+        Online = OnlineAuthorised
+        Acquirer = OnlineAuthorised
+        TorlalorMSP = OnlineAuthorised
+        AS_PAYROUTER = OnlineAuthorised
+        Offline = LocalAuthorised
+        Manual = LocalAuthorised
+        Guardian_OffLine = LocalAuthorised
+        Host_OffLine = StandinAuthorised
+        VoiceAuth = VoiceAuthorised
+        V = VoiceAuthorised
+        AUTHSOURCE_NOTAUTHORISED = NoAuthorisationSource
     End Enum
 
     Public Enum AvsResult
@@ -22,6 +34,12 @@ Public Class TransactionInfo
         AvsNotMatched
         AvsNotChecked
         AvsPartialMatch
+        ' The callers' other names
+        AvsNoResult = NoAvsResult
+        AvsMatch = AvsMatched
+        AvsNoMatch = AvsNotMatched
+        AvsNotPerfomed = AvsNotChecked
+        AvsNoAlgorithm = AvsNotChecked
     End Enum
 
     Public Enum CARD_ON_FILE_TRANS_INITIATED_BY
@@ -37,6 +55,22 @@ Public Class TransactionInfo
         GiftCard
         LoyaltyCard
         Other
+        Commercial = 6
+        ' The callers' other names
+        CC_CREDIT_CARD = CreditCard
+        NonFuel = CreditCard
+        CC_DEBIT_CARD = DebitCard
+        DebitOrChequeCard = DebitCard
+        CC_FUEL_CARD = FuelCard
+        CARDCLASS_FUEL = FuelCard
+        Fuel = FuelCard
+        FleetCard = FuelCard
+        FoodStampCard = Other
+        TicketRetrieval = Other
+        ReaderlessConsumerInputs = Other
+        TokenOnly = Other
+        NotDefined = Other
+        Unknown = Other
     End Enum
 
     Public Enum CardOnFile
@@ -53,6 +87,32 @@ Public Class TransactionInfo
         PinVerification
         PinAndSignature
         CardHolderDevice
+        ManualVerification = 5
+        ' Verified by a card validation code (PayRouter's CVM verification)
+        CardValidationMethod = 6
+        ' The callers' other names
+        None = NoVerification
+        NoCVM = NoVerification
+        NotAsked = NoVerification
+        CVM_NONE = NoVerification
+        CVM_UNKNOWN = NoVerification
+        Signature = SignatureVerification
+        CVM_SIGNATURE = SignatureVerification
+        CV_SIGNATURE = SignatureVerification
+        CustomerVerifiedBySignature = SignatureVerification
+        CARDVERIFIED_BYSIGNATURE = SignatureVerification
+        PIN = PinVerification
+        CVM_PIN = PinVerification
+        Pinpad_PinEntry = PinVerification
+        CustomerVerifiedByPIN = PinVerification
+        CARDVERIFIED_PIN = PinVerification
+        SignatureAndPin = PinAndSignature
+        CustomerVerifiedByPINAndSignature = PinAndSignature
+        CARDVERIFIED_PIN_SIGNATURE = PinAndSignature
+        Device = CardHolderDevice
+        CVM_CDCVM = CardHolderDevice
+        CARDVERIFIED_CARDHOLDER_DEVICE = CardHolderDevice
+        CV_MANUAL = ManualVerification
     End Enum
 
     Public Enum Cv2Result
@@ -60,6 +120,11 @@ Public Class TransactionInfo
         Cv2Matched
         Cv2NotMatched
         Cv2NotChecked
+        ' The callers' other names
+        Cv2Match = Cv2Matched
+        Cv2NoMatch = Cv2NotMatched
+        Cv2NotProcessed = Cv2NotChecked
+        Cv2NoAlgorithm = Cv2NotChecked
     End Enum
 
     ''' <summary>
@@ -73,6 +138,50 @@ Public Class TransactionInfo
         Swiped = 2
         Chipped = 4
         Tapped = 8
+        ' Prompts PayRouter offers at the start of a transaction (start-transaction mask only)
+        Tip = 16
+        Name = 32
+        Message = 64
+        LoyaltyCardSwipe = 128
+        ' The callers' other names
+        None = Unknown
+        DE_KEYED = Keyed
+        DATAENTRY_KEYED = Keyed
+        DET_KEYED = Keyed
+        EntryTypeKeyed = Keyed
+        KeyEntered = Keyed
+        Key = Keyed
+        Manual = Keyed
+        ManualCardEntry = Keyed
+        Ecommerce = Keyed
+        Credential_On_File = Keyed
+        DE_SWIPED = Swiped
+        DATAENTRY_SWIPE = Swiped
+        DATAENTRY_SWIPED = Swiped
+        DATAENTRY_SWIPED_WITHPIN = Swiped
+        DET_SWIPED = Swiped
+        EntryTypeSwiped = Swiped
+        Swipe = Swiped
+        SwipeCardEntry = Swiped
+        Mag_Stripe = Swiped
+        Magnetic_Stripe = Swiped
+        Track2 = Swiped
+        DE_CHIP = Chipped
+        DATAENTRY_CHIP = Chipped
+        DET_CHIP_AND_PIN = Chipped
+        EntryTypeChipAndPin = Chipped
+        Chipped_and_pinned = Chipped
+        ChipPin = Chipped
+        Emv = Chipped
+        Emv_Chip = Chipped
+        Contactless = Tapped
+        DE_CONTACTLESS = Tapped
+        DATAENTRY_CONTACTLESS = Tapped
+        DATAENTRY_TAPPED = Tapped
+        DET_CONTACTLESS = Tapped
+        EntryTypeContactless = Tapped
+        PosTapped = Tapped
+        Wave = Tapped
     End Enum
 
     Public Enum TokenAction
@@ -82,6 +191,12 @@ Public Class TransactionInfo
         DeleteToken
         GetMiddleDigits
 
+        AllocateCVVToken = 5
+        ' The callers' other names
+        AllocateToken = AddCardNumber
+        TOKENACTION_NEWCARD = AddCardNumber
+        [Get] = AddCardNumber
+        DeallocateToken = DeleteToken
     End Enum
 
     ''' <summary>
@@ -93,6 +208,7 @@ Public Class TransactionInfo
         SCASupportAlwaysOn = 8
         CancelPreAuth = 256
         DeliveryNoteOnReceipt = &H800
+        DeliveryNote = DeliveryNoteOnReceipt
     End Enum
 
     ''' <summary>
@@ -103,6 +219,34 @@ Public Class TransactionInfo
         CustomerPresent = 2
         ECommerce = 4
         ContinuousAuthority = 8
+        Unknown = 0
+        Contactless = 16
+        TokeniseCard = 32
+        ' The callers' other names
+        CardNotPresent = CustomerNotPresent
+        KEY = CustomerNotPresent
+        MailOrder = CustomerNotPresent
+        Phone = CustomerNotPresent
+        PR_TRANS_MOTO = CustomerNotPresent
+        TM_MOTO = CustomerNotPresent
+        TM_MANUALENTRY = CustomerNotPresent
+        TRANS_MODE_CUST_NOT_IN_ATTENDANCE = CustomerNotPresent
+        ' MANUAL is key entry on the PED with the customer there (027 FullyIntegratedTransaction)
+        MANUAL = CustomerPresent
+        Normal = CustomerPresent
+        Sale = CustomerPresent
+        Emv = CustomerPresent
+        EFT = CustomerPresent
+        AttendedRetail = CustomerPresent
+        PR_TRANS_SECOND = CustomerPresent
+        TM_PRESENT = CustomerPresent
+        TM_MANUAL = CustomerPresent
+        TM_PED = CustomerPresent
+        TM_EMBEDDED = CustomerPresent
+        TRANS_MODE_CUST_IN_ATTENDANCE = CustomerPresent
+        TM_CONTACTLESS = Contactless
+        TM_ECOMMERCE = ECommerce
+        TM_CONTINUOUSAUTHORITY = ContinuousAuthority
     End Enum
 
     ''' <summary>
@@ -122,6 +266,49 @@ Public Class TransactionInfo
         Cancelled
         Unconfirmed
         ErrorTransaction
+        ' The callers' other names
+        None = NoTransactionState
+        NotProcessed = NoTransactionState
+        TRANSTATE_NONE = NoTransactionState
+        TRANSTATE_UNKNONWN = NoTransactionState
+        Approved = Authorised
+        TransactionApproved = Authorised
+        TransactionSuccessful = Authorised
+        Successful = Authorised
+        OK = Authorised
+        Accepted = Authorised
+        Refunded = Authorised
+        Complete = Authorised
+        Completed = Authorised
+        TS_ACCEPTED = Authorised
+        tsAUTHORISED = Authorised
+        TRANSTATE_AUTHORISED = Authorised
+        TRANSACTIONSTATE_AUTHORISED = Authorised
+        POSTSUBMISSION_AUTHORISED = Authorised
+        TransactionReferred = Referred
+        TS_REFERRAL = Referred
+        TRANSTATE_REFERRED = Referred
+        TRANSACTIONSTATE_REFER = Referred
+        TransactionDeclined = Declined
+        NotApproved = Declined
+        Refused = Declined
+        tsREJECTED = Declined
+        TS_DECLINED = Declined
+        TS_BLOCKED = Declined
+        TRANSTATE_DECLINED = Declined
+        TRANSACTIONSTATE_DECLINED = Declined
+        TransactionCancelled = Cancelled
+        TransactionAborted = Cancelled
+        VoidedCancelled = Cancelled
+        Voided = Cancelled
+        TS_CANCELLED = Cancelled
+        TRANSTATE_CANCELLED = Cancelled
+        TransactionError = ErrorTransaction
+        [Error] = ErrorTransaction
+        Failed = ErrorTransaction
+        SystemFailure = ErrorTransaction
+        CommsFailure = ErrorTransaction
+        TransactionNoConnection = ErrorTransaction
     End Enum
 
     ''' <summary>
@@ -141,6 +328,90 @@ Public Class TransactionInfo
         FinalSaleAdvise = 512
         AccountVerification = 1024
         BalanceEnquiry = 2048
+        ' PayRouter's other transaction types
+        RefundVoid = 4096
+        Void = 8192
+        Activate = 16384
+        Registration = 32768
+        TopUp = 65536
+        LoadReversal = 131072
+        Background = 262144
+        InstalmentPayment = 524288
+        RecurringPayment = 1048576
+        CreditAuthorisation = 2097152
+        PartialRefund = 4194304
+        OpenTab = 8388608
+        TerminalPartPay = 16777216
+        ChequeGuaranteeCardCheck = 33554432
+        ChequeWithCard = 67108864
+        CreditPurchase = 134217728
+        GetCardType = 268435456
+        VoucherPurchase = 536870912
+        ' The callers' other names
+        Purchase = Sale
+        purchaseSale = Sale
+        purchaseSaleWithMerchantCategorySupplement = Sale
+        ttSALE = Sale
+        TT_SALE = Sale
+        TT_SALEWITHECR = Sale
+        TRAN_SALE = Sale
+        TRANS_TYPE_CR_PAYMENT = Sale
+        StoredCredentialSale = Sale
+        TT_REFUND = Refund
+        TRAN_REFUND = Refund
+        TRANS_TYPE_CR_REFUND = Refund
+        refundcomplete = Refund
+        ReferencedRefund = Refund
+        MoneySend = Refund
+        StoredCredentialMoneySend = Refund
+        CreditReceiptVoucher = Refund
+        ' 027 FullyIntegratedTransaction treats these three as refunds (registrations/refunds with
+        ' a merchant reference for the cheque ones)
+        TRAN_CHQCSREF = Refund
+        TRAN_CHQREFIDENT = Refund
+        TRAN_PSSREFUND = Refund
+        TRAN_CHQCS = AccountVerification
+        PreAuth = PreauthSale
+        PreAuthorisation = PreauthSale
+        Authorisation = PreauthSale
+        Auth = PreauthSale
+        StoredCredentialAuth = PreauthSale
+        TT_PREAUTH = PreauthSale
+        TRANS_TYPE_CR_PREAUTH = PreauthSale
+        PreAuthPartial = PreauthSalePartial
+        TT_PREAUTHPARTIAL = PreauthSalePartial
+        TRANS_TYPE_CR_PREAUTH_PARTIAL = PreauthSalePartial
+        Completion = FinalSale
+        Payment = FinalSale
+        PreAuthCompletion = FinalSale
+        EmvTransactionCapture = FinalSale
+        TT_FINALAUTH = FinalSale
+        TRANS_TYPE_CR_FINAL_AUTH = FinalSale
+        FinalSaleAdvice = FinalSaleAdvise
+        Gratuity = FinalSaleAdvise
+        TT_FINALAUTHADVISE = FinalSaleAdvise
+        TRANS_TYPE_CR_FINAL_AUTH_ADVISE = FinalSaleAdvise
+        purchaseWithCashback = SaleWithCash
+        CashNoSurcharge = SaleWithCash
+        CashOut = SaleWithCash
+        ShowCashBack = SaleWithCash
+        TRAN_CASHONLY = SaleWithCash
+        TRANSACTIONTYPE_CASHBACK = SaleWithCash
+        TT_SALEWITHCASH = SaleWithCash
+        TRANS_TYPE_DR_PAYMENT_WITH_CASHOUT = SaleWithCash
+        ' 027 AndroidIFSFProcessor adds Purchase to CashBack to get a sale with cash
+        CashBack = SaleWithCash - Sale
+        CardCheck = AccountVerification
+        CardValidationCheck = AccountVerification
+        ZeroValueAuthorisation = AccountVerification
+        TT_ACCOUNTVERIFICATION = AccountVerification
+        TRANS_TYPE_DR_ACCOUNT_VERIFICATION = AccountVerification
+        CardBalance = BalanceEnquiry
+        CheckBalance = BalanceEnquiry
+        TRAN_FUEL_BAL_ENQ = BalanceEnquiry
+        Cancellation = Void
+        PreAuthCancellation = Void
+        ChequeAuthorisation = ChequeGuaranteeCardCheck
     End Enum
 
     '
@@ -150,6 +421,11 @@ Public Class TransactionInfo
         DatafieldNotRequired
         DatafieldRequired
         DataFieldOptional
+        ' The callers' other names
+        NOT_REQUIRED = DatafieldNotRequired
+        NotUsed = DatafieldNotRequired
+        MANDATORY = DatafieldRequired
+        [Optional] = DataFieldOptional
     End Enum
 
     ''' <summary>
@@ -198,6 +474,41 @@ Public Class TransactionInfo
 
         DriverCodeLongFormat
         VehicleCodeLongFormat
+        ' Fields PayRouter can ask for that no prompt collects; they report as not required
+        CardHolderName
+        CustomerReferenceNumber
+        FuelUserRegistration
+        InvoiceNumber
+        CostCentre
+        ' The callers' other names
+        EXPIRY_DATE = ExpiryDate
+        START_DATE = StartDate
+        ISSUE_NUMBER = IssueNumber
+        CV2 = Cv2Number
+        POSTAL_CODE = PostalCode
+        PostCode = PostalCode
+        ADDRESS_DIGITS = AddressDigits
+        REFERENCE_1 = ReferenceText1
+        REFERENCE_2 = ReferenceText2
+        REFERENCE_3 = ReferenceText3
+        REFERENCE_4 = ReferenceText4
+        REGISTRATION_NUMBER = RegistrationNumber
+        ODOMETER_READING = OdometerReading
+        OdoHubo = OdometerReading
+        SUPPLEMENTARY_ID = SupplementaryId
+        FUEL_PRODUCT_RESTRICTION = ProductRestriction
+        ' 027 asks "Check Driver ID?" and "Is international card?" for these two
+        DRIVER_ID = Identity
+        INTERNATIONAL_CARD = InterchangeDesignator
+        VEHICLE_CODE = VehicleCode
+        DRIVER_CODE = DriverCode
+        FUEL_CLIENT_REFERENCE = FuelClientReference
+        ADDITIONAL_INFO = AdditionalInfo
+        UNENCRYPTED_ID = UnEncryptedId
+        WORK_ORDER = WorkOrder
+        ' 027 prompts these as a driver and a vehicle code and stores them there
+        ORDER_ID = DriverCodeLongFormat
+        VEHICLE_REGISTRATION = VehicleCodeLongFormat
     End Enum
 
     Public Enum DccFields
@@ -216,6 +527,16 @@ Public Class TransactionInfo
         DccRateDisplayDecimals
         DccMarkuptrailerText
         DccGratuityAmount
+        ' The callers' other names
+        DCCCurrencyCode = DccCurencyCode
+        DccFields_CurrenyCode = DccCurencyCode
+        ForeignCurrency = DccCurencyCode
+        DCCConversionRate = ExchangeRate
+        DccFields_FX = ExchangeRate
+        DCCMarkup = DccMargin
+        MarkupIndicator = DccDisplayOptions
+        ForeignAmount = DccAmount
+        DccFields_Amount = DccAmount
     End Enum
 
     ''' <summary>
@@ -365,17 +686,35 @@ Public Class TransactionInfo
         ProviderGBTaxFree = 1
         ProviderEuroRefund
         ProviderGBIso
+        ' Tax free run by the payment processor itself
+        ProviderProcessor = 4
+        ' The callers' other names
+        GLOBALBLUE = ProviderGBTaxFree
+        PREMIER_SERVICES = ProviderEuroRefund
+        TAXFREE_GENERAL = ProviderProcessor
+        Processor = ProviderProcessor
     End Enum
 
     Public Enum TaxFreeRefundType
         RefundTypeCash
         RefundTypeCard
+        ' PayRouter's refund types of a tax free receipt
+        VatOnly = 2
+        NonVat = 3
+        ' The callers' other names; a refund type not given is a normal refund
+        Normal = RefundTypeCash
+        RefundToCash = RefundTypeCash
+        RefundToCard = RefundTypeCard
     End Enum
 
     Public Enum TaxFreeRefundCalcType
         CalcTypeFixedRefundAmount
         CalcTypeFixedAdminFee
         CalcTypeRefundAmoutPercentage
+        ' PayRouter's calculation types
+        Basic = 3
+        Exct = 4
+        Premi = 5
     End Enum
 
     Public Enum TaxFreeTokenType

@@ -30,6 +30,16 @@ Public Class FileSystem
         ForReading = 0
         ForWriting = 1
         ForAppending = 2
+        ' Aliases of 029
+        TEXT_READ = ForReading
+        OpenForRead = ForReading
+        READ_MODE = ForReading
+        OpenExisting = ForReading
+        TEXT_WRITE = ForWriting
+        Create = ForWriting
+        OpenForAppend = ForAppending
+        ForAppend = ForAppending
+        FM_APPEND = ForAppending
     End Enum
 
     ''' <summary>
@@ -40,6 +50,10 @@ Public Class FileSystem
         WindowsDesktop = 0
         Android = 1
         iOS = 2
+        ' Aliases of 029
+        Windows = WindowsDesktop
+        WIN_OS = WindowsDesktop
+        WindowsApplication = WindowsDesktop
     End Enum
 
     ''' <summary>

@@ -135,7 +135,7 @@ Public Class Hex
     End Function
 
     ''' <summary>
-    ''' Encodes each character as its ASCII byte in two hex digits, so "AB" gives "4142".
+    ''' Encodes each character as its code (0 to 255) in two hex digits, so "AB" gives "4142".
     ''' Nothing or "" returns 1 without setting outputHexadecimal.
     ''' </summary>
     Public Function ConvertCharStringToHexString(ByVal inputBuffer As String, ByRef outputHexadecimal As String) As Integer
@@ -154,7 +154,7 @@ Public Class Hex
             For index = 0 To inputBuffer.Length - 1
                 ' Characters are taken one at a time, so exactly two digits are written per
                 ' character and the output is always twice the input length.
-                hexValues = System.Text.Encoding.ASCII.GetBytes(inputBuffer.Substring(index, 1))
+                hexValues = System.Text.Encoding.GetEncoding(28591).GetBytes(inputBuffer.Substring(index, 1))
                 higherNibble = (hexValues(0) And 240) / 16
                 lowerNibble = hexValues(0) And 15
 

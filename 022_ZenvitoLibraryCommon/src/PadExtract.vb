@@ -16,6 +16,9 @@ Public Class PadExtract
         paddingLeft = RightJustifiedZeroPadded
         padRight = LeftJustifiedSpacePadded
         padLeft = RightJustifiedSpacePadded
+        ' Aliases of 029: zeros before fuel product codes and amounts
+        LeadingZeros = RightJustifiedZeroPadded
+        PAD_LEFTZERO = RightJustifiedZeroPadded
     End Enum
 
     ''' <summary>

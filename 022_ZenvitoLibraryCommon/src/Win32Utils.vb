@@ -104,6 +104,34 @@ Public Class VB6Wrapper
     Return tmp(0)
   End Function
 
+  Public Shared Function LTrim(inputString As String) As String
+    Return Strings.LTrim(inputString)
+  End Function
+
+  Public Shared Function Format(expression As Object, style As String) As String
+    Return Strings.Format(expression, style)
+  End Function
+
+  Public Shared Function IsNumeric(expression As Object) As Boolean
+    Return Information.IsNumeric(expression)
+  End Function
+
+  Public Shared Function DateSerial(year As Integer, month As Integer, day As Integer) As Date
+    Return DateAndTime.DateSerial(year, month, day)
+  End Function
+
+  Public Shared Function Today() As Date
+    Return DateAndTime.Today
+  End Function
+
+  Public Shared Function Year(dateValue As Date) As Integer
+    Return dateValue.Year
+  End Function
+
+  Public Shared Function Month(dateValue As Date) As Integer
+    Return dateValue.Month
+  End Function
+
 End Class
 
 Public Class Win32Utils

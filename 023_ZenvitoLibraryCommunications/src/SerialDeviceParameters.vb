@@ -32,12 +32,10 @@ Public Class SerialDeviceParameters : Inherits DeviceParameters
         SixDataBits = DataBits6
         SevenDataBits = DataBits7
         EightDataBits = DataBits8
-        Four = DataBits4
         Five = DataBits5
         Six = DataBits6
         Seven = DataBits7
         Eight = DataBits8
-        DataBits_4 = DataBits4
         DataBits_5 = DataBits5
         DataBits_6 = DataBits6
         DataBits_7 = DataBits7

@@ -179,7 +179,7 @@ Public Class PRClientActivation
                             m_lErrorCode = oHdrPrc.lErrorCode
 
                         Else
-                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ACTIVATION, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TM_LONG, _
+                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ACTIVATION, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PUBLICKEY, _
                                 strPacket & strPayload, strReturnedPacket, strReturnedPayload, False, Nothing) <> 0 Then
 
                                 m_strErrorMessage = _session.strErrorMessage

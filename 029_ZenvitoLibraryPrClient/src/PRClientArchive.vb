@@ -101,7 +101,7 @@ Public Class PRClientArchive
                         m_lErrorCode = oHdrPrc.lErrorCode
 
                     Else
-                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ARCHIVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TM_MINIMUM, _
+                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ARCHIVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_ARCHIVE, _
                             strPacket & strPayload, strReturnedPacket, strReturnedPayload, False, Nothing) <> 0 Then
 
                             m_strErrorMessage = _session.strErrorMessage

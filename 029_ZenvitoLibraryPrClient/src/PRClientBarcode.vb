@@ -85,7 +85,7 @@ Public Class PrClientBarcode
             result = READ_SUCCESS
             Return result   ' Check if scanner is started already , if already started return READ_SUCCESS
         End If
-        If InternalSendReceive(START_SCANNER) <> VB6.Result.SUCCESS Then
+        If InternalSendReceive(START_SCANNER) <> READ_SUCCESS Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, _
                 "Failed Starting Scanner", 0, _errorInfo, -1)
         Else
@@ -108,7 +108,7 @@ Public Class PrClientBarcode
             result = READ_SUCCESS
             Return result
         End If
-        If InternalSendReceive(START_SCANNER) <> VB6.Result.SUCCESS Then
+        If InternalSendReceive(START_SCANNER) <> READ_SUCCESS Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, _
                 "Failed Restarting Scanner", 0, _errorInfo, -1)
         Else
@@ -130,7 +130,7 @@ Public Class PrClientBarcode
             ' This is set before the close request so that timer ticks from now on skip their
             ' read. It is cleared again if the close fails, so polling resumes.
             _stopScanner = True
-            If InternalSendReceive(STOP_SCANNER) <> VB6.Result.SUCCESS Then
+            If InternalSendReceive(STOP_SCANNER) <> READ_SUCCESS Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, _
                     "Failed Stopping Scanner", 0, _errorInfo, -1)
                 _stopScanner = False
@@ -191,11 +191,11 @@ Public Class PrClientBarcode
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
                 _errorInfo.ErrorNumber = 30003
-            ElseIf _session.IsConnectionIntact("") <> VB6.Result.SUCCESS Then
+            ElseIf _session.IsConnectionIntact("") <> READ_SUCCESS Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = _session.strErrorMessage
                 _errorInfo.ErrorNumber = _session.lErrorCode
-            ElseIf BuildPayload(payLoad, requestAction) = VB6.Result.SUCCESS Then
+            ElseIf BuildPayload(payLoad, requestAction) = READ_SUCCESS Then
                 pktHdr.lPacketType = lPacketType
                 pktHdr.lPayLoadLength = VB6Wrapper.Len(payLoad)
                 pktHdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
@@ -203,22 +203,22 @@ Public Class PrClientBarcode
                 pktHdr.lPktErrorCode = 0
                 pktHdr.strClientId = ""
                 pktHdr.strMerchantId = ""
-                If pktHdr.BuildPacket(payloadFieldList, False) <> VB6.Result.SUCCESS Then
+                If pktHdr.BuildPacket(payloadFieldList, False) <> READ_SUCCESS Then
                     _errorInfo = New ErrorInfo()
                     _errorInfo.ErrorMessage = pktHdr.strErrorMessage
                     _errorInfo.ErrorNumber = pktHdr.lErrorCode
                 ElseIf _session.SendAndReceive(lPacketType, _
-                                              TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_BARCODESCAN, _
+                                              TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                               payloadFieldList & payLoad, _
                                               response, _
                                               reply, _
                                               False, _
                                               Nothing) <> _
-                                              VB6.Result.SUCCESS Then
+                                              READ_SUCCESS Then
                     _errorInfo = New ErrorInfo()
                     _errorInfo.ErrorMessage = _session.strErrorMessage
                     _errorInfo.ErrorNumber = _session.lErrorCode
-                ElseIf pktHdr.BreakOutPacket(response) <> VB6.Result.SUCCESS Then
+                ElseIf pktHdr.BreakOutPacket(response) <> READ_SUCCESS Then
                     _errorInfo = New ErrorInfo()
                     _errorInfo.ErrorMessage = pktHdr.strErrorMessage
                     _errorInfo.ErrorNumber = pktHdr.lErrorCode
@@ -228,7 +228,7 @@ Public Class PrClientBarcode
                     Select Case pktHdr.lPacketType
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
                             _errorInfo = New ErrorInfo()
-                            If _session.BreakoutErrorMessage(reply, ErrMsg) <> VB6.Result.SUCCESS Then
+                            If _session.BreakoutErrorMessage(reply, ErrMsg) <> READ_SUCCESS Then
                                 _errorInfo.ErrorMessage = _session.strErrorMessage
                                 _errorInfo.ErrorNumber = _session.lErrorCode
                             Else
@@ -270,7 +270,7 @@ Public Class PrClientBarcode
         ' TryEnter skips a tick while the previous read is still running instead of queueing it.
         ' Overlapping ticks happen when an exchange takes longer than the interval.
         If System.Threading.Monitor.TryEnter(_syncObject) And _stopScanner = False Then
-            If InternalSendReceive(READ_BARCODES) = VB6.Result.SUCCESS Then
+            If InternalSendReceive(READ_BARCODES) = READ_SUCCESS Then
                 If ExtractBarcodes(barcodeList) Then
                     readSuccess = True
                 End If
@@ -325,7 +325,7 @@ Public Class PrClientBarcode
             End If
         End If
         csvRecord.BuildPacket(requestFields, requestFields.Length, payload)
-        Return VB6.Result.SUCCESS
+        Return READ_SUCCESS
     End Function
     Private Function BreakOutPayload(ByVal payload As String) As Integer
         Dim result As Integer = 1

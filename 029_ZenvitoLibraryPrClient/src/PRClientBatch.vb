@@ -146,7 +146,7 @@ Public Class PRClientBatch
 
             ' Send what we have, and wait for the response
             Select Case _session.SendAndReceive _
-           (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_BATCH, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
+           (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCH, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
 
                 ' A send or receive failure is reported through the header object's error fields.
                 Case Is <> 0
@@ -305,7 +305,7 @@ BatchExit:
 
             ' Send what we have, and wait for the response
             Select Case _session.SendAndReceive _
-           (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCHENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_BATCHENQUIRY, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
+           (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCHENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCHENQUIRY, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
 
                 Case Is <> 0
                     m_strErrorMessage = pktHeader.strErrorMessage

@@ -117,11 +117,11 @@ Public Class PRClientBulkCloudPaymentsStatus
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_COMMS_NOT_RUNNING
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_NOT_LOGGED_IN
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -129,7 +129,7 @@ Public Class PRClientBulkCloudPaymentsStatus
             ElseIf _session.InOfflineMode Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_REQUEST_UNAVAILABLE_OFFLINE
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             ElseIf BuildPayload(paymentInfo, paymentStatusPayload) = 0 Then
                 ' Build PRCLIENT_PT_GETBULKCLOUDPAYMENTS packet & payload and send to Payrouter
                 ' ------------------------------------------------------------------
@@ -152,7 +152,7 @@ Public Class PRClientBulkCloudPaymentsStatus
                     ' Header and payload are sent as one string. The reply comes back split
                     ' into its header and its payload.
                     If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GETBULKCLOUDPAYMENTS,
-                                               TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_DATA_CLOUD_BULKCLOUDSTATUS_RESPONSE,
+                                               TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PAYMENT,
                                                headerPacket & paymentStatusPayload,
                                                responsePacket,
                                                responsePayload,
@@ -192,7 +192,7 @@ Public Class PRClientBulkCloudPaymentsStatus
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     _errorInfo = New ErrorInfo
                                     _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                    _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_CONNECTION_TO_PAYROUTER_CLOSED
+                                    _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
                                 ' This is the only branch that can succeed. subFn takes the
                                 ' result of BreakoutPayload.
@@ -204,7 +204,7 @@ Public Class PRClientBulkCloudPaymentsStatus
                                 Case Else
                                     _errorInfo = New ErrorInfo
                                     _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                    _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_UNEXPECTED_PAYROUTER_PKT
+                                    _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -221,7 +221,7 @@ Public Class PRClientBulkCloudPaymentsStatus
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientUpdatePayment.UpdatePayment() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = PRCLIENT_ERR_CODE_UNEXPECTED_EXCEPTION
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
         End Try
     End Function
 

@@ -126,7 +126,7 @@ Public Class PRClientBulkPan
                 .strMerchantId = _session.GetCurrentMerchantID
 
                 If (.BuildPacket(hdrPkt, False) <> 0) Then
-                    _errorInfo = New ErrorInfo With {.ErrorMessage = .strErrorMessage, .ErrorNumber = .lErrorCode}
+                    _errorInfo = New ErrorInfo With {.ErrorMessage = pktHeader.strErrorMessage, .ErrorNumber = pktHeader.lErrorCode}
                     GoTo GetBulkPanExit
                 End If
             End With
@@ -134,7 +134,7 @@ Public Class PRClientBulkPan
 
             ' Send what we have, and wait for the response
             Select Case _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKPAN,
-                                                TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_BULKPAN,
+                                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDTOKEN,
                                                 hdrPkt & payloadPkt,
                                                 receivedPkt,
                                                 returnedPayload,

@@ -11,6 +11,8 @@ Imports Zenvito.Library.Localisation
 ''' carries over from the previous call, such as the registration or VehicleCode.
 ''' </summary>
 Public Class PRClientCardEnquiry
+    Private Const FUNC_SUCCESS As Integer = 0
+    Private Const FUNC_FAILURE As Integer = 1
 
 #Region "Module contants"
     Private Const LTR_NONE As String = ""
@@ -272,7 +274,7 @@ errorHandler:
                             m_strErrorMessage = objPkt.strErrorMessage
                             m_lErrorCode = objPkt.lErrorCode
                         Else
-                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_PRICEENQUIR, strHeaderPacket & strPayLoad, strResponse, strPktBody, False, Nothing) <> FUNC_SUCCESS Then
+                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDENQUIRY, strHeaderPacket & strPayLoad, strResponse, strPktBody, False, Nothing) <> FUNC_SUCCESS Then
                                 m_strErrorMessage = objPkt.strErrorMessage
                                 m_lErrorCode = objPkt.lErrorCode
                             ElseIf objPkt.BreakOutPacket(strResponse) <> FUNC_SUCCESS Then

@@ -75,7 +75,7 @@ Public Class PRClientCardReaderStatus
                 If (Not (oHeader.BuildPacket(strPacket, False) = 0)) Then
                     m_strErrorMessage = oHeader.strErrorMessage
                     m_lErrorcode = oHeader.lErrorCode
-                ElseIf (Not (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDREADERSTATUS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_SMART_MANAGER_TIMEOUT, (strPacket + sPayload), strRetPayload, strPacketPayload, Iif(Session.Parameters.lOperatingMode = PRClientParms.PRPARMS_OPERATINGMODE.PRPARMS_OM_TCPIPCOMMS, True, False), oTransInfo) = 0)) Then
+                ElseIf (Not (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDREADERSTATUS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDREADERSTATUS, (strPacket + sPayload), strRetPayload, strPacketPayload, Iif(Session.Parameters.lOperatingMode = PRClientParms.PRPARMS_OPERATINGMODE.PRPARMS_OM_TCPIPCOMMS, True, False), oTransInfo) = 0)) Then
                     m_strErrorMessage = Session.strErrorMessage
                     m_lErrorcode = Session.lErrorCode
                 ElseIf (Not (oHeader.BreakOutPacket(strRetPayload) = 0)) Then

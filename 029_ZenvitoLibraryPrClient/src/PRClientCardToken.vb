@@ -115,7 +115,7 @@ Public Class PRClientCardToken
                         m_lErrorCode = oTPRHeaderPkt.lErrorCode
                     Else
                         If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDTOKEN,
-                                                         TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_CARDTOKEN,
+                                                         TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDTOKEN,
                                                          strHeaderPkt + strPayLoad,
                                                          strRspHeaderPkt,
                                                          strRspPayload,

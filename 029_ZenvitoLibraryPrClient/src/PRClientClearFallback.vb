@@ -71,7 +71,7 @@ Public Class PRClientClearFallback
                 ' The flag argument is True only in offline mode or with internal Smart Manager
                 ' comms, and False otherwise.
                 If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMFALLBACK, _
-                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMALRESPONSE, _
+                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                           strTmpPkt + strTmpPayload, strRetPkt, strRetPayload,
                                    Iif(_session.InOfflineMode() Or _session.Parameters.bInternalSmartManagerComms, True, False), objTransInfo) <> 0 Then
                     m_strErrorMessage = _session.strErrorMessage

@@ -8,6 +8,9 @@ Imports Zenvito.Library.Communications
 
 ''' <summary>Performs a DCC enquiry against PayRouter</summary>
 Public Class PRClientDccEnquiry
+    Private Const SUCCESS As Integer = 0
+    Private Const PRERR_NOERROR As Integer = 0
+    Private Const FAILURE As Integer = 1
     'Public Method List:
 
     '   public    int       DccEnquiry                        ()
@@ -260,7 +263,7 @@ Public Class PRClientDccEnquiry
 
             ' Send and receive the DCC enquiry packet
             If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DCCENQUIRY, _
-                    TPayRouterComms.PRCOMMS_TIMEOUT.TIMEOUT_GENERAL, _
+                    TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_DCCENQUIRY, _
                     strSendPacket, strPacket, strResponsePacket, False, Nothing) <> SUCCESS) Then
                 m_strErrorMessage = clsPrHeaderPkt.strErrorMessage
                 m_lErrorCode = clsPrHeaderPkt.lErrorCode

@@ -4,6 +4,8 @@
 ''' when it returns RTN_ERR.
 ''' </summary>
 Public Class PRClientDccPrompt
+    Private Const RTN_OK As Integer = 0
+    Private Const RTN_ERR As Integer = 1
 
 #Region "Declarations"
 	' These fields are *NOT* to be ereased - used in other version of DLL
@@ -177,7 +179,7 @@ Public Class PRClientDccPrompt
                     m_lErrorCode = hdr.lErrorCode
 
                 'send buffer to PayRouter and wait for response
-                ElseIf Me.Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMDCCPROMPT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LONGER, strOutHdrData & strPayload, _
+                ElseIf Me.Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMDCCPROMPT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strOutHdrData & strPayload, _
                             strHdrData, strTechnicalDetails, (Me.Session.Parameters.lOperatingMode = PRClientParms.PRPARMS_OPERATINGMODE.PRPARMS_OM_TCPIPCOMMS), Nothing) <> RTN_OK Then
                     ' The send uses the longer timeout. It passes True as the sixth argument only
                     ' in TCP/IP operating mode.

@@ -9,6 +9,9 @@ Imports Zenvito.Library.Common
 ''' Holds the e-voucher lines read from evoucher.xml. Callers fetch them by 1-based line number.
 ''' </summary>
 Public Class PRClientEVoucher
+    Private Const SUCCESS As Integer = 0
+    Private Const gintNO_ERROR As Integer = 0
+    Private Const FAILURE As Integer = 1
 
     Private Structure PRTOPUP_EVOUCHERINFO
         Dim strPAN As String

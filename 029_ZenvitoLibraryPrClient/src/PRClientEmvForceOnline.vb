@@ -7,6 +7,9 @@ Imports Zenvito.Library.Common
 ''' Works out why an EMV transaction goes online, from the TVR masked by the online TAC and IAC.
 ''' </summary>
 Public Class PRClientEmvForceOnline
+    Private Const SUCCESS As Integer = 0
+    Private Const gintNO_ERROR As Integer = 0
+    Private Const FAILURE As Integer = 1
 
     ''' <summary>
     ''' Each argument must be exactly 10 hex characters (5 bytes). Any exception returns the CAD

@@ -129,12 +129,12 @@ Public Class PRClientFetchFile
             ' Need to have a session object
             If (Session Is Nothing) Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_NOSESSION
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Validate we are logged in to payrouter
             ElseIf (Not Session.IsClientLoggedIn()) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_NOTLOGGEDIN
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check if connection is intact
             ElseIf (Session.IsConnectionIntact("") <> 0) Then
@@ -144,7 +144,7 @@ Public Class PRClientFetchFile
                 ' Offline message store not supported for this request type
             ElseIf (Session.InOfflineMode()) Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_OFFLINE_UNSUPPORTED
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 ' Build the Request payload
             ElseIf BuildPayLoad(strPayLoad) = 0 Then
@@ -163,7 +163,7 @@ Public Class PRClientFetchFile
                     m_strErrorMessage = oHeader.strErrorMessage
                     m_lErrorCode = oHeader.lErrorCode
 
-                ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_FETCHFILE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMAL, strHeader & strPayLoad,
+                ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_FETCHFILE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_FETCHFILE, strHeader & strPayLoad,
                                        strRspPacket, strRspPayLoad, False, Nothing) <> 0) Then
                     ' Failed
                     m_strErrorMessage = oHeader.strErrorMessage
@@ -193,7 +193,7 @@ Public Class PRClientFetchFile
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             ' PayRouter is stopping operations, as is client - Not an error, informational only
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = PRClientError.PRCLNT_INFO_DISCONNECT
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_FETCHFILE
                             ' Connection to PayRouter seems to be Ok
@@ -203,7 +203,7 @@ Public Class PRClientFetchFile
 
                             ' Received something totally unexpected
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = PRClientError.PRCLNT_ERROR_UNEXPECTED_PACKET
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                     End Select
                 End If
@@ -219,7 +219,7 @@ Public Class PRClientFetchFile
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = 1
         Finally
 
@@ -263,7 +263,7 @@ Public Class PRClientFetchFile
             ' Two fields are passed: format then type.
             If oCSVBuilder.BuildPacket(strFields, REQPKT_FLDCNT, strPacket) <> 0 Then
                 m_strErrorMessage = "Error building PayRouter Fetch File Payload Packet"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_BUILDING_PKT
+                m_lErrorCode = ERRNO_PRFETCHFILE_BUILDPAYLOAD
                 Exit Try
             End If
 
@@ -272,7 +272,7 @@ Public Class PRClientFetchFile
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = 1
         Finally
 
@@ -300,7 +300,7 @@ Public Class PRClientFetchFile
             ' Break out the fields
             If oCSVBreakout.BreakOutFields(strFields, lNoRecFlds, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Fetch File Payload Packet"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_BREAKING_PKT
+                m_lErrorCode = ERRNO_PRFETCHFILE_BREAKOUTPAYLOAD
 
                 Exit Try
             End If
@@ -308,7 +308,7 @@ Public Class PRClientFetchFile
             ' Check no fields
             If lNoRecFlds < RSPPKT_FLDCNT Then
                 m_strErrorMessage = "Invalid number of fields in PayRouter Fetch File Payload Packet"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_TOOFEW_FLDS
+                m_lErrorCode = ERRNO_PRFETCHFILE_TOOFEWFIELDS
 
                 Exit Try
             End If
@@ -322,7 +322,7 @@ Public Class PRClientFetchFile
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = 1
         Finally
 

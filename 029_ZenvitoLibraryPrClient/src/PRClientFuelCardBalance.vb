@@ -7,6 +7,7 @@ Imports Zenvito.Library.TransactionData
 ''' and transaction reference.
 ''' </summary>
 Public Class PRClientFuelCardBalance
+    Private Const PRCLNT_NOERROR As Integer = 0
     ''' <summary>
     ''' These are local codes for callers, not the letters PayRouter sends. BreakOutPayload maps the
     ''' letters onto them.
@@ -103,12 +104,12 @@ Public Class PRClientFuelCardBalance
             ' Need to have a session object
             If (Session Is Nothing) Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_NOSESSION
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Validate we are logged in to payrouter
             ElseIf (Not Session.IsClientLoggedIn()) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_NOTLOGGEDIN
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check if connection is intact
             ElseIf (Session.IsConnectionIntact("") <> 0) Then
@@ -118,7 +119,7 @@ Public Class PRClientFuelCardBalance
                 ' Offline message store not supported for this request type
             ElseIf (Session.InOfflineMode()) Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = PRClientError.PRCLNT_ERROR_OFFLINE_UNSUPPORTED
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ElseIf (BuildPayload(strCardDetails, "", strCurrency, 0, "", strExpiryDate, strPayLoad) = 0) Then
                 'Header
@@ -139,7 +140,7 @@ Public Class PRClientFuelCardBalance
                     m_strErrorMessage = oHeader.strErrorMessage
                     m_lErrorCode = oHeader.lErrorCode
 
-                ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STANDARD, strHeader & strPayLoad,
+                ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GIFTCARDADMIN, strHeader & strPayLoad,
                                        strRspPacket, strRspPayLoad, False, Nothing) <> 0) Then
                     ' Failed
                     m_strErrorMessage = oHeader.strErrorMessage
@@ -169,7 +170,7 @@ Public Class PRClientFuelCardBalance
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             ' PayRouter is stopping operations, as is client - Not an error, informational only
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = PRClientError.PRCLNT_INFO_DISCONNECT
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN
                             ' Connection to PayRouter seems to be Ok
@@ -179,7 +180,7 @@ Public Class PRClientFuelCardBalance
 
                             ' Received something totally unexpected
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = PRClientError.PRCLNT_ERROR_UNEXPECTED_PACKET
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                     End Select
                 End If
@@ -192,21 +193,21 @@ Public Class PRClientFuelCardBalance
                 ' These three errors reach the caller as a normal "card not supported" reply. The
                 ' return becomes PRCLNT_NOERROR while lErrorCode and strErrorMessage still hold
                 ' the error.
-                If m_lErrorCode = PRClientError.PRCLNT_ERROR_USERCODE_INVALID_TOKEN Or
-                        m_lErrorCode = PRClientError.PRCLNT_ERROR_CARDRANGE_INVALID Or
-                        m_lErrorCode = PRClientError.PRCLNT_ERROR_NORANGES_FOR_CURRENCY Then
+                If m_lErrorCode = ERRNO_OFFLINETX_INVALIDCARDNO Or
+                        m_lErrorCode = ERRNO_CARDCONFIG_RANGENOTFOUND Or
+                        m_lErrorCode = ERRNO_CARDCONFIG_CURRNOTFOUND Then
                     TPRClientLog.Logit("Converting error response to response of 'CARD NOT SUPPORTED'", False)
                     m_lResponseCode = PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_CARDNOTSUPPORTED
-                    lRetVal = PRClientError.PRCLNT_NOERROR
+                    lRetVal = PRCLNT_NOERROR
                 End If
             End If
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ' Exceptions return PRCLNT_ERROR_GENERAL rather than 1, and are neither logged nor
             ' converted.
-            lRetVal = PRClientError.PRCLNT_ERROR_GENERAL
+            lRetVal = ERRNO_GENERAL_TRAPPEDERROR
         Finally
 
         End Try
@@ -280,12 +281,12 @@ Public Class PRClientFuelCardBalance
             End If
 
             ' Ok were cool
-            lRetVal = PRClientError.PRCLNT_NOERROR
+            lRetVal = PRCLNT_NOERROR
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
-            lRetVal = PRClientError.PRCLNT_ERROR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
+            lRetVal = ERRNO_GENERAL_TRAPPEDERROR
         Finally
 
         End Try
@@ -342,12 +343,12 @@ Public Class PRClientFuelCardBalance
             ' Get the balance
             m_lCardBalance = TextUtils.ConvertToInt(strFields(FLDID_RSP_BALANCE))
             m_lTransactionReference = TextUtils.ConvertToInt(strFields(FLDID_RSP_TRANSACTIONREFERENCE))
-            lRetVal = PRClientError.PRCLNT_NOERROR
+            lRetVal = PRCLNT_NOERROR
 
         Catch oExcept As Exception
             m_strErrorMessage = FCT_NAME & "() Failed - " & oExcept.Message
-            m_lErrorCode = PRClientError.PRCLNT_ERROR_CAUGHTEXCEPTION
-            lRetVal = PRClientError.PRCLNT_ERROR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
+            lRetVal = ERRNO_GENERAL_TRAPPEDERROR
         Finally
 
         End Try

@@ -9,6 +9,7 @@ Imports Zenvito.Library.Common.ApplicationLog
 ''' in ReadData. Each Get method returns 0 on success and 1 on failure.
 ''' </summary>
 Public Class PRClientGetDataFromPed
+    Private Const NO_ERROR As Integer = 0
     Private _session As PRClientSession
     Private _readData As String = ""
     Private _errorInfo As ErrorInfo

@@ -8,6 +8,7 @@ Imports Zenvito.Library.Common
 ''' held in strErrorMessage and lErrorCode.
 ''' </summary>
 Public Class PRClientGiftCardAdmin
+    Private Const SUCCEED As Integer = 0
     ''' <summary>
     ''' BuildPayLoad maps each value to a one-letter function code.
     ''' </summary>
@@ -163,11 +164,11 @@ Public Class PRClientGiftCardAdmin
             'Check comms is up and running
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = PRCLIENT_ERR_CODE_COMMS_NOT_RUNNING
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf _session.IsClientLoggedIn = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = PRCLIENT_ERR_CODE_NOT_LOGGED_IN
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
@@ -175,7 +176,7 @@ Public Class PRClientGiftCardAdmin
 
             ElseIf _session.InOfflineMode = True Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = PRCLIENT_ERR_CODE_REQUEST_UNAVAILABLE_OFFLINE
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ElseIf BuildPayLoad(lAdminFunction,
                                 strCardDetails1,
@@ -202,7 +203,7 @@ Public Class PRClientGiftCardAdmin
                     m_lErrorCode = packet.lErrorCode
 
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN,
-                                               TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_DATA_CREDITCARDADMIN_RESPONSE,
+                                               TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GIFTCARDADMIN,
                                                strHeaderPkt & strPayload,
                                                responsePacket,
                                                responsePayload,
@@ -235,7 +236,7 @@ Public Class PRClientGiftCardAdmin
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = PRCLIENT_ERR_CODE_CONNECTION_TO_PAYROUTER_CLOSED
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN
                             ' This is the only path that can return SUCCEED.
@@ -243,7 +244,7 @@ Public Class PRClientGiftCardAdmin
 
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = PRCLIENT_ERR_CODE_UNEXPECTED_PAYROUTER_PKT
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -255,7 +256,7 @@ Public Class PRClientGiftCardAdmin
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.GiftcardAdmin() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERR_CODE_UNEXPECTED_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             fn = FAIL
         End Try
         Return fn
@@ -342,7 +343,7 @@ Public Class PRClientGiftCardAdmin
 
             If csvRecord.BuildPacket(arrFields, fieldCount, strPacket) <> 0 Then
                 m_strErrorMessage = "Error building giftcard admin payload packet"
-                m_lErrorCode = PRCLIENT_ERR_CODE_BUILD_PAYLOAD_FAILED
+                m_lErrorCode = ERRNO_PRGIFTCARDADMIN_BUILDPAYLOAD
             Else
                 fn = SUCCEED
             End If
@@ -351,7 +352,7 @@ Public Class PRClientGiftCardAdmin
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.BuildPayload() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERR_CODE_UNEXPECTED_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             fn = FAIL
         End Try
         Return fn
@@ -381,10 +382,10 @@ Public Class PRClientGiftCardAdmin
 
             If csvRecord.BreakOutFields(arrFields, fieldCount, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out giftcard admin response payload packet"
-                m_lErrorCode = PRCLIENT_ERR_CODE_BREAK_OUT_PAYLOAD_FAILED
+                m_lErrorCode = ERRNO_PRGIFTCARDADMIN_BREAKPAYLOAD
             ElseIf fieldCount < fieldsExpected Then
                 m_strErrorMessage = "Invalid number of fields in giftcard admin response payload packet"
-                m_lErrorCode = PRCLIENT_ERR_CODE_WRONG_NO_OF_FIELDS
+                m_lErrorCode = ERRNO_PRGIFTCARDADMIN_INVALIDNOFIELDS
             Else
                 ' Only the first response code field is mapped. Anything unrecognised counts
                 ' as a decline.
@@ -416,7 +417,7 @@ Public Class PRClientGiftCardAdmin
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.BreakOutPayload() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERR_CODE_UNEXPECTED_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             fn = FAIL
         End Try
         Return fn

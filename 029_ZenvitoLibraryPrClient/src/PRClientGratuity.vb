@@ -98,7 +98,7 @@ Public Class PRClientGratuity
                ' that fails sets the error and nothing is sent.
                If (_session Is Nothing) Then
                    m_strErrorMessage = "Communications object not created. Must start client"
-                   m_lErrorCode = PRCLIENT_ERROR_NOCOMMSCREATED
+                   m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                ElseIf (Not _session.IsClientLoggedIn()) Then
                    m_strErrorMessage = "Client not currently logged into PayRouter"
@@ -135,7 +135,7 @@ Public Class PRClientGratuity
 
                        ' Header and payload go out as one string. The reply header and reply
                        ' payload come back separately.
-                       If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SEPPACKETSTYPEMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STOPCUSTPED, strFixedHeaderPacket & strPayLoadPacket, strReplyData, strReplyPayLoad, False, Nothing) <> 0) Then
+                       If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SEPPACKETSTYPEMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GRATUITY, strFixedHeaderPacket & strPayLoadPacket, strReplyData, strReplyPayLoad, False, Nothing) <> 0) Then
 
                            m_strErrorMessage = oFixedHeaderPacket.strErrorMessage
                            m_lErrorCode = oFixedHeaderPacket.lErrorCode
@@ -166,7 +166,7 @@ Public Class PRClientGratuity
 
                                Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                    m_strErrorMessage = "Connection to PayRouter closed"
-                                   m_lErrorCode = PRCLIENT_ERROR_COMMSFAIL
+                                   m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITY
                                    ' The return value comes from parsing, so a malformed gratuity
@@ -175,7 +175,7 @@ Public Class PRClientGratuity
 
                                Case Else
                                    m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                   m_lErrorCode = PRCLIENT_ERROR_UNEXPECTEDPACKET
+                                   m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                            End Select
                        End If
 
@@ -192,7 +192,7 @@ Public Class PRClientGratuity
 
            Catch ex As Exception
                m_strErrorMessage = "PRClientFetchFile.Gratuity() Failed - " & ex.Message
-               m_lErrorCode = PRCLIENT_ERROR_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                nReturnValue = 1
 
            End Try
@@ -248,7 +248,7 @@ Public Class PRClientGratuity
 
            Catch ex As Exception
                m_strErrorMessage = "PRClientGratuity.BuildPayload() Failed - " & ex.Message
-               m_lErrorCode = PRCLIENT_ERROR_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                nReturnValue = 1
 
            End Try
@@ -300,7 +300,7 @@ Public Class PRClientGratuity
 
            Catch ex As Exception
                m_strErrorMessage = "PRClientGratuity.BreakOutPayload() Failed - " & ex.Message
-               m_lErrorCode = PRCLIENT_ERROR_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                nReturnValue = 1
 
            End Try

@@ -399,7 +399,7 @@ Public Class PRClientLogin
                     m_lErrorCode = objPktHdr.lErrorCode
                 Else
                     ' 6.2. send the login request and wait for the response
-                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SHORT, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
+                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LOGIN, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
                         m_strErrorMessage = _session.strErrorMessage
                         m_lErrorCode = _session.lErrorCode
                     Else
@@ -559,7 +559,7 @@ Public Class PRClientLogin
                     m_lErrorCode = objPktHdr.lErrorCode
                 Else
                     ' 6.2. send the login request and wait for the response
-                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SHORT, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
+                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LOGIN, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
                         m_strErrorMessage = _session.strErrorMessage
                         m_lErrorCode = _session.lErrorCode
                     Else
@@ -671,7 +671,7 @@ Public Class PRClientLogin
                     m_lErrorCode = objPktHdr.lErrorCode
                 Else
                     ' 6.2. Send the login request and wait for the response
-                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGOUT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_MED, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
+                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGOUT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LOGOUT, strHeader & strPayload, strResponsePacket, strResponsePayload, False, Nothing) <> 0 Then
                         m_strErrorMessage = _session.strErrorMessage
                         m_lErrorCode = _session.lErrorCode
                     Else

@@ -99,7 +99,7 @@ Public Class PRClientPasswordUpdate
                 If clsPRHdrPkt.BuildPacket(strPacket, False) Then
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
                     m_lErrorCode = clsPRHdrPkt.lErrorCode
-                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_RESPONSE_SHORT, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
+                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CHANGEPASSWORD, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
                     ' A send failure is reported with the header packet's error fields, not
                     ' the session's.
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
@@ -214,7 +214,7 @@ Public Class PRClientPasswordUpdate
                 If clsPRHdrPkt.BuildPacket(strPacket, False) Then
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
                     m_lErrorCode = clsPRHdrPkt.lErrorCode
-                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_RESPONSE_SHORT, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
+                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CHANGEPASSWORD, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
 
                     m_lErrorCode = clsPRHdrPkt.lErrorCode

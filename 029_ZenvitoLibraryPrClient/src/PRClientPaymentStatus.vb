@@ -311,7 +311,7 @@ Public Class PRClientPaymentStatus
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = clsPRHdrPkt.strErrorMessage
                     _errorInfo.ErrorNumber = clsPRHdrPkt.lErrorCode
-                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CHECKPAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_RESPONSE_MED, strHeaderPacket & strPayload, strResponse, strResponsePayload, False, clsTransInfo) Then
+                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CHECKPAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PAYMENT, strHeaderPacket & strPayload, strResponse, strResponsePayload, False, clsTransInfo) Then
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = clsPRHdrPkt.strErrorMessage
                     _errorInfo.ErrorNumber = clsPRHdrPkt.lErrorCode

@@ -216,7 +216,7 @@ Public Class PRClientPedDeviceInfo
                 ' header.
                 If _session.SendAndReceive( _
                       TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDEVICEINFO, _
-                      TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMSERVERREQUEST, _
+                      TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                       pktReply + pktPayload, _
                       pktReply, pktReplyPayload, True, transInfo) <> 0 Then
                     ' On send failure the error is taken from the session, not the header object.

@@ -139,7 +139,7 @@ Public Class PRClientPedReferral
                         'Perform send and receive
                         If _session.SendAndReceive( _
                           TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDREFERRAL, _
-                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMSERVERREQUEST, _
+                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                           pktReply + pktPayload, _
                           pktReply, pktReplyPayload, True, transInfo) <> 0 Then
                             _errorInfo = New ErrorInfo

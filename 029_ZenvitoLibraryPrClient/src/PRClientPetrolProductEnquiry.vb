@@ -15,6 +15,8 @@ Imports System.Text
 ''' </remarks>
 ''' -----------------------------------------------------------------------------
 Public Class PRClientPetrolProductEnquiry
+    Private Const RET_SUCCESS As Integer = 0
+    Private Const RET_FAILURE As Integer = 1
 #Region " PRIVATE CLASS VARIABLES "
 
     Private m_strErrorMessage As String

@@ -16,6 +16,8 @@ Imports Zenvito.Library.Common
 ''' </remarks>
 ''' -----------------------------------------------------------------------------
 Public Class PRClientPetrolProductInfo
+    Private Const RET_SUCCESS As Integer = 0
+    Private Const RET_FAILURE As Integer = 1
 #Region " PRIVATE CLASS VARIABLES "
 
     Private m_strErrorMessage As String

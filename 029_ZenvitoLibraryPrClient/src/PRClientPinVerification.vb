@@ -117,7 +117,7 @@ Public Class PRClientPinVerification
                         If _session.SendAndReceive _
                             (
                                 TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PINVERIFY,
-                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_RESP_INQ_TIMEOUT,
+                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL,
                                 strSmPkt & strPayload,
                                 strSmRespPkt,
                                 strRespPayload,
@@ -258,7 +258,7 @@ Public Class PRClientPinVerification
                         If _session.SendAndReceive _
                             (
                                 TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PINVERIFY,
-                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_RESP_INQ_TIMEOUT,
+                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL,
                                 strSmPkt & strPayload,
                                 strSmRespPkt,
                                 strRespPayload,

@@ -222,7 +222,7 @@ Public Class PRClientPreAuthInfo
         Try
             iRetVal = 1
             ' Build the request packet
-            Dim hdr As PRHEADERPKT.TPRHeaderPkt = New PRHEADERPKT.TPRHeaderPkt(_session)
+            Dim hdr As TPRHeaderPkt = New TPRHeaderPkt(_session)
 
             ' PRN wins over RRN, and RRN is used only for preauth sale and final sale that
             ' carry a merchant reference. In every other case the plain PAN goes out.
@@ -255,11 +255,11 @@ Public Class PRClientPreAuthInfo
                 ' Failed build payload packet
             Else
                 ' Build header
-                hdr.lPacketType = PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO
+                hdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO
                 ' The payload is built before the header because the header carries its
                 ' length.
                 hdr.lPayLoadLength = Len(strReqPayLoad)
-                hdr.lPacketDirection = PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
+                hdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 hdr.lAttempt = 1
                 hdr.lPktErrorCode = 0
                 hdr.strClientId = _session.GetCurrentClientID
@@ -270,8 +270,8 @@ Public Class PRClientPreAuthInfo
                 Else
                     ' Header and payload travel as one string, with a 30-second timeout.
                     lStatus = _session.SendAndReceive(
-                                PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO,
-                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_30SECONDS,
+                                TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO,
+                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PREAUTHINFO,
                                 strHeaderPkt & strReqPayLoad,
                                 strResponsePacket, strResponsePayload, False, Nothing)
 
@@ -287,7 +287,7 @@ Public Class PRClientPreAuthInfo
                             ' reply the message comes from the payload and the code from the
                             ' header, and both are then passed through the session's filter.
                             Select Case hdr.lPacketType
-                                Case PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
+                                Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
                                     ' Breakout the error message
                                     If _session.BreakoutErrorMessage(strResponsePayload, m_strErrorMessage) <> 0 Then
                                         m_strErrorMessage = _session.strErrorMessage
@@ -296,11 +296,11 @@ Public Class PRClientPreAuthInfo
                                         m_lErrorCode = hdr.lPktErrorCode
                                     End If
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
-                                Case PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
+                                Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
                                     m_lErrorCode = 30001
 
-                                Case PRHEADERPKT.TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO
+                                Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO
                                     iRetVal = BreakOutPayLoad(strResponsePayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"

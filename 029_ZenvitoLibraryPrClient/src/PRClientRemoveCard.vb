@@ -64,7 +64,7 @@ Public Class PRClientRemoveCard
                ' Packet built successfully, send to PayRouter
                If _session.SendAndReceive(
                                           TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REMOVECARD,
-                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TMOUT_QUICK,
+                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL,
                                           pkthdr & payload,
                                           hdrResponse, strResponse,
                                           CBool(IIf(_session.InOfflineMode Or _session.Parameters.bInternalSmartManagerComms, True, False)),

@@ -219,7 +219,7 @@ Public Class PRClientRenderedReceipt
             Else
                ' Packet built successfully, send to PayRouter
                If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHSRPKT_PT_RENDEREDRECEIPT,
-                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TMOUT_MEDIUM,
+                                          TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_RECEIPTINFO,
                                           pkthdr & payload,
                                           hdrResponse, strResponse, False, Nothing) <> 0 Then
                   _errorInfo = New ErrorInfo

@@ -495,12 +495,12 @@ Public Class PRClientReport
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_NOCOMMS
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             Else
                 '			   	++++ STOP CONDITION: NOT LOGGED IN ++++
                 If Not _session.IsClientLoggedIn() Then
                     m_strErrorMessage = "Client not currently logged into PayRouter"
-                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_NOTLOGGEDIN
+                    m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                     '       	    ++++ STOP CONDITION: DROPPED CONNECTION ++++
 
                 ElseIf (_session.IsConnectionIntact("") <> 0) Then
@@ -511,7 +511,7 @@ Public Class PRClientReport
                     ' rep requests don't support offline mode
                 ElseIf _session.InOfflineMode() Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_OFFLINENOTSUPPORTED
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 Else
                     ' Payload errors are already recorded by BuildReportPayload, so there is
@@ -536,7 +536,7 @@ Public Class PRClientReport
                             ' 1.24 01/03/03 F178
                             '
                             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REPORT,
-                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_REPORTREQUEST,
+                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GENERATEREPORT,
                                        strPacketHeader & strPacketPayLoad,
                                        strReturnPacketHeader,
                                        strReturnPacketPayLoad, False, Nothing) <> 0 Then
@@ -563,7 +563,7 @@ Public Class PRClientReport
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_DROPPEDCONNECTION
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REPORT
                                         ' This is the only path that sets bReturn to 0. Every
@@ -572,7 +572,7 @@ Public Class PRClientReport
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_UNEXPECTEDPACKET
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                                 End Select
 
@@ -603,7 +603,7 @@ Public Class PRClientReport
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.GenerateReport() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -635,13 +635,13 @@ Public Class PRClientReport
             '	 	++++ STOP CONDITION: COMMS NOT CREATED ++++
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_NOCOMMS
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             Else
 
                 '			   	++++ STOP CONDITION: NOT LOGGED IN ++++
                 If Not _session.IsClientLoggedIn() Then
                     m_strErrorMessage = "Client not currently logged into PayRouter"
-                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_NOTLOGGEDIN
+                    m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                     '	    	   	++++ STOP CONDITION: DROPPED CONNECTION ++++
                 ElseIf (_session.IsConnectionIntact("") <> 0) Then
@@ -651,7 +651,7 @@ Public Class PRClientReport
                     '		    	++++ STOP CONDITION: OFFLINE - NOT SUPPORTED ++++
                 ElseIf _session.InOfflineMode() Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_OFFLINENOTSUPPORTED
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
                 Else
                     ' Line requests carry only the report id and line number. All filters were
                     ' fixed when the report was generated.
@@ -675,7 +675,7 @@ Public Class PRClientReport
                             ' 1.24 01/03/03 F178
                             '
                             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_INFORMATION,
-                                                  TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_REPORTINFO,
+                                                  TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GETREPORTRECORD,
                                                   strPacketHeader & strPacketPayLoad,
                                                   strReturnPacketHeader,
                                                   strReturnPacketPayLoad, False, Nothing) <> 0 Then
@@ -702,14 +702,14 @@ Public Class PRClientReport
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_DROPPEDCONNECTION
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_INFORMATION
                                         bReturn = BreakOutReportInfoPayload(strReturnPacketPayLoad)
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_UNEXPECTEDPACKET
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
                             End If 'SendAndReceive
                         End If 'objheaderpkt.BuildPacket
@@ -734,7 +734,7 @@ Public Class PRClientReport
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.GetReportRecord() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -775,14 +775,14 @@ Public Class PRClientReport
                 ' deleted.
                 If hOutputFileHandle <= 0 Then
                     m_strErrorMessage = "Error opening report file - " & strReportFilePath & strReportFileName
-                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_OPENERROR
+                    m_lErrorCode = ERRNO_PRREPORT_OPENREPORTFILE
                 Else
                     ' bOK is set to True when a step fails, and True leads to the file being
                     ' deleted below.
                     bOK = False
                     If objFileSystem.WriteLineToFile(hOutputFileHandle, strReportHeader) <> 0 Then
                         m_strErrorMessage = "Error writing record to report file"
-                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_WRITEERROR
+                        m_lErrorCode = ERRNO_PRREPORT_WRITERPTRECORD
                         bOK = True
                     Else
 
@@ -800,7 +800,7 @@ Public Class PRClientReport
                                 If objFileSystem.WriteLineToFile(hOutputFileHandle, m_strReportRecord) <> 0 Then
                                     bOK = True
                                     m_strErrorMessage = "Error writing record to report file"
-                                    m_lErrorCode = PRClientErrors.PRCLIENT_ERR_WRITEERROR
+                                    m_lErrorCode = ERRNO_PRREPORT_WRITERPTRECORD
                                     Exit For
                                 End If 'WriteLineToFile(record)
 
@@ -831,7 +831,7 @@ Public Class PRClientReport
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.WriteReportToFile() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -1002,14 +1002,14 @@ Public Class PRClientReport
 
             If objPayLoadPkt.BuildPacket(strFields, fieldCount, strPacket) <> 0 Then
                 m_strErrorMessage = "Error building PayRouter Report Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTREQPKTERR
+                m_lErrorCode = ERRNO_PRREPORT_BUILDPACKET
             Else
                 bReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportPayload() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -1036,14 +1036,14 @@ Public Class PRClientReport
             ' Only the id and line number are sent. The array's third slot is never used.
             If objPayLoadPkt.BuildPacket(strFields, 2, strPacket) <> 0 Then
                 m_strErrorMessage = "Error building PayRouter Report Information Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTINFOREQPKTERR
+                m_lErrorCode = ERRNO_PRREPORT_BUILDINFOPACKET
             Else
                 bReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportInfoPayload() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -1067,10 +1067,10 @@ Public Class PRClientReport
             ' Fewer than RSPPKT_RPT_FLDCNT fields is an error, but more are accepted.
             If objPayLoadPkt.BreakOutFields(strFields, lFieldsPresent, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Report Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTRSPPKTERR
+                m_lErrorCode = ERRNO_PRREPORT_BREAKREPORTPAYLOAD
             ElseIf lFieldsPresent < RSPPKT_RPT_FLDCNT Then
                 m_strErrorMessage = "Invalid number of fields in PayRouter Report Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTRSPFLDCNT
+                m_lErrorCode = ERRNO_PRREPORT_REPORTTOOFEWFIELDS
             Else
                 ' Fields beyond the three checked above are ignored. The line count read here sets
                 ' how many lines WriteReportToFile requests.
@@ -1082,7 +1082,7 @@ Public Class PRClientReport
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BreakOutReportPayload() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -1105,10 +1105,10 @@ Public Class PRClientReport
 
             If objPayLoadPkt.BreakOutFields(strFields, lFieldsPresent, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PauRouter Report information Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTINFORSPPKTERR
+                m_lErrorCode = ERRNO_PRREPORT_BREAKREPORTINFOPAYLOAD
             ElseIf lFieldsPresent < 1 Then
                 m_strErrorMessage = "Invalid number of fields in PayRouter Report Information Payload Packet"
-                m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTINFORSPFLDCNT
+                m_lErrorCode = ERRNO_PRREPORT_REPORTINFOTOOFEWFIELDS
             Else
 
                 ' If the record is going to be written to text file, we don't wanted it stripped
@@ -1135,7 +1135,7 @@ Public Class PRClientReport
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BreakOutReportInfoPayload() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try
@@ -1557,7 +1557,7 @@ Public Class PRClientReport
                     ' above is never written out.
                     If objCSVRecord.BuildPacket(strFields, nHeaderFields, strRptHeader) <> 0 Then
                         m_strErrorMessage = "Error building Report Header"
-                        m_lErrorCode = PRClientErrors.PRCLIENT_ERR_REPORTHDRERR
+                        m_lErrorCode = ERRNO_PRREPORT_BUILDHEADER
                     Else
                         bReturn = 0
                     End If
@@ -1568,7 +1568,7 @@ Public Class PRClientReport
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportHeader() Failed - " & ex.Message
-            m_lErrorCode = PRClientErrors.PRCLIENT_ERR_GENERAL
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             bReturn = 1
 
         End Try

@@ -48,6 +48,17 @@ Public Class PRClientSession
         STATUS_NONE = 0
         STATUS_ERROR = 1
     End Enum
+
+    ''' <summary>
+    ''' Results of StartClient, StopClient and the connection steps. INOFFLINEMODE (2) still counts
+    ''' as started: the client approves offline.
+    ''' </summary>
+    Public Enum CommsResult
+        PRRES_SUCCESS = 0
+        PRRES_FAILURE = 1
+        PRRES_INOFFLINEMODE = 2
+        PRRES_FATALERROR = 3
+    End Enum
 #End Region
 
 #Region "Private Members"
@@ -148,7 +159,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientSession.StartClient() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             StartClient = CommsResult.PRRES_FAILURE
             Try
                 'if this fails then ignore
@@ -507,7 +518,7 @@ Public Class PRClientSession
             goLog = Nothing
         Catch ex As Exception
             m_strErrorMessage = "PRClientSession.StopClient() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             StopClient = CommsResult.PRRES_FAILURE
             Try
                 'if this fails then ignore
@@ -747,7 +758,7 @@ Public Class PRClientSession
             CreateObjects = CommsResult.PRRES_SUCCESS
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.CreateObjects() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             CreateObjects = CommsResult.PRRES_FAILURE
         End Try
@@ -780,8 +791,8 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.GenerateEncryptionKeyFile() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
-            GenerateEncryptionKeyFile = PrClientError.PRCLIENTERR_GENERALFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
+            GenerateEncryptionKeyFile = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
     End Function
@@ -797,7 +808,7 @@ Public Class PRClientSession
         Dim clientSession As PRClientSession ' just for initialising values in objects which use just session outside of Connect()
 
         Try
-            Connect = PrClientError.PRCLIENTERR_GENERALFAILURE
+            Connect = CommsResult.PRRES_FAILURE
 
             'Print the DLL version info first in the log before anything 
             If _parameters.IsLoggingTypeEnabled(PRClientParms.PRPARMS_LOGBITMAP.PRPARMS_LB_DLLVERSIONINFO) Then
@@ -952,7 +963,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.Connect() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Connect = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -992,8 +1003,8 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.GetNewPublicKeyDetails() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
-            GetNewPublicKeyDetails = PrClientError.PRCLIENTERR_GENERALFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
+            GetNewPublicKeyDetails = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
     End Function
@@ -1023,7 +1034,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.GetNewRsaPublicKey() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetNewRsaPublicKey = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1043,7 +1054,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.Disconnect() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Disconnect = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1057,11 +1068,11 @@ Public Class PRClientSession
             oAES = New Aes()
             If oAES.GenerateKey(Iif((lEncryptionType = PRClientParms.PRPARMS_ENCRYPTION.PRPARMS_EC_LEVEL2), Aes.AesKeySize.AKS_16_Bytes, Aes.AesKeySize.AKS_32_Bytes), strKey) <> 0 Then
                 m_strErrorMessage = oAES.ErrorInformation.ErrorMessage
-                m_lErrorCode = PrClientError.PRCLIENTERR_AES_GENERATEKEYERROR
+                m_lErrorCode = ERRNO_PRSESSION_GENSESSIONKEY
             Else
                 If oAES.GenerateInitialisationVector(strInitVector) <> 0 Then
                     m_strErrorMessage = oAES.ErrorInformation.ErrorMessage
-                    m_lErrorCode = PrClientError.PRCLIENTERR_AES_GENERATEINITVECTORERROR
+                    m_lErrorCode = ERRNO_PRSESSION_GENSESSIONIV
                 Else
                     If Not bSmartManagerKey Then
                         'PinPad Session Key
@@ -1077,7 +1088,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.GenerateSessionKeyAndIv() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GenerateSessionKeyAndIv = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1114,7 +1125,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.IsConnectionIntact() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             IsConnectionIntact = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1146,7 +1157,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.GetOfflineClientDetails() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetOfflineClientDetails = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1220,7 +1231,7 @@ Public Class PRClientSession
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.SendAndReceive() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             SendAndReceive = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1382,7 +1393,7 @@ Public Class PRClientSession
         Dim clientSession As PRClientSession
         Try
 
-            InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+            InternalConnect = CommsResult.PRRES_FAILURE
 
             m_lCommsMode = COMMUNICATIONS_MODE.CM_ONLINE
 
@@ -1413,17 +1424,17 @@ Public Class PRClientSession
                                         If oSessionKey.SendSessionKey(oKeyFile.strKey, m_strAesSessionKey, m_strAesInitVector, oKeyFile.lKeyIndex) <> 0 Then
                                             m_strErrorMessage = oSessionKey.strErrorMessage
                                             m_lErrorCode = oSessionKey.lErrorCode
-                                            InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+                                            InternalConnect = CommsResult.PRRES_FAILURE
                                         Else
-                                            InternalConnect = PrClientError.PRCLIENTERR_SUCCESS
+                                            InternalConnect = CommsResult.PRRES_SUCCESS
                                         End If
                                     Else
-                                        InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+                                        InternalConnect = CommsResult.PRRES_FAILURE
                                     End If
                                 Else
                                     m_strErrorMessage = oSessionKey.strErrorMessage
                                     m_lErrorCode = oSessionKey.lErrorCode
-                                    InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+                                    InternalConnect = CommsResult.PRRES_FAILURE
                                 End If
                             Else
                                 'key exchange succeeded so return
@@ -1434,18 +1445,18 @@ Public Class PRClientSession
                                         If oSessionKey.SendSessionKey(oKeyFile.strKey, m_strAesSessionKey, m_strAesInitVector, oKeyFile.lKeyIndex) <> 0 Then
                                             m_strErrorMessage = oSessionKey.strErrorMessage
                                             m_lErrorCode = oSessionKey.lErrorCode
-                                            InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+                                            InternalConnect = CommsResult.PRRES_FAILURE
                                         Else
-                                            InternalConnect = PrClientError.PRCLIENTERR_SUCCESS
+                                            InternalConnect = CommsResult.PRRES_SUCCESS
                                         End If
                                     Else
-                                        InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+                                        InternalConnect = CommsResult.PRRES_FAILURE
                                     End If
                                 Else
-                                    InternalConnect = PrClientError.PRCLIENTERR_SUCCESS
+                                    InternalConnect = CommsResult.PRRES_SUCCESS
                                 End If
                             End If
-                            If InternalConnect = PrClientError.PRCLIENTERR_SUCCESS And _parameters.bOfflineModeEnabled Then
+                            If InternalConnect = CommsResult.PRRES_SUCCESS And _parameters.bOfflineModeEnabled Then
                                 TPRClientLog.Logit("Operating in online mode", False)
                             End If
                         End If
@@ -1457,15 +1468,15 @@ Public Class PRClientSession
                         TPRClientLog.Logit("Operating in online mode", False)
                     End If
                 End If
-                If InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE Then
+                If InternalConnect = CommsResult.PRRES_FAILURE Then
                     TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                 End If
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "TPRConnectionControl.InternalConnect() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
-            InternalConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
+            InternalConnect = CommsResult.PRRES_FAILURE
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
     End Function
@@ -1507,7 +1518,7 @@ Public Class PRClientSession
         Try
             oLogin = New PRClientLogin
             strPassword = ""
-            StandInReConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+            StandInReConnect = CommsResult.PRRES_FAILURE
 
             lCurrentPayRouter = GetPayRouterIndex()
 
@@ -1515,7 +1526,7 @@ Public Class PRClientSession
             GetConnectionIndexes(lConnectionIndex, lConnectionIndexCount, m_oComm.lConnectionIndex)
             If lConnectionIndexCount = 0 Then
                 'there are no other PayRouters so we can just continue
-                StandInReConnect = PrClientError.PRCLIENTERR_SUCCESS
+                StandInReConnect = CommsResult.PRRES_SUCCESS
             Else
                 GetLoginInfo(strPassword, lClientType)
                 strMerchantId = m_strMerchantID
@@ -1555,22 +1566,22 @@ Public Class PRClientSession
                     If m_oComm.StartClient(True, True, lCurrentPayRouter, True) = 0 Then
                         'successful connection so login here
                         If oLogin.Login(strMerchantId, strClientId, strPassword, lClientType) = PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN Then
-                            StandInReConnect = PrClientError.PRCLIENTERR_SUCCESS
+                            StandInReConnect = CommsResult.PRRES_SUCCESS
                         Else
                             ' Disconnect from the current PayRouter.
                             Me.Disconnect()
                             Me.Connect(True, False, 0, True)
                             oLogin.Login(strMerchantId, strClientId, strPassword, lClientType)
-                            StandInReConnect = PrClientError.PRCLIENTERR_SUCCESS
+                            StandInReConnect = CommsResult.PRRES_SUCCESS
                         End If
                     End If
                 End If
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPrConnectionControl.StandInReConnect() Failed - " & ex.Message
-            m_lErrorCode = PrClientError.PRCLIENTERR_OTHER
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
-            StandInReConnect = PrClientError.PRCLIENTERR_GENERALFAILURE
+            StandInReConnect = CommsResult.PRRES_FAILURE
         End Try
     End Function
 
@@ -1725,7 +1736,7 @@ Public Class PRClientSession
         Dim lFieldCount As Integer
         Dim strFields(0) As String
 
-        BreakoutErrorMessage = PrClientError.PRCLIENTERR_GENERALFAILURE
+        BreakoutErrorMessage = CommsResult.PRRES_FAILURE
 
         Try
             Dim oCsv As New CSVRecord
@@ -1739,7 +1750,7 @@ Public Class PRClientSession
                     If lFieldCount = ErrorResponseCount.FieldCount_v80 AndAlso Not _useDefaultLanguage AndAlso Not String.IsNullOrEmpty(strFields(1)) Then
                         errorMessage = strFields(1)
                     End If
-                    BreakoutErrorMessage = PrClientError.PRCLIENTERR_SUCCESS
+                    BreakoutErrorMessage = CommsResult.PRRES_SUCCESS
                 End If
             End If
 
@@ -1874,7 +1885,7 @@ Public Class PRClientSession
     End Function
 
     Friend Sub InitialiseStatusCodeAndMessage()
-        m_lStatusCode = PrClientError.PRCLIENTERR_SUCCESS
+        m_lStatusCode = CommsResult.PRRES_SUCCESS
         m_strStatusMessage = ""
         If _parameters.bWriteToStatusFile Then
             DeleteStatusFile()

@@ -68,7 +68,7 @@ Public Class PRClientTerminalInstruction
         header.BuildPacket(sHeaderPkt, False)
         ' Send request and wait for the response
         '----------------------------------------
-        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINALINSTRUCTION, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TRSPORTTIMEOUT, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
+        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINALINSTRUCTION, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TERMINALINSTRUCTION, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
           m_strErrorMessage = _session.strErrorMessage
           m_lErrorCode = _session.lErrorCode
 

@@ -125,7 +125,7 @@ Public Class PRClientTerminateClient
 
           ' Send request and wait for the response
           '----------------------------------------
-        ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONEND, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_ACCOUNTCHECKTIMEOUT, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
+        ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONEND, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_ENDSESSION, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
           m_strErrorMessage = _session.strErrorMessage
           m_lErrorCode = _session.lErrorCode
 

@@ -86,7 +86,7 @@ Public Class PRClientTerminateServer
 
           ' Send request and wait for the response
           '----------------------------------------
-        ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TERMINATETIMEOUT, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
+        ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TERMINATE, sHeaderPkt & sPayLoadPkt, sPacket, sResponsePkt, False, Nothing) <> 0 Then
           ' The terminate timeout is used for this request.
           m_strErrorMessage = _session.strErrorMessage
           m_lErrorCode = _session.lErrorCode

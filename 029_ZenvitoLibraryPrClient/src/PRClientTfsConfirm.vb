@@ -8,6 +8,9 @@ Imports VB = Microsoft.VisualBasic
 ''' and lErrorCode say why.
 ''' </summary>
 Public Class PRClientTfsConfirm
+    Private Const COMMS_SUCCESS As Integer = 0
+    Private Const CONNECTION_OK As Integer = 0
+    Private Const COMMS_FAILURE As Integer = 1
 
 #Region "Support Enumerations"
 
@@ -108,14 +111,14 @@ Public Class PRClientTfsConfirm
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = ERRORCODE_COMMSNOTSTARTED
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 Exit Try
             End If
 
             If _session.IsClientLoggedIn = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = ERRORCODE_CLIENTNOTLOGGEDIN
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 Exit Try
 
@@ -155,7 +158,7 @@ Public Class PRClientTfsConfirm
             End If
 
             'Now send and receive the message into the PayRouter
-            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CONFIRMATION, strHdrPacket & strPayLoad, strReturnPacket, strReturnPayLoad) <> COMMS_SUCCESS Then
+            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, strHdrPacket & strPayLoad, strReturnPacket, strReturnPayLoad) <> COMMS_SUCCESS Then
                 m_strErrorMessage = pktHeader.strErrorMessage
                 m_lErrorCode = pktHeader.lErrorCode
                 Exit Try
@@ -188,7 +191,7 @@ Public Class PRClientTfsConfirm
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = ERRORCODE_CONNECTIONCLOSED
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM
                     ' The only branch that can return success.
@@ -196,13 +199,13 @@ Public Class PRClientTfsConfirm
 
                 Case Else
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = ERRORCODE_UNEXPECTEDPACKET
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
             End Select
 
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientTfsConfirm.ConfirmTransaction() Failed - " & ex.Message
-            m_lErrorCode = ERRORCODE_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnCode = COMMS_FAILURE
 
         End Try
@@ -268,7 +271,7 @@ Public Class PRClientTfsConfirm
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientTfsConfirm.BuildPayLoad() Failed - " & ex.Message
-            m_lErrorCode = ERRORCODE_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnCode = COMMS_FAILURE
         End Try
 
@@ -304,7 +307,7 @@ Public Class PRClientTfsConfirm
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientTfsConfirm.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = ERRORCODE_EXCEPTION
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnCode = COMMS_FAILURE
         End Try
 

@@ -6,6 +6,9 @@ Imports VB = Microsoft.VisualBasic
 ''' CustomerElligible and any failure is in ErrorInformation.
 ''' </summary>
 Public Class PRClientTfsElligibility
+    Private Const COMMS_SUCCESS As Integer = 0
+    Private Const CONNECTION_OK As Integer = 0
+    Private Const COMMS_FAILURE As Integer = 1
 
 #Region "API Constants"
     ''' <summary>
@@ -125,12 +128,12 @@ Public Class PRClientTfsElligibility
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = ERRORCODE_COMMSNOTSTARTED
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf _session.IsClientLoggedIn = False Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = ERRORCODE_CLIENTNOTLOGGEDIN
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact <> CONNECTION_OK Then
                 _errorInfo = New ErrorInfo()
@@ -162,7 +165,7 @@ Public Class PRClientTfsElligibility
                 Else
 
                     'Now send and receive the message into the PayRouter
-                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CONFIRMATION, header & body, returnHeader, returnBody) <> COMMS_SUCCESS Then
+                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, header & body, returnHeader, returnBody) <> COMMS_SUCCESS Then
                         _errorInfo = New ErrorInfo()
                         _errorInfo.ErrorMessage = pktHeader.strErrorMessage
                         _errorInfo.ErrorNumber = pktHeader.lErrorCode
@@ -191,7 +194,7 @@ Public Class PRClientTfsElligibility
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 _errorInfo = New ErrorInfo()
                                 _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                _errorInfo.ErrorNumber = ERRORCODE_CONNECTIONCLOSED
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFELLIGIBILITY
                                 ' The only branch that can return success.
@@ -200,7 +203,7 @@ Public Class PRClientTfsElligibility
                             Case Else
                                 _errorInfo = New ErrorInfo()
                                 _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                _errorInfo.ErrorNumber = ERRORCODE_UNEXPECTEDPACKET
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                         End Select
                     End If
                 End If
@@ -216,7 +219,7 @@ Public Class PRClientTfsElligibility
         Catch ex As Exception
             _errorInfo = New ErrorInfo()
             _errorInfo.ErrorMessage = "PRClientUpdatePayment.UpdatePayment() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = ERRORCODE_EXCEPTION
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             Return COMMS_FAILURE
         End Try
 

@@ -5,6 +5,11 @@ Imports Zenvito.Library.Common
 ''' properties. The request and reply layouts depend on the session's protocol version.
 ''' </summary>
 Public Class PRClientTfsReceiptInfo
+    Private Const FUNCTION_RETURN_SUCCESS As Integer = 0
+    Private Const FUNCTION_RETURN_FAILURE As Integer = 1
+    Private Enum TfSpecialNeeds
+        Standard = 0
+    End Enum
 
     Dim m_strTransactionDate As String = ""
     Dim m_strTransactionTime As String = ""
@@ -167,7 +172,7 @@ Public Class PRClientTfsReceiptInfo
                 ' Send and receive packet from PayRouter
                 ElseIf (_session.SendAndReceive( _
                                 TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSRECEIPTINFO, _
-                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_STANDARD, _
+                                TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, _
                                 strHeader & strPayload, _
                                 strInPacket, _
                                 strInPayload) <> FUNCTION_RETURN_SUCCESS) Then

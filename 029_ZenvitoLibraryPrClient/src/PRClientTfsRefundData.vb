@@ -1,4 +1,6 @@
 Public Class PRClientTfsRefundData
+    Private Const FUNCTION_RETURN_SUCCESS As Integer = 0
+    Private Const FUNCTION_RETURN_FAILED As Integer = 1
 
 #Region "Constants"
 
@@ -174,7 +176,7 @@ Public Class PRClientTfsRefundData
 
                     Else
                         ' The request on the wire is the header followed by the payload.
-                        fSendResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSREFUNDDATA, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STANDARD, (strSendHeader + strPayLoad), strCompletePacket, strBrokenOutCompletePacketPayLoad, False, Nothing)
+                        fSendResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSREFUNDDATA, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, (strSendHeader + strPayLoad), strCompletePacket, strBrokenOutCompletePacketPayLoad, False, Nothing)
                         If (fSendResult <> FUNCTION_RETURN_SUCCESS) Then
                             m_strErrorMessage = .strErrorMessage
                             m_lErrorCode = .lErrorCode

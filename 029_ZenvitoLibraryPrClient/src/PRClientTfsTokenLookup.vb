@@ -3,6 +3,10 @@
 ''' </summary>
 ''' <remarks>This class is DISABLED (not thread safe).  Do not enable.  Should not be required anyway since this is obsolete functionality</remarks>
 Public Class PRClientTfsTokenLookup
+    Private Enum PayRouterReturnCodes
+        PRRTRNCD_SUCCESS = 0
+        PRRTRNCD_FAILURE = 1
+    End Enum
     ''' <summary>
     ''' Request inputs are set through the properties before ValidateToken is called. The result is
     ''' read from SuccessfulValidation, and any failure from ErrorInformation.
@@ -143,7 +147,7 @@ Public Class PRClientTfsTokenLookup
                             _errorInfo.ErrorNumber = pHdr.lErrorCode
                         Else                        ' Send the packet to PayRouter 
                             ' The header goes first and the payload is appended directly after it.
-                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFTOKENLOOKUP, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STANDARD, headerPktBuf & payloadPktBuf, recvPktBuf, strReplyPayload, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
+                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFTOKENLOOKUP, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, headerPktBuf & payloadPktBuf, recvPktBuf, strReplyPayload, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
                                 _errorInfo = New Zenvito.Library.Common.ErrorInfo
                                 _errorInfo.ErrorMessage = pHdr.strErrorMessage
                                 _errorInfo.ErrorNumber = pHdr.lErrorCode

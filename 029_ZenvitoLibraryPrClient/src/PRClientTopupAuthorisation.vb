@@ -6,6 +6,10 @@ Imports VB = Microsoft.VisualBasic
 ''' TopupAuth, the reply fields are exposed through the read-only properties.
 ''' </summary>
 Public Class PRClientTopupAuthorisation
+    Private Enum PayRouterReturnCodes
+        PRRTRNCD_SUCCESS = 0
+        PRRTRNCD_FAILURE = 1
+    End Enum
 
     Private m_lPRTransRefNo As Integer
     Private m_strAcquirerTransRefNo As String = ""
@@ -203,7 +207,7 @@ Public Class PRClientTopupAuthorisation
                         Else            ' Send the packet to PayRouter 
                             ' Uses the e-top-up timeout range rather than the standard timeout
                             ' used for other requests.
-                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPAUTH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_RANGE_ETOPUP, strHeaderPacket & strPayLoadPacket, strRecvPacket, strReplyPayLoad, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
+                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPAUTH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TOPUPAUTH, strHeaderPacket & strPayLoadPacket, strRecvPacket, strReplyPayLoad, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
                                 m_strErrorMessage = pHdr.strErrorMessage
                                 m_lErrorCode = pHdr.lErrorCode
                             Else

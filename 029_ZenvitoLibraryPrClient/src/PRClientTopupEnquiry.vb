@@ -12,6 +12,8 @@ Imports Zenvito.Library.TransactionData
 ''' with 30003.
 ''' </summary>
 Public Class PRClientTopUpEnquiry
+    Private Const PR_SUCCESS As Integer = 0
+    Private Const PR_FAILURE As Integer = 1
 
 #Region "Enums"
     Enum PRTOPUPENQUIRY_DATAFIELDS
@@ -185,7 +187,7 @@ Public Class PRClientTopUpEnquiry
 
                 'Send the request packet to PayRouter
 
-                lResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STANDARD,
+                lResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TOPUPENQUIRY,
                                                   strRequestHdr & strRequestPayload, strResponseData, strResponseBody, False, Nothing)
                 If lResult Then
                     m_strErrorMessage = stHeader.strErrorMessage
@@ -234,7 +236,7 @@ Public Class PRClientTopUpEnquiry
             Loop While False
 
             ' Exceptions caught below return failure without passing through this logging.
-            If lReturn = PR_FAILURE Then LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
+            If lReturn = PR_FAILURE Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 
         Catch ex As System.Exception
             m_strErrorMessage = "PRClientTopupEnquiry.TopupEnquiry() Failed - " & ex.Message

@@ -15,6 +15,8 @@ Imports Zenvito.Library.PrClient.PRClientTransInfo
 ''' </summary>
 <ComClass("197F3C81-542C-4E58-882F-08A685CE8311", "B7B1B6DD-E430-4EEE-998F-ED613B8F42ED", "2A85259D-4AC5-4244-B14A-E7093395E90B")> _
 Public Class PRClientTransaction
+    Private Const RETURNCODE_SUCCEEDED As Integer = 0
+    Private Const RETURNCODE_FAILED As Integer = 1
     ' Public Interface for managing ClientTransaction
 
     ' The following GUIDs define the COM identity of this class and its interfaces. 
@@ -1301,7 +1303,7 @@ LocalError:
                     m_strErrorMessage = oHeaderPkt.strErrorMessage
                     m_lErrorCode = oHeaderPkt.lErrorCode
 
-                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVEREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_FUEL_SAVE_REQUEST, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
+                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVEREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PETROLSAVE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
                     m_strErrorMessage = oHeaderPkt.strErrorMessage
                     m_lErrorCode = oHeaderPkt.lErrorCode
 

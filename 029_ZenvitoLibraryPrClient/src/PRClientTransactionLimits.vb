@@ -9,6 +9,9 @@ Imports Zenvito.Library.Common
 ''' properties and Session, call LimitsEnquiry, then read the limit properties.
 ''' </summary>
 Public Class PRClientTransactionLimits
+    Private Const FUNCTION_RETURN_SUCCESS As Integer = 0
+    Private Const FUNCTION_RETURN_FAILED As Integer = 1
+    Private Const OFFLINE_AVAILABLE As Integer = 2
 
 	Private m_strScheme As String = ""
 	Private m_lDataEntry As PRTRANSLIMITS_DATAENTRY
@@ -163,7 +166,7 @@ Public Class PRClientTransactionLimits
 						m_lErrorCode = objHeader.lErrorCode
 					Else
 						' PayRouter communications object created - send out request
-						If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LIMITSENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_ALERTUSER, strHeader & strPayload, strRecvData, strRecvPayLoad, False, Nothing) <> FUNCTION_RETURN_SUCCESS Then
+						If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LIMITSENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LIMITSENQUIRY, strHeader & strPayload, strRecvData, strRecvPayLoad, False, Nothing) <> FUNCTION_RETURN_SUCCESS Then
 							' Problem communicating with PayRouter
 							m_strErrorMessage = objHeader.strErrorMessage
 							m_lErrorCode = objHeader.lErrorCode

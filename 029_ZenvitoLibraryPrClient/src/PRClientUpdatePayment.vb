@@ -3,6 +3,8 @@ Imports Zenvito.Library.Common
 Imports Zenvito.Library.TransactionData
 
 Public Class PRClientUpdatePayment
+    Private Const SUCCESS As Integer = 0
+    Private Const FAILURE As Integer = 1
 	Private _session As PRClientSession
 	Private _errorInfo As ErrorInfo
 
@@ -188,7 +190,7 @@ Public Class PRClientUpdatePayment
 				End If
 
 				' The header is sent directly ahead of the payload as one string.
-				If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMAL, strHeader & strPayload, strReply, strErrorReply, False, Nothing) <> SUCCESS) Then
+				If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PAYMENT, strHeader & strPayload, strReply, strErrorReply, False, Nothing) <> SUCCESS) Then
 					_errorInfo = New ErrorInfo
 					_errorInfo.ErrorMessage = oHeaderPkt.strErrorMessage
 					_errorInfo.ErrorNumber = oHeaderPkt.lErrorCode

@@ -151,7 +151,7 @@ Public Class PRClientPayRouterAdmin
                     ' Uses the single-record timeout and passes False where the referral and
                     ' device-info requests pass True.
                     If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYROUTERADMIN, _
-                      TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SINGLERECORDSEND, _
+                      TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STARTPAYROUTER, _
                       pktReply + pktPayload, _
                       pktReply, pktReplyPayload, False, adminResponse) <> 0 Then
                         ' error processing data - copy error code and message from the header object for return

@@ -163,7 +163,7 @@ Public Class PrClientBulkToken
             '
             'SEND / RECEIVE
             '
-            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKTOKEN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_DATATRANSFER, strBuilt & strBuiltPayload, strReceived, strErrMessage, False, Nothing) <> 0 Then
+            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKTOKEN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDTOKEN, strBuilt & strBuiltPayload, strReceived, strErrMessage, False, Nothing) <> 0 Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = header.strErrorMessage
                 _errorInfo.ErrorNumber = header.lErrorCode

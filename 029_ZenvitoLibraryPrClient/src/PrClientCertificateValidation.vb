@@ -120,7 +120,7 @@ Public Class PrClientCertificateValidation
                         .ErrorNumber = oTPRHeaderPkt.lErrorCode
                     }
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CERTIFICATEVALIDATION,
-                                                         TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_CERTIFICATEVALIDATION,
+                                                         TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL,
                                                          strHeaderPkt + strPayLoad,
                                                          strRspHeaderPkt,
                                                          strRspPayload,

@@ -111,7 +111,7 @@ Public Class PrClientConfigRequest
             transInfo = Nothing
             ' Sends the header alone, since the payload is empty.
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDCONFIGREQUEST, _
-                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMALRESPONSE, _
+                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                        strPacket + strTmpPayload, strRetPkt, strRetPayload, True, transInfo) <> 0 Then
                 _errorInfo = New Common.ErrorInfo
                 _errorInfo.ErrorMessage = headerPkt.strErrorMessage

@@ -118,7 +118,7 @@ Public Class PrClientConfigUpdate
             '--- everything is in place, so send the packet to PayRouter for processing
             transInfo = Nothing
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDCONFIGUPDATE, _
-                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMALRESPONSE, _
+                                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                        strPacket + strTmpPayload, strRetPkt, strRetPayload, True, transInfo) <> 0 Then
                 _errorInfo = New Common.ErrorInfo
                 _errorInfo.ErrorMessage = headerPkt.strErrorMessage

@@ -4,6 +4,8 @@ Imports Zenvito.Library.Common
 ''' Answers a text string of the name of an appropriate charity for the supplied sale request.
 ''' </summary>
 Public Class PrClientDonationEnquiry
+    Private Const RTN_OK As Integer = 0
+    Private Const RTN_ERR As Integer = 1
 #Region "Declarations"
     ''' <summary>
     ''' Stays Nothing until the first failure. Every failure path in DonationEnquiry assigns a
@@ -168,7 +170,7 @@ Public Class PrClientDonationEnquiry
 
                 ' Send the request packet
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DONATIONENQUIRY, _
-                                    TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SHORT, _
+                                    TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDENQUIRY, _
                                     tplBuffer & _
                                     payloadBuffer, _
                                     headerBuffer, _

@@ -8,6 +8,8 @@ Imports Zenvito.Library.Common
 ''' response code and any error from the last call.
 ''' </summary>
 Public Class PrClientPedDonationPrompt
+    Private Const COMMS_STATUS_SUCCESS As Integer = 0
+    Private Const COMMS_STATUS_FAIL As Integer = 1
 
     Private _errorInfo As ErrorInfo
     Private _session As PRClientSession
@@ -139,7 +141,7 @@ Public Class PrClientPedDonationPrompt
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = PRCLIENT_ERROR_NOCOMMSCREATED
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf (_session.IsConnectionIntact("") <> COMMS_STATUS_SUCCESS) Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -148,9 +150,9 @@ Public Class PrClientPedDonationPrompt
                 'Build up payload, header, then send it
                 BuildPayload(strPayloadPacket, currencyCode, donationAmount, charityName)
 
-                fixedHeaderPacketBuilder.lPacketType = PRHEADERPKT_PT_SMPEDDONATIONPROMPT
+                fixedHeaderPacketBuilder.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDONATIONPROMPT
                 fixedHeaderPacketBuilder.lPayLoadLength = Len(strPayloadPacket)
-                fixedHeaderPacketBuilder.lPacketDirection = PRHDRPKT_PD_REQUEST
+                fixedHeaderPacketBuilder.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 fixedHeaderPacketBuilder.lAttempt = 1
                 fixedHeaderPacketBuilder.lPktErrorCode = 0
                 fixedHeaderPacketBuilder.strClientId = _session.GetCurrentClientID()
@@ -162,7 +164,7 @@ Public Class PrClientPedDonationPrompt
                     _errorInfo.ErrorNumber = fixedHeaderPacketBuilder.lErrorCode
                     'Send it
                 Else
-                    If (_session.SendAndReceive(PRHDRPKT_PT_SMPEDDONATIONPROMPT, PRCOMMS_TIMEOUT_SMPEDDONATIONPROMPT, strFixedHeaderPacket & strPayloadPacket, strReplyFixedHeaderPacket, strReplyPayloadPacket, True, respTransInfo) <> COMMS_STATUS_SUCCESS) Then
+                    If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDONATIONPROMPT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strFixedHeaderPacket & strPayloadPacket, strReplyFixedHeaderPacket, strReplyPayloadPacket, True, respTransInfo) <> COMMS_STATUS_SUCCESS) Then
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = fixedHeaderPacketBuilder.strErrorMessage
                         _errorInfo.ErrorNumber = fixedHeaderPacketBuilder.lErrorCode
@@ -173,7 +175,7 @@ Public Class PrClientPedDonationPrompt
                         'Based on reply data, handle it
                     Else
                         Select Case fixedHeaderPacketBuilder.lPacketType
-                            Case PRHEADERPKT_PT_ERROR
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
                                 _errorInfo = New ErrorInfo
                                 If _session.BreakoutErrorMessage(strReplyPayloadPacket, strReplyErrorMessage) <> 0 Then
                                     _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -185,12 +187,12 @@ Public Class PrClientPedDonationPrompt
 
                                 _session.FilterPayRouterError(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage, _errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
                                 Exit Select
-                            Case PRHEADERPKT_PT_TERMINATE
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                _errorInfo.ErrorNumber = PRCLIENT_ERROR_COMMSFAIL
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                                 Exit Select
-                            Case PRHEADERPKT_PT_SMPEDDONATIONPROMPT
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDONATIONPROMPT
                                 returnValue = BreakOutPayload(strReplyPayloadPacket)
                                 If returnValue = COMMS_STATUS_SUCCESS Then
                                     ' The flag is set after any parsed reply, whatever the
@@ -201,7 +203,7 @@ Public Class PrClientPedDonationPrompt
                             Case Else
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                _errorInfo.ErrorNumber = PRCLIENT_ERROR_UNEXPECTEDPACKET
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 Exit Select
                         End Select
                     End If
@@ -217,7 +219,7 @@ Public Class PrClientPedDonationPrompt
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PrClientPedDonationPrompt.DonationPrompt() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = PRCLIENT_ERROR_EXCEPTION
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             DonationPrompt = COMMS_STATUS_FAIL
         End Try
 

@@ -5,6 +5,8 @@ Imports Zenvito.Library.Common
 ''' amount entered is kept in GratuityAmount and copied into the session parameters.
 ''' </summary>
 Public Class PRClientPedGratuityRequest
+    Private Const COMMS_STATUS_SUCCESS As Integer = 0
+    Private Const COMMS_STATUS_FAIL As Integer = 1
 
     Private _errorInfo As ErrorInfo
     Private _session As PRClientSession
@@ -120,7 +122,7 @@ Public Class PRClientPedGratuityRequest
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = PRCLIENT_ERROR_NOCOMMSCREATED
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf (_session.IsConnectionIntact("") <> COMMS_STATUS_SUCCESS) Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -129,9 +131,9 @@ Public Class PRClientPedGratuityRequest
                 'Build up payload, header, then send it
                 BuildPayload(strPayloadPacket, sCurrency, saleAmount)
 
-                fixedHeaderPacketBuilder.lPacketType = PRHEADERPKT_PT_GRATUITYAMOUNTREQUEST
+                fixedHeaderPacketBuilder.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITYAMOUNTREQUEST
                 fixedHeaderPacketBuilder.lPayLoadLength = Len(strPayloadPacket)
-                fixedHeaderPacketBuilder.lPacketDirection = PRHDRPKT_PD_REQUEST
+                fixedHeaderPacketBuilder.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 fixedHeaderPacketBuilder.lAttempt = 1
                 fixedHeaderPacketBuilder.lPktErrorCode = 0
                 ' Client and merchant IDs are sent empty for this request, unlike the tip
@@ -145,7 +147,7 @@ Public Class PRClientPedGratuityRequest
                     _errorInfo.ErrorNumber = fixedHeaderPacketBuilder.lErrorCode
                     'Send it
                 Else
-                    If (_session.SendAndReceive(PRHDRPKT_PT_GRATUITYAMOUNTREQUEST, PRCOMMS_TIMEOUT_GRATUITYAMOUNTREQUEST, strFixedHeaderPacket & strPayloadPacket, strReplyFixedHeaderPacket, strReplyPayloadPacket, True, respTransInfo) <> COMMS_STATUS_SUCCESS) Then
+                    If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITYAMOUNTREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strFixedHeaderPacket & strPayloadPacket, strReplyFixedHeaderPacket, strReplyPayloadPacket, True, respTransInfo) <> COMMS_STATUS_SUCCESS) Then
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = fixedHeaderPacketBuilder.strErrorMessage
                         _errorInfo.ErrorNumber = fixedHeaderPacketBuilder.lErrorCode
@@ -156,7 +158,7 @@ Public Class PRClientPedGratuityRequest
                         'Based on reply data, handle it
                     Else
                         Select Case fixedHeaderPacketBuilder.lPacketType
-                            Case PRHEADERPKT_PT_ERROR
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
                                 _errorInfo = New ErrorInfo
                                 If _session.BreakoutErrorMessage(strReplyPayloadPacket, strReplyErrorMessage) <> 0 Then
                                     _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -168,12 +170,12 @@ Public Class PRClientPedGratuityRequest
 
                                 _session.FilterPayRouterError(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage, _errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
 
-                            Case PRHEADERPKT_PT_TERMINATE
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                _errorInfo.ErrorNumber = PRCLIENT_ERROR_COMMSFAIL
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
-                            Case PRHEADERPKT_PT_GRATUITYAMOUNTREQUEST
+                            Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITYAMOUNTREQUEST
                                 returnValue = BreakOutPayload(strReplyPayloadPacket)
                                 If returnValue = COMMS_STATUS_SUCCESS Then
                                     ' This copy and the sent flag happen only on success, so after
@@ -185,7 +187,7 @@ Public Class PRClientPedGratuityRequest
                             Case Else
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                _errorInfo.ErrorNumber = PRCLIENT_ERROR_UNEXPECTEDPACKET
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                         End Select
                     End If
                 End If
@@ -200,7 +202,7 @@ Public Class PRClientPedGratuityRequest
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientPedGratuityRequest.GratuityRequest() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = PRCLIENT_ERROR_EXCEPTION
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             GratuityRequest = COMMS_STATUS_FAIL
         End Try
 

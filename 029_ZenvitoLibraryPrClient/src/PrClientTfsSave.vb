@@ -243,7 +243,7 @@ Public Function SaveTransaction() As Integer
     End If
 
     ' Try to send message
-    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSSAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMSTIMEOUT_DEFAULT, strHeader & strPayload, strRecvHeader,
+    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSSAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, strHeader & strPayload, strRecvHeader,
                                strRecvPkt, False, Nothing) <> 0 Then
       m_strErrorMessage = _session.strErrorMessage
       m_lErrorCode = _session.lErrorCode

@@ -15,7 +15,7 @@ Public Class StoreTaxfreeForm
         Store = 1
 
         If storeLocation Is Nothing Or taxfreeFormText Is Nothing Then
-            LogErrorCodeAndMsg(0, "Null value(s) passed")
+            TPRClientLog.LogErrorCodeAndMsg(0, "Null value(s) passed")
             Exit Function
         End If
 
@@ -31,13 +31,13 @@ Public Class StoreTaxfreeForm
         ' path with no separator added here.
         fhand = fsys.OpenFile(TextUtils.Concatenate(storeLocation, TaxfreeFilename, "", "", "", "", "", "", "", "", "", "", "", "", ""), FileSystem.OpenFileMode.Create)
         If fhand <= 0 Then
-            LogErrorCodeAndMsg(0, TextUtils.Concatenate("Failed opening [", storeLocation, TaxfreeFilename, "]", "", "", "", "", "", "", "", "", "", "", ""))
+            TPRClientLog.LogErrorCodeAndMsg(0, TextUtils.Concatenate("Failed opening [", storeLocation, TaxfreeFilename, "]", "", "", "", "", "", "", "", "", "", "", ""))
             Exit Function
         End If
 
         'Write taxfree form to file
         If fsys.WriteLineToFile(fhand, TextUtils.Concatenate(System.DateTime.Now.ToString("yyyyMMddHHmmss"), taxfreeFormText, "", "", "", "", "", "", "", "", "", "", "", "", "")) <> 0 Then
-            LogErrorCodeAndMsg(0, "Failed writing taxfree form to file")
+            TPRClientLog.LogErrorCodeAndMsg(0, "Failed writing taxfree form to file")
         Else
             Store = 0
         End If
@@ -55,7 +55,7 @@ Public Class StoreTaxfreeForm
         GetTaxfreeForm = 1
 
         If storeLocation Is Nothing Or TaxfreeForm Is Nothing Then
-            LogErrorCodeAndMsg(0, "Null value(s) passed")
+            TPRClientLog.LogErrorCodeAndMsg(0, "Null value(s) passed")
             Exit Function
         End If
 
@@ -71,13 +71,13 @@ Public Class StoreTaxfreeForm
         storeLocation = FileSystem.ParsePath(storeLocation, FileSystem.OS.Windows)
         fhand = fsys.OpenFile(TextUtils.Concatenate(storeLocation, TaxfreeFilename, "", "", "", "", "", "", "", "", "", "", "", "", ""), FileSystem.OpenFileMode.OpenExisting)
         If fhand <= 0 Then
-            LogErrorCodeAndMsg(0, TextUtils.Concatenate("Failed opening [", storeLocation, TaxfreeFilename, "]", "", "", "", "", "", "", "", "", "", "", ""))
+            TPRClientLog.LogErrorCodeAndMsg(0, TextUtils.Concatenate("Failed opening [", storeLocation, TaxfreeFilename, "]", "", "", "", "", "", "", "", "", "", "", ""))
             Exit Function
         End If
 
         'Read first line
         If fsys.ReadLineFromFile(fhand, tfData) <> 0 Then
-            LogErrorCodeAndMsg(0, "Failed reading taxfree form from file")
+            TPRClientLog.LogErrorCodeAndMsg(0, "Failed reading taxfree form from file")
         Else
             'Check length
             If tfData.Length > 14 Then
@@ -89,10 +89,10 @@ Public Class StoreTaxfreeForm
 
                     GetTaxfreeForm = 0
                 Else
-                    LogErrorCodeAndMsg(0, "Last taxffee form is not within the last 24 hours.")
+                    TPRClientLog.LogErrorCodeAndMsg(0, "Last taxffee form is not within the last 24 hours.")
                 End If
             Else
-                LogErrorCodeAndMsg(0, "Length of saved taxfre form is not greater that min (14 chars)")
+                TPRClientLog.LogErrorCodeAndMsg(0, "Length of saved taxfre form is not greater that min (14 chars)")
             End If
         End If
 

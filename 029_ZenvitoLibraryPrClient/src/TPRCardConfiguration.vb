@@ -8,6 +8,8 @@ Imports Zenvito.Library.Common
 ''' read.
 ''' </summary>
 Friend Class TPRCardConfiguration
+    Private Const parOK As Integer = 0
+    Private Const parFAIL As Integer = 1
 #Region "Constants"
 
     'Field counts for all records in config file
@@ -141,6 +143,17 @@ Friend Class TPRCardConfiguration
         OCFG_TBL_EMVAIDS
     End Enum
 
+    ''' <summary>
+    ''' Bits of the card type's checks field (OCFG_FLD_CHECKSBITMAP), the CC_BM_* flags.
+    ''' </summary>
+    Public Enum OFFLINECARDCONFIG_CHECKSBITMAP_ENUM As Integer
+        OCFG_CHECKSBITMAP_CARDNUMBER_CHECK = CC_BM_LUHN
+        OCFG_CHECKSBITMAP_EXPIRYDATE_CHECK = CC_BM_EXPIRY
+        OCFG_CHECKSBITMAP_ISSUENO_CHECK = CC_BM_ISSUENUM
+        OCFG_CHECKSBITMAP_STARTDATE_CHECK = CC_BM_STARTDATE
+        OCFG_CHECKSBITMAP_SERVICECODE_CHECK = CC_BM_SVCCODE
+    End Enum
+
 #End Region
 
 #Region "Data"
@@ -258,7 +271,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.ReadConfiguration() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ReadConfiguration = parFAIL
         End Try
 
@@ -274,7 +287,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetOfflineClientPrivileges() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetOfflineClientPrivileges = parFAIL
         End Try
     End Function
@@ -307,7 +320,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetReceiptInfo() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetReceiptInfo = parFAIL
         End Try
     End Function
@@ -323,7 +336,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetPostFeatures() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetPosfeatures = parFAIL
         End Try
     End Function
@@ -339,7 +352,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetKeySlotIndex() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetKeySlotIndex = parFAIL
         End Try
     End Function
@@ -489,7 +502,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetCardInfo() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetCardInfo = parFAIL
         End Try
     End Function
@@ -593,7 +606,7 @@ Friend Class TPRCardConfiguration
             GetCardRangeRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetCardRangeRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetCardRangeRecord = parFAIL
         End Try
     End Function
@@ -656,7 +669,7 @@ Friend Class TPRCardConfiguration
             GetCardRangeLength = IIf(lCardLength > 0, 0, 1)
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetCardRangeLength() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetCardRangeLength = parFAIL
         End Try
     End Function
@@ -731,7 +744,7 @@ Friend Class TPRCardConfiguration
             GetEmvAidRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetEmvAidRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetEmvAidRecord = parFAIL
         End Try
     End Function
@@ -794,7 +807,7 @@ Friend Class TPRCardConfiguration
             GetCardTypeRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetCardTypeRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetCardTypeRecord = parFAIL
         End Try
     End Function
@@ -856,7 +869,7 @@ Friend Class TPRCardConfiguration
             GetSchemeRuleRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetSchemeRuleRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetSchemeRuleRecord = parFAIL
         End Try
     End Function
@@ -924,7 +937,7 @@ Friend Class TPRCardConfiguration
             GetExtraFieldsRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetExtraFieldsRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetExtraFieldsRecord = parFAIL
         End Try
     End Function
@@ -993,7 +1006,7 @@ Friend Class TPRCardConfiguration
             GetLimitsRecord2 = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetLimitsRecord2() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetLimitsRecord2 = parFAIL
         End Try
     End Function
@@ -1060,7 +1073,7 @@ Friend Class TPRCardConfiguration
             GetLimitsRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetLimitsRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetLimitsRecord = parFAIL
         End Try
     End Function
@@ -1125,7 +1138,7 @@ Friend Class TPRCardConfiguration
 
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetAcquirerIDRecord () Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetAcquirerIDRecord = parFAIL
         End Try
     End Function
@@ -1175,7 +1188,7 @@ Friend Class TPRCardConfiguration
             GetCurrencyRecord = parOK
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetCurrencyRecord() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetCurrencyRecord = parFAIL
         End Try
     End Function
@@ -1237,7 +1250,7 @@ Friend Class TPRCardConfiguration
             End If
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetIsoCurrencyCodeNumericAndExponent() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetIsoCurrencyCodeNumericAndExponent = parFAIL
         End Try
     End Function
@@ -1479,7 +1492,7 @@ Friend Class TPRCardConfiguration
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRCardConfiguration.GetmerchantNoAndTid() Failed - " & ex.Message
-            Me.m_lErrorCode = PrErrors.parErrProgramError
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetMerchantNoAndTid = parFAIL
         End Try
     End Function

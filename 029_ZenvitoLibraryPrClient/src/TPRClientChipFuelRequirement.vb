@@ -180,7 +180,7 @@ Friend Class TPRClientChipFuelRequirement
         header.BuildPacket(strGoPacket, False)
         transInfo = Nothing
         If _session.SendAndReceive(0,
-                                   TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_NORMALRESPONSE,
+                                   TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL,
                                    Common.TextUtils.Concatenate(strGoPacket, strPayload, "", "", "", "", "", "", "", "", "", "", "", "", ""),
                                    strRespPacket, strRespPayload, True, transInfo) <> 0 Then
             _errorInfo.ErrorMessage = _session.strErrorMessage

@@ -7,6 +7,10 @@ Imports Zenvito.Library.Communications
 ''' read through lErrorCode and strErrorMessage.
 ''' </summary>
 Friend Class TPRClientComms
+    Private Enum ReturnValue
+        Success = 0
+        Failed = 1
+    End Enum
 
     Private _errorInfo As New ErrorInfo
 

@@ -49,7 +49,7 @@ Friend Class TPRClientLog
     ''' <summary>
     ''' Nothing is written while logging is disabled, whatever the severity.
     ''' </summary>
-    Public Shared Sub Logit(ByVal logMessage As String, ByVal logError As Boolean)
+    Public Shared Sub Logit(ByVal logMessage As String, Optional ByVal logError As Boolean = False)
         If _loggingEnabled Then
             If logError Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.LSF_Error, logMessage, 0, New ErrorInfo(), 6)

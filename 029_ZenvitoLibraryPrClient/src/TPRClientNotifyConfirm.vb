@@ -103,7 +103,7 @@ Public Class TPRClientNotifyConfirm
             End If
 
             ' The flag passed is true only in TCP/IP operating mode.
-            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMNOTIFYCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCTMO_CONTROLRESPONSE, strPacket & strOutPayLoad, strInPayload, strError, CBool(IIf(_session.Parameters.lOperatingMode = PRClientParms.PRPARMS_OPERATINGMODE.PRPARMS_OM_TCPIPCOMMS, True, False)), Nothing) <> 0 Then
+            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMNOTIFYCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strPacket & strOutPayLoad, strInPayload, strError, CBool(IIf(_session.Parameters.lOperatingMode = PRClientParms.PRPARMS_OPERATINGMODE.PRPARMS_OM_TCPIPCOMMS, True, False)), Nothing) <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
                 GoTo error_exit

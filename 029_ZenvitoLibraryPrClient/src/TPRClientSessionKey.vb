@@ -88,7 +88,7 @@ Friend Class TPRClientSessionKey
             End If
 
             'Send to the PayRouter
-            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONKEY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BASE, strHeaderPkt & strPayLoad, strRawResponse, strResponse, bSmRequest, Nothing) <> 0) Then
+            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONKEY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SESSIONKEY, strHeaderPkt & strPayLoad, strRawResponse, strResponse, bSmRequest, Nothing) <> 0) Then
                 ' The session's own error code and message are passed through unchanged.
                 m_lErrorCode = _session.lErrorCode
                 m_strErrorMessage = _session.strErrorMessage
@@ -126,16 +126,16 @@ Friend Class TPRClientSessionKey
                         SendSessionKey = 0
                     Else
                         m_strErrorMessage = "Session key rejected by PayRouter"
-                        m_lErrorCode = TWScClient.SCCLI_ERROR.SCCLI_ERR_PAYROUTER_SESS_KEY_REJECT
+                        m_lErrorCode = ERRNO_PRSESSION_REJECTEDKEY
                     End If
 
                 ' A terminate packet is reported as a connection failure.
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = TWScClient.SCCLI_ERROR.SCCLI_ERR_FAILED_TO_CONNECT
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                 Case Else
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = TWScClient.SCCLI_ERROR.SCCLI_ERR_RECEIVED_INVALID_PACKET
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
             End Select
 
@@ -143,7 +143,7 @@ Friend Class TPRClientSessionKey
             ' Any exception is reported as a failed command, with the exception text appended to
             ' the message.
             m_strErrorMessage = "TPRClientSessionKey.SendSessionKey() Failed - " & eExcept.Message
-            m_lErrorCode = TWScClient.SCCLI_ERROR.SCCLI_ERR_COMMAND_FAILED
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

@@ -115,7 +115,7 @@ Friend Class TPRClientStandInCheck
                         End If
 
                         ' Send to PayRouter, wait for resposnse and return message                       
-                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STANDINCHECK, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_MEDIUM, strHeader & strPayLoad, strResponsePacket, strResponsePayload, False, Nothing) Then
+                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STANDINCHECK, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_AUTHORISE, strHeader & strPayLoad, strResponsePacket, strResponsePayload, False, Nothing) Then
                             m_strErrorMessage = _session.strErrorMessage
                             m_lErrorCode = _session.lErrorCode
                             Exit Function
@@ -297,7 +297,7 @@ L0:
                     m_lErrorCode = oHeader.lErrorCode
                 Else
                     ' Send to PayRouter, wait for response and return message
-                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMADDAMOUNT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SHORT, strPacket & strPayloadPacket, strResponsePacket, strReturnedPayload, True, Nothing) Then
+                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMADDAMOUNT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strPacket & strPayloadPacket, strResponsePacket, strReturnedPayload, True, Nothing) Then
                         m_strErrorMessage = _session.strErrorMessage
                         m_lErrorCode = _session.lErrorCode
                     ElseIf oHeader.BreakOutPacket(strResponsePacket) Then

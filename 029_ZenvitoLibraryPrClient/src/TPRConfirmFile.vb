@@ -6,6 +6,8 @@ Imports Zenvito.Library.Common
 ''' This class will handle loading/deleting/writing confirm records
 ''' </summary>
 Friend Class TPRConfirmFile
+    Private Const ERR_NO_ERROR As Integer = 0
+    Private Const ERR_GEN_FAILED As Integer = 1
        ''' <summary>
        ''' These hold the last error set by any method. No method clears them on success, so they
        ''' should be read only after a failure return.
@@ -104,12 +106,12 @@ Friend Class TPRConfirmFile
                    lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                    If (lSourceFile <= 0) Then
                        m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                       m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                        bError = True
                    Else
                        If (oFileSys.ReadLineFromFile(lSourceFile, strTxRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed reading confirm transaction file header record"
-                           m_lErrorCode = ERR_CONFIRMFILE_READING_TRANSACTIONSFILE_HEADER
+                           m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                            bError = True
                        Else
                            lTxCount = CInt(GetTransactionCountFromHeader(strTxRecord))
@@ -137,7 +139,7 @@ Friend Class TPRConfirmFile
                        'Write the header record to the temporary file
                        If (oFileSys.WriteLineToFile(lDestFile, strHeaderRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strHeaderRecord
-                           m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                            bError = True
                        Else
                            'Copy the records into the temp file
@@ -151,14 +153,14 @@ Friend Class TPRConfirmFile
                                    'Read the transaction record from source file
                                    If (oFileSys.ReadLineFromFile(lSourceFile, strTxRecord) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                                       m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                                        bError = True
                                        Exit For
                                    Else
                                        'Write the transaction record
                                        If (oFileSys.WriteLineToFile(lDestFile, strTxRecord) <> ERR_NO_ERROR) Then
                                            m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strTxRecord
-                                           m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                                           m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                            bError = True
                                            Exit For
                                        End If
@@ -174,11 +176,11 @@ Friend Class TPRConfirmFile
                                Else
                                    If (oFileSys.WriteLineToFile(lDestFile, strTransactionRecord) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strTxRecord
-                                       m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                        bError = True
                                    ElseIf (oFileSys.WriteLineToFile(lDestFile, strTrailerRecord) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strTrailerRecord
-                                       m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                        bError = True
                                    End If
                                End If
@@ -203,13 +205,13 @@ Friend Class TPRConfirmFile
                    'Copy the temp file
                    If (oFileSys.CopyFile(m_strConfirmFileLocation & strTmpFilename, m_strConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                        m_strErrorMessage = "Failed copying temporary file to confirm transaction file " & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = ERR_CONFIRMFILE_FAILED_COPY_TEMPORARY_FILE
+                       m_lErrorCode = ERRNO_CONFIRMFILE_COPYTMPTOTRANS
 
                    ElseIf (m_bBackupConfirmFile = True) Then
                        'Should we backup the confirm file....
                        If (oFileSys.CopyFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, m_strBackupConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed copying confirm transaction file to backup location " & oFileSys.ErrorInformation.ErrorMessage
-                           m_lErrorCode = ERR_CONFIRMFILE_FAILED_COPY_BACKUP_CONFIRM_TXNFILE
+                           m_lErrorCode = ERRNO_CONFIRMFILE_COPYTRANSTOBACKUP
                        Else
                            ' confirm file updated on time
                            AddTransaction = ERR_NO_ERROR
@@ -227,7 +229,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.AddTransaction() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                AddTransaction = ERR_GEN_FAILED
            End Try
 
@@ -260,7 +262,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.BuildConfirmRecord() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
            End Try
 
        End Function
@@ -283,7 +285,7 @@ Friend Class TPRConfirmFile
                    ' ignored.
                    If (shFieldCount < FLD_CNT) Then
                        m_strErrorMessage = "Too few fields in confirm file record packet"
-                       m_lErrorCode = ERR_CONFIRMFILE_TOO_FEW_FIELDS
+                       m_lErrorCode = ERRNO_CONFIRMFILE_TOOFEWFIELDS
                    Else
                        ' The out parameters are set before the packet is broken out, so callers
                        ' get these values even when this method returns failure.
@@ -305,7 +307,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.BreakOutConfirmRecord() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
            End Try
 
        End Function
@@ -340,13 +342,13 @@ Friend Class TPRConfirmFile
                lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                If (lSourceFile <= 0) Then
                    m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                   m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                    bError = True
 
                    'Read the header
                ElseIf (oFileSys.ReadLineFromFile(lSourceFile, strConfirmTrailer) <> ERR_NO_ERROR) Then
                    m_strErrorMessage = "Failed reading confirm transaction file header record"
-                   m_lErrorCode = ERR_CONFIRMFILE_READING_TRANSACTIONSFILE_HEADER
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                    bError = True
 
                Else
@@ -361,13 +363,13 @@ Friend Class TPRConfirmFile
                    lDestFile = oFileSys.OpenFile(m_strConfirmFileLocation & strTmpFilename, FileSystem.OpenFileMode.TEXT_WRITE, 5)
                    If (lDestFile <= 0) Then
                        m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                       m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                        bError = True
                    Else
                        'Write the header record to the temporary file
                        If (oFileSys.WriteLineToFile(lDestFile, strHeaderRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strHeaderRecord
-                           m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                            bError = True
                        End If
                    End If
@@ -382,7 +384,7 @@ Friend Class TPRConfirmFile
                            'Get the record from the source file
                            If (oFileSys.ReadLineFromFile(lSourceFile, strConfirmTrailer) <> ERR_NO_ERROR) Then
                                m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                               m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                               m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                                bError = True
                            Else
 
@@ -395,7 +397,7 @@ Friend Class TPRConfirmFile
                                If (BreakOutConfirmRecord(lPayRouterIndex, strMerchIdFromFile, strTxOwnerFromFile, oConfirmPacket, strConfirmPacket, strConfirmTrailer) <> ERR_NO_ERROR) Then
                                    If (oFileSys.WriteLineToFile(lDestFile, strConfirmTrailer) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strConfirmTrailer
-                                       m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                        bError = True
                                    End If
 
@@ -415,7 +417,7 @@ Friend Class TPRConfirmFile
                                        ' record's own client field.
                                        If (oFileSys.WriteLineToFile(lDestFile, strConfirmTrailer) <> ERR_NO_ERROR) Then
                                            m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strConfirmTrailer
-                                           m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                                           m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                            bError = True
                                        End If
                                    End If
@@ -429,7 +431,7 @@ Friend Class TPRConfirmFile
                            'Add the trailer
                            If (oFileSys.WriteLineToFile(lDestFile, strTrailerRecord) <> ERR_NO_ERROR) Then
                                m_strErrorMessage = "Failed writing data to confirm transaction file " & m_strConfirmFileLocation & strTmpFilename & " " & strConfirmTrailer
-                               m_lErrorCode = ERR_CONFIRMFILE_WRITE_RECORD_FAILED
+                               m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                bError = True
                            End If
                        End If
@@ -448,13 +450,13 @@ Friend Class TPRConfirmFile
                    'Copy the temp file
                    If (oFileSys.CopyFile(m_strConfirmFileLocation & strTmpFilename, m_strConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                        m_strErrorMessage = "Failed copying temporary file to confirm transaction file " & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = ERR_CONFIRMFILE_FAILED_COPY_TEMPORARY_FILE
+                       m_lErrorCode = ERRNO_CONFIRMFILE_COPYTMPTOTRANS
 
                    ElseIf (m_bBackupConfirmFile = True) Then
                        'Should we backup the confirm file....
                        If (oFileSys.CopyFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, m_strBackupConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed copying confirm transaction file to backup location " & oFileSys.ErrorInformation.ErrorMessage
-                           m_lErrorCode = ERR_CONFIRMFILE_FAILED_COPY_BACKUP_CONFIRM_TXNFILE
+                           m_lErrorCode = ERRNO_CONFIRMFILE_COPYTRANSTOBACKUP
                        Else
                            ' confirm file updated on time
                            DeleteRecord = ERR_NO_ERROR
@@ -469,7 +471,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.DeleteRecord() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                DeleteRecord = ERR_GEN_FAILED
            End Try
 
@@ -509,13 +511,13 @@ Friend Class TPRConfirmFile
                    lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                    If (lSourceFile <= 0) Then
                        m_strErrorMessage = "Failed opening transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = ERR_FILE_OPEN_TRANSACTIONS_FILE_FAILED
+                       m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                        bError = True
 
                        'Read the header
                    ElseIf (oFileSys.ReadLineFromFile(lSourceFile, strCardRecord) <> ERR_NO_ERROR) Then
                        m_strErrorMessage = "Failed reading transaction file header record"
-                       m_lErrorCode = ERR_FILE_READING_TRANSACTIONSFILE_HEADER
+                       m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                        bError = True
                    Else
                        Dim lTxCount As Integer = CInt(GetTransactionCountFromHeader(strCardRecord))
@@ -528,13 +530,13 @@ Friend Class TPRConfirmFile
                        lDestFile = oFileSys.OpenFile(m_strConfirmFileLocation & strTmpFilename, FileSystem.OpenFileMode.TEXT_WRITE, 5)
                        If (lDestFile <= 0) Then
                            m_strErrorMessage = "Failed opening transaction file " & m_strConfirmFileLocation & strTmpFilename & oFileSys.ErrorInformation.ErrorMessage
-                           m_lErrorCode = ERR_FILE_OPEN_TRANSACTIONS_FILE_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                            bError = True
                        Else
                            'Write the header record to the temporary file
                            If (oFileSys.WriteLineToFile(lDestFile, strCardHeader) <> ERR_NO_ERROR) Then
                                m_strErrorMessage = "Failed writing data to file " & m_strConfirmFileLocation & strTmpFilename & " " & strCardHeader
-                               m_lErrorCode = ERR_FILE_WRITE_RECORD_FAILED
+                               m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                bError = True
                            Else
                                'Cycle through records - deleting the specific transactions - and copy file records to new temp file
@@ -547,7 +549,7 @@ Friend Class TPRConfirmFile
                                    'Get the record from the source file
                                    If (oFileSys.ReadLineFromFile(lSourceFile, strCardRecord) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed reading data from file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                                       m_lErrorCode = ERR_FILE_READ_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                                        bError = True
                                    Else
                                        ' j points at the next id to drop and only moves forward
@@ -560,7 +562,7 @@ Friend Class TPRConfirmFile
                                            If (lRecordIds(j) <> i) Then
                                                If (oFileSys.WriteLineToFile(lDestFile, strCardRecord) <> ERR_NO_ERROR) Then
                                                    m_strErrorMessage = "Failed writing data to file " & m_strConfirmFileLocation & strTmpFilename & " " & strCardRecord
-                                                   m_lErrorCode = ERR_FILE_WRITE_RECORD_FAILED
+                                                   m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                                    bError = True
                                                End If
                                            Else
@@ -571,7 +573,7 @@ Friend Class TPRConfirmFile
                                            ' remaining record is copied.
                                            If (oFileSys.WriteLineToFile(lDestFile, strCardRecord) <> ERR_NO_ERROR) Then
                                                m_strErrorMessage = "Failed writing data to file " & m_strConfirmFileLocation & strTmpFilename & " " & strCardRecord
-                                               m_lErrorCode = ERR_FILE_WRITE_RECORD_FAILED
+                                               m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                                bError = True
                                            End If
                                        End If
@@ -582,7 +584,7 @@ Friend Class TPRConfirmFile
                                    'Write the trailer record to file
                                    If (oFileSys.WriteLineToFile(lDestFile, strCardTrailer) <> ERR_NO_ERROR) Then
                                        m_strErrorMessage = "Failed writing data to file " & m_strConfirmFileLocation & strTmpFilename & " " & strCardRecord
-                                       m_lErrorCode = ERR_FILE_WRITE_RECORD_FAILED
+                                       m_lErrorCode = ERRNO_CONFIRMFILE_WRITEDATAFILE
                                        bError = True
                                    End If
                                End If
@@ -625,7 +627,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRTransactionFile.DeleteRecordsByRecordIndex() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                DeleteRecordsByRecordIndex = ERR_GEN_FAILED
            End Try
 
@@ -659,13 +661,13 @@ Friend Class TPRConfirmFile
                lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                If (lSourceFile <= 0) Then
                    m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                   m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                    bError = True
 
                    'Read the header
                ElseIf (oFileSys.ReadLineFromFile(lSourceFile, strConfirmRecord) <> ERR_NO_ERROR) Then
                    m_strErrorMessage = "Failed reading confirm transaction file header record"
-                   m_lErrorCode = ERR_CONFIRMFILE_READING_TRANSACTIONSFILE_HEADER
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                    bError = True
                Else
                    'Cycle through records
@@ -681,7 +683,7 @@ Friend Class TPRConfirmFile
                        'Get the record from the source file
                        If (oFileSys.ReadLineFromFile(lSourceFile, strConfirmRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                           m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                            bError = True
                        Else
                            oConfirmPacket.oTxInfo = oTxInfo
@@ -714,7 +716,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.GetRecord() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                GetRecord = ERR_GEN_FAILED
            End Try
 
@@ -751,13 +753,13 @@ Friend Class TPRConfirmFile
                lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                If (lSourceFile <= 0) Then
                    m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                   m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                    bError = True
 
                    'Read the header
                ElseIf (oFileSys.ReadLineFromFile(lSourceFile, strConfirmRecord) <> ERR_NO_ERROR) Then
                    m_strErrorMessage = "Failed reading confirm transaction file header record"
-                   m_lErrorCode = ERR_CONFIRMFILE_READING_TRANSACTIONSFILE_HEADER
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                    bError = True
                Else
                    'Cycle through records - until you get to the record to get
@@ -770,7 +772,7 @@ Friend Class TPRConfirmFile
                        'Get the record from the source file
                        If (oFileSys.ReadLineFromFile(lSourceFile, strConfirmRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                           m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                            bError = True
                        End If
                    Next
@@ -779,7 +781,7 @@ Friend Class TPRConfirmFile
                        'Get the requested record
                        If (oFileSys.ReadLineFromFile(lSourceFile, strConfirmRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                           m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                            bError = True
                        Else
                            'Convert this record to confirm structure
@@ -806,7 +808,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.GetRecordByRecordIndex() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                GetRecordByRecordIndex = ERR_GEN_FAILED
            End Try
 
@@ -849,13 +851,13 @@ Friend Class TPRConfirmFile
                lSourceFile = oFileSys.OpenFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.TEXT_READ, 5)
                If (lSourceFile <= 0) Then
                    m_strErrorMessage = "Failed opening confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION & oFileSys.ErrorInformation.ErrorMessage
-                   m_lErrorCode = ERR_CONFIRMFILE_OPEN_TRANSACTIONS_FILE_FAILED
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENFILE
                    bError = True
 
                    'Read the header
                ElseIf (oFileSys.ReadLineFromFile(lSourceFile, strCardRecord) <> ERR_NO_ERROR) Then
                    m_strErrorMessage = "Failed reading confirm transaction file header record"
-                   m_lErrorCode = ERR_CONFIRMFILE_READING_TRANSACTIONSFILE_HEADER
+                   m_lErrorCode = ERRNO_CONFIRMFILE_FAILREADHEADER
                    bError = True
                Else
                    'Cycle through records
@@ -870,7 +872,7 @@ Friend Class TPRConfirmFile
                        'Get the record from the source file
                        If (oFileSys.ReadLineFromFile(lSourceFile, strCardRecord) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed reading data from confirm transaction file " & m_strConfirmFileLocation & FILENAME_TRANSACTION
-                           m_lErrorCode = ERR_CONFIRMFILE_READ_RECORD_FAILED
+                           m_lErrorCode = ERRNO_CONFIRMFILE_READDATAFILE
                            bError = True
                        Else
                            oConfirmPacket.oTxInfo = oTxInfo
@@ -907,7 +909,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.GetRecordIdsBasedOnPayRouterIndex() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                GetRecordIdsBasedOnPayRouterIndex = ERR_GEN_FAILED
            End Try
 
@@ -964,22 +966,22 @@ Friend Class TPRConfirmFile
                    ' Repair is left to TPRVerifyConfirmFile, which is given the folder and the
                    ' file name separately.
                    Dim oVerify As New TPRVerifyConfirmFile(_session)
-                   Dim iResult As TPRVerifyConfirmFile.VERIFY_RESULT
+                   Dim iResult As TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE
                    iResult = oVerify.VerifyFile(strConfirmFileLocation, FILENAME_TRANSACTION)
                    ' Logged for every result, before the result is examined.
                    TPRClientLog.Logit("Confirmation file backed up to " & oVerify.strBackupFile)
                    Select Case iResult
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_FAILED
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_ERROR
                            TPRClientLog.Logit("Failed repairing confirmation file [" & oVerify.strErrorMessage & "]", True)
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_NO_FILE
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FILEDOESNOTEXIST
                            TPRClientLog.Logit("Confirmation file not found - new file created")
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_EMPTY_FILE
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FILEISEMPTY
                            TPRClientLog.Logit("Confirm file is empty - added header and trailor records")
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_FILEOK
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FILENOTCORRUPT
                            TPRClientLog.Logit("Confirm file is not corrupt")
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_REPAIR_FAILED
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FAILEDFIXINGFILE
                            TPRClientLog.Logit("Failed repairing confirmation file [" & oVerify.strErrorMessage & "]", True)
-                       Case TPRVerifyConfirmFile.VERIFY_RESULT.VERIFY_REPAIR_OK
+                       Case TPRVerifyConfirmFile.VERIFYFILE_RETURNCODE.VERIFYFILE_RC_SUCCESSFULLYFIXEDFILE
                            TPRClientLog.Logit("Successfully repaired confirmation file")
                    End Select
                    ' Success is returned whatever the verify result, including a failed repair.
@@ -991,7 +993,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPRConfirmFile.OpenTransactionFile() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                InitTransactionFile = ERR_GEN_FAILED
            End Try
 
@@ -1115,7 +1117,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As Exception
                m_strErrorMessage = "TPrConfirmFile.ValidateFileIntegrity() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                ValidateFileIntegrity = ERR_GEN_FAILED
            End Try
 
@@ -1157,7 +1159,7 @@ Friend Class TPRConfirmFile
                'First check the confirm file params/////////
                If (VB6Wrapper.Len(strFileLocation) = 0) Then
                    m_strErrorMessage = "Confirm transaction file location is an empty string"
-                   m_lErrorCode = ERR_CONFIRMFILE_CONFIRMFILE_LOCATION_EMPTY
+                   m_lErrorCode = ERRNO_CONFIRMFILE_EMPTYFILELOC
                    bErrorInConfig = True
                Else
                    ' Appends "\" when it is missing; for example, "C:\Confirm" becomes
@@ -1170,7 +1172,7 @@ Friend Class TPRConfirmFile
                    ' turned on.
                    If ((bBackupFile = True) And VB6Wrapper.Len(strBackupFileLocation) = 0) Then
                        m_strErrorMessage = "Backup confirm transaction file location is an empty string"
-                       m_lErrorCode = ERR_CONFIRMFILE_BACKUP_CONFIRMFILE_LOCATION_EMPTY
+                       m_lErrorCode = ERRNO_CONFIRMFILE_EMPTYBACKUPFILELOC
                        bErrorInConfig = True
                    ElseIf ((bBackupFile = True) AndAlso VB6Wrapper.Mid(strBackupFileLocation, VB6Wrapper.Len(strBackupFileLocation), 1) <> "\") Then
                        strBackupFileLocation = strBackupFileLocation & "\"
@@ -1179,13 +1181,13 @@ Friend Class TPRConfirmFile
                    If (bErrorInConfig = False) Then
                        If (oFileSys.DoesFolderExist(strFileLocation) = False) Then
                            m_strErrorMessage = "Confirm transaction file location does not exist"
-                           m_lErrorCode = ERR_CONFIRMFILE_CONFIRMFILE_LOCATION_NOTEXISTS
+                           m_lErrorCode = ERRNO_CONFIRMFILE_TRANSDIRNOTEXIST
                            bErrorInConfig = True
                        End If
                        If (bErrorInConfig = False) Then
                            If ((bBackupFile = True) AndAlso oFileSys.DoesFolderExist(strBackupFileLocation) = False) Then
                                m_strErrorMessage = "Backup confirm transaction file location does not exist"
-                               m_lErrorCode = ERR_CONFIRMFILE_BACKUP_CONFIRMFILE_LOCATION_NOTEXISTS
+                               m_lErrorCode = ERRNO_CONFIRMFILE_BACKUPTRANSDIRNOTEXIST
                                bErrorInConfig = True
                            End If
                        End If
@@ -1199,7 +1201,7 @@ Friend Class TPRConfirmFile
 
            Catch ex As System.Exception
                m_strErrorMessage = "TPRConfirmFile.ValidateParameters() Failed - " & ex.Message
-               m_lErrorCode = ERR_GEN_EXCEPTION
+               m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
                ValidateParameters = ERR_GEN_FAILED
            End Try
        End Function

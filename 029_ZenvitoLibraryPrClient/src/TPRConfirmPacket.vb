@@ -5,6 +5,12 @@
 ''' reported through strErrorMessage and lErrorCode with a FAILURE result.
 ''' </summary>
 Friend Class TPrConfirmPacket
+    Private Const SUCCESS As Integer = 0
+    Private Const FAILURE As Integer = 1
+    Public Const PRPACKET_CONFIRMTYPE_AUTHORISE As Integer = 0
+    Public Const PRPACKET_CONFIRMTYPE_DECLINE As Integer = 1
+    Public Const PRPACKET_CONFIRMTYPE_CANCEL As Integer = 2
+    Public Const PRPACKET_CONFIRMTYPE_ONHOLD As Integer = 3
     ''' <summary>
     ''' Request field counts per layout. Each is one more than the highest index that layout fills,
     ''' e.g. FieldCountv83 = 24 covers indexes 0 to 23 (up to FLDID_REQ_TRANSACTIONFEATURES), and
@@ -96,7 +102,7 @@ Friend Class TPrConfirmPacket
 
     ''' <summary>
     ''' Must be set before any Build or BreakOut call. Every one of them reads or writes it without
-    ''' a null check, so a missing object ends as PRCLIENT_ERROR_GENFAILURE.
+    ''' a null check, so a missing object ends as ERRNO_GENERAL_TRAPPEDERROR.
     ''' </summary>
     Private m_oTxInfo As PRClientTransInfo
 
@@ -404,7 +410,7 @@ Friend Class TPrConfirmPacket
             ' lNumOfFields must be the count chosen together with the array above.
             If oCsvRecord.BuildPacket(strReqFields, lNumOfFields, strPacket) Then
                 m_strErrorMessage = "Error building Confirm Transaction request packet"
-                m_lErrorCode = PRCLIENT_ERROR_BUILD_CONFIRMTRANS_REQ_FAILED
+                m_lErrorCode = ERRNO_PRCONFIRMTX_BUILDPACKET
 
                 Exit Function
             End If
@@ -414,7 +420,7 @@ Friend Class TPrConfirmPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRConfirmPacket.BuildRequestPacket() failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERROR_GENFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildRequestPacket = FAILURE
         End Try
     End Function
@@ -432,7 +438,7 @@ Friend Class TPrConfirmPacket
 
             ' BreakOutFields returns True when it fails.
             If oCSVRecord.BreakOutFields(strReqFields, lNumOfFields, strPacket) Then
-                m_lErrorCode = PRCLIENT_ERROR_BREAKOUT_CONFIRMTRANS_REQ_FAILED
+                m_lErrorCode = ERRNO_PRCONFIRMTX_BREAKCONFIRMREQUEST
                 m_strErrorMessage = "Error breaking out Confirm transaction request packet"
 
                 Exit Function
@@ -441,7 +447,7 @@ Friend Class TPrConfirmPacket
             ' At least 17 fields, indexes 0 to 16, are required. The card class and everything
             ' after it are optional and are read only when present.
             If lNumOfFields < FLDID_REQ_CARDCLASS Then
-                m_lErrorCode = PRCLIENT_ERROR_TOO_FEW_FIELDS_CONFIRMTRANS_REQ
+                m_lErrorCode = ERRNO_PRCONFIRMTX_TOOFEWFIELDSREQUESTPACKET
                 m_strErrorMessage = "Too few fields in Confirm Transaction request packet"
 
                 Exit Function
@@ -511,7 +517,7 @@ Friend Class TPrConfirmPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRConfirmPacket.BreakoutRequestPacket() failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERROR_GENFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutRequestPacket = FAILURE
         End Try
     End Function
@@ -530,7 +536,7 @@ Friend Class TPrConfirmPacket
 
             If oCSVRecord.BreakOutFields(strRspFields, lNumOfFields, strPacket) Then
                 m_strErrorMessage = "Error breaking out Confirm Transaction response packet"
-                m_lErrorCode = PRCLIENT_ERROR_BREAKOUT_CONFIRMTRANS_RSP_FAILED
+                m_lErrorCode = ERRNO_PRCONFIRMTX_BREAKOUTPACKET
 
                 Exit Function
             End If
@@ -539,7 +545,7 @@ Friend Class TPrConfirmPacket
             ' present.
             If lNumOfFields < FLDID_RSP_MESSAGE + 1 Then
                 m_strErrorMessage = "Too few fields in Confirm Transaction response packet"
-                m_lErrorCode = PRCLIENT_ERROR_TOO_FEW_FIELDS_CONFIRMTRANS_RSP
+                m_lErrorCode = ERRNO_PRCONFIRMTX_TOOFEWFIELDS
 
                 Exit Function
             End If
@@ -577,7 +583,7 @@ Friend Class TPrConfirmPacket
 
         Catch ex As Exception
             m_strErrorMessage = "PRConfirmPacket.BreakOutResponsePacket() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERROR_GENFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutResponsePacket = FAILURE
         End Try
     End Function

@@ -8,6 +8,8 @@ Imports System.Xml.Serialization
 ''' failure through strErrorMessage and lErrorCode.
 ''' </summary>
 Friend Class TPrEncryptionKeyFile
+    Private Const SUCCESS As Integer = 0
+    Private Const FAILURE As Integer = 1
 
     Private Const KEYFILE_NAME As String = "prkeyfile.xml"
 
@@ -84,7 +86,7 @@ Friend Class TPrEncryptionKeyFile
             ' as they were.
             If Not oFsLib.DoesFileExist(FileSystem.ParsePath(strKeyFileLocation, FileSystem.OS.Windows) + KEYFILE_NAME) Then
                 m_strErrorMessage = "Encryption key file not found."
-                m_lErrorCode = PRCLIENT_ERROR_KEYFILE_DOESNT_EXIST
+                m_lErrorCode = ERRNO_ENCRYPTKEYFILE_FILENOTFOUND
                 Exit Function
             End If
 
@@ -110,15 +112,15 @@ Friend Class TPrEncryptionKeyFile
             ' reported. The key size is not checked.
             If Len(m_strKey) = 0 Then
                 m_strErrorMessage = "Zero length encryption key."
-                m_lErrorCode = PRCLIENT_ERROR_KEYFILE_NULLKEY
+                m_lErrorCode = ERRNO_ENCRYPTKEYFILE_ZEROLENGTHKEY
 
             ElseIf m_lKeyIndex < 0 Then
                 m_strErrorMessage = "Invalid encryption key index."
-                m_lErrorCode = PRCLIENT_ERROR_KEYINDEX_INVALID
+                m_lErrorCode = ERRNO_ENCRYPTKEYFILE_INVALIDKEYINDEX
 
             ElseIf ((Not Len(strExpDate) = 8) Or (Not IsNumeric(strExpDate))) Then
                 m_strErrorMessage = "Invaliid encryption expiry date."
-                m_lErrorCode = PRCLIENT_ERROR_KEYEXPIRYDATE_INVALID
+                m_lErrorCode = ERRNO_ENCRYPTKEYFILE_INVALIDEXPDATE
 
             Else
                 ' DateSerial rolls over out-of-range parts, so a month of 13 becomes January of
@@ -134,7 +136,7 @@ Friend Class TPrEncryptionKeyFile
 
         Catch ex As Exception
             m_strErrorMessage = "TPrEncryptionKeyFile.ReadConfiguration() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERROR_GENFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ReadConfiguration = FAILURE
         End Try
     End Function
@@ -154,7 +156,7 @@ Friend Class TPrEncryptionKeyFile
             ' This method never creates the file. It only rewrites one that already exists.
             If Not oFsLib.DoesFileExist(FileSystem.ParsePath(strKeyFileLocation, FileSystem.OS.Windows) + KEYFILE_NAME) Then
                 m_strErrorMessage = "Encryption key file not found."
-                m_lErrorCode = PRCLIENT_ERROR_KEYFILE_DOESNT_EXIST
+                m_lErrorCode = ERRNO_ENCRYPTKEYFILE_FILENOTFOUND
                 Exit Function
             End If
 
@@ -184,7 +186,7 @@ Friend Class TPrEncryptionKeyFile
 
         Catch ex As Exception
             m_strErrorMessage = "TPrEncryptionKeyFile.UpdateConfiguration() Failed - " & ex.Message
-            m_lErrorCode = PRCLIENT_ERROR_GENFAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             UpdateConfiguration = FAILURE
         End Try
     End Function

@@ -117,6 +117,16 @@ Friend Class TPRHeaderPkt
         PRHDRPKT_PT_GRATUITYAMOUNTREQUEST = 90
         PRHDRPKT_PT_DONATIONENQUIRY = 91
         PRHDRPKT_PT_SMPEDDONATIONPROMPT = 92
+        ' Other spellings of the types above, with the same values.
+        PRHDRPKT_PT_NULL = PRHDRPKT_PT_UNKNOWN
+        PRHDRPKT_PT_BTRANSBATCH = PRHDRPKT_PT_BATCH
+        PRHDRPKT_PT_SEPPACKETSTYPEMIN = PRHDRPKT_PT_GRATUITY
+        PRHDRPKT_PT_REVERSETRANSACTION = PRHDRPKT_PT_SMADDAMOUNT
+        PRHDRPKT_PT_PETROLAUTHREQUEST = PRHDRPKT_PT_PETROLAUTH
+        PRHDRPKT_PT_PETROLSAVEREQUEST = PRHDRPKT_PT_PETROLSAVE
+        PRHDRPKT_PT_OPENSCANRSP = PRHDRPKT_PT_OPENSCAN
+        PRHDRPKT_PT_READBARCODERSP = PRHDRPKT_PT_READBARCODE
+        PRHDRPKT_PT_CLOSESCANRSP = PRHDRPKT_PT_CLOSESCAN
     End Enum
     'PRHEADERPKT_PACKETDIRECTION enumerations
     Public Enum PRHEADERPKT_PACKETDIRECTION
@@ -299,7 +309,7 @@ Friend Class TPRHeaderPkt
             ' 0. Earlier error fields are not cleared on success.
             If CSVRecord.BuildPacket(strFields, HDR_FLDCNT, strPacket) <> 0 Then
                 m_strErrorMessage = "Error building Payrouter header packet - " & CSVRecord.ErrorInformation.ErrorMessage
-                m_lErrorCode = PrClientErrors.PRCLIERR_CSVERROR
+                m_lErrorCode = ERRNO_PRHEADERPKT_BUILDPACKET
             Else
                 'Success
                 BuildPacket = False
@@ -313,7 +323,7 @@ Friend Class TPRHeaderPkt
             ' Also catches the NullReferenceException raised when the constructor received no
             ' session.
             m_strErrorMessage = "TPRHeaderPkt.BuildPacket() Failed - " & ex.Message
-            m_lErrorCode = PrClientErrors.PRCLIERR_UNEXPECTED
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPacket = 1 'Failure
         End Try
     End Function
@@ -348,7 +358,7 @@ Friend Class TPRHeaderPkt
             If (iNumberOfFields < (HDR_FLDCNT)) Then
                 m_strErrorMessage = "Invalid number of field in PayRouter header packet - " & CStr(iNumberOfFields)
 
-                m_lErrorCode = PrClientErrors.PRCLIERR_LESSTHANEXPECTEDNOFFIELDS
+                m_lErrorCode = ERRNO_PRHEADERPKT_INVALINOFIELDS
                 Exit Function
             End If
 
@@ -372,7 +382,7 @@ Friend Class TPRHeaderPkt
 
         Catch ex As Exception
             m_strErrorMessage = "TPRHeaderPkt.BreakOutPacket() Failed - " & ex.Message
-            m_lErrorCode = PrClientErrors.PRCLIERR_UNEXPECTED
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPacket = 1 'Failure
         End Try
     End Function
@@ -872,9 +882,7 @@ Friend Class TPRHeaderPkt
                  PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDCONFIGREQUEST, PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDCONFIGUPDATE,
                  PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITYAMOUNTREQUEST,
                  PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDONATIONPROMPT
-                ' This group tests Parameters.lOperatingMode. All other types test
-                ' _session.InOfflineMode instead.
-                If _session.Parameters.lOperatingMode = Common.PrOperatingMode.Offline Then
+                If _session.InOfflineMode Then
                     GetProtocolVersion = _session.Parameters.lSmProtocolVersion.ToString
                 Else
                     GetProtocolVersion = _session.Parameters.lPrProtocolVersion.ToString
@@ -883,7 +891,7 @@ Friend Class TPRHeaderPkt
                 ' And binds tighter than Or, so this reads (BATCH and E2EE in use) Or offline. In
                 ' offline mode every type reaches the SM version, whether or not it is a batch.
                 ' Online, only a batch with E2EE in use does.
-                If lPacketType = PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH And _session.Parameters.lE2EEMode <> E2EEOptions.NotUsed Or _session.InOfflineMode Then
+                If lPacketType = PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH And _session.Parameters.lE2EEMode <> PRClientParms.PRPARMS_E2EEMODE.PRPARMS_E2EE_DISABLED Or _session.InOfflineMode Then
                     GetProtocolVersion = _session.Parameters.lSmProtocolVersion.ToString
                 Else
                     GetProtocolVersion = _session.Parameters.lPrProtocolVersion.ToString

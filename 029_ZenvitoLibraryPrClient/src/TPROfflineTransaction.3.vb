@@ -104,7 +104,7 @@ Partial Friend Class TPROfflineTransaction
             End With
 
             'Send transaction info and receive the response
-            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PRIVATESAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PRIVATESAVE, strHeaderPacket & strOutPayload, strError, strResponsePacket, True, Nothing) <> 0 Then
+            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PRIVATESAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strHeaderPacket & strOutPayload, strError, strResponsePacket, True, Nothing) <> 0 Then
                 m_strErrorMessage = oHeader.strErrorMessage
                 m_lErrorCode = oHeader.lErrorCode
                 Exit Try
@@ -222,7 +222,7 @@ Partial Friend Class TPROfflineTransaction
 
                 ' A send failure takes its error from the session. A header breakout failure takes
                 ' it from the header.
-                If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CONFIRMTX, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CONFIRM, strHeaderPacket & strPayload, strResponsePacket, strResponsePayload, True, Nothing) <> 0 Then
+                If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CONFIRMTX, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CONFIRMTRANS, strHeaderPacket & strPayload, strResponsePacket, strResponsePayload, True, Nothing) <> 0 Then
                     m_strErrorMessage = _session.strErrorMessage
                     m_lErrorCode = _session.lErrorCode
 

@@ -122,7 +122,7 @@ Partial Friend Class TPROfflineTransaction
                             'Failed to agree a shared secret
                         Else
                             'Send the request and receive the response
-                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_NULL, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TO_SM, strOutboundHeader & strOutboundPayLoad, strInboundPacket, strInboundPayLoad, True, Nothing) <> 0 Then
+                            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_NULL, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strOutboundHeader & strOutboundPayLoad, strInboundPacket, strInboundPayLoad, True, Nothing) <> 0 Then
                                 'Failed to send/receive inbound packet
                                 Me.m_strErrorMessage = _session.strErrorMessage
                                 Me.m_lErrorCode = _session.lErrorCode

@@ -186,7 +186,7 @@ Partial Friend Class TPROfflineTransaction
             End If
             Dim oFallbackInfo As New TPRExtraPacketData
             ' Clear mode addresses card reader 0; any other E2EE mode passes -1.
-            If _session.Parameters.lE2EEMode = E2EEMODE.E2EEMODE_CLEAR Then
+            If _session.Parameters.lE2EEMode = PRClientParms.PRPARMS_E2EEMODE.PRPARMS_E2EE_DISABLED Then
                 oFallbackInfo.lCardReaderIndex = 0
             Else
                 oFallbackInfo.lCardReaderIndex = -1
@@ -245,7 +245,7 @@ Partial Friend Class TPROfflineTransaction
             EstablishSecureSmChannel = 1
             ' In clear E2EE mode no encrypted channel is needed, so this reports success without
             ' contacting the server.
-            If _session.Parameters.lE2EEMode = E2EEMODE.E2EEMODE_CLEAR Then
+            If _session.Parameters.lE2EEMode = PRClientParms.PRPARMS_E2EEMODE.PRPARMS_E2EE_DISABLED Then
                 Return 0
             End If
 

@@ -48,6 +48,14 @@ Partial Friend Class TPRPayLoadPacket
 End Class
 
 Friend Class TPRSubmitOfflineTransactions
+    Private Const PR_BATCH_FINISHED As Long = 0
+    Private Const PR_CONNECTIONS_FAILED As Long = 1
+    Friend Enum TPRSUBMITTRANS_RESULT
+        TPRSUBMITTRANS_RESULT_SUCCESS = 0
+        TPRSUBMITTRANS_RESULT_FAILED = 1
+        TPRSUBMITTRANS_RESULT_ERRORFORMAT = 2
+        TPRSUBMITTRANS_RESULT_NOSUBMIT = 3
+    End Enum
     Dim m_strErrorMessage As String = ""
     Dim m_lErrorCode As Integer
     Private _session As PRClientSession
@@ -203,7 +211,7 @@ Friend Class TPRSubmitOfflineTransactions
             TPRClientLog.Logit("Offline transaction submission process finished.", False)
         Catch ex As Exception
             m_strErrorMessage = "TPRSubmitOfflineTransactions.SubmitTransactions() Failed - " + ex.Message
-            m_lErrorCode = CInt(ZenvitoErrors.UNHANDLED_EXCEPTION_CODE)
+            m_lErrorCode = CInt(ERRNO_GENERAL_TRAPPEDERROR)
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             TPRClientLog.Logit("Offline transaction submission process finished", False)
             lResult = 1
@@ -292,7 +300,7 @@ Friend Class TPRSubmitOfflineTransactions
                         Else
                             ' Send packet and receive packet
 
-                            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_3E_EXPECTING_NONLOY_ONLINE_TRANS_CONFIRMED_THROUGH_IPPINCLIENT, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
+                            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
                                 m_strErrorMessage = oHeader.strErrorMessage
                                 m_lErrorCode = oHeader.lErrorCode
                             Else
@@ -317,7 +325,7 @@ Friend Class TPRSubmitOfflineTransactions
                                             _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             m_strErrorMessage = "Connection to PayRouter closed"
-                                            m_lErrorCode = CInt(ZenvitoErrors.PAYROUTER_CONNECTION_CLOSED)
+                                            m_lErrorCode = CInt(ERRNO_GENERAL_TERMINATE)
                                         ' The scheme is tested again here with the same
                                         ' case-insensitive "GIFT" match used before the packet was
                                         ' built.
@@ -351,7 +359,7 @@ Friend Class TPRSubmitOfflineTransactions
                                         Case Else
                                             ' Something else
                                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                            m_lErrorCode = CInt(ZenvitoErrors.UNEXPECTED_PAYROUTER_PACKET)
+                                            m_lErrorCode = CInt(ERRNO_GENERAL_GOTUNEXPECTEDPKT)
                                     End Select
                                 End If
                             End If
@@ -383,7 +391,7 @@ Friend Class TPRSubmitOfflineTransactions
                             m_lErrorCode = oHeader.lErrorCode
                         Else
                             ' Send packet and receive packet
-                            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_45E_EXPECTING_PETROL_PURCHASE_AUTH, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
+                            If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PETROLSAVE, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
                                 m_strErrorMessage = oHeader.strErrorMessage
                                 m_lErrorCode = oHeader.lErrorCode
                             Else
@@ -406,7 +414,7 @@ Friend Class TPRSubmitOfflineTransactions
                                             _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             m_strErrorMessage = "Connection to PayRouter closed"
-                                            m_lErrorCode = CInt(ZenvitoErrors.PAYROUTER_CONNECTION_CLOSED)
+                                            m_lErrorCode = CInt(ERRNO_GENERAL_TERMINATE)
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVE
 
                                             'Normal non gift card txn , so just break out the response packet
@@ -423,7 +431,7 @@ Friend Class TPRSubmitOfflineTransactions
                                         Case Else
                                             ' Something else
                                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                            m_lErrorCode = CInt(ZenvitoErrors.UNEXPECTED_PAYROUTER_PACKET)
+                                            m_lErrorCode = CInt(ERRNO_GENERAL_GOTUNEXPECTEDPKT)
                                     End Select
                                 End If
                             End If
@@ -434,7 +442,7 @@ Friend Class TPRSubmitOfflineTransactions
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRSubmitOfflineTransactions.SubmitSingleTransactions() Failed - " + ex.Message
-            m_lErrorCode = CInt(ZenvitoErrors.UNHANDLED_EXCEPTION_CODE)
+            m_lErrorCode = CInt(ERRNO_GENERAL_TRAPPEDERROR)
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             lResult = TPRSUBMITTRANS_RESULT.TPRSUBMITTRANS_RESULT_FAILED
         End Try
@@ -473,7 +481,7 @@ Friend Class TPRSubmitOfflineTransactions
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRSubmitOfflineTransactions.ConfirmGiftCardTransaction() Failed - " + ex.Message
-            m_lErrorCode = CInt(ZenvitoErrors.UNHANDLED_EXCEPTION_CODE)
+            m_lErrorCode = CInt(ERRNO_GENERAL_TRAPPEDERROR)
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             lResult = 1
         End Try
@@ -520,7 +528,7 @@ Friend Class TPRSubmitOfflineTransactions
             oHeader.BuildPacket(strHeaderPkt, True)
             ' This request and each later batch exchange use the BTRANSBATCH type with the last
             ' argument True. The relay exchange inside the loop uses SAVETRANS with False.
-            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BTRANSBATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_6E_EXPECTING_OFFLINE_TRANS_COUNT_RESPONSE, strHeaderPkt & strBatchPkt, strReceivedPkt, strReceivedErr, True, Nothing) <> 0 Then
+            If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BTRANSBATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCH, strHeaderPkt & strBatchPkt, strReceivedPkt, strReceivedErr, True, Nothing) <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
                 Return lResult
@@ -552,7 +560,7 @@ Friend Class TPRSubmitOfflineTransactions
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = CInt(ZenvitoErrors.PAYROUTER_CONNECTION_CLOSED)
+                    m_lErrorCode = CInt(ERRNO_GENERAL_TERMINATE)
                     Return lResult
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH
@@ -573,7 +581,7 @@ Friend Class TPRSubmitOfflineTransactions
                         strError = ""
                         ' The received packet and its second output are joined and forwarded
                         ' exactly as they arrived.
-                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_3E_EXPECTING_NONLOY_ONLINE_TRANS_CONFIRMED_THROUGH_IPPINCLIENT, strReceivedPkt & strReceivedErr, strResponse, strError, False, Nothing) <> 0 Then
+                        If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strReceivedPkt & strReceivedErr, strResponse, strError, False, Nothing) <> 0 Then
                             m_strErrorMessage = _session.strErrorMessage
                             m_lErrorCode = _session.lErrorCode
                             bEndLoop = True
@@ -585,7 +593,7 @@ Friend Class TPRSubmitOfflineTransactions
                             Select Case oHeader.lPacketType
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = CInt(ZenvitoErrors.PAYROUTER_CONNECTION_CLOSED)
+                                    m_lErrorCode = CInt(ERRNO_GENERAL_TERMINATE)
                                     bEndLoop = True
 
 
@@ -600,7 +608,7 @@ Friend Class TPRSubmitOfflineTransactions
                                     ' not append to the previous one.
                                     strReceivedPkt = ""
                                     strReceivedErr = ""
-                                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BTRANSBATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRTIMEOUT_6E_EXPECTING_OFFLINE_TRANS_COUNT_RESPONSE, strResponse & strError, strReceivedPkt, strReceivedErr, True, Nothing) <> 0 Then
+                                    If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BTRANSBATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCH, strResponse & strError, strReceivedPkt, strReceivedErr, True, Nothing) <> 0 Then
                                         m_strErrorMessage = _session.strErrorMessage
                                         m_lErrorCode = _session.lErrorCode
                                         bEndLoop = True
@@ -633,7 +641,7 @@ Friend Class TPRSubmitOfflineTransactions
 
                                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                                 m_strErrorMessage = "Connection to PayRouter closed"
-                                                m_lErrorCode = CInt(ZenvitoErrors.PAYROUTER_CONNECTION_CLOSED)
+                                                m_lErrorCode = CInt(ERRNO_GENERAL_TERMINATE)
                                                 bEndLoop = True
 
 
@@ -646,7 +654,7 @@ Friend Class TPRSubmitOfflineTransactions
                                             Case Else
                                                 ' Something else
                                                 m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                                m_lErrorCode = CInt(ZenvitoErrors.UNEXPECTED_PAYROUTER_PACKET)
+                                                m_lErrorCode = CInt(ERRNO_GENERAL_GOTUNEXPECTEDPKT)
                                                 bEndLoop = True
 
                                         End Select
@@ -655,7 +663,7 @@ Friend Class TPRSubmitOfflineTransactions
                                 Case Else
                                     ' Something else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = CInt(ZenvitoErrors.UNEXPECTED_PAYROUTER_PACKET)
+                                    m_lErrorCode = CInt(ERRNO_GENERAL_GOTUNEXPECTEDPKT)
                                     bEndLoop = True
 
                             End Select
@@ -667,12 +675,12 @@ Friend Class TPRSubmitOfflineTransactions
                 Case Else
                     ' Critical error. Stop here
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = CInt(ZenvitoErrors.UNEXPECTED_PAYROUTER_PACKET)
+                    m_lErrorCode = CInt(ERRNO_GENERAL_GOTUNEXPECTEDPKT)
             End Select
 
         Catch ex As Exception
             m_strErrorMessage = FUNC_NAME & "() Failed - " + ex.Message
-            m_lErrorCode = CInt(ZenvitoErrors.UNHANDLED_EXCEPTION_CODE)
+            m_lErrorCode = CInt(ERRNO_GENERAL_TRAPPEDERROR)
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             lResult = PR_CONNECTIONS_FAILED
         End Try

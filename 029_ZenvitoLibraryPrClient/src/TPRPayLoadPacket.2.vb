@@ -7,6 +7,8 @@ Imports PR_CommonFS = Zenvito.Library.Common.FileSystem
 ''' </summary>
 ''' <remarks></remarks>
 Partial Friend Class TPRPayLoadPacket
+    Private Const PR_OK As Integer = 0
+    Private Const PR_FAIL As Integer = 1
 
     ''' <summary>
     ''' Neither field is cleared on success, so they describe the latest failure only when the

@@ -6,6 +6,8 @@ Imports Zenvito.Library.Common
 Imports Zenvito.Library.TransactionData
 
 Partial Friend Class TPRPayLoadPacket
+    Private Const RC_SUCCESS As Integer = 0
+    Private Const RC_FAILED As Integer = 1
 
     ''' <summary>
     ''' Builds the CSV authorisation request. The number of fields and which indexes are filled
@@ -329,7 +331,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Build the CSV packet
             If oCSVProcessor.BuildPacket(arrFields, NumFields, strPacket) <> RC_SUCCESS Then
                 m_strErrorMessage = "Error building PayRouter Auth Request Payload Packet"
-                m_lErrorCode = RC_ERR_BUILD_PAYLOAD_REQUEST
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDAUTHREQPKT
             Else
                 BuildPrAuthRequest = RC_SUCCESS
             End If
@@ -337,7 +339,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Any exception, such as a Nothing member on oTxInfo or an index beyond the array,
             ' ends here. The result stays RC_FAILED.
             m_strErrorMessage = "TPRPayloadPacket.BuildPrAuthRequest() Failed - " & ex.Message
-            m_lErrorCode = RC_ERR_UNEXPECTED_CATCH_FAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrAuthRequest = RC_FAILED
         End Try
     End Function
@@ -364,7 +366,7 @@ Partial Friend Class TPRPayLoadPacket
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmNotifyConfirmRequest() Failed - " & ex.Message
-            m_lErrorCode = RC_ERR_UNEXPECTED_CATCH_FAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmNotifyConfirmRequest = RC_FAILED
         End Try
     End Function
@@ -416,10 +418,10 @@ Partial Friend Class TPRPayLoadPacket
 
             If oCSVProcessor.BreakOutFields(arrFields, NumFieldsReceived, strPacket) <> RC_SUCCESS Then
                 m_strErrorMessage = "Error breaking out PayRouter Auth Response Payload Packet"
-                m_lErrorCode = RC_ERR_DECODE_PAYLOAD_RESPONSE
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTAUTHPKT
             ElseIf NumFieldsReceived < NumFieldsExpected Then
                 m_strErrorMessage = "Too few fields in PayRouter Auth Response Payload Packet"
-                m_lErrorCode = RC_ERR_DECODE_TOO_FEW_PAYLOAD_RESPONSE_FIELDS
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_AUTHPKTTOOFEWFIELDS
             Else
                 bIsCancelled = False
                 ' The flag is reset first so that the cancelled state reflects only this reply.
@@ -554,7 +556,7 @@ Partial Friend Class TPRPayLoadPacket
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrAuthResponse() Failed - " & ex.Message
-            m_lErrorCode = RC_ERR_UNEXPECTED_CATCH_FAILURE
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPrAuthResponse = RC_FAILED
         End Try
     End Function

@@ -528,7 +528,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Both branches read the same field positions. They differ only in the minimum
             ' field count accepted: 14 when an end-to-end encryption mode is set, otherwise
             ' 12.
-            If (_session.Parameters.lE2EEMode <> PRPAYLOADPACKET_E2EEMODE.PRPAYLOADPACKET_E2EEMODE_NONE) Then
+            If (_session.Parameters.lE2EEMode <> PRClientParms.PRPARMS_E2EEMODE.PRPARMS_E2EE_DISABLED) Then
 
                 BreakOutSmAddAmountResponse = 1
 

@@ -1033,7 +1033,7 @@ Friend Class TPayRouterComms
             oHdr.BreakOutPacket(strOutPacket)
 
             'If E2EE Encryption for SmartManager communication is enabled.
-            If ((_session.Parameters.lE2EEMode <> PRClientParms.PRPARMS_E2EEOPTION.PRPARMS_E2EE_NONE) And
+            If ((_session.Parameters.lE2EEMode <> PRClientParms.PRPARMS_E2EEMODE.PRPARMS_E2EE_DISABLED) And
                 (oHdr.lPacketType <> TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDREADERSTATUS) And
                 (oHdr.lPacketType <> TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REMOVECARD) And
                 (oHdr.lPacketType <> TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPINBYPASS) And

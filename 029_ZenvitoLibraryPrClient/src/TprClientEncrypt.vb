@@ -7,6 +7,8 @@ Imports Zenvito.Library.Encryption
 ''' decryption, and 30000 for an exception.
 ''' </summary>
 Friend Class TPRClientEncrypt
+    Private Const RTN_SUCCESS As Integer = 0
+    Private Const RTN_ERROR As Integer = 1
 
 	Private m_strErrorMessage As String = ""
 	Private m_lErrorCode As Integer

@@ -5,6 +5,7 @@ Imports Zenvito.Library.Common
 ''' error is held in ErrorInformation and also logged.
 ''' </summary>
 Friend Class TPRClientGetDataFromPed
+    Private Const RTN_SUCCESS As Integer = 0
     Private _session As PRClientSession
     Private _readData As String = ""
     Private _errorInfo As New ErrorInfo
@@ -138,7 +139,7 @@ Friend Class TPRClientGetDataFromPed
             cHead.lPayLoadLength = payload.Length
 			cHead.BuildPacket(headerResponse, False)
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMGETDATA, _
-                                 TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LONGEST, _
+                                 TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                   TextUtils.Concatenate(headerResponse, payload), _
                                   outStringHex, _
                                   pktResponse, _

@@ -2,6 +2,8 @@ Imports Zenvito.Library.Common
 Imports Zenvito.Library.Localisation
 
 Public Class PRClientTfsProductValidation
+    Private Const FUNCTION_RETURN_SUCCESS As Integer = 0
+    Private Const FUNCTION_RETURN_FAILURE As Integer = 1
     Private _errorInfo As New ErrorInfo
     Private _session As PRClientSession
     Private _productDescription As String = ""

@@ -13,8 +13,8 @@
 ' Decisions it takes, computed from the request (SwitchLedger):
 '   login     the merchant id, client id and password must be one given with -merchant; the hash
 '             sent must be SHA-512 of (SHA-256 of the password, date, time) -> else "D"; a date and
-'             time more than 5 minutes from this machine's GMT -> "R"; a client already logged in
-'             on another connection -> "M"; else "A" with privileges by client type (P pay
+'             time more than 5 minutes from this machine's GMT -> "R"; a client logged in on another
+'             connection that is still open -> "M"; else "A" with privileges by client type (P pay
 '             terminal, C COM integrated, R report only, W web).
 '   card      13 to 19 digits with a valid Luhn check digit, else error 2800; scheme by prefix:
 '             4 VISA, 51-55 and 2221-2720 MASTERCARD, 34 and 37 AMEX (credit), 50 and 56-69

@@ -67,11 +67,13 @@ Public Class SwitchLedger
         Public MerchantId As String = ""
         Public ClientId As String = ""
         Public ClientType As String = ""
+        ''' <summary>Whether the connection this session belongs to is still open.</summary>
+        Public IsOpen As Func(Of Boolean) = Function() True
     End Class
 
     Private ReadOnly _settings As SwitchSettings
     Private ReadOnly _transactions As New List(Of SwitchTransaction)
-    Private ReadOnly _loggedIn As New HashSet(Of String)
+    Private ReadOnly _loggedIn As New Dictionary(Of String, ClientSession)
     Private ReadOnly _instructionsFetched As New HashSet(Of String)
     Private ReadOnly _shifts As New Dictionary(Of String, Integer)
     Private ReadOnly _reports As New Dictionary(Of String, List(Of String))
@@ -106,10 +108,11 @@ Public Class SwitchLedger
             result = "R"
         Else
             SyncLock Me
-                If _loggedIn.Contains(key) AndAlso key <> session.MerchantId & ":" & session.ClientId Then
+                Dim owner As ClientSession = Nothing
+                If _loggedIn.TryGetValue(key, owner) AndAlso owner IsNot session AndAlso owner.IsOpen() Then
                     result = "M"
                 Else
-                    _loggedIn.Add(key)
+                    _loggedIn(key) = session
                     session.MerchantId = request.MerchantId
                     session.ClientId = request.ClientId
                     session.ClientType = f(3)
@@ -155,7 +158,10 @@ Public Class SwitchLedger
 
     Public Sub Logout(ByVal session As ClientSession)
         SyncLock Me
-            _loggedIn.Remove(session.MerchantId & ":" & session.ClientId)
+            Dim owner As ClientSession = Nothing
+            If _loggedIn.TryGetValue(session.MerchantId & ":" & session.ClientId, owner) AndAlso owner Is session Then
+                _loggedIn.Remove(session.MerchantId & ":" & session.ClientId)
+            End If
         End SyncLock
         session.MerchantId = ""
         session.ClientId = ""

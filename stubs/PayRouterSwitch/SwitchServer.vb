@@ -167,6 +167,7 @@ Friend Class SwitchConnection
         _server = server
         _ledger = server.Ledger
         _sql = sql
+        _session.IsOpen = Function() Not (_client.Client.Poll(0, SelectMode.SelectRead) AndAlso _client.Client.Available = 0)
     End Sub
 
     Public Sub Run()
