@@ -28,6 +28,10 @@ Public Class CurrencyInfo
         IsoAlphaCodeField = 1
         IsoNumericCodeField = 2
         ExponentField = 3
+        ' The callers' other names
+        IsoAlpha = IsoAlphaCodeField
+        IsoNumeric = IsoNumericCodeField
+        Exponent = ExponentField
     End Enum
 
 #End Region

@@ -13,6 +13,22 @@ Public Class FuelBalanceInfo
         Declined = 5
         CardNotFound = 6
         InvalidPin = 7
+        ' PayRouter's other fuel card balance answers
+        NoReload = 8
+        LimitExceeded = 9
+        InvalidTrackData = 10
+        ProcessingError = 11
+        ' The callers' other names
+        eAuthorised = Authorised
+        eCardNotSupported = CardNoSupported
+        CARDNOTACCEPTED = CardNoSupported
+        eCardExpired = CardExpired
+        InvalidExpiryDate = CardExpired
+        eInvalidCurrency = InvalidCurrency
+        eInsufficientFunds = InsufficientFunds
+        eCardRefused = Declined
+        eCardNotFound = CardNotFound
+        InvalidCardNumber = CardNotFound
     End Enum
 #Region "Properties"
 

@@ -16,6 +16,7 @@ Public Class FuelProductInfo
     Public Enum AllowedFuelProductFields
         ProductCode
         Description
+        ProductDescription = Description
     End Enum
 
     ''' <summary>
@@ -26,6 +27,8 @@ Public Class FuelProductInfo
         Amount
         Litres
         Quantity
+        ProductVolume = Litres
+        volumeString = Litres
     End Enum
 
     ''' <summary>

@@ -12,6 +12,13 @@ Public Class PaymentInfo
         TypeSale = 0
         TypeRefund = 1
         TypeNotSpecified = 2
+        TypeFailed = 3
+        TypeAuthOnly = 4
+        ' 029's names, by the letter it sends or reads
+        PAYMENT_TT_AUTHORISED = TypeSale
+        AUTHANDCAPTURE = TypeSale
+        PAYMENT_TT_FAILED = TypeFailed
+        AUTHONLYFOLLOWEDBYCAPTURE = TypeAuthOnly
     End Enum
 
     Public Enum PaymentOperationType
@@ -19,12 +26,25 @@ Public Class PaymentInfo
         OperationUpdatePayment = 1
         OperationDeletePayment = 2
         OperationSplitPayment = 3
+        ' 029's names, by the letter it sends
+        PAYMENT_OP_ADD = OperationAddPayment
+        PAYMENT_OP_UPDATE = OperationUpdatePayment
+        PAYMENT_OP_DELETE = OperationDeletePayment
+        PAYMENT_OP_SALE = OperationSplitPayment
     End Enum
 
     Public Enum PaymentTenderType
         TenderCash = 0
         TenderCard = 1
         TenderNotSpecified = 2
+        TenderAccount = 3
+        TenderBank = 4
+        ' 029's names, by the letter it sends or reads
+        AUTOMATIC = TenderAccount
+        PAYMENT_TT_ACCOUNT = TenderAccount
+        BACS = TenderBank
+        PAYMENT_TT_BANK = TenderBank
+        NOTTENDERED = TenderNotSpecified
     End Enum
 
     Public Enum PaymentStatusType
@@ -34,6 +54,15 @@ Public Class PaymentInfo
         StatusUnconfirmed = 3
         StatusDeleted = 4
         StatusCancelled = 5
+        StatusDuplicate = 6
+        StatusCaptured = 7
+        ' 029's names, by the letter it reads
+        TX_SUCCESS = StatusAuthorised
+        DUPLICATE_ORDER_NUMBER = StatusDuplicate
+        NOT_NEEDED = StatusUnprocessed
+        TX_UNKNOWN = StatusUnconfirmed
+        TX_CANCELLED = StatusCancelled
+        TX_CAPTURED = StatusCaptured
     End Enum
 
 #End Region

@@ -171,11 +171,14 @@ Public Class ReceiptGenerator
     Public Enum ReceiptFormat
         HtmlFormat = 0
         TextFormat
+        RECEIPTFORMAT_TEXT = TextFormat
+        StandardTillPrinter = TextFormat
     End Enum
 
     Public Enum ReceiptType
         CreditDebitFuel = 0
         Taxfree
         GiftcardAdmin
+        TaxfreeReceipt = Taxfree
     End Enum
 End Class

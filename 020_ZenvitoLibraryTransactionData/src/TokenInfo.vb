@@ -2,6 +2,7 @@ Public Class TokenInfo
  Public Enum TransactionType
   GetBulkToken = 0
   GetBulkPan = 1
+  GetBulkTokens = GetBulkToken
  End Enum
 
  Public Enum PanTokenStatus
@@ -9,6 +10,7 @@ Public Class TokenInfo
   FullyProcessed = 1
   PartialProcessed = 2
   Failed = 3
+  TokensUnRetrieved = Failed
  End Enum
 
  ''' <summary>

@@ -552,6 +552,17 @@ Public Class TransactionInfo
     End Enum
 
     ''' <summary>
+    ''' 027 NonGuiTransaction's names for the ResponseReason of a referral, by the entry methods
+    ''' each leaves: chip only, tap only, or chip and swipe.
+    ''' </summary>
+    Public Enum ReferralReason
+        REFERRALREASON_NOSCHEME = PRTRANSINFO_RESPONSE_REASON.FALLFORWARDINSERT
+        REFERRALREASON_SWIPE = PRTRANSINFO_RESPONSE_REASON.FALLFORWARDTAP
+        REFERRALREASON_CHIP = PRTRANSINFO_RESPONSE_REASON.FALLFORWARDINSERTORSWIPE
+        REFERRALREASON_CONTACTLESS = PRTRANSINFO_RESPONSE_REASON.FALLFORWARDINSERTORSWIPE
+    End Enum
+
+    ''' <summary>
     ''' Bit flags. Several options may be combined in the Integer passed to AddDccInformation and
     ''' tested with IsDCCDisplayOptionsEnabled.
     ''' </summary>
@@ -634,6 +645,102 @@ Public Class TransactionInfo
     Private Const WorkOrderRequired As Long = 2199023255552L
     Private Const DriverCodeLongFormatRequired As Long = 4398046511104L
     Private Const VehicleCodeLongFormatRequired As Long = 8796093022208L
+
+    ''' <summary>
+    ''' Positions of the fields in the transaction record that 027 SerialiseTransInfo writes and
+    ''' reads, in the order it writes them. Slots 2 and 30, 64 and 66 (the EMV terminal serial
+    ''' number and transaction currency) and 89 to 91 and 95 hold no field.
+    ''' </summary>
+    Public Const DataEntryIndex As Integer = 0
+    Public Const TransModeIndex As Integer = 1
+    Public Const MaskedCardNumberIndex As Integer = 3
+    Public Const TrackTwoDataIndex As Integer = 4
+    Public Const TrackOneDataIndex As Integer = 5
+    Public Const ExpiryDateIndex As Integer = 6
+    Public Const IssueNoIndex As Integer = 7
+    Public Const TransTypeIndex As Integer = 8
+    Public Const TransAmountIndex As Integer = 9
+    Public Const CashAmountIndex As Integer = 10
+    Public Const TransStateIndex As Integer = 11
+    Public Const AuthCodeIndex As Integer = 12
+    Public Const AuthMessageIndex As Integer = 13
+    Public Const TransRefIndex As Integer = 14
+    Public Const ReferralPhoneNumIndex As Integer = 15
+    Public Const AuthSourceIndex As Integer = 16
+    Public Const TerminalIdIndex As Integer = 17
+    Public Const MerchantNumIndex As Integer = 18
+    Public Const CardSchemeIndex As Integer = 19
+    Public Const CurrencyCodeIndex As Integer = 20
+    Public Const ExchangeRateIndex As Integer = 21
+    Public Const ConvertedAmountIndex As Integer = 22
+    Public Const MarginRateIndex As Integer = 23
+    Public Const ProviderScriptIndex As Integer = 24
+    Public Const DccCurrencyCodeIndex As Integer = 25
+    Public Const DccConversionRateIndex As Integer = 26
+    Public Const DccMarkupIndex As Integer = 27
+    Public Const ReferenceText1Index As Integer = 28
+    Public Const ReferenceText2Index As Integer = 29
+    Public Const ReceiptThisTerminalMerchIndex As Integer = 31
+    Public Const ReceiptThisTerminalCustIndex As Integer = 32
+    Public Const ReceiptThisTerminalMerchObscureDigitsLeftIndex As Integer = 33
+    Public Const ReceiptThisTerminalMerchObscureDigitCountIndex As Integer = 34
+    Public Const ReceiptThisTerminalMerchPrintExpiryDateIndex As Integer = 35
+    Public Const ReceiptThisTerminalMerchPrintStartDateIndex As Integer = 36
+    Public Const ReceiptThisTerminalMerchPrintIssueNumberIndex As Integer = 37
+    Public Const ReceiptThisTerminalMerchPrintSignatureLineIndex As Integer = 38
+    Public Const ReceiptThisTerminalMerchPrintGratuityIndex As Integer = 39
+    Public Const ReceiptThisTerminalMerchSuppressCustNumIndex As Integer = 40
+    Public Const ReceiptThisTerminalMerchPrintAuthSourceIndex As Integer = 41
+    Public Const ReceiptThisTerminalCustObscureDigitsLeftIndex As Integer = 42
+    Public Const ReceiptThisTerminalCustObscureDigitCountIndex As Integer = 43
+    Public Const ReceiptThisTerminalCustPrintExpiryDateIndex As Integer = 44
+    Public Const ReceiptThisTerminalCustPrintStartDateIndex As Integer = 45
+    Public Const ReceiptThisTerminalCustPrintIssueNumberIndex As Integer = 46
+    Public Const ReceiptThisTerminalCustPrintSignatureLineIndex As Integer = 47
+    Public Const ReceiptThisTerminalCustPrintGratuityIndex As Integer = 48
+    Public Const ReceiptThisTerminalCustSuppressCustNumIndex As Integer = 49
+    Public Const ReceiptThisTerminalCustPrintAuthSourceIndex As Integer = 50
+    Public Const GreaterReportNameIndex As Integer = 51
+    Public Const GreaterReportIdIndex As Integer = 52
+    Public Const ReportInfoDisplayModeIndex As Integer = 53
+    Public Const ReferenceText3Index As Integer = 54
+    Public Const ReferenceText4Index As Integer = 55
+    Public Const OdometerMandatoryIndex As Integer = 56
+    Public Const CustomerVerificationMethodIndex As Integer = 57
+    Public Const ApplicationLabelIndex As Integer = 58
+    Public Const ApplicationPreferredNameIndex As Integer = 59
+    Public Const ApplicationLabelIndexIndex As Integer = 60
+    Public Const TransactionCryptogramValueIndex As Integer = 61
+    Public Const TerminalVerificationResultsIndex As Integer = 62
+    Public Const TransactionResponseCodeIndex As Integer = 63
+    Public Const EmvTransactionTypeIndex As Integer = 65
+    Public Const Emv_Aip As Integer = 67
+    Public Const Emv_Atc As Integer = 68
+    Public Const Emv_UnpredictableNumber As Integer = 69
+    Public Const Emv_Iad As Integer = 70
+    Public Const Emv_Auc As Integer = 71
+    Public Const Emv_Cid As Integer = 72
+    Public Const Emv_Cvmr As Integer = 73
+    Public Const Emv_AppVersion As Integer = 74
+    Public Const Emv_Tsi As Integer = 75
+    Public Const Emv_TerminalType As Integer = 76
+    Public Const Emv_TerminalCapabilities As Integer = 77
+    Public Const Emv_IacDenial As Integer = 78
+    Public Const Emv_IacOnline As Integer = 79
+    Public Const Emv_IacDefault As Integer = 80
+    Public Const Emv_DfName As Integer = 81
+    Public Const Emv_PanSequenceNumber As Integer = 82
+    Public Const ObjectVersionNumberIndex As Integer = 83
+    Public Const CvmStringIndex As Integer = 84
+    Public Const InputModeIndex As Integer = 85
+    Public Const CreditAmountIndex As Integer = 86
+    Public Const BaseCurrencyExponentIndex As Integer = 87
+    Public Const DccCurrencyExponentIndex As Integer = 88
+    Public Const TransComplete As Integer = 92
+    Public Const Odometer As Integer = 93
+    Public Const RegistrationNumberIndex As Integer = 94
+    Public Const ClassificationIndex As Integer = 96
+    Public Const DccMarkupIndicatorIndex As Integer = 97
 
     ''' <summary>
     ''' Selects which rendered receipt DecodeReceiptData reads.
@@ -1362,7 +1469,7 @@ Public Class TransactionInfo
                     ' The decompressed text is used only when DecompressReceipt returns
                     ' ERROR_SUCCESS. Any other code leaves receipt empty without logging, so an
                     ' empty result can mean a failed decompression as well as a missing receipt.
-                    If TRCompressor.DecompressReceipt(renderedReceipt, compressedReceipt) = ErrorCodes.ERROR_SUCCESS Then
+                    If TRCompressor.DecompressReceipt(renderedReceipt, Not compressedReceipt) = ErrorCodes.ERROR_SUCCESS Then
 
                         receipt = TRCompressor.DecompressedReceiptString
 

@@ -40,6 +40,9 @@ Public Class FileSystem
         OpenForAppend = ForAppending
         ForAppend = ForAppending
         FM_APPEND = ForAppending
+        ' Aliases of 026
+        READ = ForReading
+        WRITE = ForWriting
     End Enum
 
     ''' <summary>
@@ -50,6 +53,8 @@ Public Class FileSystem
         WindowsDesktop = 0
         Android = 1
         iOS = 2
+        ' Aliases of 026
+        USING_REMOTE_OS = WindowsDesktop
         ' Aliases of 029
         Windows = WindowsDesktop
         WIN_OS = WindowsDesktop

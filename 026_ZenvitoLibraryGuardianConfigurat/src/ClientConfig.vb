@@ -416,7 +416,7 @@ Public Class ClientConfig
         End Set
     End Property
 
-    Public Property DisplaySagepayLogo() As Boolean
+    Public Property DisplayNorsatoLogo() As Boolean
         Get
             Return _displaySagepayLogo
         End Get

@@ -20,7 +20,7 @@ Public Module GuardianConfigConstants
     ''' Folder names are relative and end in a backslash. LoadGuardianConfig joins them after the
     ''' drive to build each location.
     ''' </summary>
-    Public Const SagePayFolder As String = "sagepay\guardian\"
+    Public Const SagePayFolder As String = "norsato\guardian\"
     Public Const ReportFolder As String = "reports\"
     Public Const ConfigFolder As String = "config\"
     Public Const LogFolder As String = "logfiles\"
@@ -199,10 +199,18 @@ Public Module GuardianConfigConstants
 
 #Region "Configuration Modes Constants"
 
+    ''' <summary>
+    ''' The configuration tool (019) writes DCC_NOT_ENABLED and DCC, so these names come first and
+    ''' are the ones saved in GuardianConfig.xml. The rest are other callers' names for the same
+    ''' values.
+    ''' </summary>
     Public Enum DCCTYPE
+        DCC_NOT_ENABLED = 0
+        DCC = 1
         DCCTYPE_NODCC = 0
         DCCTYPE_OFFERONTILL = 1
         DCCTYPE_OFFERONPED = 2
+        DISABLED = 0
     End Enum
 
     ''' <summary>
@@ -302,10 +310,16 @@ Public Module GuardianConfigConstants
     End Structure
 
     Public Enum CONNECTIONINFO_FLOWCONTROL
+        NONE_ = 0
+        HARDWARE = 1
         CONNECTIONINFO_FC_NONE = 0
         CONNECTIONINFO_FC_RTSCTS = 1
         CONNECTIONINFO_FC_DTRDSR = 2
         CONNECTIONINFO_FC_XONXOFF = 3
+        XONXOFF = CONNECTIONINFO_FC_XONXOFF
+        CI_FC_NONE = CONNECTIONINFO_FC_NONE
+        CI_FC_RTS_CTS = CONNECTIONINFO_FC_RTSCTS
+        CI_FC_XON_XOFF = CONNECTIONINFO_FC_XONXOFF
     End Enum
 
     Public Enum CommsFlowControl
@@ -433,9 +447,13 @@ Public Module GuardianConfigConstants
 
 #Region "Barcode Types"
 
+    ''' <summary>
+    ''' The values match the printer's BarcodeType (008), which the client assigns them to.
+    ''' </summary>
     Public Enum BarcodeType
         GlobalBlue = 0
         Others = 1
+        CODE128 = 2
     End Enum
 
 #End Region
@@ -453,6 +471,7 @@ Public Module GuardianConfigConstants
         Scheduled = 1
         AfterFist = 2
         IFSFService = 3
+        SchedulesCall = Scheduled
     End Enum
 
     ''' <summary>
@@ -474,9 +493,16 @@ Public Module GuardianConfigConstants
 #Region "Referral Constants"
 
     Public Enum ReferralHandling
-        GuardianFrontEnd
-        Ped
-        AutoDecline
+        ON_GUARDIAN_FRONTEND = 0
+        ON_PED = 1
+        ON_AUTODECLINE_AUTOREFERRED = 2
+        GuardianFrontEnd = 0
+        Ped = 1
+        AutoDecline = 2
+        REFERRAL_PED_AUTOMATIC = Ped
+        REFERRALHANDLING_ENABLEPEDREFERRAL = Ped
+        REFERRAL_AUTO_DECLINE = AutoDecline
+        REFERRALHANDLING_AUTODECLINE = AutoDecline
     End Enum
 
     Public AvailableReferralTypes() As String = {"Referral handling on Guardian Front End", "Referral handling on PED", "Auto Decline Auto referred Transactions"}
@@ -487,11 +513,24 @@ Public Module GuardianConfigConstants
 #End Region
 #Region "Integration Type Constants"
 
+    ''' <summary>
+    ''' OPI and OPIM name the IFSF link with OPI framing, CloudHosted the in-process (Direct) one.
+    ''' Ecomm, NoCard and ApiSingleTransaction have no setting of their own, and iType_Counter comes
+    ''' after every type: NonGuiTransaction sets it so that no type-specific branch runs.
+    ''' </summary>
     Public Enum IntegrationType
         IFSF
         IFSFOPI
         Direct
         OracleOPI
+        Ecomm
+        NoCard
+        ApiSingleTransaction
+        iType_Counter
+        OPI = IFSFOPI
+        OPIM = IFSFOPI
+        FullyIntegrated = IFSFOPI
+        CloudHosted = Direct
     End Enum
 
 
@@ -516,16 +555,34 @@ Public Module GuardianConfigConstants
 
 #Region "Cashback Types"
 
+    ''' <summary>
+    ''' The names 019 writes come first. ENQUEUE and TRANSACTIONENTRY take the amount with decimals,
+    ''' ZENVITO and FRONTOFFICEENTRY in cent/pence without a separator; FRONTOFFICEENTRY_SUPPRESSED
+    ''' (cashback already taken on the split tender screen) prompts for none, and WITHCARD has the
+    ''' card terminal take the amount.
+    ''' </summary>
     Public Enum CASHBACKENTRY
+        NOT_ENABLED = 0
+        FREEENTRY_EXCLUDE_CENT = 1
+        FREEENTRY_INCLUDE_CENT = 2
+        FIXED_NO_CENT = 3
         CBENTRY_NOTENABLED = 0
         CBENTRY_NODECIMALPOINTWITHCENT = 1
         CBENTRY_DECIMALPOINT = 2
         CBENTRY_WHOLEEUROONLY = 3
+        DISABLED = CBENTRY_NOTENABLED
+        FRONTOFFICEENTRY_SUPPRESSED = CBENTRY_NOTENABLED
+        ZENVITO = CBENTRY_NODECIMALPOINTWITHCENT
+        FRONTOFFICEENTRY = CBENTRY_NODECIMALPOINTWITHCENT
+        ENQUEUE = CBENTRY_DECIMALPOINT
+        TRANSACTIONENTRY = CBENTRY_DECIMALPOINT
+        WITHCARD = CBENTRY_DECIMALPOINT
     End Enum
 
     Public Enum CASHBACKPROMPT
         CBPROMPT_TILL = 0
         CBPROMPT_TERMINAL = 1
+        TERMINAL = CBPROMPT_TERMINAL
     End Enum
 
     Public Const CASHBACKTYPE_DISABLED As String = "Cashback not enabled"
@@ -579,6 +636,8 @@ Public Module GuardianConfigConstants
 #Region "Ecomm Integration "
 
     Public Enum ECOMMINTEGRATIONMODE
+        DIRECT = 0
+        PI = 1
         ECOMM_DIRECT = 0
         ECOMM_PI = 1
     End Enum
@@ -636,13 +695,13 @@ Public Module GuardianConfigConstants
             Dim fs = New Common.FileSystem
 
             ' A blank or Nothing drive falls back to "C:\". Text without a colon keeps only its
-            ' first character, so "D" and "DATA" both become "D:". Text that has a colon is used
-            ' whole.
+            ' first character, so "D" and "DATA" both become "D:". Text that has a colon, or a
+            ' folder rooted on this machine (e.g. /srv/guardian), is used whole.
             If driveLetter = "" Then
                 'assumes to be C Drive
                 m_DriveLetter = "C:\"
             Else
-                If Not (driveLetter.Contains(":")) Then
+                If Not (driveLetter.Contains(":")) AndAlso Not IO.Path.IsPathRooted(driveLetter) Then
                     m_DriveLetter = Left(driveLetter, 1) & ":"
                 Else
                     m_DriveLetter = driveLetter
@@ -695,35 +754,21 @@ Public Module GuardianConfigConstants
             ' These locations, like the client log location above, are always rebuilt from the
             ' drive and base folder, so the values the XML holds for them are dropped on load.
             ' XsdLocation is the only path here kept from the file, and it only gains a trailing
-            ' backslash.
+            ' separator.
             guardianConfig.ServerConfig.ConfigFileLocation = Common.TextUtils.Concatenate(m_GuardianBasePath, ConfigFolder)
             guardianConfig.ServerConfig.LogFileLocation = Common.TextUtils.Concatenate(m_GuardianBasePath, LogFolder)
             guardianConfig.ServerConfig.ReceiptFileLocation = Common.TextUtils.Concatenate(m_GuardianBasePath, ReceiptFolder)
             guardianConfig.ServerConfig.ReportLocation = Common.TextUtils.Concatenate(m_GuardianBasePath, ReportFolder)
 
-            If Right(guardianConfig.ServerConfig.LogFileLocation, 1) <> "\" Then
-                guardianConfig.ServerConfig.LogFileLocation = guardianConfig.ServerConfig.LogFileLocation & "\"
-            End If
-
-            ' If XsdLocation is absent from the file, Right returns "" and the value becomes just
-            ' "\".
-            If Right(guardianConfig.ServerConfig.XsdLocation, 1) <> "\" Then
-                guardianConfig.ServerConfig.XsdLocation = guardianConfig.ServerConfig.XsdLocation & "\"
-            End If
-            If Right(guardianConfig.ServerConfig.ConfigFileLocation, 1) <> "\" Then
-                guardianConfig.ServerConfig.ConfigFileLocation = guardianConfig.ServerConfig.ConfigFileLocation & "\"
-            End If
-
-            If Right(guardianConfig.ServerConfig.ReceiptFileLocation, 1) <> "\" Then
-                guardianConfig.ServerConfig.ReceiptFileLocation = guardianConfig.ServerConfig.ReceiptFileLocation & "\"
-            End If
-
-            If Right(guardianConfig.ClientConfig.LogFileLocation, 1) <> "\" Then
-                guardianConfig.ClientConfig.LogFileLocation = guardianConfig.ClientConfig.LogFileLocation & "\"
-            End If
-            If Right(guardianConfig.ClientConfig.XsdLocation, 1) <> "\" Then
-                guardianConfig.ClientConfig.XsdLocation = guardianConfig.ClientConfig.XsdLocation & "\"
-            End If
+            ' Each folder ends in this machine's path separator (FileSystem.ParsePath turns "\"
+            ' into it). An XsdLocation absent from the file stays empty.
+            guardianConfig.ServerConfig.LogFileLocation = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.LogFileLocation)
+            guardianConfig.ServerConfig.XsdLocation = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.XsdLocation)
+            guardianConfig.ServerConfig.ConfigFileLocation = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.ConfigFileLocation)
+            guardianConfig.ServerConfig.ReceiptFileLocation = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.ReceiptFileLocation)
+            guardianConfig.ServerConfig.ReportLocation = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.ReportLocation)
+            guardianConfig.ClientConfig.LogFileLocation = Common.FileSystem.ParsePath(guardianConfig.ClientConfig.LogFileLocation)
+            guardianConfig.ClientConfig.XsdLocation = Common.FileSystem.ParsePath(guardianConfig.ClientConfig.XsdLocation)
 
 
             'now tidy up
@@ -822,10 +867,7 @@ Public Module GuardianConfigConstants
                 MsgBox("Can't write Config file because no location was provided")
             Else
                 'the config is written to the guardian server config location
-                pathToUse = guardianConfig.ServerConfig.ConfigFileLocation
-                If Microsoft.VisualBasic.Right(pathToUse, 1) <> "\" Then
-                    pathToUse = pathToUse & "\"
-                End If
+                pathToUse = Common.FileSystem.ParsePath(guardianConfig.ServerConfig.ConfigFileLocation)
 
                 ' StreamWriter creates GuardianConfig.xml or overwrites an existing one at that
                 ' path.

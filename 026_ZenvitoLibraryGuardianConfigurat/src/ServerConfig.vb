@@ -425,7 +425,7 @@ Public Class ServerConfig
         End Set
     End Property
 
-    Public Property SagePayID As String
+    Public Property NorsaToID As String
         Get
             Return _sagePayID
         End Get

@@ -20,7 +20,7 @@ Public Class TmsCall
     ''' Runs tmscall.vbs from the given folder with strParameter. Any failure is swallowed, so the
     ''' caller gets no sign that the script did not run.
     ''' </summary>
-    Public Sub DoTmsCall(ByVal strScriptLocation As String, ByVal strParameter As String)
+    Public Sub DoTmsCall(ByVal strScriptLocation As String, Optional ByVal strParameter As String = "")
         Try
             Zenvito.Library.Common.ProcessUtils.ShellProcess(TextUtils.Concatenate(FileSystem.ParsePath(strScriptLocation, FileSystem.OS.USING_REMOTE_OS), TmsCall.VBSCRIPT, "", "", "", "", "", "", "", "", "", "", "", "", ""), True, strParameter)
         Catch ex As Exception

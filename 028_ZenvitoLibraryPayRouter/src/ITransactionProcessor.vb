@@ -47,12 +47,12 @@ Public Interface ITransactionProcessor
     ''' Visual Basic compiles Optional default values into each call site. Changing the True default
     ''' of getEntryOnPed, or any other default here, only affects callers once they are recompiled.
     ''' </summary>
-    Function CardEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, ByVal dccLookup As Boolean, ByVal validateCurrencies As Boolean, Optional ByVal getCustomerCountryCode As Boolean = False, Optional ByVal getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode
+    Function CardEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, Optional ByVal dccLookup As Boolean = False, Optional ByVal validateCurrencies As Boolean = False, Optional ByVal getCustomerCountryCode As Boolean = False, Optional ByVal getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode
     ''' <summary>
     ''' Optional parameters are positional. A new one must go after convertoToSaveRequest, or
     ''' existing calls that pass allowPinBypass by position will bind to the wrong argument.
     ''' </summary>
-    Function AuthoriseTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByVal autoConfirmTransaction As Boolean, Optional ByVal proessAsPinBypass As Boolean = False, Optional ByVal allowPinBypass As Boolean = False, Optional ByVal convertoToSaveRequest As Boolean = False) As MethodReturnCodes.MethodReturnCode
+    Function AuthoriseTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, Optional ByVal autoConfirmTransaction As Boolean = False, Optional ByVal proessAsPinBypass As Boolean = False, Optional ByVal allowPinBypass As Boolean = False, Optional ByVal convertoToSaveRequest As Boolean = False) As MethodReturnCodes.MethodReturnCode
     Function AuthoriseTaxfreeTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
     Function VoiceAuthoriseTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
     ''' <summary>

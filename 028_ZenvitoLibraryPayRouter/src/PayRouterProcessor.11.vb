@@ -30,7 +30,7 @@ Partial Public Class PayRouterProcessor
 	  ByVal transactionStartDate As String, _
 	  ByVal transactionEndDate As String, _
 	  ByVal settledTransactions As Boolean _
-	 ) As MethodReturnCodes.MethodReturnCode
+	 ) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.FormattedDetailReport
 
 		' Stays UnhandledError when validation fails, and also when the report fails with an
 		' unrecoverable comms error. In the maintained case that value is what drops the shared
@@ -176,7 +176,7 @@ Partial Public Class PayRouterProcessor
 	''' <summary>
 	''' Same flow as FormattedDetailReport, with a shorter list of transaction types and fields.
 	''' </summary>
-	Public Function CsvDetailReport(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal reportLocation As String, ByVal reportName As String, ByVal reportClientId As String, ByVal transactionStartDate As String, ByVal transactionEndDate As String, ByVal settledTransactions As Boolean) As MethodReturnCodes.MethodReturnCode
+	Public Function CsvDetailReport(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal reportLocation As String, ByVal reportName As String, ByVal reportClientId As String, ByVal transactionStartDate As String, ByVal transactionEndDate As String, ByVal settledTransactions As Boolean) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.CsvDetailReport
 
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
 
@@ -286,7 +286,7 @@ Partial Public Class PayRouterProcessor
 	''' Asks the gateway which fuel products the card in transactionInfo may buy. On success it
 	''' stores the answer in transactionInfo.FuelProductInfo.
 	''' </summary>
-	Public Function FuelProductEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
+	Public Function FuelProductEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.FuelProductEnquiry
 
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
 
@@ -398,7 +398,7 @@ Partial Public Class PayRouterProcessor
 	''' validation; any exception, such as a null password reaching password.Length, is swallowed by
 	''' the empty Catch and also gives ReaderUnavailable.
 	''' </summary>
-	Public Function GetCardReaderStatus(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, Optional ByRef transactionInfo As TransactionInfo = Nothing) As CurrentCardReaderStatus
+	Public Function GetCardReaderStatus(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, Optional ByRef transactionInfo As TransactionInfo = Nothing) As CurrentCardReaderStatus Implements ITransactionProcessor.GetCardReaderStatus
 		Dim mrc As MethodReturnCodes.MethodReturnCode
 		Dim ccrs As CurrentCardReaderStatus = CurrentCardReaderStatus.ReaderUnavailable
 		' Starts as CommsError, not UnhandledError, and only changes on the per-call login path.
@@ -498,7 +498,7 @@ Partial Public Class PayRouterProcessor
 	''' Reads the CVV from the PIN pad into transactionInfo.Cv2Number. minimumLength and
 	''' maximumLength go to the PIN pad unchecked.
 	''' </summary>
-	Public Function GetCv2DataEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
+	Public Function GetCv2DataEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetCv2DataEntry
 		' Starts as CommsError, so a PIN pad failure or an exception swallowed by the empty Catch
 		' is reported as CommsError.
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CommsError
@@ -582,7 +582,7 @@ Partial Public Class PayRouterProcessor
 	''' Reads the card expiry date from the PIN pad into transactionInfo.ExpiryDate, with the two
 	''' halves reordered.
 	''' </summary>
-	Public Function GetExpiryDateEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
+	Public Function GetExpiryDateEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetExpiryDateEntry
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CommsError
 
 		Try

@@ -17,7 +17,7 @@ Partial Public Class PayRouterProcessor
     ''' Runs a voice referral on the card terminal and writes the outcome into transactionInfo.
     ''' Exceptions are caught silently, and the code assigned last is returned.
     ''' </summary>
-    Public Function PedReferral(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As Zenvito.Library.TransactionData.TransactionInfo, referralPassword As String) As Common.MethodReturnCodes.MethodReturnCode
+    Public Function PedReferral(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As Zenvito.Library.TransactionData.TransactionInfo, referralPassword As String) As Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.PedReferral
         ' This starts as a comms error, so any path that never reaches the referral reports a
         ' comms error. That includes missing parameters and a failed StartClient.
         Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
@@ -144,7 +144,7 @@ Partial Public Class PayRouterProcessor
     ''' Converts card numbers to tokens, or tokens back to card numbers, in one gateway call. The
     ''' direction depends on tokenInfo.TransType, and the results are mapped back into tokenInfo.
     ''' </summary>
-    Public Function GetBulkPanTokens(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef tokenInfo As TokenInfo) As MethodReturnCodes.MethodReturnCode
+    Public Function GetBulkPanTokens(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef tokenInfo As TokenInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetBulkPanTokens
         Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
         Try
             ' Only null is rejected here. An empty password is still accepted and switches login
@@ -302,7 +302,7 @@ Partial Public Class PayRouterProcessor
     ''' session, login or status call goes to the caller. A rejected argument returns the initial
     ''' code unchanged and writes neither XML log node.
     ''' </summary>
-    Public Function BulkCloudPaymentsStatus(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef paymentInfo As PaymentInfo) As MethodReturnCodes.MethodReturnCode
+    Public Function BulkCloudPaymentsStatus(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef paymentInfo As PaymentInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.BulkCloudPaymentsStatus
 
         ' Every early rejection below returns this initial value untouched, because nothing else
         ' assigns returnCode on those paths.
@@ -413,7 +413,7 @@ Partial Public Class PayRouterProcessor
     ''' Returns an empty string when no persistent session is held. The status code is read but
     ''' discarded, and only the message is returned.
     ''' </summary>
-    Public Function GetStatusMessage() As String Implements Common.ITransactionProcessor.GetStatusMessage
+    Public Function GetStatusMessage() As String Implements ITransactionProcessor.GetStatusMessage
         Dim strReturnString As String = ""
         If _logXmlTransaction = True Then
             ' The start node always records an empty string, because it is written before the
@@ -435,7 +435,7 @@ Partial Public Class PayRouterProcessor
     End Function
 
     ' IP_3045
-    Public Function PreAuthDetailReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionStartDate As String, transactionEndDate As String, status As TransactionStatus, preAuthReference As String, preAuthRefPrefix As String) As MethodReturnCodes.MethodReturnCode Implements Common.ITransactionProcessor.PreAuthDetailReport
+    Public Function PreAuthDetailReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionStartDate As String, transactionEndDate As String, status As TransactionStatus, preAuthReference As String, preAuthRefPrefix As String) As MethodReturnCodes.MethodReturnCode
         Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or reportLocation Is Nothing Or reportName Is Nothing Or reportClientId Is Nothing Or transactionStartDate Is Nothing Or transactionEndDate Is Nothing Then
@@ -578,7 +578,7 @@ Partial Public Class PayRouterProcessor
     ''' The session handling matches the other report methods, and rejected arguments return the
     ''' initial code without connecting.
     ''' </summary>
-    Public Function TransactionViewerReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionReference As Integer, transactionAmount As String, transactionStartDate As String, transactionEndDate As String) As MethodReturnCodes.MethodReturnCode Implements Common.ITransactionProcessor.TransactionViewerReport
+    Public Function TransactionViewerReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionReference As Integer, transactionAmount As String, transactionStartDate As String, transactionEndDate As String) As MethodReturnCodes.MethodReturnCode
         Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or reportLocation Is Nothing Or reportName Is Nothing Or reportClientId Is Nothing Or transactionStartDate Is Nothing Or transactionEndDate Is Nothing Or transactionAmount Is Nothing Then

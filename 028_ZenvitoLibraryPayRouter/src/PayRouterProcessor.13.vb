@@ -134,19 +134,19 @@ Partial Public Class PayRouterProcessor
     ''' <summary>
     ''' Reports the last PerformAction value stored on this instance.
     ''' </summary>
-    Public ReadOnly Property NextActionToPerform() As PerformAction
+    Public ReadOnly Property NextActionToPerform() As PerformAction Implements ITransactionProcessor.NextActionToPerform
         Get
             Return _performAction
         End Get
     End Property
 
-    Public ReadOnly Property LoggedIn() As Boolean
+    Public ReadOnly Property LoggedIn() As Boolean Implements ITransactionProcessor.LoggedIn
         Get
             Return _loggedIn
         End Get
     End Property
 
-    Public Property TerminalInstructionTrigger() As String
+    Public Property TerminalInstructionTrigger() As String Implements ITransactionProcessor.TerminalInstructionTrigger
         Get
             Return _terminalInstructionTrigger
         End Get
@@ -339,7 +339,7 @@ Partial Public Class PayRouterProcessor
     ''' <summary>
     ''' Does nothing when no maintained session exists.
     ''' </summary>
-    Public Sub SetRemoveCardStatusToError()
+    Public Sub SetRemoveCardStatusToError() Implements ITransactionProcessor.SetRemoveCardStatusToError
         If _session Is Nothing = False Then
             _session.SetRemoveCardStatusToError()
         End If
@@ -349,7 +349,7 @@ Partial Public Class PayRouterProcessor
     ''' The values are only stored here. The sessions opened in this file are started with the fixed
     ''' locale "en-IE".
     ''' </summary>
-    Public Sub SetLocale(languageCode As String, prLocaleId As String)
+    Public Sub SetLocale(languageCode As String, prLocaleId As String) Implements ITransactionProcessor.SetLocale
         _merchantLanguageCode = languageCode
 
         _prLocaleId = prLocaleId

@@ -819,9 +819,9 @@ Partial Public Class PayRouterProcessor
     ''' <returns>Returns true or false depending on whether the client was granted the requested priveledge 
     ''' See PayRouterTransactionProcessor.LoginPrivilege enumerator for available types.</returns>
     ''' <remarks></remarks>
-    Public Function GetClientPrivilege(ByVal privilege As LoginPrivilege) As Boolean
+    Public Function GetClientPrivilege(ByVal privilege As LoginPrivilege) As Boolean Implements ITransactionProcessor.GetClientPrivilege
 
-        ' Not part of ITransactionProcessor. Returns False when _login is Nothing. _loggedIn
+        ' Returns False when _login is Nothing. _loggedIn
         ' is not checked, so the answer comes from whatever _login holds, including after a
         ' failed login.
         Dim bHasPrivilege As Boolean = False

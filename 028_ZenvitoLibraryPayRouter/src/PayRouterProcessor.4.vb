@@ -6,7 +6,7 @@ Imports Zenvito.Library.PrClient
 Partial Public Class PayRouterProcessor
     Implements ITransactionProcessor
 
-    Public Function CardEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, ByVal dccLookup As Boolean, ByVal validateCurrencies As Boolean, Optional ByVal getCustomerCountryCode As Boolean = False, Optional ByVal getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode
+    Public Function CardEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, Optional ByVal dccLookup As Boolean = False, Optional ByVal validateCurrencies As Boolean = False, Optional ByVal getCustomerCountryCode As Boolean = False, Optional ByVal getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.CardEnquiry
 
         ' result starts at InternalError, so every early return and every path that never sets
         ' it reports InternalError.

@@ -567,10 +567,10 @@ Partial Public Class PayRouterProcessor
 
     ''' <summary>
     ''' Confirms a card transaction as authorised, declined or cancelled and sends its EMV data
-    ''' and feature flags. This method is not part of ITransactionProcessor, and the caller
+    ''' and feature flags. The caller
     ''' names the owning client.
     ''' </summary>
-    Public Function ConfirmTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal ownerClientId As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionData.TransactionInfo, ByVal confirmType As PayRouterProcessor.ConfirmationType) As Common.MethodReturnCodes.MethodReturnCode
+    Public Function ConfirmTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal ownerClientId As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionData.TransactionInfo, ByVal confirmType As PayRouterProcessor.ConfirmationType) As Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.ConfirmTransaction
         Const RET_VAL_FAILED_CONNECT = 2
 
         Dim retVal As MethodReturnCode = MethodReturnCode.UnexpectedError

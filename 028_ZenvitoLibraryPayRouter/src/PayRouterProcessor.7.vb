@@ -39,7 +39,7 @@ Partial Public Class PayRouterProcessor
                                 ByRef transactionInfo As TransactionInfo, _
                                 ByRef tillInformation As TillInformation) _
                             As MethodReturnCodes.MethodReturnCode _
-                                Implements Library.Common.ITransactionProcessor.StartTransaction
+                                Implements ITransactionProcessor.StartTransaction
 
         ' The result is UNDEFINED_ERROR, VALUE_ERROR or SUCCESSFUL, or InternalLogin's code
         ' when login fails.
@@ -326,7 +326,7 @@ Partial Public Class PayRouterProcessor
                              ByVal printCustomerHeader As Boolean, _
                              ByVal duplicateReceipt As Boolean) _
                          As MethodReturnCodes.MethodReturnCode _
-                             Implements Library.Common.ITransactionProcessor.ReceiptData
+                             Implements ITransactionProcessor.ReceiptData
 
 
         ' Returns SUCCESSFUL only when rendered receipts were fetched. The header and
@@ -477,7 +477,7 @@ Partial Public Class PayRouterProcessor
                                        ByRef connectionInfo As ConnectionInfo, _
                                        ByRef paymentInfo As PaymentInfo) _
                                     As MethodReturnCodes.MethodReturnCode _
-                                    Implements Library.Common.ITransactionProcessor.CheckPaymentStatus
+                                    Implements ITransactionProcessor.CheckPaymentStatus
 
         Dim rtn As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
 
@@ -611,7 +611,7 @@ Partial Public Class PayRouterProcessor
                                   ByRef connectionInfo As ConnectionInfo, _
                                   ByRef paymentInfo As PaymentInfo _
                             ) As MethodReturnCodes.MethodReturnCode _
-                                Implements Library.Common.ITransactionProcessor.PaymentAction
+                                Implements ITransactionProcessor.PaymentAction
 
         Dim rtn As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
 

@@ -33,7 +33,7 @@ Partial Public Class PayRouterProcessor
     ''' MethodReturnCode.CriticalError - Critical Error, do not bypass</returns>
     Public Function DccEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String,
                                       ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) _
-        As MethodReturnCodes.MethodReturnCode
+        As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.DccEnquiry
         ' Starts as CriticalError and stays so when validation fails, when the parameters object
         ' is missing, when login does not return Successful, or when the gateway reports
         ' UnrecoverableCommsError. With a maintained connection a CriticalError outcome also logs
@@ -233,7 +233,7 @@ Partial Public Class PayRouterProcessor
     ''' </summary>
     Public Function TaxFreeRefundDataEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal refundIdentifier As Integer,
                                       ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) _
-        As MethodReturnCodes.MethodReturnCode
+        As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.TaxFreeRefundDataEnquiry
 
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
         Dim continueProcess As Boolean
@@ -340,7 +340,7 @@ Partial Public Class PayRouterProcessor
     ''' </summary>
     Public Function TaxFreeFormNumberInfo(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal ownerClientid As String,
                                       ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) _
-        As MethodReturnCodes.MethodReturnCode
+        As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.TaxFreeFormNumberInfo
 
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
         Dim continueProcess As Boolean
@@ -471,7 +471,7 @@ Partial Public Class PayRouterProcessor
     ''' </summary>
     Public Function TaxFreeConfirmation(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal ownerClientid As String,
                                       ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByVal confirmType As ConfirmationType) _
-        As MethodReturnCodes.MethodReturnCode
+        As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.TaxFreeConfirmation
 
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
         Dim continueProcess As Boolean
@@ -579,7 +579,7 @@ Partial Public Class PayRouterProcessor
     ''' MethodReturnCode.Successful - Success
     ''' MethodReturnCode.TransactionError - Transaction error, do not bypass
     ''' MethodReturnCode.CriticalError - Critical Error, do not bypass</returns>
-    Public Function GetCashbackOnTerminal(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByVal maximumValue As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode
+    Public Function GetCashbackOnTerminal(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByVal maximumValue As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetCashbackOnTerminal
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
         Dim continueProcess As Boolean
         Dim session As PRClientSession

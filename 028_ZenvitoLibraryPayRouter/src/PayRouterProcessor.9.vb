@@ -378,11 +378,10 @@ Partial Public Class PayRouterProcessor
     End Function
 
     ''' <summary>
-    ''' This method does not implement ITransactionProcessor, so it is reached only through
-    ''' PayRouterProcessor itself. responseCode and availableBalance are written only on the
-    ''' paths below; otherwise they keep the caller's values.
+    ''' responseCode and availableBalance are written only on the paths below; otherwise they
+    ''' keep the caller's values.
     ''' </summary>
-    Public Function GiftCardAdmin(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal adminFunction As GiftCardAdminFunction, ByVal cardDetails1 As String, ByVal cardDetails2 As String, ByVal currencyCode As String, ByVal amount As Integer, ByVal referenceText As String, ByRef responseCode As GiftCardAdminResponseCode, ByRef availableBalance As Integer) As Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode
+    Public Function GiftCardAdmin(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal adminFunction As GiftCardAdminFunction, ByVal cardDetails1 As String, ByVal cardDetails2 As String, ByVal currencyCode As String, ByVal amount As Integer, ByVal referenceText As String, ByRef responseCode As GiftCardAdminResponseCode, ByRef availableBalance As Integer) As Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GiftCardAdmin
 
         Dim methodReturnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
 

@@ -92,6 +92,7 @@ Public Class PRClientDccPrompt
     Public Enum PRDCCPROMPT_RESPONSECODE
         PRDCCPROMPT_RC_AUTHORISED = 0
         PRDCCPROMPT_RC_DECLINED = 1
+        PRDCCPROMPT_RC_ACCEPTED = PRDCCPROMPT_RC_AUTHORISED
     End Enum
 
     ' Prompt Options values

@@ -95,7 +95,7 @@ Public Class PRClientProductInfo
 								m_lErrorCode = oPktHdr.lPktErrorCode
 							End If
 							' The filtered code and message overwrite the values just read.
-							_session.FilterPayRouterError(lPrErrorCode:=m_lErrorCode, strppErrorMsg:=m_strErrorMessage, Me.m_lErrorCode, Me.m_strErrorMessage)
+							_session.FilterPayRouterError(lErrorCode:=m_lErrorCode, strErrorMessage:=m_strErrorMessage, Me.m_lErrorCode, Me.m_strErrorMessage)
 
 						Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 							m_strErrorMessage = "Connection to PayRouter closed"
@@ -388,7 +388,7 @@ Public Class PRClientProductInfo
         Get
             ' Reading passes the message through ObscureNumericStrings; the stored text is kept as
             ' it was set.
-            strErrorMessage = ObscureNumericStrings(m_strErrorMessage)
+            strErrorMessage = ObscureData.ObscureNumericStrings(m_strErrorMessage, 13, 6, 4)
         End Get
         Set(value As String)
             m_strErrorMessage = value

@@ -129,7 +129,7 @@ Public Class PRClientReceiptInfo
                             Else
                                 m_lErrorCode = oPktHdr.lPktErrorCode
                             End If
-                            _session.FilterPayRouterError(lPrErrorCode:=m_lErrorCode, strppErrorMsg:=m_strErrorMessage, Me.m_lErrorCode, Me.m_strErrorMessage)
+                            _session.FilterPayRouterError(lErrorCode:=m_lErrorCode, strErrorMessage:=m_strErrorMessage, Me.m_lErrorCode, Me.m_strErrorMessage)
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
@@ -255,7 +255,7 @@ Public Class PRClientReceiptInfo
 
     Public Property strErrorMessage() As String
         Get
-            strErrorMessage = ObscureNumericStrings(m_strErrorMessage)
+            strErrorMessage = ObscureData.ObscureNumericStrings(m_strErrorMessage, 13, 6, 4)
         End Get
         Set(value As String)
             m_strErrorMessage = value

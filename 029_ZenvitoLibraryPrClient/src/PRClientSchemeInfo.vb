@@ -7,6 +7,7 @@ Imports Zenvito.Library.TransactionData
 ''' configuration, keeping the result or the error for the properties below.
 ''' </summary>
 Public Class PRClientSchemeInfo
+    Private Const lOK As Integer = 0
     Private m_strErrorMessage As String = ""
 	Private m_lErrorCode As Integer
     Private m_strMerchantNumber As String = ""
@@ -27,18 +28,18 @@ Public Class PRClientSchemeInfo
 			' code 30000.
 			Dim cardConfiguration As New TPRCardConfiguration(session:=_session)
 
-			cardConfiguration.ReadConfiguration(strConfigFileLocation:=_session.Parameters.strOfflineConfigFileLocation, bIsService:=False,
-												 lMerchantID:=_session.GetCurrentMerchantID(), lClientID:=_session.GetCurrentClientID())
+			cardConfiguration.ReadConfiguration(strConfigFileLoc:=_session.Parameters.strOfflineConfigFileLocation, bReadGeneralSectionOnly:=False,
+												 strMerchantID:=_session.GetCurrentMerchantID(), strClientID:=_session.GetCurrentClientID())
 
 
-			If (cardConfiguration.GetMerchantNoAndTid(strOfflineConfigFileLoc, strMerchantId, strClientID, strScheme, strMerchantNumber, strTerminalId) <> Constants.lOK) Then
+			If (cardConfiguration.GetMerchantNoAndTid(strOfflineConfigFileLoc, strMerchantId, strClientID, strScheme, strMerchantNumber, strTerminalId) <> lOK) Then
 				m_strErrorMessage = cardConfiguration.strErrorMessage
 				m_lErrorCode = cardConfiguration.lErrorCode
 			Else
 				' The stored merchant number and terminal ID change only on a successful lookup.
 				m_strMerchantNumber = strMerchantNumber
 				m_strTerminalId = strTerminalId
-				GetMidAndTidForScheme = Constants.lOK
+				GetMidAndTidForScheme = lOK
 			End If
 
 			cardConfiguration = Nothing

@@ -514,8 +514,6 @@ Public Class PRClientSession
             StopClient = CommsResult.PRRES_SUCCESS     'Always Return Success, as there's the chance to fail half way through the disconnection process leaving some objects halfway destroyed.
             If StopClient = CommsResult.PRRES_FAILURE Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 
-            'close off the logging by setting the objects to nothing
-            goLog = Nothing
         Catch ex As Exception
             m_strErrorMessage = "PRClientSession.StopClient() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR

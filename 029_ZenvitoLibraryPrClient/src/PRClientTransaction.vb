@@ -1971,7 +1971,7 @@ LocalError:
             ' Mark transaction type as a normal sale with amount x pence
             .lCardClass = PRClientTransInfo.PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_CREDITDEBIT
         End With
-        oExtraInfo.bSamZalbeNixGiftCardTxn = False
+        oExtraInfo.bWeltaNiaGiftCardTxn = False
         If oOfflineTransaction.SaveTransactionToFile(oTxInfo, oExtraInfo) <> RETURNCODE_SUCCEEDED Then
             m_strErrorMessage = oOfflineTransaction.strErrorMessage
             m_lErrorCode = oOfflineTransaction.lErrorCode

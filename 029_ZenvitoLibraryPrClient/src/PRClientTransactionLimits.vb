@@ -337,7 +337,7 @@ Public Class PRClientTransactionLimits
 		Dim lRetCode As Integer
 		Dim strFields(0) As String
 		Dim objCSVRecord As CSVRecord
-		Dim intFieldsCounted As Short
+		Dim intFieldsCounted As Integer
 
 		Try
 

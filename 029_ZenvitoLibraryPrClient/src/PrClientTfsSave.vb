@@ -541,7 +541,7 @@ Private Function BreakOutPayload(strPacket As String) As Integer
 
       ' Call the rendered taxfree class
       Dim slip As New StoreTaxfreeForm
-      slip.StoreRenderedImage(_session.Parameters.strConfigFileLocation, m_strRenderedCheck)
+      slip.Store(_session.Parameters.strConfigFileLocation, m_strRenderedCheck)
     End If
 
     If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 Then

@@ -39,6 +39,10 @@ Public Class PRClientTransInfo
         PRTRANSINFO_TT_PREAUTHPARTIAL = 11
         PRTRANSINFO_TT_FINALSALEADVISE = 12
         PRTRANSINFO_TT_ACCOUNTVERIFICATION = 13
+        ' Other spellings of the types above, with the same values.
+        PRTRANSINFO_TT_UNKNOWN = PRTRANSINFO_TT_NONE
+        PRTRANSINFO_TT_PREAUTH_REFUND = PRTRANSINFO_TT_PREAUTHREFUND
+        PRTRANSINFO_TT_FINAL_REFUND = PRTRANSINFO_TT_FINALREFUND
     End Enum
     ''' <summary>
     ''' NONE (0) means no result is stored. Construction and InitFields both set it, so reading NONE
@@ -211,6 +215,7 @@ Public Class PRClientTransInfo
         PRTRANSINFO_PIN_METHOD3 = 3
         PRTRANSINFO_PIN_METHOD4 = 4
         PRTRANSINFO_PIN_OTHER = 5
+        PRTRANSINFO_PE_NONE = PRTRANSINFO_PIN_NONE
     End Enum
 
     ''' <summary>

@@ -8,6 +8,13 @@ Public Class RequestHandler
     Private _errorInfo As ErrorInfo
     Private _cancel As Boolean = False
 
+    ''' <summary>The results of HandleRequest.</summary>
+    Public Enum RequestHandlerReturnCodes
+        COMPLETED = 0
+        PROCESSING = 1
+        TERMINATED = 2
+    End Enum
+
     ''' <summary>
     ''' Handles a request
     ''' </summary>

@@ -16,6 +16,8 @@ Public Class SqlServicePacket
         SqlQuery
         FieldsList
         Hash
+        SqlServiceCommand = SqlQuery
+        SqlServiceData = FieldsList
     End Enum
 
     Public Enum ResponseFields
@@ -23,6 +25,8 @@ Public Class SqlServicePacket
         Hash
         FieldNameList
         RecordCount
+        SqlServiceData = FieldsList
+        SqlServiceFieldList = FieldNameList
     End Enum
 
     ''' <summary>

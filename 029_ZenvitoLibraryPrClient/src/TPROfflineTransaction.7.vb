@@ -101,7 +101,7 @@ Partial Friend Class TPROfflineTransaction
 
 
             Case TRANSACTION_ERRORTYPES.TRANS_ET_TRANSMODENOTSUPPORTED
-                If oTxInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODES.PRTRANSINFO_TM_PREAUTH Then
+                If oTxInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_MAILORDER Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.MSG_EJCOMMNOPRECOMM)
                     m_lErrorCode = 14700
                 Else

@@ -184,7 +184,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Always transaction mode
             astrPayLoadFields(4) = GetTransModeTypeStr(oTxInfo.lTransactionMode)
             ' Always force online
-            If oExtraInfo.bSamZalbeNixGiftCardTxn Then
+            If oExtraInfo.bWeltaNiaGiftCardTxn Then
                 ' The gift card flag takes precedence, so lForceOnline is ignored whenever it is
                 ' set.
                 astrPayLoadFields(5) = "3"

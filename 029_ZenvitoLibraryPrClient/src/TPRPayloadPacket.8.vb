@@ -487,7 +487,7 @@ Partial Friend Class TPRPayLoadPacket
             ' An empty data entry field leaves the earlier lDataEntry value in place, but the
             ' force online value below is always overwritten.
             If (vArray(0) <> "") Then
-                oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRYMODE)
+                oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
             End If
             oTxInfo.strPan = vArray(1)
             oTxInfo.strTrack2Data = vArray(2)
@@ -546,11 +546,11 @@ Partial Friend Class TPRPayLoadPacket
                 ' Field 1 is the true data entry mode, kept in oExtraInfo. Field 0 is the mode
                 ' recorded on the transaction. An empty value leaves either one unchanged.
                 If (vArray(1) <> "") Then
-                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRYMODE)
+                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
                 End If
 
                 If (vArray(0) <> "") Then
-                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRYMODE)
+                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
                 End If
                 oTxInfo.strPan = vArray(2)
                 oTxInfo.strTrack2Data = vArray(3)
@@ -602,11 +602,11 @@ Partial Friend Class TPRPayLoadPacket
                 ' The same mapping as the encrypted branch; keep the two in step when fields
                 ' change.
                 If (vArray(1) <> "") Then
-                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRYMODE)
+                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
                 End If
 
                 If (vArray(0) <> "") Then
-                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRYMODE)
+                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
                 End If
                 oTxInfo.strPan = vArray(2)
                 oTxInfo.strTrack2Data = vArray(3)

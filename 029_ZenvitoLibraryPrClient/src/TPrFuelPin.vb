@@ -6,6 +6,7 @@ Friend Class TPrFuelPin
 
   Enum PRPIN_ALGORITHM
     PRPIN_AL_GARVOTIX
+    PRPIN_AL_MAXOL = PRPIN_AL_GARVOTIX
   End Enum
 
   Private m_strErrorMessage As String

@@ -481,7 +481,7 @@ Friend Class TPrFuelcardChecks
                                     End If
 
                                     'set flags if necessary
-                                    bBunkerCard = IIf((lFuelChecksBitmap And PC_ISBUNKERCARD), True, False)
+                                    bBunkerCard = VB.IIf((lFuelChecksBitmap And PC_ISBUNKERCARD), True, False)
 
                                     'Identify card type and get the card scheme name - appended to all requests
                                     'problems if processing multiple cards
@@ -495,7 +495,7 @@ Friend Class TPrFuelcardChecks
                                     ' This comes from PC_PRINTBUNKERTOTAL, not PC_ISBUNKERCARD. On
                                     ' the chip path ProcessFuelCardEnquiryStage sets it from
                                     ' CommercialFuel instead.
-                                    m_bPrintBunkerTotal = IIf((lFuelChecksBitmap And PC_PRINTBUNKERTOTAL), True, False) 'Set the flag back
+                                    m_bPrintBunkerTotal = VB.IIf((lFuelChecksBitmap And PC_PRINTBUNKERTOTAL), True, False) 'Set the flag back
 
                                     CardCheckCardEnquiryStage = 0
                                 End If
@@ -882,11 +882,11 @@ Friend Class TPrFuelcardChecks
 
                                 ' These three flags are written whatever the outcome of the checks
                                 ' above.
-                                m_bNoSigIfPinverified = IIf((lFuelChecksBitmap And PC_NOSIGNATURE), True, False)
+                                m_bNoSigIfPinverified = VB.IIf((lFuelChecksBitmap And PC_NOSIGNATURE), True, False)
                                 m_bAllowPinBypassKeyedTxn =
-                                    IIf((lFuelChecksBitmap And PC_KEYENTRYALLOWPINBYPASS), True, False)
+                                    VB.IIf((lFuelChecksBitmap And PC_KEYENTRYALLOWPINBYPASS), True, False)
                                 m_bPrintBunkerTotal =
-                                    IIf((lFuelChecksBitmap And PC_PRINTBUNKERTOTAL), True, False) 'Set the flag back
+                                    VB.IIf((lFuelChecksBitmap And PC_PRINTBUNKERTOTAL), True, False) 'Set the flag back
 
                                 'Identify card type and get the card scheme name - appended to all requests
                                 m_strCardSchemeName =
@@ -2248,7 +2248,7 @@ Friend Class TPrFuelcardChecks
                     m_bPinRequired = True
                     ' Bypass follows PC_PETROLPINBYPASS, the same flag that chose bit 1024 or 2048
                     ' at enquiry.
-                    m_bPinBypassAllowed = IIf(lFuelChecksBitmap And PC_PETROLPINBYPASS, True, False)
+                    m_bPinBypassAllowed = VB.IIf(lFuelChecksBitmap And PC_PETROLPINBYPASS, True, False)
                     GetPin = 0
                 End If
 

@@ -129,7 +129,7 @@ Partial Public Class Background
             Me.BackgroundSplash.Background = brush
         End If
 
-        If _guardianConfig.ClientConfig.DisplaySagepayLogo = False Then
+        If _guardianConfig.ClientConfig.DisplayNorsatoLogo = False Then
             ' Hidden keeps the logo's layout space, so hiding it does not shift the rest of the
             ' layout.
             Me.SagePayLogo.Visibility = Windows.Visibility.Hidden
