@@ -10,6 +10,28 @@ Public Module MethodReturnCodes
         Success = 0
         FatalError = 1
         NonFatalError = 2
+        ' The PayRouter processor's spellings (028). 1 is the unrecoverable result that drops a
+        ' held PayRouter connection; 2 is a failure reported by PayRouter or its connection.
+        Successful = Success
+        Failure = FatalError
+        GeneralFail = FatalError
+        InternalError = FatalError
+        UnexpectedError = FatalError
+        UNDEFINED_ERROR = FatalError
+        CriticalError = FatalError
+        ProcessingError = FatalError
+        GeneralError = FatalError
+        UnhandledError = FatalError
+        UnrecoverableCommsError = FatalError
+        LoggingRequired = FatalError
+        LoginFailure = NonFatalError
+        ConnectionFailure = NonFatalError
+        CommunicationError = NonFatalError
+        VALUE_ERROR = NonFatalError
+        TransactionError = NonFatalError
+        GeneralFailure = NonFatalError
+        CommsError = NonFatalError
+        Fail = NonFatalError
     End Enum
 
 End Module

@@ -194,6 +194,11 @@ Friend Class TPrConfirmPacket
         End Set
     End Property
 
+    ''' <summary>
+    ''' A commercial card is sent with card class "C" (a fuel transaction's "P" comes first).
+    ''' </summary>
+    Public Property bCommercialCard As Boolean
+
     Public Property [Session] As PRClientSession
 
     ''' <summary>
@@ -301,12 +306,12 @@ Friend Class TPrConfirmPacket
                     strReqFields(FLDID_REQ_EMVIACONLINE) = m_oTxInfo.strEmvIacOnline
                     strReqFields(FLDID_REQ_EMVIACDEFAULT) = m_oTxInfo.strEmvIacDefault
                     strReqFields(FLDID_REQ_EMVDFNAME) = m_oTxInfo.strEmvDfName
-                    strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", "")
+                    strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", IIf(bCommercialCard, "C", ""))
                 End If
 
-                ' The card class is "P" for a fuel transaction and empty otherwise, whichever
+                ' The card class is "P" for a fuel transaction, "C" for a commercial card and empty otherwise, whichever
                 ' reader branch ran.
-                strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", "")
+                strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", IIf(bCommercialCard, "C", ""))
 
                 ' These fields exist only in the longer layouts. Writing them for a PED confirm
                 ' would go past the 18-element array, e.g. FLDID_REQ_CLOUDREFERENCE is index 18.
@@ -361,7 +366,7 @@ Friend Class TPrConfirmPacket
                 strReqFields(FLDID_REQ_EMVIACONLINE) = m_oTxInfo.strEmvIacOnline
                 strReqFields(FLDID_REQ_EMVIACDEFAULT) = m_oTxInfo.strEmvIacDefault
                 strReqFields(FLDID_REQ_EMVDFNAME) = m_oTxInfo.strEmvDfName
-                strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", "")
+                strReqFields(FLDID_REQ_CARDCLASS) = IIf(bFuelTransaction, "P", IIf(bCommercialCard, "C", ""))
 
                 ' EMV data carried by the file layout alone, at indexes 22 to 27.
                 strReqFields(FLDID_REQ_EMVCRYPTOAMT) = m_oTxInfo.strEmvCryptogramAmount
