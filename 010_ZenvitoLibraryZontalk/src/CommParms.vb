@@ -228,7 +228,7 @@ L0:
                 Case 2
                     Return COMMS_PARITY_NONE
                 Case Else
-                    Return CStr(SerialPortParity.None)
+                    Return CStr(Communications.SerialDeviceParameters.SerialParity.None)
             End Select
         End If
 

@@ -94,9 +94,9 @@ Public Class RunZontalkProfile
 #Region "Public Properties"
   Public ReadOnly Property ErrorInformation() As ErrorInfo
     Get
-      ' Never returns Nothing: an empty ErrorInfo is returned when none is held.
+      ' Never returns Nothing: the runner's error stands in when none is held here.
       If _errorInfo Is Nothing Then
-        ErrorInformation = New ErrorInfo
+        ErrorInformation = If(_runProfile Is Nothing, New ErrorInfo, _runProfile.ErrorInformation)
       Else
         ErrorInformation = _errorInfo.GetCopy()
       End If

@@ -286,7 +286,7 @@ Error_Renamed:
                     End If
                 End If
                 ' Keeps the Windows Forms message loop running during the busy-wait.
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
             Loop
         End If
 

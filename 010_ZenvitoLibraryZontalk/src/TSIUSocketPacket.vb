@@ -46,7 +46,7 @@ Public Class TSerialComms
         lRetries = 1
         ' A new device is built on every Connect from the parameters just set, so changes in
         ' oConnInfo take effect on reconnect.
-        m_oComPort = New Communications.Device(m_oDeviceParameters)
+        m_oComPort = New Communications.Device(m_oDeviceParameters, Nothing)
         m_oComPort.Configure()
 
         While m_bConnected = False And lRetries <= oConnInfo.lConnectionAttempts
@@ -332,7 +332,7 @@ Public Class TSocketComms
             oConnInfo.lIPPortNo3 = oConnInfo.lIPPortNo1
         End If
 
-        m_oSocket = New Communications.Device(m_oDeviceParameters)
+        m_oSocket = New Communications.Device(m_oDeviceParameters, Nothing)
         m_oSocket.Configure()
 
         While m_bConnected = False And lRetries <= oConnInfo.lConnectionAttempts
@@ -523,7 +523,7 @@ Public Class TTmsAppDownload
 
                 ' Keeps the message loop running between files. Anything triggered through it runs
                 ' while this download is still in progress.
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 olog.Logit("Filename=" & m_stDownloadFiles(lLoop).strFilename & ", FileSize=" & m_stDownloadFiles(lLoop).lFileSize, False)
 
                 '  Send open file command

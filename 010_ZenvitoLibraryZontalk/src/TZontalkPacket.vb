@@ -406,7 +406,7 @@ VB_ErrorHandler:
         ' at the terminal
         If Not bFixedDateTime Then
             strPacket = "O" & IIf(bCode, "C", "D") _
-            & pdXt.PadString(Hex$(lFileSize), PadExtract.PADDING.RJ_ZERO, 8) _
+            & pdXt.PadString(Conversion.Hex(lFileSize), PadExtract.PADDING.RJ_ZERO, 8) _
             & "00000000" _
             & Date.Now.ToString("yyyyMMdd") _
             & Date.Now.ToString("HHmmss") _
@@ -414,7 +414,7 @@ VB_ErrorHandler:
             & strFilename
         Else
             strPacket = "O" & IIf(bCode, "C", "D") _
-            & pdXt.PadString(Hex$(lFileSize), PadExtract.PADDING.RJ_ZERO, 8) _
+            & pdXt.PadString(Conversion.Hex(lFileSize), PadExtract.PADDING.RJ_ZERO, 8) _
             & "00000000" _
             & "20150522" _
             & "110000" _

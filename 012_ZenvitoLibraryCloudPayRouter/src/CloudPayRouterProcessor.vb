@@ -366,7 +366,7 @@ Public Class CloudPayRouterProcessor
         Return Common.MethodReturnCodes.MethodReturnCode.MrcSuccess
     End Function
 
-    Public Function LoginClient(merchantId As String, clientId As String, password As Security.SecureString, ByRef connectionInfo As PayRouter.ConnectionInfo, Optional disableDcc As Boolean = False) As Common.MethodReturnCodes.MethodReturnCode Implements PayRouter.ITransactionProcessor.LoginClient
+    Public Function LoginClient(merchantId As String, clientId As String, password As System.Security.SecureString, ByRef connectionInfo As PayRouter.ConnectionInfo, Optional disableDcc As Boolean = False) As Common.MethodReturnCodes.MethodReturnCode Implements PayRouter.ITransactionProcessor.LoginClient
         _loggedIn = True
         Return Common.MethodReturnCodes.MethodReturnCode.MrcSuccess
     End Function
@@ -405,8 +405,8 @@ Public Class CloudPayRouterProcessor
                                 ByRef connectionInfo As PayRouter.ConnectionInfo,
                                 ByRef transactionInfo As TransactionData.TransactionInfo,
                                 ByRef currencyInfo As TransactionData.CurrencyInfo,
-                                dccLookup As Boolean,
-                                validateCurrencies As Boolean,
+                                Optional dccLookup As Boolean = False,
+                                Optional validateCurrencies As Boolean = False,
                                 Optional getCustomerCountryCode As Boolean = False,
                                 Optional getEntryOnPed As Boolean = True) As Common.MethodReturnCodes.MethodReturnCode Implements PayRouter.ITransactionProcessor.CardEnquiry
         Throw New NotImplementedException
@@ -542,7 +542,7 @@ Public Class CloudPayRouterProcessor
     Public Function AuthoriseTransaction(merchantid As String, clientid As String, password As String,
                                          ByRef connectionInfo As PayRouter.ConnectionInfo,
                                          ByRef transactionInfo As TransactionData.TransactionInfo,
-                                         autoConfirmTransaction As Boolean,
+                                         Optional autoConfirmTransaction As Boolean = False,
                                          Optional proessAsPinBypass As Boolean = False,
                                          Optional allowPinBypass As Boolean = False,
                                          Optional convertoToSaveRequest As Boolean = False) As Common.MethodReturnCodes.MethodReturnCode Implements PayRouter.ITransactionProcessor.AuthoriseTransaction

@@ -163,7 +163,7 @@ Partial Class PTSerialConfig
         Me.cboFlowControl.CausesValidation = True
         Me.cboFlowControl.Enabled = True
         Me.cboFlowControl.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboFlowControl.ZenvitoHeight = True
+        Me.cboFlowControl.IntegralHeight = True
         Me.cboFlowControl.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboFlowControl.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboFlowControl.Sorted = False
@@ -182,7 +182,7 @@ Partial Class PTSerialConfig
         Me.cboStopbit.CausesValidation = True
         Me.cboStopbit.Enabled = True
         Me.cboStopbit.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboStopbit.ZenvitoHeight = True
+        Me.cboStopbit.IntegralHeight = True
         Me.cboStopbit.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboStopbit.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboStopbit.Sorted = False
@@ -201,7 +201,7 @@ Partial Class PTSerialConfig
         Me.cboDatabits.CausesValidation = True
         Me.cboDatabits.Enabled = True
         Me.cboDatabits.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboDatabits.ZenvitoHeight = True
+        Me.cboDatabits.IntegralHeight = True
         Me.cboDatabits.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboDatabits.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboDatabits.Sorted = False
@@ -220,7 +220,7 @@ Partial Class PTSerialConfig
         Me.cboParity.CausesValidation = True
         Me.cboParity.Enabled = True
         Me.cboParity.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboParity.ZenvitoHeight = True
+        Me.cboParity.IntegralHeight = True
         Me.cboParity.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboParity.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboParity.Sorted = False
@@ -239,7 +239,7 @@ Partial Class PTSerialConfig
         Me.cboBaudRate.CausesValidation = True
         Me.cboBaudRate.Enabled = True
         Me.cboBaudRate.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboBaudRate.ZenvitoHeight = True
+        Me.cboBaudRate.IntegralHeight = True
         Me.cboBaudRate.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboBaudRate.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboBaudRate.Sorted = False
@@ -258,7 +258,7 @@ Partial Class PTSerialConfig
         Me.cboPort.CausesValidation = True
         Me.cboPort.Enabled = True
         Me.cboPort.ForeColor = System.Drawing.SystemColors.WindowText
-        Me.cboPort.ZenvitoHeight = True
+        Me.cboPort.IntegralHeight = True
         Me.cboPort.Cursor = System.Windows.Forms.Cursors.Default
         Me.cboPort.RightToLeft = System.Windows.Forms.RightToLeft.No
         Me.cboPort.Sorted = False

@@ -130,7 +130,7 @@
 		Me.cboAppName.CausesValidation = True
 		Me.cboAppName.Enabled = True
 		Me.cboAppName.ForeColor = System.Drawing.SystemColors.WindowText
-		Me.cboAppName.ZenvitoHeight = True
+		Me.cboAppName.IntegralHeight = True
 		Me.cboAppName.Cursor = System.Windows.Forms.Cursors.Default
 		Me.cboAppName.RightToLeft = System.Windows.Forms.RightToLeft.No
 		Me.cboAppName.Sorted = False
@@ -147,7 +147,7 @@
 		Me.lstProfile.CausesValidation = True
 		Me.lstProfile.Enabled = True
 		Me.lstProfile.ForeColor = System.Drawing.SystemColors.WindowText
-		Me.lstProfile.ZenvitoHeight = True
+		Me.lstProfile.IntegralHeight = True
 		Me.lstProfile.Cursor = System.Windows.Forms.Cursors.Default
 		Me.lstProfile.SelectionMode = System.Windows.Forms.SelectionMode.One
 		Me.lstProfile.RightToLeft = System.Windows.Forms.RightToLeft.No

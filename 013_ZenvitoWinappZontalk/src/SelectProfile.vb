@@ -40,7 +40,7 @@ Public Class SelectProfile
                 lstProfile.SelectedIndex = 0
             End If
 
-            Dim lstapps = ZontalkConfiguration.ZontalkClientProfileLookups.PlatformInfos.Select(Function(x) x.ApplicationName).Distinct.ToArray
+            Dim lstapps = ZontalkClientProfileLookups.PlatformInfos.Select(Function(x) x.ApplicationName).Distinct.ToArray
             cboAppName.Items.Clear()
             ' The blank first entry, selected below, means no application override.
             cboAppName.Items.Add("")

@@ -143,7 +143,7 @@ Public Class frmZontalkStatus
 					MsgBox("Run Zontalk Profile completed successfully", MsgBoxStyle.Information)
 
 				Case ZontalkCommon.enumeratorRun.Failed
-					MsgBox("Run Zontalk Profile failed." & vbCrLf & goComms.strErrorMessage, MsgBoxStyle.Exclamation)
+					MsgBox("Run Zontalk Profile failed." & vbCrLf & _runZontalkProfile.ErrorInformation.ErrorMessage, MsgBoxStyle.Exclamation)
 
 				Case ZontalkCommon.enumeratorRun.Cancelled
 					MsgBox("Run Zontalk Profile cancelled by user", MsgBoxStyle.Information)

@@ -96,10 +96,10 @@ Public Class TransactionSimulator
     End Function
 
     Public Function LoginClient(merchantId As String, clientId As String, password As System.Security.SecureString, ByRef connectionInfo As ConnectionInfo, Optional disableDcc As Boolean = False) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.LoginClient
-
+        Return LoginClient(merchantId, clientId, If(password Is Nothing, Nothing, New System.Net.NetworkCredential("", password).Password), connectionInfo, disableDcc)
     End Function
 
-    Public Function LoginClient(merchantId As String, clientId As String, password As String, ByRef connectionInfo As ConnectionInfo, Optional disableDcc As Boolean = False) As MethodReturnCodes.MethodReturnCode
+    Public Function LoginClient(merchantId As String, clientId As String, password As String, ByRef connectionInfo As ConnectionInfo, Optional disableDcc As Boolean = False) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.LoginClient
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.FAIL
         ' This string is the key into the configuration section. Renaming it without renaming the
         ' configuration entry changes which outcome the call gets.
@@ -217,7 +217,7 @@ Public Class TransactionSimulator
     ''' dccLookup, validateCurrencies and the optional flags do not select the outcome. The same
     ''' configured result is returned whatever they are set to.
     ''' </summary>
-    Public Function CardEnquiry(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, dccLookup As Boolean, validateCurrencies As Boolean, Optional getCustomerCountryCode As Boolean = False, Optional getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.CardEnquiry
+    Public Function CardEnquiry(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, Optional dccLookup As Boolean = False, Optional validateCurrencies As Boolean = False, Optional getCustomerCountryCode As Boolean = False, Optional getEntryOnPed As Boolean = True) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.CardEnquiry
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.FAIL
         Dim functionName As String = "CardEnquiry"
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "Simulator:" & functionName)
@@ -268,7 +268,7 @@ Public Class TransactionSimulator
     ''' A test that needs a confirmation must call ConfirmTransaction and configure that outcome
     ''' separately.
     ''' </summary>
-    Public Function AuthoriseTransaction(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, autoConfirmTransaction As Boolean, Optional proessAsPinBypass As Boolean = False, Optional allowPinBypass As Boolean = False, Optional convertoToSaveRequest As Boolean = False) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.AuthoriseTransaction
+    Public Function AuthoriseTransaction(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, Optional autoConfirmTransaction As Boolean = False, Optional proessAsPinBypass As Boolean = False, Optional allowPinBypass As Boolean = False, Optional convertoToSaveRequest As Boolean = False) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.AuthoriseTransaction
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.FAIL
         Dim functionName As String = "AuthoriseTransaction"
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "Simulator:" & functionName)
@@ -1431,6 +1431,12 @@ Public Class TransactionSimulator
     End Property
 
     Public Function DonationEnquiry(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.DonationEnquiry
+        Dim functionName As String = "DonationEnquiry"
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "Simulator:" & functionName)
 
+        'Populate object with parameter values
+        _xmlTransactionInfoParameters.UpdateSectorParameters(transactionInfo, _processorParameters, functionName, "Simulator_config")
+
+        Return _processorParameters.ReturnCode
     End Function
 End Class

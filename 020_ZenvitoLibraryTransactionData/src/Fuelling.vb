@@ -318,7 +318,7 @@ Public Class FuelProductInfo
     End Function
 
     Public Function AddSingleTransactionProduct(ByVal productCode As String, ByVal amount As Integer, _
-                                                ByVal litres As String, ByVal quantity As Integer) As Integer
+                                                ByVal litres As String, Optional ByVal quantity As Integer = 0) As Integer
 
         'Name         :-  AddSingleTransactionProduct()
         'Description  :-  This function allows an external party to build up the pump

@@ -43,6 +43,19 @@ Public Class FileSystem
         ' Aliases of 026
         READ = ForReading
         WRITE = ForWriting
+        ' Aliases of 028: each opens a new or emptied file for writing
+        Write_Only = ForWriting
+        READ_WRITE = ForWriting
+        CREATE_NEW_OVERWRITE = ForWriting
+        ' Aliases of 027
+        [ReadOnly] = ForReading
+        FILE_READONLY = ForReading
+        [WriteOnly] = ForWriting
+        FILE_APPENDCREATE = ForAppending
+        ' Aliases of 010
+        WriteMode = ForWriting
+        AppendMode = ForAppending
+        K_OPEN_FILE_READONLY = ForReading
     End Enum
 
     ''' <summary>
@@ -59,7 +72,23 @@ Public Class FileSystem
         Windows = WindowsDesktop
         WIN_OS = WindowsDesktop
         WindowsApplication = WindowsDesktop
+        ' Aliases of 028
+        NT = WindowsDesktop
+        LOCAL = WindowsDesktop
+        ' Alias of 027
+        OS_WINDOWS = WindowsDesktop
+        ' Alias of 025 (this machine's own separator)
+        NATIVE = WindowsDesktop
     End Enum
+
+    ''' <summary>
+    ''' The OS value of the desktop programs that use these helpers (010's VB6-era classes).
+    ''' </summary>
+    Public Shared ReadOnly Property CurrentOS As OS
+        Get
+            Return OS.WindowsDesktop
+        End Get
+    End Property
 
     ''' <summary>
     ''' Deletes files matching pattern in filePath and, with includeSubfolders, in every folder

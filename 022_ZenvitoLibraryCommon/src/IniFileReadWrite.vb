@@ -25,6 +25,10 @@ Public Class IniFileReadWrite
         RecordTypeField
         RecordTypeEndOfFile
         RecordTypeError
+        ' Aliases of 010
+        IniProfileSectionRecord = RecordTypeSection
+        IniCompleteItemRecord = RecordTypeField
+        IniEofRecord = RecordTypeEndOfFile
     End Enum
 
     Private _errorInfo As ErrorInfo

@@ -32,6 +32,25 @@ Public Module MethodReturnCodes
         GeneralFailure = NonFatalError
         CommsError = NonFatalError
         Fail = NonFatalError
+        ' 027's spellings: MRC_ERROR, Failed and the bare METHODRETURNCODE_ERROR stop the job;
+        ' MRC_SPECIAL_TREATMENT and Warning are PayRouter's own refusals, which it may retry.
+        MRC_OK = Success
+        METHODRETURNCODE_SUCCESS = Success
+        MRC_ERROR = FatalError
+        Failed = FatalError
+        MRC_SPECIAL_TREATMENT = NonFatalError
+        Warning = NonFatalError
+        ' 012's and 015's spellings.
+        MrcSuccess = Success
+        MrcGeneralError = FatalError
+        COMMAND_UNSUPPORTED = NonFatalError
     End Enum
+
+    ' 027's module-level names of the same codes (TaxfreeOperation, ProcessReport, RunTask).
+    Public Const METHODRETURNCODE_SUCCESS As MethodReturnCode = MethodReturnCode.Success
+    Public Const METHODRETURNCODE_ERROR As MethodReturnCode = MethodReturnCode.FatalError
+    Public Const EXIT_SUCCESS As MethodReturnCode = MethodReturnCode.Success
+    Public Const EXIT_ERROR_ERL As MethodReturnCode = MethodReturnCode.FatalError
+    Public Const EXIT_ERROR_SERVER As MethodReturnCode = MethodReturnCode.NonFatalError
 
 End Module

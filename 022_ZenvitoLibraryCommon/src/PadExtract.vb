@@ -19,6 +19,12 @@ Public Class PadExtract
         ' Aliases of 029: zeros before fuel product codes and amounts
         LeadingZeros = RightJustifiedZeroPadded
         PAD_LEFTZERO = RightJustifiedZeroPadded
+        ' Alias of 028: zeros before the milliseconds of a time stamp
+        LEFT_ZERO_PADDING = RightJustifiedZeroPadded
+        ' Alias of 027: zeros before the transaction reference of a receipt file name
+        PADDING_LHS_ZERO = RightJustifiedZeroPadded
+        ' PKCS#7: n trailing characters, each of code n (StripPadding only; 027 token IDs)
+        PKCS7 = 4
     End Enum
 
     ''' <summary>
@@ -89,6 +95,16 @@ Public Class PadExtract
 
                     Case PaddingType.RightJustifiedZeroPadded
                         returnBuffer.Append(inputBuffer.TrimStart(zeroPaddedCharacter))
+
+                    Case PaddingType.PKCS7
+                        ' Text without a valid padding block is returned unchanged.
+                        Dim padLength As Integer = AscW(inputBuffer(inputBuffer.Length - 1))
+                        If padLength >= 1 AndAlso padLength <= inputBuffer.Length AndAlso
+                                inputBuffer.EndsWith(New String(ChrW(padLength), padLength)) Then
+                            returnBuffer.Append(inputBuffer.Substring(0, inputBuffer.Length - padLength))
+                        Else
+                            returnBuffer.Append(inputBuffer)
+                        End If
 
                 End Select
             End If

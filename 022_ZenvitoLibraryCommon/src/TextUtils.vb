@@ -1123,7 +1123,7 @@ Public Class TextUtils
     End Function
 
     Public Shared Function ExtractUpToNonNumericChar(ByVal inputBuffer As String, _
-    ByRef startPosition As Integer) As String
+    Optional ByRef startPosition As Integer = 0) As String
         Const procedureName As String = "TextUtils.ExtractUpToNonNumericChar"
 
         Dim result As New StringBuilder("")

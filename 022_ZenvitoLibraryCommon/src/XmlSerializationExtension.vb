@@ -2,6 +2,7 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports System.IO
 Imports System.Xml.Linq
+Imports System.Runtime.CompilerServices
 
 Public Module XmlSerializationExtension
     ''' <summary>
@@ -41,6 +42,7 @@ Public Module XmlSerializationExtension
     ''' <param name="toDeserialize">Object that holds the deserialized values</param>
     ''' <param name="xmlData">Xml string to be deserialized</param>
     ''' <returns>Reference of the object having the deserialized values</returns>
+    <Extension()>
     Public Function DeserializeObject(Of T)(ByVal toDeserialize As T, ByVal xmlData As String) As T
         Dim objectToDeserialize As Object
         If toDeserialize Is Nothing Then

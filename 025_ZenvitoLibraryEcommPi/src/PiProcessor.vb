@@ -307,7 +307,7 @@ Public Class PiProcessor
     ''' Set per request, so it does not replace the process-wide ServicePointManager callback. A
     ''' certificate passes only when there are no policy errors at all.
     ''' </summary>
-    Private Function ValidateCertificate(ByVal sender As Object, ByVal certificate As Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
+    Private Function ValidateCertificate(ByVal sender As Object, ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
         Return sslPolicyErrors = Net.Security.SslPolicyErrors.None
     End Function
 

@@ -672,7 +672,7 @@ Public Module GuardianConfigConstants
     ''' <summary>
     ''' Loads the Guardian configuration from config file
     ''' </summary>
-    Public Function LoadGuardianConfig(ByRef guardianConfig As GuardianConfig, ByRef driveLetter As String) As Integer
+    Public Function LoadGuardianConfig(ByRef guardianConfig As GuardianConfig, Optional ByRef driveLetter As String = "") As Integer
 
         ' Returns 0 only when every step below succeeds, 1 otherwise. Exceptions are logged, not
         ' rethrown, and guardianConfig may already have been replaced when a later step fails.

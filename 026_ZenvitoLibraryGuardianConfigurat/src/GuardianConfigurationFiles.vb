@@ -355,9 +355,9 @@ Public Class GuardianConfigurationFiles
             End If
 
 
-            ' Folders are rebuilt under defaultDrive and end in a backslash, whatever folder path
-            ' points to.
-            UpdateFolders(path, prClientConfigName, ParsePath(defaultDrive, FileSystem.OS.Windows) & "norsato\guardian\config\", ParsePath(defaultDrive, FileSystem.OS.Windows) & "norsato\guardian\logfiles\")
+            ' Folders are rebuilt under defaultDrive and end in a path separator, whatever folder
+            ' path points to.
+            UpdateFolders(path, prClientConfigName, ParsePath(ParsePath(defaultDrive, FileSystem.OS.Windows) & "norsato\guardian\config\", FileSystem.OS.Windows), ParsePath(ParsePath(defaultDrive, FileSystem.OS.Windows) & "norsato\guardian\logfiles\", FileSystem.OS.Windows))
 
             SetPrKeyFile(path, guardianConfig)
 

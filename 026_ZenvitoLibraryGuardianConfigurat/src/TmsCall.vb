@@ -55,7 +55,7 @@ Public Class TmsCall
             strScriptLocation = FileSystem.ParsePath(strScriptLocation, FileSystem.OS.USING_REMOTE_OS)
 
             ' Get the Zontalk location
-            strZontalkLocation = strScriptLocation.Replace("config\", "tms\bin\")
+            strZontalkLocation = strScriptLocation.Replace(FileSystem.ParsePath("config\"), FileSystem.ParsePath("tms\bin\"))
 
             TmsScriptFileHandle = PromisysFile.OpenFile(FileSystem.ParsePath(strScriptLocation, FileSystem.OS.USING_REMOTE_OS) & tmsCall.VBSCRIPT, FileSystem.OpenFileMode.READ)
             ' A handle of zero or less means the file did not open. Nothing is then read or

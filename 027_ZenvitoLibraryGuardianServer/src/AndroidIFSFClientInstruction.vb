@@ -66,6 +66,16 @@ Public Class AndroidIFSFClientInstruction
         CustomerPresent = 6                 'Customer Present Question
         DoesCustomerWantCashback = 7        'Does Customer Want Cashback
         Other = 8                           'Other Question
+        ' AndroidIFSFProcessor's names: the signature checks are the accept/reject questions,
+        ' and any other question is asked as free text.
+        QuestionSaleAccept = CheckSignature
+        QuestionPreAuthAccept = NoCheckSignature
+        QuestionVehicleReg = Other
+        QuestionFleetNumber = Other
+        QuestionDriverId = Other
+        QuestionGarageReg = Other
+        QuestionOdometerReading = Other
+        QuestionCustomerReference = Other
     End Enum
 
 

@@ -103,7 +103,7 @@ Public Class FullyIntegratedTransaction
                     ByRef receiptHandler As HandleReceiptData, _
                     ByRef configuration As GuardianConfig, _
                     ByRef tillInformation As TillInformation, _
-                    ByVal suppressCustomerReceiptPrinting As Boolean, _
+                    Optional ByVal suppressCustomerReceiptPrinting As Boolean = False, _
                     Optional ByVal splitTender As Boolean = False)
 
         ' Check passed parameters

@@ -8,11 +8,16 @@ Public Module GuardianServerConstants
         CONFIRMTYPE_AUTHORISED
         CONFIRMTYPE_DECLINED
         CONFIRMTYPE_CANCELLED
+        ' 004 AddinLog's names
+        TRANSACTION_CONFIRM_AUTHORISE = CONFIRMTYPE_AUTHORISED
+        TRANSACTION_CONFIRM_DECLINE = CONFIRMTYPE_DECLINED
     End Enum
 
     Public Enum TRANSACTION_DATAENTRY
         DATAENTRY_CHIPORSWIPE
         DATAENTRY_CHIPORSWIPEORTAP
+        ' NonGuiTransaction.CardEnquiry: prompts for card details and offers no tap
+        DATAENTRY_MANUALONLY
     End Enum
 
     Public Enum TRANSACTION_RETURNCODE
@@ -20,6 +25,21 @@ Public Module GuardianServerConstants
         RETURNCODE_FAILED
         RETURNCODE_MAGSTRIPEFALLBACK
         RETURNCODE_CASHBACKALLOWED
+        ' 004 NonGuiTransactionHook's names: it passes FALLFORWARD on as cashback allowed and
+        ' CANCELLED as failed.
+        RETURNCODE_FALLFORWARD = RETURNCODE_CASHBACKALLOWED
+        RETURNCODE_CANCELLED = RETURNCODE_FAILED
+    End Enum
+
+    ''' <summary>
+    ''' The fall-forward values of TransactionInfo.ResponseReason that PayRouter sends with a
+    ''' FallForward action (PrClient's PRTRANSINFO_RESPONSE_REASON): the card is read again.
+    ''' </summary>
+    Public Enum ActionCode
+        CARD_NOT_PRESENT = 1        ' insert (chip only)
+        SWIPE_SCHEMED_CARD = 3      ' tap
+        ASSUME = 5                  ' insert or swipe
+        FALL_FORWARD_ALL = 6        ' from key entry to a card read
     End Enum
 
     Public Enum ZENVITO_TRANSACTIONTYPE
@@ -41,3 +61,20 @@ Public Module GuardianServerConstants
     End Enum
 
 End Module
+
+''' <summary>Results of TransactionLookup.ProcessRequest (004 TransactionInfoHook).</summary>
+Public Enum RetCodes
+    RET_CODE_OK = 0
+End Enum
+
+''' <summary>
+''' PayRouter error numbers (ErrorInfo.ErrorNumber) for a merchant or terminal set-up fault, on
+''' which an Ecomm card wait is not restarted. The switch's numbers are not in this repository;
+''' these take a block of their own.
+''' </summary>
+Public NotInheritable Class ErrorConstants
+    Public Const ERRNUM_MERCHANT_UNKNOW As Integer = 27100
+    Public Const ERRNUM_NO_SELECTED_CURRENCIES_FROM_TRM As Integer = 27101
+    Public Const ERRNUM_AUTHENTIFICATION_FAILED_TRM_MISSING As Integer = 27102
+    Public Const ERRNUM_TRM_MERCHANT_CANDIDATE As Integer = 27103
+End Class

@@ -147,6 +147,13 @@ Public Class GuardianServerUtils
         CustomerAuthorised = 4
         CustomerDeclined = 5
         CustomerCancelled = 6
+        ' 016's names, by the copy and transaction state each is asked for
+        SaleApproved = MerchantAuthorised
+        RefundApproved = CustomerAuthorised
+        SaleDeclined = MerchantDeclined
+        RefundDeclined = CustomerDeclined
+        CardAuthorisation = MerchantAuthorised
+        CardAuthorisationCustomer = CustomerAuthorised
 
     End Enum
 
@@ -175,6 +182,13 @@ Public Class GuardianServerUtils
         VoidForm = 2
         ReprintForm = 3
         ReIssueForm = 4
+        ' ProcessOperation shows the selection screen for AnyOperation
+        SelectOperation = AnyOperation
+        ' 004 ProcessTaxfreeOperation's names
+        ANY_OPERATION = AnyOperation
+        ISSUE_NEW_FORM = IssueNewForm
+        VOID_FORM = VoidForm
+        REPRINT_FORM = ReprintForm
 
     End Enum
 
@@ -198,13 +212,13 @@ Public Class GuardianServerUtils
     Public Shared Function CreateReceipt(ByRef tillInformation As TillInformation, _
                                          ByRef transactionInfo As TransactionInfo, _
                                          ByVal receiptDate As DateTime, _
-                                         ByVal merchantCopy As Boolean, _
-                                         ByVal duplicateReceipt As Boolean, _
-                                         ByVal dumpEmvData As Boolean, _
-                                         ByVal dumpEmvBitmap As Integer, _
-                                         ByVal refundSignatureCustomerReceipt As Boolean, _
-                                         ByVal obscurePanMerchantCopy As Boolean, _
-                                         ByVal printWidth As Integer) As String()
+                                         Optional ByVal merchantCopy As Boolean = False, _
+                                         Optional ByVal duplicateReceipt As Boolean = False, _
+                                         Optional ByVal dumpEmvData As Boolean = False, _
+                                         Optional ByVal dumpEmvBitmap As Integer = 0, _
+                                         Optional ByVal refundSignatureCustomerReceipt As Boolean = False, _
+                                         Optional ByVal obscurePanMerchantCopy As Boolean = False, _
+                                         Optional ByVal printWidth As Integer = 0) As String()
 
         Dim _receiptLines As String() = Nothing
         Dim _receiptGenerator As ReceiptGenerator
@@ -607,7 +621,7 @@ Public Class GuardianServerUtils
     ''' <param name="merchantCopy">True if merchant copy required, False otherwise</param>
     ''' <returns>Receipt Type as per ReceiptType enumeration</returns>
     ''' -----------------------------------------------------------------------------
-    Public Shared Function GetReceiptType(ByRef transactionInfo As TransactionInfo, ByVal merchantCopy As Boolean) As ReceiptType
+    Public Shared Function GetReceiptType(ByRef transactionInfo As TransactionInfo, Optional ByVal merchantCopy As Boolean = False) As ReceiptType
 
         Dim _return As ReceiptType = ReceiptType.Unknown
 

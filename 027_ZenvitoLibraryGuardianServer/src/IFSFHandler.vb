@@ -15,6 +15,10 @@ Imports Zenvito.Library.TransactionData
 
 
 Public Class IFSFHandler
+    ' Results of the handler's steps; TIMED_OUT is XmlProtocol.ReadPacket's timeout code.
+    Private Const SUCCESS As Integer = ServerTransaction.SUCCESS
+    Private Const FAILURE As Integer = ServerTransaction.FAILURE
+    Private Const TIMED_OUT As Integer = 3
     Private _protocol As XmlProtocol
     Private _protocolParameters As XmlProtocolParameters
     Private _device As Device

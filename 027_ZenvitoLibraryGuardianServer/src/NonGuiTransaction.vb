@@ -19,6 +19,12 @@ Imports System.Windows.Forms
 ''' through properties.
 ''' </summary>
 Public Class NonGuiTransaction
+    ''' <summary>CardEnquiry's data entry choices under 004 NonGuiTransactionHook's name.</summary>
+    Public Enum DATAENTRY_TYPES
+        DATAENTRY_CHIPORSWIPE = TRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPE
+        DATAENTRY_CHIPORSWIPEORTAP = TRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPEORTAP
+    End Enum
+
     Private _configuration As Zenvito.Library.GuardianConfiguration.GuardianConfig = Nothing
     Private _transactionProcessor As PayRouterProcessor = Nothing
     Private _tillInformation As TillInformation = Nothing

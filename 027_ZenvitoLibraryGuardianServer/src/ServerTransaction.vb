@@ -11,6 +11,10 @@ Imports Zenvito.Library.GuardianConfiguration
 ''' <remarks></remarks>
 Public Class ServerTransaction
 
+    ' Results of ProcessTransaction, as IFSFHandler tests them.
+    Public Const SUCCESS As Integer = 0
+    Public Const FAILURE As Integer = 1
+
 	Private _errorInfo As ErrorInfo
 	Private _deviceRequestHandler As GuardianServerUtils.HandleDeviceRequest = Nothing
 	Private _receiptHandler As GuardianServerUtils.HandleReceiptData = Nothing
@@ -128,7 +132,7 @@ Public Class ServerTransaction
     ''' </summary>
     ''' <param name="transactionInfo">The transaction info.</param>
     ''' <returns></returns>
-    Public Function ProcessTransaction(ByRef transactionInfo As TransactionInfo, suppressCustomerReceiptPrinting As Boolean) As Integer
+    Public Function ProcessTransaction(ByRef transactionInfo As TransactionInfo, Optional suppressCustomerReceiptPrinting As Boolean = False) As Integer
 
         ' Returns 0 on success, or 1 if any check or the processing fails. Failures in file
         ' cleanup are logged but do not change the result.

@@ -93,6 +93,15 @@ Public Class PayRouterErrors
 
     End Enum
 
+    ''' <summary>
+    ''' The method results that the PayRouter calls return, by their values in
+    ''' MethodReturnCodes.MethodReturnCode.
+    ''' </summary>
+    Public Enum PayRouterMethodReturnCode
+        Success = Common.MethodReturnCodes.MethodReturnCode.Success
+        UnrecoverableCommsError = Common.MethodReturnCodes.MethodReturnCode.UnrecoverableCommsError
+    End Enum
+
 #End Region
 
 End Class

@@ -18,12 +18,35 @@ Partial Public Class PayRouterProcessor
         InsertCardOnPed
         PromptForPinBypass
         FallForward
+        ' The callers' other names
+        NoActionDefined = NoAction
+        PAA_NOACTION = NoAction
+        PAA_MAGSTRIPEFALLBACK = SwipeCardOnTill
+        INSERT_CARD = InsertCardOnPed
+        PAA_DOCARDENQUIRY = InsertCardOnPed
+        REQUEST_PIN_BYPASS = PromptForPinBypass
+        FALL_FORWARD = FallForward
+        PAA_GETPRCARD = FallForward
     End Enum
 
     Enum ConfirmationType
         ConfirmAsAuthorised
         ConfirmAsCancelled
         ConfirmAsDeclined
+        ' Matches no case of ConfirmTransaction, so it confirms with the defaults there.
+        CONFIRMATIONTYPE_SPECIFYSTATE
+        ' The callers' other names
+        CONFIRMATIONTYPE_AUTHORISED = ConfirmAsAuthorised
+        CONFIRM_REP = ConfirmAsAuthorised
+        Success = ConfirmAsAuthorised
+        CONFIRMATIONTYPE_CANCELLED = ConfirmAsCancelled
+        CANCEL_REP = ConfirmAsCancelled
+        Cancel = ConfirmAsCancelled
+        DECLINE_REP = ConfirmAsDeclined
+        ' 012 sends these as the cloud confirm types A, D and C
+        Reversal = ConfirmAsAuthorised
+        VoidTransaction = ConfirmAsDeclined
+        Confirmation = ConfirmAsCancelled
     End Enum
 
     Enum LoginPrivilege
@@ -108,6 +131,65 @@ Partial Public Class PayRouterProcessor
         CustomerCancel
         KeyCard
         Retap
+        ' The callers' other names, by what each caller does with the status
+        CRFAULTY = ReaderUnavailable
+        ' 027 FullyIntegratedTransaction
+        CRS_UNAVAILABLE = ReaderUnavailable
+        CRS_IDLE = CardNotInserted
+        CRS_KEYED = CardInserted
+        CRS_MANUALLY_ENTERED = CardOpened
+        CTRS_PROCESSING_TRANSACTION = Processing
+        CTRS_REMOVE_CARD = RemoveCard
+        CRS_SWIPED = CardSwiped
+        CRS_MANUAL_ENTRY = MagFallback
+        CRS_CARD_BLOCKED = CardNotAccepted
+        CRS_MANUAL_CLASSIFY = MagstripeCaptured
+        CRS_TAGGED = Tapped
+        CRS_FORCE_INSERT = FallbackInsert
+        CTRS_INSERT_OR_SWIPE = FallbackInsertOrSwipe
+        CRS_CLIENT_ABORTED = CustomerCancel
+        CRS_CHIP_AND_PIN_DEVICE = KeyCard
+        CRS_RE_TAP = Retap
+        ' 027 NonGuiTransaction
+        CARDREADERSTATUS_RESET = ReaderUnavailable
+        CARDREADERSTATUS_TIMEDOUT = ReaderUnavailable
+        CARDREADERSTATUS_CHIPCARDPRESENT = CardInserted
+        CARDREADERSTATUS_WAITCHIPCARD = CardOpened
+        CARDREADERSTATUS_INSERTCARDPRESENT = RemoveCard
+        CARDREADERSTATUS_SWIPPEDCARDPRESENT = CardSwiped
+        CARDREADERSTATUS_CHIPFAILEDNOTALLOWED = MagFallback
+        CARDREADERSTATUS_SWIPPEDCARDENTRY = MagstripeCaptured
+        CARDREADERSTATUS_CONTACTLESSCARDPRESENT = Tapped
+        CARDREADERSTATUS_ABORTREQUESTED = CustomerCancel
+        CARDREADERSTATUS_KEYEDCARDENTRY = KeyCard
+        ' 027 CustomerValidation
+        Unknown = ReaderUnavailable
+        Insert = CardInserted
+        Removed = RemoveCard
+        Swipe = CardSwiped
+        Unsupported = CardNotAccepted
+        Available = MagstripeCaptured
+        Tap = Tapped
+        AbortByCustomer = CustomerCancel
+        KeyEntered = KeyCard
+        ' 027 TaxfreeOperation
+        StatusCardReaderUnavailable = ReaderUnavailable
+        StatusWaitingForCard = CardNotInserted
+        StatusWaitingForCardInserted = CardInserted
+        StatusWaitingForCardInsertionError = CardOpened
+        StatusWaitingForCardRemovedAfterCardInsertionError = CardOpened
+        StatusWaitingForCardProcessing = Processing
+        StatusWaitingForCardRemoval = RemoveCard
+        StatusWaitingForCardSwiped = CardSwiped
+        StatusWaitingForCardSwipeError = MagFallback
+        StatusWaitingForCardNotAccepted = CardNotAccepted
+        StatusWaitingForCardTapped = Tapped
+        StatusWaitingForCardTapProcessingController = Tapped
+        StatusWaitingForCardTapNotProcessed = Retap
+        StatusWaitingForCardNone = FallbackInsert
+        StatusWaitingForCardPin = FallbackInsertOrSwipe
+        StatusWaitingForAbort = CustomerCancel
+        StatusWaitingForCardManualEntryRequested = KeyCard
     End Enum
 
     ' Oct 27, 2020 . Change to encrypt the password of merchant

@@ -57,7 +57,7 @@ Partial Public Class PayRouterProcessor
 
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.FileTransfer, "Parameters object is nothing", 0, _errorInfo)
 
-            ElseIf prClientSession.StartClient(prClientParameters) Then
+            ElseIf prClientSession.StartClient(prClientParameters, False, False) Then
 
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.FileTransfer, "Failed connecting to PayRouter", 0, _errorInfo)
                 result = MethodReturnCodes.MethodReturnCode.CommunicationError
@@ -534,12 +534,12 @@ Partial Public Class PayRouterProcessor
 
                                 ' The add-amount request is always sent in POS mode, whatever
                                 ' the transaction mode.
-                                prClientTransInfo2.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_POS
+                                prClientTransInfo2.lTransactionMode = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_POS
 
                                 If transactionInfo.DataEntry = TransactionInfo.DataEntryType.Keyed Then
-                                    prClientTransInfo2.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_KEYED
+                                    prClientTransInfo2.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_KEYED
                                 Else
-                                    prClientTransInfo2.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_CONTACTLESS
+                                    prClientTransInfo2.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_CONTACTLESS
                                 End If
 
                                 prClientTransInfo2.strISOCode = transactionInfo.CurrencyCode
@@ -548,9 +548,9 @@ Partial Public Class PayRouterProcessor
                                 ' Auth, Payment and PreAuthCancellation are sent as a
                                 ' pre-auth; every other type is sent as a purchase.
                                 If transactionInfo.TransType = TransactionInfo.TransactionType.Auth Or transactionInfo.TransType = TransactionInfo.TransactionType.Payment Or transactionInfo.TransType = TransactionInfo.TransactionType.PreAuthCancellation Then
-                                    prClientTransInfo2.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PREAUTH
+                                    prClientTransInfo2.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PREAUTH
                                 Else
-                                    prClientTransInfo2.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PURCHASE
+                                    prClientTransInfo2.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PURCHASE
                                 End If
 
                                 ' A failed add-amount request is only logged; result stays

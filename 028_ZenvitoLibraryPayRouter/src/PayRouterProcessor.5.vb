@@ -213,6 +213,264 @@ Partial Public Class PayRouterProcessor
     End Function
 
     ''' <summary>
+    ''' Authorises a card payment with the gateway and records the outcome on transactionInfo. A
+    ''' gateway request for the till to act (swipe on till, PIN bypass, insert card, fall forward)
+    ''' returns Success with NextActionToPerform set. proessAsPinBypass answers the gateway's PIN
+    ''' bypass request of the previous call, allowing the bypass when allowPinBypass is set.
+    ''' convertoToSaveRequest saves the transaction instead of authorising it online. An authorised
+    ''' transaction is confirmed at once when autoConfirmTransaction is set.
+    ''' </summary>
+    Public Function AuthoriseTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionData.TransactionInfo, Optional ByVal autoConfirmTransaction As Boolean = False, Optional ByVal proessAsPinBypass As Boolean = False, Optional ByVal allowPinBypass As Boolean = False, Optional ByVal convertoToSaveRequest As Boolean = False) As Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.AuthoriseTransaction
+        Const RET_VAL_FAILED_CONNECT = 2
+
+        Dim retVal As MethodReturnCode = MethodReturnCode.UnexpectedError
+
+        If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or transactionInfo Is Nothing Then
+            Log(LogFileSeverity.Alert, "Null value(s) passed", 0, _errorInfo, -1)
+            Return retVal
+        End If
+        If merchantid.Length = 0 Then
+            Log(LogFileSeverity.Alert, "Zero length value(s) passed", 0, _errorInfo, -1)
+            Return retVal
+        End If
+
+        If _maintainConnection = True Then
+            If _loggedIn = False Then
+                Log(LogFileSeverity.Alert, "Client not logged in", 0, _errorInfo, -1)
+                Return retVal
+            End If
+        End If
+
+        If _logXmlTransaction = True Then
+            _xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameStart, "AuthoriseTransaction", transactionInfo, _errorInfo, retVal)
+        End If
+
+        Dim connectionOk As Boolean = False
+        Dim prClientCurrentSession As New PRClientSession
+        Dim prClientCurrentLogin As New PRClientLogin
+        If _maintainConnection = False Then
+            ' Connect to PayRouter gateway if not connected to it...
+            Dim params As PRClientParms
+            params = GetPrClientParametersObject(connectionInfo)
+            If params Is Nothing Then
+                Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
+            Else
+                ' Connect to PayRouter gateway...
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                    Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
+                    retVal = RET_VAL_FAILED_CONNECT
+                Else
+                    ' Attempt login...
+                    prClientCurrentLogin.Session = prClientCurrentSession
+                    If password.Length > 0 Then
+                        retVal = InternalLogin(prClientCurrentLogin, merchantid, clientid, password, connectionInfo)
+                    Else
+                        retVal = InternalLogin(prClientCurrentLogin, merchantid, clientid, _securePass, connectionInfo)
+                    End If
+                    If retVal = MethodReturnCode.Success Then
+                        connectionOk = True
+                    End If
+                End If
+            End If
+        Else
+            prClientCurrentSession = _session
+            connectionOk = True
+        End If
+
+        If connectionOk = True Then
+
+            Dim prClientTransInfo As New PRClientTransInfo
+            Dim prClientTransaction As New PRClientTransaction
+            Dim authResult As Integer
+
+            prClientTransaction.Session = prClientCurrentSession
+            _performAction = PerformAction.NoAction
+
+            If proessAsPinBypass Then
+                If allowPinBypass Then
+                    authResult = prClientTransaction.PinEntryBypass(PRClientTransaction.PRTRANS_PINBYPASS.PRTRANS_PB_ALLOWPINBYPASS, prClientTransInfo)
+                Else
+                    authResult = prClientTransaction.PinEntryBypass(PRClientTransaction.PRTRANS_PINBYPASS.PRTRANS_PB_DISALLOWPINBYPASS, prClientTransInfo)
+                End If
+            Else
+                SetAuthorisationRequest(transactionInfo, prClientTransInfo)
+                If convertoToSaveRequest Then
+                    authResult = prClientTransaction.SaveTransaction(prClientTransInfo)
+                Else
+                    authResult = prClientTransaction.AuthTransaction(prClientTransInfo)
+                End If
+            End If
+
+            ' Return 0 carries the gateway's answer, 1 is an error and 2 to 5 ask the till to act,
+            ' as in CardEnquiry.
+            Select Case authResult
+                Case 0
+                    SetAuthorisationResult(transactionInfo, prClientTransInfo)
+                    retVal = MethodReturnCode.Success
+                Case 2
+                    Log(LogFileSeverity.Information, "Card must be swiped on till", 0, Nothing, -1)
+                    _performAction = PerformAction.SwipeCardOnTill
+                    retVal = MethodReturnCode.Success
+                Case 3
+                    Log(LogFileSeverity.Information, "Prompt for pin bypass", 0, Nothing, -1)
+                    _performAction = PerformAction.PromptForPinBypass
+                    retVal = MethodReturnCode.Success
+                Case 4
+                    Log(LogFileSeverity.Information, "Card must be inserted on ped", 0, Nothing, -1)
+                    _performAction = PerformAction.InsertCardOnPed
+                    retVal = MethodReturnCode.Success
+                Case 5
+                    Log(LogFileSeverity.Information, "Fall forward", 0, Nothing, -1)
+                    _performAction = PerformAction.FallForward
+                    transactionInfo.ResponseReason = prClientTransInfo.ResponseReason
+                    retVal = MethodReturnCode.Success
+                Case Else
+                    Log(LogFileSeverity.Alert, prClientTransaction.strErrorMessage, prClientTransaction.lErrorCode, _errorInfo, -1)
+                    If PayRouterErrors.ConvertErrorCode(prClientTransaction.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT
+            End Select
+
+            ' Release internal PayRouter resources...
+            If _maintainConnection = False Then
+                prClientCurrentLogin.Logout()
+            End If
+
+        End If
+
+        ' On a kept session the shared session is logged out only when the result equals 1.
+        If _maintainConnection = False Then
+            prClientCurrentSession.StopClient()
+        ElseIf retVal = 1 Then
+            ' Only logout the client if an unrecoverable error was encountered...
+            LogoutClient(False)
+        End If
+
+        If _logXmlTransaction = True Then
+            _xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameEnd, "AuthoriseTransaction", transactionInfo, _errorInfo, retVal)
+        End If
+
+        If retVal = MethodReturnCode.Success AndAlso autoConfirmTransaction AndAlso _performAction = PerformAction.NoAction AndAlso transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised Then
+            retVal = ConfirmTransaction(merchantid, clientid, password, clientid, connectionInfo, transactionInfo, ConfirmationType.ConfirmAsAuthorised)
+        End If
+
+        Return retVal
+
+    End Function
+
+    ''' <summary>
+    ''' Copies the card, amounts and references of transactionInfo into an authorisation request.
+    ''' Dates go from transactionInfo's YYMM to the gateway's MMYY.
+    ''' </summary>
+    Private Sub SetAuthorisationRequest(ByVal transactionInfo As TransactionData.TransactionInfo, ByRef prClientTransInfo As PRClientTransInfo)
+
+        Select Case transactionInfo.TransType
+            Case TransactionInfo.TransactionType.Sale : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SALE
+            Case TransactionInfo.TransactionType.Refund : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_REFUND
+            Case TransactionInfo.TransactionType.SaleWithCash : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SWC
+            Case TransactionInfo.TransactionType.CashAdvance : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_CASHADV
+            Case TransactionInfo.TransactionType.PreauthSale : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_PREAUTHSALE
+            Case TransactionInfo.TransactionType.FinalSale : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_FINALSALE
+            Case TransactionInfo.TransactionType.PreauthRefund : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_PREAUTHREFUND
+            Case TransactionInfo.TransactionType.FinalRefund : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_FINALREFUND
+            Case TransactionInfo.TransactionType.PreauthSalePartial : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_PREAUTHPARTIAL
+            Case TransactionInfo.TransactionType.FinalSaleAdvise : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_FINALSALEADVISE
+            Case TransactionInfo.TransactionType.AccountVerification : prClientTransInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_ACCOUNTVERIFICATION
+        End Select
+
+        Select Case transactionInfo.TransMode
+            Case TransactionInfo.TransactionMode.CustomerNotPresent : prClientTransInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_MAILORDER
+            Case TransactionInfo.TransactionMode.ECommerce : prClientTransInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_ELECTRONIC
+            Case TransactionInfo.TransactionMode.ContinuousAuthority : prClientTransInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_CAUTHORITY
+            Case Else : prClientTransInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_CUSTPRESENT
+        End Select
+
+        Select Case transactionInfo.DataEntry
+            Case TransactionInfo.DataEntryType.Keyed : prClientTransInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED
+            Case TransactionInfo.DataEntryType.Swiped : prClientTransInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED
+            Case TransactionInfo.DataEntryType.Chipped : prClientTransInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED
+            Case TransactionInfo.DataEntryType.Tapped : prClientTransInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_TAPPED
+            Case Else : prClientTransInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_NONE
+        End Select
+
+        If transactionInfo.CardClassification = TransactionInfo.CardClass.FuelCard Then prClientTransInfo.lCardClass = PRClientTransInfo.PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL
+
+        prClientTransInfo.strPan = transactionInfo.CardNumber
+        prClientTransInfo.strTrack2Data = transactionInfo.TrackData
+        If transactionInfo.ExpiryDate.Length = 4 Then prClientTransInfo.strExpiryDate = Concatenate(transactionInfo.ExpiryDate.Substring(2, 2), transactionInfo.ExpiryDate.Substring(0, 2))
+        If transactionInfo.StartDate.Length = 4 Then prClientTransInfo.strStartDate = Concatenate(transactionInfo.StartDate.Substring(2, 2), transactionInfo.StartDate.Substring(0, 2))
+        prClientTransInfo.strIssueNo = transactionInfo.IssueNumber
+        prClientTransInfo.strCVV = transactionInfo.Cv2Number
+        prClientTransInfo.strPostalCode = transactionInfo.PostalCode
+        prClientTransInfo.strAddressDigits = transactionInfo.AddressDigits
+        prClientTransInfo.strISOCode = transactionInfo.CurrencyCode
+        prClientTransInfo.strSaleAmount = transactionInfo.TransactionAmount
+        prClientTransInfo.strCashAmount = transactionInfo.CashAmount
+        prClientTransInfo.strGratuity = transactionInfo.GratuityAmount
+        prClientTransInfo.strUserRef1 = transactionInfo.ReferenceText1
+        prClientTransInfo.strUserRef2 = transactionInfo.ReferenceText2
+        prClientTransInfo.strUserRef3 = transactionInfo.ReferenceText3
+        prClientTransInfo.strUserRef4 = transactionInfo.ReferenceText4
+        prClientTransInfo.strToken = transactionInfo.Token
+        prClientTransInfo.MerchantReferenceNumber = transactionInfo.MerchantReferenceNumber
+        prClientTransInfo.TransPRN = transactionInfo.TransactionPRN
+        prClientTransInfo.TransactionFeatures = transactionInfo.TransactionFeaturess
+        prClientTransInfo.DonationAmount = transactionInfo.DonationAmount
+
+    End Sub
+
+    ''' <summary>
+    ''' Records the gateway's answer to an authorisation on transactionInfo, as ReceiptInfo does
+    ''' for a stored transaction.
+    ''' </summary>
+    Private Sub SetAuthorisationResult(ByRef transactionInfo As TransactionData.TransactionInfo, ByVal prClientTransInfo As PRClientTransInfo)
+
+        Select Case prClientTransInfo.lResponseCode
+            Case PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_AUTHORISED : transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised
+            Case PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_REFERRED : transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Referred
+            Case PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_DECLINED : transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Declined
+            Case PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_UNCONFIRMED : transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Unconfirmed
+            Case Else : transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.ErrorTransaction
+        End Select
+
+        Select Case prClientTransInfo.lAuthSource
+            Case PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_ONLINEAUTH : transactionInfo.AuthSource = TransactionInfo.AuthorisationSource.OnlineAuthorised
+            Case PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_VOICEAUTH : transactionInfo.AuthSource = TransactionInfo.AuthorisationSource.VoiceAuthorised
+            Case PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_STANDINDEVGEN : transactionInfo.AuthSource = TransactionInfo.AuthorisationSource.StandinAuthorised
+            Case PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_NONE : transactionInfo.AuthSource = TransactionInfo.AuthorisationSource.NoAuthorisationSource
+            Case Else : transactionInfo.AuthSource = TransactionInfo.AuthorisationSource.LocalAuthorised
+        End Select
+
+        Select Case prClientTransInfo.lCustomerVerification
+            Case PRClientTransInfo.PRTRANSINFO_CUSTOMERVERIFICATION.PRTRANSINFO_CV_ONLINEPIN, PRClientTransInfo.PRTRANSINFO_CUSTOMERVERIFICATION.PRTRANSINFO_CV_OFFLINEPIN
+                transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.PinVerification
+            Case PRClientTransInfo.PRTRANSINFO_CUSTOMERVERIFICATION.PRTRANSINFO_CV_SIGNATURE : transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.SignatureVerification
+            Case PRClientTransInfo.PRTRANSINFO_CUSTOMERVERIFICATION.PRTRANSINFO_CV_PINANDSIGNATURE : transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.PinAndSignature
+            Case PRClientTransInfo.PRTRANSINFO_CUSTOMERVERIFICATION.PRTRANSINFO_CV_CARDHOLDERDEVICE : transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.CardHolderDevice
+            Case Else : transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.NoVerification
+        End Select
+
+        transactionInfo.TransactionReference = prClientTransInfo.lTransRefNo
+        transactionInfo.AuthorisationCode = prClientTransInfo.strAuthCode
+        transactionInfo.AuthorisationMessage = prClientTransInfo.strMessage
+        transactionInfo.ReferralPhoneNumber = prClientTransInfo.strRefTelNo
+        transactionInfo.ResponseReason = prClientTransInfo.ResponseReason
+        transactionInfo.CardScheme(False) = prClientTransInfo.strScheme
+        transactionInfo.MerchantNumber = prClientTransInfo.strMerchantNo
+        transactionInfo.TerminalId = prClientTransInfo.strTerminalID
+        If prClientTransInfo.strPan.Length > 0 Then transactionInfo.ObscuredCardNumber = prClientTransInfo.strPan
+        If prClientTransInfo.strToken.Length > 0 Then transactionInfo.Token = prClientTransInfo.strToken
+        transactionInfo.MerchantReferenceNumber = prClientTransInfo.MerchantReferenceNumber
+        transactionInfo.TransactionPRN = prClientTransInfo.TransPRN
+        transactionInfo.TransactionFeaturess = prClientTransInfo.TransactionFeatures
+        transactionInfo.EmvApplicationIdentifier = prClientTransInfo.strEmvApplicationIdentifier
+        transactionInfo.EmvApplicationLabel = prClientTransInfo.strEmvApplicationLabel
+        transactionInfo.EmvTransactionCryptogram = prClientTransInfo.strEmvTransCryptogram
+        transactionInfo.EmvTvr = prClientTransInfo.strEmvTvr
+
+        StoreReceiptPrintingRules(transactionInfo, prClientTransInfo)
+
+    End Sub
+
+    ''' <summary>
     ''' Confirms a voice-referred card payment as OK and marks the transaction OK on success. It
     ''' connects, logs in and logs out the same way as the other calls.
     ''' </summary>

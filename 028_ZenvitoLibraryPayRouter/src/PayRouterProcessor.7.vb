@@ -98,7 +98,7 @@ Partial Public Class PayRouterProcessor
                 Return rtn
             End If
 
-            rc = prs.StartClient(prcp)
+            rc = prs.StartClient(prcp, False, False)
             ' A non-zero StartClient result is treated as a communications failure. It returns
             ' VALUE_ERROR at once, so no end node is written to the XML log.
             If rc <> 0 Then
@@ -374,7 +374,7 @@ Partial Public Class PayRouterProcessor
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo) 'E1095
                 Return rtn
             End If
-            rc = prs.StartClient(prcp)
+            rc = prs.StartClient(prcp, False, False)
             If rc <> 0 Then
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo)
                 rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code E1000 Return informational error to indicate communications failure 
@@ -520,7 +520,7 @@ Partial Public Class PayRouterProcessor
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo) 'E1095
                 Return rtn
             End If
-            rc = prs.StartClient(prcp)
+            rc = prs.StartClient(prcp, False, False)
             If rc <> 0 Then
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo)
                 rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code E1000 Return informational error to indicate PayRouter communications failure
@@ -654,7 +654,7 @@ Partial Public Class PayRouterProcessor
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo) 'E1095
                 Return rtn
             End If
-            rc = prs.StartClient(prcp)
+            rc = prs.StartClient(prcp, False, False)
             If rc <> 0 Then
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo)
                 rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code E1000 Return informational error to indicate PayRouter communication failure

@@ -46,6 +46,9 @@ Public Class SiteManagerImportFile
 
     Private _payRouterCardSchemes As PayRouterCardScheme = Nothing
 
+    Private Const SUCCESS As Integer = 0
+    Private Const FAILURE As Integer = 1
+
     ''' <summary>
     ''' Columns are fixed by this template. Each upper-case token is swapped by plain substring
     ''' Replace, not by position. AUM, TEMPLATEMERCHANT, TEMPLATECLIENT, the 0 and the empty columns
@@ -646,7 +649,7 @@ Public Class SiteManagerImportFile
 
             ' If this merchant and currency have no rows, FAILURE is returned before any slot or
             ' companyId is set.
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERROR, TextUtils.Concatenate("No merchant number records - this merchant will be exlcuded"), 0, _errorInfo)
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERROR, TextUtils.Concatenate("No merchant number records - this merchant will be exlcuded", ""), 0, _errorInfo)
             Return returnValue
         End If
 

@@ -26,6 +26,12 @@ Public Class UnlockPRClient
     Private _numMerchants As Integer = 0
     Private _numClients As Integer = 0
 
+    ''' <summary>Results of this class's methods and of the connect, query and encrypt calls it checks.</summary>
+    Private NotInheritable Class Constants
+        Public Const cSuccess As Integer = 0
+        Public Const cFailed As Integer = 1
+    End Class
+
 ''' <summary>
 ''' Clears the lock and login fields of one client and writes a fresh checksum. Returns cFailed
 ''' unless an update changed a row. Failures, including exceptions, are logged rather than thrown.
@@ -116,7 +122,7 @@ Public Function UnlockClient(ByVal dbConnectionInfo As DatabaseConnectionInfo, B
                                  " AND " & PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.ClientId) & " = " & clientId)
                 ' Success needs the UPDATE to change at least one row. An encryption failure only
                 ' sets ErrorMessage and leaves the status as failed.
-                If DbAccessor.ExecuteNonQuery(UpdateSQL.ToString) > 0 Then
+                If DbAccessor.ExecuteNonQuery(UpdateSQL.ToString, False) > 0 Then
                     status = Constants.cSuccess
                 End If
             End If

@@ -15,6 +15,9 @@ Partial Public Class XMLTransactionInfoParameters
         EXCEPTION_FOUND = 6
         ERROR_FOUND = 7
         DATE_TIME_NOT_SET = 8
+        ' 015's spellings
+        PARSE_PASS = PARSE_OK
+        PARSE_FILE_NOT_FOUND = FILE_NOT_FOUND
     End Enum
 
 

@@ -41,6 +41,9 @@ Public Class PRClientBatch
         PRBATCH_BM_MERCHRANSACTIONS 'Not used in this client (So that merchant can batch without affecting other merchants in the company)
         PRBATCH_BM_CLIENTMERCHTRANSACTIONS 'Normal merchant batch
         PRBATCH_BM_CLOSESHIFTFORCLIENT 'special batch curtailing request
+        ' Aliases of 028
+        ' the totals of the client's own merchant batch
+        PRBATCHMODE_STATISTICS = PRBATCH_BM_CLIENTMERCHTRANSACTIONS
     End Enum
 
 
@@ -65,6 +68,9 @@ Public Class PRClientBatch
         PRBATCH_CC_CREDITDEBIT
 
         PRBATCH_CC_FUELTRANSACTION
+        ' Aliases of 028
+        PRBATCHCARD_NORMAL = PRBATCH_CC_CREDITDEBIT
+        PRBATCHCARD_FUELCARD = PRBATCH_CC_FUELTRANSACTION
     End Enum
 
     ''' <summary>

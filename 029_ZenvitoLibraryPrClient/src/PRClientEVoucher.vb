@@ -81,9 +81,7 @@ Public Class PRClientEVoucher
             FillEVoucherPANs = FAILURE
 
             ' An empty path makes Mid$ throw, so the load fails with code 30000.
-            If Mid$(strConfigFileLoc, Len(strConfigFileLoc), 1) <> "\" Then
-                strConfigFileLoc = strConfigFileLoc & "\"
-            End If
+            strConfigFileLoc = FileSystem.ParsePath(strConfigFileLoc)
 
             xmlReadSet = New XmlReaderSettings()
             xmlReadSet.IgnoreWhitespace = True

@@ -34,9 +34,7 @@ Partial Public Class PRClientParms
             ' =======================================================
             ' Read in the PRConfig.xml file to retrieve all parameters.
             ' =======================================================
-            If Mid$(strConfigFilePath, Len(strConfigFilePath), 1) <> "\" Then
-                strConfigFilePath = strConfigFilePath & "\"
-            End If
+            strConfigFilePath = FileSystem.ParsePath(strConfigFilePath)
 
             ' The normalised folder is stored before the load, so it is kept even when the file
             ' then fails to load.
@@ -812,9 +810,7 @@ Partial Public Class PRClientParms
             If Len(m_strStatusFileLocation) > 0 Then
                 ' A backslash is appended so later file names can be joined directly, for example
                 ' "D:\Status" becomes "D:\Status\".
-                If Mid$(m_strStatusFileLocation, Len(m_strStatusFileLocation), 1) <> "\" Then
-                    m_strStatusFileLocation = m_strStatusFileLocation & "\"
-                End If
+                m_strStatusFileLocation = FileSystem.ParsePath(m_strStatusFileLocation)
             End If
 
             ' Transaction Confirmation 

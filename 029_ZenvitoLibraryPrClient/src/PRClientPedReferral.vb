@@ -57,6 +57,10 @@ Public Class PRClientPedReferral
         VoiceAuthorised = 0
         VoiceDeclined = 1
         PasswordInvalid = 2
+        ' Aliases of 028
+        Accepted = VoiceAuthorised
+        ' a wrong password or an entry cancelled on the ped
+        CancelledDeclined = PasswordInvalid
     End Enum
 #End Region
 

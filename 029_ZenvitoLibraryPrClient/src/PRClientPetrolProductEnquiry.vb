@@ -69,6 +69,11 @@ Public Class PRClientPetrolProductEnquiry
         PRPETROLPRODUCT_DE_KEYED = 0        '' Card details have been manually keyed
         PRPETROLPRODUCT_DE_SWIPED = 1       '' Card details have been physically swiped
         PRPETROLPRODUCT_DE_DIPPED = 2       '' Card details have been inserted into chip reader
+        ' Aliases of 028
+        PRDATAENTRY_MANUAL = PRPETROLPRODUCT_DE_KEYED
+        PRDATAENTRY_TRACK = PRPETROLPRODUCT_DE_SWIPED
+        ' neither card number nor track data sent
+        PRDATAENTRY_UNKNOWN = 3
     End Enum
 
 #End Region

@@ -46,6 +46,10 @@ Public Class PRClientPreAuthInfo
         PRPREAUTHINFO_DE_SWIPED = 1
         PRPREAUTHINFO_DE_DIPPED = 2
         PRPREAUTHINFO_DE_TAPPED = 3
+        ' Aliases of 028
+        PRPREAUTHINFO_DATAENTRY_KEYED = PRPREAUTHINFO_DE_KEYED
+        PRPREAUTHINFO_DATAENTRY_EMV = PRPREAUTHINFO_DE_DIPPED
+        PRPREAUTHINFO_DATAENTRY_CONTACTLESS = PRPREAUTHINFO_DE_TAPPED
     End Enum
 
 
@@ -58,6 +62,8 @@ Public Class PRClientPreAuthInfo
         DccServerConnectionError = 1
         DccRequestError = 2
         DccNotAvailable = 3
+        ' Aliases of 028
+        PRPREAUTHINFO_DCCERROR_UNABLE_TO_PROCESS = DccNotAvailable
     End Enum
 
 
@@ -66,6 +72,8 @@ Public Class PRClientPreAuthInfo
         PRPREAUTHINFO_DS_NODECISIONHAVERATE = 1
         PRPREAUTHINFO_DS_RATEREJECTED = 2
         PRPREAUTHINFO_DS_RATEACCEPTED = 3
+        ' Aliases of 028
+        PRPREAUTHINFO_DCCSTATUS_SUCCESS = PRPREAUTHINFO_DS_RATEACCEPTED
     End Enum
 
 #End Region

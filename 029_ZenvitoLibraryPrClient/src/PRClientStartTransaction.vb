@@ -12,6 +12,8 @@ Public Class PrClientStartTransaction
     Public Enum PRSTARTTRANS_RESPONSECODE
         PRSTARTTRANS_RC_AUTHORISED
         PRSTARTTRANS_RC_DECLINED
+        ' Aliases of 028
+        PRSTARTTRANS_RESPONSECODE_ACCEPTED = PRSTARTTRANS_RC_AUTHORISED
     End Enum
     Private m_lResponseCode As PRSTARTTRANS_RESPONSECODE
     Private m_lDataEntryTypeBitmap As Long

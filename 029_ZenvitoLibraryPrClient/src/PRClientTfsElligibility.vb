@@ -34,6 +34,8 @@ Public Class PRClientTfsElligibility
     Public Enum Elligibility
         CustomerIsElligible
         CustomerIsNotElligible
+        ' Aliases of 028
+        Eligibilty_Ok = CustomerIsElligible
     End Enum
 
 #End Region

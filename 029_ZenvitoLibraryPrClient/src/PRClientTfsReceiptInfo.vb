@@ -100,12 +100,21 @@ Public Class PRClientTfsReceiptInfo
     Public Enum PRTFSRECEIPT_REFUNDTYPE
         PRTFSRECEIPT_RT_CREDITCARD = 0
         PRTFSRECEIPT_RT_CASH = 1
+        ' Aliases of 028
+        PRTFSRECEIPT_REFUNDTYPE_NORMAL = PRTFSRECEIPT_RT_CREDITCARD
+        ' refund types with no code of their own
+        PRTFSRECEIPT_REFUNDTYPE_REISSUE = 2
+        PRTFSRECEIPT_REFUNDTYPE_VAT = 3
     End Enum
 
     Public Enum PRTFSRECEIPT_RESPONSECODE
         PRTFSRECEIPT_RC_NONE = 0
         PRTFSRECEIPT_RC_AUTHORISED = 1
         PRTFSRECEIPT_RC_CANCELLED = 2
+        ' Aliases of 028
+        PRTFSRECEIPT_RESPONSECODE_ACCEPTED = PRTFSRECEIPT_RC_AUTHORISED
+        ' a form already refunded: no code of its own
+        PRTFSRECEIPT_RESPONSECODE_REFUNDED = 3
     End Enum
 
     ''' <summary>

@@ -2140,7 +2140,7 @@ LocalError:
         Try
             ' Confirmations are written only when local confirms are enabled. The client ID suffix
             ' is also checked before anything is built.
-            If (_session.Parameters.bLocalConfirmEnabled And (Mid(_session.GetCurrentClientID(), Len(_session.GetCurrentClientID()) - 2, -1) <> "-TM")) Then
+            If (_session.Parameters.bLocalConfirmEnabled And (VB6Wrapper.Mid(_session.GetCurrentClientID(), Len(_session.GetCurrentClientID()) - 2, -1) <> "-TM")) Then
                 ' Declines are saved only when bSaveConfirmsForDeclines is set, and referrals only
                 ' when bSaveConfirmsForReferrals is set. Every other response code is always
                 ' saved.

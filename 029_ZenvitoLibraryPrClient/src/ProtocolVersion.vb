@@ -7,7 +7,7 @@ Option Explicit On
 ''' </summary>
 Public Class ProtocolVersion
 
-    ''' <summary>Every version the client can speak; the last one is the newest.</summary>
+    ''' <summary>Every version the client can speak; the highest is the newest.</summary>
     Public Enum SupportedVersions
         v3_3 = 0
         v3_4
@@ -78,6 +78,13 @@ Public Class ProtocolVersion
         v9_9
         v10_0
         v10_1
+        ' 024's names for the SQL service versions
+        V3 = v3_6
+        V4 = v3_7
+        V5 = v3_8
+        V6 = v3_9
+        V7 = v4_0
+        V15 = v4_8
     End Enum
 
     Private _version As SupportedVersions

@@ -1164,9 +1164,7 @@ Friend Class TPRConfirmFile
                Else
                    ' Appends "\" when it is missing; for example, "C:\Confirm" becomes
                    ' "C:\Confirm\". The change reaches the caller because the parameter is ByRef.
-                   If (VB6Wrapper.Mid(strFileLocation, VB6Wrapper.Len(strFileLocation), 1) <> "\") Then
-                       strFileLocation = strFileLocation & "\"
-                   End If
+                   strFileLocation = FileSystem.ParsePath(strFileLocation)
 
                    ' The backup location is only required, and only checked, when backup is
                    ' turned on.
@@ -1174,8 +1172,8 @@ Friend Class TPRConfirmFile
                        m_strErrorMessage = "Backup confirm transaction file location is an empty string"
                        m_lErrorCode = ERRNO_CONFIRMFILE_EMPTYBACKUPFILELOC
                        bErrorInConfig = True
-                   ElseIf ((bBackupFile = True) AndAlso VB6Wrapper.Mid(strBackupFileLocation, VB6Wrapper.Len(strBackupFileLocation), 1) <> "\") Then
-                       strBackupFileLocation = strBackupFileLocation & "\"
+                   ElseIf (bBackupFile = True) Then
+                       strBackupFileLocation = FileSystem.ParsePath(strBackupFileLocation)
                    End If
 
                    If (bErrorInConfig = False) Then

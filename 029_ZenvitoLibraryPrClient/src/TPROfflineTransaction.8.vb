@@ -226,8 +226,8 @@ Partial Friend Class TPROfflineTransaction
 
     ''' <summary>
     ''' Adds up the sale and cash amounts of the approved offline transactions stored for this
-    ''' card, for the floor limit check. Returns 0 (totals 0 when there is no file) or 1 when the
-    ''' file cannot be read.
+    ''' card (by its PAN or masked PAN), for the floor limit check. Returns 0 (totals 0 when there
+    ''' is no file) or 1 when the file cannot be read.
     ''' </summary>
     Private Function GetCumulativeOfflineAmount(ByVal strPan As String, ByRef lSaleTotal As Integer, ByRef lCashTotal As Integer) As Integer
         Dim oTransFile As New TPRTransactionFile
@@ -252,6 +252,8 @@ Partial Friend Class TPROfflineTransaction
                 Return 1
             End If
 
+            ' A chip card's PAN is stored masked; a PAN stored encrypted cannot be matched.
+            Dim strMaskedPan As String = ObscureData.ObscureCardNumber(strPan)
             For i As Integer = 1 To lCount
                 oStoredTx = New PRClientTransInfo
                 If oTransFile.GetNextRecord(strRecord, _session.Parameters.bOfflineEncryptTransFile) <> 0 OrElse
@@ -262,7 +264,7 @@ Partial Friend Class TPROfflineTransaction
                     m_lErrorCode = ERRNO_OFFLINETX_READFILEFAILURE
                     Return 1
                 End If
-                If oStoredTx.strPan = strPan And Not oStoredTx.bTransactionCancelled And
+                If (oStoredTx.strPan = strPan Or oStoredTx.strPan = strMaskedPan) And Not oStoredTx.bTransactionCancelled And
                         (oStoredTx.lResponseCode = PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_AUTHORISED Or
                          oStoredTx.lResponseCode = PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_UNCONFIRMED) Then
                     lSaleTotal += TextUtils.ConvertToInt(oStoredTx.strSaleAmount)

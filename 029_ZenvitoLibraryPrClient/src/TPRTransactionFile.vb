@@ -432,17 +432,13 @@ Class TPRTransactionFile
                 m_lErrorCode = 30108
                 bError = True
             Else
-                If VB6Wrapper.Mid(strFileLocation, VB6Wrapper.Len(strFileLocation), 1) <> "\" Then
-                    strFileLocation = strFileLocation & "\"
-                End If
+                strFileLocation = FileSystem.ParsePath(strFileLocation)
                 If (bBackupFile And VB6Wrapper.Len(strBackupFileLocation) = 0) Then
                     m_strErrorMessage = "Backup transaction file location is an empty string"
                     m_lErrorCode = 30109
                     bError = True
                 ElseIf (bBackupFile = True) Then
-                    If VB6Wrapper.Mid(strBackupFileLocation, VB6Wrapper.Len(strBackupFileLocation), 1) <> "\" Then
-                        strBackupFileLocation = strBackupFileLocation & "\"
-                    End If
+                    strBackupFileLocation = FileSystem.ParsePath(strBackupFileLocation)
                 End If
 
                 If bError = False Then

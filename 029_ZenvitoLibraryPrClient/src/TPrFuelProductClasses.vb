@@ -325,9 +325,7 @@ Friend Class TPrFuelProductMap
 
             ' The folder path may arrive with or without a trailing backslash. Adding one lets
             ' the file name be joined on directly.
-            If Mid(strConfigFileLocation, Len(strConfigFileLocation), 1) <> "\" Then
-                strConfigFileLocation = strConfigFileLocation & "\"
-            End If
+            strConfigFileLocation = Common.FileSystem.ParsePath(strConfigFileLocation)
 
             ' A missing file is not an error. The function returns 0 and leaves any mappings
             ' already loaded unchanged.

@@ -102,9 +102,13 @@ Friend Class SqlServiceGateway
         Return _connection
     End Function
 
-    ''' <summary>SqlServiceCommand asks for rows in batches from its protocol V15 on.</summary>
+    ''' <summary>
+    ''' SqlServiceCommand takes rows in batches from its protocol V15 on, 029's ProtocolVersion
+    ''' ordinal 15 (10 x major + minor - 33), "4.8" in the header; up to "4.0" one row a FETCH.
+    ''' </summary>
     Private Shared Function Batched(ByVal version As String) As Boolean
-        Return True
+        Dim parts() As String = version.Split("."c)
+        Return TextUtils.ConvertToInt(parts(0)) * 10 + If(parts.Length > 1, TextUtils.ConvertToInt(parts(1)), 0) - 33 >= 15
     End Function
 
     Private Function Respond(ByVal request As SwitchPacket, ByVal data As String, ByVal fieldNames As String, ByVal recordCount As Integer) As SwitchPacket

@@ -81,6 +81,9 @@ Public Class SwitchLedger
     Private _nextBatch As Integer = 1
     Private _nextReport As Integer = 1
 
+    ''' <summary>Turns a card number stored offline under this switch's RSA key ("index:ciphertext") back into the number.</summary>
+    Public StoredPanDecryptor As Func(Of String, String)
+
     Public Sub New(ByVal settings As SwitchSettings)
         _settings = settings
     End Sub
@@ -371,6 +374,7 @@ Public Class SwitchLedger
             If request.Type <> "!" AndAlso authCode = "" Then Return request.Reply("E", "Original authorisation not found", 16500)
             t = NewTransaction(request, f)
             t.Pan = Field(f, 14) : t.StartDate = Field(f, 15) : t.ExpiryDate = Field(f, 16) : t.IssueNo = Field(f, 17)
+            If t.Pan.Contains(":") AndAlso StoredPanDecryptor IsNot Nothing Then t.Pan = If(StoredPanDecryptor(t.Pan), t.Pan)
             For i As Integer = 0 To 3
                 t.UserRef(i) = Field(f, 23 + i)
             Next

@@ -78,10 +78,12 @@ Public Class SwitchServer
     Public Sub New(ByVal settings As SwitchSettings)
         _settings = settings
         Ledger = New SwitchLedger(settings)
+        Ledger.StoredPanDecryptor = Function(pan) If(pan.StartsWith(RSA_KEY_INDEX & ":"), RsaDecrypt(pan.Substring(RSA_KEY_INDEX.Length + 1)), Nothing)
     End Sub
 
+    ''' <summary>Listens again on the same port after Stop, keeping the transactions and the RSA key.</summary>
     Public Sub Start()
-        _listener = New TcpListener(IPAddress.Loopback, _settings.Port)
+        _listener = New TcpListener(IPAddress.Loopback, If(Port <> 0, Port, _settings.Port))
         _listener.Start()
         _Port = CType(_listener.LocalEndpoint, IPEndPoint).Port
         _running = True

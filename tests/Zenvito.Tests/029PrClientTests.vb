@@ -1,0 +1,257 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports Xunit
+Imports Zenvito.Library.Encryption
+Imports Zenvito.Library.PrClient
+
+' The PayRouter client's rules: packets built and read per protocol version, status message
+' texts, and the offline engine's card checks, floor limits and confirmations. Every test has its
+' own folder for the client's files. The comms read loops call Application.DoEvents: run with
+' DISPLAY set (Xvfb).
+Public Class PrClientTests
+    Implements IDisposable
+
+    Private Const MerchantId As String = "M100"
+    Private Const ClientId As String = "C01"
+    Private Const GoodCard As String = "4111111111111111"
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "prclient-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+
+    Public Sub New()
+        Directory.CreateDirectory(_folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_folder, True)
+    End Sub
+
+    ' PrclientConfig.xml pointing at a local port, and the session started with it.
+    Private Function StartSession(port As Integer, version As String, forceOffline As Boolean, Optional sections As String = "") As PRClientSession
+        File.WriteAllText(_folder & "PrclientConfig.xml",
+            "<PRCLIENTCONFIGURATION><OPERATINGMODE><Mode>0</Mode></OPERATINGMODE>" &
+            "<TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
+            "<TIMEOUTSANDATTEMPTS><ConnectTimeout>5</ConnectTimeout><ConnectAttempts>1</ConnectAttempts><LoginTimeout>5</LoginTimeout><LogoutTimeout>5</LogoutTimeout></TIMEOUTSANDATTEMPTS>" &
+            "<SMARTMANAGER><InternalComms>TRUE</InternalComms><OfflineModeEnabled>TRUE</OfflineModeEnabled>" &
+            "<ConfigFileLocation>" & _folder & "</ConfigFileLocation><TransFileLocation>" & _folder & "</TransFileLocation>" &
+            "<EncryptTransFile>FALSE</EncryptTransFile></SMARTMANAGER>" &
+            "<PROTOCOLVERSION><UseConfiguredPRProtocolVersion>TRUE</UseConfiguredPRProtocolVersion><PayRouterVersion>" & version & "</PayRouterVersion></PROTOCOLVERSION>" &
+            sections & "</PRCLIENTCONFIGURATION>")
+        Dim parms As New PRClientParms
+        parms.SetSettingsFromConfigFile(_folder, "PrclientConfig.xml")
+        Dim session As New PRClientSession
+        Dim started As Integer = session.StartClient(parms, forceOffline, False)
+        Assert.True(started = 0 Or started = 2, session.strErrorMessage)
+        Return session
+    End Function
+
+    Private Shared Function SignIn(session As PRClientSession) As PRClientLogin
+        Dim prLogin As New PRClientLogin With {.Session = session}
+        prLogin.Login(MerchantId, ClientId, "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED)
+        Return prLogin
+    End Function
+
+    ' A PayRouter peer for one connection: it records each packet the client sends and answers
+    ' it with the packets that answer() returns for it.
+    Private NotInheritable Class Peer
+        Public ReadOnly Port As Integer
+        Public ReadOnly Received As New List(Of String)
+        Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
+
+        Public Sub New(answer As Func(Of String, String()))
+            _listener.Start()
+            Port = CType(_listener.LocalEndpoint, IPEndPoint).Port
+            Dim worker As New Thread(
+                Sub()
+                    Try
+                        Using client As TcpClient = _listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+                            Do
+                                Dim packet As String = ReadPacket(stream)
+                                If packet Is Nothing Then Exit Do
+                                SyncLock Received
+                                    Received.Add(packet)
+                                End SyncLock
+                                For Each reply As String In answer(packet)
+                                    Dim data() As Byte = Encoding.ASCII.GetBytes(reply)
+                                    stream.Write(data, 0, data.Length)
+                                Next
+                            Loop
+                        End Using
+                    Catch ex As Exception
+                    End Try
+                End Sub) With {.IsBackground = True}
+            worker.Start()
+        End Sub
+
+        ' The nine-field header (its length is field 1) and then the payload.
+        Private Shared Function ReadPacket(stream As NetworkStream) As String
+            Dim text As New StringBuilder
+            Dim commas As Integer = 0
+            While commas < 8
+                Dim b As Integer = stream.ReadByte()
+                If b < 0 Then Return Nothing
+                text.Append(ChrW(b))
+                If b = AscW(","c) Then commas += 1
+            End While
+            Dim length As Integer = CInt(text.ToString().Split(","c)(1))
+            For i As Integer = 1 To length
+                text.Append(ChrW(stream.ReadByte()))
+            Next
+            Return text.ToString()
+        End Function
+
+        Public Sub [Stop]()
+            _listener.Stop()
+        End Sub
+    End Class
+
+    Private Shared Function Packet(version As String, type As String, payload As String) As String
+        Return String.Join(",", version, payload.Length, type, "P", 1, 0, ClientId, MerchantId, "") & payload
+    End Function
+
+    Private Shared Function Fields(packet As String) As String()
+        Return packet.Split(","c)
+    End Function
+
+    <Fact>
+    Public Sub LoginPacketsFollowTheProtocolVersion()
+        ' 3.6: an eight-field request, and four response fields are enough.
+        Dim peer As New Peer(Function(r) {Packet("3.6", "L", "A,20250101,120000,0,0")})
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        Dim login As PRClientLogin = SignIn(session)
+        session.StopClient()
+        peer.Stop()
+        Dim sent As String = peer.Received(0)
+        Assert.StartsWith("3.6,", sent)
+        Assert.Equal("L", Fields(sent)(2))
+        Assert.Equal(8, Fields(sent).Length - 8)
+
+        ' 8.0: twelve request fields, and a login response needs thirteen.
+        peer = New Peer(Function(r) {Packet("8.0", "L", "A,20250101,120000,0,0")})
+        session = StartSession(peer.Port, "8.0", False)
+        login = SignIn(session)
+        session.StopClient()
+        peer.Stop()
+        sent = peer.Received(0)
+        Assert.StartsWith("8.0,", sent)
+        Assert.Equal(12, Fields(sent).Length - 8)
+        Assert.Equal(30039, login.lErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub StatusMessagesTakeTheMerchantsText()
+        File.WriteAllText(_folder & "StatusMessages.xml", "<STATUSMESSAGES><Message>7=Karte einstecken</Message></STATUSMESSAGES>")
+        Dim peer As New Peer(Function(request) If(Fields(request)(2) = "L",
+            {Packet("4.6", "n", "Insert card,7"), Packet("4.6", "L", "A,20250101,120000,0,0,0,R,0")},
+            {Packet("4.6", "n", "Enter PIN,8"), Packet("4.6", "o", "")}))
+        Dim session As PRClientSession = StartSession(peer.Port, "4.6", False)
+        Dim login As PRClientLogin = SignIn(session)
+        Dim code As Integer, text As String = ""
+        session.GetStatusCodeAndMessage(code, text)
+        Assert.Equal(7, code)
+        Assert.Equal("Karte einstecken", text)
+
+        ' A code without a text of the merchant's keeps PayRouter's.
+        login.Logout()
+        session.GetStatusCodeAndMessage(code, text)
+        session.StopClient()
+        peer.Stop()
+        Assert.Equal(8, code)
+        Assert.Equal("Enter PIN", text)
+    End Sub
+
+    <Fact>
+    Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
+        Dim sha1 As String = ""
+        Dim hasher As New Hash
+        hasher.GenerateHash(Hash.HashType.SHA1, "rows" & "salt" & "names" & "3", sha1)
+        Dim response As String = String.Join(",", "rows", sha1, "names", "3")
+
+        ' From 4.8 the record count is part of the hash; 4.0 hashes without it.
+        Dim packet As New SqlServicePacket
+        Assert.Equal(0, packet.BreakOutResponsePacket(New ProtocolVersion("4.8"), response, "salt"))
+        Assert.Equal("3", packet.GetResponseField(SqlServicePacket.ResponseFields.RecordCount))
+        Assert.Equal(1, New SqlServicePacket().BreakOutResponsePacket(New ProtocolVersion("4.0"), response, "salt"))
+    End Sub
+    ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
+    ' offline up to 50.00, 100.00 at most, voice referral allowed above 50.00. PANs are stored
+    ' under PayRouter's RSA key.
+    Private Function StartOffline() As PRClientTransaction
+        File.WriteAllText(_folder & MerchantId & ".xml",
+            "<OFFLINECARDCONFIGURATION><GENERAL><ClientPrivileges>0</ClientPrivileges></GENERAL>" &
+            "<CARDRANGE><R>VISA,400000,499999,13,19,C,VISACR</R></CARDRANGE><CARDTYPE><R>VISACR,0,0,0,0,3</R></CARDTYPE>" &
+            "<SCHEMERULES><R>VISA,255,255,65535,Y,N</R></SCHEMERULES><LIMITS><R>VISA,GBP,255,65535,0,5000,0,0,10000,0</R></LIMITS>" &
+            "<ACQUIRER><R>VISA,GBP,MID1,TID1,0800123456,CALL FOR AUTH,255</R></ACQUIRER><EXTRAFIELDS><R>VISA,0,255,255</R></EXTRAFIELDS>" &
+            "<CURRENCY><R>GBP,2,826</R></CURRENCY></OFFLINECARDCONFIGURATION>")
+        File.WriteAllText(_folder & "OfflineSeqNo.xml", "<TOfflineSeqNo><StartSeqNo>1</StartSeqNo><MaxSeqNo>9999</MaxSeqNo><CurrentSeqNo>1</CurrentSeqNo></TOfflineSeqNo>")
+        Using rsa As New System.Security.Cryptography.RSACryptoServiceProvider(1024), writer As New StreamWriter(_folder & "prkeyfile.xml")
+            Dim key As New PRKeyFile With {.RsaKey = rsa.ToXmlString(False), .RsaKeyExpiryDate = "20991231", .RsaKeyIndex = 1, .RsaKeySize = 1024}
+            Call New System.Xml.Serialization.XmlSerializer(GetType(PRKeyFile)).Serialize(writer, key)
+        End Using
+        Dim session As PRClientSession = StartSession(1, "3.6", True, "<ENCRYPTION><KeyFileLocation>" & _folder & "</KeyFileLocation></ENCRYPTION>")
+        Assert.True(session.InOfflineMode())
+        Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN,
+            New PRClientLogin With {.Session = session}.Login(MerchantId, ClientId, "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
+        Return New PRClientTransaction With {.Session = session}
+    End Function
+
+    Private Shared Function KeyedSale(pan As String, expiry As String, amount As String) As PRClientTransInfo
+        Return New PRClientTransInfo With {.strPan = pan, .strExpiryDate = expiry, .strSaleAmount = amount, .strISOCode = "GBP",
+            .lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED,
+            .lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TM_CUSTPRESENT,
+            .lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SALE}
+    End Function
+
+    <Fact>
+    Public Sub OfflineApprovalKeepsToTheFloorLimit()
+        Dim transaction As PRClientTransaction = StartOffline()
+
+        Dim under As PRClientTransInfo = KeyedSale(GoodCard, "3012", "5000")
+        Assert.Equal(0, transaction.AuthTransaction(under))
+        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_AUTHORISED, under.lResponseCode)
+        Assert.Equal(PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_OFFLINEDEVGEN, under.lAuthSource)
+        Assert.Equal(5, under.strAuthCode.Length)
+
+        Dim over As PRClientTransInfo = KeyedSale(GoodCard, "3012", "5001")
+        Assert.Equal(0, transaction.AuthTransaction(over))
+        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_REFERRED, over.lResponseCode)
+        Assert.Equal("0800123456", over.strRefTelNo)
+        Assert.Equal("CALL FOR AUTH", over.strMessage)
+        Assert.Equal(under.lTransRefNo + 1, over.lTransRefNo)
+
+        ' Above the maximum nothing is approved.
+        Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "10001")))
+        Assert.Equal(2600, transaction.lErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub OfflineCardChecksRefuseBadCards()
+        Dim transaction As PRClientTransaction = StartOffline()
+        Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale("4111111111111112", "3012", "100")))
+        Assert.Equal(2800, transaction.lErrorCode)
+        Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "2001", "100")))
+        Assert.Equal(2900, transaction.lErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub OfflineReferralIsConfirmedWithTheVoiceAuthCode()
+        Dim transaction As PRClientTransaction = StartOffline()
+        Dim referred As PRClientTransInfo = KeyedSale(GoodCard, "3012", "6000")
+        Assert.Equal(0, transaction.AuthTransaction(referred))
+        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_REFERRED, referred.lResponseCode)
+        Assert.Equal(0, transaction.SaveTransaction(referred))
+
+        Dim confirm As New PRClientConfirmTransaction With {.Session = transaction.Session}
+        Dim ok As PRClientConfirmTransaction.PRCONFIRMTRANS_CONFIRMTYPE = PRClientConfirmTransaction.PRCONFIRMTRANS_CONFIRMTYPE.PRCONFIRMTRANS_CONFIRMTYPE_OK
+        ' A referral needs the auth code the voice centre gave.
+        Assert.NotEqual(0, confirm.ConfirmTransaction(ClientId, referred.lTransRefNo, ok, "", False, New PRClientTransInfo))
+        Dim confirmed As New PRClientTransInfo
+        Assert.Equal(0, confirm.ConfirmTransaction(ClientId, referred.lTransRefNo, ok, "4321", False, confirmed))
+        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_AUTHORISED, confirmed.lResponseCode)
+        Assert.Equal("4321", confirmed.strAuthCode)
+        ' Once authorised it can be neither authorised nor declined again.
+        Assert.NotEqual(0, confirm.ConfirmTransaction(ClientId, referred.lTransRefNo, PRClientConfirmTransaction.PRCONFIRMTRANS_CONFIRMTYPE.PRCONFIRMTRANS_CONFIRMTYPE_DECLINED, "", False, New PRClientTransInfo))
+        Assert.Equal(30171, confirm.lErrorCode)
+    End Sub
+End Class
