@@ -358,7 +358,7 @@ Partial Public Class PayRouterProcessor
 
     ''' <summary>
     ''' Copies the card, amounts and references of transactionInfo into an authorisation request.
-    ''' Dates go from transactionInfo's YYMM to the gateway's MMYY.
+    ''' Dates go from transactionInfo's MMYY to the gateway's YYMM.
     ''' </summary>
     Private Sub SetAuthorisationRequest(ByVal transactionInfo As TransactionData.TransactionInfo, ByRef prClientTransInfo As PRClientTransInfo)
 

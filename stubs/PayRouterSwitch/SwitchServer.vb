@@ -87,7 +87,8 @@ Public Class SwitchServer
         _listener.Start()
         _Port = CType(_listener.LocalEndpoint, IPEndPoint).Port
         _running = True
-        Dim acceptThread As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
+        Dim listener As TcpListener = _listener
+        Dim acceptThread As New Thread(Sub() AcceptLoop(listener)) With {.IsBackground = True}
         acceptThread.Start()
     End Sub
 
@@ -127,10 +128,15 @@ Public Class SwitchServer
         End Try
     End Function
 
-    Private Sub AcceptLoop()
-        While _running
+    Private Sub AcceptLoop(ByVal listener As TcpListener)
+        While _running AndAlso listener Is _listener
             Try
-                Dim client As TcpClient = _listener.AcceptTcpClient()
+                ' Polled rather than blocking, so that Stop closes a listener no thread is waiting on.
+                If Not listener.Pending() Then
+                    Thread.Sleep(20)
+                    Continue While
+                End If
+                Dim client As TcpClient = listener.AcceptTcpClient()
                 SyncLock _connections
                     _connections.Add(client)
                 End SyncLock
@@ -140,6 +146,8 @@ Public Class SwitchServer
             Catch ex As SocketException
                 Exit While
             Catch ex As ObjectDisposedException
+                Exit While
+            Catch ex As InvalidOperationException
                 Exit While
             End Try
         End While

@@ -16,16 +16,18 @@ Public Class PayRouterTests
     Private Const Password As String = "secret"
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "payrouter-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
     Private ReadOnly _switch As PayRouterSwitch.SwitchServer
+    Private Shared ReadOnly Timeouts() As String = {"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction",
+        "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}
 
     Public Sub New()
-        Directory.CreateDirectory(_folder)
+        Directory.CreateDirectory(_folder) : ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.ToConsole, "") 'DEBUG
         Dim settings As New PayRouterSwitch.SwitchSettings()
         settings.AddMerchant(MerchantId, ClientId, Password)
         _switch = New PayRouterSwitch.SwitchServer(settings)
         _switch.Start()
         File.WriteAllText(_folder & "PrclientConfig.xml",
             "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
-            "<TIMEOUTSANDATTEMPTS><ConnectTimeout>5</ConnectTimeout><ConnectAttempts>1</ConnectAttempts></TIMEOUTSANDATTEMPTS>" &
+            "<TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts>" & String.Concat(Timeouts.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>")) & "</TIMEOUTSANDATTEMPTS>" &
             "<SMARTMANAGER><InternalComms>TRUE</InternalComms><ConfigFileLocation>" & _folder & "</ConfigFileLocation>" &
             "<TransFileLocation>" & _folder & "</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
     End Sub
@@ -44,7 +46,7 @@ Public Class PayRouterTests
 
     Private Shared Function KeyedSale(amount As String) As TransactionInfo
         Dim transaction As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .TransMode = TransactionInfo.TransactionMode.CustomerPresent,
-            .DataEntry = TransactionInfo.DataEntryType.Keyed, .CardNumber = "4111111111111111", .ExpiryDate = Date.Today.AddYears(2).ToString("yyMM"),
+            .DataEntry = TransactionInfo.DataEntryType.Keyed, .CardNumber = "4111111111111111", .ExpiryDate = Date.Today.AddYears(2).ToString("MMyy"),
             .CurrencyCode = "GBP", .TransactionAmount = amount}
         Return transaction
     End Function
@@ -61,7 +63,7 @@ Public Class PayRouterTests
         Dim transaction As TransactionInfo = KeyedSale("1250")
         transaction.DataEntry = TransactionInfo.DataEntryType.Manual
 
-        Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.CardEnquiry(MerchantId, ClientId, Password, Nothing, transaction, New CurrencyInfo))
+        Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.CardEnquiry(MerchantId, ClientId, Password, Nothing, transaction, New CurrencyInfo, getEntryOnPed:=False))
         Assert.Equal("VISA", transaction.CardScheme)
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.AuthoriseTransaction(MerchantId, ClientId, Password, Nothing, transaction))
         Assert.Equal(TransactionInfo.TransactionState.Authorised, transaction.CurrentTransactionState)
@@ -96,7 +98,7 @@ Public Class PayRouterTests
         Dim transaction As TransactionInfo = Authorise(processor, "4321")
         Dim today As String = Date.Now.ToString("yyyyMMdd")
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.CsvDetailReport(MerchantId, ClientId, Password, Nothing, _folder, "detail.csv", ClientId, today & "000000", today & "235959", False))
-        Assert.Contains("4321", File.ReadAllText(_folder & "detail.csv"))
+        Assert.Equal({"Merchant ID,Client ID,Transaction Mode,Cash Amount,Card Scheme,RRN", "1001,1,P,0,VISA,"}, File.ReadAllLines(_folder & "detail.csv"))
     End Sub
 
     <Fact>

@@ -44,7 +44,7 @@ Public Class PrClientJobsTests
 
     ''' <summary>PRClientParms from a PrclientConfig.xml pointed at the switch. Secure: the ENCRYPTION
     ''' section, which over TCP/IP means level 3 with the key exchange.</summary>
-    Private Function Parms(clientId As String, secure As Boolean) As PRClientParms
+    Private Function Config(secure As Boolean) As PRClientParms
         Dim timeouts As String = String.Concat({"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry",
             "GenerateReport", "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo",
             "ConfirmTransaction", "PetrolProductEnquiry"}.Select(Function(n) "<" & n & "Timeout>10</" & n & "Timeout>"))
@@ -81,22 +81,22 @@ Public Class PrClientJobsTests
     Private Shared Function Sale(session As PRClientSession, amount As String) As PRClientTransInfo
         Dim tx As PRClientTransInfo = KeyedSale(Visa, amount)
         Dim transaction As New PRClientTransaction With {.Session = session}
-        Assert.Equal(0, transaction.AuthTransaction(tx))
-        Assert.Equal(0, transaction.SaveTransaction(tx))
+        Assert.True(0 = transaction.AuthTransaction(tx), transaction.lErrorCode & " " & transaction.strErrorMessage)
+        Assert.True(0 = transaction.SaveTransaction(tx), transaction.lErrorCode & " " & transaction.strErrorMessage)
         Return tx
     End Function
 
     ''' <summary>Activation writes the switch's RSA key into prkeyfile.xml, which the secure session needs.</summary>
     Private Sub Activate()
         File.WriteAllText(_folder & "prkeyfile.xml", "<PRKeyFile />")
-        Assert.Equal(0, New PRClientSession().GenerateEncryptionKeyFile(Parms("1", True), "1001", "1", "ACT-1"))
+        Assert.Equal(0, New PRClientSession().GenerateEncryptionKeyFile(Config(True), "1001", "1", "ACT-1"))
     End Sub
 
     <Fact>
     Public Sub KeyedSaleIsAuthorisedAndCapturedOverTheSecureSession()
         Activate()
         Dim session As New PRClientSession
-        Assert.Equal(0, session.StartClient(Parms("1", True), False, False))
+        Assert.Equal(0, session.StartClient(Config(True), False, False))
         Dim login As New PRClientLogin With {.Session = session}
         Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN, login.Login("1001", "1", "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
         Assert.True(login.ClientPrivilege(PRClientLogin.PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_KEYENTRY))
@@ -120,7 +120,7 @@ Public Class PrClientJobsTests
     <Fact>
     Public Sub LoginIsRefusedForAWrongPasswordAndAnnouncesTheTerminalInstruction()
         Dim session As New PRClientSession
-        Assert.Equal(0, session.StartClient(Parms("2", False), False, False))
+        Assert.Equal(0, session.StartClient(Config(False), False, False))
         Dim login As New PRClientLogin With {.Session = session}
         Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_PASSWORDINVALID, login.Login("1001", "2", "wrong", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_PAYTERMINAL))
         Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN, login.Login("1001", "2", "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_PAYTERMINAL))
@@ -133,7 +133,7 @@ Public Class PrClientJobsTests
 
     <Fact>
     Public Sub DeclinesComeBackAsDeclinedTransactions()
-        Dim session As PRClientSession = LogIn(Parms("1", False))
+        Dim session As PRClientSession = LogIn(Config(False))
         Dim transaction As New PRClientTransaction With {.Session = session}
         Dim overLimit As PRClientTransInfo = KeyedSale(Visa, "50001")
         Assert.Equal(0, transaction.AuthTransaction(overLimit))
@@ -150,13 +150,13 @@ Public Class PrClientJobsTests
 
     <Fact>
     Public Sub CardEnquiryOverLevelOneReadsSchemeClassAndLastUse()
-        Dim parms As PRClientParms = Parms("1", False)
+        Dim parms As PRClientParms = Config(False)
         parms.lEncryptionType = PRClientParms.PRPARMS_ENCRYPTION.PRPARMS_EC_LEVEL1
         Dim session As PRClientSession = LogIn(parms)
         Dim used As PRClientTransInfo = Sale(session, "300")
         Dim enquiry As New PRClientCardEnquiry With {.Session = session, .GetEntryOnPed = False}
-        Assert.Equal(0, enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, Visa, "",
-            PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_SINGLEPURPOSE))
+        Assert.True(0 = enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, Visa, "",
+            PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_SINGLEPURPOSE), enquiry.lErrorCode & " " & enquiry.strErrorMessage)
         Assert.Equal("VISA", enquiry.strSchemeName)
         Assert.Equal(PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_CREDIT, enquiry.lCardClass)
         Assert.False(enquiry.IsTransactionTypeAllowed(PRClientCardEnquiry.PRCARDENQUIRY_ALLOWEDTRANSACTIONS.PRCARDENQUIRY_AT_SALEWCASH))
@@ -174,7 +174,7 @@ Public Class PrClientJobsTests
 
     <Fact>
     Public Sub CancelledAndConfirmedTransactionsShowInTheirReceiptInfo()
-        Dim session As PRClientSession = LogIn(Parms("1", False))
+        Dim session As PRClientSession = LogIn(Config(False))
         Dim cancelled As PRClientTransInfo = Sale(session, "400")
         Assert.Equal(0, New PRClientTransaction With {.Session = session}.CancelTransaction(cancelled))
         Dim receipt As New PRClientReceiptInfo With {.Session = session}
@@ -198,7 +198,7 @@ Public Class PrClientJobsTests
 
     <Fact>
     Public Sub DetailReportIsWrittenLineByLine()
-        Dim session As PRClientSession = LogIn(Parms("2", False), "2")
+        Dim session As PRClientSession = LogIn(Config(False), "2")
         Dim first As PRClientTransInfo = Sale(session, "700")
         Sale(session, "800")
         Dim report As New PRClientReport With {.Session = session, .lReportType = PRClientReport.PRREPORT_REPORTTYPE.PRREPORT_RPT_DETAIL,
@@ -213,7 +213,7 @@ Public Class PrClientJobsTests
 
     <Fact>
     Public Sub BatchSettlesWhatTheEnquiryCounted()
-        Dim session As PRClientSession = LogIn(Parms("2", False), "2")
+        Dim session As PRClientSession = LogIn(Config(False), "2")
         Sale(session, "900")
         Dim batch As New PRClientBatch With {.Session = session, .lBatchMode = PRClientBatch.PRBATCH_BATCHMODE.PRBATCH_BM_CLIENTMERCHTRANSACTIONS}
         Assert.Equal(0, batch.BatchEnquiry())
@@ -241,7 +241,7 @@ Public Class PrClientJobsTests
         _switch.Stop()
         Dim offline As New PRClientSession
         Try
-            Assert.Equal(PRClientSession.CommsResult.PRRES_INOFFLINEMODE, offline.StartClient(Parms("1", True), False, False))
+            Assert.True(PRClientSession.CommsResult.PRRES_INOFFLINEMODE = offline.StartClient(Config(True), False, False), offline.strErrorMessage & offline.lErrorCode)
             Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN,
                 New PRClientLogin With {.Session = offline}.Login("1001", "1", "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
             Dim tx As PRClientTransInfo = KeyedSale(Visa, "2500")
@@ -254,7 +254,7 @@ Public Class PrClientJobsTests
 
         ' Back online, the start of the next session uploads it.
         Dim online As New PRClientSession
-        Assert.Equal(0, online.StartClient(Parms("1", True), False, False))
+        Assert.Equal(0, online.StartClient(Config(True), False, False))
         online.StopClient()
         Dim uploaded As SwitchTransaction = _switch.Ledger.Transactions().Single(Function(t) t.AuthSource = "6" AndAlso t.Sale = 2500)
         Assert.Equal(Visa, uploaded.Pan)

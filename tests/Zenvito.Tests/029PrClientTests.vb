@@ -126,6 +126,7 @@ Public Class PrClientTests
         Assert.StartsWith("3.6,", sent)
         Assert.Equal("L", Fields(sent)(2))
         Assert.Equal(8, Fields(sent).Length - 8)
+        Assert.Equal(0, login.lErrorCode)
 
         ' 8.0: twelve request fields, and a login response needs thirteen.
         peer = New Peer(Function(r) {Packet("8.0", "L", "A,20250101,120000,0,0")})
