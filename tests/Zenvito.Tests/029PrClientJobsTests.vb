@@ -64,7 +64,7 @@ Public Class PrClientJobsTests
 
     Private Function LogIn(parms As PRClientParms, Optional clientId As String = "1") As PRClientSession
         Dim session As New PRClientSession
-        Assert.Equal(0, session.StartClient(parms, False, False))
+        Assert.True(0 = session.StartClient(parms, False, False), session.lErrorCode & " " & session.strErrorMessage)
         Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN,
             New PRClientLogin With {.Session = session}.Login("1001", clientId, "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
         Return session
@@ -162,7 +162,7 @@ Public Class PrClientJobsTests
         Assert.False(enquiry.IsTransactionTypeAllowed(PRClientCardEnquiry.PRCARDENQUIRY_ALLOWEDTRANSACTIONS.PRCARDENQUIRY_AT_SALEWCASH))
         Assert.Equal(used.lTransRefNo, enquiry.lLastTransactionRefNo)
 
-        Assert.Equal(0, enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, "6759000000000008", "",
+        Assert.Equal(0, enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, "6759000000000000", "",
             PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_SINGLEPURPOSE))
         Assert.Equal(PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_DEBIT, enquiry.lCardClass)
         Assert.True(enquiry.IsTransactionTypeAllowed(PRClientCardEnquiry.PRCARDENQUIRY_ALLOWEDTRANSACTIONS.PRCARDENQUIRY_AT_SALEWCASH))
