@@ -430,7 +430,6 @@ End Class
 ''' <summary>
 ''' Provides functionality to process a task request from the client application
 ''' </summary>
-<Guid("D1FC28BF-F1B7-4918-9F3F-6C6855648026"), ClassInterface(ClassInterfaceType.None)> _
 <ComClass(RunTaskHook.ClassId, RunTaskHook.InterfaceId, RunTaskHook.EventsId)> _
 Public Class RunTaskHook
 

@@ -2,8 +2,6 @@
 ''' The class, interface and events GUIDs identify this type to registered COM clients. Changing
 ''' them means clients built against the old IDs can no longer create or bind to it.
 ''' </summary>
-<System.Runtime.InteropServices.Guid(ClassId)>
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)>
 <Microsoft.VisualBasic.ComClass("28DA08E7-AD59-4F9C-B7DD-892C1B223985", "0AC04392-A62E-4E19-997E-236F2D710594", "A74C875B-B98E-4A01-ACD0-3BFA5EAD04AC")>
 Public Class TransactionInfo
     ''' <summary>

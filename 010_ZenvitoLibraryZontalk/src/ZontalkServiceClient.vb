@@ -47,14 +47,15 @@ Friend MustInherit Class ZontalkServiceClient
     End Sub
 
     ''' <summary>
-    ''' Sends one request and receives the files the service sends for it into the folder of the
-    ''' profile. Returns DownloadComponent's result: 0, 1 failed, 2 cancelled.
+    ''' Sends one request and receives the files the service sends for it into the working folder of
+    ''' the profile, made when missing. Returns DownloadComponent's result: 0, 1 failed, 2 cancelled.
     ''' </summary>
     Protected Function RequestAndDownload(profile As ZontalkProfile, request As String) As Integer
         If _protocol.SendPacket(request) <> 0 Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed sending request to server", 0, _errorInfo, -1)
             Return If(_cancel, 2, 1)
         End If
+        If Not String.IsNullOrEmpty(profile.WorkingFolder) Then IO.Directory.CreateDirectory(FileSystem.ParsePath(profile.WorkingFolder))
         Dim result As Integer = _download.DownloadFile(profile, _packet, _protocol)
         If result = 0 Then _download.LogDownloadedFiles()
         Return result

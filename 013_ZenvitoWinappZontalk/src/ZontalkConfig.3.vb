@@ -162,6 +162,7 @@ Partial Public Class ZontalkConfig
 				End If
 			Else
 				'We have a clean slate.
+				Profile = New ZontalkProfile
 				cmdApply.Enabled = False
 			End If
 			txtProfileName.Select()

@@ -33,8 +33,8 @@ Module CertificateAction
 
         Dim unHandledError As New ErrorInfo
         Try
-            ' 1 is the failure value in place if the run ends in the Catch below. No branch in
-            ' this module sets it to 0.
+            ' 1 is the failure value in place if the run ends in the Catch below or the action
+            ' fails. Each action's success branch sets it to 0.
             Environment.ExitCode = 1
             util.AddLoggingParameter()
             util.AddHelpParameter()
@@ -78,12 +78,14 @@ Module CertificateAction
                         Case actionUninstall
                             If UnInstallCertificates(util.GetParameterValue(commandlineRootCertificateName), util.GetParameterValue(commandlineCertificateName)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificates Uninstalled Successfully.")
+                                Environment.ExitCode = 0
                             Else
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Uninstallation of certificates failed.")
                             End If
                         Case actionCreate
                             If CreateSelfSignedCertificate(util.GetParameterValue(commandlineScriptName), ParsePath(util.GetParameterValue(commandlineCertificateFolder), OS.Windows), util.GetParameterValue(commandlineCertificateName), util.GetParameterValue(commandlineOS), util.GetParameterValue(commandlinePfxPassword)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificates created Successfully.")
+                                Environment.ExitCode = 0
                             Else
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Creation of certificates failed.")
                             End If
@@ -92,18 +94,21 @@ Module CertificateAction
                             ' and no separator is added here.
                             If InstallCertificates(util.GetParameterValue(commandlineCertificateName), Concatenate(ParsePath(util.GetParameterValue(commandlineCertificateFolder), OS.Windows), util.GetParameterValue(commandlineCertificateFile)), util.GetParameterValue(commandlinePfxPassword)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificate installed Successfully.")
+                                Environment.ExitCode = 0
                             Else
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Installation of certificate failed.")
                             End If
                         Case actionUnbind
                             If UnbindCertificate(util.GetParameterValue(commandlinePortNumber), util.GetParameterValue(commandlineOS)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificate Unbound from port Successfully.")
+                                Environment.ExitCode = 0
                             Else
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Unbinding of certificate from port failed.")
                             End If
                         Case actionbind
                             If BindCertificate(util.GetParameterValue(commandlineCertificateName), util.GetParameterValue(commandlinePortNumber), util.GetParameterValue(commandlineOS)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificate bound to port Successfully.")
+                                Environment.ExitCode = 0
                             Else
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Binding of certificate to port failed.")
                             End If

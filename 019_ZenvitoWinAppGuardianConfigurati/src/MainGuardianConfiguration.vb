@@ -85,7 +85,7 @@ Public Class MainGuardianConfiguration
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Config File Loaded", 0, Nothing)
             ' The connection list is read before mapping and given to the server grid object
             ' before that object is bound.
-            _connInfo = GuardianConfigurationLibrary.ReadConfiguration(_configFileLocation)
+            _connInfo = New GuardianConfigurationFiles().ReadConfiguration(_configFileLocation)
             ' Mapping must run before SelectedObject is set so each grid opens showing the loaded
             ' values.
             MapOrigialToCustomConfig()
@@ -304,7 +304,7 @@ Public Class MainGuardianConfiguration
                         ' "COM" prefix back before the script is written.
                         tms.UpdateTmsScript(_configClass.ServerConfig.PayrouterMerchantID, _configClass.ServerConfig.PayrouterClientID,
                                             _configFileLocation, _configClass.ServerConfig.MerchantsCurrency, _configClass.ServerConfig.MerchantsAcquirer,
-                                            GuardianConfigurationLibrary.GetZontalkAppPrefix(_configFileLocation, _configClass.ServerConfig.MerchantsFuelType), Not runSwipeCardForm, "COM" & _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
+                                            configFiles.GetZontalkAppPrefix(_configFileLocation, _configClass.ServerConfig.MerchantsFuelType), Not runSwipeCardForm, "COM" & _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
                         Dim swipeCardForm As New TMSForm
                         swipeCardForm.ShowDialog()
                         configFileLocation = _configFileLocation

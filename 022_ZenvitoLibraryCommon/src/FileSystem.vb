@@ -79,6 +79,8 @@ Public Class FileSystem
         OS_WINDOWS = WindowsDesktop
         ' Alias of 025 (this machine's own separator)
         NATIVE = WindowsDesktop
+        ' Alias of 017 (no OS named: ParsePath's default)
+        Undefined = WindowsDesktop
     End Enum
 
     ''' <summary>

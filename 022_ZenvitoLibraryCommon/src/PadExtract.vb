@@ -23,6 +23,8 @@ Public Class PadExtract
         LEFT_ZERO_PADDING = RightJustifiedZeroPadded
         ' Alias of 027: zeros before the transaction reference of a receipt file name
         PADDING_LHS_ZERO = RightJustifiedZeroPadded
+        ' Alias of 004: spaces after the log labels
+        RightPad = LeftJustifiedSpacePadded
         ' PKCS#7: n trailing characters, each of code n (StripPadding only; 027 token IDs)
         PKCS7 = 4
     End Enum

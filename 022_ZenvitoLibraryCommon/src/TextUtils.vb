@@ -563,6 +563,13 @@ Public Class TextUtils
         Return result
     End Function
 
+    ''' <summary>
+    ''' The same with the character given as text, e.g. "=".
+    ''' </summary>
+    Public Shared Function GetValueAfterCharacter(ByVal inputData As String, ByVal findCharacter As String) As String
+        Return GetValueAfterCharacter(inputData, Asc(findCharacter))
+    End Function
+
     Public Shared Function ConvertStringArrayToIntegerArray( _
     ByRef input() As String) As Integer()
         Const procedureName As String = "TextUtils.ConvertStringArrayToIntegerArray"

@@ -91,12 +91,13 @@ Friend Class SocketDevice
             End Try
 
 
-            ' This final writability check decides the result. A socket that is not writable is
-            ' closed here, and Connect builds a fresh one for the next attempt.
+            ' This final check decides the result. A socket that is not writable, or that holds a
+            ' connect error, is closed here, and Connect builds a fresh one for the next attempt.
             If returnNow = False Then
                 Try
                     ' If True is returned, this doesn't mean the connection completed successfully. It means only that the connection is closed, the connection attempt succeeded, or the connection attempt failed.
-                    If _socket.Poll(100, SelectMode.SelectWrite) = False Then
+                    ' A refused connection is writable too on Linux; the error set tells it apart.
+                    If _socket.Poll(100, SelectMode.SelectWrite) = False OrElse _socket.Poll(0, SelectMode.SelectError) Then
                         _socket.Close()
                     Else
                         ' The raw handle value becomes the text returned by

@@ -406,6 +406,12 @@ Public Module GuardianConfigConstants
         POS_ID_BOTTOMLEFT = 3
         POS_ID_BOTTOMRIGHT = 4
         POS_ID_SETVALUE = 5
+        ' Aliases used by 030's keypad window.
+        Manual = POS_ID_SETVALUE
+        Top_Left_Screen_Position = POS_ID_TOPLEFT
+        Top_Right_Screen_Position = POS_ID_TOPRIGHT
+        Bottom_Left_Screen_Position = POS_ID_BOTTOMLEFT
+        Bottom_Right_Screen_Position = POS_ID_BOTTOMRIGHT
     End Enum
 
     Public AvailableDisplayModes() As String = {"Standard", "Compact", "Specify width and height twip values"}
@@ -610,6 +616,9 @@ Public Module GuardianConfigConstants
         DISPLAYMODE_STANDARD
         DISPLAYMODE_COMPACT
         DISPLAYMODE_ENTEREDVALUES
+        ' Aliases used by 030's keypad window: the fixed-size window and the add-in of entered size.
+        FullScreen = DISPLAYMODE_STANDARD
+        AddIn = DISPLAYMODE_ENTEREDVALUES
     End Enum
 
 #End Region

@@ -87,7 +87,7 @@ Public Class ConvertFiletoXML
             ' reading has returned PASS.
             If (ReadInCfgFile(inFileLocation, inFileName) = PASS) Then
 
-                _fileHandle = _file.OpenFile(inFileLocation & _outputFileName, FileSystem.OpenFileMode.Write_Only)
+                _fileHandle = _file.OpenFile(FileSystem.ParsePath(inFileLocation) & _outputFileName, FileSystem.OpenFileMode.Write_Only)
 
                 If (_fileHandle <= 0) Then
                     ' Only the message is recorded here, and ret stays FAIL.

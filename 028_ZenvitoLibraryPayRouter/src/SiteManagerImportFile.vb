@@ -501,6 +501,7 @@ Public Class SiteManagerImportFile
             Do While clientCtr < _records(recordIndex).clientCount And Not endReader
 
                 sql = New StringBuilder("")
+                queryParams = New QueryParameters
                 queryParams.AddParameter("@merchantId", SqlFieldDefinition.FieldType.INTEGER, _records(recordIndex).merchantId)
                 queryParams.AddParameter("@clientId", SqlFieldDefinition.FieldType.INTEGER, _records(recordIndex).clientIds(clientCtr))
                 queryParams.AddParameter("@authHostId", SqlFieldDefinition.FieldType.INTEGER, authHostId)
@@ -853,10 +854,11 @@ Public Class SiteManagerImportFile
             ' Merchants are processed in order, and the loop stops at the first one whose client
             ' or terminal lookup fails.
             Do While (Not endRecordLoop And ctr < _recordCount)
-                ' Both fields are Nothing in a new element. They must be "" before the lookups
+                ' These fields are Nothing in a new element. They must be "" before the lookups
                 ' below, which test Length and append to them.
                 _records(ctr).terminalIds = ""
                 _records(ctr).companyId = ""
+                _records(ctr).cardSchemeNames = ""
 
                 If (GetMerchantNumbers(database, dbConnectionInfo, ctr) < SUCCESS) Then
 

@@ -146,9 +146,9 @@ Partial Public Class AlphaKeyPad
 
 
             'This code ensures the keypad is positioned using the adder versus the center of the screen.
-            If _guardianConfig.ClientConfig.StartUpPosition = ClsGuardianClientConfig.enumStartUpPosition.Manual Then
+            If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
 
-                If _guardianConfig.ClientConfig.DisplayMode <> ClsGuardianClientConfig.enumDisplayMode.AddIn Then
+                If _guardianConfig.ClientConfig.DisplayMode <> DISPLAYMODE.AddIn Then
                     Me.Left = _guardianConfig.ClientConfig.LeftTwips + 5
                     Me.Top = _guardianConfig.ClientConfig.TopTwips
 
@@ -158,9 +158,9 @@ Partial Public Class AlphaKeyPad
 
                 ' The background bounds are fetched only when the start-up position is not Manual.
                 GetBoundsofBackground(BackgroundHeight, BackgroundWidth, BackgroundTop, BackgroundLeft)
-                If _guardianConfig.ClientConfig.DisplayMode <> ClsGuardianClientConfig.enumDisplayMode.AddIn Then
+                If _guardianConfig.ClientConfig.DisplayMode <> DISPLAYMODE.AddIn Then
                     Select Case _guardianConfig.ClientConfig.StartUpPosition
-                        Case ClsGuardianClientConfig.enumStartUpPosition.Bottom_Left_Screen_Position
+                        Case StartupPositioning.Bottom_Left_Screen_Position
                             If BackgroundHeight > 565 Then
                                 Me.Top = BackgroundTop + 13
                             Else
@@ -175,7 +175,7 @@ Partial Public Class AlphaKeyPad
                             Else
                                 Me.Left = BackgroundLeft + 13
                             End If
-                        Case ClsGuardianClientConfig.enumStartUpPosition.Bottom_Right_Screen_Position
+                        Case StartupPositioning.Bottom_Right_Screen_Position
                             If BackgroundHeight > 565 Then
                                 Me.Top = BackgroundTop + 13
                             Else
@@ -187,7 +187,7 @@ Partial Public Class AlphaKeyPad
                             Else
                                 Me.Left = BackgroundLeft + 13
                             End If
-                        Case ClsGuardianClientConfig.enumStartUpPosition.Top_Left_Screen_Position
+                        Case StartupPositioning.Top_Left_Screen_Position
                             ' Top is an absolute 15 from the screen top here, not relative to the
                             ' background.
                             Me.Top = 15
@@ -196,7 +196,7 @@ Partial Public Class AlphaKeyPad
                             Else
                                 Me.Left = BackgroundLeft + 13
                             End If
-                        Case ClsGuardianClientConfig.enumStartUpPosition.Top_Right_Screen_Position
+                        Case StartupPositioning.Top_Right_Screen_Position
                             Me.Top = 15
                             If BackgroundWidth > 630 Then
                                 Me.Left = BackgroundLeft + ((BackgroundWidth - 584) / 2) - 13
@@ -209,7 +209,7 @@ Partial Public Class AlphaKeyPad
                 End If
             End If
             ' Runs after the coordinates are set, for every display mode but FullScreen.
-            If _guardianConfig.ClientConfig.DisplayMode <> ClsGuardianClientConfig.enumDisplayMode.FullScreen Then Me.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
+            If _guardianConfig.ClientConfig.DisplayMode <> DISPLAYMODE.FullScreen Then Me.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
 
         Catch ex As Exception
 
@@ -222,14 +222,14 @@ Partial Public Class AlphaKeyPad
         ' For display modes other than FullScreen and AddIn, width and height keep the values
         ' passed in.
         Select Case _guardianConfig.ClientConfig.DisplayMode
-            Case ClsGuardianClientConfig.enumDisplayMode.FullScreen
+            Case DISPLAYMODE.FullScreen
                 backgroundWidth = 630
                 backgroundHeight = 565
-            Case ClsGuardianClientConfig.enumDisplayMode.AddIn
+            Case DISPLAYMODE.AddIn
 
                 ' If only one dimension is screen-sized, the other stays at the value passed in,
                 ' which is 0 from PositionForm.
-                If _guardianConfig.ClientConfig.DisplayMode = ClsGuardianClientConfig.enumDisplayMode.AddIn And (_guardianConfig.ClientConfig.AddInWidthType = "Screen width" Or _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
+                If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And (_guardianConfig.ClientConfig.AddInWidthType = "Screen width" Or _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
 
                     If _guardianConfig.ClientConfig.AddInWidthType = "Screen width" Then backgroundWidth = SystemParameters.FullPrimaryScreenWidth
                     If _guardianConfig.ClientConfig.AddInHeightType = "Screen height" Then backgroundHeight = SystemParameters.FullPrimaryScreenHeight
@@ -247,7 +247,7 @@ Partial Public Class AlphaKeyPad
 
         End Select
 
-        If _guardianConfig.ClientConfig.StartUpPosition = ClsGuardianClientConfig.enumStartUpPosition.Manual Then
+        If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
             backgroundLeft = _guardianConfig.ClientConfig.LeftTwips
             backgroundTop = _guardianConfig.ClientConfig.TopTwips
 
@@ -256,18 +256,18 @@ Partial Public Class AlphaKeyPad
             Me.WindowStartupLocation = Windows.WindowStartupLocation.Manual
 
             Select Case _guardianConfig.ClientConfig.StartUpPosition
-                Case ClsGuardianClientConfig.enumStartUpPosition.Bottom_Left_Screen_Position
+                Case StartupPositioning.Bottom_Left_Screen_Position
                     ' Bottom placements anchor the background to the primary screen's bottom edge:
                     ' with a screen height of 1080 and a background height of 565, top is 515.
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = 0
-                Case ClsGuardianClientConfig.enumStartUpPosition.Bottom_Right_Screen_Position
+                Case StartupPositioning.Bottom_Right_Screen_Position
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
-                Case ClsGuardianClientConfig.enumStartUpPosition.Top_Left_Screen_Position
+                Case StartupPositioning.Top_Left_Screen_Position
                     backgroundTop = 0
                     backgroundLeft = 0
-                Case ClsGuardianClientConfig.enumStartUpPosition.Top_Right_Screen_Position
+                Case StartupPositioning.Top_Right_Screen_Position
                     backgroundTop = 0
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
             End Select

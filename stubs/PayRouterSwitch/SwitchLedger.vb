@@ -154,6 +154,10 @@ Public Class SwitchLedger
         Return session.MerchantId <> "" AndAlso session.MerchantId = request.MerchantId AndAlso session.ClientId = request.ClientId
     End Function
 
+    Public Function IsKnownClient(ByVal request As SwitchPacket) As Boolean
+        Return _settings.Merchants.ContainsKey(request.MerchantId & ":" & request.ClientId)
+    End Function
+
     Public Function Logout(ByVal session As ClientSession, ByVal request As SwitchPacket) As SwitchPacket
         Logout(session)
         Return request.Reply("o", "")
@@ -242,6 +246,16 @@ Public Class SwitchLedger
         Return value
     End Function
 
+    ''' <summary>
+    ''' The accepted currencies as a card enquiry answer carries them (028 ProcessCurrencyList):
+    ''' each ISO alpha code followed by its one-digit exponent, e.g. GBP2EUR2.
+    ''' </summary>
+    Private Function CurrencyList() As String
+        Return String.Concat(_settings.Currencies.Split(":"c).Select(Function(code) code & CStr(
+            CultureInfo.GetCultures(CultureTypes.SpecificCultures).Where(Function(c) New RegionInfo(c.Name).ISOCurrencySymbol = code).
+                Select(Function(c) c.NumberFormat.CurrencyDecimalDigits).DefaultIfEmpty(2).First())))
+    End Function
+
     Private Shared Function Field(ByVal f() As String, ByVal index As Integer) As String
         Return If(index < f.Length AndAlso f(index) IsNot Nothing, f(index), "")
     End Function
@@ -267,7 +281,7 @@ Public Class SwitchLedger
             last = _transactions.LastOrDefault(Function(t) t.Pan = pan AndAlso t.MerchantId = request.MerchantId)
         End SyncLock
         Return request.Reply("C", SwitchPacket.Csv(CStr(allowed), CStr(dataFields), pan, "", "", "", cardClass, scheme, "",
-            _settings.Currencies, "", If(last Is Nothing, "0", CStr(last.RefNo)), If(last?.TransDate, ""), If(last?.TransTime, ""),
+            CurrencyList(), "", If(last Is Nothing, "0", CStr(last.RefNo)), If(last?.TransDate, ""), If(last?.TransTime, ""),
             If(last?.ResponseCode, ""), If(last?.TransDate, ""), entry, "", "", "", "", "", "", "", "0", "0", ""))
     End Function
 

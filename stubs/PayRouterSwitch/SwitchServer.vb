@@ -296,7 +296,10 @@ Friend Class SwitchConnection
                 Case "o" : Return _ledger.Logout(_session, request)
                 Case SqlServiceGateway.SQL_SERVICE : Return _sql.Handle(request)
             End Select
-            If Not _ledger.IsLoggedIn(_session, request) Then
+            ' Offline uploads and private confirms come at the start of a connection, before any
+            ' login, in the name of the client in their header.
+            Dim beforeLogin As Boolean = (request.Type = "!" OrElse request.Type = "_") AndAlso _ledger.IsKnownClient(request)
+            If Not beforeLogin AndAlso Not _ledger.IsLoggedIn(_session, request) Then
                 Return request.Reply("E", "Client not logged in", 30006)
             End If
             Select Case request.Type

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports PayRouterSwitch
 Imports Xunit
+Imports Zenvito.Library.Database
 Imports Zenvito.Library.PrClient
 
 ''' <summary>The stand-in PayRouter switch, one for the test class, listening on a free loopback port.</summary>
@@ -10,7 +11,8 @@ Public Class PayRouterSwitchFixture
     Public ReadOnly Server As SwitchServer
 
     Public Sub New()
-        Dim settings As New SwitchSettings With {.Instruction = "U:Update software", .AmountLimit = 50000}
+        Dim settings As New SwitchSettings With {.Instruction = "U:Update software", .AmountLimit = 50000,
+            .OdbcConnectionString = "DSN=payrouter;UID=zenvito;PWD=zenvito", .SqlSalt = "pepper"}
         settings.AddMerchant("1001", "1", "secret")
         settings.AddMerchant("1001", "2", "secret")
         settings.ActivationCodes("1001:1") = "ACT-1"
@@ -241,11 +243,10 @@ Public Class PrClientJobsTests
         _switch.Stop()
         Dim offline As New PRClientSession
         Try
-            Assert.True(PRClientSession.CommsResult.PRRES_INOFFLINEMODE = offline.StartClient(Config(True), False, False), offline.strErrorMessage & offline.lErrorCode)
+            Assert.Equal(PRClientSession.CommsResult.PRRES_INOFFLINEMODE, CType(offline.StartClient(Config(True), False, False), PRClientSession.CommsResult))
             Assert.Equal(PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN,
                 New PRClientLogin With {.Session = offline}.Login("1001", "1", "secret", PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
-            Dim tx As PRClientTransInfo = KeyedSale(Visa, "2500")
-            Assert.Equal(0, New PRClientTransaction With {.Session = offline}.AuthTransaction(tx))
+            Dim tx As PRClientTransInfo = Sale(offline, "2500")
             Assert.Equal(PRClientTransInfo.PRTRANSINFO_AUTHSOURCE.PRTRANSINFO_AS_OFFLINEDEVGEN, tx.lAuthSource)
             offline.StopClient()
         Finally
@@ -259,5 +260,28 @@ Public Class PrClientJobsTests
         Dim uploaded As SwitchTransaction = _switch.Ledger.Transactions().Single(Function(t) t.AuthSource = "6" AndAlso t.Sale = 2500)
         Assert.Equal(Visa, uploaded.Pan)
         Assert.True(uploaded.Captured)
+    End Sub
+
+    ' 024's SqlService provider: its SQL_SERVICE packets run on the database CI starts (MariaDB, DSN payrouter).
+    <Fact>
+    Public Sub SqlServiceRunsTheCommandsOnTheDatabase()
+        Dim db As New DatabaseAccessor(New DatabaseConnectionInfo("127.0.0.1", _switch.Port, 10000, "pepper", "", "payrouter", False))
+        Assert.Equal(0, db.Connect())
+        Dim name As New QueryParameters
+        name.AddParameter("@name", SqlFieldDefinition.FieldType.FieldTypeString, "prjobs-" & Guid.NewGuid().ToString("N"))
+        db.BeginTransaction()
+        Dim insert As New QueryParameters
+        insert.AddParameters(name)
+        insert.AddParameter("@value", SqlFieldDefinition.FieldType.FieldTypeString, "42")
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO LookupTable_T (LookupName, LookupValue) VALUES (@name, @value)", False, insert))
+        db.CommitTransaction()
+
+        Dim reader As IDatabaseReader = db.GetDatabaseReader()
+        Assert.Equal(0, reader.ExecuteReader("SELECT LookupValue FROM LookupTable_T WHERE LookupName = @name", False, Nothing, name))
+        Assert.Equal("42", reader.GetRecord().GetStringValue("LookupValue"))
+        Assert.Null(reader.GetRecord())
+        reader.CloseReader()
+        Assert.Equal(1, db.ExecuteNonQuery("DELETE FROM LookupTable_T WHERE LookupName = @name", False, name))
+        db.Disconnect()
     End Sub
 End Class

@@ -756,9 +756,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Shared ReadOnly Property DescLiveSagePayID() As String
+        Friend Shared ReadOnly Property DescLiveNorsaToID() As String
             Get
-                Return ResourceManager.GetString("DescLiveSagePayID", resourceCulture)
+                Return ResourceManager.GetString("DescLiveNorsaToID", resourceCulture)
             End Get
         End Property
 
@@ -1170,9 +1170,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Shared ReadOnly Property DescTestSagePayID() As String
+        Friend Shared ReadOnly Property DescTestNorsaToID() As String
             Get
-                Return ResourceManager.GetString("DescTestSagePayID", resourceCulture)
+                Return ResourceManager.GetString("DescTestNorsaToID", resourceCulture)
             End Get
         End Property
 
@@ -1488,9 +1488,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Shared ReadOnly Property LiveSagepayID() As String
+        Friend Shared ReadOnly Property LiveNorsaToID() As String
             Get
-                Return ResourceManager.GetString("LiveSagepayID", resourceCulture)
+                Return ResourceManager.GetString("LiveNorsaToID", resourceCulture)
             End Get
         End Property
 
@@ -1896,9 +1896,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Friend Shared ReadOnly Property TestSagepayID() As String
+        Friend Shared ReadOnly Property TestNorsaToID() As String
             Get
-                Return ResourceManager.GetString("TestSagepayID", resourceCulture)
+                Return ResourceManager.GetString("TestNorsaToID", resourceCulture)
             End Get
         End Property
 

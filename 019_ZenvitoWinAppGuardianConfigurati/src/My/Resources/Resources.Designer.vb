@@ -49,9 +49,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property Elavon_primary_logo_Color() As System.Drawing.Bitmap
+        Friend ReadOnly Property Lorberio_primary_logo_Color() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("Elavon_primary_logo_Color", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("Lorberio_primary_logo_Color", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
@@ -59,9 +59,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized resource of type System.Drawing.Bitmap.
         '''</summary>
-        Friend ReadOnly Property Elavon_primary_logo_Color_570() As System.Drawing.Bitmap
+        Friend ReadOnly Property Lorberio_primary_logo_Color_570() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("Elavon_primary_logo_Color_570", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("Lorberio_primary_logo_Color_570", resourceCulture)
                 Return CType(obj,System.Drawing.Bitmap)
             End Get
         End Property
