@@ -78,7 +78,7 @@ Friend Class AddinLog
     ''' <summary>
     ''' Log that we are starting a transaction
     ''' </summary>
-    Public Sub LogStartTransaction(ByVal transInfo As TransactionInfo, ByVal sale As Boolean, ByVal splitTendering As Boolean, ByVal tenderIndex As Integer, Optional ByVal nonGuiTransaction As Boolean = False)
+    Public Sub LogStartTransaction(ByVal transInfo As TransactionData.TransactionInfo, ByVal sale As Boolean, Optional ByVal splitTendering As Boolean = False, Optional ByVal tenderIndex As Integer = 0, Optional ByVal nonGuiTransaction As Boolean = False)
         Try
             ' Every label is padded with RightPad to a width of 30, so the "=" signs line up in
             ' one column. New labels should use the same width to keep the trace aligned.
@@ -116,7 +116,7 @@ Friend Class AddinLog
     ''' This method logs the requested operation, the amount, the form number and the products, in
     ''' that order, before the tax-free call is made.
     ''' </summary>
-    Public Sub LogTaxfreeStartOperation(ByVal transInfo As TransactionInfo, ByVal operation As TaxfreeHook.TAXFREEHOOK_OPERATION)
+    Public Sub LogTaxfreeStartOperation(ByVal transInfo As TransactionData.TransactionInfo, ByVal operation As TaxfreeHook.TAXFREEHOOK_OPERATION)
         ' These are declared before the Try, but only used inside it.
         Dim i As Integer = 0
         Dim sb As New System.Text.StringBuilder("")
@@ -248,19 +248,19 @@ Friend Class AddinLog
 #End Region
 
 #Region "End Transaction"
-    Public Sub LogEndTransaction(ByRef txInfo As TransactionInfo)
+    Public Sub LogEndTransaction(ByRef txInfo As TransactionData.TransactionInfo)
         Try
             Dim padex As New PadExtract
             ' Any state other than the four listed, including states added later, is reported as
             ' "Aborted by operator".
             Select Case txInfo.CurrentTransactionState
-                Case TransactionInfo.TransactionState.Authorised
+                Case TransactionData.TransactionInfo.TransactionState.Authorised
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Response", PadExtract.PaddingType.RightPad, 30) & "=Authorised")
-                Case TransactionInfo.TransactionState.Declined
+                Case TransactionData.TransactionInfo.TransactionState.Declined
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Response", PadExtract.PaddingType.RightPad, 30) & "=Declined")
-                Case TransactionInfo.TransactionState.Cancelled
+                Case TransactionData.TransactionInfo.TransactionState.Cancelled
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Response", PadExtract.PaddingType.RightPad, 30) & "=Cancelled (at accept/reject stage by the user)")
-                Case TransactionInfo.TransactionState.Referred
+                Case TransactionData.TransactionInfo.TransactionState.Referred
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Response", PadExtract.PaddingType.RightPad, 30) & "=Referred")
                 Case Else
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Response", PadExtract.PaddingType.RightPad, 30) & "=Aborted by operator")
@@ -273,29 +273,29 @@ Friend Class AddinLog
             ' A verification method that is not listed writes no Customer verification line at
             ' all.
             Select Case txInfo.CustomerVerificationMethod
-                Case TransactionInfo.CustomerVerification.eNoVerification
+                Case TransactionData.TransactionInfo.CustomerVerification.eNoVerification
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer verification", PadExtract.PaddingType.RightPad, 30) & "=None")
-                Case TransactionInfo.CustomerVerification.ePin
+                Case TransactionData.TransactionInfo.CustomerVerification.ePin
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer verification", PadExtract.PaddingType.RightPad, 30) & "=Pin verified")
-                Case TransactionInfo.CustomerVerification.ePinAndSignature
+                Case TransactionData.TransactionInfo.CustomerVerification.ePinAndSignature
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer verification", PadExtract.PaddingType.RightPad, 30) & "=pin and signature")
-                Case TransactionInfo.CustomerVerification.eSignature
+                Case TransactionData.TransactionInfo.CustomerVerification.eSignature
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer verification", PadExtract.PaddingType.RightPad, 30) & "=Signature")
-                Case TransactionInfo.CustomerVerification.eCardholderDevice
+                Case TransactionData.TransactionInfo.CustomerVerification.eCardholderDevice
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer verification", PadExtract.PaddingType.RightPad, 30) & "=Cardholder Device")
             End Select
             ' A silent swipe, and any entry type that is not listed, writes no Data entry method
             ' line.
             Select Case txInfo.DataEntry
-                Case TransactionInfo.DataEntryType.eICCChip
+                Case TransactionData.TransactionInfo.DataEntryType.eICCChip
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Data entry method", PadExtract.PaddingType.RightPad, 30) & "=" & "Chip")
-                Case TransactionInfo.DataEntryType.eKeyed
+                Case TransactionData.TransactionInfo.DataEntryType.eKeyed
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Data entry method", PadExtract.PaddingType.RightPad, 30) & "=" & "Keyed")
-                Case TransactionInfo.DataEntryType.eCTLSTapped
+                Case TransactionData.TransactionInfo.DataEntryType.eCTLSTapped
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Data entry method", PadExtract.PaddingType.RightPad, 30) & "=" & "Tapped")
-                Case TransactionInfo.DataEntryType.eSwiped
+                Case TransactionData.TransactionInfo.DataEntryType.eSwiped
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Data entry method", PadExtract.PaddingType.RightPad, 30) & "=" & "Swiped")
-                Case TransactionInfo.DataEntryType.eSilentSwiped
+                Case TransactionData.TransactionInfo.DataEntryType.eSilentSwiped
             End Select
 
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Transaction Reference", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.TransactionReference)
@@ -324,15 +324,15 @@ Friend Class AddinLog
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Scheme name", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.CardScheme)
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Terminal id", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.TerminalId)
             Select Case txInfo.CardClassification
-                Case TransactionInfo.CardClass.eCreditCard
+                Case TransactionData.TransactionInfo.CardClass.eCreditCard
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "CREDIT")
-                Case TransactionInfo.CardClass.eDebitCard
+                Case TransactionData.TransactionInfo.CardClass.eDebitCard
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "DEBIT")
-                Case TransactionInfo.CardClass.eFuelCard
+                Case TransactionData.TransactionInfo.CardClass.eFuelCard
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "FUEL")
-                Case TransactionInfo.CardClass.eGiftCard
+                Case TransactionData.TransactionInfo.CardClass.eGiftCard
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "GIFTCARD")
-                Case TransactionInfo.CardClass.eLoyaltyCard
+                Case TransactionData.TransactionInfo.CardClass.eLoyaltyCard
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "LOYALTY")
                 Case Else
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Card Class", PadExtract.PaddingType.RightPad, 30) & "=" & "OTHER")
@@ -352,36 +352,36 @@ Friend Class AddinLog
             ' every OUTPUT line after this one.
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Customer Receipt", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.CustomerReceipt.Replace(AsciiCharacter.LfCr, "<CR><LF>"))
             Select Case txInfo.Cv2CheckResult
-                Case TransactionInfo.Cv2Result.eMatched
+                Case TransactionData.TransactionInfo.Cv2Result.eMatched
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("CVV Result", PadExtract.PaddingType.RightPad, 30) & "=" & "CVV matched")
-                Case TransactionInfo.Cv2Result.eNotChecked
+                Case TransactionData.TransactionInfo.Cv2Result.eNotChecked
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("CVV Result", PadExtract.PaddingType.RightPad, 30) & "=" & "CVV not checked")
-                Case TransactionInfo.Cv2Result.eNotMatched
+                Case TransactionData.TransactionInfo.Cv2Result.eNotMatched
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("CVV Result", PadExtract.PaddingType.RightPad, 30) & "=" & "CVV not matched")
                 Case Else
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("CVV Result", PadExtract.PaddingType.RightPad, 30) & "=" & "No CVV result")
             End Select
             Select Case txInfo.AvsCheckResult
-                Case TransactionInfo.AvsResult.eMatched
+                Case TransactionData.TransactionInfo.AvsResult.eMatched
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("AVS Result", PadExtract.PaddingType.RightPad, 30) & "=" & "AVS matched")
-                Case TransactionInfo.AvsResult.eNotChecked
+                Case TransactionData.TransactionInfo.AvsResult.eNotChecked
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("AVS Result", PadExtract.PaddingType.RightPad, 30) & "=" & "AVS not checked")
-                Case TransactionInfo.AvsResult.eNotMatched
+                Case TransactionData.TransactionInfo.AvsResult.eNotMatched
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("AVS Result", PadExtract.PaddingType.RightPad, 30) & "=" & "AVS not matched")
-                Case TransactionInfo.AvsResult.ePartiallyMatched
+                Case TransactionData.TransactionInfo.AvsResult.ePartiallyMatched
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("AVS Result", PadExtract.PaddingType.RightPad, 30) & "=" & "AVS partial match")
                 Case Else
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("AVS Result", PadExtract.PaddingType.RightPad, 30) & "=" & "No AVS result")
             End Select
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Currency Code", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionInfo.DccFields.eDccCurrencyCode))
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Amount", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionInfo.DccFields.eDccTransactionAmount))
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Exchange Rate", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionInfo.DccFields.eDccExchangeRate))
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Currency Code", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionData.TransactionInfo.DccFields.eDccCurrencyCode))
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Amount", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionData.TransactionInfo.DccFields.eDccTransactionAmount))
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Exchange Rate", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionData.TransactionInfo.DccFields.eDccExchangeRate))
             ' FuelProductInfo is used here without a Nothing check, while the start-of-transaction
             ' trace does check it. If it is Nothing, this line raises and the RRN and Dcc gratuity
             ' lines are never written.
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Disallowed Fuel Products", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.FuelProductInfo.GetDisallowedProducts())
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("RRN", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.MerchantReferenceNumber)
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Gratuity Amount", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionInfo.DccFields.eDccGratuityAmount))
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.TraceLevel, "OUTPUT : " & padex.PadString("Dcc Gratuity Amount", PadExtract.PaddingType.RightPad, 30) & "=" & txInfo.GetDccFieldValue(TransactionData.TransactionInfo.DccFields.eDccGratuityAmount))
         Catch exLogger As Exception
             ' :N/A Dont re-throw an internal application log error !
         End Try
@@ -391,7 +391,7 @@ Friend Class AddinLog
     ''' The success flag picks the Response wording. A failure logs one combined "error/cancelled"
     ''' text, so the two outcomes cannot be told apart in this trace.
     ''' </summary>
-    Public Sub LogTaxfreeEndOperation(ByRef txInfo As TransactionInfo, ByVal success As Boolean)
+    Public Sub LogTaxfreeEndOperation(ByRef txInfo As TransactionData.TransactionInfo, ByVal success As Boolean)
         Try
             Dim padex As New PadExtract
             If success = True Then

@@ -17,7 +17,7 @@ Public Class DirectGuardianProcessor
     ''' handler may be Nothing. If any required one is missing, the error is logged and every field
     ''' stays unset.
     ''' </summary>
-    Public Sub New(ByRef deviceRequestHandler As HandleDeviceRequest, ByRef receiptDataHandler As HandleReceiptData, ByRef configuration As GuardianConfig, ByRef tillInformation As TillInformation)
+    Public Sub New(ByRef deviceRequestHandler As HandleDeviceRequest, ByRef receiptDataHandler As HandleReceiptData, ByRef configuration As GuardianConfig, ByRef tillInformation As TransactionData.TillInformation)
         If deviceRequestHandler Is Nothing Or configuration Is Nothing Or tillInformation Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Null value(s) passed", 0, New ErrorInfo)
             Exit Sub
@@ -33,7 +33,7 @@ Public Class DirectGuardianProcessor
     ''' Returns 0 on success and 1 on a null argument or a failed server request. The other
     ''' operations use the same convention.
     ''' </summary>
-    Public Function ProcessTransaction(ByRef transactionInfo As TransactionInfo, ByVal customerReceiptDisabled As Boolean) As Integer Implements IGuardianProcessor.ProcessTransaction
+    Public Function ProcessTransaction(ByRef transactionInfo As TransactionData.TransactionInfo, ByVal customerReceiptDisabled As Boolean) As Integer Implements IGuardianProcessor.ProcessTransaction
         Dim Result As Integer = 1
 
         If transactionInfo Is Nothing Then
@@ -54,7 +54,7 @@ Public Class DirectGuardianProcessor
         Return 0
     End Function
 
-    Public Function VoidTransaction(ByRef transactionInfo As TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
+    Public Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
         Dim Result As Integer = 1
 
         If transactionInfo Is Nothing Then
@@ -72,7 +72,7 @@ Public Class DirectGuardianProcessor
         Return 0
     End Function
 
-    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
+    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
         Dim Result As Integer = 1
 
         If transactionInfo Is Nothing Then
@@ -93,7 +93,7 @@ Public Class DirectGuardianProcessor
     ''' <summary>
     ''' Only balanceInfo is checked for Nothing. transactionInfo is passed on unchecked.
     ''' </summary>
-    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactionInfo As TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
+    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
         Dim Result As Integer = 1
 
         If balanceInfo Is Nothing Then
@@ -149,5 +149,5 @@ Public Class DirectGuardianProcessor
     Private _deviceRequestHandler As HandleDeviceRequest
     Private _receiptDataHandler As HandleReceiptData
     Private _configuration As GuardianConfig
-    Private _tillInformation As TillInformation
+    Private _tillInformation As TransactionData.TillInformation
 End Class

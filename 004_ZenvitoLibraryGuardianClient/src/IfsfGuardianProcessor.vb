@@ -125,7 +125,7 @@ Friend Class IfsfGuardianProcessor
     Return _device.Disconnect()
   End Function
 
-  Private Function BuildCardServiceRequest(ByRef transInfo As TransactionInfo, ByVal cardRequest As CardServiceRequest) As Integer
+  Private Function BuildCardServiceRequest(ByRef transInfo As TransactionData.TransactionInfo, ByVal cardRequest As CardServiceRequest) As Integer
     'Goes through the loaded data and populates as many fields as possible according to
     'the IFSF spec. This will be used as a guide but it shouldn't be assumed that
     'every field is used
@@ -137,11 +137,11 @@ Friend Class IfsfGuardianProcessor
     Try
       ' Purchase sends authorisation with completion, Preauth sends authorisation only, and
       ' Preauth_Complete sends a completion. Any other type is sent as Other.
-      If transInfo.TransType = TransactionInfo.TransactionType.Purchase Then
+      If transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Purchase Then
         cardRequest.RequestType = CardRequestType.AuthorisationRequestAndCompletion
-      ElseIf transInfo.TransType = TransactionInfo.TransactionType.Preauth Then
+      ElseIf transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Preauth Then
         cardRequest.RequestType = CardRequestType.AuthorisationRequest
-      ElseIf transInfo.TransType = TransactionInfo.TransactionType.Preauth_Complete Then
+      ElseIf transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Preauth_Complete Then
         cardRequest.RequestType = CardRequestType.AuthorisationCompletionRequest
       Else
         cardRequest.RequestType = CardRequestType.Other
@@ -232,7 +232,7 @@ Friend Class IfsfGuardianProcessor
 
       ' TransactionMode is sent only for sales or refunds from the ECR; otherwise it stays
       ' unset.
-      If transInfo.TransMode = TransactionInfo.TransactionMode.SaleOrRefundFromECR Then
+      If transInfo.TransMode = TransactionData.TransactionInfo.TransactionMode.SaleOrRefundFromECR Then
         cardRequest.PrivateData.TransactionMode = "E"
       End If
 
@@ -261,7 +261,7 @@ Friend Class IfsfGuardianProcessor
 
   End Function
 
-  Private Function BreakOutCardServiceResponse(ByVal packet As String, ByRef transInfo As TransactionInfo) As Integer
+  Private Function BreakOutCardServiceResponse(ByVal packet As String, ByRef transInfo As TransactionData.TransactionInfo) As Integer
     Dim retVal As Integer = 1
     Dim cardResponse As CardServiceResponse
 
@@ -279,7 +279,7 @@ Friend Class IfsfGuardianProcessor
     ' A cashback amount in the response turns the transaction into Cashback, whatever type was
     ' sent.
     If cardResponse.Tender.TotalAmount.CashBackAmountSpecified = True Then
-      transInfo.TransType = TransactionInfo.TransactionType.Cashback
+      transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Cashback
       transInfo.CashAmount = ConvertToDouble(cardResponse.Tender.TotalAmount.CashBackAmount) * 100
     End If
 
@@ -307,12 +307,12 @@ Friend Class IfsfGuardianProcessor
 
 
     If cardResponse.Tender.Authorization.IsFuelCard = True Then
-      transInfo.CardClassification = TransactionInfo.CardClass.FuelCard
+      transInfo.CardClassification = TransactionData.TransactionInfo.CardClass.FuelCard
       transInfo.FuelBunkerCard = cardResponse.Tender.Authorization.IsBunkered
       transInfo.OdometerReading = CInt(cardResponse.Tender.Authorization.OdometerReading)
       transInfo.RegistrationNumber = cardResponse.Tender.Authorization.CarRegistration
     Else
-      transInfo.CardClassification = TransactionInfo.CardClass.Taxonly
+      transInfo.CardClassification = TransactionData.TransactionInfo.CardClass.Taxonly
     End If
 
     ' Matching is case-insensitive. Any method other than CHIP, SWIPE or TAP is recorded as
@@ -321,13 +321,13 @@ Friend Class IfsfGuardianProcessor
 
     Select Case strMoP
       Case "CHIP"
-        transInfo.DataEntry = TransactionInfo.DataEntryType.InsertedChip
+        transInfo.DataEntry = TransactionData.TransactionInfo.DataEntryType.InsertedChip
       Case "SWIPE"
-        transInfo.DataEntry = TransactionInfo.DataEntryType.MagStripe
+        transInfo.DataEntry = TransactionData.TransactionInfo.DataEntryType.MagStripe
       Case "TAP"
-        transInfo.DataEntry = TransactionInfo.DataEntryType.ContactlessOrRFID
+        transInfo.DataEntry = TransactionData.TransactionInfo.DataEntryType.ContactlessOrRFID
       Case Else
-        transInfo.DataEntry = TransactionInfo.DataEntryType.Manual
+        transInfo.DataEntry = TransactionData.TransactionInfo.DataEntryType.Manual
     End Select
 
     transInfo.TrackingToken = cardResponse.Tender.Authorization.TrackingToken
@@ -339,15 +339,15 @@ Friend Class IfsfGuardianProcessor
     ' gives Unknown, "C" gives AwaitingVoid, and anything else gives Declined.
     Select Case cardResponse.OverallResult
       Case RequestResultType.Approved
-        transInfo.CurrentTransactionState = TransactionInfo.TransactionState.Approved
+        transInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Approved
       Case Else
         Select Case cardResponse.Tender.Authorization.ResponseCode
           Case "D"
-            transInfo.CurrentTransactionState = TransactionInfo.TransactionState.Unknown
+            transInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Unknown
           Case "C"
-            transInfo.CurrentTransactionState = TransactionInfo.TransactionState.AwaitingVoid
+            transInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.AwaitingVoid
           Case Else
-            transInfo.CurrentTransactionState = TransactionInfo.TransactionState.Declined
+            transInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Declined
         End Select
 
     End Select
@@ -385,7 +385,7 @@ Friend Class IfsfGuardianProcessor
     Return retVal
   End Function
 
-  Private Function ReadCardServiceResponse(ByRef transInfo As TransactionInfo) As Integer
+  Private Function ReadCardServiceResponse(ByRef transInfo As TransactionData.TransactionInfo) As Integer
     Dim retVal As Integer = 1
     Dim packet As String = ""
     Dim success As Boolean = False
@@ -819,7 +819,7 @@ Friend Class IfsfGuardianProcessor
     Return devResp
   End Function
 
-  Public Function VoidTransaction(ByRef transactionInfo As TransactionInfo) As Integer
+  Public Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer
     Dim retVal As Integer = 1
 
     If transactionInfo Is Nothing Then
@@ -952,7 +952,7 @@ Friend Class IfsfGuardianProcessor
 
   End Function
 
-  Public Function ProcessTransaction(ByRef transactionInfo As TransactionInfo) As Integer
+  Public Function ProcessTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer
     Dim retVal As Integer = 1
 
     If transactionInfo Is Nothing Then
@@ -960,7 +960,7 @@ Friend Class IfsfGuardianProcessor
     Else
       Dim thisLog As New AddinLog
       thisLog.StartLog()
-      If transactionInfo.TransType = TransactionInfo.TransactionType.Cancelled Then
+      If transactionInfo.TransType = TransactionData.TransactionInfo.TransactionType.Cancelled Then
         thisLog.LogStartTransaction(transactionInfo, False)
       Else
         thisLog.LogStartTransaction(transactionInfo, True)

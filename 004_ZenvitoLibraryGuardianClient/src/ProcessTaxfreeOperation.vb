@@ -11,7 +11,7 @@ Imports Zenvito.Library.WPFClient
 Friend Class ProcessTaxfreeOperation
 	Private _errorInfo As ErrorInfo
 	Private _taxfreeOperation As GuardianServer.TaxfreeOperation
-	Private _tillInformation As TillInformation
+	Private _tillInformation As TransactionData.TillInformation
 	Private _configuration As GuardianConfig
 	Private _deviceRequestHandler As HandleDeviceRequest
 	Private _receiptDataHandler As HandleReceiptData
@@ -72,7 +72,7 @@ Friend Class ProcessTaxfreeOperation
 		End If
 	End Sub
 
-	Public Function ProcessIssueForm(ByRef transactionInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer
+	Public Function ProcessIssueForm(ByRef transactionInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
 		' 1 means failure and 0 means success. If an exception is raised after
 		' ProcessOperation, the value it returned is still returned.
 		Dim returnCode As Integer = 1 'FAILURE
@@ -108,7 +108,7 @@ Friend Class ProcessTaxfreeOperation
 	''' Same sequence as ProcessIssueForm, but for voiding a form. The return code uses the same
 	''' 1 = failure rule.
 	''' </summary>
-	Public Function ProcessVoidForm(ByRef transactionInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer
+	Public Function ProcessVoidForm(ByRef transactionInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
 		Dim returnCode As Integer = 1 'FAILURE
 
 		'Open waiting window - begin communication with server
@@ -138,7 +138,7 @@ Friend Class ProcessTaxfreeOperation
 	''' <summary>
 	''' Same sequence as ProcessIssueForm, for reprinting a form.
 	''' </summary>
-	Public Function ProcessReprintForm(ByRef transactionInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer
+	Public Function ProcessReprintForm(ByRef transactionInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
 		Dim returnCode As Integer = 1 'FAILURE
 
 		'Open waiting window - begin communication with server
@@ -168,7 +168,7 @@ Friend Class ProcessTaxfreeOperation
 	''' <summary>
 	''' Same sequence as ProcessIssueForm. The server chooses the operation.
 	''' </summary>
-	Public Function ProcessAnyOperation(ByRef transactionInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer
+	Public Function ProcessAnyOperation(ByRef transactionInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
 		Dim returnCode As Integer = 1 'FAILURE
 
 		'Open waiting window - begin communication with server
@@ -227,7 +227,7 @@ Friend Class ProcessTaxfreeOperation
 		GuardianClientReceiptCommon.gAddReceipt(True, receiptType, receiptData, cardNumber, signatureVerification, _configuration)
 	End Sub
 
-	Public Function CreateTillInfo(ByRef tillInfo As TillInformation) As Integer
+	Public Function CreateTillInfo(ByRef tillInfo As TransactionData.TillInformation) As Integer
 		Dim returnCode As Integer = 1 ' FAILURE
 
 		Try

@@ -13,13 +13,13 @@ Class ProcessTransaction
 
     Private _errorInfo As Common.ErrorInfo
     Private _guardianProcessor As IGuardianProcessor
-    Private _tillInformation As TillInformation
+    Private _tillInformation As TransactionData.TillInformation
     Private _configuration As GuardianConfig
     Private _directRequest As Boolean = False
     Private _cardRequest As CardServiceRequest
     Private _deviceRequestHandler As HandleDeviceRequest
     Private _receiptDataHandler As HandleReceiptData
-    Private _transInfo As TransactionInfo
+    Private _transInfo As TransactionData.TransactionInfo
 
     Private _deviceRequestDetails As Common.RequestDetails
 
@@ -334,7 +334,7 @@ Class ProcessTransaction
     End Sub
 
     ' Voids are done slightly differently
-    Private Function ProcessVoidRequest(ByRef txnInfo As TransactionInfo) As Integer
+    Private Function ProcessVoidRequest(ByRef txnInfo As TransactionData.TransactionInfo) As Integer
         Dim ret As Integer = 1
         Dim tmpLogger As New AddinLog
 
@@ -372,7 +372,7 @@ Class ProcessTransaction
     ''' <param name="txnInfo">Details of the transaction</param>
     ''' <returns>zero if successful, one if failed</returns>
     ''' <remarks></remarks>
-    Public Function ProcessTransaction(ByRef txnInfo As TransactionInfo, ByVal customerReceiptDisabled As Boolean) As Integer
+    Public Function ProcessTransaction(ByRef txnInfo As TransactionData.TransactionInfo, ByVal customerReceiptDisabled As Boolean) As Integer
 
         Dim ret As Integer = 1
 
@@ -388,7 +388,7 @@ Class ProcessTransaction
                 Dim showPumpDetails As Boolean = False
                 ' Pump details are logged only for these sale, refund and authorisation types.
                 ' Voids, reports and enquiries go through other methods.
-                If txnInfo.TransType = TransactionInfo.TransactionType.Purchase OrElse txnInfo.TransType = TransactionInfo.TransactionType.PurchaseWithCashback OrElse txnInfo.TransType = TransactionInfo.TransactionType.Preauthorisation OrElse txnInfo.TransType = TransactionInfo.TransactionType.Refund OrElse txnInfo.TransType = TransactionInfo.TransactionType.AuthorisationOnly OrElse txnInfo.TransType = TransactionInfo.TransactionType.PreauthorisationCompletion OrElse txnInfo.TransType = TransactionInfo.TransactionType.LoyaltyRedemptionOnly OrElse txnInfo.TransType = TransactionInfo.TransactionType.TaxfreeTransaction Then
+                If txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.Purchase OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.PurchaseWithCashback OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.Preauthorisation OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.Refund OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.AuthorisationOnly OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.PreauthorisationCompletion OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.LoyaltyRedemptionOnly OrElse txnInfo.TransType = TransactionData.TransactionInfo.TransactionType.TaxfreeTransaction Then
                     showPumpDetails = True
                 End If
 
@@ -465,7 +465,7 @@ Class ProcessTransaction
 
                 Call SetupTransaction()
 
-                Dim txnInfo As New TransactionInfo
+                Dim txnInfo As New TransactionData.TransactionInfo
                 txnInfo.TransactionReference = transactionReference
                 If _guardianProcessor.VoidTransaction(txnInfo) <> 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, Common.TextUtils.Concatenate("Failed voiding transaction. TransactionReference=", CStr(txnInfo.TransactionReference)), 0, _errorInfo)
@@ -513,7 +513,7 @@ Class ProcessTransaction
 
                 Call SetupTransaction()
 
-                Dim txnInfo As New TransactionInfo
+                Dim txnInfo As New TransactionData.TransactionInfo
                 txnInfo.TransactionReference = transactionReference
                 txnInfo.MerchantReferenceNumber = transactionRRN
                 txnInfo.CloudClientTransactionReferenceGuid = clientTransactionReference
@@ -559,7 +559,7 @@ Class ProcessTransaction
 
         tmpLogger.LogVoidTransaction(transactionRRN)
 
-        Dim txnInfo As New TransactionInfo
+        Dim txnInfo As New TransactionData.TransactionInfo
         txnInfo.MerchantReferenceNumber = transactionRRN
         txnInfo.VoidAssociatedPreauths = voidAssociatedPreauths
 
@@ -586,7 +586,7 @@ Class ProcessTransaction
 
                 ' Starts empty. The card number and scheme logged on success come from whatever
                 ' FuelBalanceEnquiry sets on it.
-                Dim txnInfo As New TransactionInfo
+                Dim txnInfo As New TransactionData.TransactionInfo
                 If _guardianProcessor.FuelBalanceEnquiry(balanceInfo, txnInfo) <> 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Fuel Balance Enquiry failed", 0, _errorInfo)
                 Else
@@ -616,7 +616,7 @@ Class ProcessTransaction
     Public Function ProcessDuplicateReceipt(ByVal transactionReference As Integer) As Integer
 
         Dim ret As Integer = 1
-        Dim txnInfo As New TransactionInfo
+        Dim txnInfo As New TransactionData.TransactionInfo
         Dim tmpLogger As New AddinLog
 
         Try
@@ -660,7 +660,7 @@ Class ProcessTransaction
     Public Function ProcessDuplicateReceipt(ByVal transactionReference As Integer, ByVal transactionRRN As String, ByVal cloudClientTransactionReference As String) As Integer
 
         Dim ret As Integer = 1
-        Dim txnInfo As New TransactionInfo
+        Dim txnInfo As New TransactionData.TransactionInfo
         Dim tmpLogger As New AddinLog
 
         Try
@@ -771,7 +771,7 @@ Class ProcessTransaction
     ''' Writes only when both the merchant name and address line are non-blank. A Nothing value
     ''' throws on Trim, and that exception is caught and logged.
     ''' </summary>
-    Public Function CreateTillInfo(ByRef tillData As TillInformation) As Integer
+    Public Function CreateTillInfo(ByRef tillData As TransactionData.TillInformation) As Integer
         Dim ret As Integer = 1
 
         Try
@@ -872,15 +872,15 @@ Class ProcessTransaction
 #End Region
 
 #Region "Properties"
-    Public Property TillInfo() As TillInformation
+    Public Property TillInfo() As TransactionData.TillInformation
         ' Still don't like this - seems very proprietary (still hanging over from guardian server)
 
         Get
             Return _tillInformation
         End Get
-        Set(ByVal value As TillInformation)
+        Set(ByVal value As TransactionData.TillInformation)
             If _tillInformation Is Nothing Then
-                _tillInformation = New TillInformation
+                _tillInformation = New TransactionData.TillInformation
             End If
             _tillInformation = value
         End Set
@@ -893,11 +893,11 @@ Class ProcessTransaction
             _cardRequest = value
         End Set
     End Property
-    Public Property TransInfo() As TransactionInfo
+    Public Property TransInfo() As TransactionData.TransactionInfo
         Get
             Return _transInfo
         End Get
-        Set(ByVal value As TransactionInfo)
+        Set(ByVal value As TransactionData.TransactionInfo)
             _transInfo = value
         End Set
     End Property

@@ -15,11 +15,11 @@ Friend Class SocketGuardianProcessor
 
 #Region "INITIALISED VARIABLES"
     '*************************************************************************
-    Private _transInfo As TransactionInfo = Nothing
+    Private _transInfo As TransactionData.TransactionInfo = Nothing
     Private _currencyCode As String = ""
     Private _saleAmount As Long = 0
     Private _cardRequest As CardServiceRequest
-    Private _tillInfo As TillInformation
+    Private _tillInfo As TransactionData.TillInformation
     Private _device As Device
     Private _ifsfUtils As New IFSFUtils
     Private _deserializedXML As String = ""
@@ -45,7 +45,7 @@ Friend Class SocketGuardianProcessor
 #Region "Methods and Functions"
     '*************************************************************************
 
-    Public Function ProcessTransaction(ByRef transInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer Implements IGuardianProcessor.ProcessTransaction
+    Public Function ProcessTransaction(ByRef transInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer Implements IGuardianProcessor.ProcessTransaction
         ' Order matters: the read timeout is stored before the listener starts because
         ' AcceptIncomingConnections copies it, and the socket must connect before the login, the
         ' card request and the read loop can use _protocol. Returns 1 if the connection fails.
@@ -80,7 +80,7 @@ Friend Class SocketGuardianProcessor
         End If
 
         'Initialise Local Members
-        _transInfo = New TransactionInfo
+        _transInfo = New TransactionData.TransactionInfo
 
         'Create a Card Service Request
         PrepareCardServiceRequest(_tillInfo, transInfo, customerReceiptDisabled)
@@ -95,17 +95,17 @@ Friend Class SocketGuardianProcessor
 
     End Function
 
-    Public Function VoidTransaction(ByRef transactionInfo As TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
+    Public Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
         Return 1
     End Function
 
-    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
+    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
         Return 1
     End Function
 
-    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
+    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
         Return 1
     End Function
@@ -120,12 +120,12 @@ Friend Class SocketGuardianProcessor
     ''' _cardRequest, _currencyCode and _saleAmount unchanged. Exceptions are swallowed and the
     ''' result is 1 on every path.
     ''' </summary>
-    Public Function CreateTransInfoObject(ByVal xmlRequest As CardServiceRequest, ByRef transInfo As TransactionInfo) As Integer
+    Public Function CreateTransInfoObject(ByVal xmlRequest As CardServiceRequest, ByRef transInfo As TransactionData.TransactionInfo) As Integer
         Dim retVal As Integer = 1
 
         Try
             '   Create a new TI object.
-            _transInfo = New TransactionInfo
+            _transInfo = New TransactionData.TransactionInfo
             If xmlRequest.RequestType = CardRequestType.CardService Then
                 _cardRequest = New CardServiceRequest
                 '   If the request is of type Card Service, create a CardService object.
@@ -222,7 +222,7 @@ Friend Class SocketGuardianProcessor
     ''' Serialises a CardServiceRequest into _deserializedXML for SendData. The amounts arrive in
     ''' minor units and are sent in major units.
     ''' </summary>
-    Private Function PrepareCardServiceRequest(ByRef tillInfo As TillInformation, ByRef transInfo As TransactionInfo, customerReceiptDisabled As Boolean) As Integer
+    Private Function PrepareCardServiceRequest(ByRef tillInfo As TransactionData.TillInformation, ByRef transInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
         Dim retVal As Integer = 1
         Dim productString As String
 
@@ -542,12 +542,12 @@ Friend Class SocketGuardianProcessor
 
 #Region "Properties"
     '*************************************************************************
-    Public Property TransInfo() As TransactionInfo
+    Public Property TransInfo() As TransactionData.TransactionInfo
         Get
             ' Replaced with a new object by ProcessTransaction and CreateTransInfoObject.
             Return _transInfo
         End Get
-        Set(value As TransactionInfo)
+        Set(value As TransactionData.TransactionInfo)
             _transInfo = value
         End Set
     End Property
@@ -569,7 +569,7 @@ Friend Class SocketGuardianProcessor
     ''' The configuration must not be Nothing; connecting, the listener and the protocol all read
     ''' it.
     ''' </summary>
-    Public Sub New(ByRef deviceHandler As GuardianServerUtils.HandleDeviceRequest, ByRef tillInformation As TillInformation, ByRef configuration As GuardianConfig)
+    Public Sub New(ByRef deviceHandler As GuardianServerUtils.HandleDeviceRequest, ByRef tillInformation As TransactionData.TillInformation, ByRef configuration As GuardianConfig)
         _deviceHandler = deviceHandler
         _guardianConfig = configuration
         _tillInfo = tillInformation

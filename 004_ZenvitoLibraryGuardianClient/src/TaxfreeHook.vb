@@ -17,7 +17,7 @@ Public Class TaxfreeHook
     ''' Kept across calls, so products added before Process stay until InitialiseProductInfo clears
     ''' them.
     ''' </summary>
-    Private _internalTransactionInfo As New TransactionInfo
+    Private _internalTransactionInfo As New TransactionData.TransactionInfo
     Private _drive As String = "c:\"
     Private _guardianConfiguration As GuardianConfig
 #End Region
@@ -108,7 +108,7 @@ Public Class TaxfreeHook
                 ' Populate the Transaction information
                 _internalTransactionInfo.TransactionAmount = transactionAmount
                 _internalTransactionInfo.TaxFreeFormNumber = taxfreeFormNumber
-                _internalTransactionInfo.TransMode = TransactionInfo.TransactionMode.TFOperationRequest
+                _internalTransactionInfo.TransMode = TransactionData.TransactionInfo.TransactionMode.TFOperationRequest
                 _internalTransactionInfo.CurrencyCode = _guardianConfiguration.ServerConfig.MerchantsCurrency
                 _internalTransactionInfo.TransactionReference = transactionReference
 

@@ -147,7 +147,7 @@ Public Class TransactionHook
                 ' Setup the till - basic declaration for fuel
                 Dim processTrans As New ProcessTransaction(tillInformation, _drive)
                 ' The object the caller passed in is only checked for Nothing and is then
-                ' replaced. If ProcessTransactionHook throws, the caller's ByRef variable is
+                ' replaced. If ProcessTransaction throws, the caller's ByRef variable is
                 ' left holding this fresh, empty object rather than its own.
                 transInfo = New TransactionInfo
 
@@ -155,7 +155,7 @@ Public Class TransactionHook
                 GuardianClientReceiptCommon.gInitialiseReceipts()
 
                 ' process the transaction
-                processTrans.ProcessTransactionHook(_internalTransactionInfo, customerReceiptDisabled)
+                processTrans.ProcessTransaction(_internalTransactionInfo, customerReceiptDisabled)
                 ' get the external transaction info object
                 transInfo = GuardianClientUtils.GetExternalTransactionInfoObject(_internalTransactionInfo)
                 ' Only an authorised response returns True. Declines and every other response

@@ -58,7 +58,7 @@ Public Class VoidTransactionHook
 
             Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
 
-            Dim transactionInfo As TransactionInfo = New TransactionInfo()
+            Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.TransactionReference = transactionReference
 
             ' Only a return code of 0 counts as success. Every other code reports false.
@@ -89,7 +89,7 @@ Public Class VoidTransactionHook
             End If
 
             Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
-            Dim transactionInfo As TransactionInfo = New TransactionInfo()
+            Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.TransactionReference = transactionReference
             transactionInfo.MerchantReferenceNumber = transactionRRN
             transactionInfo.CloudClientTransactionReferenceGuid = clientTransactionReference
@@ -114,7 +114,7 @@ Public Class VoidTransactionHook
              ByVal transactionReference As Integer, _
              ByVal processClientInstruction As GuardianClientUtils.ProcessClientInstruction) As Boolean
 
-        Dim voidTransactionInfo As TransactionInfo = New TransactionInfo()
+        Dim voidTransactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
         voidTransactionInfo.TransactionReference = transactionReference
 
         Return ProcessVoidRequest(voidTransactionInfo, processClientInstruction)
@@ -130,7 +130,7 @@ Public Class VoidTransactionHook
             ByVal transactionRRN As String, _
             ByVal processClientInstruction As GuardianClientUtils.ProcessClientInstruction, _
             ByVal voidAssociatedPreauths As Boolean) As Boolean
-        Dim voidTransactionInfo As TransactionInfo = New TransactionInfo()
+        Dim voidTransactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
         voidTransactionInfo.MerchantReferenceNumber = transactionRRN
         voidTransactionInfo.VoidAssociatedPreauths = voidAssociatedPreauths
 
@@ -157,7 +157,7 @@ Public Class VoidTransactionHook
             End If
 
             Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
-            Dim transactionInfo As TransactionInfo = New TransactionInfo()
+            Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.MerchantReferenceNumber = transactionRRN
 
             If tillInfo.ProcessVoidTransaction(transactionRRN, voidAssociatedPreauths) = 0 Then
@@ -175,7 +175,7 @@ Public Class VoidTransactionHook
     ''' Guardian configuration is reloaded from the drive on every call, so each void sees the
     ''' current settings.
     ''' </summary>
-    Private Function ProcessVoidRequest(ByVal internalTransactionInfo As TransactionInfo, ByVal processClientInstruction As GuardianClientUtils.ProcessClientInstruction) As Boolean
+    Private Function ProcessVoidRequest(ByVal internalTransactionInfo As TransactionData.TransactionInfo, ByVal processClientInstruction As GuardianClientUtils.ProcessClientInstruction) As Boolean
         ProcessVoidRequest = False
         Try
 
@@ -190,7 +190,7 @@ Public Class VoidTransactionHook
 
             ' Success is judged by the state the processor leaves in the TransactionInfo, not by
             ' the integer that VoidTransaction returns. Any other state reports false.
-            If internalTransactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.CommittedToHostStatus Then
+            If internalTransactionInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.CommittedToHostStatus Then
                 Return True
             End If
 

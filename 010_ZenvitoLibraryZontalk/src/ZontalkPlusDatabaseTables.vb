@@ -32,9 +32,9 @@ Public Class ZontalkPlusDatabaseTables
         Select Case table
             Case DatabaseTable.Downloads
                 fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), SqlFieldDefinition.FieldType.INT_TYP, 0)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), SqlFieldDefinition.FieldType.CHAR_TYP, 10)
+                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
                 fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.TMSTerminalID), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), SqlFieldDefinition.FieldType.CHAR_TYP, 64)
+                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
                 fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadId), SqlFieldDefinition.FieldType.INT_TYP, 0)
         End Select
         Return fldDefintion

@@ -769,10 +769,9 @@ Public Class CustomClientConfig
         ' property passed here declares [ReadOnly] itself, and new ones should too, so that
         ' the attribute changed belongs to that property.
         Dim isReadOnlyAttribute As ReadOnlyAttribute = TypeDescriptor.GetProperties(Me.GetType)(fieldName).Attributes(GetType(ReadOnlyAttribute))
-        ' "isReadOnly" is a non-public field of ReadOnlyAttribute, found by reflection. If the
-        ' framework has no field by that name, GetField returns Nothing and the next line
-        ' throws.
-        Dim fieldInfo As FieldInfo = isReadOnlyAttribute.GetType.GetField("isReadOnly", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' "isReadOnly" is a non-public field of ReadOnlyAttribute, found by reflection; Mono
+        ' names it "<IsReadOnly>k__BackingField".
+        Dim fieldInfo As FieldInfo = If(isReadOnlyAttribute.GetType.GetField("isReadOnly", BindingFlags.NonPublic Or BindingFlags.Instance), isReadOnlyAttribute.GetType.GetField("<IsReadOnly>k__BackingField", BindingFlags.NonPublic Or BindingFlags.Instance))
         fieldInfo.SetValue(isReadOnlyAttribute, isReadOnly)
     End Sub
 

@@ -128,8 +128,8 @@ Public Class CustomTMSConfig
         ' instance to change.
         Dim isReadOnlyAttribute = CType(attributeCollection(GetType(ReadOnlyAttribute)), ReadOnlyAttribute)
         ' ReadOnlyAttribute has no public setter, so its private isReadOnly field is written
-        ' through reflection.
-        Dim isReadOnlyField = isReadOnlyAttribute.GetType.GetField("isReadOnly", BindingFlags.NonPublic Or BindingFlags.Instance)
+        ' through reflection (Mono names it "<IsReadOnly>k__BackingField").
+        Dim isReadOnlyField = If(isReadOnlyAttribute.GetType.GetField("isReadOnly", BindingFlags.NonPublic Or BindingFlags.Instance), isReadOnlyAttribute.GetType.GetField("<IsReadOnly>k__BackingField", BindingFlags.NonPublic Or BindingFlags.Instance))
         isReadOnlyField.SetValue(isReadOnlyAttribute, isReadOnly)
     End Sub
 End Class

@@ -8,7 +8,8 @@
 '   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
 '   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
 '   B batch and Q batch enquiry, and the SQL_SERVICE packets handed on to a database over ODBC.
-' Anything else gets an E (error) packet. State is kept in memory for the life of the process.
+' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, need no
+' login. State is kept in memory for the life of the process; Stop and Start keep it.
 '
 ' Decisions it takes, computed from the request (SwitchLedger):
 '   login     the merchant id, client id and password must be one given with -merchant; the hash
@@ -26,7 +27,8 @@
 '             asked for on a credit card; else authorised with a 6-digit auth code made from the
 '             transaction reference and amount.
 '   save      matches the authorisation of the same merchant, client, auth code and amount and
-'             captures it; an offline upload (!) is stored as a new transaction unless one with
+'             captures it; an offline upload (!) is stored as a new transaction (a card number
+'             stored under this switch's RSA key, "index:ciphertext", decrypted) unless one with
 '             the same original reference (user reference 4) was stored before.
 '   cancel and confirm find the transaction by reference (error 16500 when there is none).
 '   batch     settles the captured, authorised, not cancelled transactions of the merchant (mode
@@ -36,7 +38,7 @@
 ' Start:  mono PayRouterSwitch.exe -port 9100 -merchant 1001:1:secret[:ACTIVATIONCODE] [-merchant ...]
 '         [-limit 100000] [-currencies GBP:EUR] [-instruction TYPE:DETAILS]
 '         [-odbc "DSN=...;UID=...;PWD=..."] [-salt SALT]
-' It runs until the process is stopped (Ctrl+C).
+' With -port 0 it takes a free port and prints it. It runs until the process is stopped (Ctrl+C).
 
 Imports System.Threading
 

@@ -66,7 +66,6 @@ Public Class SwitchLedger
     Public Class ClientSession
         Public MerchantId As String = ""
         Public ClientId As String = ""
-        Public ClientType As String = ""
         ''' <summary>Whether the connection this session belongs to is still open.</summary>
         Public IsOpen As Func(Of Boolean) = Function() True
     End Class
@@ -88,7 +87,7 @@ Public Class SwitchLedger
         _settings = settings
     End Sub
 
-    ''' <summary>A copy of the transactions held, for whoever wants to look.</summary>
+    ''' <summary>A copy of the transactions held, to look at.</summary>
     Public Function Transactions() As List(Of SwitchTransaction)
         SyncLock Me
             Return New List(Of SwitchTransaction)(_transactions)
@@ -118,7 +117,6 @@ Public Class SwitchLedger
                     _loggedIn(key) = session
                     session.MerchantId = request.MerchantId
                     session.ClientId = request.ClientId
-                    session.ClientType = f(3)
                 End If
             End SyncLock
         End If
@@ -181,7 +179,7 @@ Public Class SwitchLedger
         Return _settings.Instruction.Split(":"c)(0)
     End Function
 
-    Public Function TerminalInstruction(ByVal session As ClientSession, ByVal request As SwitchPacket) As SwitchPacket
+    Public Function TerminalInstruction(ByVal request As SwitchPacket) As SwitchPacket
         Dim key As String = request.MerchantId & ":" & request.ClientId
         Dim type As String = PendingInstructionType(key)
         Dim details As String = ""

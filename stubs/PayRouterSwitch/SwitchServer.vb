@@ -303,7 +303,7 @@ Friend Class SwitchConnection
                 Return request.Reply("E", "Client not logged in", 30006)
             End If
             Select Case request.Type
-                Case "TI" : Return _ledger.TerminalInstruction(_session, request)
+                Case "TI" : Return _ledger.TerminalInstruction(request)
                 Case "C" : Return _ledger.CardEnquiry(request)
                 Case "A" : Return _ledger.Authorise(request)
                 Case "S", "!" : Return _ledger.Save(request)

@@ -15,7 +15,7 @@ Public Class EcommPiTests
     Private ReadOnly _token As String
 
     Public Sub New()
-        _gateway.Start()
+        _gateway.Start() : Zenvito.Library.Common.ApplicationLog.InitialiseLogging(Zenvito.Library.Common.ApplicationLog.LogOutputType.ToConsole, "") 'DEBUG
         _token = _gateway.AddDeferred(1250, "GBP", "4929000000006", "1230")
         ' The defaults file shipped beside GuardianConfig.xml.
         Dim defaults As PiDefaultFieldValues = New PiDefaultFieldValues().LoadEcommPiDefaults(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config"))

@@ -1,7 +1,10 @@
+Imports System.Data.Odbc
 Imports System.IO
 Imports System.Xml
 Imports Xunit
 Imports Zenvito.Library.Common
+Imports Zenvito.Library.Database
+Imports Zenvito.Library.Encryption
 Imports Zenvito.Library.PayRouter
 Imports Zenvito.Library.TransactionData
 
@@ -110,6 +113,114 @@ Public Class PayRouterTests
         Assert.Equal("True", endLog.SelectSingleNode("/Test_results/LoginClient/LoggedInStatus").InnerText)
         Assert.Equal("0", endLog.SelectSingleNode("/Test_results/LoginClient/MethodReturnCode/MethodReturnCodeValue").InnerText)
         Assert.NotNull(endLog.SelectSingleNode("/Test_results/AuthoriseTransaction"))
+    End Sub
+
+End Class
+
+' The PayRouter database tools against the MariaDB that .ci/run starts (ODBC DSN payrouter). The
+' tests seed merchant PR028M, client PR028C and the card, limit and acquirer rows around them, and
+' delete them again.
+Public Class PayRouterDatabaseToolsTests
+    Implements IDisposable
+
+    Private Const Odbc As String = "DSN=payrouter;UID=zenvito;PWD=zenvito"
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "payrouterdb-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+    Private ReadOnly _db As New DatabaseConnectionInfo("payrouter", "payrouter", "zenvito", "zenvito", "", False, False, DatabaseAccessor.Provider.ODBC)
+
+    ' Table, columns, values; the row is deleted again by its first column.
+    Private Shared ReadOnly Rows()() As Object = {
+        New Object() {"LookupTable_T", "LookupValue,LookupName", "28:1:1:0", "ReceiptPrintingRules"},
+        New Object() {"Currencies_T", "CurrencyId,IsoAlpha,IsoNumeric,Countryid,CurrencyName,Decimals", 2826, "GBP", 826, 2826, "Pound", 2},
+        New Object() {"CardClasses_T", "CardClassId,CardClassName", 2801, "Credit"},
+        New Object() {"CardSchemes_T", "Description,CardSchemeId,CardSchemeName,CardClassId", "PR028 Visa", 6, "visa", 2801},
+        New Object() {"CardTypes_T", "CardTypeId,CardTypeName,CardSchemeId,IssueNumberPosition,IssueNumberLength,ValidityPeriodPosition,StartDatePosition", 2891, "PR028 CREDIT", 6, 0, 0, 0, 0},
+        New Object() {"CardRanges_T", "CardRangesId,CardTypeId,StartRange,EndRange,StartLength,EndLength,Countryid", 2891, 2891, "400000", "499999", 16, 16, 2826},
+        New Object() {"Checks_T", "CardTypeId,ChecksBitmap", 2891, 3},
+        New Object() {"Limits_T", "LimitsId,MerchantId,CardSchemeId,CurrencyId,DataEntryMethod,TransactionType,FloorLimit,StandInFloorLimit,CashFloorLimit,CashStandInFloorLimit,MaxTransaction,MaxCashAmount", 2801, 28001, 6, 2826, "K", "A", 5000, 2500, 0, 0, 100000, 0},
+        New Object() {"AcquirerIds_T", "AcquirerIdId,MerchantId,ClientId,CardSchemeId,CurrencyId,AuthorisationId,CompanyId,TransactionMode", 2801, 28001, 28002, 6, 2826, "28000001", "PR028CO", "P"},
+        New Object() {"ExtraFields_T", "ExtraFieldsId,MerchantId,ClientId,CardSchemeId,FieldsBitmap,DataEntryMethod,TransactionMode", 2801, 28001, 28002, 6, 3, "K", "P"},
+        New Object() {"CardSchemeRules_T", "ForceAcceptAllowed,CardSchemeId,DataEntryBitmap,TransModeBitmap,TransTypesBitmap,VoiceAuthAllowed", 28, 6, 7, 3, 1, 1},
+        New Object() {"EmvAids_T", "PIX,RID,CardSchemeName", "2801", "A000000003", "visa"},
+        New Object() {"HostProfiles_T", "HostProfileId,MerchantId,CurrencyId,CardSchemeId,AuthHostId", 2801, 28001, 2826, 6, 2891},
+        New Object() {"AuthHosts_T", "AuthHostId,AcquirerId", 2891, 2892},
+        New Object() {"Acquirers_T", "AcquirerId,ReferralPhoneNumber,ReferralText", 2892, "0800 028 028", "Call PR028"},
+        New Object() {"Terminals_T", "TerminalSerialNumber,MerchantId,ClientId,AuthHostId,CurrencyId", "28000002", 28001, 28002, 2891, 2826},
+        New Object() {"Merchants_T", "MerchantId,MerchantName,MerchantFullName,MerchantAddress,CurrencyId,Countryid,LimitsMerchantId,TimeDeleted", 28001, "PR028M", "PR028 Merchant", "1 High Street", 2826, 2826, 28001, 0},
+        New Object() {"Clients_T", "ClientId,MerchantId,ClientName,ClientMode,ClientType,Locked,LoggedIn,LastIpAddress,TimeLoggedIn,Countryid,TimeDeleted", 28002, 28001, "PR028C", 1, 2, 1, 1, "10.0.0.9", 55, 2826, 0},
+        New Object() {"ServerInfo_T", "ServiceName,queuemanager,RegistrationKey", "queuemanagerPR028", "QM1", "PR028KEY"}}
+
+    Public Sub New()
+        Directory.CreateDirectory(_folder)
+        DeleteRows()
+        For Each row As Object() In Rows
+            Dim columns() As String = CStr(row(1)).Split(","c)
+            Execute("INSERT INTO " & CStr(row(0)) & " (" & CStr(row(1)) & ") VALUES (" & String.Join(",", columns.Select(Function(c) "?")) & ")", row.Skip(2).ToArray())
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DeleteRows()
+        Directory.Delete(_folder, True)
+    End Sub
+
+    Private Sub DeleteRows()
+        For Each row As Object() In Rows
+            Execute("DELETE FROM " & CStr(row(0)) & " WHERE " & CStr(row(1)).Split(","c)(0) & " = ?", row(2))
+        Next
+    End Sub
+
+    Private Shared Function Execute(sql As String, ParamArray values() As Object) As DataTable
+        Using connection As New OdbcConnection(Odbc), command As New OdbcCommand(sql, connection)
+            For Each value As Object In values
+                command.Parameters.AddWithValue("p" & command.Parameters.Count, value)
+            Next
+            connection.Open()
+            Dim table As New DataTable
+            Using reader As OdbcDataReader = command.ExecuteReader()
+                table.Load(reader)
+            End Using
+            Return table
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub OfflineCardConfigurationIsWrittenAndConvertedToXml()
+        Dim writer As New OfflineFileWriter(_db) With {.OutputPath = _folder, .ConfigFilePerClient = True}
+        writer.SetClient("PR028M", "PR028C")
+        Assert.Equal(0, writer.WriteFile())
+        Dim config As String = File.ReadAllText(_folder & "PR028M-PR028C.cfg")
+        Assert.Contains("=visa,400000,499999,16,16,", config)
+        Assert.Contains("=visa,GBP,1,1,5000,2500,0,0,100000,0" & Environment.NewLine, config)
+        Assert.Contains("=visa,GBP,28000001,28000002,0800 028 028,Call PR028,1" & Environment.NewLine, config)
+
+        Dim converter As New ConvertFiletoXML
+        Assert.Equal(PASS, converter.ConvertCfgFileToXml(_folder, "PR028M-PR028C.cfg"))
+        Dim xml As New XmlDocument
+        xml.Load(_folder & converter.OutputFileName)
+        Assert.Equal("visa,GBP,1,1,5000,2500,0,0,100000,0", xml.SelectSingleNode("/OFFLINECARDCONFIGURATION/LIMITS/RECORD").InnerText)
+        Assert.Equal("28:1:1:0", xml.SelectSingleNode("/OFFLINECARDCONFIGURATION/GENERAL/ReceiptRules").InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub SiteManagerExportListsTheMerchantsClientsAndTerminals()
+        Assert.Equal(0, New SiteManagerImportFile().CreateFile(_db, 6, "PR028M", "PR028C", _folder))
+        Assert.Equal({"H,1", "AUM,TEMPLATEMERCHANT,TEMPLATECLIENT,PR028M,PR028 Merchant,1 High Street,,,PR028C,1,,,,,28000001,PR028CO,,,,,,,,0,,1,28000002,2826-2891-:visa", "T,1"},
+                     File.ReadAllLines(Directory.GetFiles(_folder, "PREXPORT_*.csv").Single()))
+    End Sub
+
+    <Fact>
+    Public Sub LockedClientIsUnlockedWithANewChecksum()
+        Dim unlock As New UnlockPRClient
+        Assert.Equal(0, unlock.GetClientstoUnlock(_db, "PR028M", "PR028C"))
+        Assert.Equal(28002, unlock.GetClientId(0, 0))
+        Assert.Equal(0, unlock.UnlockClient(_db, 28001, 28002))
+
+        Dim client As DataRow = Execute("SELECT Locked, LoggedIn, Checksum FROM Clients_T WHERE ClientId = ?", 28002).Rows(0)
+        Assert.Equal(0, CInt(client("Locked")))
+        Assert.Equal(0, CInt(client("LoggedIn")))
+        Dim checksum As String = ""
+        Call New VisibleCharacter().Decrypt(CStr(client("Checksum")), checksum)
+        Assert.Equal("PR028C:2:28001:0:PR028KEY:0:0:0:1", checksum)
     End Sub
 
 End Class

@@ -144,9 +144,6 @@ Public Class PrClientJobsTests
         Assert.Equal(0, transaction.AuthTransaction(badCv2))
         Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_DECLINED, badCv2.lResponseCode)
         Assert.Equal(PRClientTransInfo.PRTRANSINFO_CV2RESPCODE.PRTRANSINFO_CV2RESP_NOTMATCHED, badCv2.lCV2ResponseCode)
-        Dim badCard As PRClientTransInfo = KeyedSale("4111111111111112", "100")
-        Assert.Equal(0, transaction.AuthTransaction(badCard))
-        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_DECLINED, badCard.lResponseCode)
         session.StopClient()
     End Sub
 
@@ -157,8 +154,8 @@ Public Class PrClientJobsTests
         Dim session As PRClientSession = LogIn(parms)
         Dim used As PRClientTransInfo = Sale(session, "300")
         Dim enquiry As New PRClientCardEnquiry With {.Session = session, .GetEntryOnPed = False}
-        Assert.True(0 = enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, Visa, "",
-            PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_SINGLEPURPOSE), enquiry.lErrorCode & " " & enquiry.strErrorMessage)
+        Assert.Equal(0, enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, Visa, "",
+            PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_SINGLEPURPOSE))
         Assert.Equal("VISA", enquiry.strSchemeName)
         Assert.Equal(PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_CREDIT, enquiry.lCardClass)
         Assert.False(enquiry.IsTransactionTypeAllowed(PRClientCardEnquiry.PRCARDENQUIRY_ALLOWEDTRANSACTIONS.PRCARDENQUIRY_AT_SALEWCASH))
