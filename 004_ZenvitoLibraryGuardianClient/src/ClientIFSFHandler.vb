@@ -192,13 +192,13 @@ Public Class ClientIFSFHandler
             ' default request type.
             If request.RequestType = DeviceRequestType.AuthorisationRequest Then
                 If Not request.Input.Command Is Nothing Then
-                    If request.Input.Command.Value = IFSFConstants.CommandType.CardNumber Then
+                    If request.Input.Command.Value = CommandType.CardNumber Then
                         tmpRequestDetails.TypeofRequest = RequestConstants.RequestType.GetFuelCard
                         ' For a card number, the command Length is passed on as DecimalPlaces.
                         tmpRequestDetails.DecimalPlaces = request.Input.Command.Length
-                    ElseIf request.Input.Command.Value = IFSFConstants.CommandType.AccountNumber Then
+                    ElseIf request.Input.Command.Value = CommandType.AccountNumber Then
                         tmpRequestDetails.TypeofRequest = RequestConstants.RequestType.GetCardReaderAccount
-                    ElseIf request.Input.Command.Value = IFSFConstants.CommandType.Currency Then
+                    ElseIf request.Input.Command.Value = CommandType.Currency Then
                         tmpRequestDetails.TypeofRequest = RequestConstants.RequestType.GetCardReaderCurrency
                     End If
                 End If

@@ -14,6 +14,13 @@ Public Class ClientInstruction
         GetValue
         PrintData
         DisplayMessageWithOkButton
+        ' Aliases of 002 (IFSF tester): labels only, Yes/No, a typed value, a message the
+        ' operator must OK, a receipt
+        CLIENTINSTRUCTION_INSTRUCTIONTYPE_DISPLAYONLY = DisplayMessage
+        CLIENTINSTRUCTION_INSTRUCTIONTYPE_ASKQUESTION = AskQuestion
+        CLIENTINSTRUCTION_INSTRUCTIONTYPE_ENTERVALUE = GetValue
+        CLIENTINSTRUCTION_INSTRUCTIONTYPE_DISPLAYMESSAGE = DisplayMessageWithOkButton
+        CLIENTINSTRUCTION_INSTRUCTIONTYPE_DISPLAYRECEIPT = PrintData
     End Enum
 
     ''' <summary>

@@ -301,6 +301,11 @@ Public Class ReportHook
         ''' X report
         ''' </summary>
         REPORTHOOK_RT_XREPORT
+        ' Aliases of 002 (tester forms)
+        REPORTHOOK_ZREPORT = REPORTHOOK_RT_ZREPORT
+        REPORTHOOK_XREPORT = REPORTHOOK_RT_XREPORT
+        REPORTHOOK_REPORTTYPE_ZREPORT = REPORTHOOK_RT_ZREPORT
+        REPORTHOOK_REPORTTYPE_XREPORT = REPORTHOOK_RT_XREPORT
     End Enum
 
 #End Region

@@ -17,6 +17,10 @@ Public Class NonGuiTransactionHook
         RETURNCODE_FAILED
         RETURNCODE_CASHBACKALLOWED
         RETURNCODE_FALLFORWARD
+        ' Aliases of 002 (tester forms)
+        NONGUITRANSACTION_ok = RETURNCODE_SUCCESS
+        NONGUITRANSACTION_error = RETURNCODE_FAILED
+        NONGUITRANSACTION_invalid = RETURNCODE_CASHBACKALLOWED
     End Enum
 
     ''' <summary>
@@ -27,12 +31,18 @@ Public Class NonGuiTransactionHook
     Public Enum NONGUITRANSACTION_DATAENTRY
         DATAENTRY_CHIPORSWIPE
         DATAENTRY_CHIPORSWIPEORTAP
+        ' Alias of 002 (tester forms)
+        NONGUITRANSACTION_chip = DATAENTRY_CHIPORSWIPE
     End Enum
 
     Public Enum NONGUITRANSACTION_CONFIRMTYPE
         CONFIRMTYPE_AUTHORISED
         CONFIRMTYPE_DECLINED
         CONFIRMTYPE_CANCELLED
+        ' Aliases of 002 (tester forms)
+        NONGUITRANSACTION_accept = CONFIRMTYPE_AUTHORISED
+        NONGUITRANSACTION_reject = CONFIRMTYPE_DECLINED
+        NONGUITRANSACTION_reverse = CONFIRMTYPE_CANCELLED
     End Enum
 
     Private _transactionProcessor As GuardianServer.NonGuiTransaction

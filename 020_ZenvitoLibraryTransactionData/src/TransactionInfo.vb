@@ -40,6 +40,11 @@ Public Class TransactionInfo
         AvsNoMatch = AvsNotMatched
         AvsNotPerfomed = AvsNotChecked
         AvsNoAlgorithm = AvsNotChecked
+        ' 004's names
+        eMatched = AvsMatched
+        eNotMatched = AvsNotMatched
+        eNotChecked = AvsNotChecked
+        ePartiallyMatched = AvsPartialMatch
     End Enum
 
     Public Enum CARD_ON_FILE_TRANS_INITIATED_BY
@@ -71,6 +76,13 @@ Public Class TransactionInfo
         TokenOnly = Other
         NotDefined = Other
         Unknown = Other
+        ' 004's names; Taxonly is its name for any card that is not a fuel card
+        eCreditCard = CreditCard
+        eDebitCard = DebitCard
+        eFuelCard = FuelCard
+        eGiftCard = GiftCard
+        eLoyaltyCard = LoyaltyCard
+        Taxonly = CreditCard
     End Enum
 
     Public Enum CardOnFile
@@ -113,6 +125,12 @@ Public Class TransactionInfo
         CVM_CDCVM = CardHolderDevice
         CARDVERIFIED_CARDHOLDER_DEVICE = CardHolderDevice
         CV_MANUAL = ManualVerification
+        ' 004's names
+        eNoVerification = NoVerification
+        ePin = PinVerification
+        eSignature = SignatureVerification
+        ePinAndSignature = PinAndSignature
+        eCardholderDevice = CardHolderDevice
     End Enum
 
     Public Enum Cv2Result
@@ -125,6 +143,10 @@ Public Class TransactionInfo
         Cv2NoMatch = Cv2NotMatched
         Cv2NotProcessed = Cv2NotChecked
         Cv2NoAlgorithm = Cv2NotChecked
+        ' 004's names
+        eMatched = Cv2Matched
+        eNotMatched = Cv2NotMatched
+        eNotChecked = Cv2NotChecked
     End Enum
 
     ''' <summary>
@@ -182,6 +204,15 @@ Public Class TransactionInfo
         EntryTypeContactless = Tapped
         PosTapped = Tapped
         Wave = Tapped
+        ' 004's names; a silent swipe is a swipe
+        eKeyed = Keyed
+        eSwiped = Swiped
+        eSilentSwiped = Swiped
+        MagStripe = Swiped
+        eICCChip = Chipped
+        InsertedChip = Chipped
+        eCTLSTapped = Tapped
+        ContactlessOrRFID = Tapped
     End Enum
 
     Public Enum TokenAction
@@ -247,6 +278,8 @@ Public Class TransactionInfo
         TM_CONTACTLESS = Contactless
         TM_ECOMMERCE = ECommerce
         TM_CONTINUOUSAUTHORITY = ContinuousAuthority
+        ' 004 IfsfGuardianProcessor sends mode "E" for it, which 027 reads as e-commerce
+        SaleOrRefundFromECR = ECommerce
     End Enum
 
     ''' <summary>
@@ -309,6 +342,12 @@ Public Class TransactionInfo
         SystemFailure = ErrorTransaction
         CommsFailure = ErrorTransaction
         TransactionNoConnection = ErrorTransaction
+        ' 004 IfsfGuardianProcessor's names: a void committed to the host is authorised; it sets
+        ' Unknown for response code D and AwaitingVoid for C, which 027 sends for cancelled and
+        ' not approved transactions
+        CommittedToHostStatus = Authorised
+        Unknown = Cancelled
+        AwaitingVoid = Declined
     End Enum
 
     ''' <summary>
@@ -412,6 +451,14 @@ Public Class TransactionInfo
         Cancellation = Void
         PreAuthCancellation = Void
         ChequeAuthorisation = ChequeGuaranteeCardCheck
+        ' 004's names: a completion, a cancellation (void), and the sale-like types whose
+        ' pump details it logs
+        Preauth_Complete = FinalSale
+        PreauthorisationCompletion = FinalSale
+        AuthorisationOnly = PreauthSale
+        Cancelled = Void
+        LoyaltyRedemptionOnly = Sale
+        TaxfreeTransaction = Sale
     End Enum
 
     '
@@ -537,6 +584,11 @@ Public Class TransactionInfo
         MarkupIndicator = DccDisplayOptions
         ForeignAmount = DccAmount
         DccFields_Amount = DccAmount
+        ' 004's names
+        eDccCurrencyCode = DccCurencyCode
+        eDccTransactionAmount = DccAmount
+        eDccExchangeRate = ExchangeRate
+        eDccGratuityAmount = DccGratuityAmount
     End Enum
 
     ''' <summary>

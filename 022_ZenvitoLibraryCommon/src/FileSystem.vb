@@ -56,6 +56,8 @@ Public Class FileSystem
         WriteMode = ForWriting
         AppendMode = ForAppending
         K_OPEN_FILE_READONLY = ForReading
+        ' Alias of 002
+        FILEMODE_WRITE = ForWriting
     End Enum
 
     ''' <summary>

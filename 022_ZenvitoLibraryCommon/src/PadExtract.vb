@@ -25,6 +25,9 @@ Public Class PadExtract
         PADDING_LHS_ZERO = RightJustifiedZeroPadded
         ' Alias of 004: spaces after the log labels
         RightPad = LeftJustifiedSpacePadded
+        ' Aliases of 002: spaces after the result labels and product codes
+        RightPadded = LeftJustifiedSpacePadded
+        PADTYPE_RIGHT = LeftJustifiedSpacePadded
         ' PKCS#7: n trailing characters, each of code n (StripPadding only; 027 token IDs)
         PKCS7 = 4
     End Enum

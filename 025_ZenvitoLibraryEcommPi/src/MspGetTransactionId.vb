@@ -162,6 +162,7 @@ Public Class MspGetTransactionId
             responseStreamReader = New System.IO.StreamReader(responseStream)
 
             responseXml = responseStreamReader.ReadToEnd()
+            responseStreamReader.Close()
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.TRACE, "<-- " & responseXml, 0)
 
             result = 0
@@ -173,6 +174,7 @@ Public Class MspGetTransactionId
                 Dim responseStream = wEx.Response.GetResponseStream
                 Dim responseStreamReader As New System.IO.StreamReader(responseStream)
                 responseXml = responseStreamReader.ReadToEnd
+                responseStreamReader.Close()
             End If
 
             If responseXml IsNot Nothing And responseXml.Length > 0 Then

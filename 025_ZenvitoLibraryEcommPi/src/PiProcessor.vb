@@ -377,6 +377,7 @@ Public Class PiProcessor
                     Dim reader As New StreamReader(stream)
 
                     jsonResponse = reader.ReadToEnd()
+                    reader.Close()
                 End If
 
                 If Not jsonResponse Is Nothing And jsonResponse.Length > 0 Then

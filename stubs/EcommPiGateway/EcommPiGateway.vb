@@ -259,7 +259,7 @@ Public Class EcommPiGateway
     End Sub
 
     Private Shared Function AuthCode(id As String) As String
-        Return (CLng(Math.Abs(id.GetHashCode())) Mod 1000000).ToString("000000")
+        Return (Math.Abs(CLng(id.GetHashCode())) Mod 1000000).ToString("000000")
     End Function
 
     Private Shared Function Describe(record As PiTransactionRecord) As String
@@ -269,7 +269,7 @@ Public Class EcommPiGateway
             {"statusDetail", If(ok, "The " & record.TransactionType & " was successful", "Declined by the bank")},
             {"transactionId", record.Id},
             {"transactionType", record.TransactionType},
-            {"retrievalReference", CLng(Math.Abs(record.Id.GetHashCode()))},
+            {"retrievalReference", Math.Abs(CLng(record.Id.GetHashCode()))},
             {"bankResponseCode", If(ok, "00", "05")},
             {"bankAuthorisationCode", record.AuthCode},
             {"paymentMethod", New JObject From {{"card", New JObject From {

@@ -189,9 +189,9 @@ Public Class RetailCloudEndpoint
         Dim stored As New JObject From {
             {"ResponseCode", code},
             {"ResponseMessage", ResponseText(code)},
-            {"AuthCode", If(code = "A", ((CLng(Math.Abs(reference.GetHashCode())) + amount) Mod 1000000).ToString("000000"), "")},
+            {"AuthCode", If(code = "A", ((Math.Abs(CLng(reference.GetHashCode())) + amount) Mod 1000000).ToString("000000"), "")},
             {"TransactionRRN", (DateTime.Now.ToString("yyMMdd") & _rrn.ToString("000000"))},
-            {"TerminalId", "9" & (Math.Abs(If(header.Value(Of String)("PosID"), "").GetHashCode()) Mod 10000000).ToString("0000000")},
+            {"TerminalId", "9" & (Math.Abs(CLng(If(header.Value(Of String)("PosID"), "").GetHashCode())) Mod 10000000).ToString("0000000")},
             {"MerchantNumber", If(header.Value(Of String)("MerchantId"), "")},
             {"TransactionAmount", amount},
             {"TransactionCurrency", currency},

@@ -15,7 +15,7 @@ Public Class EcommPiTests
     Private ReadOnly _token As String
 
     Public Sub New()
-        _gateway.Start() : Zenvito.Library.Common.ApplicationLog.InitialiseLogging(Zenvito.Library.Common.ApplicationLog.LogOutputType.ToConsole, "") 'DEBUG
+        _gateway.Start()
         _token = _gateway.AddDeferred(1250, "GBP", "4929000000006", "1230")
         ' The defaults file shipped beside GuardianConfig.xml.
         Dim defaults As PiDefaultFieldValues = New PiDefaultFieldValues().LoadEcommPiDefaults(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config"))
@@ -64,6 +64,9 @@ Public Class EcommPiTests
         Dim second As TransactionInfo = Transaction(TransactionInfo.TransactionType.Refund, "1000")
         Assert.Equal(0, New MspGetTransactionId().GetTransactionId(second, _gateway.Url, "shop", "reports", "secret"))
         Assert.NotEqual(0, _pi.RefundTransaction(second))
+        Dim rest As TransactionInfo = Transaction(TransactionInfo.TransactionType.Refund, "250")
+        Assert.Equal(0, New MspGetTransactionId().GetTransactionId(rest, _gateway.Url, "shop", "reports", "secret"))
+        Assert.Equal(0, _pi.RefundTransaction(rest))
         ' No related payment covers a larger amount.
         Assert.NotEqual(0, New MspGetTransactionId().GetTransactionId(Transaction(TransactionInfo.TransactionType.Refund, "5000"), _gateway.Url, "shop", "reports", "secret"))
     End Sub

@@ -23,7 +23,7 @@ Public Class PayRouterTests
         "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}
 
     Public Sub New()
-        Directory.CreateDirectory(_folder) : ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.ToConsole, "") 'DEBUG
+        Directory.CreateDirectory(_folder)
         Dim settings As New PayRouterSwitch.SwitchSettings()
         settings.AddMerchant(MerchantId, ClientId, Password)
         _switch = New PayRouterSwitch.SwitchServer(settings)
@@ -90,6 +90,7 @@ Public Class PayRouterTests
     Public Sub AuthorisedPaymentIsVoided()
         Dim processor As PayRouterProcessor = LoggedInProcessor()
         Dim transaction As TransactionInfo = Authorise(processor, "990")
+        Assert.Equal(TransactionInfo.TransactionState.Authorised, transaction.CurrentTransactionState)
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.CancelTransaction(MerchantId, ClientId, Password, Nothing, transaction))
         Assert.Equal(TransactionInfo.TransactionState.Cancelled, transaction.CurrentTransactionState)
         Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = transaction.TransactionReference).Cancelled)
@@ -105,6 +106,16 @@ Public Class PayRouterTests
     End Sub
 
     <Fact>
+    Public Sub ConnectionInfoIsReadFromTheConfigurationFile()
+        Dim connection As New ConnectionInfo
+        Assert.Equal(PASS, connection.SetFieldValuesFromConfigurationFile(_folder & "PrclientConfig.xml"))
+        Assert.Equal("127.0.0.1", connection.GetFieldValue(ConnectionInfo.ConnectionInfoFields.IPAddress1))
+        Assert.Equal(CStr(_switch.Port), connection.GetFieldValue(ConnectionInfo.ConnectionInfoFields.IPPortNo1))
+        Assert.Equal("10", connection.GetFieldValue(ConnectionInfo.ConnectionInfoFields.AuthTransactionTimeout))
+        Assert.Equal(FAIL, New ConnectionInfo().SetFieldValuesFromConfigurationFile(_folder & "missing.xml"))
+    End Sub
+
+    <Fact>
     Public Sub CallsAreLoggedAsStartAndEndNodes()
         Dim processor As PayRouterProcessor = LoggedInProcessor()
         Authorise(processor, "100")
@@ -113,6 +124,33 @@ Public Class PayRouterTests
         Assert.Equal("True", endLog.SelectSingleNode("/Test_results/LoginClient/LoggedInStatus").InnerText)
         Assert.Equal("0", endLog.SelectSingleNode("/Test_results/LoginClient/MethodReturnCode/MethodReturnCodeValue").InnerText)
         Assert.NotNull(endLog.SelectSingleNode("/Test_results/AuthoriseTransaction"))
+    End Sub
+
+End Class
+
+Public Class PayRouterRulesTests
+
+    <Theory>
+    <InlineData(100, PayRouterErrors.PayRouterErrorCode.Unknown)>
+    <InlineData(2850, PayRouterErrors.PayRouterErrorCode.InvalidCardNumber)>
+    <InlineData(2950, PayRouterErrors.PayRouterErrorCode.InvalidExpiryDate)>
+    <InlineData(16550, PayRouterErrors.PayRouterErrorCode.TransactionNotFound)>
+    <InlineData(30006, PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError)>
+    <InlineData(30007, PayRouterErrors.PayRouterErrorCode.Unknown)>
+    Public Sub PrClientErrorNumbersAreConverted(errorNumber As Integer, expected As PayRouterErrors.PayRouterErrorCode)
+        Assert.Equal(expected, PayRouterErrors.ConvertErrorCode(errorNumber))
+    End Sub
+
+    <Fact>
+    Public Sub CardSchemesAreFoundByTerminalIdAndName()
+        Dim schemes As New CardScheme
+        Assert.Equal(CardScheme.CardSchemeId.Visa, schemes.GetCardSchemeIDFromPayTerminalId("V"))
+        Assert.Equal(CardScheme.CardSchemeId.Gift, schemes.GetCardSchemeIDFromPayTerminalId("G"))
+        Assert.Equal(CardScheme.CardSchemeId.Overdrive, schemes.GetCardSchemeIDFromPayTerminalId("g"))
+        Assert.Equal(CardScheme.CardSchemeId.Other, schemes.GetCardSchemeIDFromPayTerminalId("VV"))
+        Assert.Equal(CardScheme.CardSchemeId.DebitMastercard, schemes.GetCardSchemeIdFromSchemeName("debit mastercard"))
+        Assert.Equal(CardScheme.CardSchemeId.Other, schemes.GetCardSchemeIdFromSchemeName("Visa"))
+        Assert.Equal("amex", schemes.GetSchemeNameFromSchemeId(CardScheme.CardSchemeId.Amex))
     End Sub
 
 End Class

@@ -3,6 +3,10 @@
 -- the column lists of Merchants_T, LookupTable_T and ZontalkClients_T are those of
 -- PayRouterDatabaseTables.GetTableDefinition. Loaded by .ci/run; safe to load again.
 
+-- String literals as SQL Server reads them: a backslash is an ordinary character. The given SQL
+-- writes values such as 028 UnlockPRClient's checksum, which may hold backslashes, as literals.
+SET GLOBAL sql_mode = CONCAT(@@GLOBAL.sql_mode, ',NO_BACKSLASH_ESCAPES');
+
 CREATE TABLE IF NOT EXISTS LookupTable_T (
   LookupName VARCHAR(254),
   LookupValue VARCHAR(254)
