@@ -105,7 +105,7 @@
 		cboTask.CausesValidation = True
 		cboTask.Enabled = True
 		cboTask.ForeColor = System.Drawing.SystemColors.WindowText
-		cboTask.ZenvitoHeight = True
+		cboTask.IntegralHeight = True
 		cboTask.Cursor = System.Windows.Forms.Cursors.Default
 		cboTask.RightToLeft = System.Windows.Forms.RightToLeft.No
 		cboTask.Sorted = False

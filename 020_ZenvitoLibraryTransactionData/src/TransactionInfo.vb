@@ -280,6 +280,8 @@ Public Class TransactionInfo
         TM_CONTINUOUSAUTHORITY = ContinuousAuthority
         ' 004 IfsfGuardianProcessor sends mode "E" for it, which 027 reads as e-commerce
         SaleOrRefundFromECR = ECommerce
+        ' 004 TaxfreeHook's mode for a tax-free form operation, done with the customer at the till
+        TFOperationRequest = CustomerPresent
     End Enum
 
     ''' <summary>

@@ -83,6 +83,9 @@ Public Class FileSystem
         NATIVE = WindowsDesktop
         ' Alias of 017 (no OS named: ParsePath's default)
         Undefined = WindowsDesktop
+        ' Aliases of 004 for the log folder of this machine
+        LINUX = WindowsDesktop
+        EntireSystem = WindowsDesktop
     End Enum
 
     ''' <summary>
