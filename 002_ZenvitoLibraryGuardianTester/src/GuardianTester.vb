@@ -76,7 +76,7 @@ Partial Public Class GuardianTester
 
         'Delegate the addin configuration to an executable
         Me.TopMost = False
-        ProcessUtils.ShellProcess(TextUtils.Concatenate(FileSystem.ParsePath(_configDrive, FileSystem.OS.Windows), "sagepay\guardian\bin\", "Zenvito.WinApp.GuardianConfiguration.exe"), False)
+        ProcessUtils.ShellProcess(TextUtils.Concatenate(FileSystem.ParsePath(_configDrive, FileSystem.OS.Windows), GuardianConfigConstants.SagePayFolder & "bin\", "Zenvito.WinApp.GuardianConfiguration.exe"), False)
     End Sub
 
     ''' <summary>

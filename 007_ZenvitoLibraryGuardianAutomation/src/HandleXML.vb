@@ -51,7 +51,12 @@ Public Class HandleXML
         Private Property _greatGrandParentNode As String
         Private Property _greatGreatGrandParentNode As String
         Public Sub New(dataValue As String, node As String, parentNode As String, grandParentNode As String, greatGrandParentNode As String, greatGreatGrandParentNode As String)
-
+            _dataValue = dataValue
+            _node = node
+            _parentNode = parentNode
+            _grandParentNode = grandParentNode
+            _greatGrandParentNode = greatGrandParentNode
+            _greatGreatGrandParentNode = greatGreatGrandParentNode
         End Sub
         Public Function DataValue() As String
             Return _dataValue
@@ -93,7 +98,12 @@ Public Class HandleXML
         Private Property _compare As Boolean
         Private Property _read As Boolean
         Public Sub New(name As String, parseFormat As String, regEx As String, length As String, compare As Boolean, read As Boolean)
-
+            _name = name
+            _parseFormat = parseFormat
+            _regEx = regEx
+            _length = length
+            _compare = compare
+            _read = read
         End Sub
         Public Function Name() As String
             Return _name
@@ -127,7 +137,12 @@ Public Class HandleXML
         Private Property _grandParentNode As String
         Private Property _parseFormat As String
         Public Sub New(name As String, value As String, node As String, parentNode As String, grandParentNode As String, parseFormat As String)
-
+            _name = name
+            _value = value
+            _node = node
+            _parentNode = parentNode
+            _grandParentNode = grandParentNode
+            _parseFormat = parseFormat
         End Sub
         Public Function Name() As String
             Return _name
@@ -206,6 +221,11 @@ Public Class HandleXML
         End Function
     End Class
 
+    ''' <summary>
+    ''' Root element of the transaction log.
+    ''' </summary>
+    Private Const LOG_ROOT As String = "TransactionTest"
+
     ' Private variables.
     Private _firstXmlCompareErrorFound As String = ""
     Private _xmlCompareMatch As Boolean = True
@@ -265,7 +285,7 @@ Public Class HandleXML
     End Sub
 
     Public Sub CreateTillInformationNode(ByRef tillInformation As TillInformation, ByRef writer As XmlTextWriter)
-
+        WriteNode(writer, "TillInformation", tillInformation)
     End Sub
 
     Public Function ReadTillInfo(pathAndFileName As String, ByRef tillInformation As TillInformation, Optional isIfsfFile As Boolean = False) As PARSEFILETYPE
@@ -316,14 +336,60 @@ Public Class HandleXML
     Public Function ReadTransactionPromptData(pathAndFile As String, message1 As String) As String
 
     End Function
+    ''' <summary>
+    ''' Starts a new log file (its folder is made if missing) whose root holds the till
+    ''' information; the Add... members append the later nodes to that root.
+    ''' </summary>
     Public Sub CreateXmlFileWithTillInformation(pathAndFileName As String, tillInformation As TillInformation)
-
+        Try
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(pathAndFileName)))
+            Using writer As New XmlTextWriter(pathAndFileName, System.Text.Encoding.UTF8)
+                writer.Formatting = Formatting.Indented
+                writer.WriteStartDocument()
+                writer.WriteStartElement(LOG_ROOT)
+                CreateTillInformationNode(tillInformation, writer)
+                writer.WriteEndElement()
+                writer.WriteEndDocument()
+            End Using
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+        End Try
     End Sub
+    ''' <summary>
+    ''' One callback of the client with its id, the prompt and the answer given to it.
+    ''' </summary>
     Public Sub AddClientInstructionNode(callbackID As Integer, pathAndFile As String, ByRef clientInstruction As ClientInstruction)
-
+        Dim instruction As ClientInstruction = clientInstruction
+        AppendToLog(pathAndFile, Sub(writer)
+                                     writer.WriteStartElement("ClientInstruction")
+                                     writer.WriteAttributeString("CallbackID", CStr(callbackID))
+                                     WriteProperties(writer, instruction)
+                                     writer.WriteEndElement()
+                                 End Sub)
     End Sub
+    ''' <summary>
+    ''' The parameters with the five prompt-data rows and the five question-reply rows.
+    ''' </summary>
     Public Sub AddTransactionParameterNode(pathAndFile As String, ByRef transactionParameters As TransactionParameters)
-
+        Dim parameters As TransactionParameters = transactionParameters
+        AppendToLog(pathAndFile, Sub(writer)
+                                     Dim message As String = ""
+                                     Dim answer As String = ""
+                                     writer.WriteStartElement("TransactionParameters")
+                                     WriteProperties(writer, parameters)
+                                     For index As Integer = 0 To 4
+                                         writer.WriteStartElement("PromptData")
+                                         writer.WriteAttributeString("Data", parameters.GetQuestionAndData(index, message))
+                                         writer.WriteAttributeString("Message", message)
+                                         writer.WriteEndElement()
+                                         parameters.GetQuestionAndReply(index, message, answer)
+                                         writer.WriteStartElement("QuestionReply")
+                                         writer.WriteAttributeString("Message", message)
+                                         writer.WriteAttributeString("Reply", answer)
+                                         writer.WriteEndElement()
+                                     Next
+                                     writer.WriteEndElement()
+                                 End Sub)
     End Sub
     ''' <summary>
     ''' Overloaded with the version below. This one takes only the path and returns String; the
@@ -340,24 +406,97 @@ Public Class HandleXML
     Public Function AddFuelParameterNode(pathAndFile As String) As PARSEFILETYPE
 
     End Function
+    ''' <summary>
+    ''' The first fuelProductInfoCount products (all of them for -1; none for an array that is
+    ''' Nothing).
+    ''' </summary>
     Public Function AddFuelParameterNode(pathAndFile As String, ByRef fuelProductInfo() As FuelProductInformation, Optional fuelProductInfoCount As Integer = -1) As PARSEFILETYPE
-
+        Dim products() As FuelProductInformation = If(fuelProductInfo, New FuelProductInformation() {})
+        If fuelProductInfoCount < 0 OrElse fuelProductInfoCount > products.Length Then fuelProductInfoCount = products.Length
+        Return AppendToLog(pathAndFile, Sub(writer)
+                                            writer.WriteStartElement("FuelProducts")
+                                            For index As Integer = 0 To fuelProductInfoCount - 1
+                                                WriteNode(writer, "FuelProduct", products(index))
+                                            Next
+                                            writer.WriteEndElement()
+                                        End Sub)
     End Function
     Public Function AddTransactionInfoNode(ByRef transactionInfo As TransactionInfo, pathAndFile As String) As PARSEFILETYPE
-
+        Dim info As TransactionInfo = transactionInfo
+        _transactionInfo = transactionInfo
+        Return AppendToLog(pathAndFile, Sub(writer) WriteNode(writer, "TransactionInfo", info))
     End Function
     Public Sub AddTestStartTimestamp(pathAndFile As String)
-
+        AppendToLog(pathAndFile, Sub(writer) writer.WriteElementString("TestStarted", GetDateStamp()))
     End Sub
+    ''' <summary>
+    ''' The time the test finished, with its result (the tester passes the response code).
+    ''' </summary>
     Public Sub AddTestFinished(pathAndFile As String, Result As String)
-
+        AppendToLog(pathAndFile, Sub(writer)
+                                     writer.WriteStartElement("TestFinished")
+                                     writer.WriteAttributeString("Result", Result)
+                                     writer.WriteString(GetDateStamp())
+                                     writer.WriteEndElement()
+                                 End Sub)
     End Sub
     Public Function GetDateStamp() As String
-
+        Return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
     End Function
+    ''' <summary>
+    ''' The highest CallbackID of the client instructions in the log; 0 when there is none or no
+    ''' log.
+    ''' </summary>
     Public Function ReadMaxCallBackID(pathAndFileName As String) As Integer
-
+        Dim maxId As Integer = 0
+        Dim doc As New XmlDocument
+        If IO.File.Exists(pathAndFileName) Then
+            doc.Load(pathAndFileName)
+            For Each id As XmlNode In doc.SelectNodes("/*/ClientInstruction/@CallbackID")
+                maxId = Math.Max(maxId, TextUtils.ConvertToInt(id.Value))
+            Next
+        End If
+        Return maxId
     End Function
+
+    ''' <summary>
+    ''' Loads the log, lets write add nodes at the end of its root, and saves it.
+    ''' </summary>
+    Private Function AppendToLog(pathAndFile As String, write As Action(Of XmlWriter)) As PARSEFILETYPE
+        Dim doc As New XmlDocument
+        If Not IO.File.Exists(pathAndFile) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            doc.Load(pathAndFile)
+            Using writer As XmlWriter = doc.DocumentElement.CreateNavigator().AppendChild()
+                write(writer)
+            End Using
+            doc.Save(pathAndFile)
+            Return PARSEFILETYPE.PARSE_OK
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
+    End Function
+
+    Private Shared Sub WriteNode(writer As XmlWriter, name As String, item As Object)
+        writer.WriteStartElement(name)
+        WriteProperties(writer, item)
+        writer.WriteEndElement()
+    End Sub
+
+    ''' <summary>
+    ''' One element per readable property, named after it; enums as their numbers.
+    ''' </summary>
+    Private Shared Sub WriteProperties(writer As XmlWriter, item As Object)
+        If item Is Nothing Then Return
+        For Each prop As Reflection.PropertyInfo In item.GetType().GetProperties()
+            If prop.CanRead AndAlso prop.GetIndexParameters().Length = 0 Then
+                Dim value As Object = prop.GetValue(item, Nothing)
+                If TypeOf value Is [Enum] Then value = Convert.ToInt32(value)
+                writer.WriteElementString(prop.Name, Convert.ToString(value))
+            End If
+        Next
+    End Sub
 
     Public Function PreprocessTemplateFile(templatePathAndFileName As String, ByRef xmlProcessedTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
 

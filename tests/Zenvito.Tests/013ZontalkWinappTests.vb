@@ -68,8 +68,8 @@ Public Class ZontalkWinappTests
         End Using
         Dim config As New ZontalkConfiguration
         config.ReadConfiguration(_folder)
-        Dim added As ZontalkProfile = config.GetProfileSection("PROFILE_3")
-        Assert.Equal(("Added", ZontalkProfile.Modes.ZontalkServiceClientUploadFiles), (added.ProfileName, added.ZontalkMode))
+        Dim added As ZontalkProfile = config.Profiles.Last()
+        Assert.Equal(("PROFILE_4", "Added", ZontalkProfile.Modes.ZontalkServiceClientUploadFiles), (added.ProfileSection, added.ProfileName, added.ZontalkMode))
         Assert.Equal("127.0.0.1", config.GetProfileSection("PROFILE_1").ServerIPAddress)
     End Sub
 
