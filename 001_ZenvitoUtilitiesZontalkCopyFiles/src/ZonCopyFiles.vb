@@ -104,6 +104,10 @@ Module ZonCopyFiles
                         folderFrom = FileSystem.ParsePath(clu.GetParameterValue(commandlineFromDir), FileSystem.OS.Windows)
                         folderTo = FileSystem.ParsePath(clu.GetParameterValue(commandLineToDir), FileSystem.OS.Windows)
                         fileType = TextUtils.ConvertToInt(clu.GetParameterValue(commandLineFileType))
+                    Else
+                        ' Invalid switches are refused: nothing is copied and the exit code stays 1.
+                        clu.LogUtilityEnd()
+                        Return
                     End If
                     ' File type 1 selects CSV files, and every other value selects XML files.
                     If fileType = 1 Then

@@ -135,10 +135,12 @@ Friend Class IfsfGuardianProcessor
 
     ' Any exception in the build is swallowed without logging, and the method returns 1.
     Try
-      ' Purchase sends authorisation with completion, Preauth sends authorisation only, and
-      ' Preauth_Complete sends a completion. Any other type is sent as Other.
+      ' Purchase sends authorisation with completion, Refund a refund, Preauth authorisation only,
+      ' and Preauth_Complete a completion. Any other type is sent as Other.
       If transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Purchase Then
         cardRequest.RequestType = CardRequestType.AuthorisationRequestAndCompletion
+      ElseIf transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Refund Then
+        cardRequest.RequestType = CardRequestType.Refund
       ElseIf transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Preauth Then
         cardRequest.RequestType = CardRequestType.AuthorisationRequest
       ElseIf transInfo.TransType = TransactionData.TransactionInfo.TransactionType.Preauth_Complete Then
@@ -162,7 +164,7 @@ Friend Class IfsfGuardianProcessor
       ' 12.50 + 20.00 = 32.50.
       requestedTotalAmount.Value = CDec(CInt(transInfo.TransactionAmount) / 100) + cashAmount
       requestedTotalAmount.CurrencySpecified = True
-      requestedTotalAmount.Currency = _configuration.ServerConfig.MerchantsCurrency
+      requestedTotalAmount.Currency = [Enum].Parse(GetType(CurrencyCode), _configuration.ServerConfig.MerchantsCurrency)
       cardRequest.TotalAmount = requestedTotalAmount
 
 
@@ -254,7 +256,7 @@ Friend Class IfsfGuardianProcessor
       retVal = 0
 
     Catch ex As Exception
-
+ApplicationLog.LogException(ex) 'DEBUGTMP
     End Try
 
     Return retVal

@@ -76,7 +76,7 @@ Public Class TokenTransactionHook
             SetInternalTransactionInfoObject(transactionType, transactionAmount, token, expiryDate, transactionMode)
 
             Dim guardianConfig As GuardianConfiguration.GuardianConfig = New GuardianConfiguration.GuardianConfig
-            Dim workDirectory As String = "C:\"
+            Dim workDirectory As String = _drive
             GuardianConfiguration.GuardianConfigConstants.LoadGuardianConfig(guardianConfig, workDirectory)
 
             Dim guardianChannelProcessor As IfsfGuardianProcessor
@@ -110,7 +110,7 @@ Public Class TokenTransactionHook
 
             Dim guardianConfig As GuardianConfiguration.GuardianConfig = New GuardianConfiguration.GuardianConfig
             Dim serverGuardianConfig As GuardianConfiguration.GuardianConfig = New GuardianConfiguration.GuardianConfig
-            Dim workDirectory As String = "C:\"
+            Dim workDirectory As String = _drive
             GuardianConfiguration.GuardianConfigConstants.LoadGuardianConfig(guardianConfig, workDirectory)
             ' A path of one character or less keeps the default ClientConfig.
             If guardianServerConfigFile.Length > 1 Then

@@ -306,9 +306,8 @@ Public Class TransactionHook
 
             ' load the Guardian config data - needs to be done before transactions now required
             Dim gConfig As New GuardianConfiguration.GuardianConfig
-            ' The configuration is read from the fixed root C:\ rather than from _drive. It is
-            ' reloaded on every call.
-            GuardianConfigConstants.LoadGuardianConfig(gConfig, "C:\")
+            ' The configuration is read from _drive (C:\ when empty). It is reloaded on every call.
+            GuardianConfigConstants.LoadGuardianConfig(gConfig, _drive)
             Dim guardianProcessor As New IfsfGuardianProcessor(processClientInstruction, gConfig)
 
             ' Start the process
@@ -347,7 +346,7 @@ Public Class TransactionHook
 
             ' load the Guardian config data - needs to be done before transactions now required
             Dim gConfig As New GuardianConfiguration.GuardianConfig
-            GuardianConfigConstants.LoadGuardianConfig(gConfig, "C:\")
+            GuardianConfigConstants.LoadGuardianConfig(gConfig, _drive)
             Dim guardianProcessor As New IfsfGuardianProcessor(processClientInstruction, gConfig)
 
             ' Start the process
@@ -384,7 +383,7 @@ Public Class TransactionHook
 
             ' load the Guardian config data - needs to be done before transactions now required
             Dim gConfig As New GuardianConfiguration.GuardianConfig
-            GuardianConfigConstants.LoadGuardianConfig(gConfig, "C:\")
+            GuardianConfigConstants.LoadGuardianConfig(gConfig, _drive)
             Dim guardianProcessor As New IfsfGuardianProcessor(processClientInstruction, gConfig)
 
             ' Start the process
@@ -428,7 +427,7 @@ Public Class TransactionHook
             ' rather than into gConfig keeps the other sections of gConfig from being
             ' overwritten.
             Dim gConfigTest As New GuardianConfiguration.GuardianConfig
-            GuardianConfigConstants.LoadGuardianConfig(gConfig, "C:\")
+            GuardianConfigConstants.LoadGuardianConfig(gConfig, _drive)
 
             ' Nothing here throws NullReferenceException, which is caught below, so the call
             ' returns False without processing. A name of one character is treated the same as

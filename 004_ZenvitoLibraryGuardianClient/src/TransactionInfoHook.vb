@@ -10,6 +10,17 @@ Public Class TransactionInfoHook
     ''' the previous call, and only the three reference fields are overwritten each time.
     ''' </summary>
     Dim _internalTransactionInfo As New Zenvito.Library.TransactionData.TransactionInfo
+    ''' <summary>
+    ''' The drive of the Guardian configuration, as the other hooks take it; empty means C:\.
+    ''' </summary>
+    Private _drive As String = ""
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(drive As String)
+        _drive = drive
+    End Sub
 
     ''' <summary>
     ''' Returns True only when the lookup returns RET_CODE_OK. On any other code, or on any
@@ -21,7 +32,7 @@ Public Class TransactionInfoHook
             ' Assigned before anything can throw, so the ByRef argument is never left as
             ' Nothing when config loading or the lookup fails.
             transactionInfo = New TransactionInfo
-            Dim configDir As String = "C:\"
+            Dim configDir As String = _drive
             Dim config As New GuardianConfig
             GuardianConfigConstants.LoadGuardianConfig(config, configDir)
             ' Cloud-hosted installs take the log path from the server section; every other

@@ -28,8 +28,10 @@ Public Class ZontalkProfile
         <XmlIgnore()> VERIFONE_SERIAL_TO_VERIFONE_SERIAL_PASSTHRU = VerifoneToVerifonePassThru
         <XmlIgnore()> ZONTALK_SERVICE_CLIENT_FILE_UPLOAD = ZontalkServiceClientUploadFiles
         <XmlIgnore()> ZONTALK_SERVICE_CLIENT_TMS_ENQUIRY = ZontalkServiceClientTMSEnquiry
-        ' ZontalkConfig.3/.4: the four modes whose server is reached over TCP/IP open the network
-        ' dialog; Kimono and GenCtlPktToServer take uploads from the terminal through the service.
+        ' ZontalkConfig.3/.4's names, by what those screens do with them: SoftPay, Kimono, eParakaro
+        ' and ECR open the network dialog (the service modes), Z9 the serial one; Kimono offers
+        ' uploads from the terminal; the CtlPkt and TableDownload names set the TCP/IP (ASync) or
+        ' serial (Sync) links; UploadReceipt shows the upload folder, FullUnattended the components.
         <XmlIgnore()> ReadCtlPktFromServer = ZontalkServiceClientDownloadFiles
         <XmlIgnore()> SoftPay = ZontalkServiceClientDownloadFiles
         <XmlIgnore()> TableDownload = VerifoneTerminalClientDownloadFiles

@@ -89,6 +89,8 @@ Public Class OracleUtils
         V19
         V20
         V21
+        ' The versions before V19 that this enum knows
+        V18 = V6
     End Enum
 
     ''' <summary>

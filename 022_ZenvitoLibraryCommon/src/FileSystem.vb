@@ -58,6 +58,8 @@ Public Class FileSystem
         K_OPEN_FILE_READONLY = ForReading
         ' Alias of 002
         FILEMODE_WRITE = ForWriting
+        ' Alias of 016
+        WriteNewEmpty = ForWriting
     End Enum
 
     ''' <summary>

@@ -44,7 +44,7 @@ Public Class GuardianServer
 
             ' Nothing below runs unless LoadGuardianConfig returns 0; any other result leaves
             ' the method without logging or starting a listener.
-            If (GuardianConfigConstants.LoadGuardianConfig(_guardianConfig) = 0) Then
+            If (GuardianConfigConstants.LoadGuardianConfig(_guardianConfig, _guardianConfig.AdminConfig.DefaultDrive) = 0) Then
                 ' Logging is set up from the loaded configuration before the first log entry
                 ' below. The file path is location and name joined as they stand, with no
                 ' separator added.

@@ -240,6 +240,10 @@ Public Class CardScheme
         [Topup] = 201
         [ZappaTag] = 301
         [Other] = -1
+        ' Aliases of 016: the older names of Visa Debit and Electron; Eurocard is Mastercard's
+        VISA_DELTA = VisaDebit
+        VISA_ELECTRON = Electron
+        EUROCARD = Mastercard
     End Enum
 
     ''' <summary>
