@@ -256,23 +256,27 @@ Friend Class IfsfGuardianProcessor
       retVal = 0
 
     Catch ex As Exception
-ApplicationLog.LogException(ex) 'DEBUGTMP
+
     End Try
 
     Return retVal
 
   End Function
 
-  Private Function BreakOutCardServiceResponse(ByVal packet As String, ByRef transInfo As TransactionData.TransactionInfo) As Integer
+  ''' <summary>
+  ''' Shared, so that SocketGuardianProcessor reads the server's card service responses the same way.
+  ''' </summary>
+  Friend Shared Function BreakOutCardServiceResponse(ByVal packet As String, ByRef transInfo As TransactionData.TransactionInfo) As Integer
     Dim retVal As Integer = 1
     Dim cardResponse As CardServiceResponse
+    Dim utils As New IFSFUtils
 
-    If _ifsfUtils.BreakoutPacket(packet) = 1 Then
-      ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed to deserialize card service response ", 0, _errorInfo)
+    If utils.BreakoutPacket(packet) = 1 Then
+      ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed to deserialize card service response ", 0, New ErrorInfo)
       Return retVal
     End If
 
-    cardResponse = CType(_ifsfUtils.DeserializedObject, CardServiceResponse)
+    cardResponse = CType(utils.DeserializedObject, CardServiceResponse)
 
     ' Converts back to hundredths, so a total of 32.50 becomes 3250. Cashback, donation and
     ' gratuity below are converted the same way.

@@ -46,20 +46,82 @@ Friend Class SocketGuardianProcessor
     '*************************************************************************
 
     Public Function ProcessTransaction(ByRef transInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer Implements IGuardianProcessor.ProcessTransaction
-        ' Order matters: the read timeout is stored before the listener starts because
-        ' AcceptIncomingConnections copies it, and the socket must connect before the login, the
-        ' card request and the read loop can use _protocol. Returns 1 if the connection fails.
-        Dim retVal As Integer = 1
+        Dim packet As String = ""
 
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Normal, "Processing IntegratedIFSF Transaction", 0)
 
-        'Set the Read Timeout
-        _readPacketTimeout = _guardianConfig.ClientConfig.ReadPacketTimeout
+        'Initialise Local Members
+        _transInfo = New TransactionData.TransactionInfo
 
-        'Start the Client Listener
+        'Create a Card Service Request
+        PrepareCardServiceRequest(_tillInfo, transInfo, customerReceiptDisabled)
+
+        ' Send it and read the server's card service response into transInfo, as
+        ' IfsfGuardianProcessor does; the caller reads the result from its state.
+        If SendRequest(packet) <> 0 Then Return 1
+        Return IfsfGuardianProcessor.BreakOutCardServiceResponse(packet, transInfo)
+
+    End Function
+
+    ''' <summary>
+    ''' A void of the transaction's reference or RRN, sent and judged as IfsfGuardianProcessor and
+    ''' VoidTransactionHook do: 0 when the server committed it.
+    ''' </summary>
+    Public Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
+        Dim packet As String = ""
+        Dim voidRequest As New CardServiceRequest With {.RequestType = CardRequestType.VoidOfLastSale, .ApplicationSender = "GuardianClient", .RequestID = "1"}
+        voidRequest.PrivateData = New CardServiceRequestPrivateData With {.TransactionRefNo = CStr(transactionInfo.TransactionReference),
+            .TransactionRRN = transactionInfo.MerchantReferenceNumber, .VoidAssociatedPreauths = transactionInfo.VoidAssociatedPreauths}
+        _ifsfUtils.CreateXMLFromObject(voidRequest, "CardRequest")
+
+        If SendRequest(packet) <> 0 OrElse IfsfGuardianProcessor.BreakOutCardServiceResponse(packet, transactionInfo) <> 0 Then Return 1
+        Return If(transactionInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.CommittedToHostStatus, 0, 1)
+    End Function
+
+    ''' <summary>
+    ''' The server's IFSF handler takes no reprint request, so there is nothing to send.
+    ''' </summary>
+    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
+        Return 1
+    End Function
+
+    ''' <summary>
+    ''' A card balance enquiry; the server answers with the balance on an approved response.
+    ''' </summary>
+    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
+        Dim packet As String = ""
+        _ifsfUtils.CreateXMLFromObject(New CardServiceRequest With {.RequestType = CardRequestType.FuelBalanceEnquiry, .ApplicationSender = "GuardianClient", .RequestID = "1"}, "CardRequest")
+
+        If SendRequest(packet) <> 0 OrElse IfsfGuardianProcessor.BreakOutCardServiceResponse(packet, transactiuonInfo) <> 0 OrElse _ifsfUtils.BreakoutPacket(packet) <> 0 Then Return 1
+        balanceInfo.CardBalance = CType(_ifsfUtils.DeserializedObject, CardServiceResponse).Tender.Authorization.CardBalance
+        balanceInfo.ResponseCode = If(transactiuonInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Approved, FuelBalanceInfo.FuelBalanceResponseCode.Authorised, FuelBalanceInfo.FuelBalanceResponseCode.Declined)
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' An X (interim) or Z (period end) report request, as IfsfGuardianProcessor sends it: 0 when the
+    ''' server approved it. The response carries totals, not report text, so reportAsString stays.
+    ''' </summary>
+    Public Function GenerateReport(ByVal reportType As ReportHook.REPORTHOOK_REPORTTYPE, ByRef reportAsString As String) As Integer Implements IGuardianProcessor.GenerateReport
+        Dim packet As String = ""
+        Dim request As New ServiceRequest With {.ApplicationSender = "GuardianClient", .RequestID = "1",
+            .RequestType = If(reportType = ReportHook.REPORTHOOK_REPORTTYPE.REPORTHOOK_RT_XREPORT, ServiceRequestType.InterimReportRequest, ServiceRequestType.PeriodEndRequest)}
+        _ifsfUtils.CreateXMLFromObject(request, "ServiceRequest")
+
+        If SendRequest(packet) <> 0 OrElse _ifsfUtils.BreakoutPacket(packet) <> 0 Then Return 1
+        Return If(CType(_ifsfUtils.DeserializedObject, ServiceResponse).OverallResult = RequestResultType.Approved, 0, 1)
+    End Function
+
+    ''' <summary>
+    ''' Sends the request _ifsfUtils serialised last on a new connection, with the listener up for the
+    ''' server's prompts, and returns the reply in packet: 0 when one came. The read timeout is stored
+    ''' before the listener starts because AcceptIncomingConnections copies it.
+    ''' </summary>
+    Private Function SendRequest(ByRef packet As String) As Integer
+        _readPacketTimeout = _guardianConfig.ClientConfig.ReadPacketTimeout
         CreateListener()
 
-        'Connect to TCP/IP Socket (For Maintenance and Balance Requests)
         _ipAddress = _guardianConfig.ClientConfig.ServerIPAddress
         ' The listener and the card-request socket are separate; the server's device prompts come
         ' in on the listener port, not on this connection.
@@ -73,46 +135,11 @@ Friend Class SocketGuardianProcessor
             Return 1
         End If
 
-        ' A nonzero result means no login reply was read. The failure is only logged and the card
-        ' request is still sent.
-        If VerifyConnection() Then
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Login to [IP " & _ipAddress & ": Port Number " & _portNumber & "] unsuccessful", 0)
-        End If
-
-        'Initialise Local Members
-        _transInfo = New TransactionData.TransactionInfo
-
-        'Create a Card Service Request
-        PrepareCardServiceRequest(_tillInfo, transInfo, customerReceiptDisabled)
-
-        'Send the message to Guardian Server
+        _deserializedXML = _ifsfUtils.ResponseXML.Trim
         SendData()
 
         'Start reading (Gets Responses back from Integrator)
-        StartReading()
-
-        Return retVal
-
-    End Function
-
-    Public Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.VoidTransaction
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
-        Return 1
-    End Function
-
-    Public Function DuplicateReceipt(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.DuplicateReceipt
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
-        Return 1
-    End Function
-
-    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
-        Return 1
-    End Function
-
-    Public Function GenerateReport(ByVal reportType As ReportHook.REPORTHOOK_REPORTTYPE, ByRef reportAsString As String) As Integer Implements IGuardianProcessor.GenerateReport
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Method not implemented", 0)
-        Return 1
+        Return StartReading(packet)
     End Function
 
     ''' <summary>
@@ -236,7 +263,7 @@ Friend Class SocketGuardianProcessor
             ' The "/" operator yields a Double, so cents survive, e.g. 1250 becomes 12.5.
             amount.Value = CInt(transInfo.TransactionAmount) / 100
             amount.CurrencySpecified = True
-            amount.Currency = "EUR"
+            amount.Currency = [Enum].Parse(GetType(CurrencyCode), _guardianConfig.ServerConfig.MerchantsCurrency)
             _cardRequest.TotalAmount = amount
             Dim originalTfr As New CardServiceRequestOriginalTransaction
             originalTfr.TimeStamp = Now
@@ -361,10 +388,9 @@ Friend Class SocketGuardianProcessor
     ''' Blocks until a non-empty packet arrives; any non-empty packet ends the transaction. A packet
     ''' is the only exit from the loop apart from an exception.
     ''' </summary>
-    Private Function StartReading() As Integer
+    Private Function StartReading(ByRef inData As String) As Integer
         Dim retValue As Integer = 1
 
-        Dim inData As String = ""
         Dim receivedEOT As Boolean = False
 
         Try
@@ -375,6 +401,7 @@ Friend Class SocketGuardianProcessor
 
                     If inData.Trim <> "" Then
                         receivedEOT = True
+                        retValue = 0
                         ' The server connection and the prompt listener both close once the final
                         ' response is in.
                         _device.Disconnect()

@@ -730,7 +730,8 @@ Public Module GuardianConfigConstants
             m_GuardianConfig = Common.TextUtils.Concatenate(Common.FileSystem.ParsePath(m_GuardianBasePath), Common.FileSystem.ParsePath(ConfigFolder), GuardianConfigName)
 
             Dim xDoc As XDocument
-            xDoc = XDocument.Load(m_GuardianConfig)
+            ' A full path, so that a drive such as C: read as a folder of the working folder is not taken for a URI.
+            xDoc = XDocument.Load(IO.Path.GetFullPath(m_GuardianConfig))
 
             'update boolean values to align them to corespond to type boolean
             _booleanValueUpdated = False

@@ -71,12 +71,12 @@ Public Class IFSFHandler
             End If
             If Not config Is Nothing Then
                 _guardianConfig = config
-                ' The timeout never falls below 90. Example: a configured 60 gives 90, a
-                ' configured 120 gives 120.
-                If _guardianConfig.ServerConfig.ReadPacketTimeout < 90 Then
+                ' ReadPacketTimeout is in milliseconds; the wait is in seconds and never falls
+                ' below 90. Example: a configured 60000 gives 90, a configured 120000 gives 120.
+                If _guardianConfig.ServerConfig.ReadPacketTimeout \ 1000 < 90 Then
                     _deviceTimeoutValue = 90
                 Else
-                    _deviceTimeoutValue = _guardianConfig.ServerConfig.ReadPacketTimeout
+                    _deviceTimeoutValue = _guardianConfig.ServerConfig.ReadPacketTimeout \ 1000
                 End If
             End If
         End If
@@ -103,10 +103,10 @@ Public Class IFSFHandler
             End If
             If Not config Is Nothing Then
                 _guardianConfig = config
-                If _guardianConfig.ServerConfig.ReadPacketTimeout < 90 Then
+                If _guardianConfig.ServerConfig.ReadPacketTimeout \ 1000 < 90 Then
                     _deviceTimeoutValue = 90
                 Else
-                    _deviceTimeoutValue = _guardianConfig.ServerConfig.ReadPacketTimeout
+                    _deviceTimeoutValue = _guardianConfig.ServerConfig.ReadPacketTimeout \ 1000
                 End If
             End If
         End If
@@ -259,9 +259,8 @@ Public Class IFSFHandler
 
     ''' <summary>
     ''' Callback handed to the transaction classes for terminal prompts. In integrated mode the
-    ''' handler's result is written back through the ByRef argument, and the returned object is a
-    ''' new empty RequestDetails. If no handler was supplied, the call throws and the exception is
-    ''' logged.
+    ''' handler's result is written back through the ByRef argument and returned. If no handler
+    ''' was supplied, the call throws and the exception is logged.
     ''' </summary>
     Public Function ProcessDeviceRequest(ByRef requestDetails As Common.RequestDetails) As Common.RequestDetails
         ''Return variable - requestDetails
@@ -275,8 +274,8 @@ Public Class IFSFHandler
                 Else
                     requestDetails.RequestSuccessfullySent = False
                 End If
-                requestDetailsReturn = requestDetails
             End If
+            requestDetailsReturn = requestDetails
         Catch ex As Exception
             ApplicationLog.LogException(ex)
         End Try
@@ -311,14 +310,15 @@ Public Class IFSFHandler
                     ApplicationLog.Log(LOG_DEBUG, "CardServiceRequest [Request = " & cardRequest.RequestType.ToString & "]")
                     Select Case cardRequest.RequestType
 
-                        ' Answered at once, without the shared purchase path. _tdTransInfo is not
-                        ' filled from the request. With fuelBalanceEnquiry set,
+                        ' Answered at once, without the shared purchase path. _tdTransInfo takes
+                        ' only the simulator's test case from the request. With fuelBalanceEnquiry set,
                         ' PrepareCardServiceResponse reports Success whenever result is SUCCESS,
                         ' whatever the authorisation state.
                         Case CardRequestType.FuelBalanceEnquiry
                             Dim fuelBalanceProcess As FullyIntegratedTransaction
                             fuelBalanceProcess = New FullyIntegratedTransaction(AddressOf ProcessDeviceRequest, Nothing, _guardianConfig, _guardianConfig.CommonConfig.TillInformation)
                             Dim fuelBalance As New FuelBalanceInfo
+                            If cardRequest.PrivateData IsNot Nothing Then _tdTransInfo.TestCaseId = cardRequest.PrivateData.TestCaseId
                             result = fuelBalanceProcess.ProcessFuelBalanceEnquiry(_tdTransInfo, fuelBalance)
                             PrepareCardServiceResponse(_tdTransInfo, result, False, True, fuelBalance.CardBalance)
                             SendResponse()
@@ -805,6 +805,7 @@ Public Class IFSFHandler
         Dim endRead As Boolean = False
         Dim responseTime As Long = 0
 
+        _timedOut = False
         'Response waiting for beep - if no response timeout - force offline mode
         While endRead = False
             readError = _outputProtocol.ReadPacket(buffer)

@@ -110,7 +110,7 @@ Public Class ProcessReport
 													_configuration.ServerConfig.PayrouterClientID,
 													_configuration.ServerConfig.PayrouterPassword,
 													New PayRouter.ConnectionInfo,
-													"c:\norsato\guardian\reports\",
+													_configuration.ServerConfig.ReportLocation,
 													detailsFile,
 													_configuration.ServerConfig.PayrouterClientID,
 													fromDate,

@@ -110,7 +110,7 @@ Public Class TransactionLookup
                                                                                                                     _configuration.ServerConfig.CashbackEnabled, _
                                                                                                                     _configuration.ServerConfig.DonationsEnabled))
         Else
-            Return (New Zenvito.Library.PayRouter.PayRouterProcessor(True, TextUtils.Concatenate(Zenvito.Library.Common.FileSystem.ParsePath(_configuration.ServerConfig.ConfigFileLocation, Zenvito.Library.Common.FileSystem.OS.Windows), _
+            Return (New Zenvito.Library.PayRouter.PayRouterProcessor(False, TextUtils.Concatenate(Zenvito.Library.Common.FileSystem.ParsePath(_configuration.ServerConfig.ConfigFileLocation, Zenvito.Library.Common.FileSystem.OS.Windows), _
                                                                                                _configuration.ServerConfig.ConfigFileName, "", "", "", "", "", "", "", "", "", "", "", "", ""), _
                                                                                                _configuration.ServerConfig.LogXmlTransaction, _
                                                                                                _configuration.ServerConfig.LogXmlTransactionFile))

@@ -70,7 +70,7 @@ Public Class GuardianServiceFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         _server.StopTCPListener()
         Environment.CurrentDirectory = _previousFolder
-        Directory.Delete(Folder, True)
+        Console.WriteLine(Folder) 'Directory.Delete(Folder, True)
     End Sub
 End Class
 
@@ -82,16 +82,23 @@ Friend Class MessageBoxAnswerer
     Implements IDisposable
 
     Public ReadOnly Messages As New List(Of String)
+    Private ReadOnly _dialog As Action(Of Form)
     Private WithEvents _timer As New Timer With {.Interval = 50}
 
-    Public Sub New()
+    ''' <param name="dialog">Fills and closes any other dialog that opens.</param>
+    Public Sub New(Optional dialog As Action(Of Form) = Nothing)
+        _dialog = dialog
         _timer.Start()
     End Sub
 
     Private Sub Answer(sender As Object, e As EventArgs) Handles _timer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-            Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-            box.DialogResult = DialogResult.Yes
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+            If box.GetType().Name = "MessageBoxForm" Then
+                Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                box.DialogResult = DialogResult.Yes
+            ElseIf _dialog IsNot Nothing Then
+                _dialog(box)
+            End If
         Next
     End Sub
 
@@ -111,12 +118,88 @@ Public Class GuardianTesterTests
         _service = service
     End Sub
 
-    Private Shared Function Find(Of T As Control)(form As Form, name As String) As T
+    Friend Shared Function Find(Of T As Control)(form As Form, name As String) As T
         Return CType(form.Controls.Find(name, True)(0), T)
     End Function
 
-    Private Shared Sub Click(form As Form, handler As String)
+    Friend Shared Sub Click(form As Form, handler As String)
         form.GetType().GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {form, EventArgs.Empty})
+    End Sub
+
+    <Fact>
+    Public Sub IfsfTesterSellsFuelProductsAnsweringThePrompts()
+        Dim log As String = Path.Combine(_service.Folder, "ifsf.xml")
+        Using form As New IFSFTester, answerer As New MessageBoxAnswerer(AddressOf AddProduct)
+            form.InitialiseClassVariables(True, log)
+            form.Show()
+            Click(form, "cmdAddProduct_Click")
+            Click(form, "cmdCalc_Click")
+            Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")
+            Click(form, "cmdProcess_Click")
+            Dim results As String = String.Join("|", Find(Of ListBox)(form, "lstResults").Items.Cast(Of String))
+            Console.WriteLine(results)
+            Console.WriteLine(String.Join("|", answerer.Messages))
+            Assert.Contains("=AUTHORISED", results)
+            Assert.Contains("TransactionAmount      =1250", results)
+        End Using
+    End Sub
+
+    ''' <summary>The fuel product dialog: product 1, 12.50 for 10 litres.</summary>
+    Private Shared Sub AddProduct(dialog As Form)
+        Find(Of TextBox)(dialog, "txtProd").Text = "1"
+        Find(Of TextBox)(dialog, "txtAmount").Text = "1250"
+        Find(Of TextBox)(dialog, "txtLitres").Text = "1000"
+        Click(dialog, "cmdOK_Click")
+    End Sub
+
+    <Fact>
+    Public Sub IfsfTesterVoidsAndReports()
+        Using form As New IFSFTester, answerer As New MessageBoxAnswerer
+            form.Show()
+            Find(Of TextBox)(form, "txtAmount").Text = "500"
+            Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")
+            Click(form, "cmdProcess_Click")
+            Click(form, "cmdVoidTransaction_Click")
+            Click(form, "cmdXReport_Click")
+            Console.WriteLine(String.Join("|", answerer.Messages))
+            Assert.Contains("Transaction successfully voided", answerer.Messages)
+            Assert.Contains("X-Report successfully created", answerer.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelfServiceStartsEnquiresAuthorisesAndAccepts()
+        Using form As New frmSelfService, answerer As New MessageBoxAnswerer
+            form.Show()
+            Find(Of TextBox)(form, "txtAmount").Text = "1250"
+            Click(form, "cmdProcess_Click")
+            Click(form, "cmdAccept_Click")
+            Dim results As String = String.Join("|", Find(Of ListBox)(form, "lstResults").Items.Cast(Of String))
+            Console.WriteLine(results)
+            Console.WriteLine(String.Join("|", answerer.Messages))
+            Assert.Contains("=AUTHORISED", results)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CustomerValidationValidates()
+        Using form As New CustomerValidation, answerer As New MessageBoxAnswerer
+            form.Show()
+            Find(Of TextBox)(form, "txtPostCode").Text = "AB1 2CD"
+            Click(form, "cmdValidate_Click")
+            Console.WriteLine(String.Join("|", answerer.Messages))
+            Assert.Contains("Customer Validated=True", answerer.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProcessingRefusesAnEmptyAmount()
+        Using form As New GuardianTester(_service.Drive), answerer As New MessageBoxAnswerer
+            form.Show()
+            Click(form, "cmdPayByCard_Click")
+            Assert.Equal({"Amount not specified"}, answerer.Messages)
+            Assert.Empty(Find(Of ListBox)(form, "lstResults").Items)
+        End Using
     End Sub
 
     <Fact>

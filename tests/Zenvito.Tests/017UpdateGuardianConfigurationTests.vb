@@ -32,7 +32,7 @@ Public Class UpdateGuardianConfigurationTests
     Public Sub RewritesTheFilesOfAConfigurationFolderFromGuardianConfigAndRefusesAMissingFolder()
         Dim drive As String = Path.Combine(Path.GetTempPath(), "zt017-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Dim driveConfig As String = ShippedCopy(Path.Combine(drive, "norsato", "guardian", "config"))
-        File.WriteAllText(driveConfig & "GuardianConfig.xml", File.ReadAllText(driveConfig & "GuardianConfig.xml").Replace("<ChipAndPinPort>20009<", "<ChipAndPinPort>20031<"))
+        File.WriteAllText(driveConfig & "GuardianConfig.xml", File.ReadAllText(driveConfig & "GuardianConfig.xml").Replace("<ChipAndPinPort>20009<", "<ChipAndPinPort>20031<").Replace("<ChipandPinComPort>1<", "<ChipandPinComPort>3<"))
         Dim folder As String = ShippedCopy(Path.Combine(drive, "copy"))
 
         Assert.Equal(0, Run(drive, "-guardianconfigfolder """ & folder & """ -logfile """ & drive & "update.log"""))
@@ -45,7 +45,8 @@ Public Class UpdateGuardianConfigurationTests
         Assert.Equal(driveConfig, prClient.SelectSingleNode("PRCLIENTCONFIGURATION/ENCRYPTION/KeyFileLocation").InnerText)
         Assert.Contains("ServerPortNo1=4545", File.ReadAllText(folder & "ZontalkClient.ini"))
         Assert.Contains("Const CONFIGFILEDIR=""" & folder & """", File.ReadAllText(folder & "tmscall.vbs"))
-        Assert.Contains("Const COMPORT=1", File.ReadAllText(folder & "tmscall.vbs"))
+        ' The script's port is the number of "COM" plus the configured port.
+        Assert.Contains("Const COMPORT=3", File.ReadAllText(folder & "tmscall.vbs"))
 
         Assert.Equal(1, Run(drive, "-guardianconfigfolder """ & Path.Combine(drive, "missing") & """ -logfile """ & drive & "missing.log"""))
         Assert.Contains("Folder does not exist", File.ReadAllText(drive & "missing.log"))
