@@ -301,6 +301,9 @@ Public Class TransactionInfo
         Cancelled
         Unconfirmed
         ErrorTransaction
+        ' Already submitted by the gateway, so a void reprints it rather than cancelling it (027
+        ' VoidTransaction); no processor here reports it
+        POSTSUBMISSION_AUTHORISED = 7
         ' The callers' other names
         None = NoTransactionState
         NotProcessed = NoTransactionState
@@ -319,7 +322,6 @@ Public Class TransactionInfo
         tsAUTHORISED = Authorised
         TRANSTATE_AUTHORISED = Authorised
         TRANSACTIONSTATE_AUTHORISED = Authorised
-        POSTSUBMISSION_AUTHORISED = Authorised
         TransactionReferred = Referred
         TS_REFERRAL = Referred
         TRANSTATE_REFERRED = Referred

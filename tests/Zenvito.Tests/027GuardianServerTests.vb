@@ -7,6 +7,7 @@ Imports Xunit
 Imports Zenvito.Library.Common
 Imports Zenvito.Library.GuardianConfiguration
 Imports Zenvito.Library.GuardianServer
+Imports Zenvito.Library
 Imports Zenvito.Library.IfsfPacket
 Imports Zenvito.Library.TransactionData
 
@@ -188,21 +189,44 @@ Public Class GuardianServerTests
         _till.Dispose()
     End Sub
 
-    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml.</summary>
+    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml, and
+    ''' the client activated with it (its RSA key in prkeyfile.xml), as the configuration tools leave it.</summary>
     Private Function StartSwitch() As PayRouterSwitch.SwitchServer
         Dim settings As New PayRouterSwitch.SwitchSettings()
         settings.AddMerchant("1001", "1", "secret")
+        settings.ActivationCodes("1001:1") = "ACT-1"
         Dim switch As New PayRouterSwitch.SwitchServer(settings)
         switch.Start()
-        Dim file As String = Path.Combine(_till.Drive, "norsato", "guardian", "config", "PrClientConfig.xml")
+        Dim folder As String = Path.Combine(_till.Drive, "norsato", "guardian", "config") & Path.DirectorySeparatorChar
         Dim doc As New XmlDocument
-        doc.Load(file)
+        doc.Load(folder & "PrClientConfig.xml")
         doc.SelectSingleNode("//TCPIPCOMMUNICATIONS/PortNo1").InnerText = switch.Port.ToString
-        doc.SelectSingleNode("//LOGFILEINFO/FilePath").InnerText = Path.Combine(_till.Drive, "norsato", "guardian", "logfiles") & Path.DirectorySeparatorChar
-        doc.Save(file)
+        For Each setting As String In {"ENCRYPTION/KeyFileLocation", "SMARTMANAGER/ConfigFileLocation", "SMARTMANAGER/TransFileLocation", "LOGFILEINFO/FilePath"}
+            doc.SelectSingleNode("//" & setting).InnerText = folder
+        Next
+        doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
+        Dim timeouts As XmlNode = doc.DocumentElement.AppendChild(doc.CreateElement("TIMEOUTSANDATTEMPTS"))
+        timeouts.AppendChild(doc.CreateElement("ConnectAttempts")).InnerText = "1"
+        For Each timeout As String In {"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry", "GenerateReport",
+                "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo", "ConfirmTransaction", "TerminalInstruction"}
+            timeouts.AppendChild(doc.CreateElement(timeout & "Timeout")).InnerText = "10"
+        Next
+        doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
+        doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("Enabled")).InnerText = "TRUE"
+        doc.Save(folder & "PrClientConfig.xml")
+        File.WriteAllText(folder & "prkeyfile.xml", "<PRKeyFile />")
+        Dim parameters As New PrClient.PRClientParms
+        parameters.SetSettingsFromConfigFile(folder, "PrClientConfig.xml")
+        Assert.Equal(0, New PrClient.PRClientSession().GenerateEncryptionKeyFile(parameters, "1001", "1", "ACT-1"))
         _till.SetConfig("AdminConfig/SimulationMode", "false", "ServerConfig/KeyCardOnTill", "true")
-        _till.Answer = Function(prompt) If(prompt.Input.Command.Value = CommandType.GetStringInput, "4111111111111111", "Y")
+        _till.Answer = AddressOf KeyedCard
         Return switch
+    End Function
+
+    ''' <summary>The till operator keys a card, its expiry and CV2, and accepts the rest.</summary>
+    Private Function KeyedCard(prompt As DeviceRequest) As String
+        Dim text As String = prompt.Output(0).TextLine(0).Value.ToUpper
+        Return If(text.Contains("CARD NUMBER"), "4111111111111111", If(text.Contains("EXPIRY"), "1230", If(text.Contains("CV2"), "123", "Y")))
     End Function
 
     <Fact>
@@ -210,12 +234,31 @@ Public Class GuardianServerTests
         Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
         Try
             StartServer()
-            Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D, keyed:=True)
-            Assert.Equal(RequestResultType.Success, response.OverallResult)
+            Dim purchase As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D, keyed:=True)
+            Assert.Equal(RequestResultType.Success, purchase.OverallResult)
+            Assert.Equal("VISA", purchase.Tender.Authorization.CardCircuit)
+            Dim refNo As String = purchase.Tender.Authorization.TransactionRefNo
+            Assert.True(switch.Ledger.Transactions().Single(Function(t) t.RefNo.ToString = refNo).Captured)
+            Dim second As CardServiceResponse = _till.Card(CardRequestType.Purchase, 7.25D, keyed:=True)
+
+            Dim report As ServiceResponse = _till.Service(ServiceRequestType.XReport)
+            Assert.Equal(RequestResultType.Success, report.OverallResult)
+            Dim visa As ServiceResponseReconciliationTotalAmount = report.Reconciliation.TotalAmount.Single()
+            Assert.Equal(19.75D, visa.Value)
+            Assert.Equal("2", visa.NumberPayments)
+
+            Dim void As CardServiceResponse = _till.Card(CardRequestType.PaymentVoid, 0, refNo:=refNo)
+            Assert.Equal(RequestResultType.Success, void.OverallResult)
+            Assert.True(switch.Ledger.Transactions().Single(Function(t) t.RefNo.ToString = refNo).Cancelled)
+
+            report = _till.Service(ServiceRequestType.ZReport)
+            Assert.Equal(RequestResultType.Success, report.OverallResult)
+            Assert.Equal(7.25D, report.Reconciliation.TotalAmount.Single().Value)
+            Assert.NotEmpty(Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian", "reports")))
         Finally
             switch.Stop()
             Console.WriteLine(_till.PromptTexts())
-            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian", "logfiles"))
+            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
                 Console.WriteLine(f & vbLf & File.ReadAllText(f))
             Next
         End Try

@@ -1,0 +1,49 @@
+Imports Xunit
+Imports Zenvito.Library.WPFClient
+
+' The amount entry of the WPF screens (030): WPFConstants runs without a window, so it runs here.
+Public Class WPFClientTests
+
+    Public Sub New()
+        Zenvito.Library.Localisation.LocalisationLibrary.IntialiseLibrary("en-IE")
+    End Sub
+
+    <Fact>
+    Public Sub KeypadBuildsAnAmountInMinorUnitsAndDeleteTakesItBack()
+        Dim amount As String = ""
+        For Each key As String In {"Button1", "Button2", "Button0", "Button5"}
+            WPFConstants.ProcessNumericKeyPress(key, 2, 0, amount, 0)
+        Next
+        Assert.Equal("12.05", amount)
+
+        WPFConstants.ProcessDeleteKey(amount, 2, 0)
+        Assert.Equal("1.20", amount)
+        ' Down to zero the field is blanked.
+        amount = "0.05"
+        WPFConstants.ProcessDeleteKey(amount, 2, 0)
+        Assert.Equal("", amount)
+    End Sub
+
+    <Fact>
+    Public Sub WithoutDecimalsDigitsAreKeptAsTypedUpToTheMaximumLength()
+        Dim number As String = ""
+        For Each key As String In {"Button0", "Button7", "Button3", "Button9"}
+            WPFConstants.ProcessNumericKeyPress(key, 0, 3, number, 0)
+        Next
+        Assert.Equal("073", number)
+        WPFConstants.ProcessDeleteKey(number, 0, 0)
+        Assert.Equal("07", number)
+    End Sub
+
+    <Fact>
+    Public Sub ExpFormatUsesTheExponentAndTheMaximumLength()
+        Assert.Equal("0.005", WPFConstants.ExpFormat(3, "", "5", 10, False, 0))
+        Assert.Equal("12.345", WPFConstants.ExpFormat(3, "1.234", "5", 10, False, 0))
+        ' A full field keeps its text and drops the key; text that is no amount clears the field.
+        Assert.Equal("1234.56", WPFConstants.ExpFormat(2, "1234.56", "7", 7, False, 0))
+        Assert.Equal("", WPFConstants.ExpFormat(2, "abc", "7", 10, False, 0))
+        ' Backspace inside the number removes the digit at the cursor.
+        Assert.Equal("1.35", WPFConstants.ExpFormat(2, "12.35", "BS", 10, False, 1))
+    End Sub
+
+End Class
