@@ -240,12 +240,14 @@ Partial Public Class PayRouterProcessor
 				payRouterClientReport.AddTransactionType2Bitmap(PRClientReport.PRREPORT_TRANSACTIONTYPES.PRTRANSTYPE_DEBIT)
 				payRouterClientReport.AddTransactionType2Bitmap(PRClientReport.PRREPORT_TRANSACTIONTYPES.PRTRANSTYPE_CREDIT)
 				payRouterClientReport.AddTransactionType2Bitmap(PRClientReport.PRREPORT_TRANSACTIONTYPES.PRTRANSTYPE_ORIGDEBIT)
-				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_CARDTYPE)
+				' The columns 027's CreateReport reads after merchant and client: type, sale, cash,
+				' gratuity, card scheme and donation.
+				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORT_RF_TRANSTYPE)
+				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORT_RF_SALEAMOUNT)
 				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_CASHBACKAMOUNT)
-				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_ECOMODE)
-				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_EMV)
-				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_RETRIEVALREF)
-				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_OCTSENDERACCOUNTNUMBER)
+				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORT_RF_GRATUITYAMOUNT)
+				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORTFIELD_CARDTYPE)
+				payRouterClientReport.AddReportFieldToBitmap(PRClientReport.PRREPORT_REPORTFIELDS.PRREPORT_RF_DONATIONAMOUNT)
 				payRouterClientReport.strClientID = reportClientId
 				If payRouterClientReport.GenerateReport(True, reportLocation, reportName) <> 0 Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Report request failed [", payRouterClientReport.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), payRouterClientReport.lErrorCode, _errorInfo, -1)

@@ -102,7 +102,7 @@ Public Class PayRouterTests
         Dim transaction As TransactionInfo = Authorise(processor, "4321")
         Dim today As String = Date.Now.ToString("yyyyMMdd")
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.CsvDetailReport(MerchantId, ClientId, Password, Nothing, _folder, "detail.csv", ClientId, today & "000000", today & "235959", False))
-        Assert.Equal({"Merchant ID,Client ID,Transaction Mode,Cash Amount,Card Scheme,RRN", "1001,1,P,0,VISA,"}, File.ReadAllLines(_folder & "detail.csv"))
+        Assert.Equal({"Merchant ID,Client ID,Transaction Type,Sale Amount,Cash Amount,Gratuity Amount,Card Scheme,Donation Amount", "1001,1,A,4321,0,0,VISA,"}, File.ReadAllLines(_folder & "detail.csv"))
     End Sub
 
     <Fact>

@@ -3,9 +3,14 @@ Imports Zenvito.Library.WPFClient
 
 ' The amount entry of the WPF screens (030): WPFConstants runs without a window, so it runs here.
 Public Class WPFClientTests
+    Implements IDisposable
 
     Public Sub New()
         Zenvito.Library.Localisation.LocalisationLibrary.IntialiseLibrary("en-IE")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Zenvito.Library.Localisation.LocalisationLibrary.ResetCulture()
     End Sub
 
     <Fact>
