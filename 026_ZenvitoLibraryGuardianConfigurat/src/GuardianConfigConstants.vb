@@ -718,6 +718,9 @@ Public Module GuardianConfigConstants
                 End If
                 m_DriveLetter = Common.FileSystem.ParsePath(m_DriveLetter)
             End If
+            ' Where paths have no drive letters, a drive such as C:\ is the folder of that name in
+            ' the working folder; made full, so that file and URI loads find the same place.
+            m_DriveLetter = IO.Path.GetFullPath(Common.FileSystem.ParsePath(m_DriveLetter))
 
 
             ' The caller's driveLetter is overwritten with the normalised value before the file is
@@ -730,8 +733,7 @@ Public Module GuardianConfigConstants
             m_GuardianConfig = Common.TextUtils.Concatenate(Common.FileSystem.ParsePath(m_GuardianBasePath), Common.FileSystem.ParsePath(ConfigFolder), GuardianConfigName)
 
             Dim xDoc As XDocument
-            ' A full path, so that a drive such as C: read as a folder of the working folder is not taken for a URI.
-            xDoc = XDocument.Load(IO.Path.GetFullPath(m_GuardianConfig))
+            xDoc = XDocument.Load(m_GuardianConfig)
 
             'update boolean values to align them to corespond to type boolean
             _booleanValueUpdated = False

@@ -378,7 +378,7 @@ Public Class AndroidIFSFProcessor
 			End If
 
 			TotalAmount.CurrencySpecified = True
-			TotalAmount.Currency = Me._configuration.ServerConfig.MerchantsCurrency
+			TotalAmount.Currency = [Enum].Parse(GetType(IfsfPacket.CurrencyCode), Me._configuration.ServerConfig.MerchantsCurrency)
 
 			cardRequest.TotalAmount = TotalAmount
 

@@ -37,7 +37,7 @@ Public Class GuardianServiceFixture
             Next
             Dim doc As New XmlDocument
             doc.Load(Path.Combine(config, "GuardianConfig.xml"))
-            Dim schemas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas") & Path.DirectorySeparatorChar
+            Dim schemas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas")
             For Each setting As String() In {({"ServerConfig/ListenerPort", CStr(serverPort)}), ({"ServerConfig/DeviceRequestPort", CStr(devicePort)}),
                     ({"ClientConfig/ServerPort", CStr(serverPort)}), ({"ClientConfig/ListenerPort", CStr(devicePort)}),
                     ({"ServerConfig/XsdLocation", schemas}), ({"ClientConfig/XsdLocation", schemas}),
@@ -82,6 +82,8 @@ Friend Class MessageBoxAnswerer
     Implements IDisposable
 
     Public ReadOnly Messages As New List(Of String)
+    ''' <summary>What is typed into an input box.</summary>
+    Public Entry As String = ""
     Private ReadOnly _dialog As Action(Of Form)
     Private WithEvents _timer As New Timer With {.Interval = 50}
 
@@ -96,6 +98,11 @@ Friend Class MessageBoxAnswerer
             If box.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                 box.DialogResult = DialogResult.Yes
+            ElseIf box.GetType() Is GetType(Form) Then
+                ' Visual Basic's InputBox
+                Messages.Add(box.Controls.OfType(Of Label)().First().Text)
+                box.Controls.OfType(Of TextBox)().First().Text = Entry
+                box.DialogResult = DialogResult.OK
             ElseIf _dialog IsNot Nothing Then
                 _dialog(box)
             End If
@@ -154,7 +161,7 @@ Public Class GuardianTesterTests
 
     <Fact>
     Public Sub IfsfTesterVoidsAndReports()
-        Using form As New IFSFTester, answerer As New MessageBoxAnswerer
+        Using form As New IFSFTester, answerer As New MessageBoxAnswerer With {.Entry = "1"}
             form.Show()
             Find(Of TextBox)(form, "txtAmount").Text = "500"
             Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")

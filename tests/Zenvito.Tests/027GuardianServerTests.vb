@@ -74,8 +74,20 @@ Public Class GuardianTill
         Return config
     End Function
 
+    ''' <summary>A shipped simulator test case by name, or a path as it is.</summary>
     Public Shared Function TestCase(name As String) As String
-        Return Path.Combine(Bin, "TestCases", name & ".xml")
+        Return If(Path.IsPathRooted(name), name, Path.Combine(Bin, "TestCases", name & ".xml"))
+    End Function
+
+    ''' <summary>A copy of a shipped test case in the drive folder, with texts replaced (pairs of old and new).</summary>
+    Public Function Scenario(shipped As String, ParamArray replacements() As String) As String
+        Dim text As String = File.ReadAllText(TestCase(shipped))
+        For i As Integer = 0 To replacements.Length - 1 Step 2
+            text = text.Replace(replacements(i), replacements(i + 1))
+        Next
+        Dim copy As String = Path.Combine(Drive, Guid.NewGuid().ToString("N") & ".xml")
+        File.WriteAllText(copy, text)
+        Return copy
     End Function
 
     Private Sub AnswerPrompts()
@@ -244,7 +256,7 @@ Public Class GuardianServerTests
             Dim report As ServiceResponse = _till.Service(ServiceRequestType.XReport)
             Assert.Equal(RequestResultType.Success, report.OverallResult)
             Dim visa As ServiceResponseReconciliationTotalAmount = report.Reconciliation.TotalAmount.Single()
-            Assert.Equal(19.75D, visa.Value)
+            Assert.Equal(1975D, visa.Value) ' minor units, as the report totals are kept
             Assert.Equal("2", visa.NumberPayments)
 
             Dim void As CardServiceResponse = _till.Card(CardRequestType.PaymentVoid, 0, refNo:=refNo)
@@ -253,7 +265,7 @@ Public Class GuardianServerTests
 
             report = _till.Service(ServiceRequestType.ZReport)
             Assert.Equal(RequestResultType.Success, report.OverallResult)
-            Assert.Equal(7.25D, report.Reconciliation.TotalAmount.Single().Value)
+            Assert.Equal(725D, report.Reconciliation.TotalAmount.Single().Value)
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian", "reports")))
         Finally
             switch.Stop()
@@ -262,6 +274,203 @@ Public Class GuardianServerTests
                 Console.WriteLine(f & vbLf & File.ReadAllText(f))
             Next
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub CloudPurchaseIsApproved()
+        Using cloud As New RetailCloudEndpoint.RetailCloudEndpoint()
+            cloud.Start()
+            Dim json As String = Path.Combine(_till.Drive, "norsato", "guardian", "config", "CloudPayRouterConfiguration.json")
+            File.WriteAllText(json, File.ReadAllText(json).Replace("http://127.0.0.1:8701/", cloud.Url))
+            _till.SetConfig("AdminConfig/SimulationMode", "false", "AdminConfig/UseRetailCloud", "true", "ServerConfig/ConfigurationMode", "Semi Integrated (TCPIP) (Rendered Receipts)")
+            StartServer()
+            Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D)
+            Console.WriteLine(_till.PromptTexts())
+            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
+                Console.WriteLine(f & vbLf & File.ReadAllText(f))
+            Next
+            Assert.Equal(RequestResultType.Success, response.OverallResult)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FuelBalanceEnquiryIsAnswered()
+        StartServer()
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.FuelBalanceEnquiry, 0)
+        Assert.Equal(RequestResultType.Success, response.OverallResult)
+        Assert.Equal(CardRequestType.FuelBalanceEnquiry, response.RequestType)
+        Assert.Equal("VISA", response.Tender.Authorization.CardCircuit)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownAndMalformedRequestsGetNoAnswer()
+        StartServer()
+        Assert.Null(_till.Card(CardRequestType.TicketReprint, 1D))
+        Using client As New TcpClient("127.0.0.1", _till.ServerPort)
+            Dim bytes() As Byte = Encoding.UTF8.GetBytes("<?xml version=""1.0""?><CardServiceRequest RequestType=""Bogus"">")
+            client.GetStream().Write(bytes, 0, bytes.Length)
+            client.GetStream().ReadTimeout = 8000
+            Assert.Throws(Of IOException)(Function() client.GetStream().Read(bytes, 0, bytes.Length))
+        End Using
+        Assert.Equal(RequestResultType.Success, _till.Card(CardRequestType.Purchase, 1D).OverallResult)
+    End Sub
+
+    ''' <summary>A plain stand-in for the Android PED: it answers one CardServiceRequest (4-byte length
+    ''' framed, as the server sends it) with an approval for the amount asked.</summary>
+    Private Shared Sub AnswerAsAndroidPed(listener As TcpListener, seen As List(Of CardServiceRequest))
+        Using client As TcpClient = listener.AcceptTcpClient()
+            Dim stream As NetworkStream = client.GetStream()
+            Dim header(3) As Byte
+            stream.Read(header, 0, 4)
+            Dim body(header(2) * 256 + header(3) - 1) As Byte
+            Dim read As Integer = 0
+            While read < body.Length
+                read += stream.Read(body, read, body.Length - read)
+            End While
+            Dim utils As New IFSFUtils
+            utils.BreakoutPacket(Encoding.UTF8.GetString(body))
+            Dim request As CardServiceRequest = CType(utils.DeserializedObject, CardServiceRequest)
+            seen.Add(request)
+            Dim response As New CardServiceResponse With {.RequestType = request.RequestType, .RequestID = request.RequestID, .OverallResult = RequestResultType.Success,
+                .Terminal = New CardServiceResponseTerminal With {.TerminalID = "PED1"},
+                .Tender = New CardServiceResponseTender With {.TotalAmount = New CardServiceResponseTenderTotalAmount With {.Value = request.TotalAmount.Value},
+                    .Authorization = New CardServiceResponseTenderAuthorization With {.ApprovalCode = "654321", .TransactionRefNo = "42", .CardCircuit = "VISA",
+                        .CardPAN = "0119", .PanIIN = "476173", .MethodOfPay = "Tap", .ResponseCode = "A"}}}
+            utils.CreateXMLFromObject(response, "CardResponse")
+            Dim answer() As Byte = Encoding.UTF8.GetBytes(utils.ResponseXML)
+            Dim framed() As Byte = New Byte() {0, 0, CByte(answer.Length \ 256), CByte(answer.Length Mod 256)}.Concat(answer).ToArray()
+            stream.Write(framed, 0, framed.Length)
+            Threading.Thread.Sleep(500)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AndroidPedAnswersThePurchase()
+        Dim ped As New TcpListener(IPAddress.Loopback, 0)
+        ped.Start()
+        Dim seen As New List(Of CardServiceRequest)
+        Dim pedThread As New Threading.Thread(Sub() AnswerAsAndroidPed(ped, seen)) With {.IsBackground = True}
+        pedThread.Start()
+        Try
+            _till.SetConfig("ServerConfig/ChipAndPinDevice", "Android", "ServerConfig/ChipAndPinPort", CType(ped.LocalEndpoint, IPEndPoint).Port.ToString,
+                "ServerConfig/GuardianListenerPort", GuardianTill.FreePort().ToString, "ClientConfig/XsdLocation", Path.Combine(GuardianTill.Bin, "Schemas"))
+            StartServer()
+            Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D)
+            Assert.Equal("12.5", seen.Single().TotalAmount.Value)
+            Assert.Equal(RequestResultType.Success, response.OverallResult)
+            Assert.Equal("654321", response.Tender.Authorization.ApprovalCode)
+            Assert.Equal("42", response.Tender.Authorization.TransactionRefNo)
+        Finally
+            ped.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DeclineReferralRejectionAndCashbackAreAnswered()
+        _till.SetConfig("ServerConfig/ReferralHandling", "ON_PED")
+        StartServer()
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, "Decline")
+        Assert.Equal(RequestResultType.Failure, response.OverallResult)
+        Assert.Equal("C", response.Tender.Authorization.ResponseCode)
+
+        response = _till.Card(CardRequestType.Purchase, 10D, "Referral")
+        Assert.Equal(RequestResultType.Success, response.OverallResult)
+        Assert.Equal("654321", response.Tender.Authorization.ApprovalCode)
+
+        _till.Answer = Function(prompt) "N"
+        response = _till.Card(CardRequestType.Purchase, 10D)
+        Assert.Equal(RequestResultType.Failure, response.OverallResult)
+
+        _till.Answer = Function(prompt) "Y"
+        response = _till.Card(CardRequestType.Purchase, 50D, cashback:=20D)
+        Assert.Equal(RequestResultType.Success, response.OverallResult)
+        Assert.Equal(CardRequestType.CashWithdrawal, response.RequestType)
+        Assert.Equal("30.00", response.Tender.TotalAmount.Value)
+        Assert.Equal("20.00", response.Tender.TotalAmount.CashBackAmount)
+        Console.WriteLine(_till.PromptTexts())
+    End Sub
+
+    ''' <summary>The till in the host's process, for the engines called directly: it keys a card, accepts
+    ''' every question, keeps the receipts printed and offers the split tenders in _tendersToOffer.</summary>
+    Private ReadOnly _printed As New List(Of String)
+    Private ReadOnly _tendersToOffer As New Queue(Of String)
+
+    Private Function TillHandler(ByRef request As RequestDetails) As RequestDetails
+        If request.TypeofRequest = RequestConstants.RequestType.SplitTenderentry AndAlso _tendersToOffer.Count > 0 Then
+            request.Tenders.Add(New RequestConstants.Tender With {.ID = CStr(request.Tenders.Count + 1), .Amount = _tendersToOffer.Dequeue(), .TransactionInProgress = True})
+        ElseIf request.TypeofRequest = RequestConstants.RequestType.PrintReceipt Then
+            _printed.Add(String.Join(vbLf, request.ReceiptTextLines))
+        End If
+        Dim text As String = request.Message.ToUpper
+        request.ReturnValue = If(text.Contains("CARD NUMBER"), "4111111111111111", If(text.Contains("EXPIRY"), "1230", If(text.Contains("CV2"), "123", "")))
+        request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
+        request.Success = True
+        request.RequestSuccessfullySent = True
+        Return request
+    End Function
+
+    Private Shared Function KeyedSale(amount As String) As TransactionInfo
+        Return New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .TransMode = TransactionInfo.TransactionMode.KEY,
+            .DataEntry = TransactionInfo.DataEntryType.Keyed, .CardNumber = "4111111111111111", .ExpiryDate = "1230", .CurrencyCode = "EUR", .TransactionAmount = amount}
+    End Function
+
+    <Fact>
+    Public Sub NonGuiSaleIsVoidedLookedUpAndReprinted()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            _till.SetConfig("ServerConfig/PrintReceipts", "1")
+            Dim config As GuardianConfig = _till.LoadConfig()
+            Dim steps As New NonGuiTransaction(config, config.CommonConfig.TillInformation)
+            Assert.Equal(0, steps.StartTransaction())
+            Dim sale As TransactionInfo = KeyedSale("1250")
+            Assert.Equal(TRANSACTION_RETURNCODE.RETURNCODE_SUCCESS, steps.AuthoriseTransaction(sale))
+            Assert.Equal(TransactionInfo.TransactionState.Authorised, sale.CurrentTransactionState)
+            ' The step API names a sale by its receipt file: reference, date and time.
+            Dim stored As String = Path.GetFileNameWithoutExtension(Directory.GetFiles(config.ServerConfig.ReceiptFileLocation, "*" & sale.TransactionReference & "_*.rcpt").Single())
+            Assert.True(steps.ConfirmTransaction(TRANSACTION_CONFIRMTYPE.CONFIRMTYPE_AUTHORISED, stored, sale.AuthorisationCode, sale))
+            Assert.True(switch.Ledger.Transactions().Single().Captured)
+            Assert.True(steps.VoidTransaction(sale))
+            Assert.True(switch.Ledger.Transactions().Single().Cancelled)
+            steps.EndTransaction()
+            Assert.Equal(GuardianConfigConstants.IntegrationType.IFSF, config.CommonConfig.IntegrationType)
+
+            Dim found As New TransactionInfo With {.TransactionReference = sale.TransactionReference}
+            Assert.Equal(0, New TransactionLookup(config).ProcessRequest(found))
+            Assert.Equal(sale.AuthorisationCode, found.AuthorisationCode)
+            Assert.Equal(0, New DuplicateReceipt(AddressOf TillHandler, Nothing, config, config.CommonConfig.TillInformation).ProcessRequest(found))
+            Assert.Equal(2, _printed.Count)
+            Assert.All(_printed, Sub(receipt) Assert.Contains("DUPLICATE RECEIPT", receipt))
+            Assert.Contains("MERCHANT COPY", _printed(0))
+        Finally
+            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
+                Console.WriteLine(f & vbLf & File.ReadAllText(f))
+            Next
+            switch.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SplitTendersAreAuthorisedAndConfirmedAndTheBatchIsClosed()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            Dim config As GuardianConfig = _till.LoadConfig()
+            _tendersToOffer.Enqueue("5.00")
+            _tendersToOffer.Enqueue("7.50")
+            Dim sale As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .TransMode = TransactionInfo.TransactionMode.KEY, .CurrencyCode = "EUR"}
+            Dim split As New SplitTenderController(AddressOf TillHandler, AddressOf ReceiptHandler, config, sale, config.CommonConfig.TillInformation, 1250, False)
+            Assert.Equal(0, split.ProcessSplitTransactions(sale))
+            Assert.Equal({500L, 750L}, switch.Ledger.Transactions().Select(Function(t) t.Sale))
+            Assert.All(switch.Ledger.Transactions(), Sub(t) Assert.True(t.Captured))
+
+            Call New RunTask(config).Run(RunTask.GUARDIAN_TASKTYPE.TASK_CLOSEBATCH)
+            Assert.All(switch.Ledger.Transactions(), Sub(t) Assert.True(t.BatchNo > 0))
+        Finally
+            switch.Stop()
+        End Try
+    End Sub
+
+    Private Sub ReceiptHandler(receiptType As GuardianServerUtils.ReceiptType, receiptData As String, cardNumber As String, signatureVerification As Boolean)
+        _printed.Add(receiptData)
     End Sub
 
     <Fact>
