@@ -7,9 +7,12 @@
 ' RSA key, which it hands out in "k" packets, also to a client activating with its code):
 '   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
 '   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
-'   B batch and Q batch enquiry, and the SQL_SERVICE packets handed on to a database over ODBC.
-' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, need no
-' login. State is kept in memory for the life of the process; Stop and Start keep it.
+'   B batch and Q batch enquiry, BO, BR and BC barcode scanner open, read and close (the terminal's
+'   scanner reads the codes given with -barcode or added to SwitchSettings.Barcodes), and the
+'   SQL_SERVICE packets handed on to a database over ODBC.
+' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, and the
+' scanner packets need no login. State is kept in memory for the life of the process; Stop and
+' Start keep it.
 '
 ' Decisions it takes, computed from the request (SwitchLedger):
 '   login     the merchant id, client id and password must be one given with -merchant; the hash
@@ -37,7 +40,7 @@
 '
 ' Start:  mono PayRouterSwitch.exe -port 9100 -merchant 1001:1:secret[:ACTIVATIONCODE] [-merchant ...]
 '         [-limit 100000] [-currencies GBP:EUR] [-instruction TYPE:DETAILS]
-'         [-odbc "DSN=...;UID=...;PWD=..."] [-salt SALT]
+'         [-odbc "DSN=...;UID=...;PWD=..."] [-salt SALT] [-barcode CODE ...]
 ' With -port 0 it takes a free port and prints it. It runs until the process is stopped (Ctrl+C).
 
 Imports System.Threading
@@ -54,6 +57,18 @@ Public Class SwitchSettings
     Public Instruction As String = ""
     Public OdbcConnectionString As String = ""
     Public SqlSalt As String = ""
+    ''' <summary>Barcodes the terminal's scanner has read; the next BR or BC packet hands them out.</summary>
+    Public Barcodes As New Concurrent.ConcurrentQueue(Of String)
+
+    ''' <summary>"A" with the barcodes read since the last call (separated by character 28), or "N".</summary>
+    Public Function ScannedBarcodes() As String
+        Dim codes As New List(Of String)
+        Dim code As String = Nothing
+        While Barcodes.TryDequeue(code)
+            codes.Add(code)
+        End While
+        Return SwitchPacket.Csv(If(codes.Count = 0, "N", "A"), String.Join(ChrW(28), codes))
+    End Function
 
     Public Sub AddMerchant(ByVal merchantId As String, ByVal clientId As String, ByVal password As String)
         Merchants(merchantId & ":" & clientId) = password
@@ -76,6 +91,7 @@ Public Class SwitchSettings
                 Case "-instruction" : settings.Instruction = value
                 Case "-odbc" : settings.OdbcConnectionString = value
                 Case "-salt" : settings.SqlSalt = value
+                Case "-barcode" : settings.Barcodes.Enqueue(value)
             End Select
             i += 2
         End While

@@ -295,6 +295,9 @@ Friend Class SwitchConnection
                 Case "L" : Return _ledger.Login(_session, request)
                 Case "o" : Return _ledger.Logout(_session, request)
                 Case SqlServiceGateway.SQL_SERVICE : Return _sql.Handle(request)
+                ' The scanner packets name no merchant or client: they are the terminal's, not a login's.
+                Case "BO" : Return request.Reply("BO", SwitchPacket.Csv("A", ""))
+                Case "BR", "BC" : Return request.Reply(request.Type, _server.Settings.ScannedBarcodes())
             End Select
             ' Offline uploads and private confirms come at the start of a connection, before any
             ' login, in the name of the client in their header.

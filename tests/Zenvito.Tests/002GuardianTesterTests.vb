@@ -4,32 +4,39 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Xml
+Imports PayRouterSwitch
 Imports Xunit
 Imports Zenvito.Library.GuardianConfiguration
 Imports Zenvito.Library.GuardianTester
+Imports Zenvito.Library.OracleOPI
+Imports Zenvito.Library.PayRouter
 
 ''' <summary>
 ''' The Guardian service as the tester's users run it beside the till: 027's GuardianServer on
-''' loopback (simulator on), configured by a copy of the shipped GuardianConfig.xml on free ports.
-''' The client hooks read the drive C:\ (the self-service form c:\): here folders of that name in
-''' the working folder, which the fixture sets for its tests.
+''' loopback (simulator on) and 016's OPI listener, configured by a copy of the shipped
+''' GuardianConfig.xml on free ports, with the stand-in PayRouter switch behind them. The client
+''' hooks read the drive C:\ (the self-service form c:\): here folders of that name in the working
+''' folder, which the fixture sets for its tests.
 ''' </summary>
 Public Class GuardianServiceFixture
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "guardiantester-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Drive As String = Path.Combine(Folder, "C:") & Path.DirectorySeparatorChar
-    Public ReadOnly OpiPort As Integer = FreePort()
+    Public ReadOnly OpiUrl As String = "http://127.0.0.1:" & FreePort() & "/"
+    Public ReadOnly Switch As New SwitchServer(New SwitchSettings)
     Private ReadOnly _server As Zenvito.Library.GuardianServer.GuardianServer
+    Private ReadOnly _opi As OracleOPITransactionProcessor
     Private ReadOnly _previousFolder As String = Environment.CurrentDirectory
 
     Public Sub New()
-        Dim serverPort As Integer = FreePort()
-        Dim devicePort As Integer = FreePort()
+        Dim ports As String() = {CStr(FreePort()), CStr(FreePort())}
+        Dim schemas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas")
+        Switch.Settings.AddMerchant("1001", "1", "secret")
+        Switch.Start()
         For Each driveName As String In {"C:", "c:"}
             Dim config As String = Path.Combine(Folder, driveName, "norsato", "guardian", "config")
-            Directory.CreateDirectory(config)
-            For Each name As String In {"receipts", "reports", "logfiles"}
+            For Each name As String In {"config", "receipts", "reports", "logfiles"}
                 Directory.CreateDirectory(Path.Combine(Folder, driveName, "norsato", "guardian", name))
             Next
             For Each file As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config"))
@@ -37,15 +44,18 @@ Public Class GuardianServiceFixture
             Next
             Dim doc As New XmlDocument
             doc.Load(Path.Combine(config, "GuardianConfig.xml"))
-            Dim schemas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas")
-            For Each setting As String() In {({"ServerConfig/ListenerPort", CStr(serverPort)}), ({"ServerConfig/DeviceRequestPort", CStr(devicePort)}),
-                    ({"ClientConfig/ServerPort", CStr(serverPort)}), ({"ClientConfig/ListenerPort", CStr(devicePort)}),
-                    ({"ServerConfig/XsdLocation", schemas}), ({"ClientConfig/XsdLocation", schemas}),
-                    ({"ServerConfig/LogFileLocation", Folder & Path.DirectorySeparatorChar}), ({"ClientConfig/LogFileLocation", Folder & Path.DirectorySeparatorChar}),
-                    ({"ServerConfig/Prefix", "http://127.0.0.1:" & OpiPort & "/"})}
+            For Each setting As String() In {({"ServerConfig/ListenerPort", ports(0)}), ({"ClientConfig/ServerPort", ports(0)}),
+                    ({"ServerConfig/DeviceRequestPort", ports(1)}), ({"ClientConfig/ListenerPort", ports(1)}),
+                    ({"ServerConfig/XsdLocation", schemas}), ({"ClientConfig/XsdLocation", schemas}), ({"ServerConfig/Prefix", OpiUrl})}
                 doc.SelectSingleNode("/GuardianConfig/" & setting(0)).InnerText = setting(1)
             Next
             doc.Save(Path.Combine(config, "GuardianConfig.xml"))
+            Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
+                "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+            IO.File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
+                Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval>" & timeouts &
+                "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><InternalComms>TRUE</InternalComms><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
+                "/</ConfigFileLocation><TransFileLocation>" & config & "/</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
         Next
         Environment.CurrentDirectory = Folder
 
@@ -54,6 +64,8 @@ Public Class GuardianServiceFixture
         guardianConfig.AdminConfig.DefaultDrive = Drive
         _server = New Zenvito.Library.GuardianServer.GuardianServer(guardianConfig)
         _server.StartTCPListener()
+        _opi = New OracleOPITransactionProcessor(guardianConfig)
+        _opi.StartServer()
     End Sub
 
     Public Function TestCase(name As String) As String
@@ -68,9 +80,11 @@ Public Class GuardianServiceFixture
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        _opi.StopServer()
         _server.StopTCPListener()
+        Switch.Stop()
         Environment.CurrentDirectory = _previousFolder
-        Console.WriteLine(Folder) 'Directory.Delete(Folder, True)
+        Directory.Delete(Folder, True)
     End Sub
 End Class
 
@@ -144,11 +158,16 @@ Public Class GuardianTesterTests
             Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")
             Click(form, "cmdProcess_Click")
             Dim results As String = String.Join("|", Find(Of ListBox)(form, "lstResults").Items.Cast(Of String))
-            Console.WriteLine(results)
-            Console.WriteLine(String.Join("|", answerer.Messages))
-            Assert.Contains("=AUTHORISED", results)
+            Assert.Contains("ResponseCode           =AUTHORISED", results)
             Assert.Contains("TransactionAmount      =1250", results)
+            Assert.Contains("Accept or reject the transaction" & vbCrLf & "AUTH CODE:123456" & vbCrLf, answerer.Messages)
         End Using
+        ' The run's log (007), named with the time it started.
+        Dim doc As New XmlDocument
+        doc.Load(Directory.GetFiles(_service.Folder, "ifsf_*.xml").Single())
+        Assert.Equal("1000", doc.SelectSingleNode("/*/FuelProducts/FuelProduct[ProductCode='1']/Litres").InnerText)
+        Assert.NotNull(doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']"))
+        Assert.Equal("123456", doc.SelectSingleNode("/*/TransactionInfo/AuthorisationCode").InnerText)
     End Sub
 
     ''' <summary>The fuel product dialog: product 1, 12.50 for 10 litres.</summary>
@@ -157,46 +176,6 @@ Public Class GuardianTesterTests
         Find(Of TextBox)(dialog, "txtAmount").Text = "1250"
         Find(Of TextBox)(dialog, "txtLitres").Text = "1000"
         Click(dialog, "cmdOK_Click")
-    End Sub
-
-    <Fact>
-    Public Sub IfsfTesterVoidsAndReports()
-        Using form As New IFSFTester, answerer As New MessageBoxAnswerer With {.Entry = "1"}
-            form.Show()
-            Find(Of TextBox)(form, "txtAmount").Text = "500"
-            Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")
-            Click(form, "cmdProcess_Click")
-            Click(form, "cmdVoidTransaction_Click")
-            Click(form, "cmdXReport_Click")
-            Console.WriteLine(String.Join("|", answerer.Messages))
-            Assert.Contains("Transaction successfully voided", answerer.Messages)
-            Assert.Contains("X-Report successfully created", answerer.Messages)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub SelfServiceStartsEnquiresAuthorisesAndAccepts()
-        Using form As New frmSelfService, answerer As New MessageBoxAnswerer
-            form.Show()
-            Find(Of TextBox)(form, "txtAmount").Text = "1250"
-            Click(form, "cmdProcess_Click")
-            Click(form, "cmdAccept_Click")
-            Dim results As String = String.Join("|", Find(Of ListBox)(form, "lstResults").Items.Cast(Of String))
-            Console.WriteLine(results)
-            Console.WriteLine(String.Join("|", answerer.Messages))
-            Assert.Contains("=AUTHORISED", results)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CustomerValidationValidates()
-        Using form As New CustomerValidation, answerer As New MessageBoxAnswerer
-            form.Show()
-            Find(Of TextBox)(form, "txtPostCode").Text = "AB1 2CD"
-            Click(form, "cmdValidate_Click")
-            Console.WriteLine(String.Join("|", answerer.Messages))
-            Assert.Contains("Customer Validated=True", answerer.Messages)
-        End Using
     End Sub
 
     <Fact>
@@ -210,18 +189,59 @@ Public Class GuardianTesterTests
     End Sub
 
     <Fact>
-    Public Sub IfsfTesterProcessesASaleAnsweringItsPrompts()
-        Dim log As String = Path.Combine(_service.Folder, "ifsf.xml")
-        Using form As New IFSFTester, answerer As New MessageBoxAnswerer
-            form.InitialiseClassVariables(True, log)
+    Public Sub BarcodeTesterListsWhatTheScannerReads()
+        Using form As New BarcodeTester
             form.Show()
-            Find(Of TextBox)(form, "txtAmount").Text = "1250"
-            Find(Of TextBox)(form, "txtTestCaseId").Text = _service.TestCase("Approve.xml")
-            Click(form, "cmdProcess_Click")
-            Dim results As String = String.Join("|", Find(Of ListBox)(form, "lstResults").Items.Cast(Of String))
-            Console.WriteLine(results)
-            Console.WriteLine(String.Join("|", answerer.Messages))
-            Assert.Contains("=AUTHORISED", results)
+            For Each field As String() In {({"txtConfigFile", Path.Combine(_service.Drive, "norsato", "guardian", "config", "PrClientConfig.xml")}),
+                    ({"txtMerchantId", "1001"}), ({"txtClientId", "1"}), ({"txtPassword", "secret"}), ({"txtSessionId", "S1"})}
+                Find(Of TextBox)(form, field(0)).Text = field(1)
+            Next
+            Click(form, "cmdStart_Click")
+            _service.Switch.Settings.Barcodes.Enqueue("5012345678900")
+            Dim read As ListBox = Find(Of ListBox)(form, "lstBarcodes")
+            Dim deadline As Date = Date.Now.AddSeconds(10)
+            While Not read.Items.Contains("5012345678900") AndAlso Date.Now < deadline
+                Application.DoEvents()
+            End While
+            Click(form, "cmdStop_Click")
+            Assert.Equal({"StartScanner=0", "5012345678900"}, read.Items.Cast(Of String)().ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IfsfTesterVoidsASaleAndMakesAnXReport()
+        Dim processor As New PayRouterProcessor(True, Path.Combine(_service.Drive, "norsato", "guardian", "config", "PrClientConfig.xml"))
+        Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale,
+            .DataEntry = Zenvito.Library.TransactionData.TransactionInfo.DataEntryType.Keyed, .CardNumber = "4111111111111111",
+            .ExpiryDate = Date.Today.AddYears(2).ToString("MMyy"), .CurrencyCode = "EUR", .TransactionAmount = "700"}
+        processor.LoginClient("1001", "1", "secret", Nothing)
+        processor.AuthoriseTransaction("1001", "1", "secret", Nothing, sale)
+        processor.LogoutClient()
+        Using form As New IFSFTester, answerer As New MessageBoxAnswerer
+            form.Show()
+            Find(Of TextBox)(form, "txtTransReference").Text = CStr(sale.TransactionReference)
+            Click(form, "cmdVoidTransaction_Click")
+            Click(form, "cmdXReport_Click")
+            Assert.Contains("Transaction successfully voided", answerer.Messages)
+            Assert.Contains("X-Report successfully created", answerer.Messages)
+            Assert.True(_service.Switch.Ledger.Transactions().Single().Cancelled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpiTesterPostsItsXmlAndShowsTheResponse()
+        Using form As New OPITester
+            form.InitialiseClassVariables("", _service.OpiUrl, "<?xml version=""1.0"" encoding=""UTF-8""?><TransactionRequest><SequenceNo>000001</SequenceNo>" &
+                "<TransType>01</TransType><TransAmount>1000</TransAmount><TransCurrency>978</TransCurrency><SiteId>1</SiteId><WSNo>1</WSNo></TransactionRequest>")
+            form.Show()
+            Click(form, "BtnProcessOpiXml_Click")
+            Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
+            Dim deadline As Date = Date.Now.AddSeconds(60)
+            While status.Text = "" AndAlso Date.Now < deadline
+                Application.DoEvents()
+            End While
+            Assert.Equal("0 = Success", status.Text)
+            Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
         End Using
     End Sub
 

@@ -172,6 +172,38 @@ Public Class GuardianTill
         Return CType(Send(request, "ServiceRequest"), ServiceResponse)
     End Function
 
+    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml, and
+    ''' the client activated with it (its RSA key in prkeyfile.xml), as the configuration tools leave it.</summary>
+    Public Function StartSwitch() As PayRouterSwitch.SwitchServer
+        Dim settings As New PayRouterSwitch.SwitchSettings()
+        settings.AddMerchant("1001", "1", "secret")
+        settings.ActivationCodes("1001:1") = "ACT-1"
+        Dim switch As New PayRouterSwitch.SwitchServer(settings)
+        switch.Start()
+        Dim folder As String = Path.Combine(Drive, "norsato", "guardian", "config") & Path.DirectorySeparatorChar
+        Dim doc As New XmlDocument
+        doc.Load(folder & "PrClientConfig.xml")
+        doc.SelectSingleNode("//TCPIPCOMMUNICATIONS/PortNo1").InnerText = switch.Port.ToString
+        For Each setting As String In {"ENCRYPTION/KeyFileLocation", "SMARTMANAGER/ConfigFileLocation", "SMARTMANAGER/TransFileLocation", "LOGFILEINFO/FilePath"}
+            doc.SelectSingleNode("//" & setting).InnerText = folder
+        Next
+        doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
+        Dim timeouts As XmlNode = doc.DocumentElement.AppendChild(doc.CreateElement("TIMEOUTSANDATTEMPTS"))
+        timeouts.AppendChild(doc.CreateElement("ConnectAttempts")).InnerText = "1"
+        For Each timeout As String In {"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry", "GenerateReport",
+                "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo", "ConfirmTransaction", "TerminalInstruction"}
+            timeouts.AppendChild(doc.CreateElement(timeout & "Timeout")).InnerText = "10"
+        Next
+        doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
+        doc.Save(folder & "PrClientConfig.xml")
+        File.WriteAllText(folder & "prkeyfile.xml", "<PRKeyFile />")
+        Dim parameters As New PrClient.PRClientParms
+        parameters.SetSettingsFromConfigFile(folder, "PrClientConfig.xml")
+        Assert.Equal(0, New PrClient.PRClientSession().GenerateEncryptionKeyFile(parameters, "1001", "1", "ACT-1"))
+        SetConfig("AdminConfig/SimulationMode", "false", "ServerConfig/KeyCardOnTill", "true")
+        Return switch
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _running = False
         _listener.Stop()
@@ -201,38 +233,9 @@ Public Class GuardianServerTests
         _till.Dispose()
     End Sub
 
-    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml, and
-    ''' the client activated with it (its RSA key in prkeyfile.xml), as the configuration tools leave it.</summary>
     Private Function StartSwitch() As PayRouterSwitch.SwitchServer
-        Dim settings As New PayRouterSwitch.SwitchSettings()
-        settings.AddMerchant("1001", "1", "secret")
-        settings.ActivationCodes("1001:1") = "ACT-1"
-        Dim switch As New PayRouterSwitch.SwitchServer(settings)
-        switch.Start()
-        Dim folder As String = Path.Combine(_till.Drive, "norsato", "guardian", "config") & Path.DirectorySeparatorChar
-        Dim doc As New XmlDocument
-        doc.Load(folder & "PrClientConfig.xml")
-        doc.SelectSingleNode("//TCPIPCOMMUNICATIONS/PortNo1").InnerText = switch.Port.ToString
-        For Each setting As String In {"ENCRYPTION/KeyFileLocation", "SMARTMANAGER/ConfigFileLocation", "SMARTMANAGER/TransFileLocation", "LOGFILEINFO/FilePath"}
-            doc.SelectSingleNode("//" & setting).InnerText = folder
-        Next
-        doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
-        Dim timeouts As XmlNode = doc.DocumentElement.AppendChild(doc.CreateElement("TIMEOUTSANDATTEMPTS"))
-        timeouts.AppendChild(doc.CreateElement("ConnectAttempts")).InnerText = "1"
-        For Each timeout As String In {"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry", "GenerateReport",
-                "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo", "ConfirmTransaction", "TerminalInstruction"}
-            timeouts.AppendChild(doc.CreateElement(timeout & "Timeout")).InnerText = "10"
-        Next
-        doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
-        doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("Enabled")).InnerText = "TRUE"
-        doc.Save(folder & "PrClientConfig.xml")
-        File.WriteAllText(folder & "prkeyfile.xml", "<PRKeyFile />")
-        Dim parameters As New PrClient.PRClientParms
-        parameters.SetSettingsFromConfigFile(folder, "PrClientConfig.xml")
-        Assert.Equal(0, New PrClient.PRClientSession().GenerateEncryptionKeyFile(parameters, "1001", "1", "ACT-1"))
-        _till.SetConfig("AdminConfig/SimulationMode", "false", "ServerConfig/KeyCardOnTill", "true")
         _till.Answer = AddressOf KeyedCard
-        Return switch
+        Return _till.StartSwitch()
     End Function
 
     ''' <summary>The till operator keys a card, its expiry and CV2, and accepts the rest.</summary>
@@ -471,6 +474,34 @@ Public Class GuardianServerTests
 
     Private Sub ReceiptHandler(receiptType As GuardianServerUtils.ReceiptType, receiptData As String, cardNumber As String, signatureVerification As Boolean)
         _printed.Add(receiptData)
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptsArePickedByStateCopyAndPrintSetting()
+        Dim config As New GuardianConfig
+        config.ServerConfig.PrintReceipts = 2 Or 32
+        Dim sale As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .CurrentTransactionState = TransactionInfo.TransactionState.Authorised}
+        Assert.Equal(GuardianServerUtils.ReceiptType.MerchantAuthorised, GuardianServerUtils.GetReceiptType(sale, True))
+        Assert.Equal(GuardianServerUtils.ReceiptType.CustomerAuthorised, GuardianServerUtils.GetReceiptType(sale))
+        Assert.True(GuardianServerUtils.IsReceiptPrintingRequired(config, sale, GuardianServerUtils.ReceiptType.MerchantAuthorised))
+        Assert.False(GuardianServerUtils.IsReceiptPrintingRequired(config, sale, GuardianServerUtils.ReceiptType.CustomerAuthorised))
+
+        sale.CurrentTransactionState = TransactionInfo.TransactionState.Cancelled
+        Assert.Equal(GuardianServerUtils.ReceiptType.CustomerCancelled, GuardianServerUtils.GetReceiptType(sale))
+        sale.CurrentTransactionState = TransactionInfo.TransactionState.Referred
+        Assert.Equal(GuardianServerUtils.ReceiptType.CustomerDeclined, GuardianServerUtils.GetReceiptType(sale))
+        Assert.True(GuardianServerUtils.IsReceiptPrintingRequired(config, sale, GuardianServerUtils.ReceiptType.CustomerDeclined))
+
+        ' Without the merchant bit a signed sale, or a refund when so set, still prints the merchant copy.
+        config.ServerConfig.PrintReceipts = 0
+        sale.CustomerVerificationMethod = TransactionInfo.CustomerVerification.CustomerVerifiedBySignature
+        Assert.True(GuardianServerUtils.IsReceiptPrintingRequired(config, sale, GuardianServerUtils.ReceiptType.MerchantAuthorised))
+        Dim refund As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Refund}
+        Assert.False(GuardianServerUtils.IsReceiptPrintingRequired(config, refund, GuardianServerUtils.ReceiptType.MerchantAuthorised))
+        config.ServerConfig.RefundSigNoMerchantReceipt = True
+        Assert.True(GuardianServerUtils.IsReceiptPrintingRequired(config, refund, GuardianServerUtils.ReceiptType.MerchantAuthorised))
+        config.ServerConfig.PrintReceipts = 1
+        Assert.True(GuardianServerUtils.IsReceiptPrintingRequired(config, refund, GuardianServerUtils.ReceiptType.CustomerCancelled))
     End Sub
 
     <Fact>
