@@ -63,6 +63,7 @@ Public Class OPITester
         Dim serverCertificateValid As Boolean = False
 
         serverCertificateValid = True
+        Return serverCertificateValid
     End Function
 
     Private Function ValidateOracleResponsePacket(ByVal responseFromServer As String) As Integer

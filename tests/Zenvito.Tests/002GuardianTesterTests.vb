@@ -96,9 +96,8 @@ Friend Class MessageBoxAnswerer
     Implements IDisposable
 
     Public ReadOnly Messages As New List(Of String)
-    ''' <summary>What is typed into an input box.</summary>
-    Public Entry As String = ""
     Private ReadOnly _dialog As Action(Of Form)
+    Private ReadOnly _answered As New HashSet(Of Form)
     Private WithEvents _timer As New Timer With {.Interval = 50}
 
     ''' <param name="dialog">Fills and closes any other dialog that opens.</param>
@@ -108,15 +107,10 @@ Friend Class MessageBoxAnswerer
     End Sub
 
     Private Sub Answer(sender As Object, e As EventArgs) Handles _timer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso _answered.Add(f)).ToList()
             If box.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                 box.DialogResult = DialogResult.Yes
-            ElseIf box.GetType() Is GetType(Form) Then
-                ' Visual Basic's InputBox
-                Messages.Add(box.Controls.OfType(Of Label)().First().Text)
-                box.Controls.OfType(Of TextBox)().First().Text = Entry
-                box.DialogResult = DialogResult.OK
             ElseIf _dialog IsNot Nothing Then
                 _dialog(box)
             End If
@@ -208,15 +202,43 @@ Public Class GuardianTesterTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub IfsfTesterVoidsASaleAndMakesAnXReport()
+    ''' <summary>A keyed sale authorised at the switch, as another till would make it.</summary>
+    Private Function SwitchSale(amount As String) As Zenvito.Library.TransactionData.TransactionInfo
         Dim processor As New PayRouterProcessor(True, Path.Combine(_service.Drive, "norsato", "guardian", "config", "PrClientConfig.xml"))
         Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale,
             .DataEntry = Zenvito.Library.TransactionData.TransactionInfo.DataEntryType.Keyed, .CardNumber = "4111111111111111",
-            .ExpiryDate = Date.Today.AddYears(2).ToString("MMyy"), .CurrencyCode = "EUR", .TransactionAmount = "700"}
+            .ExpiryDate = Date.Today.AddYears(2).ToString("MMyy"), .CurrencyCode = "EUR", .TransactionAmount = amount}
         processor.LoginClient("1001", "1", "secret", Nothing)
         processor.AuthoriseTransaction("1001", "1", "secret", Nothing, sale)
         processor.LogoutClient()
+        Return sale
+    End Function
+
+    <Fact>
+    Public Sub TransactionLookupShowsASaleOfTheSwitch()
+        Dim sale As Zenvito.Library.TransactionData.TransactionInfo = SwitchSale("900")
+        Dim shown As New List(Of String)
+        Using form As New GuardianTester(_service.Drive), answerer As New MessageBoxAnswerer(
+                Sub(dialog)
+                    If dialog.GetType().Name = "TransRef" Then
+                        Find(Of RadioButton)(dialog, "optEnterTransRef").Checked = True
+                        Find(Of TextBox)(dialog, "txtTransRef").Text = CStr(sale.TransactionReference)
+                        Find(Of CheckBox)(dialog, "chkTransactionLookup").Checked = True
+                        Click(dialog, "cmdOk_Click")
+                    Else
+                        shown.Add(Find(Of Label)(dialog, "lblResponseCode").Text & " " & Find(Of Label)(dialog, "lblTransactionReference").Text)
+                        dialog.Close()
+                    End If
+                End Sub)
+            form.Show()
+            Click(form, "cmdDuplicate_Click")
+        End Using
+        Assert.Equal({"Authorised " & sale.TransactionReference}, shown)
+    End Sub
+
+    <Fact>
+    Public Sub IfsfTesterVoidsASaleAndMakesAnXReport()
+        Dim sale As Zenvito.Library.TransactionData.TransactionInfo = SwitchSale("700")
         Using form As New IFSFTester, answerer As New MessageBoxAnswerer
             form.Show()
             Find(Of TextBox)(form, "txtTransReference").Text = CStr(sale.TransactionReference)
@@ -224,7 +246,7 @@ Public Class GuardianTesterTests
             Click(form, "cmdXReport_Click")
             Assert.Contains("Transaction successfully voided", answerer.Messages)
             Assert.Contains("X-Report successfully created", answerer.Messages)
-            Assert.True(_service.Switch.Ledger.Transactions().Single().Cancelled)
+            Assert.True(_service.Switch.Ledger.Transactions().Single(Function(t) t.RefNo = sale.TransactionReference).Cancelled)
         End Using
     End Sub
 

@@ -28,7 +28,7 @@ Public Class GuardianTill
     Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
     Private _running As Boolean = True
 
-    Public Sub New(ParamArray settings() As String)
+    Public Sub New()
         Dim config As String = Path.Combine(Drive, "norsato", "guardian", "config")
         Directory.CreateDirectory(config)
         For Each folder As String In {"logfiles", "receipts", "reports"}
@@ -38,11 +38,8 @@ Public Class GuardianTill
             File.Copy(shipped, Path.Combine(config, Path.GetFileName(shipped)))
         Next
         _listener.Start()
-        Dim values As New List(Of String) From {
-            "ServerConfig/ListenerPort", ServerPort.ToString, "ServerConfig/DeviceRequestPort", CType(_listener.LocalEndpoint, IPEndPoint).Port.ToString,
-            "ServerConfig/XsdLocation", Path.Combine(Bin, "Schemas") & Path.DirectorySeparatorChar, "ServerConfig/ReadPacketTimeout", "3000"}
-        values.AddRange(settings)
-        SetConfig(values.ToArray)
+        SetConfig("ServerConfig/ListenerPort", ServerPort.ToString, "ServerConfig/DeviceRequestPort", CType(_listener.LocalEndpoint, IPEndPoint).Port.ToString,
+            "ServerConfig/XsdLocation", Path.Combine(Bin, "Schemas") & Path.DirectorySeparatorChar, "ServerConfig/ReadPacketTimeout", "3000")
         Dim thread As New Threading.Thread(AddressOf AnswerPrompts) With {.IsBackground = True}
         thread.Start()
     End Sub
@@ -74,20 +71,9 @@ Public Class GuardianTill
         Return config
     End Function
 
-    ''' <summary>A shipped simulator test case by name, or a path as it is.</summary>
+    ''' <summary>A simulator test case shipped with 015, by name.</summary>
     Public Shared Function TestCase(name As String) As String
-        Return If(Path.IsPathRooted(name), name, Path.Combine(Bin, "TestCases", name & ".xml"))
-    End Function
-
-    ''' <summary>A copy of a shipped test case in the drive folder, with texts replaced (pairs of old and new).</summary>
-    Public Function Scenario(shipped As String, ParamArray replacements() As String) As String
-        Dim text As String = File.ReadAllText(TestCase(shipped))
-        For i As Integer = 0 To replacements.Length - 1 Step 2
-            text = text.Replace(replacements(i), replacements(i + 1))
-        Next
-        Dim copy As String = Path.Combine(Drive, Guid.NewGuid().ToString("N") & ".xml")
-        File.WriteAllText(copy, text)
-        Return copy
+        Return Path.Combine(Bin, "TestCases", name & ".xml")
     End Function
 
     Private Sub AnswerPrompts()
@@ -150,20 +136,20 @@ Public Class GuardianTill
     End Function
 
     ''' <summary>Sends one request on a new connection and reads the answer of the given root.</summary>
-    Public Function Send(request As Object, schema As String, Optional port As Integer = 0, Optional seconds As Integer = 60) As Object
-        Using client As New TcpClient("127.0.0.1", If(port = 0, ServerPort, port))
+    Public Function Send(request As Object, schema As String, Optional seconds As Integer = 60) As Object
+        Using client As New TcpClient("127.0.0.1", ServerPort)
             Write(client.GetStream(), request, schema)
             Return Read(client.GetStream(), If(schema = "CardRequest", "</CardServiceResponse>", "</ServiceResponse>"), seconds)
         End Using
     End Function
 
     ''' <summary>A card request: with POSdata the card is keyed (on the till), without it read at the PED.</summary>
-    Public Function Card(type As CardRequestType, amount As Decimal, Optional scenario As String = "Approve", Optional refNo As String = "", Optional cashback As Decimal = 0, Optional keyed As Boolean = False) As CardServiceResponse
+    Public Function Card(type As CardRequestType, amount As Decimal, Optional scenario As String = "Approve", Optional refNo As String = "", Optional cashback As Decimal = 0, Optional keyed As Boolean = False, Optional seconds As Integer = 60) As CardServiceResponse
         Dim request As New CardServiceRequest With {.RequestType = type, .ApplicationSender = "POS", .WorkstationID = "1", .POPID = "1", .RequestID = "POS-" & Now.Ticks,
             .TotalAmount = New CardServiceRequestTotalAmount With {.Value = amount},
             .PrivateData = New CardServiceRequestPrivateData With {.TestCaseId = TestCase(scenario), .TransactionRefNo = refNo, .CashbackAmount = cashback}}
         If keyed Then request.POSdata = New CardServiceRequestPOSdata With {.POSTimeStamp = Now}
-        Return CType(Send(request, "CardRequest"), CardServiceResponse)
+        Return CType(Send(request, "CardRequest", seconds:=seconds), CardServiceResponse)
     End Function
 
     Public Function Service(type As ServiceRequestType) As ServiceResponse
@@ -254,7 +240,7 @@ Public Class GuardianServerTests
             Assert.Equal("VISA", purchase.Tender.Authorization.CardCircuit)
             Dim refNo As String = purchase.Tender.Authorization.TransactionRefNo
             Assert.True(switch.Ledger.Transactions().Single(Function(t) t.RefNo.ToString = refNo).Captured)
-            Dim second As CardServiceResponse = _till.Card(CardRequestType.Purchase, 7.25D, keyed:=True)
+            _till.Card(CardRequestType.Purchase, 7.25D, keyed:=True)
 
             Dim report As ServiceResponse = _till.Service(ServiceRequestType.XReport)
             Assert.Equal(RequestResultType.Success, report.OverallResult)
@@ -272,10 +258,6 @@ Public Class GuardianServerTests
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian", "reports")))
         Finally
             switch.Stop()
-            Console.WriteLine(_till.PromptTexts())
-            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
-                Console.WriteLine(f & vbLf & File.ReadAllText(f))
-            Next
         End Try
     End Sub
 
@@ -288,10 +270,6 @@ Public Class GuardianServerTests
             _till.SetConfig("AdminConfig/SimulationMode", "false", "AdminConfig/UseRetailCloud", "true", "ServerConfig/ConfigurationMode", "Semi Integrated (TCPIP) (Rendered Receipts)")
             StartServer()
             Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D)
-            Console.WriteLine(_till.PromptTexts())
-            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
-                Console.WriteLine(f & vbLf & File.ReadAllText(f))
-            Next
             Assert.Equal(RequestResultType.Success, response.OverallResult)
         End Using
     End Sub
@@ -308,11 +286,11 @@ Public Class GuardianServerTests
     <Fact>
     Public Sub UnknownAndMalformedRequestsGetNoAnswer()
         StartServer()
-        Assert.Null(_till.Card(CardRequestType.TicketReprint, 1D))
+        Assert.Null(_till.Card(CardRequestType.TicketReprint, 1D, seconds:=5))
         Using client As New TcpClient("127.0.0.1", _till.ServerPort)
             Dim bytes() As Byte = Encoding.UTF8.GetBytes("<?xml version=""1.0""?><CardServiceRequest RequestType=""Bogus"">")
             client.GetStream().Write(bytes, 0, bytes.Length)
-            client.GetStream().ReadTimeout = 8000
+            client.GetStream().ReadTimeout = 5000
             Assert.Throws(Of IOException)(Function() client.GetStream().Read(bytes, 0, bytes.Length))
         End Using
         Assert.Equal(RequestResultType.Success, _till.Card(CardRequestType.Purchase, 1D).OverallResult)
@@ -390,7 +368,6 @@ Public Class GuardianServerTests
         Assert.Equal(CardRequestType.CashWithdrawal, response.RequestType)
         Assert.Equal("30.00", response.Tender.TotalAmount.Value)
         Assert.Equal("20.00", response.Tender.TotalAmount.CashBackAmount)
-        Console.WriteLine(_till.PromptTexts())
     End Sub
 
     ''' <summary>The till in the host's process, for the engines called directly: it keys a card, accepts
@@ -445,9 +422,6 @@ Public Class GuardianServerTests
             Assert.All(_printed, Sub(receipt) Assert.Contains("DUPLICATE RECEIPT", receipt))
             Assert.Contains("MERCHANT COPY", _printed(0))
         Finally
-            For Each f In Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian"), "*.log", SearchOption.AllDirectories)
-                Console.WriteLine(f & vbLf & File.ReadAllText(f))
-            Next
             switch.Stop()
         End Try
     End Sub
@@ -505,15 +479,42 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
+    Public Sub IntegratedListenerAsksTheHostsHandler()
+        Dim asked As New List(Of String)
+        Dim handler As GuardianServerUtils.HandleDeviceRequest =
+            Function(ByRef request As RequestDetails) As RequestDetails
+                asked.Add(request.Message)
+                request.QuestionResponse = If(request.Message.Contains("reject"), RequestConstants.SecurityAnswerResponse.No, RequestConstants.SecurityAnswerResponse.Yes)
+                request.Success = True
+                request.RequestSuccessfullySent = True
+                Return request
+            End Function
+        _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
+        _server.StartTCPListener()
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D)
+        Assert.Contains(asked, Function(message) message.Contains("reject"))
+        Assert.Empty(_till.Prompts)
+        Assert.Equal(RequestResultType.Failure, response.OverallResult)
+    End Sub
+
+    <Fact>
     Public Sub PurchaseAndRefundArePromptedOnTheTillAndApproved()
+        ' Receipts older than DeleteReceiptDays (10) and reports older than DeleteReportDays (60) go after each transaction.
+        Dim kept As New Dictionary(Of String, Integer) From {{"receipts/old.rcpt", -11}, {"receipts/new.rcpt", -9}, {"reports/old.txt", -61}, {"reports/new.txt", -59}}
+        For Each file As KeyValuePair(Of String, Integer) In kept
+            Dim name As String = Path.Combine(_till.Drive, "norsato", "guardian", file.Key)
+            IO.File.WriteAllText(name, "")
+            IO.File.SetLastWriteTime(name, Now.AddDays(file.Value))
+        Next
         StartServer()
         Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 12.5D)
 
         Assert.Equal(RequestResultType.Success, response.OverallResult)
         Assert.Equal(CardRequestType.CardPayment, response.RequestType)
         Assert.Equal("123456", response.Tender.Authorization.ApprovalCode)
-        Assert.Equal(12.5D, response.Tender.TotalAmount.Value)
+        Assert.Equal("12.50", response.Tender.TotalAmount.Value)
         Assert.Contains("AUTH CODE:123456", _till.PromptTexts())
+        Assert.Equal({False, True, False, True}, kept.Keys.Select(Function(name) IO.File.Exists(Path.Combine(_till.Drive, "norsato", "guardian", name))))
 
         response = _till.Card(CardRequestType.Refund, 3D)
         Assert.Equal(RequestResultType.Success, response.OverallResult)
