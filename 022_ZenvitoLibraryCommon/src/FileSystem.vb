@@ -40,6 +40,8 @@ Public Class FileSystem
         OpenForAppend = ForAppending
         ForAppend = ForAppending
         FM_APPEND = ForAppending
+        OPEN_READ_ONLY = ForReading
+        OPEN_READ_WRITE = ForWriting
         ' Aliases of 026
         READ = ForReading
         WRITE = ForWriting

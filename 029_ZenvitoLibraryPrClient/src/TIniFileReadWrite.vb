@@ -4,6 +4,12 @@ Class TIniFileReadWrite
     Private m_oFile As Zenvito.Library.Common.FileSystem
 
 
+    ' The return values of this class: OK is the 0 that FileSystem returns on success.
+    Enum TransType
+        OK = 0
+        OK_WITH_WARNING = 1
+    End Enum
+
     Enum RECORDTYPE
         INIFILE_RECTYPE_SECTION
         INIFILE_RECTYPE_COMMENT
