@@ -199,7 +199,7 @@ Public Class CloudPayRouterProcessor
 
         Else
             Dim config As New GuardianConfiguration.GuardianConfig()
-            Dim defaultDrive As String = "C:\"
+            Dim defaultDrive As String = If(System.Configuration.ConfigurationManager.AppSettings("defaultdrive"), "C:\")
             GuardianConfiguration.GuardianConfigConstants.LoadGuardianConfig(config, defaultDrive)
             ' This overwrites any Password value read from the JSON file.
             _cloudPayRouterConfiguration.Password = GuardianConfiguration.EncryptionUtils.DecryptPassword(config.ServerConfig.RetailCloudPassword)
@@ -244,7 +244,7 @@ Public Class CloudPayRouterProcessor
 
         Else
             Dim config As New GuardianConfiguration.GuardianConfig()
-            Dim defaultDrive As String = "C:\"
+            Dim defaultDrive As String = If(System.Configuration.ConfigurationManager.AppSettings("defaultdrive"), "C:\")
             GuardianConfiguration.GuardianConfigConstants.LoadGuardianConfig(config, defaultDrive)
             _cloudPayRouterConfiguration.Password = GuardianConfiguration.EncryptionUtils.DecryptPassword(config.ServerConfig.RetailCloudPassword)
         End If

@@ -26,8 +26,8 @@ Public Class XmlProtocolParameters
 #Region "Properties"
 
     ''' <summary>
-    ''' The setter always ensures a trailing backslash, so "C:\Schemas" is stored as "C:\Schemas\".
-    ''' An empty value becomes "\".
+    ''' The setter always ensures a trailing separator (FileSystem.ParsePath), so "C:\Schemas" is
+    ''' stored as "C:\Schemas\". An empty value stays empty.
     ''' </summary>
     Public Property XSDLocation() As String
 
@@ -36,12 +36,8 @@ Public Class XmlProtocolParameters
         End Get
         Set(ByVal value As String)
 
-            _locationOfSchemas = value
-
             'add a dir. separator character at the end if one has not been supplied
-            If Right(_locationOfSchemas, 1) <> "\" Then
-                _locationOfSchemas = _locationOfSchemas & "\"
-            End If
+            _locationOfSchemas = Common.FileSystem.ParsePath(value)
 
         End Set
     End Property

@@ -57,6 +57,9 @@ Public Class SwitchSettings
     Public Instruction As String = ""
     Public OdbcConnectionString As String = ""
     Public SqlSalt As String = ""
+    ''' <summary>The card in the terminal's reader, "ENTRY:NUMBER:EXPIRY" (ENTRY as a card enquiry
+    ''' gives it: D inserted, S swiped, C tapped, K keyed on the PED), or "" for none.</summary>
+    Public ReaderCard As String = ""
     ''' <summary>Barcodes the terminal's scanner has read; the next BR or BC packet hands them out.</summary>
     Public Barcodes As New Concurrent.ConcurrentQueue(Of String)
 
@@ -92,6 +95,7 @@ Public Class SwitchSettings
                 Case "-odbc" : settings.OdbcConnectionString = value
                 Case "-salt" : settings.SqlSalt = value
                 Case "-barcode" : settings.Barcodes.Enqueue(value)
+                Case "-card" : settings.ReaderCard = value
             End Select
             i += 2
         End While

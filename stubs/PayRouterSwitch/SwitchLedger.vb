@@ -79,6 +79,8 @@ Public Class SwitchLedger
     Private _nextRef As Integer = 10001
     Private _nextBatch As Integer = 1
     Private _nextReport As Integer = 1
+    ''' <summary>Tax free forms by "merchant:form number", as the ":" answer lists their fields.</summary>
+    Private ReadOnly _taxfreeForms As New Dictionary(Of String, String())
 
     ''' <summary>Turns a card number stored offline under this switch's RSA key ("index:ciphertext") back into the number.</summary>
     Public StoredPanDecryptor As Func(Of String, String)
@@ -266,6 +268,9 @@ Public Class SwitchLedger
         Dim f() As String = SwitchPacket.Fields(request.Payload)
         Dim mode As String = Field(f, 0), entry As String = Field(f, 1), pan As String = Field(f, 2)
         If pan = "" AndAlso Field(f, 3) <> "" Then pan = Field(f, 3).TrimStart(";"c).Split("="c)(0)
+        ' Neither number nor track: the card is the one in the terminal's reader, as it was presented.
+        Dim reader() As String = _settings.ReaderCard.Split(":"c), expiry As String = ""
+        If pan = "" AndAlso reader.Length = 3 Then entry = reader(0) : pan = reader(1) : expiry = reader(2)
         Dim scheme As String = "", cardClass As String = "", message As String = ""
         Dim code As Integer = CheckCard(pan, "", scheme, cardClass, message)
         If code <> 0 Then Return request.Reply("E", message, code)
@@ -278,9 +283,19 @@ Public Class SwitchLedger
         SyncLock Me
             last = _transactions.LastOrDefault(Function(t) t.Pan = pan AndAlso t.MerchantId = request.MerchantId)
         End SyncLock
-        Return request.Reply("C", SwitchPacket.Csv(CStr(allowed), CStr(dataFields), pan, "", "", "", cardClass, scheme, "",
+        Return request.Reply("C", SwitchPacket.Csv(CStr(allowed), CStr(dataFields), pan, expiry, "", "", cardClass, scheme, "",
             CurrencyList(), "", If(last Is Nothing, "0", CStr(last.RefNo)), If(last?.TransDate, ""), If(last?.TransTime, ""),
             If(last?.ResponseCode, ""), If(last?.TransDate, ""), entry, "", "", "", "", "", "", "", "0", "0", ""))
+    End Function
+
+    ''' <summary>"1": the reader's state by the card in it: N none, I inserted, Q swiped, W tapped, Z keyed;
+    ''' no failed reads; the card's class.</summary>
+    Public Function CardReaderStatus(ByVal request As SwitchPacket) As SwitchPacket
+        Dim reader() As String = _settings.ReaderCard.Split(":"c)
+        Dim scheme As String = "", cardClass As String = "U", message As String = ""
+        If reader.Length <> 3 Then Return request.Reply("1", SwitchPacket.Csv("N", "0", cardClass))
+        CheckCard(reader(1), "", scheme, cardClass, message)
+        Return request.Reply("1", SwitchPacket.Csv("IQWZ".Substring(Math.Max(0, "DSCK".IndexOf(reader(0))), 1), "0", cardClass))
     End Function
 
     Public Function Authorise(ByVal request As SwitchPacket) As SwitchPacket
@@ -604,6 +619,68 @@ Public Class SwitchLedger
         Dim f() As String = SwitchPacket.Fields(request.Payload)
         SyncLock Me
             Return request.Reply("Q", SwitchPacket.Csv({CStr(_nextBatch)}.Concat(Totals(Batchable(request, Field(f, 0)))).ToArray()))
+        End SyncLock
+    End Function
+
+#End Region
+
+#Region "Tax free forms"
+
+    ''' <summary>"(": the VAT held in the purchase at the rate sent (20 when none), a fifth of it kept as
+    ''' the admin fee, the rest refunded.</summary>
+    Public Function TaxfreeRefundData(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        Dim rate As Decimal
+        If Not Decimal.TryParse(Field(f, 5), NumberStyles.Number, CultureInfo.InvariantCulture, rate) OrElse rate <= 0 Then rate = 20D
+        Dim vat As Long = CLng(Math.Round(Amount(Field(f, 0)) * rate / (100D + rate)))
+        Return request.Reply("(", SwitchPacket.Csv("1", CStr(vat - vat \ 5), CStr(vat \ 5), rate.ToString("0.0", CultureInfo.InvariantCulture), CStr(vat)))
+    End Function
+
+    ''' <summary>";": declined (D) when the purchase is not above 0 or its currency not accepted, else a new
+    ''' form (U) with its number and the form rendered from the request (lines split by #).</summary>
+    Public Function TaxfreeSave(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        If Amount(Field(f, 5)) <= 0 OrElse Not _settings.Currencies.Split(":"c).Contains(Field(f, 4)) Then
+            Return request.Reply(";", SwitchPacket.Csv("D", "", "", "", Field(f, 6), Field(f, 8)))
+        End If
+        Dim number As String = "TF" & request.MerchantId & NextRef().ToString("000000")
+        Dim form() As String = {Field(f, 0), Field(f, 1), "T", Field(f, 3), Field(f, 4), Field(f, 5), Field(f, 6), Field(f, 7), Field(f, 8), Field(f, 9),
+            Field(f, 10), Field(f, 11), Field(f, 14), number, "A", CStr(NextRef()), Field(f, 12), Field(f, 13), Field(f, 19), "",
+            String.Join("#", "TAX FREE FORM " & number, "PURCHASE " & Field(f, 5) & " " & Field(f, 4), "VAT " & Field(f, 6), "ADMIN FEE " & Field(f, 7),
+                "REFUND " & Field(f, 8) & If(Field(f, 3) = "C", " CASH", " CARD"), Field(f, 11)), Field(f, 25)}
+        SyncLock Me
+            _taxfreeForms(request.MerchantId & ":" & number) = form
+        End SyncLock
+        Return request.Reply(";", SwitchPacket.Csv("U", number, "", form(20), Field(f, 6), Field(f, 8)))
+    End Function
+
+    ''' <summary>":": the form of the merchant by its number, with its state (A, or C once cancelled).</summary>
+    Public Function TaxfreeReceiptInfo(ByVal request As SwitchPacket) As SwitchPacket
+        Dim form() As String = Nothing
+        SyncLock Me
+            If Not _taxfreeForms.TryGetValue(request.MerchantId & ":" & Field(SwitchPacket.Fields(request.Payload), 0), form) Then
+                Return request.Reply("E", "Tax free form not found", 16500)
+            End If
+            Return request.Reply(":", SwitchPacket.Csv(form))
+        End SyncLock
+    End Function
+
+    ''' <summary>"~": confirms (A) or cancels (C) the form of the merchant by its number.</summary>
+    Public Function TaxfreeConfirm(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        Dim form() As String = Nothing
+        SyncLock Me
+            If Not _taxfreeForms.TryGetValue(request.MerchantId & ":" & Field(f, 0), form) Then Return request.Reply("E", "Tax free form not found", 16500)
+            If Field(f, 2) = "C" Then form(14) = "C"
+            Return request.Reply("~", SwitchPacket.Csv(form(13), form(14), form(15)))
+        End SyncLock
+    End Function
+
+    ''' <summary>The state of a form (A or C) by its number, to look at; Nothing when there is none.</summary>
+    Public Function TaxfreeFormState(ByVal merchantId As String, ByVal number As String) As String
+        Dim form() As String = Nothing
+        SyncLock Me
+            Return If(_taxfreeForms.TryGetValue(merchantId & ":" & number, form), form(14), Nothing)
         End SyncLock
     End Function
 

@@ -295,9 +295,11 @@ Friend Class SwitchConnection
                 Case "L" : Return _ledger.Login(_session, request)
                 Case "o" : Return _ledger.Logout(_session, request)
                 Case SqlServiceGateway.SQL_SERVICE : Return _sql.Handle(request)
-                ' The scanner packets name no merchant or client: they are the terminal's, not a login's.
+                ' The scanner and card reader packets come on the terminal's own link (029 SMARTMANAGER
+                ' settings): they are the terminal's, not a login's.
                 Case "BO" : Return request.Reply("BO", SwitchPacket.Csv("A", ""))
                 Case "BR", "BC" : Return request.Reply(request.Type, _server.Settings.ScannedBarcodes())
+                Case "1" : Return _ledger.CardReaderStatus(request)
             End Select
             ' Offline uploads and private confirms come at the start of a connection, before any
             ' login, in the name of the client in their header.
@@ -317,6 +319,10 @@ Friend Class SwitchConnection
                 Case "I" : Return _ledger.ReportLine(request)
                 Case "B" : Return _ledger.Batch(request)
                 Case "Q" : Return _ledger.BatchEnquiry(request)
+                Case "(" : Return _ledger.TaxfreeRefundData(request)
+                Case ";" : Return _ledger.TaxfreeSave(request)
+                Case ":" : Return _ledger.TaxfreeReceiptInfo(request)
+                Case "~" : Return _ledger.TaxfreeConfirm(request)
             End Select
             Return request.Reply("E", "Packet type " & request.Type & " not supported by this switch", 30002)
         Catch ex As Exception

@@ -107,7 +107,7 @@ Friend Class MessageBoxAnswerer
     End Sub
 
     Private Sub Answer(sender As Object, e As EventArgs) Handles _timer.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso _answered.Add(f)).ToList()
+        For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso f.Visible AndAlso _answered.Add(f)).ToList()
             If box.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
                 box.DialogResult = DialogResult.Yes

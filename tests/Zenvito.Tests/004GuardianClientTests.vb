@@ -148,6 +148,7 @@ Public Class GuardianClientTests
         Assert.Equal(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_AUTHORISED, found.ResponseCode)
         Assert.Equal("VISA", found.SchemeName)
         Assert.Equal("1111", found.PanLast4Digits)
+        Assert.Equal(700, found.TransactionAmount)
         Assert.False(New TransactionInfoHook(_drive).Process(0, found, "", ""))
     End Sub
 

@@ -158,8 +158,9 @@ Public Class GuardianTill
         Return CType(Send(request, "ServiceRequest"), ServiceResponse)
     End Function
 
-    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml, and
-    ''' the client activated with it (its RSA key in prkeyfile.xml), as the configuration tools leave it.</summary>
+    ''' <summary>The stand-in switch on a free port, named in the configuration's PrClientConfig.xml as the
+    ''' switch and as the terminal (PED), and the client activated with it (its RSA key in prkeyfile.xml),
+    ''' as the configuration tools leave it.</summary>
     Public Function StartSwitch() As PayRouterSwitch.SwitchServer
         Dim settings As New PayRouterSwitch.SwitchSettings()
         settings.AddMerchant("1001", "1", "secret")
@@ -170,16 +171,11 @@ Public Class GuardianTill
         Dim doc As New XmlDocument
         doc.Load(folder & "PrClientConfig.xml")
         doc.SelectSingleNode("//TCPIPCOMMUNICATIONS/PortNo1").InnerText = switch.Port.ToString
+        doc.SelectSingleNode("//SMARTMANAGER/PortNo").InnerText = switch.Port.ToString
         For Each setting As String In {"ENCRYPTION/KeyFileLocation", "SMARTMANAGER/ConfigFileLocation", "SMARTMANAGER/TransFileLocation", "LOGFILEINFO/FilePath"}
             doc.SelectSingleNode("//" & setting).InnerText = folder
         Next
         doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
-        Dim timeouts As XmlNode = doc.DocumentElement.AppendChild(doc.CreateElement("TIMEOUTSANDATTEMPTS"))
-        timeouts.AppendChild(doc.CreateElement("ConnectAttempts")).InnerText = "1"
-        For Each timeout As String In {"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry", "GenerateReport",
-                "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo", "ConfirmTransaction", "TerminalInstruction"}
-            timeouts.AppendChild(doc.CreateElement(timeout & "Timeout")).InnerText = "10"
-        Next
         doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
         doc.Save(folder & "PrClientConfig.xml")
         File.WriteAllText(folder & "prkeyfile.xml", "<PRKeyFile />")
@@ -371,7 +367,8 @@ Public Class GuardianServerTests
     End Sub
 
     ''' <summary>The till in the host's process, for the engines called directly: it keys a card, accepts
-    ''' every question, keeps the receipts printed and offers the split tenders in _tendersToOffer.</summary>
+    ''' every question but a card based tax free refund, keeps the receipts printed and offers the split
+    ''' tenders in _tendersToOffer.</summary>
     Private ReadOnly _printed As New List(Of String)
     Private ReadOnly _tendersToOffer As New Queue(Of String)
 
@@ -383,7 +380,7 @@ Public Class GuardianServerTests
         End If
         Dim text As String = request.Message.ToUpper
         request.ReturnValue = If(text.Contains("CARD NUMBER"), "4111111111111111", If(text.Contains("EXPIRY"), "1230", If(text.Contains("CV2"), "123", "")))
-        request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
+        request.QuestionResponse = If(text.Contains("CARD BASED"), RequestConstants.SecurityAnswerResponse.No, RequestConstants.SecurityAnswerResponse.Yes)
         request.Success = True
         request.RequestSuccessfullySent = True
         Return request
@@ -417,10 +414,64 @@ Public Class GuardianServerTests
             Dim found As New TransactionInfo With {.TransactionReference = sale.TransactionReference}
             Assert.Equal(0, New TransactionLookup(config).ProcessRequest(found))
             Assert.Equal(sale.AuthorisationCode, found.AuthorisationCode)
+            Assert.Equal("1250", found.TransactionAmount)
             Assert.Equal(0, New DuplicateReceipt(AddressOf TillHandler, Nothing, config, config.CommonConfig.TillInformation).ProcessRequest(found))
             Assert.Equal(2, _printed.Count)
             Assert.All(_printed, Sub(receipt) Assert.Contains("DUPLICATE RECEIPT", receipt))
             Assert.Contains("MERCHANT COPY", _printed(0))
+        Finally
+            switch.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NonGuiCardEnquiryReadsTheCardInThePed()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            switch.Settings.ReaderCard = "D:4111111111111111:1230"
+            Dim config As GuardianConfig = _till.LoadConfig()
+            Dim steps As New NonGuiTransaction(config, config.CommonConfig.TillInformation)
+            Assert.Equal(0, steps.StartTransaction())
+            Dim sale As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .CurrencyCode = "EUR", .TransactionAmount = "1250"}
+            Assert.Equal(TRANSACTION_RETURNCODE.RETURNCODE_SUCCESS, steps.CardEnquiry(sale, TRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPE))
+            Assert.Equal(TransactionInfo.DataEntryType.Chipped, sale.DataEntry)
+            Assert.Equal("VISA", sale.CardScheme)
+            steps.EndTransaction()
+        Finally
+            switch.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CustomerValidationTokenisesTheCardInThePed()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            switch.Settings.ReaderCard = "C:5555555555554444:1230"
+            Dim config As GuardianConfig = _till.LoadConfig()
+            Dim check As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.CardValidationCheck,
+                .TransMode = TransactionInfo.TransactionMode.CustomerNotPresent, .CurrencyCode = "EUR", .TransactionAmount = "0"}
+            Assert.Equal(0, New CustomerValidation(config, config.CommonConfig.TillInformation).Validate(check, False))
+            Assert.Equal(TransactionInfo.TransactionState.Completed, check.CurrentTransactionState)
+            Assert.NotEmpty(check.Token)
+        Finally
+            switch.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TaxfreeFormIsIssuedForACashRefundAndVoided()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            _till.SetConfig("ServerConfig/TaxfreeProvider", "1")
+            Dim config As GuardianConfig = _till.LoadConfig()
+            Dim form As New TransactionInfo With {.CurrencyCode = "EUR", .TransactionAmount = "12000"}
+            form.TaxFreeProductInfo.AddProductInfo("W1", "WATCH", "20", 1, 12000)
+            Assert.Equal(0, New TaxfreeOperation(AddressOf TillHandler, config, config.CommonConfig.TillInformation, False).ProcessOperation(form, GuardianServerUtils.TaxfreeOperation.IssueNewForm))
+            Assert.Equal("A", switch.Ledger.TaxfreeFormState("1001", form.TaxFreeFormNumber))
+            Assert.Equal("1600", form.TaxFreeRefundAmount) ' the VAT of 2000 held in 12000 less a fee of 400
+
+            Assert.Equal(0, New TaxfreeOperation(AddressOf TillHandler, config, config.CommonConfig.TillInformation, False).ProcessOperation(form, GuardianServerUtils.TaxfreeOperation.VoidForm))
+            Assert.Equal("C", switch.Ledger.TaxfreeFormState("1001", form.TaxFreeFormNumber))
         Finally
             switch.Stop()
         End Try
