@@ -287,6 +287,7 @@ Friend Class SwitchConnection
     End Function
 
     Private Function Dispatch(ByVal request As SwitchPacket) As SwitchPacket
+        Console.Error.WriteLine("TMPFIXUP " & request.Type & " " & request.Payload) 'TMPFIXUP
         Try
             Select Case request.Type
                 Case "P" : Return request.Reply("P", "")

@@ -14,9 +14,9 @@ Imports Zenvito.Library.PayRouter
 ''' <summary>
 ''' The Guardian service as the tester's users run it beside the till: 027's GuardianServer on
 ''' loopback (simulator on) and 016's OPI listener, configured by a copy of the shipped
-''' GuardianConfig.xml on free ports, with the stand-in PayRouter switch behind them. The client
-''' hooks read the drive C:\ (the self-service form c:\): here folders of that name in the working
-''' folder, which the fixture sets for its tests.
+''' GuardianConfig.xml on free ports, with the stand-in PayRouter switch behind them. The forms'
+''' hooks read the drive C:\: here the folder of that name in the working folder, which the fixture
+''' sets for its tests.
 ''' </summary>
 Public Class GuardianServiceFixture
     Implements IDisposable
@@ -34,29 +34,27 @@ Public Class GuardianServiceFixture
         Dim schemas As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas")
         Switch.Settings.AddMerchant("1001", "1", "secret")
         Switch.Start()
-        For Each driveName As String In {"C:", "c:"}
-            Dim config As String = Path.Combine(Folder, driveName, "norsato", "guardian", "config")
-            For Each name As String In {"config", "receipts", "reports", "logfiles"}
-                Directory.CreateDirectory(Path.Combine(Folder, driveName, "norsato", "guardian", name))
-            Next
-            For Each file As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config"))
-                IO.File.Copy(file, Path.Combine(config, Path.GetFileName(file)))
-            Next
-            Dim doc As New XmlDocument
-            doc.Load(Path.Combine(config, "GuardianConfig.xml"))
-            For Each setting As String() In {({"ServerConfig/ListenerPort", ports(0)}), ({"ClientConfig/ServerPort", ports(0)}),
-                    ({"ServerConfig/DeviceRequestPort", ports(1)}), ({"ClientConfig/ListenerPort", ports(1)}),
-                    ({"ServerConfig/XsdLocation", schemas}), ({"ClientConfig/XsdLocation", schemas}), ({"ServerConfig/Prefix", OpiUrl})}
-                doc.SelectSingleNode("/GuardianConfig/" & setting(0)).InnerText = setting(1)
-            Next
-            doc.Save(Path.Combine(config, "GuardianConfig.xml"))
-            Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
-                "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
-            IO.File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
-                Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval>" & timeouts &
-                "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><InternalComms>TRUE</InternalComms><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
-                "/</ConfigFileLocation><TransFileLocation>" & config & "/</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
+        Dim config As String = Path.Combine(Drive, "norsato", "guardian", "config")
+        For Each name As String In {"config", "receipts", "reports", "logfiles"}
+            Directory.CreateDirectory(Path.Combine(Drive, "norsato", "guardian", name))
         Next
+        For Each file As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config"))
+            IO.File.Copy(file, Path.Combine(config, Path.GetFileName(file)))
+        Next
+        Dim doc As New XmlDocument
+        doc.Load(Path.Combine(config, "GuardianConfig.xml"))
+        For Each setting As String() In {({"ServerConfig/ListenerPort", ports(0)}), ({"ClientConfig/ServerPort", ports(0)}),
+                ({"ServerConfig/DeviceRequestPort", ports(1)}), ({"ClientConfig/ListenerPort", ports(1)}),
+                ({"ServerConfig/XsdLocation", schemas}), ({"ClientConfig/XsdLocation", schemas}), ({"ServerConfig/Prefix", OpiUrl})}
+            doc.SelectSingleNode("/GuardianConfig/" & setting(0)).InnerText = setting(1)
+        Next
+        doc.Save(Path.Combine(config, "GuardianConfig.xml"))
+        Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
+            "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+        IO.File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
+            Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval>" & timeouts &
+            "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><InternalComms>TRUE</InternalComms><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
+            "/</ConfigFileLocation><TransFileLocation>" & config & "/</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
         Environment.CurrentDirectory = Folder
 
         Dim guardianConfig As GuardianConfig = Nothing
@@ -199,6 +197,7 @@ Public Class GuardianTesterTests
             End While
             Click(form, "cmdStop_Click")
             Assert.Equal({"StartScanner=0", "5012345678900"}, read.Items.Cast(Of String)().ToArray())
+            Click(form, "cmdClose_Click")
         End Using
     End Sub
 
