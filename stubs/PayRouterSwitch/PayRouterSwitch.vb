@@ -7,12 +7,15 @@
 ' RSA key, which it hands out in "k" packets, also to a client activating with its code):
 '   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
 '   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
-'   B batch and Q batch enquiry, BO, BR and BC barcode scanner open, read and close (the terminal's
-'   scanner reads the codes given with -barcode or added to SwitchSettings.Barcodes), and the
-'   SQL_SERVICE packets handed on to a database over ODBC.
+'   B batch and Q batch enquiry, F card token, the tax free packets ( refund data, ; save, : form
+'   info and ~ confirm, BO, BR and BC barcode scanner open, read and close (the terminal's
+'   scanner reads the codes given with -barcode or added to SwitchSettings.Barcodes), 1 card reader
+'   status (the terminal's reader holds the card given with -card or SwitchSettings.ReaderCard;
+'   point 029's SMARTMANAGER IPAddress/PortNo at this switch), and the SQL_SERVICE packets handed on
+'   to a database over ODBC.
 ' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, and the
-' scanner packets need no login. State is kept in memory for the life of the process; Stop and
-' Start keep it.
+' scanner and card reader packets need no login. State is kept in memory for the life of the
+' process; Stop and Start keep it.
 '
 ' Decisions it takes, computed from the request (SwitchLedger):
 '   login     the merchant id, client id and password must be one given with -merchant; the hash
@@ -20,6 +23,9 @@
 '             time more than 5 minutes from this machine's GMT -> "R"; a client logged in on another
 '             connection that is still open -> "M"; else "A" with privileges by client type (P pay
 '             terminal, C COM integrated, R report only, W web).
+'   reader    1 answers N with no card, else I (inserted), Q (swiped), W (tapped) or Z (keyed) as the
+'             card was presented, and its class; a card enquiry with neither number nor track
+'             takes the card in the reader.
 '   card      13 to 19 digits with a valid Luhn check digit, else error 2800; scheme by prefix:
 '             4 VISA, 51-55 and 2221-2720 MASTERCARD, 34 and 37 AMEX (credit), 50 and 56-69
 '             MAESTRO (debit), any other prefix error 2801; an expiry (YYMM or YYMMDD) before
@@ -34,6 +40,13 @@
 '             stored under this switch's RSA key, "index:ciphertext", decrypted) unless one with
 '             the same original reference (user reference 4) was stored before.
 '   cancel and confirm find the transaction by reference (error 16500 when there is none).
+'   token     F with action A: a card that passes the card rules gets "TK" and 16 hex digits of
+'             the SHA-1 of merchant, number and expiry; other actions get an error.
+'   tax free  ( refund data: the VAT held in the amount at the rate sent (20 when none), a fifth of
+'             it kept as the admin fee, the rest refunded; ; save: declined (D) when the purchase is
+'             not above 0 or its currency not one of -currencies, else a new form number (U) and a
+'             form rendered from the request; : and ~ find the form by number (error 16500 when
+'             there is none), ~ with type C cancels it.
 '   batch     settles the captured, authorised, not cancelled transactions of the merchant (mode
 '             A: all merchants, O and S: this client; S also closes the client's shift): refunds
 '             are credits, the rest debits.
@@ -41,6 +54,7 @@
 ' Start:  mono PayRouterSwitch.exe -port 9100 -merchant 1001:1:secret[:ACTIVATIONCODE] [-merchant ...]
 '         [-limit 100000] [-currencies GBP:EUR] [-instruction TYPE:DETAILS]
 '         [-odbc "DSN=...;UID=...;PWD=..."] [-salt SALT] [-barcode CODE ...]
+'         [-card D|S|C|K:NUMBER:YYMM]
 ' With -port 0 it takes a free port and prints it. It runs until the process is stopped (Ctrl+C).
 
 Imports System.Threading
@@ -57,7 +71,7 @@ Public Class SwitchSettings
     Public Instruction As String = ""
     Public OdbcConnectionString As String = ""
     Public SqlSalt As String = ""
-    ''' <summary>The card in the terminal's reader, "ENTRY:NUMBER:EXPIRY" (ENTRY as a card enquiry
+    ''' <summary>The card in the terminal's reader, "ENTRY:NUMBER:EXPIRY" (expiry YYMM; ENTRY as a card enquiry
     ''' gives it: D inserted, S swiped, C tapped, K keyed on the PED), or "" for none.</summary>
     Public ReaderCard As String = ""
     ''' <summary>Barcodes the terminal's scanner has read; the next BR or BC packet hands them out.</summary>

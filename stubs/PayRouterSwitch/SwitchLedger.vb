@@ -288,6 +288,18 @@ Public Class SwitchLedger
             If(last?.ResponseCode, ""), If(last?.TransDate, ""), entry, "", "", "", "", "", "", "", "0", "0", ""))
     End Function
 
+    ''' <summary>"F" A (add card): a card that passes the card rules gets a token, the same each time: "TK"
+    ''' and 16 hex digits of the SHA-1 of merchant, number and expiry. Other actions get an error.</summary>
+    Public Function CardToken(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        If Field(f, 2) <> "A" Then Return request.Reply("E", "Token action not supported by this switch", 30002)
+        Dim scheme As String = "", cardClass As String = "", message As String = "", digest As String = ""
+        Dim code As Integer = CheckCard(Field(f, 0), Field(f, 1), scheme, cardClass, message)
+        If code <> 0 Then Return request.Reply("E", message, code)
+        Call New Hash().GenerateHash(Hash.HashType.Sha1Hash, request.MerchantId & Field(f, 0) & Field(f, 1), digest)
+        Return request.Reply("F", "TK" & digest.Substring(0, 16).ToUpperInvariant())
+    End Function
+
     ''' <summary>"1": the reader's state by the card in it: N none, I inserted, Q swiped, W tapped, Z keyed;
     ''' no failed reads; the card's class.</summary>
     Public Function CardReaderStatus(ByVal request As SwitchPacket) As SwitchPacket

@@ -287,7 +287,6 @@ Friend Class SwitchConnection
     End Function
 
     Private Function Dispatch(ByVal request As SwitchPacket) As SwitchPacket
-        Console.Error.WriteLine("TMPFIXUP " & request.Type & " " & request.Payload) 'TMPFIXUP
         Try
             Select Case request.Type
                 Case "P" : Return request.Reply("P", "")
@@ -320,6 +319,7 @@ Friend Class SwitchConnection
                 Case "I" : Return _ledger.ReportLine(request)
                 Case "B" : Return _ledger.Batch(request)
                 Case "Q" : Return _ledger.BatchEnquiry(request)
+                Case "F" : Return _ledger.CardToken(request)
                 Case "(" : Return _ledger.TaxfreeRefundData(request)
                 Case ";" : Return _ledger.TaxfreeSave(request)
                 Case ":" : Return _ledger.TaxfreeReceiptInfo(request)

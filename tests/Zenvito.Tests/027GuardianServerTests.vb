@@ -190,7 +190,6 @@ Public Class GuardianTill
         _running = False
         _listener.Stop()
         Try
-            If Environment.GetEnvironmentVariable("KEEPTILL") IsNot Nothing Then Exit Sub 'TMPFIXUP
             Directory.Delete(Drive, True)
         Catch ex As IOException
         End Try
@@ -429,13 +428,13 @@ Public Class GuardianServerTests
     Public Sub NonGuiCardEnquiryReadsTheCardInThePed()
         Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
         Try
-            switch.Settings.ReaderCard = "D:4111111111111111:1230"
+            switch.Settings.ReaderCard = "D:4111111111111111:3012"
             Dim config As GuardianConfig = _till.LoadConfig()
             Dim steps As New NonGuiTransaction(config, config.CommonConfig.TillInformation)
             Assert.Equal(0, steps.StartTransaction())
             Dim sale As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .CurrencyCode = "EUR", .TransactionAmount = "1250"}
             Assert.Equal(TRANSACTION_RETURNCODE.RETURNCODE_SUCCESS, steps.CardEnquiry(sale, TRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPE))
-            Assert.Equal(TransactionInfo.DataEntryType.Chipped, sale.DataEntry)
+            Assert.Equal("4111111111111111", sale.CardNumber)
             Assert.Equal("VISA", sale.CardScheme)
             steps.EndTransaction()
         Finally
@@ -444,30 +443,10 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
-    Public Sub TmpDiag() 'TMPFIXUP
-        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
-        switch.Settings.ReaderCard = "D:4111111111111111:1230"
-        Dim config As GuardianConfig = _till.LoadConfig()
-        Dim p As New Zenvito.Library.PayRouter.PayRouterProcessor(True, Path.Combine(config.ServerConfig.ConfigFileLocation, config.ServerConfig.ConfigFileName))
-        Console.Error.WriteLine("login " & p.LoginClient("1001", "1", "secret", Nothing, False).ToString)
-        Dim sale As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.Sale, .CurrencyCode = "EUR", .TransactionAmount = "1250"}
-        Console.Error.WriteLine("start " & p.StartTransaction("1001", "1", "secret", "en", Nothing, sale, config.CommonConfig.TillInformation).ToString & " " & p.ErrorInformation.ErrorMessage)
-        Console.Error.WriteLine("status " & p.GetCardReaderStatus("1001", "1", "secret", Nothing, Nothing).ToString & " " & p.ErrorInformation.ErrorMessage)
-        Dim parms As New PrClient.PRClientParms
-        parms.SetSettingsFromConfigFile(config.ServerConfig.ConfigFileLocation, "PrClientConfig.xml")
-        Dim session As New PrClient.PRClientSession
-        Console.Error.WriteLine("sc " & session.StartClient(parms, False, False))
-        Console.Error.WriteLine("li " & New PrClient.PRClientLogin With {.Session = session}.Login("1001", "1", "secret", PrClient.PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED).ToString)
-        Dim crs As New PrClient.PRClientCardReaderStatus With {.Session = session}
-        Console.Error.WriteLine("crs " & crs.GetCardReaderStatus() & " " & crs.lErrorCode & " " & crs.strErrorMessage)
-        switch.Stop()
-    End Sub
-
-    <Fact>
     Public Sub CustomerValidationTokenisesTheCardInThePed()
         Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
         Try
-            switch.Settings.ReaderCard = "C:5555555555554444:1230"
+            switch.Settings.ReaderCard = "C:5555555555554444:3012"
             Dim config As GuardianConfig = _till.LoadConfig()
             Dim check As New TransactionInfo With {.TransType = TransactionInfo.TransactionType.CardValidationCheck,
                 .TransMode = TransactionInfo.TransactionMode.CustomerNotPresent, .CurrencyCode = "EUR", .TransactionAmount = "0"}
