@@ -50,9 +50,9 @@ Public Class GuardianServiceFixture
         Next
         doc.Save(Path.Combine(config, "GuardianConfig.xml"))
         Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
-            "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
         IO.File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
-            Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval>" & timeouts &
+            Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval><PingTimeout>1</PingTimeout>" & timeouts &
             "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><InternalComms>TRUE</InternalComms><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
             "/</ConfigFileLocation><TransFileLocation>" & config & "/</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
         Environment.CurrentDirectory = Folder

@@ -50,9 +50,9 @@ Public Class GuardianClientTests
         _switch = New PayRouterSwitch.SwitchServer(settings)
         _switch.Start()
         Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
-            "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
         File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
-            _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts>" & timeouts & "</TIMEOUTSANDATTEMPTS>" &
+            _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><PingTimeout>1</PingTimeout>" & timeouts & "</TIMEOUTSANDATTEMPTS>" &
             "<SMARTMANAGER><InternalComms>TRUE</InternalComms><ConfigFileLocation>" & config & "/</ConfigFileLocation><TransFileLocation>" & config &
             "/</TransFileLocation></SMARTMANAGER><LOGFILEINFO><FilePath>" & config & "/</FilePath><FileName>PRClient.log</FileName></LOGFILEINFO></PRCLIENTCONFIGURATION>")
 

@@ -177,6 +177,9 @@ Public Class GuardianTill
         Next
         doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
         doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
+        ' Each logged-in processor's idle timer ticks on the thread that pumps messages, here the test thread,
+        ' and its read nests inside whatever read runs there: the idle reads are kept short.
+        doc.SelectSingleNode("//TIMEOUTSANDATTEMPTS/PingTimeout").InnerText = "1"
         doc.Save(folder & "PrClientConfig.xml")
         File.WriteAllText(folder & "prkeyfile.xml", "<PRKeyFile />")
         Dim parameters As New PrClient.PRClientParms

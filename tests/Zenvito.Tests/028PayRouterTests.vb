@@ -20,7 +20,7 @@ Public Class PayRouterTests
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "payrouter-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
     Private ReadOnly _switch As PayRouterSwitch.SwitchServer
     Private Shared ReadOnly Timeouts() As String = {"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction",
-        "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "Ping", "EndSession"}
+        "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}
 
     Public Sub New()
         Directory.CreateDirectory(_folder)
@@ -30,19 +30,23 @@ Public Class PayRouterTests
         _switch.Start()
         File.WriteAllText(_folder & "PrclientConfig.xml",
             "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
-            "<TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts>" & String.Concat(Timeouts.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>")) & "</TIMEOUTSANDATTEMPTS>" &
+            "<TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts>" & String.Concat(Timeouts.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>")) & "<PingTimeout>1</PingTimeout></TIMEOUTSANDATTEMPTS>" &
             "<SMARTMANAGER><InternalComms>TRUE</InternalComms><ConfigFileLocation>" & _folder & "</ConfigFileLocation>" &
             "<TransFileLocation>" & _folder & "</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A processor left logged in keeps its connection's idle timer, which later tests' reads would run.
+        _processors.ForEach(Sub(processor) processor.LogoutClient())
         _switch.Stop()
         Directory.Delete(_folder, True)
     End Sub
 
     ' A processor that keeps its login, as the Guardian server (027) makes it, logging its XML.
+    Private ReadOnly _processors As New List(Of PayRouterProcessor)
     Private Function LoggedInProcessor() As PayRouterProcessor
         Dim processor As New PayRouterProcessor(True, _folder & "PrclientConfig.xml", True, _folder & "log.xml")
+        _processors.Add(processor)
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.LoginClient(MerchantId, ClientId, Password, Nothing))
         Return processor
     End Function

@@ -48,12 +48,12 @@ Public Class PrClientJobsTests
     ''' section, which over TCP/IP means level 3 with the key exchange.</summary>
     Private Function Config(secure As Boolean) As PRClientParms
         Dim timeouts As String = String.Concat({"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry",
-            "GenerateReport", "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "Ping", "ReceiptInfo",
+            "GenerateReport", "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "ReceiptInfo",
             "ConfirmTransaction", "PetrolProductEnquiry"}.Select(Function(n) "<" & n & "Timeout>10</" & n & "Timeout>"))
         File.WriteAllText(_folder & "PrclientConfig.xml",
             "<PRCLIENTCONFIGURATION><OPERATINGMODE><Mode>0</Mode></OPERATINGMODE>" &
             "<TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
-            "<TIMEOUTSANDATTEMPTS>" & timeouts & "<TerminalInstructionTimeOut>10</TerminalInstructionTimeOut><ConnectAttempts>1</ConnectAttempts></TIMEOUTSANDATTEMPTS>" &
+            "<TIMEOUTSANDATTEMPTS>" & timeouts & "<PingTimeout>1</PingTimeout><TerminalInstructionTimeOut>10</TerminalInstructionTimeOut><ConnectAttempts>1</ConnectAttempts></TIMEOUTSANDATTEMPTS>" &
             "<SMARTMANAGER><InternalComms>TRUE</InternalComms><OfflineModeEnabled>TRUE</OfflineModeEnabled><EncryptTransFile>FALSE</EncryptTransFile>" &
             "<ConfigFileLocation>" & _folder & "</ConfigFileLocation><TransFileLocation>" & _folder & "</TransFileLocation></SMARTMANAGER>" &
             If(secure, "<ENCRYPTION><KeyFileLocation>" & _folder & "</KeyFileLocation></ENCRYPTION>", "") &
