@@ -42,8 +42,10 @@ Public Class PayRouterTests
         Directory.Delete(_folder, True)
     End Sub
 
-    ' A processor that keeps its login, as the Guardian server (027) makes it, logging its XML.
+    ' The processors made by LoggedInProcessor, logged out when the class is done.
     Private ReadOnly _processors As New List(Of PayRouterProcessor)
+
+    ' A processor that keeps its login, as the Guardian server (027) makes it, logging its XML.
     Private Function LoggedInProcessor() As PayRouterProcessor
         Dim processor As New PayRouterProcessor(True, _folder & "PrclientConfig.xml", True, _folder & "log.xml")
         _processors.Add(processor)
