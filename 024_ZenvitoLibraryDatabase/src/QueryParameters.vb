@@ -265,14 +265,23 @@ Public Class QueryParameters
                     sqlForLogging = sqlForLogging.Replace(_parameters(n).name, "'**********'")
                 Else
                     ' e.g. @name with value Smith turns "WHERE n=@name" into "WHERE n='Smith'".
-                    ' Every value is quoted whatever its type, so the result is for reading in the
-                    ' trace, not for execution.
+                    ' Every value is quoted whatever its type; GetSqlForExecution gives the text to execute.
                     sqlForLogging = sqlForLogging.Replace(_parameters(n).name, "'" & _parameters(n).value.ToString() & "'")
                 End If
             Next
         End If
 
         Return sqlForLogging
+    End Function
+
+    '/ For a provider that sends plain sql text: each parameter's real value, quoted, with a quote
+    '/ in the value doubled so that it can't end the string.
+    Public Function GetSqlForExecution(parameterizedSql As String) As String
+        Dim sql As String = parameterizedSql
+        For n As Integer = 0 To _parameterCount - 1
+            sql = sql.Replace(_parameters(n).name, "'" & _parameters(n).value.ToString().Replace("'", "''") & "'")
+        Next
+        Return sql
     End Function
 
 End Class

@@ -182,10 +182,9 @@ Friend Class SqlServiceDatabaseReader
             _removeTableName = True
         End If
 
-        ' The command executes the text returned by GetSqlForLogging, not the sql passed in.
-        ' The same text is written to the debug log.
-        sql = queryParameters.GetSqlForLogging(sql)
-        Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, sql, 0, Nothing, -1)
+        ' The debug log gets the text with sensitive values masked; the command executes the real values.
+        Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, queryParameters.GetSqlForLogging(sql), 0, Nothing, -1)
+        sql = queryParameters.GetSqlForExecution(sql)
 
         _command = New SqlServiceCommand
         returnValue = _command.ExecuteReader(_connection, _connectionStringBuilder, sql, fieldDefinition)

@@ -191,9 +191,9 @@ Class SqlServiceProvider
 
             Dim ssCommand As New SqlServiceCommand()
 
-            ' The text from GetSqlForLogging replaces sql, and that replaced text is what gets
-            ' executed.
-            sql = queryParameters.GetSqlForLogging(sql) 'log sql passed to execute nonquery 
+            ' The log gets the text with sensitive values masked; the command executes the real values.
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Debug, queryParameters.GetSqlForLogging(sql), 0, Nothing, -1) 'log sql passed to execute nonquery 
+            sql = queryParameters.GetSqlForExecution(sql)
 
             rowsAffected = ssCommand.ExecuteNonQuery(_connection, _connectionStringBuilder, sql, asyncExecute)
             If (rowsAffected = -1) Then
@@ -241,9 +241,9 @@ Class SqlServiceProvider
 
             Dim ssCommand As New SqlServiceCommand()
 
-            ' The text from GetSqlForLogging replaces sql, and that replaced text is what gets
-            ' executed.
-            sql = queryParameters.GetSqlForLogging(sql) 'log sql passed to execute scaler 
+            ' The log gets the text with sensitive values masked; the command executes the real values.
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Debug, queryParameters.GetSqlForLogging(sql), 0, Nothing, -1) 'log sql passed to execute scaler 
+            sql = queryParameters.GetSqlForExecution(sql)
 
             If (ssCommand.ExecuteScaler(_connection, _connectionStringBuilder, sql, retrievedValue, fieldDefinition) <> 0) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, "ExecuteScaler failed", 0, _errorInfo, -1)

@@ -20,7 +20,7 @@ Public Class DatabaseTests
         db.BeginTransaction()
         Dim insert As New QueryParameters
         insert.AddParameter("@id", SqlFieldDefinition.FieldType.INTEGER, 90001)
-        insert.AddParameter("@name", SqlFieldDefinition.FieldType.STRING, "Corner Stores")
+        insert.AddParameter("@name", SqlFieldDefinition.FieldType.STRING, "O'Hara's Stores", True)   ' sensitive, and quoted
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO Merchants_T (MerchantId, MerchantName) VALUES (@id, @name)", False, insert))
 
         Dim fields As New SqlFieldDefinition
@@ -30,14 +30,14 @@ Public Class DatabaseTests
         Dim name As New SqlFieldDefinition
         name.AddField("MerchantName", SqlFieldDefinition.FieldType.STRING, 32)
         Assert.Equal(0, db.ExecuteScaler("SELECT MerchantName FROM Merchants_T WHERE MerchantId=@id", value, name, Param("@id", 90001)))
-        Assert.Equal("Corner Stores", value)
+        Assert.Equal("O'Hara's Stores", value)
 
         Dim reader As IDatabaseReader = db.GetDatabaseReader()
         Assert.Equal(0, reader.ExecuteReader("SELECT MerchantId, MerchantName FROM Merchants_T WHERE MerchantId=@id", False, fields, Param("@id", 90001)))
         Assert.True(reader.HaveRecords)
         Dim record As DatabaseRecord = reader.GetRecord()
         Assert.Equal(90001, record.GetIntegerValue("MerchantId"))
-        Assert.Equal("Corner Stores", record.GetStringValue("MerchantName"))
+        Assert.Equal("O'Hara's Stores", record.GetStringValue("MerchantName"))
         Assert.Null(reader.GetRecord())
         reader.CloseReader()
 

@@ -258,6 +258,7 @@ Public Class PayRouterDatabaseToolsTests
         Assert.Equal(0, unlock.GetClientstoUnlock(_db, "PR028M", "PR028C"))
         Assert.Equal(28002, unlock.GetClientId(0, 0))
         Assert.Equal(0, unlock.UnlockClient(_db, 28001, 28002))
+        Assert.Equal(0, unlock.UnlockClient(_db, 28001, 28002))   ' already unlocked: still a success
 
         Dim client As DataRow = Execute("SELECT Locked, LoggedIn, Checksum FROM Clients_T WHERE ClientId = ?", 28002).Rows(0)
         Assert.Equal(0, CInt(client("Locked")))
