@@ -276,65 +276,240 @@ Public Class HandleXML
 
     End Function
 
+    ''' <summary>
+    ''' Logs to the client's log file named in GuardianConfig.xml.
+    ''' </summary>
     Public Sub InitialiseClientLog()
-
+        Dim config As New Zenvito.Library.GuardianConfiguration.GuardianConfig
+        Zenvito.Library.GuardianConfiguration.LoadGuardianConfig(config)
+        ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.File, FileSystem.ParsePath(config.ClientConfig.LogFileLocation) & config.ClientConfig.LogFileName)
     End Sub
 
+    ''' <summary>
+    ''' Logs to the server's log file named in GuardianConfig.xml.
+    ''' </summary>
     Public Sub InitialiseLog()
-
+        Dim config As New Zenvito.Library.GuardianConfiguration.GuardianConfig
+        Zenvito.Library.GuardianConfiguration.LoadGuardianConfig(config)
+        ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.File, FileSystem.ParsePath(config.ServerConfig.LogFileLocation) & config.ServerConfig.LogFileName)
     End Sub
 
     Public Sub CreateTillInformationNode(ByRef tillInformation As TillInformation, ByRef writer As XmlTextWriter)
         WriteNode(writer, "TillInformation", tillInformation)
     End Sub
 
+    ''' <summary>
+    ''' The TillInformation node: the one under the root of a log the IFSF tester recorded, else
+    ''' the first in the file.
+    ''' </summary>
     Public Function ReadTillInfo(pathAndFileName As String, ByRef tillInformation As TillInformation, Optional isIfsfFile As Boolean = False) As PARSEFILETYPE
-
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, If(isIfsfFile, "/*/", "//") & "TillInformation", nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then
+            tillInformation = New TillInformation
+            result = ReadProperties(nodes(0), tillInformation)
+        End If
+        Return result
     End Function
+    ''' <summary>
+    ''' The fuel products of the file, kept for AddFuelParameterNode(pathAndFile).
+    ''' </summary>
     Public Function ReadFuelInformation(pathAndFileName As String) As PARSEFILETYPE
-
+        Return ReadFuelInfo(pathAndFileName, _fuelProductInfo)
     End Function
 
     Public Function ReadFuelInfo(pathAndFileName As String, ByRef fuelProductInfo() As FuelProductInformation, Optional isIfsfFile As Boolean = False) As PARSEFILETYPE
-
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, If(isIfsfFile, "/*/", "//") & "FuelProducts", nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then
+            Dim products As New List(Of FuelProductInformation)
+            For Each node As XmlNode In nodes(0).SelectNodes("FuelProduct")
+                products.Add(New FuelProductInformation)
+                result = ReadProperties(node, products(products.Count - 1))
+                If result <> PARSEFILETYPE.PARSE_OK Then Return result
+            Next
+            fuelProductInfo = products.ToArray()
+        End If
+        Return result
     End Function
 
+    ''' <summary>
+    ''' The TransactionParameters node with its prompt-data and question-reply rows.
+    ''' </summary>
     Public Function ReadTransactionParameters(pathAndFileName As String, ByRef transactionParameters As TransactionParameters) As PARSEFILETYPE
-
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, "//TransactionParameters", nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then
+            Dim parameters As New TransactionParameters
+            result = ReadProperties(nodes(0), parameters)
+            Dim index As Integer = 0
+            For Each row As XmlNode In nodes(0).SelectNodes("PromptData")
+                If index < 5 Then parameters.SetQuestionAndData(index, row.Attributes("Message").Value, row.Attributes("Data").Value)
+                index += 1
+            Next
+            index = 0
+            For Each row As XmlNode In nodes(0).SelectNodes("QuestionReply")
+                If index < 5 Then parameters.SetQuestionAndReply(index, row.Attributes("Message").Value, row.Attributes("Reply").Value)
+                index += 1
+            Next
+            transactionParameters = parameters
+        End If
+        Return result
     End Function
 
+    ''' <summary>
+    ''' The ExpectedError and IgnoredError elements under the root of an error check file.
+    ''' </summary>
     Public Function ReadErrorCheckParameters(pathAndFileName As String, ByRef errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
-
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, "/*", nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then
+            errorCheckingParameters = New ErrorCheckingParameters
+            For Each node As XmlNode In nodes(0).SelectNodes("ExpectedError")
+                errorCheckingParameters.ExpectedErrors.Add(node.InnerText)
+            Next
+            For Each node As XmlNode In nodes(0).SelectNodes("IgnoredError")
+                errorCheckingParameters.IgnoredErrors.Add(node.InnerText)
+            Next
+        End If
+        Return result
     End Function
     Public Function UpdateErrorCheckFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
 
     End Function
 
+    ''' <summary>
+    ''' As ReadTransactionParameters, with the questions and value prompts that the IFSF tester
+    ''' answered (its ClientInstruction nodes) put in the free rows, the first answer of each
+    ''' message.
+    ''' </summary>
     Public Function ReadTransactionParametersFromIfsfFile(pathAndFileName As String, ByRef transactionParameters As TransactionParameters) As PARSEFILETYPE
-
+        Dim parameters As TransactionParameters = Nothing
+        Dim result As PARSEFILETYPE = ReadTransactionParameters(pathAndFileName, parameters)
+        If result <> PARSEFILETYPE.PARSE_OK Then Return result
+        Dim nodes As XmlNodeList = Nothing
+        Dim message As String = ""
+        Dim answer As String = ""
+        ReadNodes(pathAndFileName, "/*/ClientInstruction", nodes)
+        For Each node As XmlNode In nodes
+            Dim instruction As New ClientInstruction
+            result = ReadProperties(node, instruction)
+            If result <> PARSEFILETYPE.PARSE_OK Then Return result
+            For index As Integer = 0 To 4
+                If instruction.Instruction = ClientInstruction.InstructionType.AskQuestion Then
+                    parameters.GetQuestionAndReply(index, message, answer)
+                    If message = "" Then parameters.SetQuestionAndReply(index, instruction.Message1, CStr(instruction.QuestionResponse))
+                ElseIf instruction.Instruction = ClientInstruction.InstructionType.GetValue Then
+                    parameters.GetQuestionAndData(index, message)
+                    If message = "" Then parameters.SetQuestionAndData(index, instruction.Message1, instruction.EnterdValue)
+                Else
+                    Exit For
+                End If
+                If message = "" OrElse message = instruction.Message1 Then Exit For
+            Next
+        Next
+        transactionParameters = parameters
+        Return PARSEFILETYPE.PARSE_OK
     End Function
 
     Public Function UpdateConfigFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef tillInformation As TillInformation, ByRef transactionParameters As TransactionParameters, ByRef fuelProductInfo() As FuelProductInformation) As PARSEFILETYPE
 
     End Function
+    ''' <summary>
+    ''' The version of the Guardian client library the transactions run through.
+    ''' </summary>
     Public Function ReadSoftwareVersion() As String
-
+        Return GetType(TransactionHook).Assembly.GetName().Version.ToString()
     End Function
 
+    ''' <summary>
+    ''' The .NET Framework 4.5 or later release installed, from the Release value of its setup key;
+    ''' "" when the key is missing.
+    ''' </summary>
     Public Function GetDotNetFrameWorkVersion() As String
-
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full\")
+            If key Is Nothing OrElse key.GetValue("Release") Is Nothing Then Return ""
+            Return CheckFor45PlusVersion(CInt(key.GetValue("Release")))
+        End Using
     End Function
 
     Private Function CheckFor45PlusVersion(ByVal releaseKey As Integer) As String
-
+        Dim releases() As Integer = {528040, 461808, 461308, 460798, 394802, 394254, 393295, 379893, 378675, 378389}
+        Dim versions() As String = {"4.8", "4.7.2", "4.7.1", "4.7", "4.6.2", "4.6.1", "4.6", "4.5.2", "4.5.1", "4.5"}
+        For index As Integer = 0 To releases.Length - 1
+            If releaseKey >= releases(index) Then Return versions(index)
+        Next
+        Return ""
     End Function
 
+    ''' <summary>
+    ''' The reply recorded for the question message1 (ReadTransactionParametersFromIfsfFile);
+    ''' True, the default reply of TransactionParameters, when none is.
+    ''' </summary>
     Public Function ReadQuestionResponse(pathAndFile As String, message1 As String) As Boolean
-
+        Dim parameters As New TransactionParameters
+        Dim message As String = ""
+        Dim answer As String = ""
+        ReadTransactionParametersFromIfsfFile(pathAndFile, parameters)
+        For index As Integer = 0 To 4
+            Dim reply As Boolean = parameters.GetQuestionAndReply(index, message, answer)
+            If message = message1 Then Return reply
+        Next
+        Return True
     End Function
 
+    ''' <summary>
+    ''' The value recorded for the prompt message1 (ReadTransactionParametersFromIfsfFile); ""
+    ''' when none is.
+    ''' </summary>
     Public Function ReadTransactionPromptData(pathAndFile As String, message1 As String) As String
+        Dim parameters As New TransactionParameters
+        Dim message As String = ""
+        ReadTransactionParametersFromIfsfFile(pathAndFile, parameters)
+        For index As Integer = 0 To 4
+            Dim data As String = parameters.GetQuestionAndData(index, message)
+            If message = message1 Then Return data
+        Next
+        Return ""
+    End Function
 
+    ''' <summary>
+    ''' Loads the file and selects the nodes at xPath; NODE_MISSING when there is none.
+    ''' </summary>
+    Private Function ReadNodes(pathAndFileName As String, xPath As String, ByRef nodes As XmlNodeList) As PARSEFILETYPE
+        Dim doc As New XmlDocument
+        nodes = doc.ChildNodes
+        If Not IO.File.Exists(pathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            doc.Load(pathAndFileName)
+            nodes = doc.SelectNodes(xPath)
+            Return If(nodes.Count = 0, PARSEFILETYPE.NODE_MISSING, PARSEFILETYPE.PARSE_OK)
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Sets each property of item from the child element named after it, as WriteProperties
+    ''' wrote it (enums as their numbers).
+    ''' </summary>
+    Private Shared Function ReadProperties(node As XmlNode, item As Object) As PARSEFILETYPE
+        For Each prop As Reflection.PropertyInfo In item.GetType().GetProperties()
+            Dim element As XmlElement = node(prop.Name)
+            If element IsNot Nothing AndAlso prop.CanWrite AndAlso prop.GetIndexParameters().Length = 0 Then
+                Try
+                    If prop.PropertyType.IsEnum Then
+                        prop.SetValue(item, [Enum].ToObject(prop.PropertyType, TextUtils.ConvertToInt(element.InnerText)), Nothing)
+                    Else
+                        prop.SetValue(item, Convert.ChangeType(element.InnerText, prop.PropertyType), Nothing)
+                    End If
+                Catch ex As FormatException
+                    Return PARSEFILETYPE.DATA_NOT_INTEGER
+                End Try
+            End If
+        Next
+        Return PARSEFILETYPE.PARSE_OK
     End Function
     ''' <summary>
     ''' Starts a new log file (its folder is made if missing) whose root holds the till
@@ -397,14 +572,15 @@ Public Class HandleXML
     ''' expects.
     ''' </summary>
     Public Function AddTransactionInfoNode(pathAndFile As String) As String
-
+        If _transactionInfo Is Nothing OrElse AddTransactionInfoNode(_transactionInfo, pathAndFile) <> PARSEFILETYPE.PARSE_OK Then Return ""
+        Return _transactionInfo.ResponseCode.ToString
     End Function
     ''' <summary>
     ''' Overloaded with the next method. This one takes only the path; the other also takes a
     ''' fuel product array and an optional count that defaults to -1.
     ''' </summary>
     Public Function AddFuelParameterNode(pathAndFile As String) As PARSEFILETYPE
-
+        Return AddFuelParameterNode(pathAndFile, _fuelProductInfo)
     End Function
     ''' <summary>
     ''' The first fuelProductInfoCount products (all of them for -1; none for an array that is
@@ -514,45 +690,127 @@ Public Class HandleXML
 
     End Function
 
+    ''' <summary>
+    ''' Starts the time window of the log check now and clears the errors of the last check.
+    ''' </summary>
     Public Sub SetTestStartDateTime()
-
+        _testStartDateTime = GetUnixDateTimeInMilliSeconds(GetDateStamp())
+        _checkLogFileErrorMessage = ""
+        _checkLogFileExceptionMessage = ""
     End Sub
 
+    ''' <summary>
+    ''' Checks the log file from SetTestStartDateTime till now (CheckLogFile).
+    ''' </summary>
     Public Function CheckForExceptionAndErrorInLogFiles(pathLogFileName As String, Optional pathErrorCheckFileName As String = "") As PARSEFILETYPE
-
+        If _testStartDateTime = 0 Then Return PARSEFILETYPE.DATE_TIME_NOT_SET
+        If Not IO.Directory.Exists(IO.Path.GetDirectoryName(IO.Path.GetFullPath(pathLogFileName))) Then Return PARSEFILETYPE.DIRECTORY_NOT_FOUND
+        Return CheckLogFile(pathLogFileName, _testStartDateTime, GetUnixDateTimeInMilliSeconds(GetDateStamp()), pathErrorCheckFileName)
     End Function
 
+    ''' <summary>
+    ''' The name after the last \ or / of the path.
+    ''' </summary>
     Public Function GetFileName(ByRef fileNameAndPath As String) As String
-
+        Return fileNameAndPath.Substring(fileNameAndPath.LastIndexOfAny({"\"c, "/"c}) + 1)
     End Function
 
 
+    ''' <summary>
+    ''' Adds the message of each ERROR entry of the log file to the expected errors.
+    ''' </summary>
     Public Function LogFileErrorsToList(fileLogPathName As String, errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
-
+        If Not IO.File.Exists(fileLogPathName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        For Each line As String In IO.File.ReadAllLines(fileLogPathName)
+            If GetUnixDateTimeInMilliSeconds(line) <> 0 AndAlso line.Substring(LOG_STAMP_LENGTH).StartsWith(" ERROR ") Then
+                errorCheckingParameters.ExpectedErrors.Add(line.Substring(LOG_STAMP_LENGTH + 7))
+            End If
+        Next
+        Return PARSEFILETYPE.PARSE_OK
     End Function
     ''' <summary>
     ''' startDateTime and endDateTime are Long, the same type GetUnixDateTimeInMilliSeconds
     ''' returns.
     ''' </summary>
+    ''' <summary>
+    ''' The EXCEPTION entries and the unexpected ERROR entries of the log between the two times,
+    ''' and the expected errors of the error check file that are not there, go to the messages of
+    ''' the getters; EXCEPTION_FOUND before ERROR_FOUND.
+    ''' </summary>
     Public Function CheckLogFile(fileLogPathName As String, startDateTime As Long, endDateTime As Long, Optional errorCheckFile As String = "") As PARSEFILETYPE
-
+        Dim errorCheckingParameters As New ErrorCheckingParameters
+        Dim exceptionFound As Boolean = False
+        Dim errorFound As Boolean = False
+        Dim result As PARSEFILETYPE = PARSEFILETYPE.PARSE_OK
+        If Not IO.File.Exists(fileLogPathName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        If errorCheckFile <> "" Then result = ReadErrorCheckParameters(errorCheckFile, errorCheckingParameters)
+        If result <> PARSEFILETYPE.PARSE_OK Then Return result
+        Dim expectedErrorFound(errorCheckingParameters.ExpectedErrors.Count - 1) As Boolean
+        ' Lines without a timestamp continue the entry above them (an exception's stack trace).
+        For Each line As String In IO.File.ReadAllLines(fileLogPathName)
+            Dim lineTime As Long = GetUnixDateTimeInMilliSeconds(line)
+            If lineTime < startDateTime OrElse lineTime > endDateTime Then Continue For
+            If line.Substring(LOG_STAMP_LENGTH).StartsWith(" EXCEPTION ") Then
+                exceptionFound = True
+                _checkLogFileExceptionMessage &= line & vbCrLf
+            ElseIf line.Substring(LOG_STAMP_LENGTH).StartsWith(" ERROR ") AndAlso UnexpectedError(line, errorCheckingParameters, expectedErrorFound) Then
+                errorFound = True
+                _checkLogFileErrorMessage &= line & vbCrLf
+            End If
+        Next
+        For index As Integer = 0 To expectedErrorFound.Length - 1
+            If Not expectedErrorFound(index) Then
+                errorFound = True
+                _checkLogFileErrorMessage &= "Expected error not found: " & errorCheckingParameters.ExpectedErrors(index) & vbCrLf
+            End If
+        Next
+        If exceptionFound Then Return PARSEFILETYPE.EXCEPTION_FOUND
+        Return If(errorFound, PARSEFILETYPE.ERROR_FOUND, PARSEFILETYPE.PARSE_OK)
     End Function
+    ''' <summary>
+    ''' False for an expected error (which is marked found) or an ignored one.
+    ''' </summary>
     Private Function UnexpectedError(line As String, ByRef errorCheckingParameters As ErrorCheckingParameters, ByRef expectedErrorFound() As Boolean) As Boolean
-
+        Dim unexpected As Boolean = True
+        For index As Integer = 0 To expectedErrorFound.Length - 1
+            If line.Contains(errorCheckingParameters.ExpectedErrors(index)) Then
+                expectedErrorFound(index) = True
+                unexpected = False
+            End If
+        Next
+        For Each ignored As String In errorCheckingParameters.IgnoredErrors
+            If line.Contains(ignored) Then unexpected = False
+        Next
+        Return unexpected
     End Function
     Public Function GetCheckLogFileErrorAndException() As String
-
+        Return _checkLogFileErrorMessage & _checkLogFileExceptionMessage
     End Function
 
     Public Function GetCheckLogFileException() As String
+        Return _checkLogFileExceptionMessage
     End Function
 
-    Public Function GetUnixDateTimeInMilliSeconds(line As String) As Long
+    ''' <summary>
+    ''' Length of the timestamp that starts each entry of a log (ApplicationLog, GetDateStamp).
+    ''' </summary>
+    Private Const LOG_STAMP_LENGTH As Integer = 23
 
+    ''' <summary>
+    ''' The time of the timestamp that starts the line, in milliseconds since 1970 (UTC); 0 for a
+    ''' line that starts with none.
+    ''' </summary>
+    Public Function GetUnixDateTimeInMilliSeconds(line As String) As Long
+        Dim stamp As DateTime
+        If line Is Nothing OrElse line.Length < LOG_STAMP_LENGTH OrElse Not DateTime.TryParseExact(line.Substring(0, LOG_STAMP_LENGTH), "yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, stamp) Then Return 0
+        Return New DateTimeOffset(stamp).ToUnixTimeMilliseconds()
     End Function
 
     Public Function ObtainRootNodeName(pathAndFileName As String, ByRef rootNodeName As String) As PARSEFILETYPE
-
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, "/*", nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then rootNodeName = nodes(0).Name
+        Return result
     End Function
 
     Private Function ReadMetaDataFromTemplateFile(ByRef xmlTemplateDoc As XmlDocument) As Integer
@@ -591,8 +849,14 @@ Public Class HandleXML
 
     End Sub
 
+    ''' <summary>
+    ''' The date and time written in fromFormat, written again in toFormat; unchanged when it does
+    ''' not fit fromFormat.
+    ''' </summary>
     Public Function ConvertDateTimeStampFormat(inputDateString As String, fromFormat As String, toFormat As String) As String
-
+        Dim stamp As DateTime
+        If Not DateTime.TryParseExact(inputDateString, fromFormat, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, stamp) Then Return inputDateString
+        Return stamp.ToString(toFormat, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
