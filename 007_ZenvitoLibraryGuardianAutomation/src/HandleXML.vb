@@ -749,7 +749,7 @@ Public Class HandleXML
         ' Lines without a timestamp continue the entry above them (an exception's stack trace).
         For Each line As String In IO.File.ReadAllLines(fileLogPathName)
             Dim lineTime As Long = GetUnixDateTimeInMilliSeconds(line)
-            If lineTime < startDateTime OrElse lineTime > endDateTime Then Continue For
+            If lineTime = 0 OrElse lineTime < startDateTime OrElse lineTime > endDateTime Then Continue For
             If line.Substring(LOG_STAMP_LENGTH).StartsWith(" EXCEPTION ") Then
                 exceptionFound = True
                 _checkLogFileExceptionMessage &= line & vbCrLf
