@@ -57,12 +57,11 @@ Module UpdateGuardianConfiguration
         ' Examine the standard parameters for validity
         If CmdLine.ValidateParameterValues() = 0 Then
 
-          ' UpdateFiles returns no result and logs its own failures, so the exit code below
-          ' becomes 0 whenever it returns.
-          UpdateFiles(CmdLine.GetParameterValue(commandlineGuardianConfigFolder))
+          ' UpdateFiles logs its own failures and gives 0 only when the configuration loaded and
+          ' the client file was written.
+          Environment.ExitCode = UpdateFiles(CmdLine.GetParameterValue(commandlineGuardianConfigFolder))
 
           'Log end of processing
-          Environment.ExitCode = 0  'Successful
           ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, Concatenate("Utility ExitCode=", Environment.ExitCode), 0, Nothing)
 
           CmdLine.LogUtilityEnd()
@@ -87,10 +86,11 @@ Module UpdateGuardianConfiguration
 
   End Sub
 
-  Private Sub UpdateFiles(ByVal configFileLocation As String)
+  Private Function UpdateFiles(ByVal configFileLocation As String) As Integer
     Dim configFiles As New GuardianConfigurationFiles
     Dim defaultDrive As String
 
+    UpdateFiles = 1  'Error
     Try
       'Load configuration fields
       _configClass = New GuardianConfig
@@ -101,16 +101,19 @@ Module UpdateGuardianConfiguration
         defaultDrive = "C:\"
       End If
 
-      ' A nonzero result skips every update, and nothing is logged at this level.
+      ' A nonzero result skips every update; LoadGuardianConfig has logged why.
       If (LoadGuardianConfig(_configClass, defaultDrive) = 0) Then
         configFiles.UpdatePRClientConfigDependentFields(configFileLocation, _configClass, defaultDrive)
 
         'Write out the GuardianConfig.xml file so that all the XML node are updated.
         'If something is different in XML, it is updated automatically.
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Writing Configuration to " & Concatenate(ParsePath(configFileLocation, FileSystem.OS.Undefined), "GuardianConfig.xml"), 0, Nothing)
+        ' It goes back where it was loaded from (the server config location under defaultDrive).
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Writing Configuration to " & Concatenate(_configClass.ServerConfig.ConfigFileLocation, "GuardianConfig.xml"), 0, Nothing)
         ' A nonzero result stops the Zontalk and TMS steps, so those only run after the client
         ' file was written.
-        If (configFiles.UpdatePrClientFile(_configClass, configFileLocation, defaultDrive) <> 0) Then
+        If (WriteConfigFile(defaultDrive, _configClass) <> 0) Then
+          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Configuration and installation failed [" & ConfigErrorInfo.ErrorMessage & "]", 0, Nothing)
+        ElseIf (configFiles.UpdatePrClientFile(_configClass, configFileLocation, defaultDrive) <> 0) Then
           ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Configuration failed [" & ConfigErrorInfo.ErrorMessage & "]", 0, Nothing)
         Else
           'write to Zontalk
@@ -154,13 +157,14 @@ Module UpdateGuardianConfiguration
           Else
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Configuration and installation successful", 0, Nothing)
           End If
+          UpdateFiles = 0  'Successful
         End If
       End If
     Catch e As Exception
-      ' Errors are logged and not rethrown, so the caller never sees them.
+      ' Errors are logged and not rethrown; the caller sees them only as a result of 1.
       ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, e.Message, 0, Nothing)
     End Try
-  End Sub
+  End Function
 #End Region 'Methods
 
 End Module

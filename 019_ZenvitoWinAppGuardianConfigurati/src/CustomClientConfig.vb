@@ -775,7 +775,14 @@ Public Class CustomClientConfig
         fieldInfo.SetValue(isReadOnlyAttribute, isReadOnly)
     End Sub
 
+    ''' <summary>
+    ''' Shows or hides one property in the grid the same way: the flag inside its
+    ''' BrowsableAttribute ("browsable"; on Mono "<Browsable>k__BackingField") is set.
+    ''' </summary>
     Private Sub MakeFieldBrowsable(ByVal fieldname As String, ByVal browsable As Boolean)
+        Dim browsableAttribute As BrowsableAttribute = TypeDescriptor.GetProperties(Me.GetType)(fieldname).Attributes(GetType(BrowsableAttribute))
+        Dim fieldInfo As FieldInfo = If(browsableAttribute.GetType.GetField("browsable", BindingFlags.NonPublic Or BindingFlags.Instance), browsableAttribute.GetType.GetField("<Browsable>k__BackingField", BindingFlags.NonPublic Or BindingFlags.Instance))
+        fieldInfo.SetValue(browsableAttribute, browsable)
     End Sub
 
 End Class

@@ -141,9 +141,6 @@ Public Class MainGuardianConfiguration
             ' gets written holds encrypted passwords.
             EncryptPasswords(_configClass)
 
-            configFiles.UpdatePRClientConfigDependentFields(_configFileLocation, _configClass, _configDrive)
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Writing Configuration to " & TextUtils.Concatenate(FileSystem.ParsePath(_configFileLocation), "GuardianConfig.xml"), 0, Nothing)
-
             ' The width and height limits apply only to display mode 2, where the user enters
             ' their own size. Modes 0 and 1 skip straight to the position check.
             If _configClass.ClientConfig.DisplayMode = 2 Then
@@ -258,6 +255,8 @@ Public Class MainGuardianConfiguration
             ' Files are written only if no dialog above blocked the save. UpdatePrClientFile runs
             ' only when WriteConfigFile returned 0.
             If Not displayError Then
+                configFiles.UpdatePRClientConfigDependentFields(_configFileLocation, _configClass, _configDrive)
+                ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Writing Configuration to " & TextUtils.Concatenate(FileSystem.ParsePath(_configFileLocation), "GuardianConfig.xml"), 0, Nothing)
                 If WriteConfigFile(_configDrive, _configClass) <> 0 Then
                     MsgBox("Configuration and installation failed." & vbCrLf & ConfigErrorInfo.ErrorMessage)
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Configuration and installation failed [" & ConfigErrorInfo.ErrorMessage & "]")
@@ -1245,7 +1244,7 @@ Public Class MainGuardianConfiguration
         Dim tms As New TmsCall
         tms.UpdateTmsScript(_configClass.ServerConfig.PayrouterMerchantID, _configClass.ServerConfig.PayrouterClientID,
                                       _configFileLocation, _configClass.ServerConfig.MerchantsCurrency, _configClass.ServerConfig.MerchantsAcquirer,
-                                      _configClass.ServerConfig.MerchantsFuelType, Not runSwipeCardForm, _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
+                                      New GuardianConfigurationFiles().GetZontalkAppPrefix(_configFileLocation, _configClass.ServerConfig.MerchantsFuelType), Not runSwipeCardForm, "COM" & _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
         Dim swipeCardForm As New TMSForm
         swipeCardForm.ShowDialog()
         configFileLocation = _configFileLocation

@@ -361,8 +361,9 @@ Public Class GuardianConfigurationFiles
 
             SetPrKeyFile(path, guardianConfig)
 
-            ' Success means only that no exception escaped here; failures inside the Update steps
-            ' are logged but not returned.
+            ' Success means that no exception escaped here and the file was there to update; other
+            ' failures inside the Update steps are logged but not returned.
+            If Not File.Exists(IO.Path.Combine(path, prClientConfigName)) Then Return ErrorCodes.Failure
             Return ErrorCodes.Success
 
 

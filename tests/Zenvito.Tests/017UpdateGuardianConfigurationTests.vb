@@ -29,13 +29,15 @@ Public Class UpdateGuardianConfigurationTests
     End Function
 
     <Fact>
-    Public Sub RewritesTheFilesOfAConfigurationFolderFromGuardianConfigAndRefusesAMissingFolder()
+    Public Sub RewritesTheFilesOfAConfigurationFolderFromGuardianConfigAndFailsWhereItCannot()
         Dim drive As String = Path.Combine(Path.GetTempPath(), "zt017-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Dim driveConfig As String = ShippedCopy(Path.Combine(drive, "norsato", "guardian", "config"))
         File.WriteAllText(driveConfig & "GuardianConfig.xml", File.ReadAllText(driveConfig & "GuardianConfig.xml").Replace("<ChipAndPinPort>20009<", "<ChipAndPinPort>20031<").Replace("<ChipandPinComPort>1<", "<ChipandPinComPort>3<"))
         Dim folder As String = ShippedCopy(Path.Combine(drive, "copy"))
 
         Assert.Equal(0, Run(drive, "-guardianconfigfolder """ & folder & """ -logfile """ & drive & "update.log"""))
+        ' GuardianConfig.xml is written back where it was loaded from, its locations filled in.
+        Assert.Contains("<ConfigFileLocation>" & driveConfig & "</ConfigFileLocation>", File.ReadAllText(driveConfig & "GuardianConfig.xml"))
 
         ' GuardianConfig.xml comes from the drive; the folder's own files are rewritten.
         Dim prClient As New XmlDocument
@@ -50,6 +52,12 @@ Public Class UpdateGuardianConfigurationTests
 
         Assert.Equal(1, Run(drive, "-guardianconfigfolder """ & Path.Combine(drive, "missing") & """ -logfile """ & drive & "missing.log"""))
         Assert.Contains("Folder does not exist", File.ReadAllText(drive & "missing.log"))
+        ' A folder without a client file to write, or a GuardianConfig.xml that does not load, fails.
+        Dim empty As String = Path.Combine(drive, "empty")
+        Directory.CreateDirectory(empty)
+        Assert.Equal(1, Run(drive, "-guardianconfigfolder """ & empty & """"))
+        File.WriteAllText(driveConfig & "GuardianConfig.xml", "<GuardianConfig><ServerConfig>")
+        Assert.Equal(1, Run(drive, "-guardianconfigfolder """ & folder & """"))
     End Sub
 
 End Class

@@ -141,7 +141,8 @@ Public Class GuardianConfigurationAppTests
         client.LeftTwips = -1
         _dialogs.Clear()
         Click("btnOk")
-        Dim cancelled As String = String.Join(",", _dialogs)
+        Dim drive As String = Path.GetDirectoryName(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+        Dim cancelled As String = String.Join(",", _dialogs) & ";" & File.ReadAllText(ConfigFile(drive, "PrClientConfig.xml")).Contains("10:12.5:15")
 
         client.LeftTwips = 0
         _dialogs.Clear()
@@ -162,6 +163,9 @@ Public Class GuardianConfigurationAppTests
         Assert.Equal("MessageBoxForm,MessageBoxForm", report(0).Split(";"c)(1))
         Assert.Contains("Min Height [565]", logText)
         Assert.Contains("Save has been Cancelled", logText)
+        ' The cancelled save wrote nothing; the saved one writes PrClientConfig.xml too.
+        Assert.Equal("False", report(0).Split(";"c)(2))
+        Assert.Contains(">10:12.5:15<", File.ReadAllText(ConfigFile(drive, "PrClientConfig.xml")))
         ' Mended, the third Finish saves and closes.
         Assert.Equal("False", report(2))
         Dim config As String = File.ReadAllText(ConfigFile(drive, "GuardianConfig.xml"))
@@ -227,6 +231,9 @@ Public Class GuardianConfigurationAppTests
     <Fact>
     Public Sub RunTmsCallNowRewritesTheScriptAndAsksForTheCallType()
         Dim drive As String = NewDrive()
+        Dim config As String = ConfigFile(drive, "GuardianConfig.xml")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("<ChipandPinComPort>1<", "<ChipandPinComPort>4<").Replace("<MerchantsFuelType />", "<MerchantsFuelType>Diesel</MerchantsFuelType>"))
+        File.WriteAllText(ConfigFile(drive, "fuelinfo.ini"), "[GENERAL]" & vbCrLf & "Count=1" & vbCrLf & "1=Diesel,DSL" & vbCrLf)
         Dim report() As String = RunForm(drive, AddressOf RunTmsCallNow).Split("|"c)
 
         Assert.Equal("TMSForm", report(1))
@@ -234,6 +241,15 @@ Public Class GuardianConfigurationAppTests
         Assert.Contains("Const PRMERCHANTID=""1001""", script)
         Assert.Contains("Const CONFIGFILEDIR=""" & Path.Combine(drive, "norsato", "guardian", "config") & Path.DirectorySeparatorChar & """", script)
         Assert.Contains("Const APPLICATION_OFFLINEFILE=""TMSUIGEXML""", script)
+        ' As on Finish: the port with its "COM" prefix, the fuel type as its Zontalk prefix.
+        Assert.Contains("Const COMPORT=4", script)
+        Assert.Contains("Const APPLICATION_FUELFILES=""DSLIFE""", script)
+    End Sub
+
+    <Fact>
+    Public Sub TurningIfsfOffHidesTheXsdLocationRow()
+        Dim client As New CustomClientConfig With {.IFSFEnabled = False}
+        Assert.False(TypeDescriptor.GetProperties(client)("XSDLocation").IsBrowsable)
     End Sub
 
 End Class
