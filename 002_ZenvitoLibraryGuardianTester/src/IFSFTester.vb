@@ -258,9 +258,11 @@ Public Class IFSFTester
         Dim callBackId As Integer = 0
 
         ' Prompts may arrive on a thread other than the UI thread. The request is re-run through
-        ' Invoke so that message boxes and labels are only touched on the form's own thread.
+        ' Invoke so that message boxes and labels are only touched on the form's own thread; that
+        ' run logs it.
         If InvokeRequired = True Then
             Invoke(New MethodInvoker(AddressOf ProcessRequest))
+            Exit Sub
 
         Else
 

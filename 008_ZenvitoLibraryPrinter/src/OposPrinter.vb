@@ -35,15 +35,13 @@ Public Class OposPrinter
     End Sub
 
     Public Function Print(dataToPrint As String) As Integer Implements IPrinter.Print
+        ' Returns PrintNormal's result, or 1 when it throws and the exception is logged.
         Try
-            ' No return value is assigned, so this overload returns 0 even when PrintNormal throws
-            ' and the exception is only logged.
-            _parameters.PrinterObject.PrintNormal(2, dataToPrint)
+            Return _parameters.PrinterObject.PrintNormal(2, dataToPrint)
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
-
+            Return 1
         End Try
-
 
     End Function
 
@@ -228,7 +226,7 @@ Public Class OposPrinter
             Next
 
             ' The buffer always holds at least normalText here, so without an exception the method
-            ' returns 0.
+            ' returns the result of this last Print.
             If (printData.Trim <> "") Then
                 returnValue = Print(printData)
             End If

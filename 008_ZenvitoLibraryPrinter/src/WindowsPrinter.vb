@@ -69,7 +69,7 @@ Public Class WindowsPrinter
 
 #Region "  Interface Methods "
     ''' <summary>
-    ''' With no Return statement this yields 0 whether printing succeeded or a failure was logged.
+    ''' Returns 0 once the page is printed, or 1 when a failure to print was logged.
     ''' </summary>
     Function Print(ByVal dataToPrint As String) As Integer Implements IPrinter.Print
 
@@ -101,19 +101,20 @@ Public Class WindowsPrinter
                 ApplicationLog.LogException(ex, FUNCTION_RETURN_FAILURE, errorInformation)
 
             End Try
+            Return 0
 
         Catch ex As Exception
-            Dim FUNCTION_RETURN_FAILURE As Integer = 0
+            Dim FUNCTION_RETURN_FAILURE As Integer = 1
 
             Dim errorInformation As New ErrorInfo
             ApplicationLog.LogException(ex, FUNCTION_RETURN_FAILURE, errorInformation)
-
+            Return FUNCTION_RETURN_FAILURE
         End Try
     End Function
 
     ''' <summary>
     ''' Lines are joined with no separator; callers supply newlines. Returns 1 when the joined text
-    ''' is empty, else Print's 0.
+    ''' is empty, else Print's result.
     ''' </summary>
     Function Print(ByVal dataToPrint() As String) As Integer Implements IPrinter.Print
         Const FUNCTION_RETURN_SUCCESS As Integer = 1

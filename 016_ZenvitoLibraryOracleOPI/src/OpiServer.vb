@@ -19,8 +19,8 @@ Public Class OracleOPIServer
     Private _errorInfo As ErrorInfo
     Private _isTransactioninProgress As Boolean
     ''' <summary>
-    ''' This is an HTML page, not XML. It is sent only when a body passes isTokenRequest but cannot
-    ''' be deserialized into the matching request type.
+    ''' This is an HTML page, not XML. It is sent when a body is not well-formed XML or cannot be
+    ''' deserialized into the matching request type.
     ''' </summary>
     Const ERROR_RESPONSE As String = "<HTML><BODY>Bad Request</BODY></HTML>"
     Const TAGNAME As String = "TokenRequest"
@@ -57,9 +57,15 @@ Public Class OracleOPIServer
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed", 0, _errorInfo)
             Return retVal
         End If
-        ' isTokenRequest parses the whole body and nothing catches its errors here, so malformed
-        ' XML or a DTD throws out of ProcessRequest instead of producing ERROR_RESPONSE.
-        If isTokenRequest(request) Then
+        ' isTokenRequest parses the whole body: malformed XML or a DTD gets ERROR_RESPONSE.
+        Dim tokenRequest As Boolean
+        Try
+            tokenRequest = isTokenRequest(request)
+        Catch ex As Exception
+            Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ex.Message, 0, New ErrorInfo)
+            Return ERROR_RESPONSE
+        End Try
+        If tokenRequest Then
             If ConvertPMSRequestToTokenRequest(request, needTokenRequest) = 0 Then
                 needTokenResponse = _getPantokens(needTokenRequest)
                 ConvertResponseToPMSResponse(retVal, needTokenResponse)

@@ -222,7 +222,7 @@ Friend Class HtmlReceipt
 
             headerSection.Append(TextUtils.Concatenate("<td align=left class=receipt colspan=1>&nbsp;USR:&nbsp;", tillInformation.OperatorId, "</td>", "", "", "", "", "", "", "", "", "", "", "", ""))
         Else
-            headerSection.Append("<td align=left class=receipt colspan=1</td>")
+            headerSection.Append("<td align=left class=receipt colspan=1></td>")
         End If
 
         headerSection.Append("</tr>")
@@ -240,11 +240,11 @@ Friend Class HtmlReceipt
         headerSection.Append("<tr>")
 
         ' TransactionDate is used only when it is exactly 8 characters. Characters 6-7, 4-5
-        ' and 2-3 are joined with backslashes, so "20080313" prints "13\03\08". Any other
+        ' and 2-3 are joined with "/", so "20080313" prints "13/03/08". Any other
         ' length keeps the clock date, which uses the current culture's date separator for
         ' "/".
         If transactionInfo.TransactionDate.Length = 8 Then
-            dateString = TextUtils.Concatenate(transactionInfo.TransactionDate.Substring(6, 2), "\", transactionInfo.TransactionDate.Substring(4, 2), "\", transactionInfo.TransactionDate.Substring(2, 2), "", "", "", "", "", "", "", "", "", "")
+            dateString = TextUtils.Concatenate(transactionInfo.TransactionDate.Substring(6, 2), "/", transactionInfo.TransactionDate.Substring(4, 2), "/", transactionInfo.TransactionDate.Substring(2, 2), "", "", "", "", "", "", "", "", "", "")
         End If
         headerSection.Append(TextUtils.Concatenate("<td align=left class=receipt colspan=1>&nbsp;", dateString, "</td>", "", "", "", "", "", "", "", "", "", "", "", ""))
         headerSection.Append(AsciiCharacter.LfCr)

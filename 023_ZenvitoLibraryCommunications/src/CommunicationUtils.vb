@@ -102,8 +102,8 @@ Public Class CommunicationUtils
     End Function
 
     ''' <summary>
-    ''' Like the method above, but it fails early when the .xsd file is missing and parses with a
-    ''' default namespace context.
+    ''' Like the method above, but it fails early when the .xsd file is missing, parses with a
+    ''' default namespace context, and also fails on a schema error.
     ''' </summary>
     Public Shared Function ValidateXML(buffer As String, schemaLocation As String, schemaName As String) As Integer
         Dim retVal As Integer = FAIL
@@ -130,6 +130,8 @@ Public Class CommunicationUtils
             ' attached, errors are reported there instead of being thrown.
             settings.ValidationFlags = settings.ValidationFlags Or XmlSchemaValidationFlags.ReportValidationWarnings Or XmlSchemaValidationFlags.ProcessSchemaLocation
             AddHandler settings.ValidationEventHandler, AddressOf SchemaValidationHandler
+            Dim schemaError As Boolean = False
+            AddHandler settings.ValidationEventHandler, Sub(sender, e) schemaError = schemaError OrElse e.Severity = XmlSeverityType.Error
 
             Dim bufferReader As New StringReader(buffer.ToString)
             Dim validator As XmlReader = XmlReader.Create(CType(New StringReader(buffer), TextReader), settings, xmlContext)
@@ -137,9 +139,9 @@ Public Class CommunicationUtils
             Try
                 While validator.Read()
                 End While
-                ' PASS means the reader reached the end without an exception. Schema errors logged
-                ' by the handler do not change it.
-                retVal = PASS
+                ' PASS means the reader reached the end without an exception and without a schema
+                ' error (the handler logs each one; warnings do not fail).
+                If Not schemaError Then retVal = PASS
             Catch e As Exception
                 ApplicationLog.LogException(e, 0, New ErrorInfo)
             End Try

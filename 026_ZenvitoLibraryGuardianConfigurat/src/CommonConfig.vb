@@ -9,7 +9,10 @@ Public Class CommonConfig
     ''' </summary>
     Dim _tillInformation As New Zenvito.Library.TransactionData.TillInformation
     Dim _integrationType As GuardianConfigConstants.IntegrationType = GuardianConfigConstants.IntegrationType.IFSF
-    Dim _taxFreeProviderDetails As TaxFreeProvider
+    ''' <summary>
+    ''' An empty provider (ID 0) stands while no provider is chosen (TaxfreeProvider 0).
+    ''' </summary>
+    Dim _taxFreeProviderDetails As New TaxFreeProvider
 
     Public Property TillInformation() As Zenvito.Library.TransactionData.TillInformation
         Get

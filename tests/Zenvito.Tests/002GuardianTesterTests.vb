@@ -158,7 +158,8 @@ Public Class GuardianTesterTests
         Dim doc As New XmlDocument
         doc.Load(Directory.GetFiles(_service.Folder, "ifsf_*.xml").Single())
         Assert.Equal("1000", doc.SelectSingleNode("/*/FuelProducts/FuelProduct[ProductCode='1']/Litres").InnerText)
-        Assert.NotNull(doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']"))
+        ' Each prompt is logged once.
+        Assert.Equal(1, doc.SelectNodes("/*/ClientInstruction[Message1='Accept or reject the transaction']").Count)
         Assert.Equal("123456", doc.SelectSingleNode("/*/TransactionInfo/AuthorisationCode").InnerText)
     End Sub
 

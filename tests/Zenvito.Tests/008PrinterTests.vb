@@ -94,4 +94,11 @@ Public Class PrinterTests
         Assert.EndsWith("[CUT 100%]" & vbLf, text)
     End Sub
 
+    <Fact>
+    Public Sub OposPrinterReportsAPrintThatFailed()
+        Dim printer As New OposPrinter(New OposPrinterParameters With {.PrinterObject = New POS.Devices.OPOSPOSPrinter, .DeviceName = "Receipt"})
+        ' Never opened: the control refuses to print (OPOS_E_CLOSED).
+        Assert.Equal(101, printer.Print("Total"))
+    End Sub
+
 End Class

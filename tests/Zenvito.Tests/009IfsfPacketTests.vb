@@ -10,10 +10,10 @@ Public Class IfsfPacketTests
     Private Shared ReadOnly SchemaFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas") & Path.DirectorySeparatorChar
 
     ' Validates as XmlProtocol does and returns what the validation logged.
-    Private Shared Function ValidationLog(xml As String, schemaName As String) As String
+    Private Shared Function ValidationLog(xml As String, schemaName As String, Optional result As Integer = 0) As String
         Dim logFile As String = Path.Combine(Path.GetTempPath(), "zt-" & Guid.NewGuid().ToString("N") & ".log")
         ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.File, logFile, False)
-        Assert.Equal(0, CommunicationUtils.ValidateXML(xml, SchemaFolder, schemaName))
+        Assert.Equal(result, CommunicationUtils.ValidateXML(xml, SchemaFolder, schemaName))
         Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
     End Function
 
@@ -67,7 +67,7 @@ Public Class IfsfPacketTests
 
         Dim bogus As String = "<ServiceRequest xmlns=""http://www.nrf-arts.org/IXRetail/namespace"" RequestType=""Bogus"" />"
         Assert.Equal(1, utils.BreakoutPacket(bogus))
-        Assert.Contains("Schema Validation Error", ValidationLog(bogus, "ServiceRequest"))
+        Assert.Contains("Schema Validation Error", ValidationLog(bogus, "ServiceRequest", 1))
     End Sub
 
 End Class

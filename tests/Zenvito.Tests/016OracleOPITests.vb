@@ -69,4 +69,13 @@ Public Class OracleOPITests
         Assert.Equal(OracleUtils.GetOraclePanTokenResponseCode(OracleUtils.OraclePanTokenResponseCode.GeneralError), tokens.RespCode)
     End Sub
 
+    <Fact>
+    Public Sub AMalformedRequestIsAnsweredBadRequest()
+        Using client As New WebClient()
+            Dim answer As Threading.Tasks.Task(Of String) = client.UploadStringTaskAsync(_prefix, "<TransactionRequest><SequenceNo>")
+            Assert.True(answer.Wait(10000))
+            Assert.Equal("<HTML><BODY>Bad Request</BODY></HTML>", answer.Result)
+        End Using
+    End Sub
+
 End Class

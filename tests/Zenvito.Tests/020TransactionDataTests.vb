@@ -107,4 +107,13 @@ Public Class TransactionDataTests
         Assert.DoesNotContain(95, positions)
     End Sub
 
+    <Fact>
+    Public Sub HtmlHeaderClosesTheEmptyOperatorCellAndDatesTheTransactionWithSlashes()
+        Dim txn = NewSale("EUR", 2, "1250")
+        txn.TransactionDate = "20261214"
+        Dim html As String = Build(ReceiptGenerator.ReceiptFormat.HtmlFormat, txn, True)
+        Assert.Contains("<td align=left class=receipt colspan=1></td>", html)
+        Assert.Contains("&nbsp;14/12/26</td>", html)
+    End Sub
+
 End Class

@@ -198,4 +198,13 @@ Public Class GuardianConfigurationTests
                       "Const COMPORT=3", "WScript.Quit 0"}, lines)
     End Sub
 
+    <Fact>
+    Public Sub WithNoTaxfreeProviderChosenTheClientStillConfiguresItsOposPrinter()
+        Dim config As GuardianConfig = LoadShipped(NewDrive())
+        config.ClientConfig.PrinterType = 1
+        Dim printer As Zenvito.Library.Printer.IPrinter = Nothing
+        Assert.True(New Zenvito.Library.GuardianClient.GuardianClientUtils().ConfigurePrinterObject(printer, config))
+        Assert.IsType(Of Zenvito.Library.Printer.OposPrinter)(printer)
+    End Sub
+
 End Class
