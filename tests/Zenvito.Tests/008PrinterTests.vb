@@ -95,10 +95,11 @@ Public Class PrinterTests
     End Sub
 
     <Fact>
-    Public Sub OposPrinterReportsAPrintThatFailed()
+    Public Sub PrintersReportAPrintThatFailed()
         Dim printer As New OposPrinter(New OposPrinterParameters With {.PrinterObject = New POS.Devices.OPOSPOSPrinter, .DeviceName = "Receipt"})
         ' Never opened: the control refuses to print (OPOS_E_CLOSED).
         Assert.Equal(101, printer.Print("Total"))
+        Assert.Equal(1, New WindowsPrinter(New WindowsPrinterParameters With {.PrinterName = "NoSuchPrinter", .FontName = "Arial", .FontSize = 10}).Print("Total"))
     End Sub
 
 End Class
