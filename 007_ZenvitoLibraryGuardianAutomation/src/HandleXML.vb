@@ -253,27 +253,91 @@ Public Class HandleXML
     ''' outputs.
     ''' </summary>
     Public Function ObtainMetaDataKeywordParameters(name As String, ByRef parseFormat As String, ByRef regEx As String, ByRef minLength As Integer, ByRef maxLength As Integer, ByRef compare As Boolean, ByRef read As Boolean) As Boolean
-
+        ' False for a name that is no keyword of the meta data read last. Length is "min-max" or
+        ' one number for both; an empty one allows any length.
+        Dim keyword As Keyword = _metaKeywordsList.Find(Function(item) item.Name = name)
+        If keyword Is Nothing Then Return False
+        Dim lengths() As String = keyword.Length.Split("-"c)
+        parseFormat = keyword.ParseFormat
+        regEx = keyword.RegEx
+        minLength = TextUtils.ConvertToInt(lengths(0))
+        maxLength = If(keyword.Length = "", Integer.MaxValue, TextUtils.ConvertToInt(lengths(lengths.Length - 1)))
+        compare = keyword.Compare
+        read = keyword.Read
+        Return True
     End Function
 
+    ''' <summary>
+    ''' The Guardian server configuration of the runs that follow: a GuardianConfig.xml whose
+    ''' ServerConfig the server in simulation mode (and whose ClientConfig the client) takes for
+    ''' each transaction, the request's GuardianConfigId naming it.
+    ''' </summary>
     Public Function SetGuardianServerConfiguration(pathAndFileName As String) As PARSEFILETYPE
-
+        Return SetTestCaseFile(pathAndFileName, "GuardianConfig", _guardianServerTestCaseID)
     End Function
+    ''' <summary>
+    ''' The simulator (015) test case of the runs that follow, a Simulator_config file, which the
+    ''' server in simulation mode reads for each transaction, the request's TestCaseId naming it.
+    ''' </summary>
     Public Function SetSimulatorConfiguration(pathAndFileName As String) As PARSEFILETYPE
-
+        Return SetTestCaseFile(pathAndFileName, "Simulator_config", _simulatorTestCaseID)
+    End Function
+    Private Function SetTestCaseFile(pathAndFileName As String, rootName As String, ByRef testCaseID As String) As PARSEFILETYPE
+        If Not IO.File.Exists(pathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            Dim doc As New XmlDocument
+            doc.Load(pathAndFileName)
+            If doc.DocumentElement.Name <> rootName Then Return PARSEFILETYPE.NODE_MISSING
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
+        testCaseID = IO.Path.GetFullPath(pathAndFileName)
+        Return PARSEFILETYPE.PARSE_OK
     End Function
     ''' <summary>
     ''' configFileItemList is ByRef, so the called code can replace the caller's list itself,
     ''' not only its items.
     ''' </summary>
     Public Function CreateSimulatorXmlFile(path As String, fileName As String, ByRef configFileItemList As List(Of CreateConfigFileItem)) As PARSEFILETYPE
-
+        ' A new Simulator_config file in an existing folder, holding the items' values.
+        If Not IO.Directory.Exists(path) Then Return PARSEFILETYPE.DIRECTORY_NOT_FOUND
+        Dim pathAndFileName As String = IO.Path.Combine(path, fileName)
+        Try
+            Dim doc As New XmlDocument
+            doc.AppendChild(doc.CreateXmlDeclaration("1.0", "utf-8", Nothing))
+            doc.AppendChild(doc.CreateElement("Simulator_config"))
+            doc.Save(pathAndFileName)
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
+        Return AddSimulatorNodes(pathAndFileName, configFileItemList)
     End Function
     Private Function FindAttribute(ByRef elementName As String, ByRef attributeName As String, ByRef attributevalue As String) As Boolean
 
     End Function
     Private Function AddSimulatorNodes(pathAndFileName As String, ByRef configFileItemList As List(Of CreateConfigFileItem)) As PARSEFILETYPE
-
+        ' Each item's value goes into its node, found or made below the root along its ancestor
+        ' names (furthest first; one naming the root itself is skipped).
+        If Not IO.File.Exists(pathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            Dim doc As New XmlDocument
+            doc.Load(pathAndFileName)
+            For Each item As CreateConfigFileItem In configFileItemList
+                Dim node As XmlNode = doc.DocumentElement
+                Dim names() As String = {item.GreatGreatGrandParentNode, item.GreatGrandParentNode, item.GrandParentNode, item.ParentNode, item.Node}
+                For Each name As String In names.Where(Function(n) Not String.IsNullOrEmpty(n)).SkipWhile(Function(n) n = doc.DocumentElement.Name)
+                    node = If(node.SelectSingleNode(name), node.AppendChild(doc.CreateElement(name)))
+                Next
+                node.InnerText = item.DataValue
+            Next
+            doc.Save(pathAndFileName)
+            Return PARSEFILETYPE.PARSE_OK
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
     End Function
 
     Public Sub InitialiseClientLog()
@@ -315,7 +379,33 @@ Public Class HandleXML
     End Function
 
     Public Function UpdateConfigFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef tillInformation As TillInformation, ByRef transactionParameters As TransactionParameters, ByRef fuelProductInfo() As FuelProductInformation) As PARSEFILETYPE
-
+        ' The source saved as the destination with the values given: the till information's
+        ' fields written into its TillInformation node (in a run's file, or in GuardianConfig.xml's
+        ' CommonConfig), its FuelProducts and TransactionParameters nodes written anew. An
+        ' argument that is Nothing leaves its node as it is.
+        If Not IO.File.Exists(sourcePathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            Dim doc As New XmlDocument
+            doc.Load(sourcePathAndFileName)
+            If tillInformation IsNot Nothing Then
+                Dim tillNode As XmlNode = If(doc.SelectSingleNode("//TillInformation"), doc.DocumentElement.AppendChild(doc.CreateElement("TillInformation")))
+                For Each prop As Reflection.PropertyInfo In tillInformation.GetType().GetProperties().Where(Function(p) p.CanRead AndAlso p.GetIndexParameters().Length = 0)
+                    Dim field As XmlNode = If(tillNode.SelectSingleNode(prop.Name), tillNode.AppendChild(doc.CreateElement(prop.Name)))
+                    field.InnerText = Convert.ToString(prop.GetValue(tillInformation, Nothing))
+                Next
+            End If
+            For Each node As XmlNode In doc.DocumentElement.SelectNodes("FuelProducts|TransactionParameters").Cast(Of XmlNode).ToList()
+                If If(node.Name = "FuelProducts", fuelProductInfo, CObj(transactionParameters)) IsNot Nothing Then doc.DocumentElement.RemoveChild(node)
+            Next
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(destinationPathAndFileName)))
+            doc.Save(destinationPathAndFileName)
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
+        If fuelProductInfo IsNot Nothing Then AddFuelParameterNode(destinationPathAndFileName, fuelProductInfo)
+        If transactionParameters IsNot Nothing Then AddTransactionParameterNode(destinationPathAndFileName, transactionParameters)
+        Return PARSEFILETYPE.PARSE_OK
     End Function
     Public Function ReadSoftwareVersion() As String
 
@@ -498,20 +588,98 @@ Public Class HandleXML
         Next
     End Sub
 
+    ''' <summary>
+    ''' Starts a compare: the template's keywords are read from its MetaData node, which is taken
+    ''' out, and each value "$NAME$" of the template is checked as the keyword NAME against the
+    ''' test data's value at the same place and replaced by it. Returns the number of compare
+    ''' errors found; the processed template is Nothing when a file cannot be read.
+    ''' </summary>
     Public Function PreprocessTemplateFile(templatePathAndFileName As String, ByRef xmlProcessedTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
-
+        Dim testDataDoc As New XmlDocument
+        _allXmlCompareErrorsList.Clear()
+        _readKeywordDataList.Clear()
+        _firstXmlCompareErrorFound = ""
+        _xmlCompareMatch = True
+        Try
+            xmlProcessedTemplateDoc = New XmlDocument
+            xmlProcessedTemplateDoc.Load(templatePathAndFileName)
+            testDataDoc.Load(testDataPathAndFileName)
+        Catch ex As Exception
+            xmlProcessedTemplateDoc = Nothing
+            AddCompareError(COMPARE_ERROR_TYPE.PARSING_ERROR, Nothing, templatePathAndFileName, ex.Message, "")
+            Return _allXmlCompareErrorsList.Count
+        End Try
+        ReadMetaDataFromTemplateFile(xmlProcessedTemplateDoc)
+        For Each node As XmlNode In xmlProcessedTemplateDoc.SelectNodes("//text()|//@*").Cast(Of XmlNode).ToList()
+            If Not Regex.IsMatch(node.Value, "^\$\w+\$$") Then Continue For
+            Dim element As XmlNode = If(TypeOf node Is XmlAttribute, DirectCast(node, XmlAttribute).OwnerElement, node.ParentNode)
+            Dim xpath As String = ""
+            For Each ancestor As XmlNode In element.SelectNodes("ancestor-or-self::*")
+                xpath &= "/" & ancestor.Name & "[" & (ancestor.SelectNodes("preceding-sibling::" & ancestor.Name).Count + 1) & "]"
+            Next
+            Dim testDataNode As XmlNode = testDataDoc.SelectSingleNode(xpath & If(TypeOf node Is XmlAttribute, "/@" & node.Name, ""))
+            ' A value missing from the test data is left for the compare to report.
+            If testDataNode IsNot Nothing Then
+                VerifyDifference(If(TypeOf node Is XmlAttribute, node, element), testDataNode)
+                node.Value = testDataNode.InnerText
+            End If
+        Next
+        Return _allXmlCompareErrorsList.Count
     End Function
 
+    ''' <summary>
+    ''' The test data compared with the template after PreprocessTemplateFile; returns the
+    ''' number of compare errors (0 when the test data matches).
+    ''' </summary>
     Public Function CompareXmlFiles(templatePathAndFileName As String, testDataPathAndFileName As String) As Integer
-
+        Dim xmlProcessedTemplateDoc As XmlDocument = Nothing
+        Dim errorCount As Integer = PreprocessTemplateFile(templatePathAndFileName, xmlProcessedTemplateDoc, testDataPathAndFileName)
+        If xmlProcessedTemplateDoc Is Nothing Then Return errorCount
+        Return errorCount + CompareXmlDocAndFile(xmlProcessedTemplateDoc, testDataPathAndFileName)
     End Function
 
+    ''' <summary>
+    ''' Adds the differences of the test data file from the template to the error list and
+    ''' returns how many it added.
+    ''' </summary>
     Public Function CompareXmlDocAndFile(ByRef xmlTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
-
+        Dim testDataDoc As New XmlDocument
+        Dim errorCount As Integer = _allXmlCompareErrorsList.Count
+        Try
+            testDataDoc.Load(testDataPathAndFileName)
+        Catch ex As Exception
+            AddCompareError(COMPARE_ERROR_TYPE.PARSING_ERROR, Nothing, testDataPathAndFileName, ex.Message, "")
+            Return 1
+        End Try
+        If xmlTemplateDoc.DocumentElement.Name <> testDataDoc.DocumentElement.Name Then
+            LogTemplateNodeNotFound(xmlTemplateDoc.DocumentElement)
+        Else
+            CompareNodes(xmlTemplateDoc.DocumentElement, testDataDoc.DocumentElement)
+        End If
+        Return _allXmlCompareErrorsList.Count - errorCount
     End Function
 
+    ''' <summary>
+    ''' Two results of a test compared, the first as the template, with the keywords of the
+    ''' meta-data file (a MetaData node; none for ""): a node named after a keyword that is not
+    ''' compared may differ when its value fits the keyword. Returns the number of compare errors.
+    ''' </summary>
     Public Function CompareResultXmlFiles(testData1PathAndFileName As String, testData2PathAndFileName As String, metaDataPathAndFileName As String) As Integer
-
+        Dim testData1Doc As New XmlDocument
+        Dim metaDataDoc As New XmlDocument
+        _allXmlCompareErrorsList.Clear()
+        _readKeywordDataList.Clear()
+        _firstXmlCompareErrorFound = ""
+        _xmlCompareMatch = True
+        Try
+            testData1Doc.Load(testData1PathAndFileName)
+            If metaDataPathAndFileName <> "" Then metaDataDoc.Load(metaDataPathAndFileName)
+        Catch ex As Exception
+            AddCompareError(COMPARE_ERROR_TYPE.PARSING_ERROR, Nothing, testData1PathAndFileName, ex.Message, "")
+            Return 1
+        End Try
+        ReadMetaDataFromTemplateFile(metaDataDoc)
+        Return CompareXmlDocAndFile(testData1Doc, testData2PathAndFileName)
     End Function
 
     Public Sub SetTestStartDateTime()
@@ -555,8 +723,21 @@ Public Class HandleXML
 
     End Function
 
+    ''' <summary>
+    ''' The keywords of the MetaData node, each a Keyword element with the attributes Name,
+    ''' ParseFormat (a date and time format), RegEx, Length, Compare and Read ("true"/"false").
+    ''' The node is taken out of the document; returns the number of keywords.
+    ''' </summary>
     Private Function ReadMetaDataFromTemplateFile(ByRef xmlTemplateDoc As XmlDocument) As Integer
-
+        Dim metaData As XmlNode = xmlTemplateDoc.SelectSingleNode("//MetaData")
+        _metaKeywordsList.Clear()
+        If metaData Is Nothing Then Return 0
+        For Each keyword As XmlElement In metaData.SelectNodes("Keyword")
+            _metaKeywordsList.Add(New Keyword(keyword.GetAttribute("Name"), keyword.GetAttribute("ParseFormat"), keyword.GetAttribute("RegEx"), keyword.GetAttribute("Length"),
+                                              String.Equals(keyword.GetAttribute("Compare"), "true", StringComparison.OrdinalIgnoreCase), String.Equals(keyword.GetAttribute("Read"), "true", StringComparison.OrdinalIgnoreCase)))
+        Next
+        metaData.ParentNode.RemoveChild(metaData)
+        Return _metaKeywordsList.Count
     End Function
 
     ''' <summary>
@@ -564,31 +745,103 @@ Public Class HandleXML
     ''' XmlCompareErrorData and CreateConfigFileItem store.
     ''' </summary>
     Public Sub ObtainNodeAndAncestorNames(node As XmlNode, ByRef nodeName As String, ByRef parentNodeName As String, ByRef grandParentNodeName As String, ByRef greatGrandParentNodeName As String, ByRef greatGreatGrandParentNodeName As String)
-
+        ' An attribute's parent is its element; names above the root are "".
+        Dim names(4) As String
+        For index As Integer = 0 To 4
+            names(index) = If(TypeOf node Is XmlElement OrElse TypeOf node Is XmlAttribute, node.Name, "")
+            node = If(TypeOf node Is XmlAttribute, DirectCast(node, XmlAttribute).OwnerElement, node?.ParentNode)
+        Next
+        nodeName = names(0)
+        parentNodeName = names(1)
+        grandParentNodeName = names(2)
+        greatGrandParentNodeName = names(3)
+        greatGreatGrandParentNodeName = names(4)
     End Sub
 
     Private Sub LogTemplateNodeNotFound(templateNode As XmlNode)
-
+        AddCompareError(COMPARE_ERROR_TYPE.NODE_NOT_FOUND, templateNode, templateNode.InnerText, "", "")
     End Sub
 
-    Public Function CompareNodes(templateNode As XmlNode, testDataNode As XmlNode) As Integer
+    ''' <summary>
+    ''' One difference in the error list, the first also kept as text, and logged.
+    ''' </summary>
+    Private Sub AddCompareError(errorType As COMPARE_ERROR_TYPE, node As XmlNode, file1Value As String, file2Value As String, parseFormat As String)
+        Dim names(4) As String
+        ObtainNodeAndAncestorNames(node, names(0), names(1), names(2), names(3), names(4))
+        _allXmlCompareErrorsList.Add(New XmlCompareErrorData(errorType, file1Value, file2Value, names(0), names(1), names(2), names(3), names(4), parseFormat))
+        Dim message As String = errorType.ToString & " " & String.Join("/", names.Reverse().Where(Function(name) name <> "")) & ": '" & file1Value & "' / '" & file2Value & "'"
+        If _xmlCompareMatch Then _firstXmlCompareErrorFound = message
+        _xmlCompareMatch = False
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogWarning, message)
+    End Sub
 
+    ''' <summary>
+    ''' Every attribute and child element of the template node must be in the test data node,
+    ''' children paired by name and position among their namesakes, and their values are
+    ''' checked by VerifyDifference; what only the test data holds is no error. Returns the
+    ''' number of compare errors added.
+    ''' </summary>
+    Public Function CompareNodes(templateNode As XmlNode, testDataNode As XmlNode) As Integer
+        Dim errorCount As Integer = _allXmlCompareErrorsList.Count
+        For Each attribute As XmlAttribute In templateNode.Attributes
+            Dim testDataAttribute As XmlAttribute = testDataNode.Attributes(attribute.Name)
+            If testDataAttribute Is Nothing Then LogTemplateNodeNotFound(attribute) Else VerifyDifference(attribute, testDataAttribute)
+        Next
+        Dim children As XmlNodeList = templateNode.SelectNodes("*")
+        If children.Count = 0 Then VerifyDifference(templateNode, testDataNode)
+        For Each child As XmlNode In children
+            Dim testDataChild As XmlNode = testDataNode.SelectNodes(child.Name)(child.SelectNodes("preceding-sibling::" & child.Name).Count)
+            If testDataChild Is Nothing Then LogTemplateNodeNotFound(child) Else CompareNodes(child, testDataChild)
+        Next
+        Return _allXmlCompareErrorsList.Count - errorCount
     End Function
 
     Public Function GetFirstCompareError() As String
-
+        Return _firstXmlCompareErrorFound
     End Function
 
+    ''' <summary>
+    ''' The values of the keywords marked Read, found by the last compare.
+    ''' </summary>
     Public Function GetReadKeywordDataList() As List(Of ReadData)
-
+        Return _readKeywordDataList
     End Function
 
     Public Function GetAllXmlCompareErrorFoundList() As List(Of XmlCompareErrorData)
-
+        Return _allXmlCompareErrorsList
     End Function
 
+    ''' <summary>
+    ''' The template's value "$NAME$" stands for the keyword NAME (KEYWORD_NOT_IN_META_DATA when
+    ''' there is none); a node named after a keyword that is not compared may differ. Such a
+    ''' keyword's test value must fit its RegEx, Length and ParseFormat (PARSING_ERROR), and is
+    ''' kept in the read list when the keyword is marked Read. Other differences are TEXT_ERRORs.
+    ''' </summary>
     Private Sub VerifyDifference(currentTemplateNode As XmlNode, currentTestDataNode As XmlNode)
-
+        Dim templateValue As String = currentTemplateNode.InnerText
+        Dim testDataValue As String = currentTestDataNode.InnerText
+        Dim isKeyword As Boolean = Regex.IsMatch(templateValue, "^\$\w+\$$")
+        Dim name As String = If(isKeyword, templateValue.Trim("$"c), currentTemplateNode.Name)
+        Dim parseFormat As String = "", pattern As String = "", minLength As Integer, maxLength As Integer, compare As Boolean, read As Boolean
+        If Not ObtainMetaDataKeywordParameters(name, parseFormat, pattern, minLength, maxLength, compare, read) Then
+            If isKeyword Then
+                AddCompareError(COMPARE_ERROR_TYPE.KEYWORD_NOT_IN_META_DATA, currentTemplateNode, templateValue, testDataValue, "")
+            ElseIf templateValue <> testDataValue Then
+                AddCompareError(COMPARE_ERROR_TYPE.TEXT_ERROR, currentTemplateNode, templateValue, testDataValue, "")
+            End If
+            Return
+        End If
+        If compare AndAlso Not isKeyword AndAlso templateValue <> testDataValue Then
+            AddCompareError(COMPARE_ERROR_TYPE.TEXT_ERROR, currentTemplateNode, templateValue, testDataValue, parseFormat)
+        ElseIf Not Regex.IsMatch(testDataValue, pattern) OrElse testDataValue.Length < minLength OrElse testDataValue.Length > maxLength OrElse
+                (parseFormat <> "" AndAlso Not DateTime.TryParseExact(testDataValue, parseFormat, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing)) Then
+            AddCompareError(COMPARE_ERROR_TYPE.PARSING_ERROR, currentTemplateNode, templateValue, testDataValue, parseFormat)
+        End If
+        If read Then
+            Dim nodeName As String = "", parentNodeName As String = "", grandParentNodeName As String = ""
+            ObtainNodeAndAncestorNames(currentTestDataNode, nodeName, parentNodeName, grandParentNodeName, "", "")
+            _readKeywordDataList.Add(New ReadData(name, testDataValue, nodeName, parentNodeName, grandParentNodeName, parseFormat))
+        End If
     End Sub
 
     Public Function ConvertDateTimeStampFormat(inputDateString As String, fromFormat As String, toFormat As String) As String
@@ -601,13 +854,62 @@ Public Class HandleXML
     ''' </summary>
     Public Function TokenProcess(transactionType As TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE, transactionMode As TokenTransactionHook.TOKENTRANSACTIONHOOK_TRANSACTIONMODE, transactionAmount As Integer, token As String, expiryDate As String, referenceText As String,
                         ByRef tillInformation As TillInformation, ByRef transactionInfo As TransactionInfo, outputXmlFileName As String) As Boolean
-
+        Dim hook As New TokenTransactionHook("", _simulatorTestCaseID, _guardianServerTestCaseID)
+        StartRecording(outputXmlFileName, tillInformation, New TransactionParameters With {.TransactionType = transactionType, .TransactionMode = transactionMode,
+                       .Amount = transactionAmount, .Token = token, .ExpiryDate = expiryDate, .Reference = referenceText})
+        TokenProcess = hook.Process(transactionType, transactionMode, transactionAmount, token, expiryDate, referenceText, tillInformation, transactionInfo, AddressOf ProcessRequest, _guardianServerTestCaseID)
+        FinishRecording(transactionInfo)
     End Function
 
+    ''' <summary>
+    ''' Runs the transaction through 004's TransactionHook, with the fuel products read by
+    ''' ReadFuelInformation and the simulator test case and server configuration set for the
+    ''' runs, its prompts answered by ProcessRequest. The run is recorded in outputXmlFileName:
+    ''' a file that does not exist yet starts with the till information, the fuel products and
+    ''' the parameters; one that does (made with the writers or UpdateConfigFile) holds the
+    ''' replies and prompt data that answer the prompts.
+    ''' </summary>
     Public Function Process(transactionType As TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE, transactionAmount As Integer, customerPresent As Boolean, referenceText As String, ByRef tillInformation As TillInformation, ByRef transactionInfo As TransactionInfo, outputXmlFileName As String) As Boolean
-
+        Dim hook As New TransactionHook("", _simulatorTestCaseID, _guardianServerTestCaseID)
+        hook.InitialiseProductInfo()
+        For Each product As FuelProductInformation In _fuelProductInfo.Where(Function(item) Not item.Deleted)
+            hook.AddProductInfo(product.ProductCode, product.Amount, product.Litres, TextUtils.ConvertToInt(product.Quantity))
+        Next
+        StartRecording(outputXmlFileName, tillInformation, New TransactionParameters With {.TransactionType = transactionType, .Amount = transactionAmount,
+                       .CustomerPresent = customerPresent, .Reference = referenceText})
+        Process = hook.Process(transactionType, transactionAmount, customerPresent, referenceText, tillInformation, transactionInfo, AddressOf ProcessRequest, _guardianServerTestCaseID, "")
+        FinishRecording(transactionInfo)
     End Function
-    Public Sub ProcessRequest(ByRef clientInstruction As ClientInstruction)
 
+    Private Sub StartRecording(outputXmlFileName As String, tillInformation As TillInformation, transactionParameters As TransactionParameters)
+        Dim isNewFile As Boolean = Not IO.File.Exists(outputXmlFileName)
+        _outputXmlFileName = outputXmlFileName
+        If isNewFile Then CreateXmlFileWithTillInformation(outputXmlFileName, tillInformation)
+        AddTestStartTimestamp(outputXmlFileName)
+        If isNewFile Then
+            AddFuelParameterNode(outputXmlFileName, _fuelProductInfo)
+            AddTransactionParameterNode(outputXmlFileName, transactionParameters)
+        End If
+    End Sub
+
+    Private Sub FinishRecording(transactionInfo As TransactionInfo)
+        If transactionInfo Is Nothing Then Return
+        AddTestFinished(_outputXmlFileName, transactionInfo.ResponseCode.ToString)
+        AddTransactionInfoNode(transactionInfo, _outputXmlFileName)
+    End Sub
+
+    ''' <summary>
+    ''' The prompt callback of Process and TokenProcess: a question is answered with the reply,
+    ''' a value with the prompt data, that the run's file holds for the prompt's first message;
+    ''' each instruction is then recorded there with the next callback id.
+    ''' </summary>
+    Public Sub ProcessRequest(ByRef clientInstruction As ClientInstruction)
+        Select Case clientInstruction.Instruction
+            Case ClientInstruction.InstructionType.CLIENTINSTRUCTION_INSTRUCTIONTYPE_ASKQUESTION
+                clientInstruction.QuestionResponse = ReadQuestionResponse(_outputXmlFileName, clientInstruction.Message1)
+            Case ClientInstruction.InstructionType.CLIENTINSTRUCTION_INSTRUCTIONTYPE_ENTERVALUE
+                clientInstruction.EnterdValue = ReadTransactionPromptData(_outputXmlFileName, clientInstruction.Message1)
+        End Select
+        AddClientInstructionNode(ReadMaxCallBackID(_outputXmlFileName) + 1, _outputXmlFileName, clientInstruction)
     End Sub
 End Class

@@ -3,7 +3,10 @@ Imports System.Xml
 Imports Xunit
 Imports Zenvito.Library.Common
 Imports Zenvito.Library.GuardianAutomationTesting
+Imports Zenvito.Library.GuardianAutomationTesting.HandleXML
 Imports Zenvito.Library.GuardianClient
+Imports Zenvito.Library.GuardianConfiguration
+Imports Zenvito.Library.GuardianSimulator
 
 ' The transaction log XML that the IFSF tester (002) writes through 007's HandleXML, in the order
 ' the tester writes it.
@@ -59,6 +62,107 @@ Public Class GuardianAutomationTests
         Assert.Equal(HandleXML.PARSEFILETYPE.FILE_NOT_FOUND, handler.AddFuelParameterNode(log, Nothing))
         Assert.Equal(0, handler.ReadMaxCallBackID(log))
         Assert.False(File.Exists(log))
+    End Sub
+
+    <Fact>
+    Public Sub CompareFindsADifferingNodeAndTakesAKeywordsValue()
+        Dim log As String = Path.Combine(_folder, "run.xml")
+        Dim template As String = Path.Combine(_folder, "template.xml")
+        Dim handler As New HandleXML
+        handler.CreateXmlFileWithTillInformation(log, New TillInformation With {.MerchantName = "TEST MERCH"})
+        handler.AddTestStartTimestamp(log)
+        handler.AddTestFinished(log, "AUTHORISED")
+        File.WriteAllText(template, "<TransactionTest><MetaData><Keyword Name=""STAMP"" ParseFormat=""yyyy-MM-dd HH:mm:ss.fff"" Read=""true"" /></MetaData>" &
+            "<TillInformation><MerchantName>OTHER MERCH</MerchantName></TillInformation><TestStarted>$STAMP$</TestStarted><TestFinished Result=""AUTHORISED"">$STAMP$</TestFinished></TransactionTest>")
+
+        Assert.Equal(1, handler.CompareXmlFiles(template, log))
+        Dim difference As XmlCompareErrorData = handler.GetAllXmlCompareErrorFoundList().Single()
+        Assert.Equal(COMPARE_ERROR_TYPE.TEXT_ERROR, difference.ErrorType())
+        Assert.Equal({"MerchantName", "TillInformation", "TransactionTest", "OTHER MERCH", "TEST MERCH"},
+                     {difference.Node(), difference.ParentNode(), difference.GrandParentNode(), difference.File1Value(), difference.File2Value()})
+        Assert.Contains("MerchantName", handler.GetFirstCompareError())
+        Assert.Equal({"TestStarted", "TestFinished"}, handler.GetReadKeywordDataList().Select(Function(read) read.Node()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ResultsDifferOnlyWhereTheMetaDataAllows()
+        Dim handler As New HandleXML
+        Dim results As String() = {Path.Combine(_folder, "first.xml"), Path.Combine(_folder, "second.xml"), Path.Combine(_folder, "meta.xml")}
+        Directory.CreateDirectory(_folder)
+        File.WriteAllText(results(0), "<TransactionTest><TestStarted>2026-01-01 10:00:00.000</TestStarted><Amount>1250</Amount></TransactionTest>")
+        File.WriteAllText(results(1), "<TransactionTest><TestStarted>2026-01-02 11:30:00.000</TestStarted><Amount>1250</Amount></TransactionTest>")
+        File.WriteAllText(results(2), "<MetaData><Keyword Name=""TestStarted"" RegEx=""^2026-"" Length=""23"" Compare=""false"" /></MetaData>")
+
+        Assert.Equal(0, handler.CompareResultXmlFiles(results(0), results(1), results(2)))
+        Assert.Equal(1, handler.CompareResultXmlFiles(results(0), results(1), ""))
+        File.WriteAllText(results(1), "<TransactionTest><TestStarted>2025-01-02</TestStarted></TransactionTest>")
+        Assert.Equal(2, handler.CompareResultXmlFiles(results(0), results(1), results(2)))
+        Assert.Equal({COMPARE_ERROR_TYPE.PARSING_ERROR, COMPARE_ERROR_TYPE.NODE_NOT_FOUND}, handler.GetAllXmlCompareErrorFoundList().Select(Function(e) e.ErrorType()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SimulatorTestCaseIsWrittenAsTheSimulatorReadsIt()
+        Dim handler As New HandleXML
+        Dim items As New List(Of CreateConfigFileItem) From {New CreateConfigFileItem("0", "MethodReturnCodeValue", "MethodReturnCode", "LoginClient", "Simulator_config", ""),
+                                                             New CreateConfigFileItem("true", "LoggedInStatus", "LoginClient", "", "", "")}
+        Directory.CreateDirectory(_folder)
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.CreateSimulatorXmlFile(_folder, "Login.xml", items))
+
+        Dim simulator As New TransactionSimulator(Path.Combine(_folder, "Login.xml"), New Zenvito.Library.TransactionData.TransactionInfo, False, Nothing)
+        Assert.Equal("", simulator.GetErrorString())
+        Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, simulator.LoginClient("1001", "1", "secret", Nothing))
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.SetSimulatorConfiguration(Path.Combine(_folder, "Login.xml")))
+        Assert.Equal(PARSEFILETYPE.NODE_MISSING, handler.SetGuardianServerConfiguration(Path.Combine(_folder, "Login.xml")))
+        Assert.Equal(PARSEFILETYPE.DIRECTORY_NOT_FOUND, handler.CreateSimulatorXmlFile(Path.Combine(_folder, "missing"), "Login.xml", items))
+    End Sub
+
+    <Fact>
+    Public Sub TillInformationIsWrittenIntoTheGuardianConfiguration()
+        Dim shipped As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "norsato", "guardian", "config", "GuardianConfig.xml")
+        Dim written As String = Path.Combine(_folder, "GuardianConfig.xml")
+        Dim handler As New HandleXML
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.UpdateConfigFile(shipped, written, New TillInformation With {.MerchantName = "REPLAY SHOP"}, Nothing, Nothing))
+
+        Dim config As GuardianConfig = Nothing
+        Assert.Equal(0, GuardianConfigConstants.LoadGuardianServerTestConfig(config, written))
+        Assert.Equal("REPLAY SHOP", config.CommonConfig.TillInformation.MerchantName)
+        Assert.True(config.AdminConfig.SimulationMode)
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.SetGuardianServerConfiguration(written))
+    End Sub
+
+End Class
+
+' Process against the Guardian service (002's fixture: 027 on loopback in simulation mode).
+Public Class GuardianAutomationProcessTests
+    Implements IClassFixture(Of GuardianServiceFixture)
+
+    Private ReadOnly _service As GuardianServiceFixture
+
+    Public Sub New(service As GuardianServiceFixture)
+        _service = service
+    End Sub
+
+    <Fact>
+    Public Sub ProcessRunsTheSaleAtTheServiceAndRecordsIt()
+        Dim log As String = Path.Combine(_service.Folder, "replay-" & Guid.NewGuid().ToString("N") & ".xml")
+        Dim handler As New HandleXML
+        Dim info As New TransactionInfo
+        Dim parameters As New TransactionParameters With {.Amount = 1250, .CustomerPresent = True, .Reference = "REPLAY"}
+        parameters.SetQuestionAndReply(0, "Accept or reject the transaction", "True")
+        handler.CreateXmlFileWithTillInformation(log, New TillInformation With {.MerchantName = "REPLAY"})
+        handler.AddTransactionParameterNode(log, parameters)
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.SetSimulatorConfiguration(_service.TestCase("Approve.xml")))
+
+        Dim authorised As Boolean = handler.Process(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE.INT_TT_SALE, 1250, True, "REPLAY", New TillInformation, info, log)
+        ' The sale stands or falls with the answer to the question, taken from the file.
+        Dim doc As New XmlDocument
+        doc.Load(log)
+        Assert.Equal(authorised.ToString, doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']/QuestionResponse").InnerText)
+        Assert.Equal("AUTH CODE:123456", doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']/Message2").InnerText)
+        Assert.NotNull(doc.SelectSingleNode("/*/ClientInstruction[@CallbackID='1']"))
+        Assert.Equal(info.ResponseCode.ToString, doc.SelectSingleNode("/*/TestFinished/@Result").Value)
+        Assert.Equal("1250", doc.SelectSingleNode("/*/TransactionInfo/TransactionAmount").InnerText)
+        Assert.Equal("REPLAY", doc.SelectSingleNode("/*/TillInformation/MerchantName").InnerText)
     End Sub
 
 End Class
