@@ -438,8 +438,30 @@ Public Class HandleXML
         End If
         Return result
     End Function
+    ''' <summary>
+    ''' The source error check file saved as the destination with the expected and ignored
+    ''' errors given (e.g. by LogFileErrorsToList) in place of its own.
+    ''' </summary>
     Public Function UpdateErrorCheckFile(sourcePathAndFileName As String, destinationPathAndFileName As String, ByRef errorCheckingParameters As ErrorCheckingParameters) As PARSEFILETYPE
-
+        If Not IO.File.Exists(sourcePathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
+        Try
+            Dim doc As New XmlDocument
+            doc.Load(sourcePathAndFileName)
+            For Each node As XmlNode In doc.DocumentElement.SelectNodes("ExpectedError|IgnoredError").Cast(Of XmlNode).ToList()
+                doc.DocumentElement.RemoveChild(node)
+            Next
+            For Each expected As String In errorCheckingParameters.ExpectedErrors
+                doc.DocumentElement.AppendChild(doc.CreateElement("ExpectedError")).InnerText = expected
+            Next
+            For Each ignored As String In errorCheckingParameters.IgnoredErrors
+                doc.DocumentElement.AppendChild(doc.CreateElement("IgnoredError")).InnerText = ignored
+            Next
+            doc.Save(destinationPathAndFileName)
+            Return PARSEFILETYPE.PARSE_OK
+        Catch ex As Exception
+            ApplicationLog.LogException(ex)
+            Return PARSEFILETYPE.EXCEPTION
+        End Try
     End Function
 
     ''' <summary>

@@ -30,10 +30,11 @@ Public Class GuardianAutomationProcessTests
         Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.SetSimulatorConfiguration(_service.TestCase("Approve.xml")))
 
         Dim authorised As Boolean = handler.Process(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE.INT_TT_SALE, 1250, True, "REPLAY", New TillInformation, info, log)
-        ' The sale stands or falls with the answer to the question, taken from the file.
+        ' Authorised with the answer to the question taken from the file.
+        Assert.True(authorised)
         Dim doc As New XmlDocument
         doc.Load(log)
-        Assert.Equal(authorised.ToString, doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']/QuestionResponse").InnerText)
+        Assert.Equal("True", doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']/QuestionResponse").InnerText)
         Assert.Equal("AUTH CODE:123456", doc.SelectSingleNode("/*/ClientInstruction[Message1='Accept or reject the transaction']/Message2").InnerText)
         Assert.NotNull(doc.SelectSingleNode("/*/ClientInstruction[@CallbackID='1']"))
         Assert.Equal(info.ResponseCode.ToString, doc.SelectSingleNode("/*/TestFinished/@Result").Value)
@@ -118,6 +119,22 @@ Public Class GuardianAutomationTests
         Assert.Equal("REPLAY SHOP", config.CommonConfig.TillInformation.MerchantName)
         Assert.True(config.AdminConfig.SimulationMode)
         Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.SetGuardianServerConfiguration(written))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorCheckFileTakesTheErrorsGiven()
+        Dim handler As New HandleXML
+        Dim source As String = Path.Combine(_folder, "check.xml"), written As String = Path.Combine(_folder, "written.xml")
+        Directory.CreateDirectory(_folder)
+        File.WriteAllText(source, "<ErrorCheck><ExpectedError>Old</ExpectedError><IgnoredError>Card removed</IgnoredError></ErrorCheck>")
+        Dim parameters As New ErrorCheckingParameters
+        parameters.ExpectedErrors.Add("Declined")
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.UpdateErrorCheckFile(source, written, parameters))
+
+        Dim read As ErrorCheckingParameters = Nothing
+        Assert.Equal(PARSEFILETYPE.PARSE_OK, handler.ReadErrorCheckParameters(written, read))
+        Assert.Equal({"Declined"}, read.ExpectedErrors)
+        Assert.Empty(read.IgnoredErrors)
     End Sub
 
     <Fact>
