@@ -98,6 +98,10 @@ Public Class ZontalkConfiguration
         End If
     End Sub
 
+    Public Sub DeleteProfileByProfileSection(profileSection As String)
+        Profiles.RemoveAll(Function(x) x.ProfileSection = profileSection)
+    End Sub
+
     Public Sub SetApplicationForProfile(profileSection As String, applicationName As String)
         Dim profile As ZontalkProfile = GetProfileSection(profileSection)
         If profile IsNot Nothing Then profile.ApplicationName = applicationName

@@ -31,7 +31,7 @@ Public Class ZontalkProfile
         ' ZontalkConfig.3/.4's names, by what those screens do with them: SoftPay, Kimono, eParakaro
         ' and ECR open the network dialog (the service modes), Z9 the serial one; Kimono offers
         ' uploads from the terminal; the CtlPkt and TableDownload names set the TCP/IP (ASync) or
-        ' serial (Sync) links; UploadReceipt shows the upload folder, FullUnattended the components.
+        ' serial (Sync) links; UploadReceipt shows the components, FullUnattended the upload folder.
         <XmlIgnore()> ReadCtlPktFromServer = ZontalkServiceClientDownloadFiles
         <XmlIgnore()> SoftPay = ZontalkServiceClientDownloadFiles
         <XmlIgnore()> TableDownload = VerifoneTerminalClientDownloadFiles
@@ -39,9 +39,9 @@ Public Class ZontalkProfile
         <XmlIgnore()> GenCtlPktToServer = VerifoneToZontalkServicePassThru
         <XmlIgnore()> Z9 = VerifoneToVerifonePassThru
         <XmlIgnore()> GenCtlPktToFile = VerifoneToVerifonePassThru
-        <XmlIgnore()> UploadReceipt = ZontalkServiceClientUploadFiles
+        <XmlIgnore()> UploadReceipt = ZontalkServiceClientTMSEnquiry
         <XmlIgnore()> eParakaro = ZontalkServiceClientUploadFiles
-        <XmlIgnore()> FullUnattended = ZontalkServiceClientTMSEnquiry
+        <XmlIgnore()> FullUnattended = ZontalkServiceClientUploadFiles
         <XmlIgnore()> ECR = ZontalkServiceClientTMSEnquiry
     End Enum
 

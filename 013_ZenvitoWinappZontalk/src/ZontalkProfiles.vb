@@ -154,7 +154,9 @@ Public Class ZontalkProfiles
 	Private Sub Delete_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdDelete.Click
 		Try
 
-			MessageBox.Show("to do", "Profiles", MessageBoxButtons.OK, MessageBoxIcon.Information)
+			ZontalkConfiguration.DeleteProfileByProfileSection(Convert.ToString(lstProfiles.SelectedValue))
+			ZontalkConfiguration.SaveConfiguration(System.Configuration.ConfigurationManager.AppSettings("configfileLocation"))
+			FillProfiles()
 
 		Catch ex As Exception
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ex.ToString, 0, Nothing, -1)

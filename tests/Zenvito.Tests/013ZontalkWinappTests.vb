@@ -53,17 +53,24 @@ Public Class ZontalkWinappTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Clicks the button and closes the message boxes it shows (every form but the given one).
+    ''' </summary>
+    Private Shared Sub Click(form As Form, button As Button)
+        Using closer As New Timer With {.Interval = 200}
+            AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList().ForEach(Sub(f) f.Close())
+            closer.Start()
+            button.PerformClick()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AddedProfileIsSavedToZontalkClientXml()
-        Using form As New ZontalkConfig("", _lookups), closer As New Timer With {.Interval = 200}
-            ' Apply reports the save in a message box; this closes it.
-            AddHandler closer.Tick, Sub() Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList().ForEach(Sub(f) f.Close())
+        Using form As New ZontalkConfig("", _lookups)
             form.Show()
             form.txtProfileName.Text = "Added"
             form.cboOperatingMode.SelectedValue = ZontalkProfile.Modes.ZontalkServiceClientUploadFiles
-            closer.Start()
-            form.cmdApply.PerformClick()
-            closer.Stop()
+            Click(form, form.cmdApply)
             Assert.False(form.cmdApply.Enabled)
         End Using
         Dim config As New ZontalkConfiguration
@@ -71,6 +78,49 @@ Public Class ZontalkWinappTests
         Dim added As ZontalkProfile = config.Profiles.Last()
         Assert.Equal(("PROFILE_4", "Added", ZontalkProfile.Modes.ZontalkServiceClientUploadFiles), (added.ProfileSection, added.ProfileName, added.ZontalkMode))
         Assert.Equal("127.0.0.1", config.GetProfileSection("PROFILE_1").ServerIPAddress)
+    End Sub
+
+    <Fact>
+    Public Sub TmsEnquiryProfileMadeInTheScreenFetchesOnlyWhatChanged()
+        Directory.CreateDirectory(Path.Combine(_folder, "served", "LIB"))
+        File.WriteAllText(Path.Combine(_folder, "served", "LIB", "lib.dat"), "component")
+        Dim server As New ZontalkServer.ZontalkServer(Path.Combine(_folder, "served"))
+        server.Start(0)
+        Try
+            Using form As New ZontalkConfig("", _lookups)
+                form.Show()
+                form.txtProfileName.Text = "Enquiry"
+                form.cboOperatingMode.SelectedValue = ZontalkProfile.Modes.ZontalkServiceClientTMSEnquiry
+                form.TabStrip1.SelectedIndex = 2
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.TabStrip1, {EventArgs.Empty})
+                Assert.Equal((False, True, True), (form.txtFolder.Visible, form.txtComponentFolder.Visible, form.txtComponentFile.Visible))
+                form.txtComponentFolder.Text = "components"
+                form.txtComponentFile.Text = "components.txt"
+                ' What the network dialog sets.
+                form.Profile.ServerIPAddress = "127.0.0.1"
+                form.Profile.ServerPortNo = server.Port
+                Click(form, form.cmdApply)
+            End Using
+            Dim config As New ZontalkConfiguration
+            config.ReadConfiguration(_folder)
+            Assert.Equal(0, New RunZontalkProfile().RunProfile(config.Profiles.Last()))
+            File.Delete(Path.Combine(_folder, "components", "lib.dat"))
+            Assert.Equal(0, New RunZontalkProfile().RunProfile(config.Profiles.Last()))
+            Assert.False(File.Exists(Path.Combine(_folder, "components", "lib.dat")))
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DeletedProfileIsGoneFromZontalkClientXml()
+        Using form As New ZontalkProfiles("", _lookups)
+            form.Show()
+            form.lstProfiles.SetSelected(1, True)
+            Click(form, form.cmdDelete)
+            Assert.Equal(2, form.lstProfiles.Items.Count)
+        End Using
+        Assert.DoesNotContain("PROFILE_2", File.ReadAllText(Path.Combine(_folder, "ZontalkClient.xml")))
     End Sub
 
 End Class
