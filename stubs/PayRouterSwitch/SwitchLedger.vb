@@ -293,11 +293,16 @@ Public Class SwitchLedger
     Public Function CardToken(ByVal request As SwitchPacket) As SwitchPacket
         Dim f() As String = SwitchPacket.Fields(request.Payload)
         If Field(f, 2) <> "A" Then Return request.Reply("E", "Token action not supported by this switch", 30002)
-        Dim scheme As String = "", cardClass As String = "", message As String = "", digest As String = ""
+        Dim scheme As String = "", cardClass As String = "", message As String = ""
         Dim code As Integer = CheckCard(Field(f, 0), Field(f, 1), scheme, cardClass, message)
         If code <> 0 Then Return request.Reply("E", message, code)
-        Call New Hash().GenerateHash(Hash.HashType.Sha1Hash, request.MerchantId & Field(f, 0) & Field(f, 1), digest)
-        Return request.Reply("F", "TK" & digest.Substring(0, 16).ToUpperInvariant())
+        Return request.Reply("F", CardTokenOf(request.MerchantId, Field(f, 0), Field(f, 1)))
+    End Function
+
+    Private Shared Function CardTokenOf(ByVal merchantId As String, ByVal pan As String, ByVal expiry As String) As String
+        Dim digest As String = ""
+        Call New Hash().GenerateHash(Hash.HashType.Sha1Hash, merchantId & pan & expiry, digest)
+        Return "TK" & digest.Substring(0, 16).ToUpperInvariant()
     End Function
 
     ''' <summary>"1": the reader's state by the card in it: N none, I inserted, Q swiped, W tapped, Z keyed;
@@ -476,12 +481,8 @@ Public Class SwitchLedger
                 ((refNo > 0 AndAlso x.RefNo = refNo) OrElse (Field(f, 3) <> "" AndAlso x.ClientSequenceNo = Field(f, 3)) OrElse
                  (Field(f, 6) <> "" AndAlso x.UniqueId = Field(f, 6))))
         End SyncLock
+        If t Is Nothing Then Return request.Reply("E", "Transaction not found", 16500)
         Dim r(82) As String
-        If t Is Nothing Then
-            ' A receipt info error: response code E, the error number in the auth code field.
-            r(30) = "16500" : r(31) = "Transaction not found" : r(33) = "E"
-            Return request.Reply("z", SwitchPacket.Csv(r))
-        End If
         r(0) = t.TransDate : r(1) = t.TransTime : r(2) = t.TypeLetter : r(3) = t.DataEntry : r(4) = t.Mode
         r(6) = t.Currency : r(7) = "2" : r(11) = CStr(t.Sale) : r(12) = CStr(t.Cash) : r(13) = CStr(t.Gratuity)
         r(16) = ObscureData.ObscureCardNumber(t.Pan) : r(17) = t.StartDate : r(18) = t.ExpiryDate : r(19) = t.IssueNo

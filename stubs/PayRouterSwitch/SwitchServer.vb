@@ -324,6 +324,8 @@ Friend Class SwitchConnection
                 Case ";" : Return _ledger.TaxfreeSave(request)
                 Case ":" : Return _ledger.TaxfreeReceiptInfo(request)
                 Case "~" : Return _ledger.TaxfreeConfirm(request)
+                Case "g" : Return _ledger.GiftCardAdmin(request)
+                Case "BT" : Return _ledger.BulkTokens(request)
             End Select
             Return request.Reply("E", "Packet type " & request.Type & " not supported by this switch", 30002)
         Catch ex As Exception

@@ -62,11 +62,15 @@ Public Class OracleOPITests
 
     <Fact>
     Public Sub TokenRequestIsBatchedToTheSwitch()
-        ' The stand-in switch has no bulk-token service: the batch is refused and OPI says so.
+        Dim card As String = "<CardInfo><PAN>4111111111111111</PAN><ExpiryDate>3012</ExpiryDate></CardInfo>"
         Dim tokens As TokenResponse = Post(Of TokenResponse)("<TokenRequest><SequenceNo>000003</SequenceNo><TransType>22</TransType>" &
-            "<CardInfo><PAN>4111111111111111</PAN><ExpiryDate>3012</ExpiryDate></CardInfo></TokenRequest>")
+            card & "<CardInfo><PAN>5555555555554444</PAN><ExpiryDate>3012</ExpiryDate></CardInfo>" & card & "</TokenRequest>")
         Assert.Equal("000003", tokens.SequenceNo)
-        Assert.Equal(OracleUtils.GetOraclePanTokenResponseCode(OracleUtils.OraclePanTokenResponseCode.GeneralError), tokens.RespCode)
+        Assert.Equal(OracleUtils.GetOraclePanTokenResponseCode(OracleUtils.OraclePanTokenResponseCode.Approved), tokens.RespCode)
+        Dim issued As String() = tokens.CardInfoList.Select(Function(c) c.TransToken).ToArray()
+        Assert.Equal(3, issued.Distinct().Count() + 1)
+        Assert.Equal(issued(0), issued(2))
+        Assert.StartsWith("TK", issued(0))
     End Sub
 
 End Class

@@ -49,7 +49,7 @@ Public Class PrClientJobsTests
     Private Function Config(secure As Boolean) As PRClientParms
         Dim timeouts As String = String.Concat({"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry",
             "GenerateReport", "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "ReceiptInfo",
-            "ConfirmTransaction", "PetrolProductEnquiry"}.Select(Function(n) "<" & n & "Timeout>10</" & n & "Timeout>"))
+            "ConfirmTransaction", "PetrolProductEnquiry", "GiftCardAdmin"}.Select(Function(n) "<" & n & "Timeout>10</" & n & "Timeout>"))
         File.WriteAllText(_folder & "PrclientConfig.xml",
             "<PRCLIENTCONFIGURATION><OPERATINGMODE><Mode>0</Mode></OPERATINGMODE>" &
             "<TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
@@ -189,9 +189,27 @@ Public Class PrClientJobsTests
             authorised.strAuthCode, False, New PRClientTransInfo))
         Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = authorised.lTransRefNo).Captured)
 
-        Dim unknown As New PRClientTransInfo
-        Assert.Equal(0, receipt.ReceiptInfo("1", 1, "", unknown))
-        Assert.Equal(PRClientTransInfo.PRTRANSINFO_RESPONSECODE.PRTRANSINFO_RC_RECEIPTINFOERROR, unknown.lResponseCode)
+        Assert.Equal(1, receipt.ReceiptInfo("1", 1, "", New PRClientTransInfo))
+        Assert.Equal(16500, receipt.lErrorCode)
+        session.StopClient()
+    End Sub
+
+    <Fact>
+    Public Sub GiftCardIsActivatedLoadedAndRedeemedAgainstItsBalance()
+        Dim session As PRClientSession = LogIn(Config(False))
+        Const card As String = "6759649826438453"
+        Dim admin As New PRClientGiftCardAdmin With {.Session = session}
+        Dim run = Function(fn As PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION, amount As Integer) As PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE
+                      Assert.True(0 = admin.GiftcardAdmin(fn, card, "", "GBP", amount, "GIFT"), admin.lErrorCode & " " & admin.strErrorMessage)
+                      Return admin.lResponseCode
+                  End Function
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_CARDNOTISSUED, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_BALANCEENQUIRY, 0))
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_AUTHORISED, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_ISSUENEWCARD, 2000))
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_AUTHORISED, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_TOPUPCARD, 500))
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_AUTHORISED, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_SETCARDBALANCE, -700))
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_INSUFFICIENTFUNDS, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_SETCARDBALANCE, -1801))
+        Assert.Equal(PRClientGiftCardAdmin.PRGIFTCARD_RESPONSECODE.PRGIFTCARD_RC_AUTHORISED, run(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_BALANCEENQUIRY, 0))
+        Assert.Equal(1800, admin.lCardBalance)
         session.StopClient()
     End Sub
 
