@@ -277,8 +277,9 @@ Public Class SwitchLedger
 
         ' Allowed: sale, pre-auth, final sale, refunds; debit cards also sale with cash and cash advance.
         Dim allowed As Integer = 1 Or 8 Or 16 Or 32 Or 64 Or 128 Or If(cardClass = "D", 2 Or 4, 0)
-        ' Keyed cards need the expiry; CV2 is asked for when the customer is not present.
-        Dim dataFields As Integer = If(entry = "K", 2, 0) Or If(mode <> "P", 256, 0)
+        ' Keyed cards need the expiry; CV2 is asked for when the customer is not present. A card the
+        ' reader holds is present, and the reader has read its expiry: nothing is asked for.
+        Dim dataFields As Integer = If(expiry <> "", 0, If(entry = "K", 2, 0) Or If(mode <> "P", 256, 0))
         Dim last As SwitchTransaction
         SyncLock Me
             last = _transactions.LastOrDefault(Function(t) t.Pan = pan AndAlso t.MerchantId = request.MerchantId)

@@ -50,10 +50,11 @@ Public Class GuardianClientTests
         _switch = New PayRouterSwitch.SwitchServer(settings)
         _switch.Start()
         Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
-            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession", "CardReaderStatus", "CardToken"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
         File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
             _switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><PingTimeout>1</PingTimeout>" & timeouts & "</TIMEOUTSANDATTEMPTS>" &
-            "<SMARTMANAGER><InternalComms>TRUE</InternalComms><ConfigFileLocation>" & config & "/</ConfigFileLocation><TransFileLocation>" & config &
+            "<SMARTMANAGER><IPAddress>127.0.0.1</IPAddress><PortNo>" & _switch.Port & "</PortNo><ConnectionAttempts>1</ConnectionAttempts>" &
+            "<ConnectionTimeout>10</ConnectionTimeout><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config & "/</ConfigFileLocation><TransFileLocation>" & config &
             "/</TransFileLocation></SMARTMANAGER><LOGFILEINFO><FilePath>" & config & "/</FilePath><FileName>PRClient.log</FileName></LOGFILEINFO></PRCLIENTCONFIGURATION>")
 
         Dim serverConfig As New GuardianConfig
@@ -150,6 +151,7 @@ Public Class GuardianClientTests
         Assert.Equal("1111", found.PanLast4Digits)
         Assert.Equal(700, found.TransactionAmount)
         Assert.False(New TransactionInfoHook(_drive).Process(0, found, "", ""))
+        Assert.False(New TransactionInfoHook(_drive).Process(999999, found, "", ""))
     End Sub
 
     <Fact>
@@ -158,12 +160,13 @@ Public Class GuardianClientTests
         Dim info As New TransactionInfo
 
         Assert.True(hook.StartTransaction(_till))
-        ' There is no card reader behind the stand-in switch, so no card is read and the sale declines.
-        Assert.Equal(NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.RETURNCODE_FAILED,
+        _switch.Settings.ReaderCard = "D:4111111111111111:" & Date.Today.AddYears(2).ToString("yyMM")
+        Assert.Equal(NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.RETURNCODE_SUCCESS,
                      hook.CardEnquiry(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE.INT_TT_SALE, 1500, NonGuiTransactionHook.NONGUITRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPE, info))
         Assert.Equal(NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.RETURNCODE_SUCCESS, hook.AuthoriseTransaction(0, "REF4", info))
-        Assert.Equal(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_DECLINED, info.ResponseCode)
-        Assert.True(hook.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.CONFIRMTYPE_DECLINED, hook.TransactionReference, "", info))
+        Assert.Equal(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_AUTHORISED, info.ResponseCode)
+        Assert.True(hook.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.CONFIRMTYPE_AUTHORISED, hook.TransactionReference, "", info))
+        Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = info.TransactionRefNo).Captured)
         Assert.Contains("REF4", hook.MerchantReceipt)
         hook.EndTransaction()
     End Sub
