@@ -31,8 +31,9 @@
 '             MAESTRO (debit), any other prefix error 2801; an expiry (YYMM or YYMMDD) before
 '             this month error 2900.
 '   authorise the card rules above give a decline (not an error); then declined when the
-'             currency is not one of -currencies, when sale + cash + gratuity is 0 or above
-'             -limit (minor units, default 100000), when a CV2 of 000 is sent, or when cash is
+'             currency is not one of -currencies, when sale + cash + gratuity is above -limit
+'             (minor units, default 100000) or is 0 but for an account verification (V), when a
+'             CV2 of 000 is sent, or when cash is
 '             asked for on a credit card; else authorised with a 6-digit auth code made from the
 '             transaction reference and amount.
 '   save      matches the authorisation of the same merchant, client, auth code and amount and

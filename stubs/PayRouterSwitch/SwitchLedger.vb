@@ -337,7 +337,7 @@ Public Class SwitchLedger
             t.ResponseCode = "D" : t.Message = message.ToUpperInvariant()
         ElseIf t.Currency <> "" AndAlso Not _settings.Currencies.Split(":"c).Contains(t.Currency) Then
             t.ResponseCode = "D" : t.Message = "CURRENCY NOT ACCEPTED"
-        ElseIf t.Total <= 0 OrElse t.Total > _settings.AmountLimit Then
+        ElseIf (t.Total <= 0 AndAlso t.TypeCode <> "V") OrElse t.Total > _settings.AmountLimit Then
             t.ResponseCode = "D" : t.Message = "AMOUNT NOT ACCEPTED"
         ElseIf t.Cv2Result = "N" Then
             t.ResponseCode = "D" : t.Message = "CV2 NOT MATCHED"

@@ -300,6 +300,7 @@ Friend Class SwitchConnection
                 Case "BO" : Return request.Reply("BO", SwitchPacket.Csv("A", ""))
                 Case "BR", "BC" : Return request.Reply(request.Type, _server.Settings.ScannedBarcodes())
                 Case "1" : Return _ledger.CardReaderStatus(request)
+                Case "&" : Return request.Reply("&", "")
             End Select
             ' Offline uploads and private confirms come at the start of a connection, before any
             ' login, in the name of the client in their header.

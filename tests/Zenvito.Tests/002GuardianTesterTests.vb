@@ -50,12 +50,15 @@ Public Class GuardianServiceFixture
         Next
         doc.Save(Path.Combine(config, "GuardianConfig.xml"))
         Dim timeouts As String = String.Concat({"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction", "CancelTransaction",
-            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
+            "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession", "CardReaderStatus", "CardToken"}.Select(Function(t) "<" & t & "Timeout>10</" & t & "Timeout>"))
         IO.File.WriteAllText(Path.Combine(config, "PrClientConfig.xml"), "<PRCLIENTCONFIGURATION><TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" &
             Switch.Port & "</PortNo1></TCPIPCOMMUNICATIONS><TIMEOUTSANDATTEMPTS><ConnectAttempts>1</ConnectAttempts><BarCodeInterval>100</BarCodeInterval><PingTimeout>1</PingTimeout>" & timeouts &
-            "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><InternalComms>TRUE</InternalComms><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
+            "</TIMEOUTSANDATTEMPTS><SMARTMANAGER><IPAddress>127.0.0.1</IPAddress><PortNo>" & Switch.Port & "</PortNo><ConnectionAttempts>1</ConnectionAttempts>" &
+            "<ConnectionTimeout>10</ConnectionTimeout><GeneralTimeout>10</GeneralTimeout><ConfigFileLocation>" & config &
             "/</ConfigFileLocation><TransFileLocation>" & config & "/</TransFileLocation></SMARTMANAGER></PRCLIENTCONFIGURATION>")
         Environment.CurrentDirectory = Folder
+        ' The self-service and customer validation forms read c:\, which 018's build links as it links C:.
+        Process.Start(New ProcessStartInfo("ln", "-sfn C: c:") With {.WorkingDirectory = Folder, .UseShellExecute = False}).WaitForExit()
 
         Dim guardianConfig As GuardianConfig = Nothing
         GuardianConfigConstants.LoadGuardianConfig(guardianConfig, Drive)
@@ -199,6 +202,21 @@ Public Class GuardianTesterTests
             Assert.Equal({"StartScanner=0", "5012345678900"}, read.Items.Cast(Of String)().ToArray())
             Click(form, "cmdClose_Click")
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CustomerValidationValidatesTheCardInTheReader()
+        _service.Switch.Settings.ReaderCard = "C:5555555555554444:" & Date.Today.AddYears(2).ToString("yyMM")
+        Try
+            Using form As New CustomerValidation, answerer As New MessageBoxAnswerer
+                form.Show()
+                Find(Of CheckBox)(form, "chkCustomerPresent").Checked = True
+                Click(form, "cmdValidate_Click")
+                Assert.Equal({"Customer Validated=True"}, answerer.Messages)
+            End Using
+        Finally
+            _service.Switch.Settings.ReaderCard = ""
+        End Try
     End Sub
 
     ''' <summary>A keyed sale authorised at the switch, as another till would make it.</summary>
