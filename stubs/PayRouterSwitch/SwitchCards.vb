@@ -5,7 +5,6 @@ Partial Public Class SwitchLedger
 
     Private Class GiftCard
         Public Balance As Long
-        Public Currency As String = ""
         Public Cancelled As Boolean
     End Class
 
@@ -14,16 +13,14 @@ Partial Public Class SwitchLedger
 
     ''' <summary>
     ''' "g": card (number or track 2), second card, function, currency, amount, reference, TLV data,
-    ''' serial number, PTID, expiry. N issues the card with the amount as its balance, B loads the
-    ''' amount, S adds the (signed) amount, Q reads the balance, X cancels, R revives, D de-issues.
-    ''' Answer: response code, balance, amount, user reference 3, PIN information, transaction
-    ''' reference, merchant reference number.
+    ''' serial number, PTID, expiry (the cards kept here have none). N issues the card with the
+    ''' amount as its balance, B loads the amount, S adds the (signed) amount, Q reads the balance,
+    ''' X cancels, R revives, D de-issues. Answer: response code, balance, amount, user reference 3,
+    ''' PIN information, transaction reference, merchant reference number.
     ''' </summary>
     Public Function GiftCardAdmin(ByVal request As SwitchPacket) As SwitchPacket
         Dim f() As String = SwitchPacket.Fields(request.Payload)
-        Dim track() As String = Field(f, 0).TrimStart(";"c).Split("="c)
-        Dim pan As String = track(0), expiry As String = Field(f, 9)
-        If expiry = "" AndAlso track.Length > 1 AndAlso track(1).Length >= 4 Then expiry = track(1).Substring(0, 4)
+        Dim pan As String = Field(f, 0).TrimStart(";"c).Split("="c)(0)
         Dim amount As Long = TextUtils.ConvertToLong(Field(f, 4))
         Dim key As String = request.MerchantId & ":" & pan
         Dim code As String = "A"
@@ -32,15 +29,13 @@ Partial Public Class SwitchLedger
             _giftCards.TryGetValue(key, card)
             If pan.Length < 13 OrElse pan.Length > 19 OrElse Not pan.All(AddressOf Char.IsDigit) OrElse Not LuhnValid(pan) Then
                 code = "I"
-            ElseIf expiry.Length >= 4 AndAlso expiry.All(AddressOf Char.IsDigit) AndAlso CInt(expiry.Substring(0, 4)) < CInt(Date.Today.ToString("yyMM")) Then
-                code = "E"
             ElseIf Field(f, 3) <> "" AndAlso Not _settings.Currencies.Split(":"c).Contains(Field(f, 3)) Then
                 code = "C"
             ElseIf Field(f, 2) = "N" Then
                 If card IsNot Nothing Then
                     code = "L"
                 Else
-                    card = New GiftCard With {.Balance = amount, .Currency = Field(f, 3)}
+                    card = New GiftCard With {.Balance = amount}
                     _giftCards(key) = card
                 End If
             ElseIf card Is Nothing Then

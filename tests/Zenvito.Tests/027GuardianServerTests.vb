@@ -428,6 +428,23 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
+    Public Sub FuelBalanceEnquiryReadsTheCardInThePedAndItsBalanceAtTheSwitch()
+        Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
+        Try
+            Dim code As PayRouter.PayRouterProcessor.GiftCardAdminResponseCode, balance As Integer
+            Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, New PayRouter.PayRouterProcessor(False, Path.Combine(_till.Drive, "norsato", "guardian", "config", "PrClientConfig.xml")).GiftCardAdmin(
+                "1001", "1", "secret", Nothing, PayRouter.PayRouterProcessor.GiftCardAdminFunction.IssueCard, "6759649826438453", "", "EUR", 4500, "FUEL", code, balance))
+            switch.Settings.ReaderCard = "S:6759649826438453:3012"
+            StartServer()
+            Dim enquiry As CardServiceResponse = _till.Card(CardRequestType.FuelBalanceEnquiry, 0)
+            Assert.Equal(RequestResultType.Success, enquiry.OverallResult)
+            Assert.Equal(4500D, enquiry.Tender.Authorization.CardBalance)
+        Finally
+            switch.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NonGuiCardEnquiryReadsTheCardInThePed()
         Dim switch As PayRouterSwitch.SwitchServer = StartSwitch()
         Try
