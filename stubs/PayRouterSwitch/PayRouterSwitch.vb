@@ -7,12 +7,13 @@
 ' RSA key, which it hands out in "k" packets, also to a client activating with its code):
 '   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
 '   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
-'   B batch and Q batch enquiry, F card token, the tax free packets ( refund data, ; save, : form
-'   info and ~ confirm, BO, BR and BC barcode scanner open, read and close (the terminal's
-'   scanner reads the codes given with -barcode or added to SwitchSettings.Barcodes), 1 card reader
-'   status (the terminal's reader holds the card given with -card or SwitchSettings.ReaderCard;
-'   point 029's SMARTMANAGER IPAddress/PortNo at this switch), and the SQL_SERVICE packets handed on
-'   to a database over ODBC.
+'   B batch and Q batch enquiry, F card token, BT bulk tokens, g gift card admin (also 029's fuel
+'   card balance enquiry), the tax free packets ( refund data, ; save, : form info and ~ confirm,
+'   BO, BR and BC barcode scanner open, read and close (the terminal's scanner reads the codes
+'   given with -barcode or added to SwitchSettings.Barcodes), 1 card reader status and & remove
+'   card (the terminal's reader holds the card given with -card or SwitchSettings.ReaderCard;
+'   point 029's SMARTMANAGER IPAddress/PortNo at this switch), and the SQL_SERVICE packets handed
+'   on to a database over ODBC.
 ' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, and the
 ' scanner and card reader packets need no login. State is kept in memory for the life of the
 ' process; Stop and Start keep it.
@@ -25,7 +26,8 @@
 '             terminal, C COM integrated, R report only, W web).
 '   reader    1 answers N with no card, else I (inserted), Q (swiped), W (tapped) or Z (keyed) as the
 '             card was presented, and its class; a card enquiry with neither number nor track
-'             takes the card in the reader.
+'             takes the card in the reader, and asks for no data to be entered (the card is
+'             present and its expiry read); & is acknowledged, the card stays.
 '   card      13 to 19 digits with a valid Luhn check digit, else error 2800; scheme by prefix:
 '             4 VISA, 51-55 and 2221-2720 MASTERCARD, 34 and 37 AMEX (credit), 50 and 56-69
 '             MAESTRO (debit), any other prefix error 2801; an expiry (YYMM or YYMMDD) before
@@ -33,16 +35,22 @@
 '   authorise the card rules above give a decline (not an error); then declined when the
 '             currency is not one of -currencies, when sale + cash + gratuity is above -limit
 '             (minor units, default 100000) or is 0 but for an account verification (V), when a
-'             CV2 of 000 is sent, or when cash is
-'             asked for on a credit card; else authorised with a 6-digit auth code made from the
-'             transaction reference and amount.
+'             CV2 of 000 is sent, or when cash is asked for on a credit card; else authorised
+'             with a 6-digit auth code made from the transaction reference and amount.
 '   save      matches the authorisation of the same merchant, client, auth code and amount and
 '             captures it; an offline upload (!) is stored as a new transaction (a card number
 '             stored under this switch's RSA key, "index:ciphertext", decrypted) unless one with
 '             the same original reference (user reference 4) was stored before.
-'   cancel and confirm find the transaction by reference (error 16500 when there is none).
+'   cancel, confirm and receipt info (z) find the transaction by reference (error 16500 when
+'             there is none).
 '   token     F with action A: a card that passes the card rules gets "TK" and 16 hex digits of
-'             the SHA-1 of merchant, number and expiry; other actions get an error.
+'             the SHA-1 of merchant, number and expiry; other actions get an error. BT: the same
+'             token for each "number;expiry" that passes the card rules, with its scheme id (028's
+'             CardScheme: 5 MAESTRO, 6 VISA, 7 MASTERCARD, 8 AMEX), an empty field for the rest.
+'   gift card g keeps a balance per merchant and card number (13 to 19 digits, Luhn, else I): N
+'             issues it with the amount (L when issued), B loads, S adds the signed amount (Z
+'             when the balance would go below 0), Q reads it, X cancels (then X to all but R
+'             revive and D de-issue); a card never issued N, a currency not one of -currencies C.
 '   tax free  ( refund data: the VAT held in the amount at the rate sent (20 when none), a fifth of
 '             it kept as the admin fee, the rest refunded; ; save: declined (D) when the purchase is
 '             not above 0 or its currency not one of -currencies, else a new form number (U) and a
