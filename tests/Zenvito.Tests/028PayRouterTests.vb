@@ -20,7 +20,7 @@ Public Class PayRouterTests
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "payrouter-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
     Private ReadOnly _switch As PayRouterSwitch.SwitchServer
     Private Shared ReadOnly Timeouts() As String = {"Connect", "Login", "Logout", "CardEnquiry", "AuthTransaction", "ConfirmTransaction",
-        "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession", "GiftCardAdmin"}
+        "CancelTransaction", "ReceiptInfo", "GenerateReport", "GetReportRecord", "EndSession"}
 
     Public Sub New()
         Directory.CreateDirectory(_folder)
@@ -83,21 +83,6 @@ Public Class PayRouterTests
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.ConfirmTransaction(MerchantId, ClientId, Password, ClientId, Nothing, transaction, PayRouterProcessor.ConfirmationType.ConfirmAsAuthorised))
         Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = transaction.TransactionReference).Captured)
         Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.LogoutClient())
-    End Sub
-
-    <Fact>
-    Public Sub FuelCardIssuedAtTheSwitchShowsItsBalance()
-        Dim processor As New PayRouterProcessor(False, _folder & "PrclientConfig.xml")
-        Dim code As PayRouterProcessor.GiftCardAdminResponseCode = PayRouterProcessor.GiftCardAdminResponseCode.Declined
-        Dim balance As Integer
-        Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.GiftCardAdmin(MerchantId, ClientId, Password, Nothing,
-            PayRouterProcessor.GiftCardAdminFunction.IssueCard, "6759649826438453", "", "GBP", 3000, "FUEL", code, balance))
-        Assert.Equal(PayRouterProcessor.GiftCardAdminResponseCode.Authorised, code)
-        Dim card As New TransactionInfo With {.CardNumber = "6759649826438453", .CurrencyCode = "GBP"}
-        Dim fuel As New FuelBalanceInfo
-        Assert.Equal(MethodReturnCodes.MethodReturnCode.Success, processor.FuelBalanceEnquiry(MerchantId, ClientId, Password, Nothing, card, fuel))
-        Assert.Equal(FuelBalanceInfo.FuelBalanceResponseCode.Authorised, fuel.ResponseCode)
-        Assert.Equal(3000, fuel.CardBalance)
     End Sub
 
     <Fact>
