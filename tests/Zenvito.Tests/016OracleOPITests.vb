@@ -68,7 +68,7 @@ Public Class OracleOPITests
         Assert.Equal("000003", tokens.SequenceNo)
         Assert.Equal(OracleUtils.GetOraclePanTokenResponseCode(OracleUtils.OraclePanTokenResponseCode.Approved), tokens.RespCode)
         Dim issued As String() = tokens.CardInfoList.Select(Function(c) c.TransToken).ToArray()
-        Assert.Equal(3, issued.Distinct().Count() + 1)
+        Assert.Equal(2, issued.Distinct().Count())
         Assert.Equal(issued(0), issued(2))
         Assert.StartsWith("TK", issued(0))
     End Sub
