@@ -300,6 +300,7 @@ Friend Class SwitchConnection
                 Case "BO" : Return request.Reply("BO", SwitchPacket.Csv("A", ""))
                 Case "BR", "BC" : Return request.Reply(request.Type, _server.Settings.ScannedBarcodes())
                 Case "1" : Return _ledger.CardReaderStatus(request)
+                Case "&" : Return request.Reply("&", "")
             End Select
             ' Offline uploads and private confirms come at the start of a connection, before any
             ' login, in the name of the client in their header.
@@ -324,6 +325,8 @@ Friend Class SwitchConnection
                 Case ";" : Return _ledger.TaxfreeSave(request)
                 Case ":" : Return _ledger.TaxfreeReceiptInfo(request)
                 Case "~" : Return _ledger.TaxfreeConfirm(request)
+                Case "g" : Return _ledger.GiftCardAdmin(request)
+                Case "BT" : Return _ledger.BulkTokens(request)
             End Select
             Return request.Reply("E", "Packet type " & request.Type & " not supported by this switch", 30002)
         Catch ex As Exception
