@@ -227,8 +227,8 @@ Public Class PRClientGiftCardAdmin
                                                responsePayload,
                                                False,
                                                Nothing) <> 0 Then
-                    m_strErrorMessage = packet.strErrorMessage
-                    m_lErrorCode = packet.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                 ElseIf packet.BreakOutPacket(responsePacket) <> 0 Then
                     'Check the packet type of the response

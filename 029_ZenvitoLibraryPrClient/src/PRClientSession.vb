@@ -996,7 +996,7 @@ Public Class PRClientSession
                     m_strAesSessionKey = Mid(strKeyHash, 1, 32)
                     m_strAesInitVector = Mid(strKeyHash, 33, 8) & Mid(strVectorHash, 1, 24)
                     oKeyFile.lKeySize = _parameters.lDefaultRsaKeySize
-                    GetNewPublicKeyDetails = GetNewRsaPublicKey(oKeyFile, strMerchantId, strClientId, "")
+                    GetNewPublicKeyDetails = GetNewRsaPublicKey(oKeyFile, False, strMerchantId, strClientId)
                 End If
             End If
         Catch ex As Exception

@@ -33,8 +33,78 @@ Public Class PRClientStartPayRouter
     Private Const FLDID_RSP_RSPTYPE As Short = 0
     Private Const FLDCNT_PAYLOAD As Short = 1
 
+    ''' <summary>
+    ''' Asks PayRouter to start, over the started session (no login: PayRouter has no database
+    ''' yet). The payload is merchant, client and password of the client asking, the database user
+    ''' and password, the pass phrase, and a fresh session key and IV. Returns 0 when the reply was
+    ''' read into lResponseType, else 1 with the reason in strErrorMessage and lErrorCode.
+    ''' </summary>
     Public Function StartPayRouter(ByVal oParms As PRClientParms, ByVal strMerchantID As String, ByVal strClientID As String, ByVal strPassword As String, ByVal strDbUserID As String, ByVal strDbPassword As String, ByVal strPassPhrase As String) As Integer
+        Dim strSessionKey As String = "", strIV As String = "", strPayLoad As String = ""
+        Dim strHeader As String = "", strReplyHeader As String = "", strReplyPayLoad As String = ""
+        Try
+            StartPayRouter = 1
+            Dim oHeader As New TPRHeaderPkt(_session)
 
+            If _session Is Nothing Then
+                m_strErrorMessage = "Communications object not created. Must start client"
+                m_lErrorCode = 30003
+            ElseIf _session.IsConnectionIntact("") <> 0 Then
+                m_strErrorMessage = _session.strErrorMessage
+                m_lErrorCode = _session.lErrorCode
+            ElseIf _session.InOfflineMode() Then
+                m_strErrorMessage = "Offline mode not supported for this request type"
+                m_lErrorCode = 30095
+            ElseIf GenerateSessionKeyAndIv(strSessionKey, strIV) = 0 Then
+                Dim astrFields() As String = {strMerchantID, strClientID, strPassword, strDbUserID, strDbPassword, strPassPhrase, strSessionKey, strIV}
+                Call New CSVRecord().BuildPacket(astrFields, astrFields.Length, strPayLoad)
+
+                oHeader.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STARTPAYROUTER
+                oHeader.lPayLoadLength = Len(strPayLoad)
+                oHeader.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
+                oHeader.lAttempt = 1
+                oHeader.lPktErrorCode = 0
+                oHeader.strClientId = strClientID
+                oHeader.strMerchantId = strMerchantID
+
+                If oHeader.BuildPacket(strHeader, False) <> 0 Then
+                    m_strErrorMessage = oHeader.strErrorMessage
+                    m_lErrorCode = oHeader.lErrorCode
+                ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STARTPAYROUTER, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STARTPAYROUTER,
+                                               strHeader & strPayLoad, strReplyHeader, strReplyPayLoad, False, Nothing) <> 0 Then
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
+                ElseIf oHeader.BreakOutPacket(strReplyHeader) <> 0 Then
+                    m_strErrorMessage = oHeader.strErrorMessage
+                    m_lErrorCode = oHeader.lErrorCode
+                Else
+                    Select Case oHeader.lPacketType
+                        Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ERROR
+                            If _session.BreakoutErrorMessage(strReplyPayLoad, m_strErrorMessage) <> 0 Then
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
+                            Else
+                                m_lErrorCode = oHeader.lPktErrorCode
+                            End If
+                            _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
+                        Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
+                            m_strErrorMessage = "Connection to PayRouter closed"
+                            m_lErrorCode = 30001
+                        Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STARTPAYROUTER
+                            StartPayRouter = BreakOutPayLoad(strReplyPayLoad)
+                        Case Else
+                            m_strErrorMessage = "Got unexpected packet from PayRouter"
+                            m_lErrorCode = 30002
+                    End Select
+                End If
+            End If
+
+            If StartPayRouter = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
+        Catch excep As Exception
+            m_strErrorMessage = "PRClientStartPayRouter.StartPayRouter() Failed - " & excep.Message
+            m_lErrorCode = 30000
+            StartPayRouter = 1
+        End Try
     End Function
     ''' <summary>
     ''' Decodes the reply payload into m_lResponseType. Returns 0 on success and 1 on failure;

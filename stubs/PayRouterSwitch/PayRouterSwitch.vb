@@ -5,7 +5,7 @@
 ' (encryption level 0) or wrapped in "Y" packets: level 1 (003's VisibleCharacter), levels 2 and 3
 ' (003's AES under the session key the client sends in an "s" packet, encrypted with this switch's
 ' RSA key, which it hands out in "k" packets, also to a client activating with its code):
-'   P ping, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
+'   P ping, i start PayRouter, L login, o logout, TI terminal instruction, C card enquiry, A authorise, S save and
 '   ! offline upload, X cancel, $ and _ confirm, z receipt info, R report and I report line,
 '   B batch and Q batch enquiry, F card token, the tax free packets ( refund data, ; save, : form
 '   info and ~ confirm, BO, BR and BC barcode scanner open, read and close (the terminal's
@@ -13,7 +13,7 @@
 '   status (the terminal's reader holds the card given with -card or SwitchSettings.ReaderCard;
 '   point 029's SMARTMANAGER IPAddress/PortNo at this switch), and the SQL_SERVICE packets handed on
 '   to a database over ODBC.
-' Anything else gets an E (error) packet. Only ! and _, sent when a connection starts, and the
+' Anything else gets an E (error) packet. Only i, ! and _, sent when a connection starts, and the
 ' scanner and card reader packets need no login. State is kept in memory for the life of the
 ' process; Stop and Start keep it.
 '
@@ -23,6 +23,10 @@
 '             time more than 5 minutes from this machine's GMT -> "R"; a client logged in on another
 '             connection that is still open -> "M"; else "A" with privileges by client type (P pay
 '             terminal, C COM integrated, R report only, W web).
+'   start     i: merchant id, client id and password must be one given with -merchant, else an
+'             error; "D" when the -odbc database does not open with the user and password sent (or
+'             there is no -odbc); "M" when this switch was started before; else "A". The pass phrase
+'             and session key sent are not used; it never answers "P" (password expired).
 '   reader    1 answers N with no card, else I (inserted), Q (swiped), W (tapped) or Z (keyed) as the
 '             card was presented, and its class; a card enquiry with neither number nor track
 '             takes the card in the reader.

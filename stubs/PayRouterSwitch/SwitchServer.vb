@@ -68,6 +68,8 @@ Public Class SwitchServer
 
     Public ReadOnly Property Ledger As SwitchLedger
     Public ReadOnly Property Port As Integer
+    ''' <summary>Set by the first accepted start PayRouter ("i") request.</summary>
+    Public Started As Boolean
 
     Public ReadOnly Property Settings As SwitchSettings
         Get
@@ -286,12 +288,39 @@ Friend Class SwitchConnection
         Return request.Reply("s", "A")
     End Function
 
+    ''' <summary>"i" start PayRouter: merchant, client and password of one of -merchant, database user and
+    ''' password, pass phrase, session key and IV. D when the -odbc database does not open as that user,
+    ''' M when this switch was started before, else A.</summary>
+    Private Function StartPayRouter(ByVal request As SwitchPacket) As SwitchPacket
+        Dim f() As String = SwitchPacket.Fields(request.Payload)
+        Dim password As String = Nothing
+        If f.Length < 6 OrElse Not _server.Settings.Merchants.TryGetValue(f(0) & ":" & f(1), password) OrElse password <> f(2) Then
+            Return request.Reply("E", "Merchant, client or password not known", 30006)
+        End If
+        Dim database As New System.Data.Odbc.OdbcConnectionStringBuilder(_server.Settings.OdbcConnectionString)
+        database("UID") = f(3)
+        database("PWD") = f(4)
+        Try
+            Using connection As New System.Data.Odbc.OdbcConnection(database.ConnectionString)
+                connection.Open()
+            End Using
+        Catch ex As Exception
+            Return request.Reply("i", "D")
+        End Try
+        SyncLock _server
+            Dim already As Boolean = _server.Started
+            _server.Started = True
+            Return request.Reply("i", If(already, "M", "A"))
+        End SyncLock
+    End Function
+
     Private Function Dispatch(ByVal request As SwitchPacket) As SwitchPacket
         Try
             Select Case request.Type
                 Case "P" : Return request.Reply("P", "")
                 Case "k" : Return request.Reply("k", _server.PublicKeyPayload())
                 Case "s" : Return SessionKey(request)
+                Case "i" : Return StartPayRouter(request)
                 Case "L" : Return _ledger.Login(_session, request)
                 Case "o" : Return _ledger.Logout(_session, request)
                 Case SqlServiceGateway.SQL_SERVICE : Return _sql.Handle(request)

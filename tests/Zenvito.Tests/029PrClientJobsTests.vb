@@ -281,4 +281,54 @@ Public Class PrClientJobsTests
         Assert.Equal(1, db.ExecuteNonQuery("DELETE FROM LookupTable_T WHERE LookupName = @name", False, name))
         db.Disconnect()
     End Sub
+
+    ' Starting PayRouter needs no login: the switch opens its database with the user and password sent.
+    <Fact>
+    Public Sub StartPayRouterOpensTheDatabaseWithTheUserSent()
+        Dim parms As PRClientParms = Config(False)
+        parms.lStartPayRouterTimeout = 10
+        Dim session As New PRClientSession
+        Assert.Equal(0, session.StartClient(parms, False, False))
+        Dim start As New PRClientStartPayRouter With {.Session = session}
+        Assert.Equal(0, start.StartPayRouter(parms, "1001", "2", "secret", "zenvito", "wrong", "phrase"))
+        Assert.Equal(PRClientStartPayRouter.PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_DBCONNECTIONFAILED, start.lResponseType)
+        Assert.Equal(0, start.StartPayRouter(parms, "1001", "2", "secret", "zenvito", "zenvito", "phrase"))
+        Assert.Equal(PRClientStartPayRouter.PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_SUCCEEDED, start.lResponseType)
+        Assert.Equal(0, start.StartPayRouter(parms, "1001", "2", "secret", "zenvito", "zenvito", "phrase"))
+        Assert.Equal(PRClientStartPayRouter.PRSTARTPAYROUTER_RESPONSETYPE.PRSTARTPAYROUTER_RT_ALREADYLOGGEDIN, start.lResponseType)
+        session.StopClient()
+    End Sub
+
+    <Fact>
+    Public Sub AWrongActivationCodeWritesNoKey()
+        File.WriteAllText(_folder & "prkeyfile.xml", "<PRKeyFile />")
+        Assert.NotEqual(0, New PRClientSession().GenerateEncryptionKeyFile(Config(True), "1001", "1", "ACT-2"))
+        Assert.Equal("<PRKeyFile />", File.ReadAllText(_folder & "prkeyfile.xml"))
+    End Sub
+
+    <Fact>
+    Public Sub GiftCardAdminTellsWhyTheSwitchCouldNotBeReached()
+        Dim session As PRClientSession = LogIn(Config(False))
+        Dim admin As New PRClientGiftCardAdmin With {.Session = session}
+        _switch.Stop()
+        Try
+            Assert.NotEqual(0, admin.GiftcardAdmin(PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARD_AF_BALANCEENQUIRY, "6280000000000000", "", "GBP", 0, ""))
+            Assert.NotEqual(0, admin.lErrorCode)
+            Assert.NotEmpty(admin.strErrorMessage)
+        Finally
+            _switch.Start()
+        End Try
+        session.StopClient()
+    End Sub
+
+    ' Local confirms are off: a client id shorter than the "-TM" suffix leaves no error behind.
+    <Fact>
+    Public Sub ShortClientIdSaleLeavesNoConfirmationError()
+        Dim session As PRClientSession = LogIn(Config(False), "2")
+        Dim transaction As New PRClientTransaction With {.Session = session}
+        Dim tx As PRClientTransInfo = KeyedSale(Visa, "700")
+        Assert.Equal(0, transaction.AuthTransaction(tx))
+        Assert.Equal("", transaction.strErrorMessage)
+        session.StopClient()
+    End Sub
 End Class
