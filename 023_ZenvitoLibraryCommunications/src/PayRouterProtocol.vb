@@ -100,8 +100,11 @@ Public Class PayRouterProtocol
 
                                     ' Lengths are counted in decoded characters. For example, with
                                     ' a 10-character header and a body length of 25, the packet is
-                                    ' complete once 35 characters are decoded.
-                                    If incomingMessage.Substring(headerLength).Length = bodyLength Then
+                                    ' complete once 35 characters are decoded. A character whose
+                                    ' bytes have not all come yet decodes as a stand-in character,
+                                    ' so the bytes must also encode back to the same count.
+                                    If incomingMessage.Substring(headerLength).Length = bodyLength AndAlso
+                                        System.Text.Encoding.UTF8.GetByteCount(incomingMessage) = incomingByteList.Count Then
                                         packet = incomingMessage
                                         commandReceived = True
                                     End If

@@ -295,7 +295,7 @@ Friend Class SwitchConnection
         Dim f() As String = SwitchPacket.Fields(request.Payload)
         Dim password As String = Nothing
         If f.Length < 6 OrElse Not _server.Settings.Merchants.TryGetValue(f(0) & ":" & f(1), password) OrElse password <> f(2) Then
-            Return request.Reply("E", "Merchant, client or password not known", 30006)
+            Return request.Reply("E", "Unknown client or wrong password", 30006)
         End If
         Dim database As New System.Data.Odbc.OdbcConnectionStringBuilder(_server.Settings.OdbcConnectionString)
         database("UID") = f(3)

@@ -94,6 +94,16 @@ Public Class CommunicationsTests
         Assert.Equal(second, packet)
     End Sub
 
+    ' A last character of two bytes in UTF-8 (É) is waited for whole, not cut after its first byte.
+    <Fact>
+    Public Sub APayRouterPacketEndingInAWideCharacterIsReadWhole()
+        Dim sent As String = "1,4,N,0,0,0,0,0,CAF" & ChrW(201)
+        Dim packet As String = ""
+        Assert.Equal(0, New PayRouterProtocol(_client, New PayRouterProtocolParameters).SendPacket(sent))
+        Assert.Equal(0, New PayRouterProtocol(_server, New PayRouterProtocolParameters With {.ReadPacketTimeout = 5000}).ReadPacket(packet))
+        Assert.Equal(sent, packet)
+    End Sub
+
     <Fact>
     Public Sub XmlPacketsAreReadWithAndWithoutTheOpiLengthPrefix()
         Dim xml As String = "<?xml version=""1.0""?><ServiceRequest RequestType=""Login"" />"
