@@ -37,7 +37,8 @@ Public Class PRClientStartPayRouter
     ''' Asks PayRouter to start, over the started session (no login: PayRouter has no database
     ''' yet). The payload is merchant, client and password of the client asking, the database user
     ''' and password, the pass phrase, and a fresh session key and IV. Returns 0 when the reply was
-    ''' read into lResponseType, else 1 with the reason in strErrorMessage and lErrorCode.
+    ''' read into lResponseType, else 1 with the reason in strErrorMessage and lErrorCode. oParms is
+    ''' not read: the session's own parameters choose the key size.
     ''' </summary>
     Public Function StartPayRouter(ByVal oParms As PRClientParms, ByVal strMerchantID As String, ByVal strClientID As String, ByVal strPassword As String, ByVal strDbUserID As String, ByVal strDbPassword As String, ByVal strPassPhrase As String) As Integer
         Dim strSessionKey As String = "", strIV As String = "", strPayLoad As String = ""
