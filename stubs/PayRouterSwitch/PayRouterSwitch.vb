@@ -14,7 +14,7 @@
 '   card (the terminal's reader holds the card given with -card or SwitchSettings.ReaderCard;
 '   point 029's SMARTMANAGER IPAddress/PortNo at this switch), and the SQL_SERVICE packets handed
 '   on to a database over ODBC.
-' Anything else gets an E (error) packet. Only i, ! and _, sent when a connection starts, and the
+' Anything else gets an E (error) packet. Only i, ! and _ (sent when a connection starts), and the
 ' scanner and card reader packets need no login. State is kept in memory for the life of the
 ' process; Stop and Start keep it.
 '
