@@ -124,16 +124,28 @@ Public Module ApplicationLog
         COMMON_LOGGING = 1
     End Enum
 
+    ''' <summary>
+    ''' One log: its output, level mask and switches.
+    ''' </summary>
+    Private Class LogSettings
+        Public Output As ILog = Nothing
+        Public SeverityMask As Integer = LogFileSeverity.All
+        Public Enabled As Boolean = True
+        Public ObscureNumerics As Boolean = False
+    End Class
+
     Private ReadOnly _lock As New Object
-    Private _output As ILog = Nothing
-    Private _severityMask As Integer = LogFileSeverity.All
-    Private _enabled As Boolean = True
-    Private _obscureNumerics As Boolean = False
+    ''' <summary>The log of each assembly that called InitialiseLogging.</summary>
+    Private ReadOnly _logs As New Dictionary(Of Reflection.Assembly, LogSettings)
+    ''' <summary>The process log: that of the first assembly to call InitialiseLogging (the host).</summary>
+    Private ReadOnly _processLog As New LogSettings
 
     ''' <summary>
-    ''' Sets the output and the level mask for every later entry. The applicationId, showTimestamp,
-    ''' showSeverity and showThreadId arguments are taken as the callers pass them and not used.
+    ''' Sets the output and the level mask of the calling assembly's own log, as if each assembly held
+    ''' its own ApplicationLog; the first caller's log is also the process log. The applicationId,
+    ''' showTimestamp, showSeverity and showThreadId arguments are taken as the callers pass them and not used.
     ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
     Public Sub InitialiseLogging(outputType As LogOutputType, logFile As String,
                                  Optional archiveLogFile As Boolean = True,
                                  Optional severityMask As LogFileSeverity = LogFileSeverity.All,
@@ -144,37 +156,62 @@ Public Module ApplicationLog
                                  Optional maxLogFileSize As Integer = 0,
                                  Optional showThreadId As Boolean = False)
         SyncLock _lock
+            Dim caller As Reflection.Assembly = New StackFrame(1).GetMethod().DeclaringType.Assembly
+            Dim settings As LogSettings = Nothing
+            If Not _logs.TryGetValue(caller, settings) Then
+                settings = If(_logs.Count = 0, _processLog, New LogSettings)
+                _logs.Add(caller, settings)
+            End If
             Select Case outputType
                 Case LogOutputType.ToConsole
-                    _output = New Console
+                    settings.Output = New Console
                 Case LogOutputType.AndroidFile
-                    _output = New LogAndroid(logFile, maxLogFileSize)
+                    settings.Output = New LogAndroid(logFile, maxLogFileSize)
                 Case Else
-                    _output = New LogFile(logFile, archiveLogFile, maxLogFileSize)
+                    settings.Output = New LogFile(logFile, archiveLogFile, maxLogFileSize)
             End Select
-            _severityMask = severityMask
-            _obscureNumerics = obscureNumerics
-            _enabled = True
+            settings.SeverityMask = severityMask
+            settings.ObscureNumerics = obscureNumerics
+            settings.Enabled = True
         End SyncLock
     End Sub
 
     Public Sub EnableLogging()
-        _enabled = True
+        CallersLog().Enabled = True
     End Sub
 
     Public Sub DisableLogging()
-        _enabled = False
+        CallersLog().Enabled = False
     End Sub
+
+    ''' <summary>
+    ''' The log of the nearest caller on the stack whose assembly set up its own, else the process log.
+    ''' </summary>
+    Private Function CallersLog() As LogSettings
+        SyncLock _lock
+            If _logs.Count > 1 Then
+                For Each frame As StackFrame In New StackTrace().GetFrames()
+                    Dim method As Reflection.MethodBase = frame.GetMethod()
+                    Dim settings As LogSettings = Nothing
+                    If method IsNot Nothing AndAlso method.DeclaringType IsNot Nothing AndAlso _logs.TryGetValue(method.DeclaringType.Assembly, settings) Then
+                        Return settings
+                    End If
+                Next
+            End If
+            Return _processLog
+        End SyncLock
+    End Function
 
     Public Sub Log(severity As LogFileSeverity, message As String, Optional errorCode As Integer = 0, Optional ByRef errorInfo As ErrorInfo = Nothing, Optional logFileIndex As Integer = -1)
         FillErrorInfo(errorInfo, message, errorCode)
         Try
-            If IsLogged(severity) Then
-                If _obscureNumerics AndAlso message IsNot Nothing Then
+            Dim settings As LogSettings = CallersLog()
+            If IsLogged(settings, severity) Then
+                If settings.ObscureNumerics AndAlso message IsNot Nothing Then
                     message = ObscureData.ObscureNumericStrings(message, 13, 6, 4)
                 End If
                 SyncLock _lock
-                    _output.Log(String.Concat(EntryHeader(severity), message))
+                    settings.Output.Log(String.Concat(EntryHeader(severity), message))
                 End SyncLock
             End If
         Catch ex As Exception
@@ -185,12 +222,13 @@ Public Module ApplicationLog
     Public Sub Log(severity As LogFileSeverity, message As Byte(), Optional errorCode As Integer = 0, Optional ByRef errorInfo As ErrorInfo = Nothing, Optional logFileIndex As Integer = -1)
         FillErrorInfo(errorInfo, If(message Is Nothing, "", Encoding.UTF8.GetString(message)), errorCode)
         Try
-            If IsLogged(severity) AndAlso message IsNot Nothing Then
-                If _obscureNumerics Then
+            Dim settings As LogSettings = CallersLog()
+            If IsLogged(settings, severity) AndAlso message IsNot Nothing Then
+                If settings.ObscureNumerics Then
                     message = ObscureData.ObscureNumericStrings(message, 13, 6, 4)
                 End If
                 SyncLock _lock
-                    _output.Log(ByteArrayUtils.Concatenate(Encoding.UTF8.GetBytes(EntryHeader(severity)), message, Nothing))
+                    settings.Output.Log(ByteArrayUtils.Concatenate(Encoding.UTF8.GetBytes(EntryHeader(severity)), message, Nothing))
                 End SyncLock
             End If
         Catch ex As Exception
@@ -207,8 +245,8 @@ Public Module ApplicationLog
         End If
     End Sub
 
-    Private Function IsLogged(severity As LogFileSeverity) As Boolean
-        Return _enabled AndAlso _output IsNot Nothing AndAlso (_severityMask And severity) <> 0
+    Private Function IsLogged(settings As LogSettings, severity As LogFileSeverity) As Boolean
+        Return settings.Enabled AndAlso settings.Output IsNot Nothing AndAlso (settings.SeverityMask And severity) <> 0
     End Function
 
     Private Function EntryHeader(severity As LogFileSeverity) As String

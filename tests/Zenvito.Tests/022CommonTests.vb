@@ -27,6 +27,19 @@ Public Class CommonTests
     End Sub
 
     <Fact>
+    Public Sub ApplicationLogKeepsTheHostsLogWhenALibrarySetsUpItsOwn()
+        Dim folder As String = NewFolder()
+        ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.File, Path.Combine(folder, "host.log"))
+        File.WriteAllText(Path.Combine(folder, "CloudPayRouterConfiguration.json"), "{""RequestTimeout"": 7}")
+        Dim cloud As New Zenvito.Library.CloudPayRouter.CloudPayRouterProcessor(Path.Combine(folder, "PrClientConfig.xml"), False, Nothing, False, False, False, False, Path.Combine(folder, "cloud.log"))
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "POS wants to abort transaction")
+        Assert.Contains("POS wants to abort transaction", File.ReadAllText(Path.Combine(folder, "host.log")))
+        Dim cloudLog As String = File.ReadAllText(Path.Combine(folder, "cloud.log"))
+        Assert.Contains("RequestTimeout: 7", cloudLog)
+        Assert.DoesNotContain("POS wants", cloudLog)
+    End Sub
+
+    <Fact>
     Public Sub ApplicationLogMasksNumbersAndArchivesPastItsSize()
         Dim folder As String = NewFolder()
         Dim logFile As String = Path.Combine(folder, "big.log")
