@@ -34,6 +34,8 @@ Public Class UpdateGuardianConfigurationTests
         Dim driveConfig As String = ShippedCopy(Path.Combine(drive, "norsato", "guardian", "config"))
         File.WriteAllText(driveConfig & "GuardianConfig.xml", File.ReadAllText(driveConfig & "GuardianConfig.xml").Replace("<ChipAndPinPort>20009<", "<ChipAndPinPort>20031<").Replace("<ChipandPinComPort>1<", "<ChipandPinComPort>3<"))
         Dim folder As String = ShippedCopy(Path.Combine(drive, "copy"))
+        ' An activated site's file: the tools write the encrypted session into its ENCRYPTION section.
+        File.WriteAllText(folder & "PrClientConfig.xml", File.ReadAllText(folder & "PrClientConfig.xml").Replace("<CLIENTINFO>", "<ENCRYPTION><MakeSecure /><Type /><KeyFileLocation /></ENCRYPTION><CLIENTINFO>"))
 
         Assert.Equal(0, Run(drive, "-guardianconfigfolder """ & folder & """ -logfile """ & drive & "update.log"""))
 

@@ -172,10 +172,10 @@ Public Class GuardianTill
         doc.Load(folder & "PrClientConfig.xml")
         doc.SelectSingleNode("//TCPIPCOMMUNICATIONS/PortNo1").InnerText = switch.Port.ToString
         doc.SelectSingleNode("//SMARTMANAGER/PortNo").InnerText = switch.Port.ToString
+        doc.DocumentElement.AppendChild(doc.CreateElement("ENCRYPTION")).AppendChild(doc.CreateElement("KeyFileLocation"))
         For Each setting As String In {"ENCRYPTION/KeyFileLocation", "SMARTMANAGER/ConfigFileLocation", "SMARTMANAGER/TransFileLocation", "LOGFILEINFO/FilePath"}
             doc.SelectSingleNode("//" & setting).InnerText = folder
         Next
-        doc.SelectSingleNode("//CLIENTINFO").AppendChild(doc.CreateElement("PromptOnTillBitmap")).InnerText = "243"
         doc.SelectSingleNode("//LOGFILEINFO").AppendChild(doc.CreateElement("FileName")).InnerText = "PRClient.log"
         ' Each logged-in processor's idle timer ticks on the thread that pumps messages, here the test thread,
         ' and its read nests inside whatever read runs there: the idle reads are kept short.
