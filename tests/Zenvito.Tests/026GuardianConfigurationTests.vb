@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports Xunit
+Imports Zenvito.Library
 Imports Zenvito.Library.Common
 Imports Zenvito.Library.GuardianConfiguration
 Imports Zenvito.Library.Zontalk
@@ -196,6 +197,30 @@ Public Class GuardianConfigurationTests
                       "Const CONFIGFILEDIR=""" & location & """", "Const PRMERCHANTID=""M1""", "Const PRCLIENTID=""C1""",
                       "CONST APPLICATION_DOWNLOADVX810=""C51IAP""", "Const APPLICATION_FUELFILES=""MaxolIFE""", "Const APPLICATION_OFFLINEFILE=""ABCUIGEXML""",
                       "Const COMPORT=3", "WScript.Quit 0"}, lines)
+    End Sub
+
+    ''' <summary>The shipped PrClientConfig.xml reaches the stand-in switch before any activation: its
+    ''' session is plain, since it has no ENCRYPTION section.</summary>
+    <Fact>
+    Public Sub TheShippedPrClientConfigLogsInToTheSwitchWithoutActivation()
+        Dim folder As String = Path.Combine(NewDrive(), "norsato", "guardian", "config") & Path.DirectorySeparatorChar
+        Dim settings As New PayRouterSwitch.SwitchSettings()
+        settings.AddMerchant("1001", "1", "secret")
+        Dim switch As New PayRouterSwitch.SwitchServer(settings)
+        switch.Start()
+        Try
+            File.WriteAllText(folder & "PrClientConfig.xml", File.ReadAllText(folder & "PrClientConfig.xml").Replace("<PortNo1>9100<", "<PortNo1>" & switch.Port & "<"))
+            Dim parms As New PrClient.PRClientParms
+            parms.SetSettingsFromConfigFile(folder, "PrClientConfig.xml")
+            Dim session As New PrClient.PRClientSession
+            Assert.True(0 = session.StartClient(parms, False, False), session.strErrorMessage)
+            Dim login As New PrClient.PRClientLogin With {.Session = session}
+            Assert.Equal(PrClient.PRClientLogin.PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN, login.Login("1001", "1", "secret", PrClient.PRClientLogin.PRLOGIN_CLIENTTYPE.PRSESSION_CT_COMINTEGRATED))
+            login.Logout()
+            session.StopClient()
+        Finally
+            switch.Stop()
+        End Try
     End Sub
 
 End Class
