@@ -410,9 +410,10 @@ Public Class GuardianConfigurationFiles
             End Using
 
             ' Mode is 0 when fully integrated, 1 for semi-integrated serial and 2 for other
-            ' semi-integrated modes. Every selected element must already exist. A missing one
-            ' throws NullReferenceException before Save, so none of this section's changes are
-            ' written.
+            ' semi-integrated modes. Every selected element must already exist, but for the
+            ' ENCRYPTION section, which only a site that activated its encrypted session has. A
+            ' missing one throws NullReferenceException before Save, so none of this section's
+            ' changes are written.
             If fullyIntegrated Then
                 'Fully Integrated
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//OPERATINGMODE//Mode").InnerText = "0"
@@ -420,8 +421,10 @@ Public Class GuardianConfigurationFiles
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//Logout").InnerText = "FALSE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//ChangePassword").InnerText = "FALSE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//EndSession").InnerText = "FALSE"
-                xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "TRUE"
-                xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "3"
+                If xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing Then  ' an activated site
+                    xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "TRUE"
+                    xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "3"
+                End If
                 If offlineMode Then
                     xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//SMARTMANAGER//OfflineModeEnabled").InnerText = "TRUE"
                 Else
@@ -439,8 +442,10 @@ Public Class GuardianConfigurationFiles
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//ChangePassword").InnerText = "TRUE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//EndSession").InnerText = "TRUE"
 
-                xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "FALSE"
-                xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "0"
+                If xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing Then
+                    xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "FALSE"
+                    xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "0"
+                End If
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//SMARTMANAGER//OfflineModeEnabled").InnerText = "FALSE"
             End If
             xmlDoc.Save(prClientConfigFile)
@@ -832,7 +837,7 @@ Public Class GuardianConfigurationFiles
             xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//SMARTMANAGER//TransFileLocation").InnerText = newConfigFolder
             xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//TRANSACTIONCONFIRMATION//ConfirmFileLocation").InnerText = newConfigFolder
             xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//FUELPROCESSING//FuelConfigFilelocation").InnerText = newConfigFolder
-            xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//KeyFileLocation").InnerText = newConfigFolder
+            If xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing Then xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//KeyFileLocation").InnerText = newConfigFolder
 
             'Log file folder
             xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOGFILEINFO//FilePath").InnerText = newLogFolder

@@ -34,8 +34,6 @@ Public Class UpdateGuardianConfigurationTests
         Dim driveConfig As String = ShippedCopy(Path.Combine(drive, "norsato", "guardian", "config"))
         File.WriteAllText(driveConfig & "GuardianConfig.xml", File.ReadAllText(driveConfig & "GuardianConfig.xml").Replace("<ChipAndPinPort>20009<", "<ChipAndPinPort>20031<").Replace("<ChipandPinComPort>1<", "<ChipandPinComPort>3<"))
         Dim folder As String = ShippedCopy(Path.Combine(drive, "copy"))
-        ' An activated site's file: the tools write the encrypted session into its ENCRYPTION section.
-        File.WriteAllText(folder & "PrClientConfig.xml", File.ReadAllText(folder & "PrClientConfig.xml").Replace("<CLIENTINFO>", "<ENCRYPTION><MakeSecure /><Type /><KeyFileLocation /></ENCRYPTION><CLIENTINFO>"))
 
         Assert.Equal(0, Run(drive, "-guardianconfigfolder """ & folder & """ -logfile """ & drive & "update.log"""))
         ' GuardianConfig.xml is written back where it was loaded from, its locations filled in.
@@ -46,7 +44,8 @@ Public Class UpdateGuardianConfigurationTests
         prClient.Load(folder & "PrClientConfig.xml")
         Assert.Equal("20031", prClient.SelectSingleNode("PRCLIENTCONFIGURATION/SMARTMANAGER/PortNo").InnerText)
         Assert.Equal("TRUE", prClient.SelectSingleNode("PRCLIENTCONFIGURATION/SMARTMANAGER/ExternalSwipe").InnerText)
-        Assert.Equal(driveConfig, prClient.SelectSingleNode("PRCLIENTCONFIGURATION/ENCRYPTION/KeyFileLocation").InnerText)
+        Assert.Equal(driveConfig, prClient.SelectSingleNode("PRCLIENTCONFIGURATION/SMARTMANAGER/ConfigFileLocation").InnerText)
+        Assert.Null(prClient.SelectSingleNode("PRCLIENTCONFIGURATION/ENCRYPTION"))   ' not activated: the session stays plain
         Assert.Contains("ServerPortNo1=4545", File.ReadAllText(folder & "ZontalkClient.ini"))
         Assert.Contains("Const CONFIGFILEDIR=""" & folder & """", File.ReadAllText(folder & "tmscall.vbs"))
         ' The script's port is the number of "COM" plus the configured port.
