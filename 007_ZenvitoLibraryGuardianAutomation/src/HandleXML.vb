@@ -283,17 +283,10 @@ Public Class HandleXML
         Return SetTestCaseFile(pathAndFileName, "Simulator_config", _simulatorTestCaseID)
     End Function
     Private Function SetTestCaseFile(pathAndFileName As String, rootName As String, ByRef testCaseID As String) As PARSEFILETYPE
-        If Not IO.File.Exists(pathAndFileName) Then Return PARSEFILETYPE.FILE_NOT_FOUND
-        Try
-            Dim doc As New XmlDocument
-            doc.Load(pathAndFileName)
-            If doc.DocumentElement.Name <> rootName Then Return PARSEFILETYPE.NODE_MISSING
-        Catch ex As Exception
-            ApplicationLog.LogException(ex)
-            Return PARSEFILETYPE.EXCEPTION
-        End Try
-        testCaseID = IO.Path.GetFullPath(pathAndFileName)
-        Return PARSEFILETYPE.PARSE_OK
+        Dim nodes As XmlNodeList = Nothing
+        Dim result As PARSEFILETYPE = ReadNodes(pathAndFileName, "/" & rootName, nodes)
+        If result = PARSEFILETYPE.PARSE_OK Then testCaseID = IO.Path.GetFullPath(pathAndFileName)
+        Return result
     End Function
     ''' <summary>
     ''' configFileItemList is ByRef, so the called code can replace the caller's list itself,
@@ -794,10 +787,7 @@ Public Class HandleXML
     ''' </summary>
     Public Function PreprocessTemplateFile(templatePathAndFileName As String, ByRef xmlProcessedTemplateDoc As XmlDocument, testDataPathAndFileName As String) As Integer
         Dim testDataDoc As New XmlDocument
-        _allXmlCompareErrorsList.Clear()
-        _readKeywordDataList.Clear()
-        _firstXmlCompareErrorFound = ""
-        _xmlCompareMatch = True
+        ClearCompareResults()
         Try
             xmlProcessedTemplateDoc = New XmlDocument
             xmlProcessedTemplateDoc.Load(templatePathAndFileName)
@@ -865,10 +855,7 @@ Public Class HandleXML
     Public Function CompareResultXmlFiles(testData1PathAndFileName As String, testData2PathAndFileName As String, metaDataPathAndFileName As String) As Integer
         Dim testData1Doc As New XmlDocument
         Dim metaDataDoc As New XmlDocument
-        _allXmlCompareErrorsList.Clear()
-        _readKeywordDataList.Clear()
-        _firstXmlCompareErrorFound = ""
-        _xmlCompareMatch = True
+        ClearCompareResults()
         Try
             testData1Doc.Load(testData1PathAndFileName)
             If metaDataPathAndFileName <> "" Then metaDataDoc.Load(metaDataPathAndFileName)
@@ -1036,6 +1023,16 @@ Public Class HandleXML
         grandParentNodeName = names(2)
         greatGrandParentNodeName = names(3)
         greatGreatGrandParentNodeName = names(4)
+    End Sub
+
+    ''' <summary>
+    ''' Empties the errors and read values of the last compare before a new one.
+    ''' </summary>
+    Private Sub ClearCompareResults()
+        _allXmlCompareErrorsList.Clear()
+        _readKeywordDataList.Clear()
+        _firstXmlCompareErrorFound = ""
+        _xmlCompareMatch = True
     End Sub
 
     Private Sub LogTemplateNodeNotFound(templateNode As XmlNode)

@@ -414,6 +414,7 @@ Public Class GuardianConfigurationFiles
             ' ENCRYPTION section, which only a site that activated its encrypted session has. A
             ' missing one throws NullReferenceException before Save, so none of this section's
             ' changes are written.
+            Dim activatedSite As Boolean = xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing
             If fullyIntegrated Then
                 'Fully Integrated
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//OPERATINGMODE//Mode").InnerText = "0"
@@ -421,7 +422,7 @@ Public Class GuardianConfigurationFiles
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//Logout").InnerText = "FALSE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//ChangePassword").InnerText = "FALSE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//EndSession").InnerText = "FALSE"
-                If xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing Then  ' an activated site
+                If activatedSite Then
                     xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "TRUE"
                     xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "3"
                 End If
@@ -442,7 +443,7 @@ Public Class GuardianConfigurationFiles
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//ChangePassword").InnerText = "TRUE"
                 xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//LOCALRESPONSES//EndSession").InnerText = "TRUE"
 
-                If xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION") IsNot Nothing Then
+                If activatedSite Then
                     xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//MakeSecure").InnerText = "FALSE"
                     xmlDoc.SelectSingleNode("PRCLIENTCONFIGURATION//ENCRYPTION//Type").InnerText = "0"
                 End If

@@ -27,7 +27,7 @@ Partial Public Class SwitchLedger
         Dim card As GiftCard = Nothing
         SyncLock Me
             _giftCards.TryGetValue(key, card)
-            If pan.Length < 13 OrElse pan.Length > 19 OrElse Not pan.All(AddressOf Char.IsDigit) OrElse Not LuhnValid(pan) Then
+            If Not ValidCardNumber(pan) Then
                 code = "I"
             ElseIf Field(f, 3) <> "" AndAlso Not _settings.Currencies.Split(":"c).Contains(Field(f, 3)) Then
                 code = "C"

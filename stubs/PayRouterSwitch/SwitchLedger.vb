@@ -200,7 +200,7 @@ Public Class SwitchLedger
 
     ''' <summary>Applies the card rules; returns 0 and the scheme and class, or the error code and text.</summary>
     Private Shared Function CheckCard(ByVal pan As String, ByVal expiry As String, ByRef scheme As String, ByRef cardClass As String, ByRef message As String) As Integer
-        If pan.Length < 13 OrElse pan.Length > 19 OrElse Not pan.All(AddressOf Char.IsDigit) OrElse Not LuhnValid(pan) Then
+        If Not ValidCardNumber(pan) Then
             message = "Invalid card number"
             Return 2800
         End If
@@ -228,6 +228,11 @@ Public Class SwitchLedger
             Return 2901
         End If
         Return 0
+    End Function
+
+    ''' <summary>13 to 19 digits with a valid Luhn check digit.</summary>
+    Friend Shared Function ValidCardNumber(ByVal pan As String) As Boolean
+        Return pan.Length >= 13 AndAlso pan.Length <= 19 AndAlso pan.All(AddressOf Char.IsDigit) AndAlso LuhnValid(pan)
     End Function
 
     Public Shared Function LuhnValid(ByVal pan As String) As Boolean
