@@ -2140,7 +2140,7 @@ LocalError:
         Try
             ' Confirmations are written only when local confirms are enabled; only then is the
             ' client ID's "-TM" suffix checked, before anything is built.
-            If (_session.Parameters.bLocalConfirmEnabled AndAlso (VB6Wrapper.Mid(_session.GetCurrentClientID(), Len(_session.GetCurrentClientID()) - 2, -1) <> "-TM")) Then
+            If (_session.Parameters.bLocalConfirmEnabled AndAlso (VB6Wrapper.Right(_session.GetCurrentClientID(), 3) <> "-TM")) Then
                 ' Declines are saved only when bSaveConfirmsForDeclines is set, and referrals only
                 ' when bSaveConfirmsForReferrals is set. Every other response code is always
                 ' saved.

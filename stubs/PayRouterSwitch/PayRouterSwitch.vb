@@ -31,7 +31,8 @@
 '   reader    1 answers N with no card, else I (inserted), Q (swiped), W (tapped) or Z (keyed) as the
 '             card was presented, and its class; a card enquiry with neither number nor track
 '             takes the card in the reader, and asks for no data to be entered (the card is
-'             present and its expiry read); & is acknowledged, the card stays.
+'             present and its expiry read), giving a swiped card's track 2; an authorise with
+'             neither (a tapped card) takes it too; & is acknowledged, the card stays.
 '   card      13 to 19 digits with a valid Luhn check digit, else error 2800; scheme by prefix:
 '             4 VISA, 51-55 and 2221-2720 MASTERCARD, 34 and 37 AMEX (credit), 50 and 56-69
 '             MAESTRO (debit), any other prefix error 2801; an expiry (YYMM or YYMMDD) before

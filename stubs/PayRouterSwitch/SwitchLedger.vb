@@ -274,8 +274,9 @@ Public Class SwitchLedger
         Dim mode As String = Field(f, 0), entry As String = Field(f, 1), pan As String = Field(f, 2)
         If pan = "" AndAlso Field(f, 3) <> "" Then pan = Field(f, 3).TrimStart(";"c).Split("="c)(0)
         ' Neither number nor track: the card is the one in the terminal's reader, as it was presented.
-        Dim reader() As String = _settings.ReaderCard.Split(":"c), expiry As String = ""
-        If pan = "" AndAlso reader.Length = 3 Then entry = reader(0) : pan = reader(1) : expiry = reader(2)
+        ' A swiped card's track 2 goes back with the answer, as the till authorises a swiped card by it.
+        Dim reader() As String = _settings.ReaderCard.Split(":"c), expiry As String = "", track As String = Field(f, 3)
+        If pan = "" AndAlso reader.Length = 3 Then entry = reader(0) : pan = reader(1) : expiry = reader(2) : track = If(entry = "S", ";" & pan & "=" & expiry & "101?", "")
         Dim scheme As String = "", cardClass As String = "", message As String = ""
         Dim code As Integer = CheckCard(pan, "", scheme, cardClass, message)
         If code <> 0 Then Return request.Reply("E", message, code)
@@ -291,7 +292,7 @@ Public Class SwitchLedger
         End SyncLock
         Return request.Reply("C", SwitchPacket.Csv(CStr(allowed), CStr(dataFields), pan, expiry, "", "", cardClass, scheme, "",
             CurrencyList(), "", If(last Is Nothing, "0", CStr(last.RefNo)), If(last?.TransDate, ""), If(last?.TransTime, ""),
-            If(last?.ResponseCode, ""), If(last?.TransDate, ""), entry, "", "", "", "", "", "", "", "0", "0", ""))
+            If(last?.ResponseCode, ""), If(last?.TransDate, ""), entry, track, "", "", "", "", "", "", "0", "0", ""))
     End Function
 
     ''' <summary>"F" A (add card): a card that passes the card rules gets a token, the same each time: "TK"
@@ -328,6 +329,9 @@ Public Class SwitchLedger
         t.Pan = Field(f, 14)
         If t.Pan = "" AndAlso Field(f, 18) <> "" Then t.Pan = Field(f, 18).TrimStart(";"c).Split("="c)(0)
         t.StartDate = Field(f, 15) : t.ExpiryDate = Field(f, 16) : t.IssueNo = Field(f, 17)
+        ' Neither number nor track (a tapped card the till made no enquiry for): the card in the terminal's reader.
+        Dim reader() As String = _settings.ReaderCard.Split(":"c)
+        If t.Pan = "" AndAlso reader.Length = 3 Then t.Pan = reader(1) : t.ExpiryDate = reader(2)
         Dim cv2 As String = Field(f, 20)
         t.PostCode = Field(f, 21)
         For i As Integer = 0 To 3

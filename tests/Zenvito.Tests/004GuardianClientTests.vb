@@ -154,19 +154,20 @@ Public Class GuardianClientTests
         Assert.False(New TransactionInfoHook(_drive).Process(999999, found, "", ""))
     End Sub
 
-    <Fact>
-    Public Sub NonGuiSessionRunsStepByStepAtTheSwitch()
+    ' The card at the terminal's reader as it was inserted, swiped (authorised by its track) or tapped (no enquiry).
+    <Theory, InlineData("D", "4111111111111111"), InlineData("S", "4111111111111111"), InlineData("C", "5555555555554444")>
+    Public Sub NonGuiSessionRunsStepByStepAtTheSwitch(entry As String, pan As String)
         Dim hook As New NonGuiTransactionHook(_drive)
         Dim info As New TransactionInfo
 
         Assert.True(hook.StartTransaction(_till))
-        _switch.Settings.ReaderCard = "D:4111111111111111:" & Date.Today.AddYears(2).ToString("yyMM")
+        _switch.Settings.ReaderCard = entry & ":" & pan & ":" & Date.Today.AddYears(2).ToString("yyMM")
         Assert.Equal(NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.RETURNCODE_SUCCESS,
                      hook.CardEnquiry(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE.INT_TT_SALE, 1500, NonGuiTransactionHook.NONGUITRANSACTION_DATAENTRY.DATAENTRY_CHIPORSWIPE, info))
         Assert.Equal(NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.RETURNCODE_SUCCESS, hook.AuthoriseTransaction(0, "REF4", info))
         Assert.Equal(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_AUTHORISED, info.ResponseCode)
         Assert.True(hook.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.CONFIRMTYPE_AUTHORISED, hook.TransactionReference, "", info))
-        Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = info.TransactionRefNo).Captured)
+        Assert.True(_switch.Ledger.Transactions().Single(Function(t) t.RefNo = info.TransactionRefNo AndAlso t.Pan = pan).Captured)
         Assert.Contains("REF4", hook.MerchantReceipt)
         hook.EndTransaction()
     End Sub

@@ -46,7 +46,7 @@ Public Class PrClientJobsTests
 
     ''' <summary>PRClientParms from a PrclientConfig.xml pointed at the switch. Secure: the ENCRYPTION
     ''' section, which over TCP/IP means level 3 with the key exchange.</summary>
-    Private Function Config(secure As Boolean) As PRClientParms
+    Private Function Config(secure As Boolean, Optional sections As String = "") As PRClientParms
         Dim timeouts As String = String.Concat({"Connect", "PublicKey", "SessionKey", "Login", "Logout", "Batch", "BatchEnquiry", "CardEnquiry",
             "GenerateReport", "GetReportRecord", "AuthTransaction", "SaveTransaction", "CancelTransaction", "ReceiptInfo",
             "ConfirmTransaction", "PetrolProductEnquiry", "GiftCardAdmin"}.Select(Function(n) "<" & n & "Timeout>10</" & n & "Timeout>"))
@@ -58,7 +58,7 @@ Public Class PrClientJobsTests
             "<ConfigFileLocation>" & _folder & "</ConfigFileLocation><TransFileLocation>" & _folder & "</TransFileLocation></SMARTMANAGER>" &
             If(secure, "<ENCRYPTION><KeyFileLocation>" & _folder & "</KeyFileLocation></ENCRYPTION>", "") &
             "<PROTOCOLVERSION><UseConfiguredPRProtocolVersion>TRUE</UseConfiguredPRProtocolVersion><PayRouterVersion>10.1</PayRouterVersion></PROTOCOLVERSION>" &
-            "</PRCLIENTCONFIGURATION>")
+            sections & "</PRCLIENTCONFIGURATION>")
         Dim result As New PRClientParms
         result.SetSettingsFromConfigFile(_folder, "PrclientConfig.xml")
         Return result
@@ -339,14 +339,16 @@ Public Class PrClientJobsTests
         session.StopClient()
     End Sub
 
-    ' Local confirms are off: a client id shorter than the "-TM" suffix leaves no error behind.
+    ' A client id shorter than the "-TM" suffix gets its local confirmation, and no error.
     <Fact>
-    Public Sub ShortClientIdSaleLeavesNoConfirmationError()
-        Dim session As PRClientSession = LogIn(Config(False), "2")
+    Public Sub ShortClientIdSaleWritesItsLocalConfirmation()
+        Dim session As PRClientSession = LogIn(Config(False, "<TRANSACTIONCONFIRMATION><LocalConfirmationEnabled>TRUE</LocalConfirmationEnabled><ConfirmFileLocation>" &
+            _folder & "</ConfirmFileLocation></TRANSACTIONCONFIRMATION>"), "2")
         Dim transaction As New PRClientTransaction With {.Session = session}
         Dim tx As PRClientTransInfo = KeyedSale(Visa, "700")
         Assert.Equal(0, transaction.AuthTransaction(tx))
         Assert.Equal("", transaction.strErrorMessage)
         session.StopClient()
+        Assert.Contains(File.ReadAllLines(_folder & "PrClientConfirm.csv"), Function(line) line.Contains(",1001,2,"))
     End Sub
 End Class
