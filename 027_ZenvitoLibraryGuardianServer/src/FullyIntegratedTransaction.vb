@@ -346,6 +346,7 @@ Public Class FullyIntegratedTransaction
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "StartTransaction processsing failed", 0, Me._errorInfo)
                     Me._userFriendlyErrorMessage = ErrorMessage.errorMsgTransactionProcessing
+                    EndStatusMessageTimer()
                     ' Returns StateErrorOccurred, the initial value, without waiting for a card.
                     Return returnState
                 End If
@@ -1181,6 +1182,7 @@ Public Class FullyIntegratedTransaction
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Preauth status request failed", 0, Me._errorInfo)
                 Me._secondaryErrorMessage = Me._transactionProcessor.ErrorInformation.ErrorMessage
                 Me._userFriendlyErrorMessage = ErrorMessage.errorMsgTransactionProcessing
+                EndStatusMessageTimer()
                 Return returnState
 
             Case MethodReturnCodes.MethodReturnCode.MRC_SPECIAL_TREATMENT
@@ -1212,6 +1214,7 @@ Public Class FullyIntegratedTransaction
                 ' Do nothing
             Case Else
                 ' Any other return code ends the transaction in StateErrorOccurred.
+                EndStatusMessageTimer()
                 Return returnState
         End Select
 

@@ -274,15 +274,39 @@ Public Class GuardianTesterTests
             form.InitialiseClassVariables("", _service.OpiUrl, "<?xml version=""1.0"" encoding=""UTF-8""?><TransactionRequest><SequenceNo>000001</SequenceNo>" &
                 "<TransType>01</TransType><TransAmount>1000</TransAmount><TransCurrency>978</TransCurrency><SiteId>1</SiteId><WSNo>1</WSNo></TransactionRequest>")
             form.Show()
-            Click(form, "BtnProcessOpiXml_Click")
-            Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
-            Dim deadline As Date = Date.Now.AddSeconds(60)
-            While status.Text = "" AndAlso Date.Now < deadline
-                Application.DoEvents()
-            End While
-            Assert.Equal("0 = Success", status.Text)
-            Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
+            Dim previous As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+            Threading.SynchronizationContext.SetSynchronizationContext(New FormContext(form))
+            Try
+                Click(form, "BtnProcessOpiXml_Click")
+                Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
+                Dim deadline As Date = Date.Now.AddSeconds(60)
+                While status.Text = "" AndAlso Date.Now < deadline
+                    Application.DoEvents()
+                End While
+                Assert.Equal("0 = Success", status.Text)
+                Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(previous)
+            End Try
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Hands the form's background workers' results to the form's own thread, which the test pumps, as Application.Run's
+    ''' context does in 018. Mono's WindowsFormsSynchronizationContext hands them to the thread that made the process's
+    ''' first control, which need not be the thread this test runs on.
+    ''' </summary>
+    Private NotInheritable Class FormContext
+        Inherits Threading.SynchronizationContext
+        Private ReadOnly _form As Form
+
+        Public Sub New(form As Form)
+            _form = form
+        End Sub
+
+        Public Overrides Sub Post(d As Threading.SendOrPostCallback, state As Object)
+            _form.BeginInvoke(d, New Object() {state})
+        End Sub
+    End Class
 
 End Class
