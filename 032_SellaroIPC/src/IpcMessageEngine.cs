@@ -136,6 +136,7 @@ namespace Sellaro.IPC
 
                 this._listenThread?.Join();
                 this._processThread?.Join();
+                this._specialProcessThread?.Join();
 
                 this._log.Debug(GetType().Name + ".Stop() complete.");
             }
