@@ -37,7 +37,7 @@ namespace Sellaro.IPC
             get
             {
                 var securitySettings = new MemoryMappedFileSecurity();
-                securitySettings.AddAccessRule(new AccessRule<MemoryMappedFileRights>(EveryoneSid(), MemoryMappedFileRights.FullControl, AccessControlType.Allow));
+                securitySettings.AddAccessRule(new AccessRule<MemoryMappedFileRights>(EveryoneSid(), MemoryMappedFileRights.ReadWrite, AccessControlType.Allow));
                 return securitySettings;
             }
         }
