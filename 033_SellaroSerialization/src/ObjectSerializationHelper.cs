@@ -112,7 +112,7 @@ namespace Sellaro.Serialization {
 
 			for ( var currentType = type; currentType != null; currentType = currentType.BaseType )
 			{
-				var findMembers = currentType.FindMembers( MemberTypes.Method, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Public,
+				var findMembers = currentType.FindMembers( MemberTypes.Method, BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Public | BindingFlags.DeclaredOnly,
 				                                           ( m, c ) => m.GetCustomAttributes( (Type) c, true ).Any(), typeof ( T ) );
 
 				if ( findMembers.Length > 1 )

@@ -29,6 +29,30 @@ namespace Sellaro.Tests
         }
 
         [Serializable]
+        public class Counted
+        {
+            public int BaseRuns;
+
+            [OnDeserialized]
+            protected void CountBase(StreamingContext context)
+            {
+                BaseRuns++;
+            }
+        }
+
+        [Serializable]
+        public class CountedTill : Counted
+        {
+            public int OwnRuns;
+
+            [OnDeserialized]
+            private void CountOwn(StreamingContext context)
+            {
+                OwnRuns++;
+            }
+        }
+
+        [Serializable]
         public class Plain
         {
             public string Text;
@@ -52,6 +76,15 @@ namespace Sellaro.Tests
             Assert.Equal(150.25m, copy.Float);
             Assert.Equal(new[] { 1, 2 }, copy.Drawers);
             Assert.Equal("till one", copy.Label);
+        }
+
+        [Fact]
+        public void ABaseAndADerivedClassEachRunTheirOwnCallbackOnce()
+        {
+            var copy = new CountedTill().SerializeToGzJson().DeserializeGzJson<CountedTill>();
+
+            Assert.Equal(1, copy.BaseRuns);
+            Assert.Equal(1, copy.OwnRuns);
         }
 
         [Fact]
