@@ -68,7 +68,7 @@ namespace BelvoTia.CashDrawers
 		/// <summary>
 		/// Opens cash drawer
 		/// </summary>
-		/// <returns>True if the drawer was opened, false if the message could not be sent. Throws on an unknown code.</returns>
+		/// <returns>True if the drawer was opened, false if it stayed closed or the message could not be sent. Throws on an unknown code.</returns>
 		public bool OpenDrawer()
 		{
 			// Grab the handle of the cash drawer
@@ -82,6 +82,12 @@ namespace BelvoTia.CashDrawers
 			{
 				// 0 means the open message could not be sent.
 				case 0:
+				{
+					isOpened = false;
+					break;
+				}
+				// 1 means the drawer is still closed.
+				case 1:
 				{
 					isOpened = false;
 					break;
