@@ -54,7 +54,7 @@ namespace Sellaro.BelvoTia.ClientLibrary.Data.TypeMapping
 			{ typeof (LogFileMessage), "BelvoTia.Common.Messages.LogFileMessage, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (PingMeMessage), "BelvoTia.Common.Messages.PingMeMessage, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (Printer), "BelvoTia.Common.Data.Printer, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
-			{ typeof (List<Printer>), "System.Collections.Generic.List`1[[BelvoTia.Common.Printer, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604]], mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089" },
+			{ typeof (List<Printer>), "System.Collections.Generic.List`1[[BelvoTia.Common.Data.Printer, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604]], mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089" },
 			{ typeof (PrintZenvitoReceiptMessage), "BelvoTia.Common.Messages.PrintZenvitoReceiptMessage, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (PrintMessage), "BelvoTia.Common.Messages.PrintMessage, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
 			{ typeof (PrintRecieptMessage), "BelvoTia.Common.Messages.PrintRecieptMessage, BelvoTia.Common, Version=1.0.0.0, Culture=neutral, PublicKeyToken=3fd4d0461f814604" },
