@@ -76,8 +76,12 @@ namespace Sellaro.Common
 
 					// The unmanaged buffer must stay alive until DnsQuery returns, and it is freed
 					// in the finally block.
-					optionsPtr = Marshal.AllocHGlobal(Marshal.SizeOf(dnsServerList));
+					optionsPtr = Marshal.AllocHGlobal(Marshal.SizeOf(dnsServerList) + sizeof(uint) * (dnsServerList.AddrArray.Length - 1));
 					Marshal.StructureToPtr(dnsServerList, optionsPtr, false);
+					for (int i = 0; i < dnsServerList.AddrArray.Length; i++)
+					{
+						Marshal.WriteInt32(optionsPtr, sizeof(uint) * (i + 1), unchecked((int)dnsServerList.AddrArray[i]));
+					}
 				}
 
 				// A nonzero return is a Win32 error code, so Win32Exception turns it into a
@@ -131,8 +135,8 @@ namespace Sellaro.Common
 			public readonly uint AddrCount;
 
 			/// <summary>
-			/// SizeConst = 1 makes the marshaller copy exactly one address, so only the first
-			/// server in DnsServers reaches the query, whatever AddrCount says.
+			/// SizeConst = 1 makes the marshaller copy exactly one address, so ResolveA writes
+			/// every server in DnsServers into the buffer after AddrCount itself.
 			/// </summary>
 			[MarshalAs(UnmanagedType.ByValArray, ArraySubType = UnmanagedType.U4, SizeConst = 1)]
 			public readonly uint[] AddrArray;
