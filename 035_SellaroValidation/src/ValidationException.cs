@@ -37,12 +37,13 @@ namespace Sellaro.Validation
 		/// exception.
 		/// </summary>
 		public ValidationException(IDictionary<object, HashSet<ValidationIssue>> validationIssuesByObject)
-			: base()
+			: base(string.Empty)
 		{
 			_validationIssuesByObject = validationIssuesByObject;
 		}
 
 		public ValidationException(string message)
+			: base(string.Empty)
 		{
 			_problems.Add(new GenericValidationProblem(message));
 		}

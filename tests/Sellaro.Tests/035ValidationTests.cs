@@ -47,6 +47,7 @@ namespace Sellaro.Tests
             {
                 Assert.False(provider.Validate(order));
                 var thrown = Assert.Throws<ValidationException>(() => provider.ThrowIfInvalid());
+                Assert.StartsWith("Problems: ", thrown.Message);
 
                 var issues = thrown.GetValidationIssues(order).ToList();
                 Assert.Equal(4, issues.Count);
