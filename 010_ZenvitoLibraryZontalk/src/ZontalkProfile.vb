@@ -28,7 +28,7 @@ Public Class ZontalkProfile
         <XmlIgnore()> VERIFONE_SERIAL_TO_VERIFONE_SERIAL_PASSTHRU = VerifoneToVerifonePassThru
         <XmlIgnore()> ZONTALK_SERVICE_CLIENT_FILE_UPLOAD = ZontalkServiceClientUploadFiles
         <XmlIgnore()> ZONTALK_SERVICE_CLIENT_TMS_ENQUIRY = ZontalkServiceClientTMSEnquiry
-        ' ZontalkConfig.3/.4's names, by what those screens do with them: SoftPay, Kimono, eParakaro
+        ' ZontalkConfig's names, by what its screens do with them: SoftPay, Kimono, eParakaro
         ' and ECR open the network dialog (the service modes), Z9 the serial one; Kimono offers
         ' uploads from the terminal; the CtlPkt and TableDownload names set the TCP/IP (ASync) or
         ' serial (Sync) links; UploadReceipt shows the components, FullUnattended the upload folder.
@@ -46,7 +46,7 @@ Public Class ZontalkProfile
     End Enum
 
     ''' <summary>
-    ''' ASync and Sync are the names ZontalkConfig.4 gives the TCP/IP and serial links.
+    ''' ASync and Sync are the names ZontalkConfig's Apply gives the TCP/IP and serial links.
     ''' </summary>
     Public Enum CommunicationMode
         TcpIp = 0
@@ -62,7 +62,7 @@ Public Class ZontalkProfile
 
     ''' <summary>
     ''' Follows TZontalkClientConfig.ZONTALKCONFIG_PASSTHRUTYPE, with the forced TMS enquiry after
-    ''' it. pttNone, pttFTPS and pttEmail are ZontalkConfig.3's names for the types that send
+    ''' it. pttNone, pttFTPS and pttEmail are ZontalkConfig's names for the types that send
     ''' nothing up from the terminal.
     ''' </summary>
     Public Enum PassThruType
