@@ -519,11 +519,11 @@ Error_Renamed:
 
 
         'Variables
-        Dim sCalculatedCheckSum As String
+        Dim sReceivedCheckSum As String
         Dim strData As String
         Dim datExitTime As Double
         Dim bComplete As Boolean
-        Dim strCheckSumghg As String
+        Dim strComputedCheckSum As String
         Dim lFirstCharPos As Integer
         Dim lETXPos As Integer
         Dim bShortFormWriteFound As Boolean
@@ -537,10 +537,10 @@ Error_Renamed:
         ' strStartPacket lets a caller pass in bytes already read; they are searched together with
         ' new data.
         strPacket = strStartPacket
-        strCheckSumghg = ""
+        strComputedCheckSum = ""
 
         datExitTime = m_lPacketTimeout + Timer
-        sCalculatedCheckSum = ""
+        sReceivedCheckSum = ""
         bComplete = False
         bShortFormWriteFound = False
         ' Debug trace of each packet read attempt.
@@ -579,7 +579,7 @@ Error_Renamed:
                         ' the rest of this call. The ETX path below is skipped even if an ETX
                         ' arrives.
                         bShortFormWriteFound = True
-                        retVal = ReadZontalkWritePacket(strPacket, lFirstCharPos, sCalculatedCheckSum)
+                        retVal = ReadZontalkWritePacket(strPacket, lFirstCharPos, sReceivedCheckSum)
                         If retVal = 0 Then
                             bChecksumFound = True
                             bComplete = True
@@ -593,15 +593,15 @@ Error_Renamed:
                             ' LRC is one character after ETX; CRC16 is two. Example: STX "R01" ETX
                             ' gives lETXPos = 5, so a CRC16 packet is complete at 7 characters.
                             If Len(strPacket) > lETXPos Then
-                                ' sCalculatedCheckSum holds the checksum characters taken from the
+                                ' sReceivedCheckSum holds the checksum characters taken from the
                                 ' received data. They are compared below with one computed here.
-                                sCalculatedCheckSum = Mid(strPacket, lETXPos + 1, 1)
+                                sReceivedCheckSum = Mid(strPacket, lETXPos + 1, 1)
                                 bChecksumFound = True
                                 bComplete = True
                             End If
                         Else
                             If Len(strPacket) > lETXPos + 1 Then
-                                sCalculatedCheckSum = Mid(strPacket, lETXPos + 1, 2)
+                                sReceivedCheckSum = Mid(strPacket, lETXPos + 1, 2)
                                 bChecksumFound = True
                                 bComplete = True
                             End If
@@ -640,20 +640,20 @@ Error_Renamed:
             Case ISO_CHECKSUMTYPE.ISO_CT_LRC
                 ' ETX is added back because the sender's checksum covers data plus ETX but not the
                 ' start char. Short-form packets have no ETX.
-                If sCalculatedCheckSum = m_oCheckSum.GenerateLRC(strPacket & IIf(bShortFormWriteFound, "", Chr(3))) Then
+                If sReceivedCheckSum = m_oCheckSum.GenerateLRC(strPacket & IIf(bShortFormWriteFound, "", Chr(3))) Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM
                 End If
             Case ISO_CHECKSUMTYPE.ISO_CT_CRC16LSBMSB
-                If sCalculatedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_LSBMSB) Then
+                If sReceivedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_LSBMSB) Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM
                 End If
             Case Else   'ISO_CT_CRC16MSBLSB
-                strCheckSumghg = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_MSBLSB)
-                If sCalculatedCheckSum = strCheckSumghg Then
+                strComputedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_MSBLSB)
+                If sReceivedCheckSum = strComputedCheckSum Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM
