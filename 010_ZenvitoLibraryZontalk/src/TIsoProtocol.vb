@@ -134,7 +134,7 @@ Error_Renamed:
         Else
             ' ETX is appended before the checksum is computed, so the checksum covers data plus
             ' ETX but not the start char.
-            strPacket = strPacket & Convert.ToChar(3S)
+            strPacket = strPacket & Convert.ToChar(ETX)
             Select Case m_lChecksumType
                 Case ISO_CHECKSUMTYPE.ISO_CT_LRC
                     strPacket = Convert.ToChar(m_iFirstChar) & strPacket & m_oCheckSum.GenerateLRC(strPacket)
@@ -183,13 +183,13 @@ Error_Renamed:
                                 If Len(strData2) > 0 Then
                                     m_oLog.LogPacket(False, False, strData2, m_bServer)
                                     Select Case Mid(strData2, 1, 1)
-                                        Case Chr(6)
+                                        Case Chr(ACK)
                                             bAckRcvd = True
                                             bPacketReceived = True
                                             SendPacket = 0
                                         ' With m_lPacketSendAttempts = 3, the third NAK makes i =
                                         ' 4, and the next pass stops with return 1.
-                                        Case Chr(21)
+                                        Case Chr(NAK)
                                             i = i + 1
                                             bNakRcvd = True
                                         ' Other characters are logged and ignored while waiting
@@ -245,14 +245,14 @@ Error_Renamed:
                         bComplete = True
                     Else
                         'One character read in, if ACK or NAK then return
-                        If Asc(strData) = 6 Or Asc(strData) = 21 Then
+                        If Asc(strData) = ACK Or Asc(strData) = NAK Then
                             bComplete = True
                             'If is StartChar then start reading in text string
-                        ElseIf Asc(strData) = 2 Then
+                        ElseIf Asc(strData) = STX Then
                             ' The rest of the buffer is read into strData and the STX is put back
                             ' at its front.
                             Call m_oComm.ReadData(strData)
-                            strData = Chr(2) & strData
+                            strData = Chr(STX) & strData
                             bComplete = True
                         Else
                             'Character read is not what is expected - either ACK, NAK or StartChar
@@ -274,11 +274,11 @@ Error_Renamed:
                         If bReturnOnAnyChar Then
                             bComplete = True
                         Else
-                            If Asc(strData) = 6 Or Asc(strData) = 21 Then
+                            If Asc(strData) = ACK Or Asc(strData) = NAK Then
                                 bComplete = True
-                            ElseIf Asc(strData) = 2 Then
+                            ElseIf Asc(strData) = STX Then
                                 Call m_oComm.ReadData(strData)
-                                strData = Chr(2) & strData
+                                strData = Chr(STX) & strData
                                 bComplete = True
 
                             End If
@@ -314,29 +314,29 @@ Error_Renamed:
 
     Private Sub SendAck()
         On Error GoTo Error_Renamed
-        m_oComm.WriteData(Chr(6))
-        m_oLog.LogPacket(False, True, Chr(6), m_bServer)
+        m_oComm.WriteData(Chr(ACK))
+        m_oLog.LogPacket(False, True, Chr(ACK), m_bServer)
 ' Errors are swallowed; on success execution simply falls through the label.
 Error_Renamed:
     End Sub
 
     Private Sub SendNak()
         On Error GoTo Error_Renamed
-        m_oComm.WriteData(Chr(21))
-        m_oLog.LogPacket(False, True, Chr(21), m_bServer)
+        m_oComm.WriteData(Chr(NAK))
+        m_oLog.LogPacket(False, True, Chr(NAK), m_bServer)
 Error_Renamed:
     End Sub
     Private Sub SendDleEot()
         On Error GoTo Error_Renamed
-        m_oComm.WriteData(Chr(16) & Chr(4))
-        m_oLog.LogPacket(False, True, Chr(16) & Chr(4), m_bServer)
+        m_oComm.WriteData(Chr(DLE) & Chr(EOT))
+        m_oLog.LogPacket(False, True, Chr(DLE) & Chr(EOT), m_bServer)
 Error_Renamed:
     End Sub
 
     Private Sub SendEnq()
         On Error GoTo Error_Renamed
         ' Unlike the other control sends, the ENQ is not logged.
-        m_oComm.WriteData(Chr(5))
+        m_oComm.WriteData(Chr(ENQ))
 Error_Renamed:
     End Sub
 
@@ -389,7 +389,7 @@ Error_Renamed:
                     m_oLog.LogPacket(True, False, strDataString, m_bServer)
                     ' An ENQ anywhere in the chunk read counts; the other characters are only
                     ' logged.
-                    If InStr(strDataString, Chr(5)) > 0 Then
+                    If InStr(strDataString, Chr(ENQ)) > 0 Then
                         WaitForEnq = 0
                         bTimedOut = True
                     End If
@@ -569,7 +569,7 @@ Error_Renamed:
                 ' The whole accumulated buffer is searched each pass, so positions refer to the
                 ' first start char and first ETX in it.
                 lFirstCharPos = InStr(strPacket, Chr(m_iFirstChar))
-                lETXPos = InStr(strPacket, Chr(3))
+                lETXPos = InStr(strPacket, Chr(ETX))
                 ' At least one character must follow the start char before it can be tested for
                 ' "W".
                 If lFirstCharPos > 0 And Len(strPacket) > lFirstCharPos Then
@@ -640,19 +640,19 @@ Error_Renamed:
             Case ISO_CHECKSUMTYPE.ISO_CT_LRC
                 ' ETX is added back because the sender's checksum covers data plus ETX but not the
                 ' start char. Short-form packets have no ETX.
-                If sReceivedCheckSum = m_oCheckSum.GenerateLRC(strPacket & IIf(bShortFormWriteFound, "", Chr(3))) Then
+                If sReceivedCheckSum = m_oCheckSum.GenerateLRC(strPacket & IIf(bShortFormWriteFound, "", Chr(ETX))) Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM
                 End If
             Case ISO_CHECKSUMTYPE.ISO_CT_CRC16LSBMSB
-                If sReceivedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_LSBMSB) Then
+                If sReceivedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(ETX)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_LSBMSB) Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM
                 End If
             Case Else   'ISO_CT_CRC16MSBLSB
-                strComputedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(3)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_MSBLSB)
+                strComputedCheckSum = m_oCheckSum.GenerateCRC16(strPacket & IIf(bShortFormWriteFound, "", Chr(ETX)), TChecksum.CHECKSUM_CRC16_BYTEORDERING.CRC16_BO_MSBLSB)
                 If sReceivedCheckSum = strComputedCheckSum Then
                     InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_PACKET
                 Else

@@ -192,12 +192,12 @@ VB_ErrorHandler:
         Dim nPosition As Integer = 0
         If Len(strData) > 3 Then
             Dim lPackEnd As Integer
-            lPackEnd = InStr(strData, Chr(3))
+            lPackEnd = InStr(strData, Chr(ETX))
             If lPackEnd > 0 Then
                 strData = Mid(strData, 1, lPackEnd - 1)
                 ' Everything after the first ETX is dropped first, then every STX is stripped, so
                 ' only the body is left to test.
-                strData = Replace(strData, Chr(2), "")
+                strData = Replace(strData, Chr(STX), "")
                 If Len(strData) > 0 AndAlso Mid(strData, 1, 1) = PT_RESUMEFILE Then
                     strData = Mid(strData, 2)
                     nPosition = CInt("&h" & strData) + 1
@@ -445,7 +445,7 @@ VB_ErrorHandler:
         strData = Trim(strData)
         lPosition = InStr(strData, "=")
         If lPosition > 1 Then
-            strPacket = "L" & Mid$(strData, 1, lPosition - 1) & Chr(28) & Mid$(strData, lPosition + 1)
+            strPacket = "L" & Mid$(strData, 1, lPosition - 1) & Chr(FS) & Mid$(strData, lPosition + 1)
         End If
         Exit Function
 
@@ -808,7 +808,7 @@ VB_ErrorHandler:
             m_strData = Mid(strPacket, 2)
             If lPacketType = ZONTALK_PACKETTYPE.ZONTALK_PT_CONFIGSYS Then
                 ' Reverses BuildConfigSysPacket by turning every Chr(28) back into "=".
-                m_strData = Replace(m_strData, Chr(28), "=")
+                m_strData = Replace(m_strData, Chr(FS), "=")
             End If
         End If
 
