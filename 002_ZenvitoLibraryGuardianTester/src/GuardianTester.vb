@@ -156,10 +156,10 @@ Partial Public Class GuardianTester
     ''' </summary>
     Private Function GetReceiptNumber() As Integer
 
-        Dim p As Integer
+        Dim receiptNumber As Integer
         Dim objIniFile As IniFileReadWrite
 
-        p = 0
+        receiptNumber = 0
         ' Zero means the counter has not yet been loaded.
         If _receiptNumber = 0 Then
             objIniFile = New IniFileReadWrite()
@@ -167,12 +167,12 @@ Partial Public Class GuardianTester
             If _receiptNumber = 0 Then
                 _receiptNumber += 1
             End If
-            p = _receiptNumber
+            receiptNumber = _receiptNumber
             objIniFile = Nothing
         Else
-            p = _receiptNumber
+            receiptNumber = _receiptNumber
         End If
-        Return p
+        Return receiptNumber
     End Function
 
     Private Sub UpdateRegistry()

@@ -103,7 +103,7 @@ Public Class frmSelfService
         ' and 1 on an invalid or error return code. Callers treat 1 as the signal to end the
         ' transaction and reset the form.
         Dim functionReturnValue As Integer = 1
-        Dim Err As Boolean = False
+        Dim bError As Boolean = False
         ' Placeholder only; both branches below overwrite it.
         Dim lReturnCodeAuth As NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE = NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSACTION_error
         cmdAuthorise.Enabled = False
@@ -121,10 +121,10 @@ Public Class frmSelfService
         Select Case lReturnCodeAuth
             Case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSACTION_invalid
                 MessageBox.Show("Invalid auth response", "GuardianTester", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                Err = True
+                bError = True
             Case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSACTION_error
                 MessageBox.Show(_transactionProcessor.ErrorMessage, "GuardianTester", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                Err = True
+                bError = True
             Case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSACTION_ok
                 Select Case _transactionInfo.ResponseCode
                     Case TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_authorise
@@ -149,7 +149,7 @@ Public Class frmSelfService
                 End Select
         End Select
 
-        If Err = False Then
+        If bError = False Then
             functionReturnValue = 0
         End If
 
