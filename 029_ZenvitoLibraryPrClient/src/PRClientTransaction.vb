@@ -652,7 +652,7 @@ LocalError:
                         hasher = New Encryption.Hash
                         ' The PIN is hashed before VerifyPin is called. Only the hash is passed to
                         ' the verification object.
-                        hasher.GenerateHash(CType(0, Encryption.Hash.HashType), oTxInfo.strPin, hashedPin)
+                        hasher.GenerateHash(Encryption.Hash.HashType.Sha1Hash, oTxInfo.strPin, hashedPin)
                         'Create new class object of PRClientPinVerification
                         pinVerification = New PRClientPinVerification
                         TPRClientLog.Logit("Pin required for fuel card", False)

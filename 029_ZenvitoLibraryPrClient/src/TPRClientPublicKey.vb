@@ -76,7 +76,7 @@ Friend Class TPRClientPublicKey
 
             ' The header always says PUBLICKEY, but the type given to SendAndReceive switches to
             ' the session-declined variant when bSessionDeclined is set.
-            If _session.SendAndReceive(CInt(IIf(bSessionDeclined, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PUBLICKEYSESSIONDECLINED, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PUBLICKEY)), CType(0, TPayRouterComms.PRCOMMS_TIMEOUT), strPacket & strOutPayload, strInPayload, strD, bSmRequest, Nothing) <> 0 Then
+            If _session.SendAndReceive(CInt(IIf(bSessionDeclined, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PUBLICKEYSESSIONDECLINED, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PUBLICKEY)), TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PUBLICKEY, strPacket & strOutPayload, strInPayload, strD, bSmRequest, Nothing) <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
                 Return 1
