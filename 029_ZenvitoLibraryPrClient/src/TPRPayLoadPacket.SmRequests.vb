@@ -487,14 +487,14 @@ Partial Friend Class TPRPayLoadPacket
             ' An empty data entry field leaves the earlier lDataEntry value in place, but the
             ' force online value below is always overwritten.
             If (vArray(0) <> "") Then
-                oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
+                oTxInfo.lDataEntry = GetDataEntryTypeID(vArray(0))
             End If
             oTxInfo.strPan = vArray(1)
             oTxInfo.strTrack2Data = vArray(2)
             oTxInfo.strEmvApplicationIdentifier = vArray(3)
             oTxInfo.strEmvApplicationLabel = vArray(4)
             oTxInfo.strEmvPreferredApplicationLabel = vArray(5)
-            oTxInfo.lForceOnline = CType(GetForceOnlineTypeID(vArray(6)), PRClientTransInfo.PRTRANSINFO_FORCEONLINE)
+            oTxInfo.lForceOnline = GetForceOnlineTypeID(vArray(6))
 
             If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 ' From version 13, field 7 carries cardholder TLV data, which is handed to the
@@ -546,11 +546,11 @@ Partial Friend Class TPRPayLoadPacket
                 ' Field 1 is the true data entry mode, kept in oExtraInfo. Field 0 is the mode
                 ' recorded on the transaction. An empty value leaves either one unchanged.
                 If (vArray(1) <> "") Then
-                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
+                    oExtraInfo.lTrueDataEntry = GetDataEntryTypeID(vArray(1))
                 End If
 
                 If (vArray(0) <> "") Then
-                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
+                    oTxInfo.lDataEntry = GetDataEntryTypeID(vArray(0))
                 End If
                 oTxInfo.strPan = vArray(2)
                 oTxInfo.strTrack2Data = vArray(3)
@@ -559,7 +559,7 @@ Partial Friend Class TPRPayLoadPacket
                 oTxInfo.strEmvPreferredApplicationLabel = vArray(6)
 
                 oTxInfo.strExpiryDate = vArray(10)
-                oTxInfo.lForceOnline = CType(GetForceOnlineTypeID(vArray(12)), PRClientTransInfo.PRTRANSINFO_FORCEONLINE)
+                oTxInfo.lForceOnline = GetForceOnlineTypeID(vArray(12))
 
                 oTxInfo.strCardHolderName = vArray(7)
                 oTxInfo.strEmvPanSequenceNo = vArray(8)
@@ -602,11 +602,11 @@ Partial Friend Class TPRPayLoadPacket
                 ' The same mapping as the encrypted branch; keep the two in step when fields
                 ' change.
                 If (vArray(1) <> "") Then
-                    oExtraInfo.lTrueDataEntry = CType(GetDataEntryTypeID(vArray(1)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
+                    oExtraInfo.lTrueDataEntry = GetDataEntryTypeID(vArray(1))
                 End If
 
                 If (vArray(0) <> "") Then
-                    oTxInfo.lDataEntry = CType(GetDataEntryTypeID(vArray(0)), PRClientTransInfo.PRTRANSINFO_DATAENTRY)
+                    oTxInfo.lDataEntry = GetDataEntryTypeID(vArray(0))
                 End If
                 oTxInfo.strPan = vArray(2)
                 oTxInfo.strTrack2Data = vArray(3)
@@ -615,7 +615,7 @@ Partial Friend Class TPRPayLoadPacket
                 oTxInfo.strEmvPreferredApplicationLabel = vArray(6)
 
                 oTxInfo.strExpiryDate = vArray(10)
-                oTxInfo.lForceOnline = CType(GetForceOnlineTypeID(vArray(12)), PRClientTransInfo.PRTRANSINFO_FORCEONLINE)
+                oTxInfo.lForceOnline = GetForceOnlineTypeID(vArray(12))
 
                 oTxInfo.strCardHolderName = vArray(7)
                 oTxInfo.strEmvPanSequenceNo = vArray(8)
