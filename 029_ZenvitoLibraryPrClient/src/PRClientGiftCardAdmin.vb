@@ -446,8 +446,7 @@ Public Class PRClientGiftCardAdmin
     '--------------------------------------------------------------------------------
     Public ReadOnly Property strErrorMessage As String
         Get
-            Dim msg As String = m_strErrorMessage
-            Return msg
+            Return m_strErrorMessage
         End Get
     End Property
 
@@ -483,8 +482,7 @@ Public Class PRClientGiftCardAdmin
 
     Public ReadOnly Property lErrorCode As Integer
         Get
-            Dim l As Integer = m_lErrorCode
-            Return l
+            Return m_lErrorCode
         End Get
     End Property
 
@@ -494,15 +492,13 @@ Public Class PRClientGiftCardAdmin
     ''' </summary>
     Public ReadOnly Property lResponseCode As PRGIFTCARD_RESPONSECODE
         Get
-            Dim l As PRGIFTCARD_RESPONSECODE = m_lResponseCode
-            Return l
+            Return m_lResponseCode
         End Get
     End Property
 
     Public ReadOnly Property lCardBalance As Integer
         Get
-            Dim l As Integer = m_lCardBalance
-            Return l
+            Return m_lCardBalance
         End Get
     End Property
 
