@@ -207,7 +207,7 @@ Module CertificateAction
             ' contains certificateName, expired or untrusted ones included, so "web" also matches
             ' "webadmin". Only the first match is removed and the rest stay in the store.
             If certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False).Count > 0 Then
-                certificate = CType(certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False), System.Collections.IEnumerable).OfType(Of X509Certificate2)().FirstOrDefault()
+                certificate = certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False).OfType(Of X509Certificate2)().FirstOrDefault()
                 certificateStore.Remove(certificate)
             Else
                 ' A name that is not found still counts as success, because returnValue becomes 0
@@ -308,7 +308,7 @@ Module CertificateAction
             ' certificateName, by the same substring rule as uninstall.
             If certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False).Count > 0 Then
 
-                certificate = CType(certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False), System.Collections.IEnumerable).OfType(Of X509Certificate2)().FirstOrDefault()
+                certificate = certificateStore.Certificates.Find(X509FindType.FindBySubjectName, certificateName, False).OfType(Of X509Certificate2)().FirstOrDefault()
                 thumbprint = certificate.Thumbprint
 
                 Dim bindUtility As RunCommandLineUtility

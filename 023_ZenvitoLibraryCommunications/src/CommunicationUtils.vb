@@ -88,7 +88,7 @@ Public Class CommunicationUtils
         AddHandler settings.ValidationEventHandler, AddressOf SchemaValidationHandler
 
         Dim bufferReader As New StringReader(buffer.ToString)
-        Dim validator As XmlReader = XmlReader.Create(CType(New StringReader(buffer), TextReader), settings)
+        Dim validator As XmlReader = XmlReader.Create(New StringReader(buffer), settings)
 
         Try
             While validator.Read()
@@ -134,7 +134,7 @@ Public Class CommunicationUtils
             AddHandler settings.ValidationEventHandler, Sub(sender, e) schemaError = schemaError OrElse e.Severity = XmlSeverityType.Error
 
             Dim bufferReader As New StringReader(buffer.ToString)
-            Dim validator As XmlReader = XmlReader.Create(CType(New StringReader(buffer), TextReader), settings, xmlContext)
+            Dim validator As XmlReader = XmlReader.Create(New StringReader(buffer), settings, xmlContext)
 
             Try
                 While validator.Read()

@@ -71,7 +71,7 @@ Public Class WebSocketDevice
 
     ' make a new URI object containing the websocket URI. 
 
-    Dim websocketURI As Object = New Uri(_connectionInfo.ToString())
+    Dim websocketURI As New Uri(_connectionInfo.ToString())
 
     ' make a new cancellation token. We'll need this for the websocket call [Yes this is the preferred way of doing this]
     Dim cts As Object = New CancellationTokenSource
@@ -80,7 +80,7 @@ Public Class WebSocketDevice
     Try
 
       ' establish the connection asynchronously
-      _webSocket.ConnectAsync(CType(websocketURI, Uri), cts.Token).Wait()
+      _webSocket.ConnectAsync(websocketURI, cts.Token).Wait()
       result = 0
 
     Catch ex As OperationCanceledException
