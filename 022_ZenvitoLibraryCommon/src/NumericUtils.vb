@@ -5,9 +5,7 @@ Public Class NumericUtils
 
     Public Shared Function GetRandomNumber() As Integer
         ' Random.Next excludes its upper bound, so results run from 1 to 99,999,999.
-        Dim number As Integer = _random.Next(MIN_VALUE, MAX_VALUE)
-
-        Return number
+        Return _random.Next(MIN_VALUE, MAX_VALUE)
     End Function
 
 End Class

@@ -736,9 +736,7 @@ Public Class TextUtils
     End Function
 
     Public Shared Function FormaAmount(ByVal amount As String, ByVal exponent As Integer) As String
-        Dim result As String = FormaAmount(amount, exponent, ".")
-
-        Return result
+        Return FormaAmount(amount, exponent, ".")
     End Function
 
     Public Shared Function FormaAmount(ByVal amount As String, ByVal exponent As Integer, _

@@ -602,11 +602,8 @@ Public Class GuardianServerUtils
     ''' Returns the date and time as a string to be used in the receipt name
     ''' -----------------------------------------------------------------------------
     Public Shared Function GetReceiptFileDate() As String
-        Dim _returnString As String = ""
-
         ' This is the same yyyyMMdd_HHmmss layout StoreReceiptFile puts into receipt file names.
-        _returnString = TextUtils.Concatenate(DateTime.Now.ToString("yyyyMMdd"), "_", DateTime.Now.ToString("HHmmss"))
-        Return _returnString
+        Return TextUtils.Concatenate(DateTime.Now.ToString("yyyyMMdd"), "_", DateTime.Now.ToString("HHmmss"))
 
     End Function
 
