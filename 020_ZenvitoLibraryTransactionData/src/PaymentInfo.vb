@@ -118,9 +118,9 @@ Public Class PaymentInfo
     Public Overrides Function ToString() As String
         Dim stringBuff As New StringBuilder("")
         ' Carriage return and line feed character
-        Dim x13 As Char = Convert.ToChar(13)
-        Dim x10 As Char = Convert.ToChar(10)
-        Dim crlf As String = Concatenate(x10, x13)
+        Dim carriageReturn As Char = Convert.ToChar(13)
+        Dim lineFeed As Char = Convert.ToChar(10)
+        Dim crlf As String = Concatenate(lineFeed, carriageReturn)
         ' Build payment info data
         stringBuff.Append(Concatenate("TransactionDate=", _TransactionDate, crlf))
         stringBuff.Append(Concatenate("TransactionTime=", _TransactionTime, crlf))

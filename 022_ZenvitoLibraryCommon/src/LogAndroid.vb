@@ -31,20 +31,20 @@ Friend Class LogAndroid
         If logData IsNot Nothing Then
             ' Any exception is swallowed here, so a failed log write never reaches the caller.
             Try
-                Dim vd As FileSystem = New FileSystem
-                vd.WritingToApplicationLog = True
+                Dim logFileSystem As FileSystem = New FileSystem
+                logFileSystem.WritingToApplicationLog = True
                 Dim hFile As Integer
                 ' The test is strictly greater, so a file exactly at the limit is still
                 ' appended to. Past the limit, the file is opened for writing instead of
                 ' appending.
-                If (vd.GetFileSize(_logfilePath + _logfilename) > _LogfileSize) Then
-                    hFile = vd.OpenFile(_logfilePath + _logfilename, FileSystem.OpenFileMode.ForWriting)
+                If (logFileSystem.GetFileSize(_logfilePath + _logfilename) > _LogfileSize) Then
+                    hFile = logFileSystem.OpenFile(_logfilePath + _logfilename, FileSystem.OpenFileMode.ForWriting)
                 Else
-                    hFile = vd.OpenFile(_logfilePath + _logfilename, FileSystem.OpenFileMode.ForAppending)
+                    hFile = logFileSystem.OpenFile(_logfilePath + _logfilename, FileSystem.OpenFileMode.ForAppending)
                 End If
                 If hFile > 0 Then
-                    vd.WriteLineToFile(hFile, logData)
-                    vd.CloseFile(hFile)
+                    logFileSystem.WriteLineToFile(hFile, logData)
+                    logFileSystem.CloseFile(hFile)
                 End If
             Catch ex As Exception
 

@@ -1222,7 +1222,7 @@ Public Class WindowsServices
     ''' </summary>
     Public Function ChangeServiceStartMode(ByVal computerName As String, ByVal serviceName As String, ByVal startMode As String) As Integer
         Dim rtrn As Integer = 1
-        Dim mO As ManagementObject
+        Dim objService As ManagementObject
         Dim objParams As ManagementBaseObject
         Dim objOutParams As ManagementBaseObject
         Dim iStatus As Integer
@@ -1230,11 +1230,11 @@ Public Class WindowsServices
         strObj = ""
 
         Try
-            mO = New ManagementObject(New ManagementPath(strObj))
-            If mO("StartMode").ToString <> startMode Then
-                objParams = mO.GetMethodParameters("ChangeStartMode")
+            objService = New ManagementObject(New ManagementPath(strObj))
+            If objService("StartMode").ToString <> startMode Then
+                objParams = objService.GetMethodParameters("ChangeStartMode")
                 objParams("StartMode") = startMode
-                objOutParams = mO.InvokeMethod("ChangeStartMode", objParams, Nothing)
+                objOutParams = objService.InvokeMethod("ChangeStartMode", objParams, Nothing)
                 iStatus = Convert.ToInt32(objOutParams("returnValue"))
                 If iStatus <> 0 Then
                     ApplicationLog.log(ApplicationLog.LogFileSeverity.LogError, "Failed enabling service " & serviceName & " on machine " & computerName, 0, _errorInfo)

@@ -334,7 +334,7 @@ Partial Public Class EncryptedSocketDevice
 
     Public Function Connect() As Integer Implements IDevice.Connect
         Dim result As Integer = 1
-        Dim aip() As IPAddress
+        Dim addressList() As IPAddress
         Dim attempts As Integer = 0
         Dim ipIdx As Integer = 0
         Dim ipAddress As IPAddress = Nothing
@@ -347,20 +347,20 @@ Partial Public Class EncryptedSocketDevice
         Try
             ' Determine the remote address
             If IPAddress.TryParse(_connectionInfo.RemoteIpAddress, ipAddress) Then
-                aip = New IPAddress(0) {}
-                aip(0) = ipAddress
+                addressList = New IPAddress(0) {}
+                addressList(0) = ipAddress
             Else
-                aip = Dns.GetHostEntry(_connectionInfo.RemoteIpAddress).AddressList
+                addressList = Dns.GetHostEntry(_connectionInfo.RemoteIpAddress).AddressList
             End If
 
-            If aip.Length = 0 Then
+            If addressList.Length = 0 Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Unable to resolve host name [", _connectionInfo.RemoteIpAddress, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
                 Return result
             End If
 
             ' The last resolved address is used, and every attempt below uses that same address
             ' because ipIdx is not changed.
-            ipIdx = aip.Length - 1
+            ipIdx = addressList.Length - 1
 
             ' Each pass builds a new TcpClient, since InternalConnect returns 1 when _socket is
             ' Nothing.
@@ -370,7 +370,7 @@ Partial Public Class EncryptedSocketDevice
                 _socket.Client.Blocking = True
                 _socket.SendTimeout = _connectionInfo.MaxWriteTimeout
                 _socket.ReceiveTimeout = _connectionInfo.MaxReadTimeout
-                If InternalConnect(aip(ipIdx)) <> 0 Then
+                If InternalConnect(addressList(ipIdx)) <> 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Connection attempt (", attempts + 1, ") failed.", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
                 Else
                     _connected = True

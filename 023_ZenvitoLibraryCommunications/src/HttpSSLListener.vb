@@ -97,26 +97,26 @@ Public Class HttpSSLListener
             End If
 
             body = New StreamReader(request.InputStream, request.ContentEncoding).ReadToEnd()
-            Dim sb As New Text.StringBuilder("")
-            Dim sb1 As New Text.StringBuilder("")
+            Dim headerValues As New Text.StringBuilder("")
+            Dim requestDetails As New Text.StringBuilder("")
             Dim result_ As String = ""
             ' Cleared only after the response has been written, so an exception in between leaves
             ' it set.
             _isTransactioninProgress = True
 
             'log this information
-            sb1.Append(TextUtils.Concatenate("PATH=", request.Url.AbsolutePath, ", ", , , , , , , , , , , , , ))
-            sb1.Append(TextUtils.Concatenate("URL=", request.Url.OriginalString, ", ", , , , , , , , , , , , , ))
-            sb1.Append(TextUtils.Concatenate("METHOD=", request.HttpMethod.ToString(), ", ", , , , , , , , , , , , , ))
-            sb1.Append(TextUtils.Concatenate("PROTOCOLVERSION=", request.ProtocolVersion.ToString(), ", ", , , , , , , , , , , , , ))
+            requestDetails.Append(TextUtils.Concatenate("PATH=", request.Url.AbsolutePath, ", ", , , , , , , , , , , , , ))
+            requestDetails.Append(TextUtils.Concatenate("URL=", request.Url.OriginalString, ", ", , , , , , , , , , , , , ))
+            requestDetails.Append(TextUtils.Concatenate("METHOD=", request.HttpMethod.ToString(), ", ", , , , , , , , , , , , , ))
+            requestDetails.Append(TextUtils.Concatenate("PROTOCOLVERSION=", request.ProtocolVersion.ToString(), ", ", , , , , , , , , , , , , ))
             ' Only header values are logged, not header names.
             For Each s As String In request.Headers.AllKeys
-                sb.Append(request.Headers(s))
-                sb.Append(" ")
+                headerValues.Append(request.Headers(s))
+                headerValues.Append(" ")
             Next
-            sb1.Append(TextUtils.Concatenate("HEADERS=", sb.ToString(), , , , , , , , , , , , , , ))
+            requestDetails.Append(TextUtils.Concatenate("HEADERS=", headerValues.ToString(), , , , , , , , , , , , , , ))
 
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.information, sb1.ToString())
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.information, requestDetails.ToString())
             _log.LogReadData("HTTPS", body)
 
             result_ = _processRequest.Invoke(body)

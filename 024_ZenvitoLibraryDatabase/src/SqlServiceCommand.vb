@@ -288,7 +288,7 @@ Friend Class SqlServiceCommand
         Dim sqlServiceResponse As String = ""
         Dim fieldDefinitonList As String = ""
         Dim fieldNames As String = ""
-        Dim returnCode2 As Integer = ErrorCodes.GENERAL_ERROR_CODE
+        Dim requestResult As Integer = ErrorCodes.GENERAL_ERROR_CODE
 
         If device Is Nothing Or connectionBuilder Is Nothing Or sql Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo, -1)
@@ -317,9 +317,9 @@ Friend Class SqlServiceCommand
             Return returnCode
         End If
 
-        returnCode2 = ProcessRequest(device, connectionBuilder.ReadTimeout, sqlServiceRequest, sqlServiceResponse)
+        requestResult = ProcessRequest(device, connectionBuilder.ReadTimeout, sqlServiceRequest, sqlServiceResponse)
 
-        Select Case returnCode2
+        Select Case requestResult
             Case ErrorCodes.CANCEL_ERROR_CODE
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Verbose, "Execution cancelled", 0, Nothing, -1)
                 Return -1

@@ -907,28 +907,28 @@ Public Module GuardianConfigConstants
     ''' <summary>
     ''' Each password is encrypted only when IsPasswordEncrypted reports it is not, so running this
     ''' again on a saved config leaves stored values unchanged. The encrypted text comes back
-    ''' through fsPw, which is then written to the property.
+    ''' through the password variable, which is then written to the property.
     ''' </summary>
     Public Sub EncryptPasswords(ByRef guardianConfig As GuardianConfig)
 
-        Dim fsPw As String
+        Dim password As String
 
         If Not EncryptionUtils.IsPasswordEncrypted(guardianConfig.ServerConfig.MSPPassword) Then
-            fsPw = guardianConfig.ServerConfig.MSPPassword
-            Call EncryptionUtils.EncrytPassword(fsPw)
-            guardianConfig.ServerConfig.MSPPassword = fsPw
+            password = guardianConfig.ServerConfig.MSPPassword
+            Call EncryptionUtils.EncrytPassword(password)
+            guardianConfig.ServerConfig.MSPPassword = password
         End If
 
         If Not EncryptionUtils.IsPasswordEncrypted(guardianConfig.ServerConfig.IntegrationPassword) Then
-            fsPw = guardianConfig.ServerConfig.IntegrationPassword
-            Call EncryptionUtils.EncrytPassword(fsPw)
-            guardianConfig.ServerConfig.IntegrationPassword = fsPw
+            password = guardianConfig.ServerConfig.IntegrationPassword
+            Call EncryptionUtils.EncrytPassword(password)
+            guardianConfig.ServerConfig.IntegrationPassword = password
         End If
 
         If Not EncryptionUtils.IsPasswordEncrypted(guardianConfig.ServerConfig.RetailCloudPassword) Then
-            fsPw = guardianConfig.ServerConfig.RetailCloudPassword
-            Call EncryptionUtils.EncrytPassword(fsPw)
-            guardianConfig.ServerConfig.RetailCloudPassword = fsPw
+            password = guardianConfig.ServerConfig.RetailCloudPassword
+            Call EncryptionUtils.EncrytPassword(password)
+            guardianConfig.ServerConfig.RetailCloudPassword = password
         End If
 
 

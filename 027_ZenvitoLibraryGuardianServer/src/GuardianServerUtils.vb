@@ -2128,7 +2128,7 @@ Public Class GuardianServerUtils
                     doc.XmlResolver = Nothing
 
                     Dim lastTmsDate As Date
-                    Dim isAfterTxX As Boolean
+                    Dim tmsAfterFirstTransaction As Boolean
 
                     Try
                         doc.Load(tmsRunConfigFile)
@@ -2141,12 +2141,12 @@ Public Class GuardianServerUtils
                             Date.TryParseExact(lastTmsDateNode.InnerText, "yyyyMMddHHmmss", Nothing, Globalization.DateTimeStyles.None, lastTmsDate)
                         End If
 
-                        Dim isAfterTxXNode As XmlNode = doc.SelectSingleNode("//TmsAfterFirstTransactionPerWeek")
-                        If isAfterTxXNode IsNot Nothing Then
+                        Dim tmsAfterFirstTransactionNode As XmlNode = doc.SelectSingleNode("//TmsAfterFirstTransactionPerWeek")
+                        If tmsAfterFirstTransactionNode IsNot Nothing Then
                             ' Boolean.TryParse ignores case and surrounding spaces. A missing node
-                            ' or any other text leaves isAfterTxX False, and transaction-triggered
+                            ' or any other text leaves tmsAfterFirstTransaction False, and transaction-triggered
                             ' calls are then never scheduled.
-                            Boolean.TryParse(isAfterTxXNode.InnerText, isAfterTxX)
+                            Boolean.TryParse(tmsAfterFirstTransactionNode.InnerText, tmsAfterFirstTransaction)
                         End If
                     Catch xmlEx As XmlException
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "TMSRunConfig.xml is invalid. Deleting and recreating file.")
@@ -2156,13 +2156,13 @@ Public Class GuardianServerUtils
                         ' run as now means no scheduled call this time. The elapsed time is 0 days
                         ' and 0 hours, under both the 7-day and the 24-hour limit.
                         lastTmsDate = Date.Now
-                        isAfterTxX = True
+                        tmsAfterFirstTransaction = True
                     End Try
 
                     ' Transaction-triggered calls use a weekly rule. Example: with the flag true,
                     ' a last run 8 days ago triggers a call, and one 6 days ago does not.
                     If tmsType = TMSType.TMS_Transaction Then
-                        If isAfterTxX Then
+                        If tmsAfterFirstTransaction Then
                             If (DateTime.Now - lastTmsDate).TotalDays > 7 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Debug, " TMS after the transaction processing")
                                 tms.DoTmsCall(configuration.ServerConfig.ConfigFileLocation)
