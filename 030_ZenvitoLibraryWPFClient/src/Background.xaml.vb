@@ -31,22 +31,22 @@ Partial Public Class Background
 
             ' Runs after Loaded and PositionForm; position 0 adds 8 to the border's top margin and
             ' 2 to its bottom margin, on top of whatever margin it already has.
-            If _guardianConfig.ClientConfig.StartUpPosition <> 5 Then
+            If _guardianConfig.ClientConfig.StartUpPosition <> StartupPositioning.Manual Then
                 Me.WindowStartupLocation = WindowStartupLocation.Manual
                 Select Case _guardianConfig.ClientConfig.StartUpPosition
-                    Case 0
+                    Case StartupPositioning.POS_ID_CENTREOWNER
                         x = Me.MainBorder.Margin.Left
                         y = Me.MainBorder.Margin.Top
 
                         Me.MainBorder.Margin = New Windows.Thickness(x, y + 8, 0, Me.MainBorder.Margin.Bottom + 2)
 
-                    Case 1
+                    Case StartupPositioning.Top_Left_Screen_Position
 
-                    Case 2
+                    Case StartupPositioning.Top_Right_Screen_Position
 
-                    Case 3
+                    Case StartupPositioning.Bottom_Left_Screen_Position
 
-                    Case 4
+                    Case StartupPositioning.Bottom_Right_Screen_Position
 
                 End Select
 
@@ -59,11 +59,11 @@ Partial Public Class Background
 
     Private Sub Background_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Select Case _guardianConfig.ClientConfig.DisplayMode
-            Case 1
+            Case DISPLAYMODE.DISPLAYMODE_COMPACT
 
-            Case 0
+            Case DISPLAYMODE.FullScreen
 
-            Case 2
+            Case DISPLAYMODE.AddIn
                 If _guardianConfig.ClientConfig.AddInWidthType = "Screen width" Then
                     Me.Width = System.Windows.SystemParameters.FullPrimaryScreenWidth
                 Else
@@ -104,7 +104,7 @@ Partial Public Class Background
         z = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.EndColor))
         Dim solidColour As String = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.SolidBackgroundColor))
 
-        If _guardianConfig.ClientConfig.BackgroundType = 0 Then
+        If _guardianConfig.ClientConfig.BackgroundType = BackgroundType.BackgroundGradient Then
 
             Dim gradientBrush As LinearGradientBrush = New LinearGradientBrush()
             Dim endPoint As Point = New Point(1, 0.5)
@@ -115,12 +115,12 @@ Partial Public Class Background
             gradientBrush.GradientStops.Add(New GradientStop((CType(ColorConverter.ConvertFromString(z), Color)), 1))
             BackgroundSplash.Background = gradientBrush
 
-        ElseIf _guardianConfig.ClientConfig.BackgroundType = 1 Then
+        ElseIf _guardianConfig.ClientConfig.BackgroundType = BackgroundType.BackgroundSolid Then
 
             Dim solidBrush As SolidColorBrush = New SolidColorBrush((CType(ColorConverter.ConvertFromString(solidColour), Color)))
             BackgroundSplash.Background = solidBrush
 
-        ElseIf _guardianConfig.ClientConfig.BackgroundType = 2 Then
+        ElseIf _guardianConfig.ClientConfig.BackgroundType = BackgroundType.BackgroundImage Then
 
             Dim brush As ImageBrush = New ImageBrush()
             ' ImageLocation must parse as an absolute URI; this handler has no Try, so a relative
@@ -150,9 +150,9 @@ Partial Public Class Background
 
             ' Position 5 places the window at the configured LeftTwips and TopTwips values,
             ' assigned unchanged to Left and Top.
-            If _guardianConfig.ClientConfig.StartUpPosition = 5 Then
+            If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
 
-                If _guardianConfig.ClientConfig.DisplayMode = 2 Then
+                If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
                     ' A full-screen-width window is pinned to the left edge rather than the
                     ' configured offset.
                     If _guardianConfig.ClientConfig.AddInWidthType = "Screen width" Then
@@ -181,52 +181,52 @@ Partial Public Class Background
 
                 Select Case _guardianConfig.ClientConfig.StartUpPosition
 
-                    Case 1
+                    Case StartupPositioning.Top_Left_Screen_Position
                         Me.Top = 0
                         Me.Left = 0
 
-                    Case 2
+                    Case StartupPositioning.Top_Right_Screen_Position
                         Me.Top = 0
                         ' With a screen width of 1920 and a window width of 630, Left is 1290.
                         Me.Left = System.Windows.SystemParameters.FullPrimaryScreenWidth - Me.Width
 
                         ' A window sized to the full screen width would overhang on the right, so
                         ' it is pinned to 0.
-                        If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
+                        If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
 
                             Me.Left = 0
                         End If
 
-                    Case 3
+                    Case StartupPositioning.Bottom_Left_Screen_Position
                         Me.Top = System.Windows.SystemParameters.FullPrimaryScreenHeight - Me.Height
                         Me.Left = 0
 
                         ' A window sized to the full screen height is pinned to the top instead of
                         ' the bottom edge.
-                        If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
+                        If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
                             Me.Top = 0
                         End If
 
-                    Case 4
+                    Case StartupPositioning.Bottom_Right_Screen_Position
                         Me.Top = System.Windows.SystemParameters.FullPrimaryScreenHeight - Me.Height
                         Me.Left = System.Windows.SystemParameters.FullPrimaryScreenWidth - Me.Width
 
-                        If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
+                        If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
                             Me.Left = 0
                         End If
 
-                        If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
+                        If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
                             Me.Top = 0
                         End If
 
-                    Case 0
-                        If _guardianConfig.ClientConfig.DisplayMode = 2 Then
+                    Case StartupPositioning.POS_ID_CENTREOWNER
+                        If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
 
-                            If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
+                            If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
                                 Me.Left = 0
                             End If
 
-                            If (_guardianConfig.ClientConfig.DisplayMode = 2 And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
+                            If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
                                 Me.Top = 0
                             End If
 
@@ -257,7 +257,7 @@ Partial Public Class Background
 
             ' In display mode 2 the border is centred within the resized window whatever the
             ' start-up position.
-            If _guardianConfig.ClientConfig.DisplayMode = 2 Then
+            If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
                 Me.MainBorder.HorizontalAlignment = HorizontalAlignment.Center
                 Me.MainBorder.VerticalAlignment = VerticalAlignment.Center
             End If

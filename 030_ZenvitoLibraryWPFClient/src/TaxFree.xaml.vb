@@ -405,19 +405,19 @@ Partial Public Class TaxFree
 
             ' Position 5 uses LeftTwips and TopTwips as window coordinates unchanged. In add-in
             ' mode it leaves the position to the block below.
-            If _guardianConfig.ClientConfig.StartUpPosition = 5 Then 'device specified
-                If _guardianConfig.ClientConfig.DisplayMode <> 2 Then 'if not addin
+            If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then 'device specified
+                If _guardianConfig.ClientConfig.DisplayMode <> DISPLAYMODE.AddIn Then 'if not addin
                     Me.Left = _guardianConfig.ClientConfig.LeftTwips
                     Me.Top = _guardianConfig.ClientConfig.TopTwips
                 End If
             Else
                 Me.WindowStartupLocation = Windows.WindowStartupLocation.Manual
                 GetBoundsofBackground(backgroundHeight, backgroundWidth, backgroundTop, backgroundLeft)
-                If _guardianConfig.ClientConfig.DisplayMode <> 2 Then 'if not addin
+                If _guardianConfig.ClientConfig.DisplayMode <> DISPLAYMODE.AddIn Then 'if not addin
                     Select Case _guardianConfig.ClientConfig.StartUpPosition
                         ' Bottom positions put the window 13 below the background top, whatever
                         ' its height.
-                        Case 3, 4 'bottom left, bottom right
+                        Case StartupPositioning.Bottom_Left_Screen_Position, StartupPositioning.Bottom_Right_Screen_Position 'bottom left, bottom right
                             'bottom
                             If backgroundHeight > 565 Then
                                 Me.Top = backgroundTop + 13
@@ -433,7 +433,7 @@ Partial Public Class TaxFree
                             Else
                                 Me.Left = backgroundLeft + 13
                             End If
-                        Case 1 'top left
+                        Case StartupPositioning.Top_Left_Screen_Position 'top left
                             'top 
                             Me.Top = 15
                             'left
@@ -442,7 +442,7 @@ Partial Public Class TaxFree
                             Else
                                 Me.Left = backgroundLeft + 13
                             End If
-                        Case 2 'top right
+                        Case StartupPositioning.Top_Right_Screen_Position 'top right
                             'top 
                             Me.Top = 15
                             'left
@@ -456,7 +456,7 @@ Partial Public Class TaxFree
             End If
 
             ' Add-in mode centres on the owner and then moves 26 down.
-            If _guardianConfig.ClientConfig.DisplayMode = 2 Then 'if addin
+            If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then 'if addin
                 Me.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
                 Me.Top = Me.Top + 26
             End If
@@ -472,11 +472,11 @@ Partial Public Class TaxFree
     Private Sub GetBoundsofBackground(ByRef backgroundHeight As Double, ByRef backgroundWidth As Double, ByRef backgroundTop As Double, ByRef backgroundLeft As Double)
 
         Select Case _guardianConfig.ClientConfig.DisplayMode
-            Case 0 'default display mode
+            Case DISPLAYMODE.FullScreen 'default display mode
                 backgroundWidth = 630
                 backgroundHeight = 565
-            Case 2 'add-in display mode
-                If _guardianConfig.ClientConfig.DisplayMode = 2 And (_guardianConfig.ClientConfig.AddInWidthType = "Screen width" Or _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
+            Case DISPLAYMODE.AddIn 'add-in display mode
+                If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn And (_guardianConfig.ClientConfig.AddInWidthType = "Screen width" Or _guardianConfig.ClientConfig.AddInHeightType = "Screen height") Then
                     If _guardianConfig.ClientConfig.AddInWidthType = "Screen width" Then
                         backgroundWidth = SystemParameters.FullPrimaryScreenWidth
                     End If
@@ -498,24 +498,24 @@ Partial Public Class TaxFree
                 End If
         End Select
 
-        If _guardianConfig.ClientConfig.StartUpPosition = 5 Then 'device specified
+        If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then 'device specified
             backgroundLeft = _guardianConfig.ClientConfig.LeftTwips
             backgroundTop = _guardianConfig.ClientConfig.TopTwips
         Else
             Me.WindowStartupLocation = Windows.WindowStartupLocation.Manual
             Select Case _guardianConfig.ClientConfig.StartUpPosition
-                Case 3 'bottom left
+                Case StartupPositioning.Bottom_Left_Screen_Position 'bottom left
                     ' Bottom positions align the background with the screen bottom. With a screen
                     ' height of 1080 and a height of 565, backgroundTop is 515.
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = 0
-                Case 4 'bottom right
+                Case StartupPositioning.Bottom_Right_Screen_Position 'bottom right
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
-                Case 1 'top left
+                Case StartupPositioning.Top_Left_Screen_Position 'top left
                     backgroundTop = 0
                     backgroundLeft = 0
-                Case 2 'top right
+                Case StartupPositioning.Top_Right_Screen_Position 'top right
                     backgroundTop = 0
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
             End Select

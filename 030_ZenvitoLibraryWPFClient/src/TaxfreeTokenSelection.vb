@@ -117,7 +117,7 @@ Public Class TaxfreeTokenSelection
 
             ' Position 5 copies LeftTwips and TopTwips into Left and Top as they are, with no unit
             ' conversion.
-            If _guardianConfig.ClientConfig.StartUpPosition = 5 Then
+            If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
                 Me.Left = _guardianConfig.ClientConfig.LeftTwips
                 Me.Top = _guardianConfig.ClientConfig.TopTwips
             Else
@@ -126,7 +126,7 @@ Public Class TaxfreeTokenSelection
                 Call GetBoundsofBackground(backgroundHeight, backgroundWidth, top, left)
 
                 Select Case _guardianConfig.ClientConfig.StartUpPosition
-                    Case 3  'Bottom Left 
+                    Case StartupPositioning.Bottom_Left_Screen_Position  'Bottom Left 
                         If backgroundHeight > 565 Then
                             Me.Top = top + 13
                         Else
@@ -143,7 +143,7 @@ Public Class TaxfreeTokenSelection
 
                         End If
 
-                    Case 4  'bottom Right
+                    Case StartupPositioning.Bottom_Right_Screen_Position  'bottom Right
                         If backgroundHeight > 565 Then
                             Me.Top = top + 13
                         Else
@@ -157,7 +157,7 @@ Public Class TaxfreeTokenSelection
 
                         End If
 
-                    Case 0
+                    Case StartupPositioning.POS_ID_CENTREOWNER
                         ' Centres the window on the primary screen, replacing the zero left and
                         ' top. For a screen 1920 wide, (1920 - 584) / 2 = 668.
                         left = (SystemParameters.FullPrimaryScreenWidth() - Me.Width) / 2
@@ -174,7 +174,7 @@ Public Class TaxfreeTokenSelection
                             Me.Left = left - 13
                         End If
 
-                    Case 1 'Top Left
+                    Case StartupPositioning.Top_Left_Screen_Position 'Top Left
                         ' Top positions use a fixed top of 15 and ignore the background top.
                         Me.Top = 15
                         If backgroundWidth > 630 Then
@@ -183,7 +183,7 @@ Public Class TaxfreeTokenSelection
                             Me.Left = (left) + 13
                         End If
 
-                    Case 2  'Top Right
+                    Case StartupPositioning.Top_Right_Screen_Position  'Top Right
                         Me.Top = 15
                         If backgroundWidth > 630 Then
                             Me.Left = left + (backgroundWidth - 584) / 2 - 13
@@ -206,10 +206,10 @@ Public Class TaxfreeTokenSelection
     Private Sub GetBoundsofBackground(ByRef backgroundHeight As Double, ByRef backgroundWidth As Double, ByRef backgroundTop As Double, ByRef backgroundLeft As Double)
 
         Select Case _guardianConfig.ClientConfig.DisplayMode
-            Case 0 'Standard
+            Case DISPLAYMODE.FullScreen 'Standard
                 backgroundWidth = 630
                 backgroundHeight = 565
-            Case 2 ' AddIn
+            Case DISPLAYMODE.AddIn ' AddIn
                 ' AddIn sizes are raised to at least the standard 630 x 565.
                 If _guardianConfig.ClientConfig.AddInWidth < 630 Then
                     backgroundWidth = 630
@@ -224,7 +224,7 @@ Public Class TaxfreeTokenSelection
         End Select
 
         ' Position 5 returns the configured coordinates and skips the screen calculations.
-        If _guardianConfig.ClientConfig.StartUpPosition = 5 Then
+        If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
             backgroundLeft = _guardianConfig.ClientConfig.LeftTwips
             backgroundTop = _guardianConfig.ClientConfig.TopTwips
             Exit Sub
@@ -232,18 +232,18 @@ Public Class TaxfreeTokenSelection
             Me.WindowStartupLocation = WindowStartupLocation.Manual
 
             Select Case _guardianConfig.ClientConfig.StartUpPosition
-                Case 3  'Bottom Left 
+                Case StartupPositioning.Bottom_Left_Screen_Position  'Bottom Left 
                     ' Bottom positions put the background against the screen bottom. For a height
                     ' of 1080, 1080 - 565 = 515.
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = 0
-                Case 4  'bottom Right
+                Case StartupPositioning.Bottom_Right_Screen_Position  'bottom Right
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
-                Case 1 'Top Left
+                Case StartupPositioning.Top_Left_Screen_Position 'Top Left
                     backgroundTop = 0
                     backgroundLeft = 0
-                Case 2
+                Case StartupPositioning.Top_Right_Screen_Position
                     backgroundTop = 0
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
             End Select

@@ -811,8 +811,8 @@ end_of_function:
             'Calling GetBoundsofBackground for the background prompts and this will now be in the correct position.
             '-------------------------------------------------------------------------------------------------------------
             'background prompt
-            If _guardianConfig.ClientConfig.StartUpPosition = 5 Then
-                If Not _guardianConfig.ClientConfig.DisplayMode = 2 Then
+            If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
+                If Not _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
                     Me.Left = _guardianConfig.ClientConfig.LeftTwips
                     Me.Top = _guardianConfig.ClientConfig.TopTwips
                 End If
@@ -820,12 +820,12 @@ end_of_function:
                 Me.WindowStartupLocation = Windows.WindowStartupLocation.Manual
                 GetBoundsofBackground(backgroundHeight, backgroundWidth, backgroundTop, backgroundLeft)
 
-                If Not _guardianConfig.ClientConfig.DisplayMode = 2 Then
+                If Not _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
                     Select Case _guardianConfig.ClientConfig.StartUpPosition
 
-                        Case (0)
+                        Case StartupPositioning.POS_ID_CENTREOWNER
                             'do nothing
-                        Case (3)
+                        Case StartupPositioning.Bottom_Left_Screen_Position
                             'bottom left
                             If backgroundHeight > 565 Then 'This applies to merchjpeg and print voucher
                                 Me.Top = backgroundTop + 13
@@ -842,7 +842,7 @@ end_of_function:
                                 Me.Left = backgroundLeft + 13
                             End If
 
-                        Case (4)
+                        Case StartupPositioning.Bottom_Right_Screen_Position
                             'bottom right
                             If backgroundHeight > 565 Then 'This applies to merchjpeg and print voucher
                                 Me.Top = backgroundTop + 13
@@ -858,7 +858,7 @@ end_of_function:
 
                         ' The top positions use a fixed Top of 15 rather than the background's
                         ' top.
-                        Case (1)
+                        Case StartupPositioning.Top_Left_Screen_Position
                             'top left
                             Me.Top = 15
 
@@ -868,7 +868,7 @@ end_of_function:
                                 Me.Left = backgroundLeft + 13
                             End If
 
-                        Case (2)
+                        Case StartupPositioning.Top_Right_Screen_Position
                             'top right
                             Me.Top = 15
 
@@ -882,7 +882,7 @@ end_of_function:
             End If
 
 
-            If _guardianConfig.ClientConfig.DisplayMode = 2 Then
+            If _guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn Then
                 Me.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
 
                 ' The offset is added to the current Top, so each call in this mode moves the
@@ -906,13 +906,13 @@ end_of_function:
         Select Case _guardianConfig.ClientConfig.DisplayMode
 
             'full screen
-            Case (0)
+            Case DISPLAYMODE.FullScreen
                 backgroundWidth = 630
                 backgroundHeight = 565
 
                 'companion
-            Case (2)
-                If (_guardianConfig.ClientConfig.DisplayMode = 2) And ((_guardianConfig.ClientConfig.AddInWidthType = "Screen width") Or (_guardianConfig.ClientConfig.AddInHeightType = "Screen height")) Then
+            Case DISPLAYMODE.AddIn
+                If (_guardianConfig.ClientConfig.DisplayMode = DISPLAYMODE.AddIn) And ((_guardianConfig.ClientConfig.AddInWidthType = "Screen width") Or (_guardianConfig.ClientConfig.AddInHeightType = "Screen height")) Then
                     If (_guardianConfig.ClientConfig.AddInWidthType = "Screen width") Then
                         backgroundWidth = SystemParameters.FullPrimaryScreenWidth
                     End If
@@ -936,7 +936,7 @@ end_of_function:
 
         End Select
 
-        If _guardianConfig.ClientConfig.StartUpPosition = 5 Then
+        If _guardianConfig.ClientConfig.StartUpPosition = StartupPositioning.Manual Then
             backgroundLeft = _guardianConfig.ClientConfig.LeftTwips
             backgroundTop = _guardianConfig.ClientConfig.TopTwips
         Else
@@ -945,24 +945,24 @@ end_of_function:
             ' bottom positions, a FullPrimaryScreenHeight of 1000 and a height of 565 give a
             ' top of 435. Position 0 leaves Left and Top as passed in.
             Select Case _guardianConfig.ClientConfig.StartUpPosition
-                Case (0)
+                Case StartupPositioning.POS_ID_CENTREOWNER
                     'do nothing
-                Case (3)
+                Case StartupPositioning.Bottom_Left_Screen_Position
                     'bottom left
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = 0
 
-                Case (4)
+                Case StartupPositioning.Bottom_Right_Screen_Position
                     'bottom right
                     backgroundTop = SystemParameters.FullPrimaryScreenHeight - backgroundHeight
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
 
-                Case (1)
+                Case StartupPositioning.Top_Left_Screen_Position
                     'top left
                     backgroundTop = 0
                     backgroundLeft = 0
 
-                Case (2)
+                Case StartupPositioning.Top_Right_Screen_Position
                     'top right
                     backgroundTop = 0
                     backgroundLeft = SystemParameters.FullPrimaryScreenWidth - backgroundWidth
