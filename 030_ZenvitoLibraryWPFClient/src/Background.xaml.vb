@@ -95,13 +95,13 @@ Partial Public Class Background
         ' screen size.
         PositionForm()
 
-        Dim y As String
-        Dim z As String
+        Dim startColour As String
+        Dim endColour As String
 
         ' FromArgb unpacks the setting as a 32-bit ARGB value and ToHtml writes only "#RRGGBB", so
         ' alpha is dropped: 0x80FF0000 becomes "#FF0000", an opaque red.
-        y = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.StartColor))
-        z = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.EndColor))
+        startColour = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.StartColor))
+        endColour = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.EndColor))
         Dim solidColour As String = System.Drawing.ColorTranslator.ToHtml(System.Drawing.Color.FromArgb(_guardianConfig.ClientConfig.SolidBackgroundColor))
 
         If _guardianConfig.ClientConfig.BackgroundType = BackgroundType.BackgroundGradient Then
@@ -111,8 +111,8 @@ Partial Public Class Background
             Dim startPoint As Point = New Point(0, 0.5)
             gradientBrush.StartPoint = startPoint
             gradientBrush.EndPoint = endPoint
-            gradientBrush.GradientStops.Add(New GradientStop((CType(ColorConverter.ConvertFromString(y), Color)), 0))
-            gradientBrush.GradientStops.Add(New GradientStop((CType(ColorConverter.ConvertFromString(z), Color)), 1))
+            gradientBrush.GradientStops.Add(New GradientStop((CType(ColorConverter.ConvertFromString(startColour), Color)), 0))
+            gradientBrush.GradientStops.Add(New GradientStop((CType(ColorConverter.ConvertFromString(endColour), Color)), 1))
             BackgroundSplash.Background = gradientBrush
 
         ElseIf _guardianConfig.ClientConfig.BackgroundType = BackgroundType.BackgroundSolid Then
@@ -233,9 +233,9 @@ Partial Public Class Background
                         Else
                             ' Centres on the first entry of AllScreens, using the primary screen's
                             ' size.
-                            Dim _screens As System.Windows.Forms.Screen() = System.Windows.Forms.Screen.AllScreens
-                            Me.Left = _screens(0).WorkingArea.X
-                            Me.Top = _screens(0).WorkingArea.Y
+                            Dim screens As System.Windows.Forms.Screen() = System.Windows.Forms.Screen.AllScreens
+                            Me.Left = screens(0).WorkingArea.X
+                            Me.Top = screens(0).WorkingArea.Y
 
                             Dim screenWidth As Double = System.Windows.SystemParameters.PrimaryScreenWidth
                             Dim screenHeight As Double = System.Windows.SystemParameters.PrimaryScreenHeight

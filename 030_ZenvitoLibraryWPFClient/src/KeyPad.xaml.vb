@@ -299,21 +299,21 @@ Partial Public Class AlphaKeyPad
             oButtonColor = ColorConverter.ConvertFromString(_guardianConfig.ClientConfig.ButtonColor)
 
             ' Buttons are styled here because the visual tree exists only after loading.
-            For Each cntLabel As Button In FindVisualChildren(Of Button)(Me)
-                cntLabel.Background = New SolidColorBrush(oButtonColor)
+            For Each btn As Button In FindVisualChildren(Of Button)(Me)
+                btn.Background = New SolidColorBrush(oButtonColor)
             Next
         End If
         If _guardianConfig.ClientConfig.ButtonFont <> "" Then
-            For Each cntLabel As Button In FindVisualChildren(Of Button)(Me)
-                cntLabel.FontFamily = New FontFamily(_guardianConfig.ClientConfig.ButtonFont)
+            For Each btn As Button In FindVisualChildren(Of Button)(Me)
+                btn.FontFamily = New FontFamily(_guardianConfig.ClientConfig.ButtonFont)
             Next
 
         End If
 
         If _guardianConfig.ClientConfig.ButtonFontSize > 0 Then
-            For Each cntLabel As Button In FindVisualChildren(Of Button)(Me)
+            For Each btn As Button In FindVisualChildren(Of Button)(Me)
                 ' A local FontSize takes precedence over the size 18 set by the XAML style.
-                cntLabel.FontSize = _guardianConfig.ClientConfig.ButtonFontSize
+                btn.FontSize = _guardianConfig.ClientConfig.ButtonFontSize
             Next
         End If
 

@@ -623,31 +623,31 @@ Partial Public Class TaxFree
     End Sub
 
     Private Sub txtEntry_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles txtEntry.KeyDown
-        Dim ukey As String
+        Dim keyText As String
         Dim isNumberKey As Boolean = False
         Dim currentText As String = ""
-        Dim tb As KeyConverter = New KeyConverter
+        Dim converter As KeyConverter = New KeyConverter
 
-        ukey = tb.ConvertToString(e.Key)
+        keyText = converter.ConvertToString(e.Key)
 
         ' KeyConverter gives "0" to "9" for the main digit keys. Numeric-pad keys convert to names
         ' such as "NumPad5", so their digit is taken from the last character instead. Modifiers
         ' are not looked at, so Shift+5 counts as 5.
-        If Asc(ukey) >= 48 AndAlso Asc(ukey) <= 57 Then
+        If Asc(keyText) >= 48 AndAlso Asc(keyText) <= 57 Then
             isNumberKey = True
         ElseIf e.Key = Key.NumPad0 OrElse e.Key = Key.NumPad1 OrElse e.Key = Key.NumPad2 OrElse
                e.Key = Key.NumPad3 OrElse e.Key = Key.NumPad4 OrElse e.Key = Key.NumPad5 OrElse
                e.Key = Key.NumPad6 OrElse e.Key = Key.NumPad7 OrElse e.Key = Key.NumPad8 OrElse
                e.Key = Key.NumPad9 Then
             isNumberKey = True
-            ukey = Right(e.Key.ToString, 1)
+            keyText = Right(e.Key.ToString, 1)
         End If
 
         ' Only digits go through ProcessNumericKeyPress, which is given DecimalPlaces and
         ' InputMaxLength. Other keys are left to the TextBox.
         If isNumberKey Then
             currentText = txtEntry.Text
-            Call WPFConstants.ProcessNumericKeyPress("BUTTON" + ukey, Me._request.DecimalPlaces, Me._request.InputMaxLength, currentText, txtEntry.SelectionStart)
+            Call WPFConstants.ProcessNumericKeyPress("BUTTON" + keyText, Me._request.DecimalPlaces, Me._request.InputMaxLength, currentText, txtEntry.SelectionStart)
             txtEntry.Text = currentText
         End If
     End Sub
@@ -957,22 +957,22 @@ Partial Public Class TaxFree
     ''' argument gives an empty list.
     ''' </summary>
     Private Function FindVisualChildren(Of T As DependencyObject)(depObj As DependencyObject) As IEnumerable(Of T)
-        Dim ParentArrayList As New List(Of T)
-        Dim CurrentcountChildrens As Integer
+        Dim children As New List(Of T)
+        Dim i As Integer
 
         If Not depObj Is Nothing Then
-            For CurrentcountChildrens = 0 To VisualTreeHelper.GetChildrenCount(depObj) - 1
-                Dim ChildrenElement As DependencyObject = VisualTreeHelper.GetChild(depObj, CurrentcountChildrens)
-                If Not ChildrenElement Is Nothing AndAlso TypeOf ChildrenElement Is T Then
-                    ParentArrayList.Add(ChildrenElement)
+            For i = 0 To VisualTreeHelper.GetChildrenCount(depObj) - 1
+                Dim child As DependencyObject = VisualTreeHelper.GetChild(depObj, i)
+                If Not child Is Nothing AndAlso TypeOf child Is T Then
+                    children.Add(child)
                 End If
-                For Each ChildItems In FindVisualChildren(Of T)(ChildrenElement)
-                    ParentArrayList.Add(ChildItems)
+                For Each childOfChild In FindVisualChildren(Of T)(child)
+                    children.Add(childOfChild)
                 Next
             Next
         End If
 
-        Return ParentArrayList
+        Return children
     End Function
 
     Private Sub ButtonKeypad_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles ButtonKeypad.Click

@@ -144,7 +144,7 @@ Public Module WPFConstants
     ' provided. Input length is hardcoded (max 10 digits) and position of decimal point (2 decimal places).
     Sub ProcessNumericKeyPress(ByVal buttonName As String, ByVal decimalPlaces As Integer, ByVal maxInputLength As Integer, ByRef returnedString As String, ByVal selectionStart As Integer)
 
-        Dim x As String = ""
+        Dim formatted As String = ""
         Dim intChar As Integer = 99
 
         Dim decimalDisplay As String = ""
@@ -202,31 +202,31 @@ Public Module WPFConstants
 
 
             Case 0
-                x = ExpFormat(2, decValue, "0", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "0", inputMaxLength, noDecimals, selectionStart)
             Case 1
-                x = ExpFormat(2, decValue, "1", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "1", inputMaxLength, noDecimals, selectionStart)
             Case 2
-                x = ExpFormat(2, decValue, "2", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "2", inputMaxLength, noDecimals, selectionStart)
             Case 3
-                x = ExpFormat(2, decValue, "3", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "3", inputMaxLength, noDecimals, selectionStart)
             Case 4
-                x = ExpFormat(2, decValue, "4", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "4", inputMaxLength, noDecimals, selectionStart)
             Case 5
-                x = ExpFormat(2, decValue, "5", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "5", inputMaxLength, noDecimals, selectionStart)
             Case 6
-                x = ExpFormat(2, decValue, "6", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "6", inputMaxLength, noDecimals, selectionStart)
             Case 7
-                x = ExpFormat(2, decValue, "7", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "7", inputMaxLength, noDecimals, selectionStart)
             Case 8
-                x = ExpFormat(2, decValue, "8", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "8", inputMaxLength, noDecimals, selectionStart)
             Case 9
-                x = ExpFormat(2, decValue, "9", inputMaxLength, noDecimals, selectionStart)
+                formatted = ExpFormat(2, decValue, "9", inputMaxLength, noDecimals, selectionStart)
 
         End Select
 
         ' An empty result from ExpFormat is written back as well, so a zero or non-numeric
         ' amount clears the caller's text.
-        returnedString = x
+        returnedString = formatted
     End Sub
 
     ''' <summary>
