@@ -52,24 +52,22 @@ namespace BelvoTia.Common.Data
                 //From AppV2.0.0 up we use pollPeriod to work out whether the App thinks 
                 //it's online. OnlineGrace is the amount of time
                 //we give the App to check-in on the network after a poll.
-                const int v = OnlineGraceMilliseconds;
-
                 // LastContactUtc defaults to DateTime.MinValue, so an app never contacted is
                 // always offline.
                 double elapsedSeconds = DateTime.UtcNow.Subtract(LastContactUtc).TotalSeconds;
-                int timeElapsedSinceLastContactSeconds;
+                int allowedSecondsSinceLastContact;
                 // A null AppVersion compares below 2.0.0, so it takes the older path.
                 if (AppVersion >= new Version("2.0.0"))
                 {
                     // Integer division truncates: (20000 + 5000) / 1000 = 25 seconds.
-                    timeElapsedSinceLastContactSeconds = (PollPeriodMilliseconds + v)/1000;
+                    allowedSecondsSinceLastContact = (PollPeriodMilliseconds + OnlineGraceMilliseconds)/1000;
                 }
                 else
                 {
                     // A ping period of 150 allows 155 seconds; 0 falls back to 125.
-                    timeElapsedSinceLastContactSeconds = _pingPeriod == 0 ? 125 : _pingPeriod + 5;
+                    allowedSecondsSinceLastContact = _pingPeriod == 0 ? 125 : _pingPeriod + 5;
                 }
-                return elapsedSeconds < timeElapsedSinceLastContactSeconds;
+                return elapsedSeconds < allowedSecondsSinceLastContact;
             }
         }
 
