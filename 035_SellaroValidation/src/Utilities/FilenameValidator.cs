@@ -8,7 +8,7 @@ namespace Sellaro.Validation.Utilities
     public static class FilenameValidator
     {
         /// <summary>
-        /// IsValid checks against a literal 100 rather than this constant, so change both together.
+        /// The longest file name IsValid accepts.
         /// </summary>
         public const int MaxFilenameLength = 100;
         private static readonly Lazy<char[]> _invalidCharacters = new Lazy<char[]>(GetInvalidCharacters);
@@ -28,7 +28,7 @@ namespace Sellaro.Validation.Utilities
         public static bool IsValid(string filename)
         {
             SellaroAssert.ArgumentNotNull(filename, nameof(filename));
-            if (filename.Length > 100)
+            if (filename.Length > MaxFilenameLength)
                 return false;
 
             // Built once lazily and shared across threads.
