@@ -21,17 +21,17 @@ namespace Sellaro.Validation
 				var dictionary = new System.Collections.Generic.Dictionary<object, System.Collections.Generic.HashSet<ValidationIssue>>();
 				foreach (var pair in validationException.ValidationIssuesByObject)
 				{
-					var o = pair.Key;
+					var obj = pair.Key;
 					var set = new System.Collections.Generic.HashSet<ValidationIssue>();
 					foreach (
 						var issue in
 							pair.Value.Where(
 								issue =>
 									System.Linq.Enumerable.Any(ValidationProvider.PerContextInstance.ValidationIssueHandlerMappings,
-										fe => Equals(fe.BoundObject, o) && issue.MemberNames.Contains(fe.Member.Name))))
+										mapping => Equals(mapping.BoundObject, obj) && issue.MemberNames.Contains(mapping.Member.Name))))
 						set.Add(issue);
 					if (set.Any())
-						dictionary.Add(o, set);
+						dictionary.Add(obj, set);
 				}
 				if (dictionary.Any())
 					throw new ValidationException(dictionary);
