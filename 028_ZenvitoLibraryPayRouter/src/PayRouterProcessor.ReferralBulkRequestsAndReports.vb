@@ -296,7 +296,7 @@ Partial Public Class PayRouterProcessor
         End Try
         Return returnCode
     End Function
-#Region "OPR-1229 Cloud Enrollment with Apple Pay and Android Pay"
+#Region "Cloud Enrollment with Apple Pay and Android Pay"
     ''' <summary>
     ''' Unlike the other entry points, this method has no Try block, so an exception from the
     ''' session, login or status call goes to the caller. A rejected argument returns the initial
@@ -434,7 +434,6 @@ Partial Public Class PayRouterProcessor
         Return strReturnString
     End Function
 
-    ' IP_3045
     Public Function PreAuthDetailReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionStartDate As String, transactionEndDate As String, status As TransactionStatus, preAuthReference As String, preAuthRefPrefix As String) As MethodReturnCodes.MethodReturnCode
         Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
 
@@ -494,12 +493,10 @@ Partial Public Class PayRouterProcessor
                 ' Null dates were already rejected above, so only an empty string skips setting
                 ' the start filter.
                 If Not String.IsNullOrEmpty(transactionStartDate) Then
-                    ' IP_5833
                     ' No Date, no action
                     report.strTransactionStartDateTime = transactionStartDate
                 End If
                 If Not String.IsNullOrEmpty(transactionEndDate) Then
-                    ' IP_5833
                     ' No Date, no action
                     report.strTransactionEndDateTime = transactionEndDate
                 End If

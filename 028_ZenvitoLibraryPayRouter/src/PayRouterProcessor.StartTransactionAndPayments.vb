@@ -25,8 +25,8 @@ Partial Public Class PayRouterProcessor
     '+++ 
     ' Password not re-obtained in every transaction, if prior logon was with a SecureString.
     '--- 
-    ' 15.01.13  Build 9 of V4.0  Task 31
-    ' Task #31 Move  Multi currency items to securestring login parameters
+    ' 15.01.13  Build 9 of V4.0
+    ' Move  Multi currency items to securestring login parameters
     '+++
     ' New parameters in TransactionInfo object: DonationAccepted, DonationAmount
     ' Donation not done through start transaction for type terminal part pay.

@@ -214,9 +214,6 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = (CType(transactionInfo.CardOnFileIndicator, TransactionInfo.CardOnFile)).ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
-					'
-					' added in PP-104
-					'
 					elementToAdd = xmlDoc.CreateElement("CardOnFileTransactionInitiatedBy")
 
 					errElement = xmlDoc.CreateElement("CardOnFileTransactionInitiatedByValue")
@@ -277,7 +274,7 @@ Partial Public Class XMLTransactionInfoParameters
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
 					'
-					' JIRA PP-666; same rules for customer and merchant receipt
+					' same rules for customer and merchant receipt
 					'
 					elementToAdd = xmlDoc.CreateElement("CustomerReceiptRules")
 					' False selects the customer rules here, and True selects the merchant rules
@@ -749,7 +746,7 @@ Partial Public Class XMLTransactionInfoParameters
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
 					'
-					' JIRA PP-666; same rules for customer and merchant receipt
+					' same rules for customer and merchant receipt
 					'
 					elementToAdd = xmlDoc.CreateElement("MerchantReceiptRules")
 					' The merchant rules are written with the same nine children, in the same
@@ -1160,9 +1157,6 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = errorNumber.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
-                    '
-                    ' PP-296
-                    '
                     elementToAdd = xmlDoc.CreateElement("MethodReturnCode")
                     ' The return code is recorded both as its integer and as its member name. The
                     ' CType is to the parameter's own type, so the Text element is its plain
@@ -1175,7 +1169,6 @@ Partial Public Class XMLTransactionInfoParameters
                     elementToAdd.AppendChild(errElement)
                     newNodeAddedInDoc.AppendChild(elementToAdd)
 
-                    ' JIRA PP-1103
                     elementToAdd = xmlDoc.CreateElement("TimestampEnd")
 
 
