@@ -25,8 +25,8 @@ Partial Public Class PayRouterProcessor
         Dim currencyName As String
         Dim exponent As Integer
         Dim csv As CSVRecord
-        Dim fred() As String
-        Dim bradhy As Integer
+        Dim extraDccFields() As String
+        Dim extraDccFieldCount As Integer
 
         ' Only merchantid is also checked for zero length; an empty clientid or password goes
         ' on. An empty password selects _securePass below.
@@ -489,28 +489,28 @@ Partial Public Class PayRouterProcessor
                             ElseIf prClientDccEnquiry.bDccAllowed Then
 
                                 csv = New CSVRecord
-                                ' fred is reset to an empty array before BreakOutFields fills
-                                ' it, and bradhy holds the count it returns.
-                                fred = New String() {}
-                                Dim em2 As String
-                                Dim em As String = ""
+                                ' extraDccFields is reset to an empty array before BreakOutFields
+                                ' fills it, and extraDccFieldCount holds the count it returns.
+                                extraDccFields = New String() {}
+                                Dim extraDccInfo As String
+                                Dim dccMargin As String = ""
                                 Dim secondField As String = ""
 
                                 ' Colons are replaced with commas so the CSV parser splits the
                                 ' extra DCC information on them. For example, "A:B" gives
                                 ' fields "A" and "B".
-                                em2 = prClientDccEnquiry.strExtraDccInfo.Replace(":", ",")
-                                csv.BreakOutFields(fred, bradhy, em2)
+                                extraDccInfo = prClientDccEnquiry.strExtraDccInfo.Replace(":", ",")
+                                csv.BreakOutFields(extraDccFields, extraDccFieldCount, extraDccInfo)
 
                                 ' The count guards each index, so missing fields stay empty
                                 ' strings. The first field goes to SetDccValues and the second
                                 ' to AddDccInformation.
-                                If bradhy >= 1 Then em = fred(0)
-                                If bradhy >= 2 Then secondField = fred(1)
+                                If extraDccFieldCount >= 1 Then dccMargin = extraDccFields(0)
+                                If extraDccFieldCount >= 2 Then secondField = extraDccFields(1)
 
                                 transactionInfo.AddDccInformation(prClientDccEnquiry.strExchangeRate, prClientDccEnquiry.strDccNarrative, prClientDccEnquiry.strReceiptDisclaimer, prClientDccEnquiry.strCurrencyCode, prClientDccEnquiry.strCurrencyName, prClientDccEnquiry.lCurrencyExponent, prClientDccEnquiry.strForeignSourceTimestamp, secondField, prClientDccEnquiry.lDccDisplayOptions, prClientDccEnquiry.lExchangeRateDisplayDecimals, prClientDccEnquiry.strMarkupTrailerText)
 
-                                transactionInfo.SetDccValues(prClientDccEnquiry.strCurrencyCode, prClientDccEnquiry.strExchangeRate, prClientDccEnquiry.strAmount, prClientDccEnquiry.lCurrencyExponent, "", em, "")
+                                transactionInfo.SetDccValues(prClientDccEnquiry.strCurrencyCode, prClientDccEnquiry.strExchangeRate, prClientDccEnquiry.strAmount, prClientDccEnquiry.lCurrencyExponent, "", dccMargin, "")
 
                             End If
 

@@ -680,19 +680,19 @@ Partial Public Class PayRouterProcessor
     Private Function SetFuelProductInfoFromReceiptInfo(ByRef transactionInfo As TransactionInfo, ByVal session As PRClientSession, ByVal products As String) As Integer
 
         Dim returnCode As Integer = 1
-        Dim ra As Integer = 0
+        Dim productIndex As Integer = 0
         Dim productCodes As New StringBuilder("")
 
         ' The product count used by the loop comes from this call.
         transactionInfo.FuelProductInfo.SetTransactionProducts(products)
 
-        For ra = 0 To transactionInfo.FuelProductInfo.TransactionProductCount - 1
+        For productIndex = 0 To transactionInfo.FuelProductInfo.TransactionProductCount - 1
             ' A colon goes before every code except the first, e.g. codes 1, 2 and 3 give "1:2:3".
             If productCodes.ToString().Length > 0 Then
                 productCodes.Append(":")
             End If
-            productCodes.Append(TextUtils.ConvertToInt(transactionInfo.FuelProductInfo.GetTransactionProductField(ra, FuelProductInfo.FuelTransactionProductFields.ProductCode)))
-        Next ra
+            productCodes.Append(TextUtils.ConvertToInt(transactionInfo.FuelProductInfo.GetTransactionProductField(productIndex, FuelProductInfo.FuelTransactionProductFields.ProductCode)))
+        Next productIndex
 
         Dim iClientFuelProductEnquiry As New PRClientPetrolProductEnquiry()
 

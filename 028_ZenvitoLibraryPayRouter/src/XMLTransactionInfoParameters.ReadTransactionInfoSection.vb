@@ -22,7 +22,7 @@ Partial Public Class XMLTransactionInfoParameters
         Dim xmlSectionNode As XmlNode = Nothing
         Dim xmlSubNode As XmlNode = Nothing
 
-        Dim _CardScheme As Integer = 0
+        Dim _AuthSource As Integer = 0
         Dim _AvsCheckResult As Integer = 0
         Dim _CardClassification As Integer = 0
         Dim _CardOnFileIndicator As Integer = 0
@@ -69,7 +69,7 @@ Partial Public Class XMLTransactionInfoParameters
         Dim _customerReceiptRules As New TransactionData.ReceiptRules
         Dim _merchantReceiptRules As New TransactionData.ReceiptRules
         Dim _AllowedTransTypes As Integer = 0
-        Dim _AllowedAuthSource As Integer = 0
+        Dim _StartTransactionDataEntryTypes As Integer = 0
         Dim _TrxFeatures As Integer = 0
         Dim _TransSetting As Integer = 0
         Dim _productCode As String = ""
@@ -172,11 +172,11 @@ Partial Public Class XMLTransactionInfoParameters
                     transactionInfo.AuthorisationMessage = xmlSectionNode.SelectSingleNode("AuthorisationMessage").InnerText
 
                     If TextUtils.IsNumeric(xmlSectionNode.SelectSingleNode("AuthSource/AuthSourceValue").InnerText()) Then
-                        _CardScheme = CInt(xmlSectionNode.SelectSingleNode("AuthSource/AuthSourceValue").InnerText())
+                        _AuthSource = CInt(xmlSectionNode.SelectSingleNode("AuthSource/AuthSourceValue").InnerText())
                         ' CType to an enum does not check membership, so any integer is stored,
                         ' including values with no named member. The same holds for every
                         ' enum-typed field below.
-                        transactionInfo.AuthSource = CType(_CardScheme, TransactionInfo.AuthorisationSource)
+                        transactionInfo.AuthSource = CType(_AuthSource, TransactionInfo.AuthorisationSource)
                     Else
                         parseResponse = PARSEFILETYPE.DATA_NOT_INTEGER
                     End If
@@ -554,8 +554,8 @@ Partial Public Class XMLTransactionInfoParameters
                     Else
                         transactionInfo.StartTransactionAcceptedByPed = False
                     End If
-                    _AllowedAuthSource = CInt(xmlSectionNode.SelectSingleNode("StartTransactionDataEntryTypes").InnerText())
-                    WriteStartTransactionDataEntryTypes(_AllowedAuthSource, transactionInfo)
+                    _StartTransactionDataEntryTypes = CInt(xmlSectionNode.SelectSingleNode("StartTransactionDataEntryTypes").InnerText())
+                    WriteStartTransactionDataEntryTypes(_StartTransactionDataEntryTypes, transactionInfo)
 
                     transactionInfo.SupplemntaryId = xmlSectionNode.SelectSingleNode("SupplemntaryId").InnerText
 

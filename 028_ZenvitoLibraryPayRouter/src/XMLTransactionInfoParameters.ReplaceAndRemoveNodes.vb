@@ -16,10 +16,10 @@ Partial Public Class XMLTransactionInfoParameters
         ByRef currentCardReaderStatus As PayRouterProcessor.CurrentCardReaderStatus, _
         ByVal childNodeIndex As Integer) As XMLTransactionInfoParameters.PARSEFILETYPE
 
-        Dim nd1 As XmlNode = Nothing
-        Dim nd2 As XmlNode
-        Dim nd3 As XmlNode
-        Dim nd4 As XmlElement
+        Dim existingStatusNode As XmlNode = Nothing
+        Dim node As XmlNode
+        Dim stepNode As XmlNode
+        Dim childElement As XmlElement
         Dim parseOK As PARSEFILETYPE = PARSEFILETYPE.PARSE_OK
         Dim xmlDocument As XmlDocument
 
@@ -38,30 +38,30 @@ Partial Public Class XMLTransactionInfoParameters
                 GetDateStamp()
                 ' Only matches a document element named Test_results; otherwise the Nothing
                 ' result throws below and EXCEPTION is returned.
-                nd2 = xmlDocument.SelectSingleNode("Test_results")
+                node = xmlDocument.SelectSingleNode("Test_results")
                 If childNodeIndex >= 0 Then
                     ' Item gives Nothing for an index past the end, which is reported as
                     ' NODE_MISSING.
-                    nd3 = nd2.ChildNodes.Item(childNodeIndex)
-                    If IsNothing(nd3) = True OrElse nd3.Name <> transactionStepName Then
+                    stepNode = node.ChildNodes.Item(childNodeIndex)
+                    If IsNothing(stepNode) = True OrElse stepNode.Name <> transactionStepName Then
                         parseOK = PARSEFILETYPE.NODE_MISSING
                     Else
-                        If NodeFoundGetit(nd3, "CurrentCardReaderStatus", nd1) = True Then
-                            nd2 = xmlDocument.CreateNode("element", "CurrentCardReaderStatus", "")
+                        If NodeFoundGetit(stepNode, "CurrentCardReaderStatus", existingStatusNode) = True Then
+                            node = xmlDocument.CreateNode("element", "CurrentCardReaderStatus", "")
 
-                            nd4 = xmlDocument.CreateElement("CurrentCardReaderStatusValue")
-                            nd4.InnerText = CInt(currentCardReaderStatus).ToString
-                            nd2.AppendChild(nd4)
+                            childElement = xmlDocument.CreateElement("CurrentCardReaderStatusValue")
+                            childElement.InnerText = CInt(currentCardReaderStatus).ToString
+                            node.AppendChild(childElement)
 
-                            nd4 = xmlDocument.CreateElement("CurrentCardReaderStatusText")
+                            childElement = xmlDocument.CreateElement("CurrentCardReaderStatusText")
                             ' Member name, while the line above writes its number; an
                             ' undefined value gives the number in both.
-                            nd4.InnerText = currentCardReaderStatus.ToString
-                            nd2.AppendChild(nd4)
+                            childElement.InnerText = currentCardReaderStatus.ToString
+                            node.AppendChild(childElement)
 
                             ' The new entry takes the old one's position among the step's
                             ' children.
-                            nd3.ReplaceChild(nd2, nd1)
+                            stepNode.ReplaceChild(node, existingStatusNode)
                             xmlDocument.Save(pathAndFile)
                         End If
                     End If
@@ -86,16 +86,16 @@ Partial Public Class XMLTransactionInfoParameters
     ''' </summary>
     Public Sub RemoveChildNodes(ByVal pathAndFile As String, ByVal rootName As String)
         Dim xmlDocument As XmlDocument
-        Dim nd1 As XmlNode
+        Dim rootNode As XmlNode
 
         xmlDocument = New XmlDocument()
         If File.Exists(pathAndFile) = True Then
             xmlDocument.Load(pathAndFile)
-            nd1 = xmlDocument.SelectSingleNode(rootName)
+            rootNode = xmlDocument.SelectSingleNode(rootName)
 
-            If IsNothing(nd1) = False Then
+            If IsNothing(rootNode) = False Then
                 ' Also removes the element's attributes.
-                nd1.RemoveAll()
+                rootNode.RemoveAll()
             End If
             xmlDocument.Save(pathAndFile)
         End If

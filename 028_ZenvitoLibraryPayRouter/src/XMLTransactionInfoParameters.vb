@@ -68,17 +68,17 @@ Partial Public Class XMLTransactionInfoParameters
     Public Function ReadAllowedTransactionTypesValue(ByRef transactionInfo As TransactionInfo) As Integer
 
         Dim enumItem As String = ""
-        Dim t As TransactionInfo.TransactionType
+        Dim transactionType As TransactionInfo.TransactionType
         Dim itemValue As Integer = 0
 
         For Each enumItem In [Enum].GetNames(GetType(TransactionInfo.TransactionType))
 
             ' Parsing the name back gives the member's numeric value, which is what gets
             ' summed.
-            t = CInt([Enum].Parse(GetType(TransactionInfo.TransactionType), enumItem))
+            transactionType = CInt([Enum].Parse(GetType(TransactionInfo.TransactionType), enumItem))
 
-            If transactionInfo.IsTransactionTypeAllowed(t) Then
-                itemValue = itemValue + t
+            If transactionInfo.IsTransactionTypeAllowed(transactionType) Then
+                itemValue = itemValue + transactionType
             End If
 
         Next
