@@ -170,7 +170,7 @@ Partial Public Class XMLTransactionInfoParameters
                     errElement.InnerText = CInt(transactionInfo.AuthSource).ToString
                     elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("AuthSourceText")
-					errElement.InnerText = CType(transactionInfo.AuthSource, TransactionInfo.AuthorisationSource).ToString
+					errElement.InnerText = transactionInfo.AuthSource.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -180,7 +180,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.AvsCheckResult).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("AvsCheckResultText")
-					errElement.InnerText = CType(transactionInfo.AvsCheckResult, TransactionInfo.AvsResult).ToString
+					errElement.InnerText = transactionInfo.AvsCheckResult.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -190,7 +190,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CardClassification).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CardClassificationText")
-					errElement.InnerText = (CType(transactionInfo.CardClassification, TransactionInfo.CardClass)).ToString
+					errElement.InnerText = transactionInfo.CardClassification.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -211,7 +211,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CardOnFileIndicator).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CardOnFileIndicatorText")
-					errElement.InnerText = (CType(transactionInfo.CardOnFileIndicator, TransactionInfo.CardOnFile)).ToString
+					errElement.InnerText = transactionInfo.CardOnFileIndicator.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 					elementToAdd = xmlDoc.CreateElement("CardOnFileTransactionInitiatedBy")
@@ -220,7 +220,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CardOnFileTransactionInitiatedBy).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CardOnFileTransactionInitiatedByText")
-					errElement.InnerText = CType(transactionInfo.CardOnFileTransactionInitiatedBy, TransactionInfo.CARD_ON_FILE_TRANS_INITIATED_BY).ToString
+					errElement.InnerText = transactionInfo.CardOnFileTransactionInitiatedBy.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -234,7 +234,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CardTokenAction).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CardTokenActionText")
-					errElement.InnerText = (CType(transactionInfo.CardTokenAction, TransactionInfo.TokenAction)).ToString
+					errElement.InnerText = transactionInfo.CardTokenAction.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -261,7 +261,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CurrentTransactionState).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CurrentTransactionStateText")
-					errElement.InnerText = (CType(transactionInfo.CurrentTransactionState, TransactionInfo.TransactionState)).ToString
+					errElement.InnerText = transactionInfo.CurrentTransactionState.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -324,7 +324,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.CustomerVerificationMethod).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("CustomerVerificationMethodText")
-					errElement.InnerText = (CType(transactionInfo.CustomerVerificationMethod, TransactionInfo.CustomerVerification)).ToString
+					errElement.InnerText = transactionInfo.CustomerVerificationMethod.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -338,7 +338,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.Cv2CheckResult).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("Cv2CheckResultText")
-					errElement.InnerText = (CType(transactionInfo.Cv2CheckResult, TransactionInfo.Cv2Result)).ToString
+					errElement.InnerText = transactionInfo.Cv2CheckResult.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -347,7 +347,7 @@ Partial Public Class XMLTransactionInfoParameters
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
 					elementToAdd = xmlDoc.CreateElement("Cv2NumberLength")
-					elementToAdd.InnerText = CInt(transactionInfo.Cv2NumberLength).ToString
+					elementToAdd.InnerText = transactionInfo.Cv2NumberLength.ToString
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
 					elementToAdd = xmlDoc.CreateElement("DataEntry")
@@ -356,7 +356,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.DataEntry).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("DataEntryText")
-					errElement.InnerText = (CType(transactionInfo.DataEntry, TransactionInfo.DataEntryType)).ToString
+					errElement.InnerText = transactionInfo.DataEntry.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -367,7 +367,7 @@ Partial Public Class XMLTransactionInfoParameters
 					For Each name In [Enum].GetNames(GetType(TransactionInfo.DataFields))
 						errElement = xmlDoc.CreateElement(name)
 						dataField = CType([Enum].Parse(GetType(TransactionInfo.DataFields), name), TransactionInfo.DataFields)
-						errElement.InnerText = (CType(transactionInfo.GetDataFieldRequirement(dataField), TransactionInfo.DataFieldRequirement)).ToString
+						errElement.InnerText = transactionInfo.GetDataFieldRequirement(dataField).ToString
 						elementToAdd.AppendChild(errElement)
 					Next
 					newNodeAddedInDoc.AppendChild(elementToAdd)
@@ -457,7 +457,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.EcommSecurityAttempted).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("EcommSecurityAttemptedText")
-					errElement.InnerText = (CType(transactionInfo.EcommSecurityAttempted, TransactionInfo.EcommerceSecurityAttempted)).ToString
+					errElement.InnerText = transactionInfo.EcommSecurityAttempted.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -467,7 +467,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.EcommSecurityResult).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("EcommSecurityResultText")
-					errElement.InnerText = (CType(transactionInfo.EcommSecurityResult, TransactionInfo.EcommerceSecurityResult)).ToString
+					errElement.InnerText = transactionInfo.EcommSecurityResult.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -601,7 +601,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.ForceOnlineReason).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("ForceOnlineReasonText")
-					errElement.InnerText = (CType(transactionInfo.ForceOnlineReason, TransactionInfo.ForceOnline)).ToString
+					errElement.InnerText = transactionInfo.ForceOnlineReason.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -628,7 +628,7 @@ Partial Public Class XMLTransactionInfoParameters
                         errorInfoElement.InnerText = .ErrorSource
                         errElement.AppendChild(errorInfoElement)
                         errorInfoElement = xmlDoc.CreateElement("ErrorNumber")
-                        errorInfoElement.InnerText = CInt(.ErrorNumber).ToString
+                        errorInfoElement.InnerText = .ErrorNumber.ToString
                         errElement.AppendChild(errorInfoElement)
                         errorInfoElement = xmlDoc.CreateElement("ErrorMessage")
                         errorInfoElement.InnerText = .ErrorMessage
@@ -1064,7 +1064,7 @@ Partial Public Class XMLTransactionInfoParameters
 					errElement.InnerText = CInt(transactionInfo.TokenCardAction).ToString
 					elementToAdd.AppendChild(errElement)
 					errElement = xmlDoc.CreateElement("TokenCardActionText")
-					errElement.InnerText = (CType(transactionInfo.TokenCardAction, TransactionInfo.TokenAction)).ToString
+					errElement.InnerText = transactionInfo.TokenCardAction.ToString
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
 
@@ -1158,14 +1158,12 @@ Partial Public Class XMLTransactionInfoParameters
 					elementToAdd.AppendChild(errElement)
 					newNodeAddedInDoc.AppendChild(elementToAdd)
                     elementToAdd = xmlDoc.CreateElement("MethodReturnCode")
-                    ' The return code is recorded both as its integer and as its member name. The
-                    ' CType is to the parameter's own type, so the Text element is its plain
-                    ' ToString.
+                    ' The return code is recorded both as its integer and as its member name.
                     errElement = xmlDoc.CreateElement("MethodReturnCodeValue")
                     errElement.InnerText = CInt(methodReturnCode).ToString
                     elementToAdd.AppendChild(errElement)
                     errElement = xmlDoc.CreateElement("MethodReturnCodeText")
-                    errElement.InnerText = (CType(methodReturnCode, MethodReturnCodes.MethodReturnCode)).ToString
+                    errElement.InnerText = methodReturnCode.ToString
                     elementToAdd.AppendChild(errElement)
                     newNodeAddedInDoc.AppendChild(elementToAdd)
 

@@ -747,7 +747,7 @@ Partial Public Class XMLTransactionInfoParameters
                                 childElement = xmlDoc.CreateElement("ErrorNumber")
                                 ' errorNumber defaults to 0, so a missing errorInfo and an
                                 ' error numbered 0 look the same in the file.
-                                childElement.InnerText = CType(errorNumber, Integer).ToString()
+                                childElement.InnerText = errorNumber.ToString()
                                 returnValueNode.AppendChild(childElement)
 
                                 stepNode.ReplaceChild(returnValueNode, childNode)
