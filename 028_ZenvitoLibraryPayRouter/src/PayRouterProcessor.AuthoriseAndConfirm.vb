@@ -195,7 +195,7 @@ Partial Public Class PayRouterProcessor
         ' next call.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered. If the client logged in successfully
             ' and the clientid was invalid then the client is not logged out. Perhaps vd5000 would log the client out
             ' in this case, however...
@@ -339,7 +339,7 @@ Partial Public Class PayRouterProcessor
         ' On a kept session the shared session is logged out only when the result equals 1.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered...
             LogoutClient(False)
         End If
@@ -558,7 +558,7 @@ Partial Public Class PayRouterProcessor
         ' On a kept session the shared session is logged out only when the result equals 1.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered. If the client logged in successfully
             ' and the clientid was invalid then the client is not logged out. Perhaps vd5000 would log the client out
             ' in this case, however...
@@ -675,7 +675,7 @@ Partial Public Class PayRouterProcessor
         ' On a kept session the shared session is logged out only when the result equals 1.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered. If the client logged in successfully
             ' and the clientid was invalid then the client is not logged out. Perhaps vd5000 would log the client out
             ' in this case, however...
@@ -810,7 +810,7 @@ Partial Public Class PayRouterProcessor
         ' On a kept session the shared session is logged out only when the result equals 1.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered...
             LogoutClient(False)
         End If
@@ -933,7 +933,7 @@ Partial Public Class PayRouterProcessor
                 ' Bit 10 (value 1024) marks an accepted donation. Or leaves the other bits
                 ' intact and changes nothing if the bit is already set. For example, features
                 ' 3 with a donation become 1027, sent as "1027".
-                transactionFeatures = transactionFeatures Or 1024
+                transactionFeatures = transactionFeatures Or TF_DONATION
             End If
             prClientTransInfo.TransactionFeatures = CStr(transactionFeatures)
 
@@ -973,7 +973,7 @@ Partial Public Class PayRouterProcessor
         ' On a kept session the shared session is logged out only when the result equals 1.
         If _maintainConnection = False Then
             prClientCurrentSession.StopClient()
-        ElseIf retVal = 1 Then
+        ElseIf retVal = MethodReturnCode.UnrecoverableCommsError Then
             ' Only logout the client if an unrecoverable error was encountered...
             LogoutClient(False)
         End If

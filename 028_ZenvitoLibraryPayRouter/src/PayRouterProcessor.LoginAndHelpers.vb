@@ -368,7 +368,7 @@ Partial Public Class PayRouterProcessor
                         client_start_res = _session.StartClient(params, False, False, _merchantLanguageCode)
 
                         'check if we were successful in connecting to the payment system
-                        If client_start_res = 0 Or client_start_res = 2 Then
+                        If client_start_res = PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Or client_start_res = PrClient.PRClientSession.CommsResult.PRRES_INOFFLINEMODE Then
                             'Add the session object to the login object
                             _login.Session = _session
 
@@ -421,7 +421,7 @@ Partial Public Class PayRouterProcessor
                         client_start_res = mySession.StartClient(params, False, False, _merchantLanguageCode)
 
                         'check if we were successful in connecting to the payment system
-                        If client_start_res = 0 Or client_start_res = 2 Then
+                        If client_start_res = PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Or client_start_res = PrClient.PRClientSession.CommsResult.PRRES_INOFFLINEMODE Then
                             'create a new login object and pass it the session to use
                             _login = New PrClient.PRClientLogin
 
@@ -517,7 +517,7 @@ Partial Public Class PayRouterProcessor
                         client_start_res = _session.StartClient(params, False, False, _merchantLanguageCode)
 
                         'check if we were successful in connecting to the payment system
-                        If client_start_res = 0 Or client_start_res = 2 Then
+                        If client_start_res = PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Or client_start_res = PrClient.PRClientSession.CommsResult.PRRES_INOFFLINEMODE Then
                             'Add the session object to the login object
                             _login.Session = _session
 
@@ -568,7 +568,7 @@ Partial Public Class PayRouterProcessor
                         client_start_res = mySession.StartClient(params, False, False, _merchantLanguageCode)
 
                         'check if we were successful in connecting to the payment system
-                        If client_start_res = 0 Or client_start_res = 2 Then
+                        If client_start_res = PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Or client_start_res = PrClient.PRClientSession.CommsResult.PRRES_INOFFLINEMODE Then
                             'create a new login object and pass it the session to use
                             _login = New PrClient.PRClientLogin
 

@@ -306,7 +306,7 @@ Partial Public Class PayRouterProcessor
 
         ' Every early rejection below returns this initial value untouched, because nothing else
         ' assigns returnCode on those paths.
-        Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
+        Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or paymentInfo Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Null value(s) passed", 0, _errorInfo, -1)
@@ -435,7 +435,7 @@ Partial Public Class PayRouterProcessor
     End Function
 
     Public Function PreAuthDetailReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionStartDate As String, transactionEndDate As String, status As TransactionStatus, preAuthReference As String, preAuthRefPrefix As String) As MethodReturnCodes.MethodReturnCode
-        Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
+        Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or reportLocation Is Nothing Or reportName Is Nothing Or reportClientId Is Nothing Or transactionStartDate Is Nothing Or transactionEndDate Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Null value(s) passed", 0, _errorInfo, -1)
@@ -576,7 +576,7 @@ Partial Public Class PayRouterProcessor
     ''' initial code without connecting.
     ''' </summary>
     Public Function TransactionViewerReport(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, reportLocation As String, reportName As String, reportClientId As String, transactionReference As Integer, transactionAmount As String, transactionStartDate As String, transactionEndDate As String) As MethodReturnCodes.MethodReturnCode
-        Dim returnCode As MethodReturnCodes.MethodReturnCode = 1
+        Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or reportLocation Is Nothing Or reportName Is Nothing Or reportClientId Is Nothing Or transactionStartDate Is Nothing Or transactionEndDate Is Nothing Or transactionAmount Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Null value(s) passed", 0, _errorInfo, -1)
