@@ -316,16 +316,12 @@ Public Class ConvertFiletoXML
 
     '...Start a Xml Tag
     Private Function StartTag(ByVal strTag As String) As String
-        Dim buffer As String = ""
-        buffer = "<" & strTag & ">"
-        Return buffer
+        Return "<" & strTag & ">"
     End Function
 
     '...End a Xml Tag
     Private Function EndTag(ByVal strTag As String) As String
-        Dim buffer As String = ""
-        buffer = "</" & strTag & ">"
-        Return buffer
+        Return "</" & strTag & ">"
     End Function
 
     ''' <summary>

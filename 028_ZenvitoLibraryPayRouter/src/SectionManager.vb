@@ -55,8 +55,7 @@ Public Module SectionManager
             Case Else
                 returnName = UNKNOWN_SECTION_NAME
         End Select
-        sectionName = returnName
-        Return sectionName
+        Return returnName
     End Function
 
     ''' <summary>
@@ -86,8 +85,7 @@ Public Module SectionManager
             Case Else
                 returnNumber = 0
         End Select
-        numSectionFields = returnNumber
-        Return numSectionFields
+        Return returnNumber
     End Function
 
     ''' <summary>
