@@ -716,7 +716,7 @@ ExitWithError:
             ' We don't really expect to be called from anywhere other than prter,
             ' and this should never be displayed on the screen, but hey...
             '
-            ' Issue #1678 - Card information leak: Error displaying card info in an 
+            ' Card information leak: Error displaying card info in an 
             ' unsecured way. We will obscure the Account Number or Card Number using
             ' For loops to prevent numbers being passed into the console screen functions.
             ' For all other numeric fields, we will blank out the number so that the 
