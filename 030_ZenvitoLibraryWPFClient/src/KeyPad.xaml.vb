@@ -424,7 +424,7 @@ Partial Public Class AlphaKeyPad
         Dim clickedButton As String = ""
 
 
-        'FB 14568:  retrieve the text from the button just clicked
+        'Retrieve the text from the button just clicked
         If Asc(SentButton) >= 48 AndAlso Asc(SentButton) <= 57 Then
             'number key pressed...
 

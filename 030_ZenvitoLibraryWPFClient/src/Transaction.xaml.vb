@@ -807,7 +807,6 @@ end_of_function:
 
         Try
 
-            'Code changed for bug 11 and 39
             'Calling GetBoundsofBackground for the background prompts and this will now be in the correct position.
             '-------------------------------------------------------------------------------------------------------------
             'background prompt
