@@ -267,7 +267,7 @@ Public Class PRClientTransInfo
         PRTRANSINFO_DCC_NOTAVAILABLE = 0
         PRTRANSINFO_DCC_REJECTEDBYCUSTOMER = 1
         PRTRANSINFO_DCC_ACCEPTEDBYCUSTOMER = 2
-        ' Aliases of 028, which takes its DCC amounts for this status (PayRouterProcessor.10 ReceiptInfo)
+        ' Aliases of 028, which takes its DCC amounts for this status (PayRouterProcessor.ReceiptInfo)
         PRTRANSINFO_DCCSTATUS_NOTPROCESSED = PRTRANSINFO_DCC_ACCEPTEDBYCUSTOMER
     End Enum
 
