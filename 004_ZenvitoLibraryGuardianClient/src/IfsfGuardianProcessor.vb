@@ -851,7 +851,7 @@ Friend Class IfsfGuardianProcessor
         cardRequest.PrivateData = New CardServiceRequestPrivateData
         cardRequest.PrivateData.TransactionRefNo = CStr(transactionInfo.TransactionReference)
         cardRequest.PrivateData.TransactionRRN = transactionInfo.MerchantReferenceNumber
-        'BAI-581 Add VoidAssociatedPreauths flag to XML void request
+        'Add VoidAssociatedPreauths flag to XML void request
         cardRequest.PrivateData.VoidAssociatedPreauths = transactionInfo.VoidAssociatedPreauths
 
         _ifsfUtils.CreateXMLFromObject(cardRequest, "CardRequest")
