@@ -144,7 +144,6 @@ Public Class MainGuardianConfiguration
             ' The width and height limits apply only to display mode 2, where the user enters
             ' their own size. Modes 0 and 1 skip straight to the position check.
             If _configClass.ClientConfig.DisplayMode = 2 Then
-                'TMF-769
                 'Check that the available display height is not larger than the screen bounds
                 If _configClass.ClientConfig.AddInHeightType = "Enter height" AndAlso _configClass.ClientConfig.AddInHeight > Screen.PrimaryScreen.Bounds.Height Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Screen Height Invalid - Entered Height [" & _configClass.ClientConfig.AddInHeight & "] Available Height [" & Screen.PrimaryScreen.Bounds.Height & "]")
