@@ -441,11 +441,11 @@ Public Class IFSFHandler
                         ' follows a failed send of an authorised result, so an approval the POS
                         ' never received is reversed. An empty serialised response counts as
                         ' SUCCESS in SendResponse and never triggers this.
-                        If SendResponse() = FAILURE AndAlso _tdTransInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised Then 'CQPOS-549
+                        If SendResponse() = FAILURE AndAlso _tdTransInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised Then
                             Dim voidProcess As VoidTransaction
                             voidProcess = New VoidTransaction(AddressOf ProcessDeviceRequest, _guardianConfig, _guardianConfig.CommonConfig.TillInformation)
                             ApplicationLog.Log(LOG_ERROR, "Failed sending card service response to client - reversing transaction")
-                            voidProcess.ProcessRequest(_tdTransInfo, True, True) 'CQPOS-549
+                            voidProcess.ProcessRequest(_tdTransInfo, True, True)
                         End If
 
                         ' E-commerce transactions keep the session; all others log out and
@@ -481,7 +481,7 @@ Public Class IFSFHandler
                         ' ConfigPush and EndOfDay are always answered Success without further
                         ' action. LogOn and LogOff get no reply.
                         Case ServiceRequestType.ConfigPush
-                            'Bug 15170 - corrected config response to platform
+                            'Corrected config response to platform
                             Dim configResponse As New ServiceResponse
 
                             configResponse.OverallResult = RequestResultType.Success
@@ -1095,7 +1095,7 @@ Public Class IFSFHandler
         Try
             Dim report As New ProcessReport(AddressOf ProcessDeviceRequest, _guardianConfig, _tdTillInfo)
 
-            If report.GenerateReport(reportType) Then 'CQPOS-655
+            If report.GenerateReport(reportType) Then
                 response.OverallResult = RequestResultType.Failure
             Else
                 response.OverallResult = RequestResultType.Success
@@ -1121,7 +1121,6 @@ Public Class IFSFHandler
 
             Dim index As Integer = 0
 
-            '#CQPOS-655
             For index = 0 To report.CardSchemeCount - 1
                 If report.GetSaleAmount(index) > 0 Then
                     Dim reconciliationPurchase As New ServiceResponseReconciliationTotalAmount
