@@ -183,7 +183,7 @@ Public Class PRClientDccEnquiry
     Private m_strCurrencyName As String
     Private m_strTransactionID As String
     Private m_lDCCDisplayOptions As Integer
-    Private m_strDCCProvider As String         'PAY-468- Dcc Provider changes
+    Private m_strDCCProvider As String         'Dcc Provider changes
     Private m_strMarkupTrailerText As String
     Private m_lExchangeRateDisplayDecimals As Integer
     Private m_strForeignSourceTimeStamp As String
@@ -512,7 +512,6 @@ ExitWithError:
             ' The minimum is 11 fields from version 5, which adds extra DCC info at index 10.
             ' Below version 5 it is 10.
             If _session.Parameters.lPrProtocolVersion.Version >= 5 Then
-                ' CommWare Support Pay-232
                 fieldCount = DccEnquiryResponseFieldCount.FieldCount_v38
             Else
                 fieldCount = DccEnquiryResponseFieldCount.FieldCount_v36
@@ -559,13 +558,13 @@ ExitWithError:
             End If
 
             m_strReceiptDisclaimer = strFields(FLDID_RSP_RCPTDISCLAIM)
-            'PAY-548- Aurora Receipt Narrative is not present in PayConsole
+            'Aurora Receipt Narrative is not present in PayConsole
             m_strDccNarrative = strFields(FLDID_RSP_NARRATIVE)
 
             ' The comparison is numeric, so "1", "1.0" and "1.0000" all mean no DCC applies. Any
             ' other rate enables DCC.
             If TextUtils.ConvertToDouble(m_strExchangeRate) = 1 Then
-                ' As per WINEPS-907 (Banc Quote), DCC Exchange rate of 1.0 will be sent if there is no 
+                ' DCC Exchange rate of 1.0 will be sent if there is no 
                 ' DCC associated to the card. So if we get an Exchange rate of 1.0, we will set the 
                 ' bDccAllowed flag to false, so that no DCC message is printed on the receipt.
                 m_bDccAllowed = False
@@ -573,11 +572,10 @@ ExitWithError:
                 m_bDccAllowed = True
             End If
 
-            ' EventID: WIX-623
             ' We have to grab this here, don't want to swamp the comms vect
             m_strCurrencyName = strFields(FLDID_RSP_CURRNAME)
 
-            ' PAY-250- DCC Interchange Region Changes 
+            ' DCC Interchange Region Changes 
             m_strTransactionID = strFields(FLDID_RSP_TRANSACTIONID)
 
             ' Each later field is read only from the protocol version that first sends it. Below
@@ -591,7 +589,7 @@ ExitWithError:
                 m_lDCCDisplayOptions = TextUtils.ConvertToInt(strFields(FLDID_RSP_DCCDISPLAYOPTIONS))
             End If
 
-            'PAY-468- Dcc Provider. Exchange rate value and DCC provider will live within PayRouter
+            'Dcc Provider. Exchange rate value and DCC provider will live within PayRouter
             If (_session.Parameters.lPrProtocolVersion.Version >= 39) Then
                 m_strDCCProvider = strFields(FLDID_RSP_DCCPROVIDER)
                 m_strMarkupTrailerText = strFields(FLDID_RSP_MARKUPTRAILERTEXT)
@@ -752,7 +750,7 @@ ExitWithError:
             strCurrencyName = m_strCurrencyName
         End Get
     End Property
-    ' PAY-250- DCC Interchange Region Changes 
+    ' DCC Interchange Region Changes 
     Public ReadOnly Property strTransactionID() As String
         Get
             strTransactionID = m_strTransactionID

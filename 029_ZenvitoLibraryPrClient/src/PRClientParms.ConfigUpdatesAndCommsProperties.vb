@@ -229,16 +229,16 @@ Partial Public Class PRClientParms
         MyBase.New()
         m_strMerchantID = ""
         m_strClientID = ""
-        m_strIPAddress1 = ""        'Dev005
-        m_strIPAddress2 = ""        'Dev005
-        m_strIPAddress3 = ""        'Dev005
-        m_strIPAddress4 = ""        'Dev005
-        m_strIPAddress5 = ""        'Dev005
-        m_strIPAddress6 = ""        'Dev005
-        m_strIPAddress7 = ""        'Dev005
-        m_strIPAddress8 = ""        'Dev005
-        m_strIPAddress9 = ""        'Dev005
-        m_strIPAddress10 = ""       'Dev005
+        m_strIPAddress1 = ""
+        m_strIPAddress2 = ""
+        m_strIPAddress3 = ""
+        m_strIPAddress4 = ""
+        m_strIPAddress5 = ""
+        m_strIPAddress6 = ""
+        m_strIPAddress7 = ""
+        m_strIPAddress8 = ""
+        m_strIPAddress9 = ""
+        m_strIPAddress10 = ""
         m_strLogFilePath = ""
         m_strLogFileName = ""
         m_strFilterErrorFilePath = ""
@@ -248,8 +248,8 @@ Partial Public Class PRClientParms
         m_strOfflineConfigFileLocation = ""
         m_strOfflineTransFileLocation = ""
         m_strOfflineBackupTransFileLocation = ""
-        m_strConfigFileLocation = ""                'Dev006
-        m_strConfigFileName = ""                    'Dev006
+        m_strConfigFileLocation = ""
+        m_strConfigFileName = ""
         m_strConfirmFileLocation = ""
         m_strBackupConfirmFileLocation = ""
         m_strEncryptionKeyFileLocation = ""

@@ -554,13 +554,12 @@ Public Class PRClientReport
     Private m_lConvertFieldPositions(6) As Integer			' Array of fields that can be converted to verbose format
     ' from a report bitmap
 
-    ' 3.1.0 NR7 - Add member variables for AdditionalConstraints
+    ' Add member variables for AdditionalConstraints
     Private _additionalConstraints As String = ""
 
-    ' 3.1.2 NR18 - Add member variables for TransactionIdentifier
+    ' Add member variables for TransactionIdentifier
     Private _transactionIdentifier As String = ""
 
-    ' Refer 90-DEV-PR-20220706-141255
     Private _session As PRClientSession
 
 #End Region
@@ -1074,7 +1073,7 @@ Public Class PRClientReport
 
             ' 2.1.0 02/08/05 L83 - Add SC-GUI Loyalty Data to Repeat Online/Offline Auth Request 
             If _session.Parameters.lPrProtocolVersion.Version >= 22 Then
-                ' 3.1.0 NR3 - CardHolder TLV data
+                ' CardHolder TLV data
                 strFields(26) = _session.GetCardHolderTlvData()
                 ' Indexes 26 to 28 exist only when at least 29 slots were allocated, which is what
                 ' version 22 or later selects above. Moving these writes outside the version check
@@ -1084,14 +1083,14 @@ Public Class PRClientReport
             End If
 
 
-            ' 3.1.0 NR7 - Set the value of AdditionalConstraints
+            ' Set the value of AdditionalConstraints
             If _session.Parameters.lPrProtocolVersion.Version >= 37 Then
                 ' Index 29 fits only in the 30-or-more field packets chosen for version 37 and
                 ' later.
                 strFields(29) = _additionalConstraints
             End If
 
-            ' 3.1.2 NR18 - Set the value of TransactionIdentifier
+            ' Set the value of TransactionIdentifier
             If _session.Parameters.lPrProtocolVersion.Version >= 53 Then
                 ' Index 30 fits only in the 31-or-more field packets chosen for version 53 and
                 ' later.
@@ -2270,7 +2269,6 @@ Public Class PRClientReport
 
     End Property
 
-    ' Refer 90-DEV-PR-20220706-141255
     ' Property Wrapper for session
     Public Property Session() As PRClientSession
         Get
@@ -2285,7 +2283,7 @@ Public Class PRClientReport
 
     End Property
 
-    ' 3.1.0 NR7 - Method for setting AdditionalConstraints
+    ' Method for setting AdditionalConstraints
     Public Property AdditionalConstraints() As String
         Get
             Return _additionalConstraints
@@ -2296,7 +2294,7 @@ Public Class PRClientReport
 
     End Property
 
-    ' 3.1.2 NR18 - Method for storing setting TransactionIdentifier
+    ' Method for storing setting TransactionIdentifier
     Public Property TransactionIdentifier() As String
         Get
             Return _transactionIdentifier

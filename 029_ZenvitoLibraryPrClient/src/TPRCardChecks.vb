@@ -253,7 +253,7 @@ Class TPRCardChecks
 
             ' Check for really dud things before we muddy our hands with them
 
-            'v4.2 CER009 Bath Card code - Expiry date entered in YYMMDD, we never know the day of 
+            'Bath Card code - Expiry date entered in YYMMDD, we never know the day of 
             'month but we need to ensure that the card is still in date. We allow the Expiry date to be 
             'either 4 or 6 digits
 
@@ -275,7 +275,7 @@ Class TPRCardChecks
                 'Initialise Day 
                 nDay = 1
 
-                'v4.2 CER009 Bath Card code - If the Expiry date entered is in YYMMDD format then get the Day
+                'Bath Card code - If the Expiry date entered is in YYMMDD format then get the Day
                 'of expiry date
                 If VB6Wrapper.Len(strExpiryDate) = nEXPIRY_DATE_LENGTH Then
                     ' Non-digit characters make a CShort conversion throw, which lands in the
@@ -284,7 +284,7 @@ Class TPRCardChecks
                 End If
 
                 ' Put in the twentieth/twenty-first centuries. YY > 60 = 20th cent, otherwise 21st
-                'v3.10 Github issue #5. Make sure we test the year against 60 before adding the
+                'Make sure we test the year against 60 before adding the
                 'offset to the YY value. We were adding the century offset and then testing against 60!
 
                 If CInt(nYear) <= CInt(60) Then
@@ -308,7 +308,7 @@ Class TPRCardChecks
                 ElseIf VB6Wrapper.Year(dDateObject) = VB6Wrapper.Year(VB6Wrapper.Today()) And VB6Wrapper.Month(dDateObject) < VB6Wrapper.Month(VB6Wrapper.Today()) Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(113)
                     m_lErrorCode = 2900
-                    'v4.2 CER009 Bath Card code - If the Expiry date is in YYMMDD format then use Date comparision
+                    'Bath Card code - If the Expiry date is in YYMMDD format then use Date comparision
                     ' instead of only Year and Month comparision
                 ElseIf VB6Wrapper.Len(strExpiryDate) = nEXPIRY_DATE_LENGTH Then
 
@@ -321,7 +321,7 @@ Class TPRCardChecks
                     Else
                         ExpiryDate = 0
                     End If
-                    'v4.2 CER009 Bath Card code - For all other formats, let the card go if it expires
+                    'Bath Card code - For all other formats, let the card go if it expires
                     'in the current month or later. 
                 Else
                     ExpiryDate = 0
@@ -360,7 +360,7 @@ Class TPRCardChecks
             StartDate = 1
 
             ' Check for really dud things before we muddy our hands with them
-            'v4.2 CER009 Bath Card code - Checking for YYMMDD format. We allow 4 and 6 digit date formats. 
+            'Bath Card code - Checking for YYMMDD format. We allow 4 and 6 digit date formats. 
             If VB6Wrapper.Len(strStartDate) <> nFULL_LENGTH And VB6Wrapper.Len(strStartDate) <> nSHORT_LENGTH Then
                 ' We're definitely in trouble here, input data is neither 4 nor 6 digits long
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(119)
@@ -376,7 +376,7 @@ Class TPRCardChecks
                 'Initialise Day 
                 nDay = 1
 
-                'v4.2 CER009 Bath Card code - If the start date is in YYMMDD format then get the Day
+                'Bath Card code - If the start date is in YYMMDD format then get the Day
                 'of start date
                 If VB6Wrapper.Len(strStartDate) = nSHORT_LENGTH Then
                     ' Non-digit characters make a CShort conversion throw, which gives code
@@ -384,7 +384,7 @@ Class TPRCardChecks
                     nDay = CShort(VB6Wrapper.Mid(strStartDate, 5, 2))
                 End If
 
-                'v3.10 Github issue #5. Make sure we test the year against 60 before adding the
+                'Make sure we test the year against 60 before adding the
                 ' offset to the YY value. We were adding the century offset and then testing against 60!'
 
                 If CInt(nYear) <= CInt(60) Then
@@ -548,7 +548,7 @@ Class TPRCardChecks
                 ' 1ST DIGIT
                 ' ---------------
 
-                'v4.3 CER038 Flag to avoid displaying multiple errors for Swiped SC (201)
+                'Flag to avoid displaying multiple errors for Swiped SC (201)
                 Dim bMultipleError As Boolean = False
                 ' Among the first-digit values, 2 and 6 mark the entry as dipped, 1 has no
                 ' effect, and the rest force the transaction online.
@@ -598,7 +598,7 @@ Class TPRCardChecks
                 '================
                 ' 2ND DIGIT
                 ' ---------------
-                If Not bMultipleError Then 'v4.3 CER038
+                If Not bMultipleError Then
                     ' Every second-digit value except 0 forces the transaction online.
                     ' bMultipleError is set only in the third-digit block, so this block
                     ' always runs.
@@ -637,7 +637,7 @@ Class TPRCardChecks
                 '================
                 ' 3RD DIGIT
                 ' ---------------
-                If Not bMultipleError Then 'v4.3 CER038
+                If Not bMultipleError Then
                     ' Third digit 0, 3 or 5 always fails with 3300. Digit 2 or 7 fails with
                     ' 3500 only for cash advance (CASHADV) or SWC. Digit 8 or 9 forces the
                     ' transaction online, and 1 or 6 has no effect. The function returns 1
@@ -648,7 +648,7 @@ Class TPRCardChecks
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(116)
                             m_lErrorCode = 3300
 
-                            'v4.3 CER038 use this variable rather ServiceCode to denote error
+                            'Use this variable rather ServiceCode to denote error
                             bMultipleError = True
                         Case "1"
                             'No restrictions.
@@ -663,7 +663,7 @@ Class TPRCardChecks
                                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(117)
                                 m_lErrorCode = 3500
 
-                                'v4.3 CER038 use this variable rather ServiceCode to denote error
+                                'Use this variable rather ServiceCode to denote error
                                 bMultipleError = True
 
                             End If
@@ -673,7 +673,7 @@ Class TPRCardChecks
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(116)
                             m_lErrorCode = 3300
 
-                            'v4.3 CER038 use this variable rather ServiceCode to denote error
+                            'Use this variable rather ServiceCode to denote error
                             bMultipleError = True
 
                         Case "4"
@@ -685,7 +685,7 @@ Class TPRCardChecks
                                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(118)
                                 m_lErrorCode = 3600
 
-                                'v4.3 CER038 use this variable rather ServiceCode to denote error
+                                'Use this variable rather ServiceCode to denote error
                                 bMultipleError = True
 
                             End If
@@ -695,7 +695,7 @@ Class TPRCardChecks
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(116)
                             m_lErrorCode = 3300
 
-                            'v4.3 CER038 use this variable rather ServiceCode to denote error
+                            'Use this variable rather ServiceCode to denote error
                             bMultipleError = True
 
                         Case "6"
@@ -712,7 +712,7 @@ Class TPRCardChecks
                                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(117)
                                 m_lErrorCode = 3500
 
-                                'v4.3 CER038 use this variable rather ServiceCode to denote error
+                                'Use this variable rather ServiceCode to denote error
                                 bMultipleError = True
 
                             End If

@@ -63,7 +63,7 @@ Friend Class TPROfflineStatus
             reader.Close()
             p.lOfflineValue = lValue
             p.lNumOfflineTransactions = lNoTransactions
-            'new field - offline start date addedfor 2.3 CR 568
+            'new field - offline start date
             If p.strOfflineStartDate = "" Then
                 p.strOfflineStartDate = strStartTime
             End If
@@ -85,7 +85,7 @@ Friend Class TPROfflineStatus
         Try
             p.lOfflineValue = 0
             p.lNumOfflineTransactions = 0
-            'new field - offline start date addedfor 2.3 CR 568
+            'new field - offline start date
             p.strOfflineStartDate = ""
 
             writer = File.CreateText(strConfigFileLocation & STATUS_FILE)

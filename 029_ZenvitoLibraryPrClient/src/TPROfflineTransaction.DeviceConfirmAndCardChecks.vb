@@ -176,7 +176,6 @@ Partial Friend Class TPROfflineTransaction
     ''' </summary>
     Private Function ConfirmTransactionOnDevice(ByVal lType As TRANSACTION_REQUESTTYPE, ByRef oTxInfo As PRClientTransInfo, ByRef oExtraInfo As TPRExtraPacketData) As Long
 
-        'Fix for TRGBC00008185
         Dim lRV As Long
         Dim oTempTxInfo As New PRClientTransInfo
         Dim oHeader As TPRHeaderPkt
@@ -366,7 +365,7 @@ Partial Friend Class TPROfflineTransaction
     ''' stop. It can overwrite strPan, strExpiryDate, strScheme, strIssueNo, strStartDate and
     ''' lForceOnline on oTxInfo, and strCardClass on oExtraInfo.
     ''' </summary>
-    Private Function DoCardChecks(ByVal lRequestType As TRANSACTION_REQUESTTYPE, ByRef oTxInfo As PRClientTransInfo, ByRef oExtraInfo As TPRExtraPacketData, ByRef oCardConfig As TPRCardConfiguration) As Integer  'v10.3 aReA2477 updated from Long (my fault - was left from a 64-bit conversion attempt)
+    Private Function DoCardChecks(ByVal lRequestType As TRANSACTION_REQUESTTYPE, ByRef oTxInfo As PRClientTransInfo, ByRef oExtraInfo As TPRExtraPacketData, ByRef oCardConfig As TPRCardConfiguration) As Integer  'Updated from Long (my fault - was left from a 64-bit conversion attempt)
 
         Dim lRV As Integer
         Dim oSwipeData As New TPRSwipeData(_session)
@@ -441,7 +440,7 @@ Partial Friend Class TPROfflineTransaction
 
                 'Everything else (except chequeauth)
 
-                'TGPA00014749 - Ensure the DataEntry condition for calling GetTrack2Data is the same in ED
+                'Ensure the DataEntry condition for calling GetTrack2Data is the same in ED
                 'and Offline Handler. Refunds expected to handle data from MRSwipeDevice or CtDeviceTimeout and EMV data returned from DeviceEventRecord.
                 bDipped = (oTxInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_FINALREFUND) Or _
                         (oTxInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_PREAUTHREFUND) Or _
@@ -451,7 +450,7 @@ Partial Friend Class TPROfflineTransaction
                 ' and expiry already on oTxInfo are used unchanged.
                 If (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Or _
                     ((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED) And bDipped) Then
-                    'Adding refund check to the above code to fix CR 18: TRGBC00026199
+                    'Adding refund check to the above code
                     'NOTE: CardDetails is voided if a smart card was magstriped (track2 fallback)
                     If _session.GetCardHolderTlvData.Length = 0 Then
                         oSwipeData = New TPRSwipeData(_session)
@@ -530,7 +529,6 @@ Partial Friend Class TPROfflineTransaction
                             ' swipes and chip refunds. strServiceCode stays empty for other
                             ' entries when CardChecks is called.
                             If (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Or (((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED) And bDipped)) Then
-                                'CR 18: TRGBC00026199
                                 If oSwipeData.GetTrack2Fields(oSwipeData.strTrack2Data, oCardConfig, oSwipeData.strExpiryDate) <> 0 Then
                                     m_strErrorMessage = oSwipeData.strErrorMessage
                                     m_lErrorCode = oSwipeData.lErrorCode
@@ -584,9 +582,9 @@ Partial Friend Class TPROfflineTransaction
                                 End If
 
                                 If Not bErrorOccuredWhileGettingSwipData Then
-                                    'TGPA00013747 - EMV Refund handling now fits with swipe handling described below.
-                                    'TRGBC00036572: need to ensure that the fallback switch occurs before any data is sent to the PT
-                                    '               and card validation occurs before changes to txinfo.lDataEntry (ready for ED).
+                                    'EMV Refund handling now fits with swipe handling described below.
+                                    'Need to ensure that the fallback switch occurs before any data is sent to the PT
+                                    'and card validation occurs before changes to txinfo.lDataEntry (ready for ED).
                                     'if the card doesn't support swipe then set  bErrorOccuredWhileGettingSwipData flag
                                     'that way we won't send the swipe charge trans to be processed on the PT
                                     If ((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) And ((lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CARDENQUIRY) Or (lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_AUTHORISE))) Then
@@ -644,11 +642,11 @@ Partial Friend Class TPROfflineTransaction
     ''' Fills the allowed transactions bitmap, the data fields bitmap and the allowed currencies on
     ''' oExtraInfo, in that order. Returns 0 only if all three succeed.
     ''' </summary>
-    Private Function GetCardEnquiryResponseData(ByRef oTxInfo As PRClientTransInfo, ByRef oExtraInfo As TPRExtraPacketData, ByRef oCardConfig As TPRCardConfiguration) As Integer  'v10.3 aReA2477 updated from Long (my fault - was left from a 64-bit conversion attempt)
+    Private Function GetCardEnquiryResponseData(ByRef oTxInfo As PRClientTransInfo, ByRef oExtraInfo As TPRExtraPacketData, ByRef oCardConfig As TPRCardConfiguration) As Integer  'Updated from Long (my fault - was left from a 64-bit conversion attempt)
 
         Dim strAllowedCurrencies As String = ""
-        Dim lDataFieldsBitmap As Integer  'v10.3 aReA2477 updated from Long (my fault - was left from a 64-bit conversion attempt)
-        Dim lAllowedTransactionsBitmap As Integer  'v10.3 aReA2477 updated from Long (my fault - was left from a 64-bit conversion attempt)
+        Dim lDataFieldsBitmap As Integer  'Updated from Long (my fault - was left from a 64-bit conversion attempt)
+        Dim lAllowedTransactionsBitmap As Integer  'Updated from Long (my fault - was left from a 64-bit conversion attempt)
 
         Try
 

@@ -127,7 +127,7 @@ Partial Friend Class TPROfflineTransaction
                                 End If
                             ElseIf lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CANCEL Or lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CONFIRMCANCEL Then
                                 ' Cancel the transaction.
-                                '' WLP-1452 (LIBRARY CHANGES) - Issues related to store transaction on ped after storing fuel transaction
+                                '' Issues related to store transaction on ped after storing fuel transaction
                                 '' It is observed that no cases came up where the fuel transactions came when StoreTransactionOnPed was Y, 
                                 '' therefore we have put a temporary fix to cross check whether the flag is set or not for fuel transaction.
                                 If Not _session.Parameters.bStoreOfflineTxsOnPed Or _session.Parameters.bStoreOfflineTxsOnPed And oExtraInfo.bFuelTransaction = True Then
@@ -154,7 +154,7 @@ Partial Friend Class TPROfflineTransaction
                             ElseIf lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CONFIRMAUTHORISE Or lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CONFIRMDECLINE Then
                                 ' Has been authorised by signature. So set response code, to avoid
                                 ' authorisation by checking limits, do not call DoTransactionChecks().
-                                '' WLP-1452 (LIBRARY CHANGES) - Issues related to store transaction on ped after storing fuel transaction
+                                '' Issues related to store transaction on ped after storing fuel transaction
                                 '' It is observed that no cases came up where the fuel transactions came when StoreTransactionOnPed was Y, 
                                 '' therefore we have put a temporary fix to cross check whether the flag is set or not for fuel transaction.
                                 If Not _session.Parameters.bStoreOfflineTxsOnPed Or _session.Parameters.bStoreOfflineTxsOnPed And oExtraInfo.bFuelTransaction = True Then

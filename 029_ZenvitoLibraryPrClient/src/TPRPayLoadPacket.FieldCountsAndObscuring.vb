@@ -602,7 +602,7 @@ Partial Friend Class TPRPayLoadPacket
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PINVERIFY
                             'Obtain the OPIN value from the response
                             If oHeaderPkt.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_RESPONSE Then
-                                If lFieldCount > 1 Then                                                           ' NowSOS #130228
+                                If lFieldCount > 1 Then
                                     If strFields(1).Trim.StartsWith("OPIN") Then
                                         Dim lCount As Int16
                                         Dim oStrBuilder As New StringBuilder("")
@@ -731,7 +731,7 @@ Partial Friend Class TPRPayLoadPacket
                             ' 1 - lStatus
                             ' 2 - PAN
 
-                            ' INC0032289: Responsetext from Chip&Fuel terminal contain masked PAN.
+                            ' Responsetext from Chip&Fuel terminal contain masked PAN.
                             If oHeaderPkt.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_RESPONSE Then
                                 If Not String.IsNullOrEmpty(strFields(2)) Then
                                     strFields(2) = Zenvito.Library.Common.ObscureData.ObscurePortionOfString(strFields(2), 0, strFields(2).Length - 4)

@@ -422,7 +422,6 @@ Partial Friend Class TPRPayLoadPacket
                     astrPayLoadFields(74) = ""
                 End If
                 
-                ' PAY-2961
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4 Then
                     astrPayLoadFields(77) = ""
                 End If
@@ -531,7 +530,6 @@ Partial Friend Class TPRPayLoadPacket
                 End If
 
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
-                    ' New as of Adept Alpha Sprint 1
                     ' Transaction Pan replacement token
                     ' Merchant Reference Number
                     oTxInfo.strToken = astrPayLoadFields(5)
