@@ -33,8 +33,8 @@ Public Class TZontalkClientConfig
     Private Const ITEM_PROFILECOUNT = "Profilecount"
     Private Const ITEM_PROFILENAME = "ProfileName"
     Private Const ITEM_OPERATINGMODE = "Mode"
-    Private Const ITEM_TMSAPPLISTFILE = "TmsAppListFile" 'APCS 32
-    Private Const ITEM_TMSAPPFOLDER = "TmsAppFolder" 'APCS 32
+    Private Const ITEM_TMSAPPLISTFILE = "TmsAppListFile"
+    Private Const ITEM_TMSAPPFOLDER = "TmsAppFolder"
     Private Const ITEM_WORKINGFOLDER = "WorkingFolder"
     Private Const ITEM_PLATFORMNAME = "PlatformName"
     Private Const ITEM_DOWNLOADTYPE = "DownloadType"
@@ -54,10 +54,10 @@ Public Class TZontalkClientConfig
     Private Const ITEM_EXECUTESCRIPTFILE = "ExecuteScriptFile"
     Private Const ITEM_MEMORY = "MemorySize"
     Private Const ITEM_CLAIMCOMPORTFILEDIR = "ClaimComPortFileDir"
-    Private Const ITEM_SLEEPBEFORECOMRELEASE = "SleepBeforeComPortRelease" 'APCS 194
-    Private Const ITEM_AUTOBAUD = "Autobaud" 'APCS 197, 205
-    Private Const ITEM_INJECTPUBLICKEYFILE = "InjectPublicKeyFile" 'APCS 208
-    Private Const ITEM_PUBLICKEYFILELOC = "PublicKeyFileLocation" 'APCS 208
+    Private Const ITEM_SLEEPBEFORECOMRELEASE = "SleepBeforeComPortRelease"
+    Private Const ITEM_AUTOBAUD = "Autobaud"
+    Private Const ITEM_INJECTPUBLICKEYFILE = "InjectPublicKeyFile"
+    Private Const ITEM_PUBLICKEYFILELOC = "PublicKeyFileLocation"
     Private Const ITEM_SERVERMODE = "ServerMode"
     Private Const ITEM_SERVERIPADDR1 = "ServerIPAddress1"
     Private Const ITEM_SERVERIPADDR2 = "ServerIPAddress2"
@@ -65,13 +65,13 @@ Public Class TZontalkClientConfig
     Private Const ITEM_SERVERPORT1 = "ServerPortNo1"
     Private Const ITEM_SERVERPORT2 = "ServerPortNo2"
     Private Const ITEM_SERVERPORT3 = "ServerPortNo3"
-    Private Const ITEM_SERVERBLOCKEDSOCKET = "ServerBlockedSocket" 'APCS 129
+    Private Const ITEM_SERVERBLOCKEDSOCKET = "ServerBlockedSocket"
     Private Const ITEM_SERVERCOMPORT = "ServerComPort"
     Private Const ITEM_SERVERBAUDRATE = "ServerBaudRate"
-    Private Const ITEM_SERVERPARITY = "ServerParity"        'APCS 83
-    Private Const ITEM_SERVERDATABITS = "ServerDatabits"    'APCS 83
-    Private Const ITEM_SERVERSTOPBIT = "ServerStopbit"      'APCS 83
-    Private Const ITEM_SERVERFLOWCONTROL = "ServerFlowControl"  'APCS 83
+    Private Const ITEM_SERVERPARITY = "ServerParity"
+    Private Const ITEM_SERVERDATABITS = "ServerDatabits"
+    Private Const ITEM_SERVERSTOPBIT = "ServerStopbit"
+    Private Const ITEM_SERVERFLOWCONTROL = "ServerFlowControl"
     Private Const ITEM_SERVERCONNECTTIME = "ServerConnectTimeout"
     Private Const ITEM_CLIENTMODE = "ClientMode"
     Private Const ITEM_CLIENTIPADDR1 = "ClientIPAddress1"
@@ -80,25 +80,25 @@ Public Class TZontalkClientConfig
     Private Const ITEM_CLIENTPORT1 = "ClientPortNo1"
     Private Const ITEM_CLIENTPORT2 = "ClientPortNo2"
     Private Const ITEM_CLIENTPORT3 = "ClientPortNo3"
-    Private Const ITEM_CLIENTBLOCKEDSOCKET = "ClientBlockedSocket" 'APCS 129
+    Private Const ITEM_CLIENTBLOCKEDSOCKET = "ClientBlockedSocket"
     Private Const ITEM_CLIENTCOMPORT = "ClientComPort"
     Private Const ITEM_CLIENTBAUDRATE = "ClientBaudRate"
-    Private Const ITEM_CLIENTPARITY = "ClientParity"        'APCS 83
-    Private Const ITEM_CLIENTDATABITS = "ClientDatabits"    'APCS 83
-    Private Const ITEM_CLIENTSTOPBIT = "ClientStopbit"      'APCS 83
-    Private Const ITEM_CLIENTFLOWCONTROL = "ClientFlowControl"  'APCS 83
+    Private Const ITEM_CLIENTPARITY = "ClientParity"
+    Private Const ITEM_CLIENTDATABITS = "ClientDatabits"
+    Private Const ITEM_CLIENTSTOPBIT = "ClientStopbit"
+    Private Const ITEM_CLIENTFLOWCONTROL = "ClientFlowControl"
     Private Const ITEM_CLIENTCONNECTTIME = "ClientConnectTimeout"
-    Private Const ITEM_CONFIGTITLE = "ConfigTitle"          'APCS 18
-    Private Const ITEM_RELEASETITLE = "ReleaseTitle"        'APCS 59
-    Private Const ITEM_READPACKETATTEMPTS = "ReadPacketAttempts"            'APCS 97
-    Private Const ITEM_SENDPACKETATTEMPTS = "SendPacketAttempts"            'APCS 97
-    Private Const ITEM_CHARTIMEOUT = "CharTimeout"                          'APCS 97
-    Private Const ITEM_CONNATTEMPTS = "ConnectAttempts"                     'APCS 97
-    Private Const ITEM_READPACKETTIMEOUT = "ReadPacketTimeout"                     'APCS 97
-    Private Const ITEM_PASSTHRUTYPE = "PassThruType"                     'APCS 170
-    Private Const ITEM_UPLOADFILETYPE = "UploadFileTypes"               'APCS 179
-    Private Const ITEM_PEDDOWNLOAD = "PedDownLoad"               'APCS 177
-    Private Const ITEM_FORCEAPPLICATIONSWAP = "ForceApplicationSwap" 'APCS 188
+    Private Const ITEM_CONFIGTITLE = "ConfigTitle"
+    Private Const ITEM_RELEASETITLE = "ReleaseTitle"
+    Private Const ITEM_READPACKETATTEMPTS = "ReadPacketAttempts"
+    Private Const ITEM_SENDPACKETATTEMPTS = "SendPacketAttempts"
+    Private Const ITEM_CHARTIMEOUT = "CharTimeout"
+    Private Const ITEM_CONNATTEMPTS = "ConnectAttempts"
+    Private Const ITEM_READPACKETTIMEOUT = "ReadPacketTimeout"
+    Private Const ITEM_PASSTHRUTYPE = "PassThruType"
+    Private Const ITEM_UPLOADFILETYPE = "UploadFileTypes"
+    Private Const ITEM_PEDDOWNLOAD = "PedDownLoad"
+    Private Const ITEM_FORCEAPPLICATIONSWAP = "ForceApplicationSwap"
 
     ''' <summary>
     ''' Only ReadApplications and GetProfileNamesAndCount pass this file name. The
@@ -107,15 +107,15 @@ Public Class TZontalkClientConfig
     Private Const CONFIG_FILENAME = "ZontalkClient.ini"
 
     Public Enum ZONTALKCONFIG_OPERATINGMODE
-        ZONTALKCONFIG_OM_ZONTALKSERICECLIENT = 0    'APCS 38
-        ZONTALKCONFIG_OM_VERIFONETERMINALCLIENT     'APCS 38
-        ZONTALKCONFIG_OM_VERIFONETOZONTALKSERICEPASSTHRU 'APCS 152
+        ZONTALKCONFIG_OM_ZONTALKSERICECLIENT = 0
+        ZONTALKCONFIG_OM_VERIFONETERMINALCLIENT
+        ZONTALKCONFIG_OM_VERIFONETOZONTALKSERICEPASSTHRU
         ''' <summary>
         ''' The members above take 0, 1 and 2 implicitly, so 3 continues the sequence. Values are
         ''' turned into ZontalkProfile.Modes with CType, which converts by number, so these numbers
         ''' must line up with that enum.
         ''' </summary>
-        ZONTALKCONFIG_OM_vERIFONETOVERIFONEPASSTHRU = 3 'APCS 173
+        ZONTALKCONFIG_OM_vERIFONETOVERIFONEPASSTHRU = 3
     End Enum
 
     ''' <summary>
@@ -123,7 +123,7 @@ Public Class TZontalkClientConfig
     ''' SaveConfiguration casts the value by number.
     ''' </summary>
     Public Enum ZONTALKCONFIG_DOWNLOADTYPE
-        ZONTALKCONFIG_DT_FULL = 0                   'APCS 38
+        ZONTALKCONFIG_DT_FULL = 0
         ZONTALKCONFIG_DT_PARTIAL
     End Enum
 
@@ -132,7 +132,7 @@ Public Class TZontalkClientConfig
     ''' CommuincationMode map it member by member.
     ''' </summary>
     Public Enum ZONTALKCONFIG_COMMSMODE
-        ZONTALKCONFIG_CM_TCPIP = 0                  'APCS 38
+        ZONTALKCONFIG_CM_TCPIP = 0
         ZONTALKCONFIG_CM_SERIAL
     End Enum
 
@@ -143,7 +143,7 @@ Public Class TZontalkClientConfig
     Public Enum ZONTALKCONFIG_PASSTHRUTYPE
         ZONTALKCONFIG_PT_DOWNLOADFILESTODEVICE = 0
         ZONTALKCONFIG_PT_UPLOADFILESFROMDEVICE
-        ZONTALKCONFIG_PT_FORCEFULLDOWNLOAD                      'APCS 187
+        ZONTALKCONFIG_PT_FORCEFULLDOWNLOAD
     End Enum
 
     ''' <summary>
@@ -175,8 +175,8 @@ Public Class TZontalkClientConfig
     Private m_strEpromID As String
     Private m_lBlockSize As Integer
     Private m_lOperatingMode As ZONTALKCONFIG_OPERATINGMODE
-    Private m_strTmsAppListFile As String  'APCS 32
-    Private m_strTmsAppFolder As String 'APCS 32
+    Private m_strTmsAppListFile As String
+    Private m_strTmsAppFolder As String
 
 
     'Private Comms stuff here
@@ -189,11 +189,11 @@ Public Class TZontalkClientConfig
     Private m_lServerPort3 As Integer
     Private m_iServerComPort As Short
     Private m_lServerBaudRate As Integer
-    Private m_strServerParity As String        'APCS 83
-    Private m_iServerDatabits As Short         'APCS 83
-    Private m_dServerStopBit As Double         'APCS 83
-    Private m_iServerFlowControl As Short      'APCS 83
-    Private m_bServerBlockedSocket As Boolean  'APCS 129
+    Private m_strServerParity As String
+    Private m_iServerDatabits As Short
+    Private m_dServerStopBit As Double
+    Private m_iServerFlowControl As Short
+    Private m_bServerBlockedSocket As Boolean
     Private m_lServerConnectTimeout As Integer
     Private m_lClientMode As ZONTALKCONFIG_COMMSMODE
     Private m_strClientIPAddress1 As String
@@ -204,11 +204,11 @@ Public Class TZontalkClientConfig
     Private m_lClientPort3 As Integer
     Private m_iClientComPort As Short
     Private m_lClientBaudRate As Integer
-    Private m_strClientParity As String      'APCS 83
-    Private m_iClientDatabits As Short       'APCS 83
-    Private m_dClientStopBit As Double       'APCS 83
-    Private m_iClientFlowControl As Short    'APCS 83
-    Private m_bClientBlockedSocket As Boolean 'APCS 129
+    Private m_strClientParity As String
+    Private m_iClientDatabits As Short
+    Private m_dClientStopBit As Double
+    Private m_iClientFlowControl As Short
+    Private m_bClientBlockedSocket As Boolean
     Private m_lClientConnectTimeout As Integer
 
     'Timeouts etc.
@@ -224,8 +224,8 @@ Public Class TZontalkClientConfig
     Private m_bLoggingEnabled As Boolean
     Private ReadOnly m_bLogPingPackets As Boolean
     Private ReadOnly m_bLogDelayPackets As Boolean
-    Private m_bLogControlPackets As Boolean       'APCS 38
-    Private m_bLogProcessingPackets As Boolean    'APCS 120
+    Private m_bLogControlPackets As Boolean
+    Private m_bLogProcessingPackets As Boolean
     Private m_bFolderPerDownloadAttempt As Boolean
     Private m_bDeleteFolderPerDownloadAttempt As Boolean
 
@@ -243,19 +243,17 @@ Public Class TZontalkClientConfig
     Private m_strProfileName As String
     Private ReadOnly m_lNewProfileId As Integer
 
-    'APCS 18
-    Private m_bAutoBaud As Boolean                  'APCS 197, 205
+    Private m_bAutoBaud As Boolean
     Private m_strConfigTitle As String
     Private m_strReleaseTitle As String
 
-    'APCS 208
     Private m_bInjectPublicKeyFile As Boolean
     Private m_strPublickeyLocation As String
-    Private m_lPassThruType As ZONTALKCONFIG_PASSTHRUTYPE   'APCS 170
-    Private m_lUploadFileType As Integer                    'APCS 179
-    Private m_bPedDownload As Boolean                       'APCS 177
+    Private m_lPassThruType As ZONTALKCONFIG_PASSTHRUTYPE
+    Private m_lUploadFileType As Integer
+    Private m_bPedDownload As Boolean
 
-    Private m_bForceApplicationSwap As Boolean              'APCS 188
+    Private m_bForceApplicationSwap As Boolean
 
 #End Region
 
@@ -436,13 +434,13 @@ CatchAllErrorHandler:
                 m_lServerBaudRate = profile.ServerBaudRate
                 ' Parity is held as upper-case text, "EVEN", "ODD", "MARK", "SPACE" or "NONE". Any
                 ' other enum value becomes "NONE".
-                m_strServerParity = ReturnsUIParity(profile.ServerParity)    'APCS 83
+                m_strServerParity = ReturnsUIParity(profile.ServerParity)
                 ' Data bits are held as 5 to 8, with 4 for any value that is not recognised.
-                m_iServerDatabits = GetUIDataBits(profile.ServerDatabits)    'APCS 83
-                m_dServerStopBit = GetUIStopbit(profile.ServerStopbit)       'APCS 83
+                m_iServerDatabits = GetUIDataBits(profile.ServerDatabits)
+                m_dServerStopBit = GetUIStopbit(profile.ServerStopbit)
                 ' Flow control is held as 0 for none, 1 for XonXoff and 2 for RtsCts, matching the
                 ' numbers that GetServerFlowControl reads back.
-                m_iServerFlowControl = GetUIServerFlowControl(profile.ServerFlowControl) 'APCS 83
+                m_iServerFlowControl = GetUIServerFlowControl(profile.ServerFlowControl)
                 m_lServerConnectTimeout = profile.ServerConnectTimeout
 
                 m_lClientMode = GetServerMode(profile.ClientCommunicationsMode)
@@ -457,10 +455,10 @@ CatchAllErrorHandler:
                 m_bClientBlockedSocket = profile.ClientBlockedSocket
                 m_iClientComPort = CShort(profile.ClientComPort)
                 m_lClientBaudRate = profile.ClientBaudRate
-                m_strClientParity = ReturnsUIParity(profile.ClientParity)    'APCS 83
-                m_iClientDatabits = GetUIDataBits(profile.ClientDatabits)    'APCS 83
-                m_dClientStopBit = GetUIStopbit(profile.ClientStopbit)       'APCS 83
-                m_iClientFlowControl = GetUIServerFlowControl(profile.ClientFlowControl) 'APCS 83
+                m_strClientParity = ReturnsUIParity(profile.ClientParity)
+                m_iClientDatabits = GetUIDataBits(profile.ClientDatabits)
+                m_dClientStopBit = GetUIStopbit(profile.ClientStopbit)
+                m_iClientFlowControl = GetUIServerFlowControl(profile.ClientFlowControl)
                 m_lClientConnectTimeout = profile.ClientConnectTimeout
 
                 ' TIMEOUTS ETC
@@ -556,11 +554,11 @@ CatchAllErrorHandler:
         ' An empty or Nothing server parity leaves the new profile's parity at whatever the
         ' ZontalkProfile constructor gives it.
         If Not String.IsNullOrEmpty(m_strServerParity) Then
-            profile.ServerParity = GetSerialParity(m_strServerParity) 'APCS 83
+            profile.ServerParity = GetSerialParity(m_strServerParity)
         End If
-        profile.ServerStopbit = GetStopbit(m_dServerStopBit)           'APCS 83
-        profile.ServerDatabits = GetServerDataBits(m_iServerDatabits)  'APCS 83
-        profile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl) 'APCS 83
+        profile.ServerStopbit = GetStopbit(m_dServerStopBit)
+        profile.ServerDatabits = GetServerDataBits(m_iServerDatabits)
+        profile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl)
         profile.ServerConnectTimeout = m_lServerConnectTimeout
 
         Dim clientComMode = m_lClientMode
@@ -577,11 +575,11 @@ CatchAllErrorHandler:
         ' "NONE" is skipped here as well as empty text, so the client parity stays at the new
         ' profile's initial value in both cases.
         If Not String.IsNullOrEmpty(m_strClientParity) And m_strClientParity <> "NONE" Then
-            profile.ClientParity = GetSerialParity(m_strClientParity) 'APCS 83
+            profile.ClientParity = GetSerialParity(m_strClientParity)
         End If
-        profile.ClientDatabits = GetServerDataBits(m_iClientDatabits)   'APCS 83
-        profile.ClientStopbit = GetStopbit(m_dClientStopBit)            'APCS 83
-        profile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl) 'APCS 83
+        profile.ClientDatabits = GetServerDataBits(m_iClientDatabits)
+        profile.ClientStopbit = GetStopbit(m_dClientStopBit)
+        profile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl)
         profile.ClientConnectTimeout = m_lClientConnectTimeout
 
         ' TIMEOUTS ETC
@@ -847,10 +845,10 @@ CatchAllErrorHandler:
                 objProfile.ServerBaudRate = m_lServerBaudRate
                 ' ReturnsParity only recognises the exact upper-case words. Empty, Nothing or any
                 ' other text is saved as SerialParity.None.
-                objProfile.ServerParity = ReturnsParity(m_strServerParity)      'APCS 83
-                objProfile.ServerStopbit = GetStopbit(m_dServerStopBit)         'APCS 83
-                objProfile.ServerDatabits = GetServerDataBits(m_iServerDatabits) 'APCS 83
-                objProfile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl) 'APCS 83
+                objProfile.ServerParity = ReturnsParity(m_strServerParity)
+                objProfile.ServerStopbit = GetStopbit(m_dServerStopBit)
+                objProfile.ServerDatabits = GetServerDataBits(m_iServerDatabits)
+                objProfile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl)
                 objProfile.ServerConnectTimeout = m_lServerConnectTimeout
 
                 Dim clientComMode = m_lClientMode
@@ -864,10 +862,10 @@ CatchAllErrorHandler:
                 objProfile.ClientBlockedSocket = m_bClientBlockedSocket
                 objProfile.ClientComPort = CStr(CInt(m_iClientComPort))
                 objProfile.ClientBaudRate = m_lClientBaudRate
-                objProfile.ClientParity = ReturnsParity(m_strClientParity)      'APCS 83
-                objProfile.ClientStopbit = GetStopbit(m_dClientStopBit)         'APCS 83
-                objProfile.ClientDatabits = GetServerDataBits(m_iClientDatabits)  'APCS 83
-                objProfile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl) 'APCS 83
+                objProfile.ClientParity = ReturnsParity(m_strClientParity)
+                objProfile.ClientStopbit = GetStopbit(m_dClientStopBit)
+                objProfile.ClientDatabits = GetServerDataBits(m_iClientDatabits)
+                objProfile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl)
                 objProfile.ClientConnectTimeout = m_lClientConnectTimeout
 
                 ' TIMEOUTS ETC
@@ -935,7 +933,7 @@ CatchAllErrorHandler:
     Public Shared Function ReturnsParity(ByVal m_strClientParity As String) As SerialDeviceParameters.SerialParity
         Select Case m_strClientParity
             Case "EVEN"
-                Return SerialDeviceParameters.SerialParity.Even    'APCS 83
+                Return SerialDeviceParameters.SerialParity.Even
             Case "ODD"
                 Return SerialDeviceParameters.SerialParity.Odd
             Case "MARK"
@@ -957,7 +955,7 @@ CatchAllErrorHandler:
         ReturnsUIParity = String.Empty
         Select Case parity
             Case SerialDeviceParameters.SerialParity.Even
-                Return "EVEN"   'APCS 83
+                Return "EVEN"
             Case SerialDeviceParameters.SerialParity.Odd
                 Return "ODD"
             Case SerialDeviceParameters.SerialParity.Mark
@@ -1294,7 +1292,7 @@ CatchAllErrorHandler:
     ''' On save this text goes through ReturnsParity, so only "EVEN", "ODD", "MARK", "SPACE" and
     ''' "NONE" keep their meaning. Everything else is saved as none.
     ''' </summary>
-    Public Property ServerParity() As String         'APCS 83
+    Public Property ServerParity() As String
         Get
             ServerParity = m_strServerParity
         End Get
@@ -1306,7 +1304,7 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' Only 5 to 8 are saved as a data-bit count. Other values are saved as the enum's zero value.
     ''' </summary>
-    Public Property ServerDatabits() As Short        'APCS 83
+    Public Property ServerDatabits() As Short
         Get
             ServerDatabits = m_iServerDatabits
         End Get
@@ -1318,7 +1316,7 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' Only 1, 1.5 and 2 are kept on save. Every other value is saved as one stop bit.
     ''' </summary>
-    Public Property ServerStopBit() As Double        'APCS 83
+    Public Property ServerStopBit() As Double
         Get
             ServerStopBit = m_dServerStopBit
         End Get
@@ -1330,7 +1328,7 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' Use 0 for none, 1 for XonXoff and 2 for RtsCts. Other numbers are saved as none.
     ''' </summary>
-    Public Property ServerFlowControl() As Short     'APCS 83
+    Public Property ServerFlowControl() As Short
         Get
             ServerFlowControl = m_iServerFlowControl
         End Get
@@ -1412,7 +1410,7 @@ CatchAllErrorHandler:
     ''' SaveConfiguration accepts the same five upper-case words as for the server. CopyCofiguration
     ''' instead parses any text other than empty or "NONE" as an enum member name.
     ''' </summary>
-    Public Property ClientParity() As String         'APCS 83
+    Public Property ClientParity() As String
         Get
             ClientParity = m_strClientParity
         End Get
@@ -1421,7 +1419,7 @@ CatchAllErrorHandler:
         End Set
     End Property
 
-    Public Property ClientDatabits() As Short        'APCS 83
+    Public Property ClientDatabits() As Short
         Get
             ClientDatabits = m_iClientDatabits
         End Get
@@ -1430,7 +1428,7 @@ CatchAllErrorHandler:
         End Set
     End Property
 
-    Public Property ClientStopBit() As Double       'APCS 83
+    Public Property ClientStopBit() As Double
         Get
             ClientStopBit = m_dClientStopBit
         End Get
@@ -1439,7 +1437,7 @@ CatchAllErrorHandler:
         End Set
     End Property
 
-    Public Property ClientFlowControl() As Short     'APCS 83
+    Public Property ClientFlowControl() As Short
         Get
             ClientFlowControl = m_iClientFlowControl
         End Get
@@ -1565,7 +1563,7 @@ CatchAllErrorHandler:
         Set(value As ZONTALKCONFIG_PASSTHRUTYPE)
             m_lPassThruType = value
         End Set
-    End Property 'APCS 170
+    End Property
     ''' <summary>
     ''' A bit set of ZONTALKCONFIG_UPLOADFILETYPE values, e.g. 6 means log files plus the offline
     ''' transaction file. Setting it here bypasses the rules in AddUploadFileType.
@@ -1577,7 +1575,7 @@ CatchAllErrorHandler:
         Set(value As Integer)
             m_lUploadFileType = value
         End Set
-    End Property 'APCS 179
+    End Property
     Public Property TmsAppListFile() As String
         Get
             Return m_strTmsAppListFile
@@ -1601,7 +1599,7 @@ CatchAllErrorHandler:
         Set(value As Boolean)
             m_bPedDownload = value
         End Set
-    End Property 'APCS 177
+    End Property
 
     Public Property ForceApplicationSwap() As Boolean
         Get
