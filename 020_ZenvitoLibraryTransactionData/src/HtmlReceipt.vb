@@ -640,7 +640,6 @@ Friend Class HtmlReceipt
                 cardDetailsSection.Append(AsciiCharacter.LfCr)
             End If
 
-            ' Start of ISBAUTH-85 fix
             If transactionInfo.MerchantReferenceNumber.Length > 0 Then
                 If tillInformation.RRNLabel.Length = 0 Then
                     ' RRN is the default caption for the merchant reference number when the
@@ -651,7 +650,6 @@ Friend Class HtmlReceipt
                 End If
                 cardDetailsSection.Append(AsciiCharacter.LfCr)
             End If
-            ' End of ISBAUTH-85 fix
 
             cardDetailsSection.Append("<tr><td align=left class=receipt colspan=3>&nbsp;<br></td></tr>")
             cardDetailsSection.Append(AsciiCharacter.LfCr)
