@@ -87,7 +87,6 @@ Public Module RequestConstants
         'get token from the prompt
         TaxfreeGetTokenType = 55
 
-        'CDC 2610
         DisableReprintButton = 56
         ''' <summary>
         ''' These are separate codes from TaxfreeRePrintButtonEnable and TaxfreeRePrintButtonDisable
