@@ -80,13 +80,8 @@ namespace BelvoTia.CashDrawers
 			bool isOpened;
 			switch (resultCode)
 			{
-				// 0 means the open message could not be sent.
+				// 0 means the open message could not be sent; 1 means the drawer is still closed.
 				case 0:
-				{
-					isOpened = false;
-					break;
-				}
-				// 1 means the drawer is still closed.
 				case 1:
 				{
 					isOpened = false;
