@@ -80,6 +80,7 @@ Public Class CustomerValidation
         _transactionProcessor = New GuardianClient.CustomerValidation
 
         StartStatusMessageTimer()
+        Try
 
         If (chkCvv.CheckState = CheckState.Checked) Then promptForCvv = True
         If (chkCustomerPresent.CheckState = CheckState.Checked) Then customerPresent = True
@@ -93,7 +94,9 @@ Public Class CustomerValidation
 
         FillList(lstResults, _transactionInfo)
 
-        EndStatusMessageTimer()
+        Finally
+            EndStatusMessageTimer()
+        End Try
     End Sub
 
 #End Region
