@@ -468,14 +468,11 @@ Partial Public Class GuardianTester
                         _receipt = New ReceiptProvider()
                         _receiptThread = New Thread(AddressOf CheckReceipts)
                         _receiptThread.Start()
+                        Try
 
-                        ' Cashback above zero always takes this first branch, so the next branch
-                        ' is reached only for a gratuity. A cashback value can only be non-zero
-                        ' for SALE WITH CASH, because the type combo clears it for every other
-                        ' type.
-                        If TextUtils.ConvertToInt(txtCashback.Text) > 0 Then
-                            transResp = oTransactionHook.Process(transType, TextUtils.ConvertToInt(txtAmount.Text), False, CStr(TextUtils.ConvertToInt(txtCashback.Text)), oTillInfo, oClientInfo, txtRRN.Text)
-                        ElseIf TextUtils.ConvertToInt(txtGratuity.Text) > 0 Or TextUtils.ConvertToInt(txtCashback.Text) > 0 Then
+                        ' A cashback value can only be non-zero for SALE WITH CASH, because the
+                        ' type combo clears it for every other type.
+                        If TextUtils.ConvertToInt(txtGratuity.Text) > 0 Or TextUtils.ConvertToInt(txtCashback.Text) > 0 Then
                             transResp = oTransactionHook.Process(transType, TextUtils.ConvertToInt(txtAmount.Text), TextUtils.ConvertToInt(txtGratuity.Text), TextUtils.ConvertToInt(txtCashback.Text), oTillInfo, oClientInfo)
                         Else
                             ' The third argument is False only for Customer Not Present. CInt
@@ -487,10 +484,12 @@ Partial Public Class GuardianTester
                                 transResp = oTransactionHook.Process(transType, CInt(txtAmount.Text), True, txtRefText.Text, oTillInfo, oClientInfo, txtRRN.Text)
                             End If
                         End If
-                        Try
-                            _receiptThread.Abort()
-                        Catch ex As ThreadAbortException
+                        Finally
+                            Try
+                                _receiptThread.Abort()
+                            Catch ex As ThreadAbortException
 
+                            End Try
                         End Try
                     Else
                         'Use the token
@@ -525,6 +524,7 @@ Partial Public Class GuardianTester
                 End If
 
             Catch ex As Exception
+                MessageBox.Show(ex.Message, "GuardianTester", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 If cmdPayByCard.Text = "Processing" Then cmdPayByCard.Text = "Process"
             End Try
