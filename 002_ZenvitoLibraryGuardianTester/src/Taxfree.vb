@@ -206,6 +206,7 @@ Public Class TaxFree
             result = "FALSE"
         End If
 
+        lstResults.Items.Clear()
         lstResults.Items.Add(padExtract.PadString("Addin Return Value", PadExtract.PaddingType.RightPadded, 23) & "=" & result)
 
         FillList(taxfreeInfo)
