@@ -168,8 +168,8 @@ Private Sub EnableDisableOkButton()
         If TextUtils.ConvertToInt(txtProd.Text) > 0 And TextUtils.ConvertToInt(txtAmount.Text) > 0 And (TextUtils.ConvertToInt(txtLitres.Text) > 0 Or TextUtils.ConvertToInt(txtQuantity.Text) > 0) Then
             cmdOK.Enabled = True
         Else
-            ' TEMPORARILY ENABLE !!!!!
-            cmdOK.Enabled = True
+            ' Disabled until product, amount and litres or quantity are all filled in.
+            cmdOK.Enabled = False
         End If
 
 
