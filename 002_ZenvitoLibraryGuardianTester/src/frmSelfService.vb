@@ -145,7 +145,7 @@ Public Class frmSelfService
                         FillList(lstResults, _transactionInfo)
                         _transactionProcessor.EndTransaction()
                         InitialiseButtons()
-                        txtStatusMessage.Text = ""
+                        EndStatusMessageTimer()
                 End Select
         End Select
 
@@ -264,6 +264,7 @@ SkipToStoreAndExit:
         FillList(lstResults, _transactionInfo)
         _transactionProcessor.EndTransaction()
         InitialiseButtons()
+        EndStatusMessageTimer()
     End Sub
 
     Private Sub cmdVoiceAuthorise_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVoiceAuthorise.Click
@@ -293,6 +294,7 @@ SkipToStoreAndExit:
         _transactionProcessor.EndTransaction()
         EnableDisableField(False, txtAuthCode)
         InitialiseButtons()
+        EndStatusMessageTimer()
     End Sub
 
     Private Sub cmdVoiceDecline_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdVoiceDecline.Click
@@ -315,6 +317,7 @@ SkipToStoreAndExit:
         EnableDisableField(False, txtAuthCode)
         InitialiseButtons()
         EnableDisableField(False, txtAuthCode)
+        EndStatusMessageTimer()
     End Sub
 
 
@@ -340,6 +343,7 @@ SkipToStoreAndExit:
             EndStatusMessageTimer()
             _transactionProcessor.EndTransaction()
             InitialiseFields()
+            cmdProcess.Enabled = True
         End If
 
     End Sub

@@ -220,6 +220,49 @@ Public Class GuardianTesterTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SelfServiceShowsNoProgressOnceASaleIsDeclined()
+        _service.Switch.Settings.ReaderCard = "C:5555555555554444:" & Date.Today.AddYears(2).ToString("yyMM")
+        Try
+            Using form As New frmSelfService, answerer As New MessageBoxAnswerer
+                form.Show()
+                Find(Of TextBox)(form, "txtAmount").Text = "200000"
+                Click(form, "cmdProcess_Click")
+                Assert.Contains("Transaction was declined", answerer.Messages)
+                Dim deadline As Date = Date.Now.AddSeconds(1)
+                While Date.Now < deadline
+                    Application.DoEvents()
+                End While
+                Assert.Equal("", Find(Of TextBox)(form, "txtStatusMessage").Text)
+            End Using
+        Finally
+            _service.Switch.Settings.ReaderCard = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SelfServiceCanStartAgainWhenAPassportTechAuthorisationFails()
+        _service.Switch.Settings.ReaderCard = "C:5555555555554444:" & Date.Today.AddYears(2).ToString("yyMM")
+        Try
+            Using form As New frmSelfService, answerer As New MessageBoxAnswerer
+                form.Show()
+                Find(Of TextBox)(form, "txtAmount").Text = "1000"
+                Find(Of CheckBox)(form, "chkPassportTech").Checked = True
+                Click(form, "cmdProcess_Click")
+                ' The switch goes down between the card check and the authorisation.
+                _service.Switch.Stop()
+                Try
+                    Click(form, "cmdAuthorise_Click")
+                Finally
+                    _service.Switch.Start()
+                End Try
+                Assert.True(Find(Of Button)(form, "cmdProcess").Enabled)
+            End Using
+        Finally
+            _service.Switch.Settings.ReaderCard = ""
+        End Try
+    End Sub
+
     ''' <summary>A keyed sale authorised at the switch, as another till would make it.</summary>
     Private Function SwitchSale(amount As String) As Zenvito.Library.TransactionData.TransactionInfo
         Dim processor As New PayRouterProcessor(True, Path.Combine(_service.Drive, "norsato", "guardian", "config", "PrClientConfig.xml"))
