@@ -105,7 +105,7 @@ Public Class Aes
 
          count = CInt(blockSizeInBits / 8)
          ' The extra 4 reserves room for the trailing length field.
-         inputDataLength = inputData.Length + 4
+         inputDataLength = Encoding.UTF8.GetByteCount(inputData) + 4
          ' The outer Mod gives no fill when the text already ends on a block boundary, instead of
          ' a whole block of dashes.
          padLength = ((count - (inputDataLength Mod count)) Mod count)
@@ -113,7 +113,7 @@ Public Class Aes
          paddedStringBuilder.Append("-"c, padLength)
          ' The original length goes last because RemoveAesPadding reads exactly the final four
          ' characters back as a number.
-         paddedStringBuilder.Append(padExtractor.PadString(CStr(inputDataLength - 4), PadExtract.PaddingType.Left, 4))
+         paddedStringBuilder.Append(padExtractor.PadString(CStr(inputData.Length), PadExtract.PaddingType.Left, 4))
 
       End If
 
@@ -342,6 +342,8 @@ Public Class Aes
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "AES ECB encryption type not supported", 0, _errorInfo)
       ElseIf encryptType = AesEncrytionType.AesOfb Then
          returnValue = EncryptAesOfb(aesKey, aesIv, inputData, outputData)
+      ElseIf Not pkcs7Padding AndAlso inputData.Length > 9999 Then
+         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Input data too long for the length field", 0, _errorInfo)
       Else
          Try
             ' Convert input strings to byte array
@@ -363,7 +365,7 @@ Public Class Aes
             ' RemoveAesPadding.
             rijndael.Padding = If(pkcs7Padding, PaddingMode.PKCS7, PaddingMode.None)
             ' PadInput is given this block size, so 128 here means the text is filled to multiples
-            ' of 16 characters.
+            ' of 16 bytes.
             rijndael.BlockSize = 128
 
             ' Create an encryptor to perform the stream transform
@@ -493,7 +495,9 @@ Public Class Aes
             ' Clear the RijndaelManaged object
             rijndael.Clear()
 
-            returnValue = functionReturnValueOK
+            If pkcs7Padding OrElse outputData.Length > 0 Then
+               returnValue = functionReturnValueOK
+            End If
          Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo)
          End Try

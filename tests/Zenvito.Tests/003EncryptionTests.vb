@@ -42,6 +42,18 @@ Public Class EncryptionTests
    End Sub
 
    <Fact>
+   Public Sub AesWithoutPaddingModeKeepsAccentedAndLongTextWhole()
+      Dim cipher As New Aes
+      Dim output As String = "", text As String = ""
+      Assert.Equal(0, cipher.Encrypt(Aes.AesEncrytionType.AES_CBC_NoPad, NistKey, NistIv, "Café crème", output))
+      Assert.Equal(0, cipher.Decrypt(Aes.AesEncrytionType.AES_CBC_NoPad, NistKey, NistIv, output, text))
+      Assert.Equal("Café crème", text)
+      Assert.Equal(1, cipher.Decrypt(Aes.AesEncrytionType.AES_CBC_NoPad, "000102030405060708090A0B0C0D0E0F", NistIv, output, text))
+      Assert.Equal(1, cipher.Encrypt(Aes.AesEncrytionType.AES_CBC_NoPad, NistKey, NistIv, New String("x"c, 10000), output))
+      Assert.Equal(0, cipher.Encrypt(Aes.AesEncrytionType.AES_CBC_PKCS7_PAD, NistKey, NistIv, New String("x"c, 10000), output))
+   End Sub
+
+   <Fact>
    Public Sub RsaEncryptsASessionKeyThatThePrivateKeyRecovers()
       Using keyPair As New System.Security.Cryptography.RSACryptoServiceProvider(1024)
          Dim encrypted As String = "", bytes() As Byte = Nothing
