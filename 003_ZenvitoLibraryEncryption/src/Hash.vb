@@ -93,9 +93,10 @@ Public Class Hash
             binaryData = TextUtils.GetUtf8ByteArray(inputData)
 
             If hashingMethod = HashType.Sha1Hash Then
-               Dim sha1Provider As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider()
-               ' Compute hash and convert back to hexadecimal string
-               hexConverter.ConvertByteArrayToHexString(sha1Provider.ComputeHash(binaryData), outputHash)
+               Using sha1Provider As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider()
+                  ' Compute hash and convert back to hexadecimal string
+                  hexConverter.ConvertByteArrayToHexString(sha1Provider.ComputeHash(binaryData), outputHash)
+               End Using
             Else
                If hashingMethod = HashType.SHA256 Then
                   Using sha256Managed As SHA256 = SHA256.Create()
@@ -111,9 +112,10 @@ Public Class Hash
                      outputHash = Zenvito.Library.Encryption.Hash.GetStringFromHash(checksumHash)
                   End Using
                Else
-                  Dim md5Provider = New MD5CryptoServiceProvider()
-                  ' Compute hash and convert back to hexadecimal string
-                  hexConverter.ConvertByteArrayToHexString(md5Provider.ComputeHash(binaryData), outputHash)
+                  Using md5Provider = New MD5CryptoServiceProvider()
+                     ' Compute hash and convert back to hexadecimal string
+                     hexConverter.ConvertByteArrayToHexString(md5Provider.ComputeHash(binaryData), outputHash)
+                  End Using
                End If
             End If
 
@@ -139,7 +141,7 @@ Public Class Hash
       Const functionReturnValueError = 1
       Const functionReturnValueOK = 0
       Dim returnValue As Integer = functionReturnValueError
-      Dim binaryData As Byte()
+      Dim binaryData As Byte() = Nothing
       Dim hexConverter = New Library.Common.Hex
 
       If inputData Is Nothing Then
@@ -147,12 +149,13 @@ Public Class Hash
       ElseIf inputData.Length = 0 Then
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Zero length value(s) passed", 0, _errorInfo)
       Else
+         Dim securePasswordLength As Integer = inputData.Length
+         Dim securePasswordBytes(securePasswordLength - 1) As Char
+         Dim securePasswordPointer As IntPtr = IntPtr.Zero
          Try
-            Dim securePasswordLength As Integer = inputData.Length
-            Dim securePasswordBytes(securePasswordLength - 1) As Char
             ' SecureStringToBSTR copies the secret into unmanaged memory, and ZeroFreeBSTR below
             ' wipes and frees that copy.
-            Dim securePasswordPointer As IntPtr = Marshal.SecureStringToBSTR(inputData)
+            securePasswordPointer = Marshal.SecureStringToBSTR(inputData)
 
             ' Copy the unmanaged memory into a managed array
             Marshal.Copy(securePasswordPointer, securePasswordBytes, 0, securePasswordLength)
@@ -162,33 +165,44 @@ Public Class Hash
             binaryData = Encoding.ASCII.GetBytes(securePasswordBytes)
 
             If hashingMethod = HashType.Sha1Hash Then
-               Dim sha1Provider As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider()
-               ' Compute hash and convert back to hexadecimal string
-               hexConverter.ConvertByteArrayToHexString(sha1Provider.ComputeHash(binaryData), outputHash)
+               Using sha1Provider As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider()
+                  ' Compute hash and convert back to hexadecimal string
+                  hexConverter.ConvertByteArrayToHexString(sha1Provider.ComputeHash(binaryData), outputHash)
+               End Using
             Else
                If hashingMethod = HashType.SHA256 Then
                   Using sha256Managed As SHA256 = SHA256.Create()
                      Dim valueUtf8Data = Encoding.UTF8.GetBytes(securePasswordBytes)
                      Dim checksumHash = sha256Managed.ComputeHash(valueUtf8Data)
+                     Array.Clear(valueUtf8Data, 0, valueUtf8Data.Length)
                      outputHash = Zenvito.Library.Encryption.Hash.GetStringFromHash(checksumHash)
                   End Using
                ElseIf hashingMethod = HashType.SHA512 Then
                   Using sha512Managed As SHA512 = SHA512.Create()
                      Dim valueUtf8Data = Encoding.UTF8.GetBytes(securePasswordBytes)
                      Dim checksumHash = sha512Managed.ComputeHash(valueUtf8Data)
+                     Array.Clear(valueUtf8Data, 0, valueUtf8Data.Length)
                      outputHash = Zenvito.Library.Encryption.Hash.GetStringFromHash(checksumHash)
                   End Using
                Else
-                  Dim md5Provider = New MD5CryptoServiceProvider()
-                  ' Compute hash and convert back to hexadecimal string
-                  hexConverter.ConvertByteArrayToHexString(md5Provider.ComputeHash(binaryData), outputHash)
+                  Using md5Provider = New MD5CryptoServiceProvider()
+                     ' Compute hash and convert back to hexadecimal string
+                     hexConverter.ConvertByteArrayToHexString(md5Provider.ComputeHash(binaryData), outputHash)
+                  End Using
                End If
             End If
 
-            Marshal.ZeroFreeBSTR(securePasswordPointer)
             returnValue = functionReturnValueOK
          Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo)
+         Finally
+            If securePasswordPointer <> IntPtr.Zero Then
+               Marshal.ZeroFreeBSTR(securePasswordPointer)
+            End If
+            Array.Clear(securePasswordBytes, 0, securePasswordBytes.Length)
+            If binaryData IsNot Nothing Then
+               Array.Clear(binaryData, 0, binaryData.Length)
+            End If
          End Try
       End If
       GenerateHash = returnValue
