@@ -187,6 +187,7 @@ Public Class ClientIFSFHandler
         Dim tmpRequestDetails As RequestDetails
         'Optdescription At the system level these could be possible response to a get a value to prompt the operator to input a value or pick an option from a proivided list.
         Try
+            _deviceRequest = request
             tmpRequestDetails = New RequestDetails
             ' An AuthorisationRequest with no Command, or with another command value, keeps the
             ' default request type.
@@ -280,7 +281,7 @@ Public Class ClientIFSFHandler
         Try
             response = New DeviceResponse()
             response.ApplicationSender = "Guardian Client"
-            response.RequestID = "1"
+            response.RequestID = _deviceRequest.RequestID
             response.WorkstationID = "PCCM"
 
             ' Only the get-value types and GetProductCost set RequestType; other types leave it
@@ -329,10 +330,12 @@ Public Class ClientIFSFHandler
                         inValue.InString = "N"
                     End If
                 ElseIf details.TypeofRequest = RequestConstants.RequestType.GetFuelCard Then
-                    inValue.InNumberSpecified = True
-                    ' A ReturnValue that does not convert to Decimal, including an empty string,
-                    ' throws here; the catch logs it and nothing is sent.
-                    inValue.InNumber = CDec(details.ReturnValue)
+                    ' An empty ReturnValue leaves InNumber unset. Any other ReturnValue that does
+                    ' not convert to Decimal throws here; the catch logs it and nothing is sent.
+                    If Not String.IsNullOrEmpty(details.ReturnValue) Then
+                        inValue.InNumberSpecified = True
+                        inValue.InNumber = CDec(details.ReturnValue)
+                    End If
                 Else
                     inValue.InString = details.ReturnValue
                 End If

@@ -201,11 +201,13 @@ Public Class GuardianClientTests
     End Sub
 
     Private ReadOnly _handled As New List(Of RequestDetails)
+    ''' <summary>What the screens return; empty when the operator cancelled.</summary>
+    Private _returnValue As String = "4111"
 
     Private Function HandleRequest(ByRef request As RequestDetails) As RequestDetails
         _handled.Add(request)
-        request.ReturnValue = "4111"
-        request.Success = True
+        request.ReturnValue = _returnValue
+        request.Success = _returnValue <> ""
         Return request
     End Function
 
@@ -238,6 +240,20 @@ Public Class GuardianClientTests
             Assert.Equal({"", "SALE 12.50"}, _handled(2).ReceiptTextLines)
             Assert.Equal(DeviceType.Printer, receipt.Output(0).OutDeviceTarget)
             Assert.Null(receipt.Input)
+        Finally
+            listener.StopServer()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClientIFSFHandlerAnswersACardNumberRequestTheOperatorCancelledAsFailed()
+        _returnValue = ""
+        Dim port As Integer = FreePort()
+        Dim listener As New SocketListener(New SocketListenerParameters With {.PortNumber = port}, AddressOf AcceptPrompt)
+        listener.StartServer()
+        Try
+            Dim card As DeviceResponse = Exchange(port, DeviceRequestType.Input, DeviceType.CashierDisplay, CommandType.CardNumber, "Enter card number")
+            Assert.Equal(RequestResultType1.Failure, card.OverallResult)
         Finally
             listener.StopServer()
         End Try
