@@ -22,12 +22,12 @@ Public Class GuardianClientUtils
 
         Try
             ' StreamWriter creates or overwrites the file, and its folder must already exist.
-            Dim writer As StreamWriter = New StreamWriter(outputLocation)
+            Using writer As StreamWriter = New StreamWriter(outputLocation)
             ' The serializer is built from the runtime type, so a derived object is written
             ' with its own fields.
             Dim serialiser As XmlSerializer = New XmlSerializer(tillInfo.GetType())
             serialiser.Serialize(writer, tillInfo)
-            writer.Close()
+            End Using
             functionReturnValue = True
         Catch ex As Exception
             functionReturnValue = False
@@ -463,8 +463,12 @@ Public Class GuardianClientUtils
         fileName = TextUtils.Concatenate(dir, Zenvito.Library.Common.FileSystem.ParsePath("norsato\guardian\", Zenvito.Library.Common.FileSystem.OS.Windows), Zenvito.Library.Common.FileSystem.ParsePath("config\", Zenvito.Library.Common.FileSystem.OS.Windows), "TaxfreeProducts.xml")
         Dim reader As StreamReader = New StreamReader(fileName)
         Dim deserialiser As XmlSerializer = New XmlSerializer(GetType(TaxfreeProducts))
-        Dim products As Object = deserialiser.Deserialize(reader)
-        reader.Close()
+        Dim products As Object = Nothing
+        Try
+            products = deserialiser.Deserialize(reader)
+        Finally
+            reader.Close()
+        End Try
         Dim taxfreeProductsClient As New TaxfreeProducts
         Return CType(products, TaxfreeProducts)
     End Function
