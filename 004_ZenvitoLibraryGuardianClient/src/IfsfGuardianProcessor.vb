@@ -204,8 +204,8 @@ Friend Class IfsfGuardianProcessor
           cardRequest.SaleItem(i) = New CardServiceRequestSaleItem
           strItemFields = strProducts(i).Split(Convert.ToChar(CShort(28)))
 
-          ' A product with fewer than two fields is left as an empty SaleItem.
-          If strItemFields.Count > 1 Then
+          ' A product with fewer than three fields is left as an empty SaleItem.
+          If strItemFields.Count > 2 Then
             cardRequest.SaleItem(i).ProductCode = strItemFields(0)
             ' Amount fields are in hundredths, so "4500" becomes 45.00.
             cardRequest.SaleItem(i).Amount = CDec(CInt(strItemFields(1)) / 100)
@@ -256,7 +256,7 @@ Friend Class IfsfGuardianProcessor
       retVal = 0
 
     Catch ex As Exception
-
+      ApplicationLog.LogException(ex, 0, New ErrorInfo)
     End Try
 
     Return retVal
@@ -640,7 +640,6 @@ Friend Class IfsfGuardianProcessor
             Else
               instruction.ValueType = ClientInstruction.GetValueType.Currency
             End If
-            instruction.ValueType = ClientInstruction.GetValueType.Currency
             instruction.MinValueLength = request.Input.Command.MinLength
             instruction.MaxValueLength = request.Input.Command.MaxLength
 
@@ -998,6 +997,7 @@ Friend Class IfsfGuardianProcessor
 
         StopDeviceRequestListener()
       End If
+      thisLog.EndLog()
     End If
 
     Return retVal
