@@ -784,6 +784,7 @@ Class ProcessTransaction
                 fs.Close()
                 fs.Dispose()
                 fs = Nothing
+                ret = 0
             End If
         Catch ex As Exception
             ApplicationLog.LogException(ex)
@@ -856,13 +857,16 @@ Class ProcessTransaction
                 End If
             End If
 
-            ' Not reached if Open, Print or Cutpaper throws. The exception is swallowed and the
-            ' method returns 1.
-            _oPrinter.Close()
-
         Catch ex As Exception
             ' Left as this is in the Guradian socket... but need to think of a good reason for not logging
             ' it... probably as its logged in the _oPrinter currently
+        Finally
+            ' Runs even if Open, Print or Cutpaper throws. That exception is swallowed and the
+            ' method returns 1.
+            Try
+                _oPrinter.Close()
+            Catch ex As Exception
+            End Try
         End Try
 
         Return ret
