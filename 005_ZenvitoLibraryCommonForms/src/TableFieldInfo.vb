@@ -38,7 +38,7 @@ Public Class TableFieldInfo
             ' but still counts toward PropertyCount.
             ReDim Preserve _propertyAttributes(_propertyCount)
             ' If a property carries more than one attribute, the last one's values win.
-            For Each dbAttribute As TableFieldAttribute In proMember.GetCustomAttributes()
+            For Each dbAttribute As TableFieldAttribute In proMember.GetCustomAttributes(Of TableFieldAttribute)()
                 _propertyAttributes(_propertyCount).propertyInfo = proMember
                 _propertyAttributes(_propertyCount).PropertyName = proMember.Name
                 _propertyAttributes(_propertyCount).DisplayName = dbAttribute.DisplayName

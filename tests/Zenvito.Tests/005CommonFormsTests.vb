@@ -48,4 +48,16 @@ Public Class CommonFormsTests
         Assert.Equal("Id", info.GetPrimaryKeyColumn())
     End Sub
 
+    Public Class Described
+        <TableField("Name", GetType(String), False, True, True, True, 120), ComponentModel.Description("Customer name")>
+        Public Property Name As String
+    End Class
+
+    <Fact>
+    Public Sub TableFieldInfoReadsAPropertyThatCarriesAnotherAttributeToo()
+        Dim info As New TableFieldInfo(GetType(Described))
+        info.ReadFieldInfo()
+        Assert.Equal(120, info.GetFieldWidth(0))
+    End Sub
+
 End Class
