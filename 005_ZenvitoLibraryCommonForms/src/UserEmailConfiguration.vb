@@ -8,6 +8,13 @@ Public Class UserEmailConfiguration
     Private _emailAddress() As String
     Private _emailCount As Integer
 
+    Private Function XPathLiteral(ByVal value As String) As String
+        If value Is Nothing Then value = ""
+        If value.IndexOf("'"c) < 0 Then Return "'" & value & "'"
+        If value.IndexOf(""""c) < 0 Then Return """" & value & """"
+        Return "concat('" & value.Replace("'", "',""'"",'") & "')"
+    End Function
+
     ''' <summary>
     ''' Returns ERR_NONE or ERR_GENERAL; exceptions are logged, not rethrown. A missing file is
     ''' created with an empty root element, so later lookups under /root still work.
@@ -47,6 +54,7 @@ Public Class UserEmailConfiguration
             ' and "users.xml" give "C:\cfgusers.xml".
             If Me.CreateOrLoadXMLFile(strConfigFileLoc & strConfigFileName) <> ErrorCodes.ERR_NONE Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERROR, "Error in opening User Email Config File", 0, _errorInfo)
+                Return retVal
             Else
                 ' The user element must exist first, because AddFieldNodes does nothing when the
                 ' Email node is absent.
@@ -73,7 +81,7 @@ Public Class UserEmailConfiguration
     ''' </summary>
     Public Function DoesUserExist(ByVal strUserId As String) As Boolean
         DoesUserExist = False
-        If _xdDoc.SelectSingleNode("/root/User[@Id='" & strUserId & "']") Is Nothing = False Then DoesUserExist = True
+        If _xdDoc.SelectSingleNode("/root/User[@Id=" & XPathLiteral(strUserId) & "]") Is Nothing = False Then DoesUserExist = True
     End Function
 
     ''' <summary>
@@ -84,7 +92,7 @@ Public Class UserEmailConfiguration
                                           ByVal emailId As String) As Boolean
         DoesEmailExistForUser = False
 
-        If _xdDoc.SelectSingleNode("/root/User[@Id='" & strUserId & "']/Email/Id[text()='" & emailId & "']") Is Nothing = False Then
+        If _xdDoc.SelectSingleNode("/root/User[@Id=" & XPathLiteral(strUserId) & "]/Email/Id[text()=" & XPathLiteral(emailId) & "]") Is Nothing = False Then
             DoesEmailExistForUser = True
         End If
 
@@ -112,7 +120,7 @@ Public Class UserEmailConfiguration
                                  ByRef fieldList As XmlNodeList) As Boolean
         DoesEmailExistForUser = False
 
-        fieldList = _xdDoc.SelectNodes("/root/User[@Id='" & strUserId & "']/Email/Id")
+        fieldList = _xdDoc.SelectNodes("/root/User[@Id=" & XPathLiteral(strUserId) & "]/Email/Id")
         If fieldList IsNot Nothing Then
             If fieldList.Count > 0 Then
                 DoesEmailExistForUser = True
@@ -124,7 +132,7 @@ Public Class UserEmailConfiguration
         Dim xn As XmlNode
         Dim xnNew As XmlNode
         Dim emailIdCount As Integer
-        xn = _xdDoc.SelectSingleNode("/root/User[@Id='" & strUserId & "']/Email")
+        xn = _xdDoc.SelectSingleNode("/root/User[@Id=" & XPathLiteral(strUserId) & "]/Email")
 
         If xn Is Nothing = False Then
             ' Bounded by _emailCount, not the array length, because the array can hold one more
@@ -250,7 +258,7 @@ Public Class UserEmailConfiguration
         Try
             lVal = ErrorCodes.ERR_GENERAL
 
-            node = _xdDoc.SelectSingleNode("/root/User[@Id='" & userId & "']/Email/Id[text()='" & emailAddress & "']")
+            node = _xdDoc.SelectSingleNode("/root/User[@Id=" & XPathLiteral(userId) & "]/Email/Id[text()=" & XPathLiteral(emailAddress) & "]")
             If (node IsNot Nothing) Then
                 node.ParentNode.RemoveChild(node)
             End If

@@ -36,6 +36,19 @@ Public Class CommonFormsTests
     End Sub
 
     <Fact>
+    Public Sub UserEmailConfigurationKeepsAnAddressWithAnApostrophe()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "zt-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder)
+        Dim saved As New UserEmailConfiguration()
+        saved.AddField("o'neill@example.com")
+        Assert.Equal(0, saved.SaveConfiguration(folder, "emails.xml", "o'neill"))
+        Dim read As New UserEmailConfiguration()
+        Assert.Equal(0, read.ReadConfiguration(folder, "emails.xml", "o'neill"))
+        Assert.Equal("o'neill@example.com", read.GetEmailAddress(0))
+        Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
     Public Sub TableFieldInfoReadsThePropertyAttributes()
         Dim info As New TableFieldInfo(GetType(Sample))
         info.ReadFieldInfo()
