@@ -222,6 +222,8 @@ Public Class RunCommandLineUtility
                 RunUtility = 0
 
             End If
+
+            runProcess.Dispose()
         End If
 
         Return RunUtility  ' return 1 for error
