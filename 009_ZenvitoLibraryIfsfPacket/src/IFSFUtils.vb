@@ -178,7 +178,7 @@ Public Class IFSFUtils
 
     ''' <summary>
     ''' schema is a message name, as for GetRequestType, not XML. responseObject must be of the
-    ''' matching type; otherwise CType throws and the exception is swallowed. Output goes to
+    ''' matching type; otherwise CType throws and the exception is logged. Output goes to
     ''' ResponseXML, and blank output leaves the previous value.
     ''' </summary>
     Public Function CreateXMLFromObject(ByVal responseObject As Object, ByVal schema As String) As Integer
@@ -251,9 +251,10 @@ Public Class IFSFUtils
                     _deserializedObject = Nothing
             End Select
 
-            If Not _deserializedObject Is Nothing Then Return 0
+            If _typeOfRequest <> IFSFConstants.RequestType.none Then Return 0
 
         Catch ex As Exception
+            ApplicationLog.LogException(ex, 0, New ErrorInfo, -1)
         End Try
 
         Return 1
