@@ -164,6 +164,7 @@ L0:
 
     Sub FillBoxWithDialTypes(ByRef oBox As Object)
         On Error GoTo L0
+        oBox.items.Clear()
         oBox.items.add(COMMS_DIALTYPE_TONE)
         oBox.items.add(COMMS_DIALTYPE_PULSE)
         oBox.items.add(COMMS_DIALTYPE_ISDN)
