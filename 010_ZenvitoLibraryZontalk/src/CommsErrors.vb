@@ -82,7 +82,7 @@ Public Module CommsErrors
     Public Const ERRMSG_ZONPROT_USERCANCEL As String = "Communications aborted by user"
     Public Const ERRNO_UPLOAD_NOTAUTHORISED As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 32 '1000032
     Public Const ERRMSG_UPLOAD_NOTAUTHORISED As String = "SmartManager does not authorise upload of files"
-    Public Const ERRNO_ZONPKT_UPLOADFAIL As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 30 '1000030
+    Public Const ERRNO_ZONPKT_UPLOADFAIL As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 33 '1000033
     Public Const ERRMSG_ZONPKT_UPLOADFAIL As String = "Zontalk upload failed."
 
     'TMS specific errors
@@ -90,7 +90,7 @@ Public Module CommsErrors
     Public Const ERRMSG_TMS_FAILEDOPENLISTFILE As String = "Failed opening TMS application list file"
     Public Const ERRNO_TMS_NOFILESFOUND As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 32 '1000032
     Public Const ERRMSG_TMS_NOFILESFOUND As String = "No files found from list file"
-    Public Const ERRNO_TMS_FAILEDOPENTMSFILE As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 31 '1000031
+    Public Const ERRNO_TMS_FAILEDOPENTMSFILE As Decimal = ERRNO_GENERAL_TRAPPEDERROR + 34 '1000034
     Public Const ERRMSG_TMS_FAILEDOPENTMSFILE As String = "Failed opening TMS file for download"
 
 End Module
