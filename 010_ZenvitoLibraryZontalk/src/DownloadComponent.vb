@@ -49,7 +49,7 @@ Public Class DownloadComponent
         _currentFilePostion = 0
         _currentFileSize = zontalkPacket.lFileSize
 
-        _fileHandle = _file.OpenFileStream(_currentFile, False)
+        _fileHandle = _file.OpenFileStream(_currentFile, openFileMode = FileSystem.OpenFileMode.AppendMode)
         If _fileHandle <> 0 Then
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, _
                              TextUtils.Concatenate("Failed opening file [", _currentFile, "", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
@@ -176,7 +176,9 @@ Public Class DownloadComponent
                 If zontalkPacket.GetPacketType(readData(0)) = TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_WRITEDATA Then
 
                     ' Write data packet, straight to file, ignore first seven bytes
-                    Call WriteToFile(ByteArrayUtils.Extract(readData, 7, readData.Length - 1))
+                    If WriteToFile(ByteArrayUtils.Extract(readData, 7, readData.Length - 1)) <> 0 Then
+                        bDownloadFailed = True
+                    End If
 
                     zontalkPacket.SetDataSizeAndoffset(readData)
                     _currentFilePostion += zontalkPacket.lDataSize

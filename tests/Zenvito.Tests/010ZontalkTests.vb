@@ -101,6 +101,19 @@ Public Class ZontalkTests
     End Sub
 
     <Fact>
+    Public Sub AppendPacketAddsToTheFileAlreadyInTheWorkingFolder()
+        Directory.CreateDirectory(Path.Combine(_root, "work"))
+        File.WriteAllText(Path.Combine(_root, "work", "part.bin"), "abc")
+        Dim packet As New TZontalkPacket, appendPacket As String = "", writePacket As String = ""
+        packet.BuildOpenFilePacket(appendPacket, "part.bin", False, 6)
+        packet.BuildWriteDataToFilePacket(writePacket, "def", 3)
+        Using server As New ScriptedServer("A" & appendPacket.Substring(1), writePacket, "C", "S")
+            Assert.Equal(0, New RunZontalkProfile().RunProfile(Profile(ZontalkProfile.Modes.ZontalkServiceClientDownloadFiles, server.Port)))
+        End Using
+        Assert.Equal("abcdef", File.ReadAllText(Path.Combine(_root, "work", "part.bin")))
+    End Sub
+
+    <Fact>
     Public Sub ProfilesAreAddedUpdatedAndSavedAsZontalkClientXml()
         Dim config As New ZontalkConfiguration
         config.ReadConfiguration(_root)
