@@ -86,9 +86,9 @@ Public Class DownloadTerminal
         Dim iSentEnquiryCount As Integer = 0
         Dim blnIsTerminalBackOnline As Boolean = False
 
-        ' Loops until one of the two recognised replies arrives. Send and read failures are logged
-        ' and the enquiry is retried on the next cycle.
-        While Not blnIsTerminalBackOnline
+        ' Loops until one of the two recognised replies arrives or the run is cancelled. Send and
+        ' read failures are logged and the enquiry is retried on the next cycle.
+        While Not blnIsTerminalBackOnline And Not _cancel
 
             'send an enq packet every 5 seconds
             iSentEnquiryCount = 0
@@ -194,7 +194,7 @@ Public Class DownloadTerminal
                         objFields.BreakOutFields(strFields, iFieldCount, strEnquiryResponse)
 
                         'expecting a E response
-                        If iFieldCount >= 2 AndAlso strFields(2) = "E" Then
+                        If iFieldCount >= 3 AndAlso strFields(2) = "E" Then
                             ' Pause and flush so leftover bytes are not read as part of the next
                             ' exchange. The method returns 2 without entering pass-thru.
                             System.Threading.Thread.Sleep(1000)
@@ -602,10 +602,12 @@ Public Class DownloadTerminal
 
                                     If objPacket.GetPacketType(strPacketContent) = TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_RESUMEFILE Then
 
-                                        ' On a resume, one extra packet goes from client to server
-                                        ' unchecked. That round is not parsed for progress.
-                                        protocolClient.ReadPacket(packetFromServer)
-                                        protcolServer.SendPacket(packetFromServer)
+                                        ' On a resume, one extra packet goes from client to server.
+                                        ' That round is not parsed for progress.
+                                        If protocolClient.ReadPacket(packetFromServer) <> 0 OrElse protcolServer.SendPacket(packetFromServer) <> 0 Then
+                                            ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "Failed relaying resume packet", 0, _errorInfo, -1)
+                                            blnInError = True
+                                        End If
 
                                         blnHasResumeDownloadBeenSent = True
                                         blnReadPacket = False
