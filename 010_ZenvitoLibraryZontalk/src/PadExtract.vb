@@ -114,9 +114,9 @@ Public Class PadExtract
 
     Select Case iPad
       Case PADDING.LJ_SPC
-        StripPadding = LTrim(strbuf)
-      Case PADDING.RJ_SPC
         StripPadding = RTrim(strbuf)
+      Case PADDING.RJ_SPC
+        StripPadding = LTrim(strbuf)
       ' Trailing zeros are removed even when they belonged to the value, so "10" padded to
       ' "1000" comes back as "1". An all-zero string keeps one "0".
       Case PADDING.LJ_ZERO
