@@ -170,10 +170,9 @@ Error_Renamed:
                         bAckRcvd = True
                         SendPacket = 0
                     Else
-                        ' Timer is seconds since midnight, so m_lCharTimeout is in seconds.
-                        datTimeOut = m_lCharTimeout + Timer
+                        datTimeOut = Now.AddSeconds(m_lCharTimeout).ToOADate()
                         bNakRcvd = False
-                        Do Until Timer > datTimeOut Or bNakRcvd Or bPacketReceived
+                        Do Until Now.ToOADate() > datTimeOut Or bNakRcvd Or bPacketReceived
                             strData2 = ""
                             If m_oComm.ReadCharacter(strData2) <> 0 Then
                                 m_strErrorMessage = m_oComm.strErrorMessage
@@ -202,13 +201,15 @@ Error_Renamed:
                     End If
                     ' No reply within the timeout ends the send; after a NAK the outer loop sends
                     ' again.
-                    If Not bAckRcvd And Not bNakRcvd Then
+                    If Not bAckRcvd And Not bNakRcvd And Not bPacketReceived Then
                         m_strErrorMessage = "Timed out reading ISO packet"
                         m_lErrorCode = 1000011
                         bPacketReceived = True
                     End If
                 End If
             Else
+                m_strErrorMessage = "Timed out reading ISO packet"
+                m_lErrorCode = 1000011
                 bPacketReceived = True
             End If
         Loop
@@ -224,7 +225,7 @@ Error_Renamed:
         'DESC: Reads characters in from the port and puts them into strData.
 
         On Error GoTo Error_Renamed
-        Dim lThisTime As Integer
+        Dim lThisTime As Double
         Dim bSingleByteRcvd As Boolean
         Dim bComplete As Boolean
 
@@ -261,10 +262,8 @@ Error_Renamed:
                 End If
             End If
         Else
-            ' lThisTime is an Integer, so the deadline is rounded to a whole second. Timer 100.6
-            ' plus 2 gives 103.
-            lThisTime = Timer + lCharTimeout
-            Do Until bSingleByteRcvd Or bComplete Or Timer > lThisTime
+            lThisTime = Now.AddSeconds(lCharTimeout).ToOADate()
+            Do Until bSingleByteRcvd Or bComplete Or Now.ToOADate() > lThisTime
                 If m_oComm.ReadCharacter(strData) <> 0 Then
                     m_strErrorMessage = m_oComm.strErrorMessage
                     m_lErrorCode = m_oComm.lErrorCode
@@ -370,14 +369,14 @@ Error_Renamed:
         Dim bTimedOut As Boolean
 
         ' The ENQ wait is fixed at 10 seconds and ignores m_lEnqTimeout.
-        datTimeOut = Timer + 10
+        datTimeOut = Now.AddSeconds(10).ToOADate()
 
         'Wait for 10 seconds for ENQ
         WaitForEnq = 1
         bTimedOut = False
         ' bTimedOut stops the loop on success as well as on a read error. The return value already
         ' tells them apart.
-        Do While Timer <= datTimeOut And Not bTimedOut
+        Do While Now.ToOADate() <= datTimeOut And Not bTimedOut
             System.Windows.Forms.Application.DoEvents()
             strDataString = ""
             If m_oComm.ReadData(strDataString) <> 0 Then
@@ -469,8 +468,8 @@ Error_Renamed:
                     If m_bAckPackets Then SendAck()
                     ReadPacket = 0 'ok
 
-                ' strPacket is reset and re-read from strStartPacket on every try, so a NAKed
-                ' packet is discarded.
+                ' strPacket is reset on every try and strStartPacket is dropped after a NAK, so a
+                ' NAKed packet is discarded.
                 Case ISO_READPACKETRESPONSE.ISO_RR_BADCHECKSUM 'Bad checksum or no checksum (with ACKPACKETS on)
                     'If packets are NOT acknowledged then return with what we have in the buffer
                     If Not m_bAckPackets Then
@@ -480,6 +479,7 @@ Error_Renamed:
                     Else
                         If lThisTry <= m_lPacketReadAttempts Then
                             SendNak()
+                            strStartPacket = ""
                             lThisTry = lThisTry + 1                'attempt to read again
                         Else
                             'Have timed out, exit after max number of attempts
@@ -511,7 +511,7 @@ Error_Renamed:
 
         'DESC: Attempts to read and build string packet in strPacket
         'Reads in <first char><data>ETX<checksum> or a short form write packet,
-        'where checksum is expected on the basis of m_lChecksumType
+        'where checksum is expected on the basis of m_lChecksumType (CRC16 MSB-LSB for short form)
         'Returns: ISO_RR_PACKET       if the packet is complete and its checksum is correct
         '         ISO_RR_BADCHECKSUM  if the packet is complete but its checksum is bad
         '         ISO_RR_TIMEOUT      if no complete packet was read
@@ -539,7 +539,7 @@ Error_Renamed:
         strPacket = strStartPacket
         strComputedCheckSum = ""
 
-        datExitTime = m_lPacketTimeout + Timer
+        datExitTime = Now.AddSeconds(m_lPacketTimeout).ToOADate()
         sReceivedCheckSum = ""
         bComplete = False
         bShortFormWriteFound = False
@@ -547,7 +547,7 @@ Error_Renamed:
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Debug, "InternalReadPacket 1", 0, Nothing, -1)
 
         Do Until bComplete Or 'EXIT when we have the complete packet or
-                 Timer > datExitTime         'When the time is up
+                 Now.ToOADate() > datExitTime         'When the time is up
 
             'REceive data from the port
             System.Windows.Forms.Application.DoEvents()
@@ -636,7 +636,7 @@ Error_Renamed:
         End If
 
         'Now have complete packet - check checksum and
-        Select Case m_lChecksumType
+        Select Case If(bShortFormWriteFound, ISO_CHECKSUMTYPE.ISO_CT_CRC16MSBLSB, m_lChecksumType)
             Case ISO_CHECKSUMTYPE.ISO_CT_LRC
                 ' ETX is added back because the sender's checksum covers data plus ETX but not the
                 ' start char. Short-form packets have no ETX.
