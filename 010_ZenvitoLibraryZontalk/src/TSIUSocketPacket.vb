@@ -75,8 +75,7 @@ CatchAllError:
 
     Public Sub ConfigureComPort(ByRef oConnInfo As TConnectionInfo)
 
-        ' Errors here are swallowed. Connect then carries on with whatever parameters were set
-        ' before the failure.
+        ' Errors here are raised again to the caller, so Connect reports them and stops.
         On Error GoTo CatchAllError
 
         '  Configure comport device object
@@ -128,6 +127,7 @@ CatchAllError:
 
 Exit Sub
 CatchAllError:
+        Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 
@@ -837,7 +837,7 @@ CatchAllError:
         If lFieldCount >= 3 Then
             If strCards(2) = "E" Then
                 IsErrorPacket = True
-                m_strErrorMessage = strCards(8)
+                If UBound(strCards) >= 8 Then m_strErrorMessage = strCards(8)
             End If
         End If
 
