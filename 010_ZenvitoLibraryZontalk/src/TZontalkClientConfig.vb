@@ -635,9 +635,9 @@ CatchAllErrorHandler:
     End Function
 
     Private Function GetSerialParity(serverParity As String) As SerialDeviceParameters.SerialParity
-        ' Enum.Parse is case-sensitive and needs text that exactly names a SerialParity member.
+        ' Enum.Parse ignores case here and needs text that names a SerialParity member.
         ' Any other text throws ArgumentException, and CopyCofiguration does not catch it.
-        Return CType([Enum].Parse(GetType(SerialDeviceParameters.SerialParity), serverParity), SerialDeviceParameters.SerialParity)
+        Return CType([Enum].Parse(GetType(SerialDeviceParameters.SerialParity), serverParity, True), SerialDeviceParameters.SerialParity)
     End Function
 
     ''' <summary>
@@ -881,6 +881,7 @@ CatchAllErrorHandler:
                 objProfile.PublicKeyFile = m_strPublickeyLocation
                 objProfile.ZontalkPassThruType = GetPassThroughType(m_lPassThruType)
                 objProfile.UploadFileTypes = m_lUploadFileType
+                objProfile.ForceApplicationSwap = m_bForceApplicationSwap
 
             End If
             ' The whole configuration is written back, so any profile that was read unchanged is

@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 Imports System.Xml.Serialization
 Imports Xunit
 Imports Zenvito.Library.Common
+Imports Zenvito.Library.Communications
 Imports Zenvito.Library.Database
 Imports Zenvito.Library.Zontalk
 
@@ -133,6 +134,24 @@ Public Class ZontalkTests
             Assert.Equal(ZontalkProfile.Modes.VerifoneToZontalkServicePassThru, saved.ZontalkProfiles(1).ZontalkMode)
         End Using
         Assert.Contains("<ZontalkMode>VerifoneToZontalkServicePassThru</ZontalkMode>", File.ReadAllText(Path.Combine(_root, "ZontalkClient.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ProfileSettingsAreSavedBackAndCopiedWhole()
+        Dim config As New ZontalkConfiguration
+        config.ReadConfiguration(_root)
+        config.UpdateProfileByProfileSection("", New ZontalkProfile With {.ProfileName = "one", .ServerComPort = "1", .ClientComPort = "2", .ServerParity = SerialDeviceParameters.SerialParity.Even})
+        config.SaveConfiguration(_root)
+        Dim settings As New TZontalkClientConfig
+        Assert.Equal(0, settings.GetConfiguration(_root, 1))
+        settings.ForceApplicationSwap = True
+        Assert.Equal(0, settings.SaveConfiguration(_root, 1, False))
+        Dim saved As New ZontalkConfiguration
+        saved.ReadConfiguration(_root)
+        Assert.True(saved.GetProfileSection("PROFILE_1").ForceApplicationSwap)
+        Dim copies As New ZontalkClientProfiles
+        settings.CopyCofiguration(copies)
+        Assert.Equal(SerialDeviceParameters.SerialParity.Even, copies.ZontalkProfiles.Single().ServerParity)
     End Sub
 
     <Fact>
