@@ -408,8 +408,7 @@ VB_ErrorHandler:
             strPacket = "O" & IIf(bCode, "C", "D") _
             & pdXt.PadString(Conversion.Hex(lFileSize), PadExtract.PADDING.RJ_ZERO, 8) _
             & "00000000" _
-            & Date.Now.ToString("yyyyMMdd") _
-            & Date.Now.ToString("HHmmss") _
+            & Date.Now.ToString("yyyyMMddHHmmss") _
             & "XXXXXXXX" _
             & strFilename
         Else
@@ -696,13 +695,14 @@ VB_ErrorHandler:
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.CriticalError, "No downloads in response ", 0, New ErrorInfo(), -1)
                 Else
                     _components = New Components(strDownloads.Length - 1) {}
+                    _componentCount = 0
                     For i As Integer = 0 To strDownloads.Length - 1
                         strComponentDttls = TextUtils.BreakoutListOfFieldValues(strDownloads(i), kvSeperator)
                         ' Entries that split into nothing keep an empty slot in _components and
                         ' are not counted.
                         If strComponentDttls.Length > 0 Then
                             _components(i).componentName = strComponentDttls(0)
-                            _components(i).version = strComponentDttls(1)
+                            If strComponentDttls.Length > 1 Then _components(i).version = strComponentDttls(1)
                             _componentCount += 1
                         End If
                     Next
