@@ -201,7 +201,10 @@ Public Module ZontalkPlusEntitiesDBExtension
             Dim lstDownloads As List(Of DownloadsT) = New List(Of DownloadsT)
 
             'Perform query
-            ReadDownloads(lstDownloads, dbConnectionInfo, errorInfo, ZontalkPlusEntitiesExtension.GetSelectDownloadsRecordQueryForTerminalDownloadType(dbConnectionInfo), downloads.TMSTerminalID, downloads.DownloadType, downloads.AppName)
+            If ReadDownloads(lstDownloads, dbConnectionInfo, errorInfo, ZontalkPlusEntitiesExtension.GetSelectDownloadsRecordQueryForTerminalDownloadType(dbConnectionInfo), downloads.TMSTerminalID, downloads.DownloadType, downloads.AppName) <> 0 Then
+                ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed reading Downloads_T record", 0, errorInfo, -1)
+                Return iReturnValue
+            End If
             If lstDownloads.Any Then
                 ' The lookup query sorts by EntryId descending, so First() is the matching row
                 ' with the highest EntryId, and that is the row that gets updated.
@@ -223,6 +226,7 @@ Public Module ZontalkPlusEntitiesDBExtension
                 If downloads.RecordStatus = ZontalkPlusDatabaseTables.RecordStatus.Added Then
                     If databaseAccessor.Connect <> 0 Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to database", 0, New ErrorInfo(), -1)
+                        nNewDownloadEntryId = -1
                     Else
                         nNewDownloadEntryId = DatabaseUtils.GetMaximumFieldValue(databaseAccessor, _
                                                                          ZontalkPlusDatabaseTables.GetTableName(ZontalkPlusDatabaseTables.DatabaseTable.Downloads), _
