@@ -692,6 +692,7 @@ Public Class OracleOPITransactionProcessor
                                         Case Else
                                             Log(ApplicationLog.LogFileSeverity.Severity_Error, "Unexpected transaction state", 0, New ErrorInfo)
                                             PopulateOpiErrorResponseObject(opiRequest, response, ErrorMessageSystemError, OracleUtils.OracleResponseCode.SystemError)
+                                            success = False
 
                                     End Select
 
