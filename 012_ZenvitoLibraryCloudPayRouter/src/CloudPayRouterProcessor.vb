@@ -170,8 +170,9 @@ Public Class CloudPayRouterProcessor
                 Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, "logXmlTransactionFile = " + logXmlTransactionFile, 0, Nothing)
                 _xmlTransactionInfoParameters = New PayRouter.XMLTransactionInfoParameters
                 ' Start and end files share one timestamp, so a pair can be matched. For example,
-                ' "trans.xml" becomes "transStart_<timestamp>.xml". A name without ".xml" is left
-                ' unchanged, and both files then get the same path.
+                ' "trans.xml" becomes "transStart_<timestamp>.xml". A name without ".xml" gets it
+                ' first, so the two files never share a path.
+                If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
                 _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
                 _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
@@ -225,6 +226,7 @@ Public Class CloudPayRouterProcessor
                 Dim dateOfNow As DateTime = DateTime.Now
                 Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, "logXmlTransactionFile = " + logXmlTransactionFile, 0, Nothing)
                 _xmlTransactionInfoParameters = New PayRouter.XMLTransactionInfoParameters
+                If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
                 _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
                 _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
@@ -434,7 +436,7 @@ Public Class CloudPayRouterProcessor
                     Application.DoEvents()
                     ' A new client is built on every attempt, so the Accept and Authorization
                     ' headers are added to that client only and never accumulate across retries.
-                    Dim client As HttpClient = New HttpClient()
+                    Using client As HttpClient = New HttpClient()
                     Dim uri As New Uri(_cloudPayRouterConfiguration.CloudEndPoint)
 
                     ' Basic authentication sends the Base64 of the UTF-8 text "user:password". For
@@ -459,7 +461,7 @@ Public Class CloudPayRouterProcessor
                     ' expires. A timeout or connection failure comes out wrapped in an
                     ' AggregateException, which reaches the general handler below and is retried
                     ' like the network exceptions.
-                    Dim response As HttpResponseMessage = client.PostAsync(uri.ToString(), CreateHttpContent(Of T)(payrouterRequest)).Result
+                    Using response As HttpResponseMessage = client.PostAsync(uri.ToString(), CreateHttpContent(Of T)(payrouterRequest)).Result
 
                     Select Case response.StatusCode
                         Case HttpStatusCode.OK
@@ -497,6 +499,8 @@ Public Class CloudPayRouterProcessor
                             Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, result, 0)
                             KeepRetry = False
                     End Select
+                    End Using
+                    End Using
                 Catch ex As Net.WebException
                     Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Error, ex.ToString(), 0)
                     KeepRetry = True
@@ -715,7 +719,7 @@ Public Class CloudPayRouterProcessor
     End Sub
     ''' <summary>
     ''' Unlike the cancel, complete and inquiry mappers, this one has no Try block. An exception
-    ''' here, for example from Trim on a null AuthCode, propagates out of AuthoriseTransaction to
+    ''' here, for example from a missing reply section, propagates out of AuthoriseTransaction to
     ''' its caller.
     ''' </summary>
     Private Function UpdateTransactionInfoBasedOnPaymentReponse(ByRef transactionInfo As TransactionData.TransactionInfo, paymentResponseRoot As PaymentRequestResponseRoot) As Integer
@@ -723,7 +727,7 @@ Public Class CloudPayRouterProcessor
         ' A direct payment reply carries the full result, so no later inquiry is needed for
         ' receipts. ReceiptData checks this flag.
         transactionInfo.IsPaymentEnquiryRequired = False
-        transactionInfo.AuthorisationCode = paymentResponseRoot.PaymentResponse.Detail.AuthCode.Trim()
+        transactionInfo.AuthorisationCode = If(paymentResponseRoot.PaymentResponse.Detail.AuthCode, "").Trim()
 
         ' VB string comparison treats Nothing as equal to "", so a missing AvsResponse also maps
         ' to AvsNoResult. Any other unlisted code leaves AvsCheckResult unchanged.
@@ -1267,7 +1271,7 @@ Public Class CloudPayRouterProcessor
     Private Function UpdateTransactionInfoBasedOnPaymentInquiryResponse(ByRef transactionInfo As TransactionData.TransactionInfo, paymentInquiryResponseRoot As PaymentInquiryResponseRoot) As Integer
         Dim returnValue As Integer = 1
         Try
-            transactionInfo.AuthorisationCode = paymentInquiryResponseRoot.PaymentInquiryResponse.Detail.AuthCode.Trim()
+            transactionInfo.AuthorisationCode = If(paymentInquiryResponseRoot.PaymentInquiryResponse.Detail.AuthCode, "").Trim()
             transactionInfo.AuthorisationMessage = paymentInquiryResponseRoot.PaymentInquiryResponse.Detail.ResponseMessage
 
             Select Case paymentInquiryResponseRoot.PaymentInquiryResponse.Detail.AvsResponse
