@@ -158,9 +158,7 @@ Partial Public Class ZontalkConfig
                         capDescription.Text = DESC_ZONTALKSERICECLIENT
                         fraClient.Enabled = True
                         SetClientSectionVisible(True)
-                        ' chkInjectPublicKey is enabled only in the two pass-thru modes. The
-                        ' upload and enquiry cases don't set it, so there it keeps whatever the
-                        ' previous mode set.
+                        ' chkInjectPublicKey is enabled only in the two pass-thru modes.
                         chkInjectPublicKey.Enabled = False
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
@@ -168,12 +166,14 @@ Partial Public Class ZontalkConfig
                         capDescription.Text = DESC_ZONTALKSERICECLIENTUPLOADFILE
                         fraClient.Enabled = True
                         SetClientSectionVisible(False)
+                        chkInjectPublicKey.Enabled = False
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
                     Case ZontalkProfile.Modes.ZONTALK_SERVICE_CLIENT_TMS_ENQUIRY
                         capDescription.Text = DESC_ZONTALKSERICECLIENTTMSENQUIRY
                         fraClient.Enabled = True
                         SetClientSectionVisible(False)
+                        chkInjectPublicKey.Enabled = False
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
                     Case ZontalkProfile.Modes.VERIFONE_TERMINAL_CLIENT_FILE_DOWNLOAD
