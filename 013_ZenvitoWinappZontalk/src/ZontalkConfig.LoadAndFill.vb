@@ -166,6 +166,9 @@ Partial Public Class ZontalkConfig
 				cmdApply.Enabled = False
 			End If
 			txtProfileName.Select()
+			If bCloseForm Then
+				Me.Close()
+			End If
 
 		Catch ex As Exception
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ex.ToString(), 0, Nothing, -1)
@@ -384,11 +387,10 @@ Partial Public Class ZontalkConfig
 					PlatForm_SelectedIndexChanged(cboPlatForm, New System.EventArgs())
 					cboEprom.Text = Profile.EpromId
 
-					' Only the entry the platform handler selected (the first) counts as a match.
-					' Any other saved name is appended and selected, even if it already appears
-					' further down the list.
-					If cboApp.Text = Profile.ApplicationName Then
-						cboApp.Text = Profile.ApplicationName
+					' A saved name already in the list is selected. Any other saved name is
+					' appended and selected.
+					If cboApp.Items.Contains(Profile.ApplicationName) Then
+						cboApp.SelectedIndex = cboApp.Items.IndexOf(Profile.ApplicationName)
 					Else
 						cboApp.Items.Add(Profile.ApplicationName)
 						cboApp.SelectedIndex = cboApp.Items.Count - 1
@@ -479,7 +481,6 @@ Partial Public Class ZontalkConfig
 				Dim frmPTNetwork As PTNetworkConfig = New PTNetworkConfig(Profile)
 				frmPTNetwork.ShowDialog()
 			Else
-				Profile.ZontalkMode = ZontalkProfile.Modes.Z9 Or Profile.ZontalkMode = ZontalkProfile.Modes.Kimono
 				Dim frmPTSerial As PTSerialConfig = New PTSerialConfig(ZontalkClientProfileLookups, Profile, True)
 				frmPTSerial.ShowDialog()
 			End If
