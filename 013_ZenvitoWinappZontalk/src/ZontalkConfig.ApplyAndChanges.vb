@@ -155,6 +155,7 @@ Partial Public Class ZontalkConfig
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ex.ToString, 0, Nothing, -1)
             Windows.Forms.Cursor.Current = Cursors.Arrow
+            MsgBox("Failed saving application configuration." & vbNewLine & ex.Message, vbOKOnly Or vbExclamation)
         End Try
 
     End Sub
@@ -176,7 +177,7 @@ Partial Public Class ZontalkConfig
 
     ''' <summary>
     ''' Apply_Click catches its own errors and reports a failed save only by message box. The form
-    ''' therefore closes after "Yes" whether or not the save succeeded.
+    ''' therefore stays open after "Yes" when Apply is still enabled, meaning the save did not succeed.
     ''' </summary>
     Private Sub Close_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdClose.Click
         ' The enabled state of Apply stands for unsaved edits. Every change handler on the form
@@ -184,6 +185,9 @@ Partial Public Class ZontalkConfig
         If cmdApply.Enabled = True Then
             If MsgBox("Save changes to Zontalk Profile?", vbQuestion Or vbYesNo) = vbYes Then
                 Apply_Click(cmdApply, New System.EventArgs())
+                If cmdApply.Enabled = True Then
+                    Exit Sub
+                End If
             End If
         End If
         Me.Close()
@@ -499,9 +503,9 @@ Partial Public Class ZontalkConfig
             Dim dlgFolder As FolderBrowserDialog = New FolderBrowserDialog()
             dlgFolder.RootFolder = Environment.SpecialFolder.Desktop
             dlgFolder.Description = "Select components folder"
-            ' The dialog opens at the upload folder text, but only the component folder box
+            ' The dialog opens at the component folder text, and only the component folder box
             ' receives the chosen path.
-            dlgFolder.SelectedPath = Me.txtFolder.Text
+            dlgFolder.SelectedPath = Me.txtComponentFolder.Text
             If dlgFolder.ShowDialog() = DialogResult.OK Then
                 Me.txtComponentFolder.Text = dlgFolder.SelectedPath
                 cmdApply.Enabled = True

@@ -81,6 +81,21 @@ Public Class ZontalkWinappTests
     End Sub
 
     <Fact>
+    Public Sub AFailedSaveOnCloseKeepsTheScreenOpen()
+        Using form As New ZontalkConfig("PROFILE_2", _lookups)
+            form.Show()
+            form.txtBlockSize.Text = "3000000000"
+            ' Answers Yes to "Save changes?" and closes the failure message.
+            Using yes As New Timer With {.Interval = 200}
+                AddHandler yes.Tick, Sub() Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot form).ToList().ForEach(Sub(f) f.DialogResult = DialogResult.Yes)
+                yes.Start()
+                form.cmdClose.PerformClick()
+            End Using
+            Assert.True(form.Visible)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TmsEnquiryProfileMadeInTheScreenFetchesOnlyWhatChanged()
         Directory.CreateDirectory(Path.Combine(_folder, "served", "LIB"))
         File.WriteAllText(Path.Combine(_folder, "served", "LIB", "lib.dat"), "component")
