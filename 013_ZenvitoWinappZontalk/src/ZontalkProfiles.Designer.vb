@@ -121,7 +121,7 @@ Partial Class ZontalkProfiles
 		'
 		'ZontalkProfiles
 		'
-		Me.AutoScaleDimensions = New System.Drawing.SizeF(16.0!, 32.0!)
+		Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 14.0!)
 		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
 		Me.BackColor = System.Drawing.SystemColors.Control
 		Me.ClientSize = New System.Drawing.Size(424, 310)
