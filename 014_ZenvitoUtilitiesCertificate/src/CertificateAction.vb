@@ -83,7 +83,7 @@ Module CertificateAction
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Uninstallation of certificates failed.")
                             End If
                         Case actionCreate
-                            If CreateSelfSignedCertificate(util.GetParameterValue(commandlineScriptName), ParsePath(util.GetParameterValue(commandlineCertificateFolder), OS.Windows), util.GetParameterValue(commandlineCertificateName), util.GetParameterValue(commandlineOS), util.GetParameterValue(commandlinePfxPassword)) = 0 Then
+                            If CreateSelfSignedCertificate(System.IO.Path.Combine(util.GetParameterValue(commandlineScriptFolder), util.GetParameterValue(commandlineScriptName)), ParsePath(util.GetParameterValue(commandlineCertificateFolder), OS.Windows), util.GetParameterValue(commandlineCertificateName), util.GetParameterValue(commandlineOS), util.GetParameterValue(commandlinePfxPassword)) = 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_INFO, " Certificates created Successfully.")
                                 Environment.ExitCode = 0
                             Else

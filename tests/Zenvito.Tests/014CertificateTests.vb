@@ -39,6 +39,8 @@ Public Class CertificateTests
 
         Assert.Equal(0, Run("-action Create -scriptname """ & script & """ -certificatename " & name & " -pfxpassword secret1 -certificatefolder """ & folder & """ -os Linux" & log))
         Assert.True(File.Exists(folder & name & ".pfx"))
+        ' The script may also be named within its folder.
+        Assert.Equal(0, Run("-action Create -scriptfolder """ & folder & """ -scriptname makecert.sh -certificatename " & name & " -pfxpassword secret1 -certificatefolder """ & folder & """ -os Linux" & log))
 
         Assert.Equal(1, Run("-action Install -certificatename " & name & " -certificatefile " & name & ".pfx -certificatefolder """ & folder & """ -pfxpassword wrong" & log))
         Assert.False(Installed(name))
