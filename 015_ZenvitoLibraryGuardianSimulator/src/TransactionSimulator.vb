@@ -76,6 +76,7 @@ Public Class TransactionSimulator
         If _logXmlTransaction Then
             Dim time As DateTime = DateTime.Now
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "logXmlTransactionFile = " & logXmlTransactionFile)
+            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
             'Create file for recording transaction info parameters
             _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & time.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
             ' Both record files are created here, before any call is made. A run therefore has a
@@ -272,12 +273,12 @@ Public Class TransactionSimulator
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.FAIL
         Dim functionName As String = "AuthoriseTransaction"
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "Simulator:" & functionName)
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "TestCaseId: " + transactionInfo.TestCaseId)
 
         If merchantid Is Nothing Or clientid Is Nothing Or password Is Nothing Or transactionInfo Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_ERROR, "Null value(s) passed", 0, _errorInfo)
             Return returnCode
         End If
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "TestCaseId: " + transactionInfo.TestCaseId)
         If merchantid.Length = 0 Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_ERROR, "Zero length value(s) passed", 0, _errorInfo)
             Return returnCode
