@@ -590,8 +590,8 @@ Public Class OracleOPITransactionProcessor
                     'Add header
                     If _merchantReceipt IsNot Nothing AndAlso _merchantReceipt.Length > 0 Then
                         ' _merchantReceipt holds the lines captured by DeviceRequestHandler
-                        ' when the device printed a merchant receipt, and it is not cleared
-                        ' between transactions. The lines are joined with LfCr.
+                        ' when the device printed a merchant receipt, and it is cleared at
+                        ' the start of each transaction. The lines are joined with LfCr.
                         For index = 0 To _merchantReceipt.Length - 1
 
                             If index <> 0 Then
@@ -875,6 +875,7 @@ Public Class OracleOPITransactionProcessor
 
             'Convert request object to transactioninfo object
             tranInfo = New TransactionInfo
+            _merchantReceipt = Nothing
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Populating Transaction Info with Incoming Request")
             ' A nonzero result means the request could not be mapped.
             If PopulateTransactionInfoObject(opiRequest, tranInfo) Then
@@ -925,6 +926,7 @@ Public Class OracleOPITransactionProcessor
                             'Void/reversal failed, populate error response object and exit.
                             PopulateOpiErrorResponseObject(opiRequest, opiResponse, ErrorMessageTransactionNotFound, OracleUtils.OracleResponseCode.TransactionNotFound)
                             proceed = False
+                            Exit Try
                         Else
                             'If success - transaction PRN will be determined and can be passed back to client in the response.
                             'Set client reference, mrn and try to complete the Auth Release
@@ -977,6 +979,7 @@ Public Class OracleOPITransactionProcessor
                                 'Error - do nothing
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Unexpected transaction state", 0, New ErrorInfo)
                                 PopulateOpiErrorResponseObject(opiRequest, opiResponse, ErrorMessageSystemError, OracleUtils.OracleResponseCode.SystemError)
+                                proceed = False
                         End Select
                     End If
             End Select
