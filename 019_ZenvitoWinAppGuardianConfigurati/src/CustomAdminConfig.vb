@@ -51,7 +51,7 @@ Public Property DefaultDrive() As String
 		End Set
 	End Property
 
-	<CategoryAttribute("Admin Settings"), ResourceManagerClass.LocalizedDisplayNameAttribute("UseRetailCloud"), ResourceManagerClass.LocalizedDescriptionAttribute("UseRetailCloud")> _
+	<CategoryAttribute("Admin Settings"), ResourceManagerClass.LocalizedDisplayNameAttribute("UseRetailCloud"), ResourceManagerClass.LocalizedDescriptionAttribute("DescUseRetailCloud")> _
 	<[ReadOnly](False)> _
 Public Property UseRetailCloud() As Boolean
 		Get
