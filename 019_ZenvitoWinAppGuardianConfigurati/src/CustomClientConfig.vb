@@ -120,8 +120,8 @@ Public Class CustomClientConfig
     ''' file path.
     ''' </summary>
     <Category("General"), _
-    ResourceManagerClass.LocalizedDescription("ClientXSDLocation"), _
-    ResourceManagerClass.LocalizedDisplayName("DescClientXSDLocation"), _
+    ResourceManagerClass.LocalizedDescription("DescClientXSDLocation"), _
+    ResourceManagerClass.LocalizedDisplayName("ClientXSDLocation"), _
     [ReadOnly](False), _
     Browsable(True), _
     Editor(GetType(FolderNameEditor), GetType(UITypeEditor))> _
