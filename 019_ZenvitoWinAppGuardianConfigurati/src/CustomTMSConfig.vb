@@ -46,12 +46,16 @@ Public Class CustomTMSConfig
         End Get
         Set(ByVal value As String)
             _taskEnabled = value
-            ' value must not be Nothing, since Trim is called on it. Only a blank value locks the
-            ' three fields; a non-blank value does not unlock them here.
+            ' value must not be Nothing, since Trim is called on it. A blank value locks the
+            ' three fields; a non-blank value unlocks them again.
             If _taskEnabled.Trim = "" Then
                 SetIsReadOnlyProperty("TaskName", True)
                 SetIsReadOnlyProperty("TaskDescription", True)
                 SetIsReadOnlyProperty("TMSRunTime", True)
+            Else
+                SetIsReadOnlyProperty("TaskName", False)
+                SetIsReadOnlyProperty("TaskDescription", False)
+                SetIsReadOnlyProperty("TMSRunTime", False)
             End If
         End Set
     End Property
