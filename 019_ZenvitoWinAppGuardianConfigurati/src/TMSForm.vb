@@ -7,9 +7,9 @@ Public Class TMSForm
 
     ''' <summary>
     ''' Holds 0 to 3 for the chosen combo index, or -1 after Cancel. Closing the form any other way
-    ''' leaves the value as it was, which is 0 unless it was set.
+    ''' leaves the value as it was, which is -1 unless it was set.
     ''' </summary>
-    Private _tmsType As Integer = 0
+    Private _tmsType As Integer = -1
 
     Public Property TMSType() As Integer
         Get

@@ -247,6 +247,15 @@ Public Class GuardianConfigurationAppTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheTmsDialogWithoutChoosingAsksForNoCall()
+        Using dialog As New TMSForm
+            dialog.Show()
+            dialog.Close()
+            Assert.Equal(-1, dialog.TMSType)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TurningIfsfOffHidesTheXsdLocationRow()
         Dim client As New CustomClientConfig With {.IFSFEnabled = False}
         Assert.False(TypeDescriptor.GetProperties(client)("XSDLocation").IsBrowsable)
