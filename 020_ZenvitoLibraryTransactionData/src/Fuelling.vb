@@ -174,9 +174,6 @@ Public Class FuelProductInfo
         ' The loop ends only if each extraction moves currentChar past the separator it stops at.
         Dim currentChar As Integer = 0
 
-        'Start off with zero entries counter
-        _allowedProductCount = 0
-
         'Run through the passed data string and extract the 
         'transaction products from it
         While currentChar < transactionProducts.Length
@@ -184,6 +181,8 @@ Public Class FuelProductInfo
             ' products already held rather than replacing them. Call ClearAllProducts first to
             ' start a fresh sale.
             ReDim Preserve _transactionProducts(_transactionProductCount)
+            _transactionProducts(_transactionProductCount).quantity = 0
+            _transactionProducts(_transactionProductCount).excludeProduct = False
 
             'Collect the various fields from the passed data string
             _transactionProducts(_transactionProductCount).productCode = TextUtils.ExtractUpToSpecifiedCharacter(transactionProducts, _
@@ -353,6 +352,7 @@ Public Class FuelProductInfo
         _transactionProducts(_transactionProductCount).amount = amount
         _transactionProducts(_transactionProductCount).litres = litres
         _transactionProducts(_transactionProductCount).quantity = quantity
+        _transactionProducts(_transactionProductCount).excludeProduct = False
 
         'Increment the products counter
         _transactionProductCount += 1

@@ -67,6 +67,16 @@ Public Class TransactionDataTests
     End Sub
 
     <Fact>
+    Public Sub FuelProductsSetAfterTheAllowedTableAreAllowed()
+        Dim fuel As New FuelProductInfo
+        Dim fs As String = ChrW(28), rs As String = ChrW(30)
+        Assert.Equal(0, fuel.SetAllowedProducts("01" & fs & "UNLEADED" & fs & "150" & fs & "1" & fs & "" & rs))
+        Assert.Equal(0, fuel.SetTransactionProducts("01" & fs & "3950" & fs & "2633" & fs & "0" & rs))
+        Assert.True(fuel.AreAllTransactionProductsAllowed(False))
+        Assert.Equal(3950, fuel.GetTransactionProductValue())
+    End Sub
+
+    <Fact>
     Public Sub ReceiptRulesShowTheExpiryDateOnTheMerchantCopyOnly()
         Dim txn = NewSale("EUR", 2, "1250")
         Assert.Contains("**** **** **** 1111                26/12", Build(ReceiptGenerator.ReceiptFormat.TextFormat, txn, True))
