@@ -19,10 +19,13 @@ Public Class TaxfreeProductInfo
 
     ' This class is re-entrant so define this method
     Public Function CopyObject() As TaxfreeProductInfo
-        ' MemberwiseClone is shallow. The copy shares the _products array with the original, so
-        ' SetProductDescription or SetProductVatRate on one object changes the other. This lasts
-        ' until either object adds a product or clears its list, which gives it its own array.
-        Return CType(MemberwiseClone(), TaxfreeProductInfo)
+        ' MemberwiseClone is shallow, so the copy is given its own _products array. Each
+        ' ProductInfo is a structure, so copying the array copies the product data.
+        Dim copy As TaxfreeProductInfo = CType(MemberwiseClone(), TaxfreeProductInfo)
+        If _products IsNot Nothing Then
+            copy._products = CType(_products.Clone(), ProductInfo())
+        End If
+        Return copy
     End Function
 
     ' Method to add a product
