@@ -17,7 +17,7 @@ Public Class TaxfreeReceiptCompression
         Dim retVal As Integer = 1
 
         ' Get the byte array of the string 
-        Dim receiptBytes As Byte() = Convert.FromBase64String(receiptString)
+        Dim receiptBytes As Byte() = Nothing
         Dim receiptBytesOut As Byte() = New Byte(10000) {}
         Dim compressedOK As Boolean = False
 
@@ -25,6 +25,7 @@ Public Class TaxfreeReceiptCompression
             ' Cleared first so that a failed decompression leaves "" rather than the previous
             ' receipt.
             _decompressedReceipt = ""
+            receiptBytes = Convert.FromBase64String(receiptString)
             If Not convertFromBase64Only Then
                 ' Decompress the string
                 If DeCompressBytes(receiptString, receiptBytesOut) = 0 Then
@@ -57,9 +58,11 @@ Public Class TaxfreeReceiptCompression
 
         Try
             Dim sourceBuffer As Byte() = Convert.FromBase64String(stringToDecompress)
-            ' Output is capped at this buffer. A single Read fills at most 12001 bytes, and the
-            ' count it returns is not kept.
+            ' Output is capped at this buffer. Reads repeat until the stream ends or 12001 bytes
+            ' are filled, and the array is trimmed to the count read.
             Dim DestinationBuffer As Byte() = New Byte(12000) {}
+            Dim totalRead As Integer = 0
+            Dim bytesRead As Integer
 
             ' Decompress the data
             Using memorySource As MemoryStream = New MemoryStream(sourceBuffer)
@@ -67,12 +70,16 @@ Public Class TaxfreeReceiptCompression
                 ' ZlibStream expects zlib-wrapped data with its two-byte header, not raw deflate
                 ' or gzip.
                 Using decompressionStream As Stream = New ZlibStream(memorySource, CompressionMode.Decompress)
-                    decompressionStream.Read(DestinationBuffer, 0, DestinationBuffer.Length)
+                    Do
+                        bytesRead = decompressionStream.Read(DestinationBuffer, totalRead, DestinationBuffer.Length - totalRead)
+                        totalRead += bytesRead
+                    Loop While bytesRead > 0 AndAlso totalRead < DestinationBuffer.Length
                 End Using
             End Using
 
             ' TempBuffer is replaced only on success. On failure the caller's array is left as it
             ' was.
+            Array.Resize(DestinationBuffer, totalRead)
             TempBuffer = DestinationBuffer
             RetVal = 0
 
