@@ -542,6 +542,10 @@ Public Class TDbAccessor
             ApplicationLog.LogException(ex)
 
             m_strErrorMessage = ex.Message
+
+            ' Disconnect from database
+            InternalDisconnect(False)
+
             Return 1
         End Try
     End Function
@@ -644,9 +648,9 @@ Public Class TDbAccessor
                             End Select
 
                             ' Admin set values together
-                            strSetValues = strSetValues & strFieldUpdates(lFieldUpdateIndex - 1)
+                            If strSetValues <> "" Then strSetValues = strSetValues & ","
 
-                            If lFldIndex < oFieldDef.lNumberOfFields - 1 Then strSetValues = strSetValues & ","
+                            strSetValues = strSetValues & strFieldUpdates(lFieldUpdateIndex - 1)
                         End If
                     Next
 
@@ -678,6 +682,10 @@ Public Class TDbAccessor
             ApplicationLog.LogException(ex)
 
             m_strErrorMessage = ex.Message
+
+            ' Disconnect
+            InternalDisconnect(False)
+
             Return 1
         End Try
     End Function
@@ -793,6 +801,7 @@ Public Class TDbAccessor
             ApplicationLog.LogException(ex)
 
             m_strErrorMessage = ex.Message
+            InternalDisconnect(False)
             Return 1
         End Try
     End Function
@@ -874,6 +883,7 @@ Public Class TDbAccessor
         Catch ex As Exception
             ApplicationLog.LogException(ex)
             m_strErrorMessage = ex.Message
+            InternalDisconnect(False)
             Return 1
         End Try
     End Function

@@ -45,6 +45,30 @@ Public Class COMDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub TDbAccessorUpdatesARecordWhoseLinkedFieldComesLast()
+        Dim db As New TDbAccessor()
+        Assert.Equal(0, db.ConnectToDatabase(DatabaseTests.OdbcInfo()))
+        Dim def As New TTableFieldDef()
+        def.AddField("DownloadType", TTableFieldDef.TABLEFIELDDEF_DATATYPE.TABLEFIELDDEF_DT_STRING, False)
+        def.AddField("EntryId", TTableFieldDef.TABLEFIELDDEF_DATATYPE.TABLEFIELDDEF_DT_INT, True)
+        Dim where As New QueryParameters()
+        where.AddParameter("@entry", SqlFieldDefinition.FieldType.INTEGER_FIELD_TYPE, 90002)
+        db.ExecuteSQL("DELETE FROM Downloads_T WHERE EntryId=@entry", where)
+        Dim rec As New TTableRecord()
+        rec.AddFieldValue("EntryId", 90002)
+        rec.AddFieldValue("DownloadType", "FULL")
+        Assert.Equal(0, db.AddRecord("Downloads_T", def, {rec}))
+
+        rec.SetFieldValue("DownloadType", "PARTIAL")
+        Assert.Equal(0, db.ModifyRecord("SELECT * FROM Downloads_T WHERE EntryId=@entry", def, rec, where))
+        Dim value As Object = Nothing
+        Assert.Equal(0, db.GenericGetValue("SELECT DownloadType FROM Downloads_T WHERE EntryId=@entry", value, SqlFieldDefinition.FieldType.CHAR_FIELD_TYPE, where))
+        Assert.Equal("PARTIAL", value)
+        db.ExecuteSQL("DELETE FROM Downloads_T WHERE EntryId=@entry", where)
+        db.DisconnectFromDatabase()
+    End Sub
+
+    <Fact>
     Public Sub TDbAccessorReportsAFailedConnectOrStatement()
         Dim db As New TDbAccessor()
         Assert.Equal(1, db.ConnectToDatabase(DatabaseAccessor.Provider.ODBC, "nosuchdsn", "", "", "u", "p", False, "", 0, 0, "", 0))
