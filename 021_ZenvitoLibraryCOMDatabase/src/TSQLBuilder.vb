@@ -227,7 +227,7 @@ Public Class TSQLBuilder
             strSQLString = strSQLString & CStr(m_stSQLFields(lCounter).varValue)
           End If
         Case SQLBULDER_ELEMENTS.SQL_DOUBLEVALUE
-          strSQLString = strSQLString & CStr(CDbl(m_stSQLFields(lCounter).varValue))
+          strSQLString = strSQLString & CDbl(m_stSQLFields(lCounter).varValue).ToString(System.Globalization.CultureInfo.InvariantCulture)
         Case SQLBULDER_ELEMENTS.SQL_NOTEQUAL
           strSQLString = strSQLString & SQL_STR_NOTEQUAL
         Case SQLBULDER_ELEMENTS.SQL_DOT

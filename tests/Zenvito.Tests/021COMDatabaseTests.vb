@@ -69,6 +69,23 @@ Public Class COMDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub TSQLBuilderWritesADoubleWithAPointUnderACommaCulture()
+        Dim previous As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Dim sql As New TSQLBuilder()
+            sql.InitSQLString()
+            sql.AddField(TSQLBuilder.SQLBULDER_ELEMENTS.SQL_WHERE)
+            sql.AddField(TSQLBuilder.SQLBULDER_ELEMENTS.SQL_STRINGVALUE, "Amount")
+            sql.AddField(TSQLBuilder.SQLBULDER_ELEMENTS.SQL_EQUAL)
+            sql.AddField(TSQLBuilder.SQLBULDER_ELEMENTS.SQL_DOUBLEVALUE, 12.5)
+            Assert.Equal(" WHERE Amount=12.5", sql.BuildSQLString())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = previous
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TDbAccessorReportsAFailedConnectOrStatement()
         Dim db As New TDbAccessor()
         Assert.Equal(1, db.ConnectToDatabase(DatabaseAccessor.Provider.ODBC, "nosuchdsn", "", "", "u", "p", False, "", 0, 0, "", 0))
