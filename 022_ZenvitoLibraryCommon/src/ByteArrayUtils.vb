@@ -96,7 +96,7 @@ Public Class ByteArrayUtils
             Return extractedArray
         End If
 
-        If (inputArray.Length < endPosition) Then
+        If (inputArray.Length <= endPosition) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                "End Position is greater than input array length", _
                                0, New ErrorInfo, -1)
