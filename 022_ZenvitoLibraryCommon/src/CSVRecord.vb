@@ -359,7 +359,12 @@ Public Class CSVRecord
         While ((recordEndFound = False) And (recordByteOffset < csvRecord.Length))
             outputField = ""
 
+            Dim fieldStartOffset As Integer = recordByteOffset
             SkipLeadingSpace(csvRecord, recordByteOffset)
+            ' With trimming off, leading spaces belong to an unquoted field.
+            If (_trimFields = False) AndAlso ((recordByteOffset >= csvRecord.Length) OrElse (csvRecord.Substring(recordByteOffset, 1) <> CLOSEDQUOTECharacter)) Then
+                recordByteOffset = fieldStartOffset
+            End If
             If (recordByteOffset < csvRecord.Length) Then
                 Select Case csvRecord.Substring(recordByteOffset, 1)
                     Case CLOSEDQUOTECharacter
