@@ -233,7 +233,8 @@ Public Class DateTimeUtils
                     ' Relative dates start from today's local date with the given time of day.
                     ' An hour above 23, or a minute or second above 59, makes the constructor
                     ' throw. IsRelativeDateTimeValid checks those ranges beforehand.
-                    Dim dateFromString As New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, TextUtils.ConvertToInt(inputDate.Substring(8, 2)), TextUtils.ConvertToInt(inputDate.Substring(10, 2)), TextUtils.ConvertToInt(inputDate.Substring(12, 2)))
+                    Dim currentDate As DateTime = DateTime.Today
+                    Dim dateFromString As New DateTime(currentDate.Year, currentDate.Month, currentDate.Day, TextUtils.ConvertToInt(inputDate.Substring(8, 2)), TextUtils.ConvertToInt(inputDate.Substring(10, 2)), TextUtils.ConvertToInt(inputDate.Substring(12, 2)))
                     ' The prefix comparison ignores case. YYYYYYYY goes back one day and
                     ' TTTTTTTT keeps today. Any other prefix goes back by the value
                     ' ConvertToInt gives for GetNumericsAtEndOfString of that prefix.
