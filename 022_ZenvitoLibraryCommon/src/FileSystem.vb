@@ -473,6 +473,10 @@ Public Class FileSystem
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
                 End If
+            Catch ex As IOException
+                If Not _writingToApplicationLog Then
+                    ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+                End If
             End Try
         End If
 
@@ -595,13 +599,11 @@ Public Class FileSystem
                         inputBuffer = _fileStreams(fileIndex - 1).streamTextReader.ReadToEnd()
                     Else
                         ReDim charBuffer(charsToRead - 1)
-                        ' The count that Read returns is not kept. The string below is built from
-                        ' the whole buffer, so it is always charsToRead characters long. Places
-                        ' Read did not fill, for example near end of file, hold the default Char
-                        ' value (NUL).
-                        _fileStreams(fileIndex - 1).streamTextReader.Read(charBuffer, 0, charsToRead)
+                        ' Only the characters that Read returns are kept, so near end of file the
+                        ' string can be shorter than charsToRead.
+                        intCharNum = _fileStreams(fileIndex - 1).streamTextReader.Read(charBuffer, 0, charsToRead)
                         If charBuffer IsNot Nothing Then
-                            inputBuffer = New String(charBuffer)
+                            inputBuffer = New String(charBuffer, 0, intCharNum)
                         End If
                     End If
                     If inputBuffer Is Nothing Then
@@ -1400,7 +1402,6 @@ Public Class FileSystem
 
     Public Function GetFileTimes(file As String, ByRef creationDate As DateTime, ByRef accessedDate As DateTime, ByRef modifiedDate As DateTime) As Integer
         Dim returnCode As Integer = 1
-        Dim fileObject As New System.IO.FileInfo(file)
 
         If file Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1410,6 +1411,7 @@ Public Class FileSystem
             ' FileInfo does not throw for a missing file. The three times come back as a fixed
             ' placeholder value and the result is still 0. All three are local times.
             Try
+                Dim fileObject As New System.IO.FileInfo(file)
                 creationDate = fileObject.CreationTime
                 accessedDate = fileObject.LastAccessTime
                 modifiedDate = fileObject.LastWriteTime
@@ -1866,7 +1868,7 @@ Public Class FileSystem
                 If Not _writingToApplicationLog Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Direcotry to be renamed does not exist", 0, _errorInfo, -1)
                 End If
-            ElseIf DoesFolderExist(newname) Then
+            ElseIf DoesFolderExist(RenamedFolderPath(oldname, newname)) Then
                 If Not _writingToApplicationLog Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "New Directory name already exists", 0, _errorInfo, -1)
                 End If
@@ -1912,6 +1914,17 @@ Public Class FileSystem
         Return returnCode
     End Function
 
+    Private Function RenamedFolderPath(oldname As String, newname As String) As String
+        Try
+            Dim parentFolder As DirectoryInfo = New DirectoryInfo(oldname).Parent
+            If parentFolder IsNot Nothing Then
+                Return Path.Combine(parentFolder.FullName, newname)
+            End If
+        Catch ex As ArgumentException
+        End Try
+        Return newname
+    End Function
+
     ''' <summary>
     ''' Opens a FileStream.  The FileStream is opened with Read-ability and Write-ability.
     ''' </summary>
@@ -1931,6 +1944,9 @@ Public Class FileSystem
             End If
         Else
             Try
+                If _fileStream IsNot Nothing Then
+                    _fileStream.Close()
+                End If
                 ' FileMode.Append creates the file if needed and opens it write-only, positioned
                 ' at the end.
                 If append Then
