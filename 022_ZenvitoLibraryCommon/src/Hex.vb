@@ -219,17 +219,22 @@ Public Class Hex
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid input hex value (", inputHexadecimal, ")", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
             Else
                 ' The length is even here, so length / 2 is whole; the array is replaced, not
-                ' extended.
-                ReDim outputBytes(CInt(length / 2) - 1)
+                ' extended, and only once every pair has converted.
+                Dim convertedBytes(CInt(length / 2) - 1) As Byte
 
-                While offset < length
-                    outputBytes(index) = ConvertHexValueToByte(inputHexadecimal.Substring(offset, 2))
+                Try
+                    While offset < length
+                        convertedBytes(index) = ConvertHexValueToByte(inputHexadecimal.Substring(offset, 2))
 
-                    index += 1
-                    offset += 2
-                End While
+                        index += 1
+                        offset += 2
+                    End While
 
-                ret = 0
+                    outputBytes = convertedBytes
+                    ret = 0
+                Catch ex As InvalidCastException
+                    ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid input hex value (", inputHexadecimal, ")", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
+                End Try
             End If
         End If
 
@@ -260,16 +265,20 @@ Public Class Hex
             If length Mod 2 <> 0 Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid input hex value (", inputHexadecimal, ")", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
             Else
-                While index < length
-                    ' Convert.ToChar on a Byte maps 0-255 straight to the character with the
-                    ' same code, with no encoding applied.
-                    outputBuffer.Append(Convert.ToChar(ConvertHexValueToByte(inputHexadecimal.Substring(index, 2))))
+                Try
+                    While index < length
+                        ' Convert.ToChar on a Byte maps 0-255 straight to the character with the
+                        ' same code, with no encoding applied.
+                        outputBuffer.Append(Convert.ToChar(ConvertHexValueToByte(inputHexadecimal.Substring(index, 2))))
 
-                    index += 2
-                End While
+                        index += 2
+                    End While
 
-                outputCharacters = outputBuffer.ToString
-                ret = 0
+                    outputCharacters = outputBuffer.ToString
+                    ret = 0
+                Catch ex As InvalidCastException
+                    ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid input hex value (", inputHexadecimal, ")", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
+                End Try
             End If
         End If
 

@@ -66,6 +66,13 @@ Public Class CommonTests
     End Sub
 
     <Fact>
+    Public Sub HexRefusesAPairThatIsNoHexWithoutHandingBackPartOfTheBytes()
+        Dim bytes() As Byte = Nothing
+        Assert.Equal(1, New Hex().ConvertHexStringToByteArray("0AG1", bytes))
+        Assert.Null(bytes)
+    End Sub
+
+    <Fact>
     Public Sub ObscureDataMasksCardNumbers()
         Assert.Equal("411111******1111", ObscureData.ObscureCardNumber("4111111111111111"))
         Assert.Equal("ref 12345 card 541333******0004", ObscureData.ObscureNumericStrings("ref 12345 card 5413330000000004", 13, 6, 4))
