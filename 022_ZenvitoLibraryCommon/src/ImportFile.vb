@@ -7,6 +7,7 @@ Public Class ImportFile
     Private _file As String = ""
     Private _fileVersion As String = "V1"
     Private _headerRecord As String = ""
+    Private _hasTrailor As Boolean = True
 #End Region
 #Region "Public methods"
     ''' <summary>
@@ -30,6 +31,7 @@ Public Class ImportFile
             ' The counter is reset before reading, so the accessors describe only the most
             ' recently read file.
             _recordCount = 0
+            _hasTrailor = True
             _file = inputFile
             handle = fileUtils.OpenFile(inputFile, FileSystem.OpenFileMode.ForReading)
             If handle <= 0 Then
@@ -159,6 +161,7 @@ Public Class ImportFile
         Else
             Dim fileUtils As New FileSystem
             _recordCount = 0
+            _hasTrailor = False
             _file = inputFile
             handle = fileUtils.OpenFile(inputFile, FileSystem.OpenFileMode.ForReading)
             If handle <= 0 Then
@@ -183,7 +186,10 @@ Public Class ImportFile
                 If Not failure Then
 
                     'Check the header information against argument
-                    If _records(0) <> header Then
+                    If _recordCount < 1 Then
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid number of records in file  [", CStr(_recordCount), "]. There should be at least a header record.", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
+                        failure = True
+                    ElseIf _records(0) <> header Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Invalid header record [", _records(0), "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
                         failure = True
                     End If
@@ -232,7 +238,11 @@ Public Class ImportFile
     Public Function GetRecord(ByVal recordIndex As Integer) As String
         Dim ret As String = ""
 
-        If recordIndex > -1 And recordIndex < _recordCount - 2 Then
+        Dim lastIndex As Integer = _recordCount - 2
+        If Not _hasTrailor Then
+            lastIndex = _recordCount - 1
+        End If
+        If recordIndex > -1 And recordIndex < lastIndex Then
             ret = _records(recordIndex + 1)
         End If
         Return ret
