@@ -107,6 +107,7 @@ Public Class IniFileReadWrite
             Return 1
         End If
 
+        ReDim _fields(-1)
         Dim recordType As IniFileRecordType
 
         Do Until fileEndReached Or fileErrored
@@ -197,19 +198,20 @@ Public Class IniFileReadWrite
             Return 1
         End If
 
+        Dim writeFailures As Integer = 0
         While i < _fields.Length
             If _fields(i).RecordType = IniFileRecordType.RecordTypeSection Then
-                WriteRecord(String.Format("{0}", _fields(i).FieldName))
+                writeFailures += WriteRecord(String.Format("{0}", _fields(i).FieldName))
             ElseIf _fields(i).RecordType = IniFileRecordType.RecordTypeField Then
-                WriteRecord(String.Format("{0}={1}", _fields(i).FieldName, _fields(i).Fieldvalue))
+                writeFailures += WriteRecord(String.Format("{0}={1}", _fields(i).FieldName, _fields(i).Fieldvalue))
             Else
-                WriteRecord("")
+                writeFailures += WriteRecord("")
             End If
             i += 1
         End While
 
         CloseFile()
-        retVal = 0
+        If writeFailures = 0 Then retVal = 0
         Return retVal
     End Function
 
@@ -362,9 +364,7 @@ Public Class IniFileReadWrite
                 Case IniFileRecordType.RecordTypeComment, IniFileRecordType.RecordTypeBlankLine
                     ' do nothing with this record type
                 Case IniFileRecordType.RecordTypeSection
-                    If currSection.Trim.ToUpper = section.ToUpper Then
-                        sectionFound = True
-                    End If
+                    sectionFound = (currSection.Trim.ToUpper = section.ToUpper)
                 Case IniFileRecordType.RecordTypeField
                     ' are we in the correct section ?
                     If (sectionFound And (currField.Trim.ToUpper = fieldName.ToUpper)) Then
@@ -432,9 +432,7 @@ Public Class IniFileReadWrite
                         eof = True
                     End If
                 Case IniFileRecordType.RecordTypeSection
-                    If currSection.Trim.ToUpper = section.ToUpper Then
-                        sectionFound = True
-                    End If
+                    sectionFound = (currSection.Trim.ToUpper = section.ToUpper)
                 Case IniFileRecordType.RecordTypeField
                     ' are we in the correct section ?
                     If (sectionFound And (currField.Trim.ToUpper = fieldName.ToUpper)) Then
@@ -608,22 +606,23 @@ Public Class IniFileReadWrite
             Return retVal
         End If
 
+        Dim writeFailures As Integer = 0
         For Each section As IniSection In Sections
 
-            WriteRecord(String.Format("[{0}]", section.Name))
+            writeFailures += WriteRecord(String.Format("[{0}]", section.Name))
 
             For Each pvPair As IniSection.IniKey In section.Keys
                 If pvPair.Value <> String.Empty Then
-                    WriteRecord(String.Format("{0}={1}", pvPair.Name, pvPair.Value))
+                    writeFailures += WriteRecord(String.Format("{0}={1}", pvPair.Name, pvPair.Value))
                 Else
-                    WriteRecord(String.Format("{0}=", pvPair.Name))
+                    writeFailures += WriteRecord(String.Format("{0}=", pvPair.Name))
                 End If
             Next
-            WriteRecord("")
+            writeFailures += WriteRecord("")
         Next
 
         CloseFile()
-        retVal = 0
+        If writeFailures = 0 Then retVal = 0
         Return retVal
 
     End Function
@@ -766,7 +765,7 @@ Public Class IniSection
         If Not sectionPrev Is Me AndAlso Not sectionPrev Is Nothing Then Return False
 
         Try
-            _iniFile.SectionsHT.Remove(sSection)
+            _iniFile.SectionsHT.Remove(_section)
             _iniFile.SectionsHT(sSection) = Me
             _section = sSection
             Return True

@@ -73,6 +73,14 @@ Public Class CommonTests
     End Sub
 
     <Fact>
+    Public Sub IniFileReadsAKeyOnlyFromTheSectionAsked()
+        Dim folder As String = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "tester.ini"), "[GENERAL]" & vbCrLf & "Port=1" & vbCrLf & "[OTHER]" & vbCrLf & "ReceiptNumber=9" & vbCrLf)
+        Assert.Equal("0", New IniFileReadWrite().GetFieldValue(folder, "tester.ini", "GENERAL", "ReceiptNumber", "0"))
+        Assert.Equal("9", New IniFileReadWrite().GetFieldValue(folder, "tester.ini", "OTHER", "ReceiptNumber", "0"))
+    End Sub
+
+    <Fact>
     Public Sub ObscureDataMasksCardNumbers()
         Assert.Equal("411111******1111", ObscureData.ObscureCardNumber("4111111111111111"))
         Assert.Equal("ref 12345 card 541333******0004", ObscureData.ObscureNumericStrings("ref 12345 card 5413330000000004", 13, 6, 4))
