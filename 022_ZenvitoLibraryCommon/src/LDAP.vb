@@ -25,13 +25,14 @@ Public Class LDap
             Try
                 Dim results As SearchResult = search.FindOne()
                 validated = (results IsNot Nothing)
-                search.Dispose()
-                directoryEntry.Close()
 
             Catch exception As Exception
                 errInfo = New ErrorInfo
                 ApplicationLog.LogException(exception, , errInfo)
                 validated = False
+            Finally
+                search.Dispose()
+                directoryEntry.Close()
             End Try
         End If
 
