@@ -47,9 +47,12 @@ Public Class LocalisationUtils
         configFolder = TextUtils.Concatenate(FileSystem.ParsePath(path, FileSystem.OS.WindowsDesktop), LanguagesConfigName)
 
         sr = New StreamReader(configFolder)
-        ser = New XmlSerializer(GetType(LanguageList))
-        o = ser.Deserialize(sr)
-        sr.Close()
+        Try
+            ser = New XmlSerializer(GetType(LanguageList))
+            o = ser.Deserialize(sr)
+        Finally
+            sr.Close()
+        End Try
 
         ll = DirectCast(o, LanguageList)
 
