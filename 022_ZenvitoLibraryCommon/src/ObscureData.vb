@@ -260,7 +260,7 @@ Public Class ObscureData
     End Function
 
     ''' <summary>
-    ''' Splits track data on the first ';' and the first '?'. Text before ';' is treated as
+    ''' Splits track data on the first ';' and the first '?' after it. Text before ';' is treated as
     ''' track 1, text between ';' and a later '?' as track 2, and text after '?' as track 3. If
     ''' that framing is not found but '=' appears, the whole input is handled as track 2.
     ''' Otherwise every digit run of 16 or more is masked 6/4.
@@ -288,9 +288,9 @@ Public Class ObscureData
                 If track1Start >= 0 Then
                     'Find start of Track2 or Track3
                     If inputTrackData.Length > track1Start + 1 Then
-                        ' IndexOf finds the first '?' in the whole string. A '?' that comes
-                        ' before the ';' therefore means no framed track 2 is taken.
-                        track2And3Start = inputTrackData.IndexOf("?")
+                        ' IndexOf finds the first '?' after the ';'. A '?' that comes
+                        ' before the ';' belongs to track 1 and stays in that part.
+                        track2And3Start = inputTrackData.IndexOf("?", track1Start + 1)
                         If track2And3Start > track1Start Then
                             track2 = inputTrackData.Substring(track1Start + 1, track2And3Start - track1Start - 1)
                             multiTracksEntered = True

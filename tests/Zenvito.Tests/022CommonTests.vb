@@ -86,4 +86,11 @@ Public Class CommonTests
         Assert.Equal("ref 12345 card 541333******0004", ObscureData.ObscureNumericStrings("ref 12345 card 5413330000000004", 13, 6, 4))
     End Sub
 
+    <Fact>
+    Public Sub ObscureDataMasksBothCardNumbersOfAFullSwipe()
+        Dim masked As String = ObscureData.ObscureTrackData("%B4111111111111111^SMITH/JOHN^3012101?;4111111111111111=3012101?")
+        Assert.DoesNotContain("4111111111111111", masked)
+        Assert.Contains(";411111******1111=3012101?", masked)
+    End Sub
+
 End Class
