@@ -13,7 +13,7 @@ Public Class ProcessUtils
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Enm_Warning_Condition, "cmdLine parameter value is a zero length string", 0, New ErrorInfo(), -1)
             Else
                 Try
-                    Dim shellProc As New Process()
+                    Using shellProc As New Process()
                     shellProc.StartInfo.FileName = exe
 
                     If arguments.Length > 0 Then
@@ -29,6 +29,7 @@ Public Class ProcessUtils
                     ' On .NET Framework, UseShellExecute defaults to True, so exe is resolved
                     ' by the shell.
                     shellProc.Start()
+                    End Using
                 Catch ex As Exception
                     ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
                 End Try
