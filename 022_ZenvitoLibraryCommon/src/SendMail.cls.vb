@@ -191,7 +191,7 @@ Public Class SendMail
         'Set values
         client.Host = _smtpIpAddress
         client.Port = _smtpPortNumber
-        client.EnableSsl = True
+        client.EnableSsl = _sslEncryption
         ' This callback is process-wide, so it also applies to every other TLS connection made
         ' through ServicePointManager in the same process.
         ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateCertificate
@@ -213,7 +213,7 @@ Public Class SendMail
         smtpPasswordInSecureString = New String(passwordBytes)
 
         ' An empty user id sends without credentials.
-        If _smtpUserid.Length > 0 Then
+        If _smtpUserid IsNot Nothing AndAlso _smtpUserid.Length > 0 Then
             client.Credentials = New Net.NetworkCredential(_smtpUserid, smtpPasswordInSecureString, _smtpDomain)
         End If
 
@@ -292,7 +292,7 @@ Public Class SendMail
         Const FAILURE As Integer = 1
         Dim y As Integer
         Dim mailClient As SmtpClient
-        Dim message As MailMessage
+        Dim message As MailMessage = Nothing
 
         Send = FAILURE 'assume failure
 
@@ -362,6 +362,8 @@ Public Class SendMail
 
                             'Send the message
                             mailClient.Send([message])
+                            message.Dispose()
+                            message = Nothing
 
                             'Incrment to next email address
                             i += 1
@@ -381,6 +383,7 @@ Public Class SendMail
                 ' Any exception, including one from mailClient.Send, ends the loop, so the
                 ' remaining recipients are not sent.
                 ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+                If message IsNot Nothing Then message.Dispose()
             End Try
 
         End If
@@ -396,7 +399,7 @@ Public Class SendMail
     Public Function Send(ByVal fromAddress As String, ByVal toAddress() As String, ByVal subjectText As String, ByVal bodyText As String, ByVal priority As SendPriority, ByVal attachment As String) As Integer
         Const FAILURE As Integer = 1
         Dim mailClient As SmtpClient
-        Dim message As MailMessage
+        Dim message As MailMessage = Nothing
 
         Send = FAILURE 'assume failure
 
@@ -439,6 +442,8 @@ Public Class SendMail
 
                             'Send the message
                             mailClient.Send(message)
+                            message.Dispose()
+                            message = Nothing
 
                             'Incrment to next email address
                             i += 1
@@ -454,6 +459,7 @@ Public Class SendMail
 
             Catch ex As Exception
                 ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+                If message IsNot Nothing Then message.Dispose()
             End Try
 
         End If
