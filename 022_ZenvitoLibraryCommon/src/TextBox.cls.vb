@@ -43,8 +43,8 @@ Public Class TextBox
                 'Remove the decimal point
                 textboxValue = textboxValue.Replace(decimalChar, "")
 
-                ' When the digits without the point do not convert to a value above zero, the
-                ' result is empty whatever key was pressed.
+                ' When the digits without the point do not convert to a value above zero, a
+                ' digit key starts a new amount and any other key gives an empty result.
                 If TextUtils.ConvertToDouble(textboxValue) > 0 Then
                     'Remove leading 0s
                     For d = 0 To textboxValue.Length - 1
@@ -75,7 +75,13 @@ Public Class TextBox
                     'Return result
                     FormatAmount = textboxValue
                 Else
-                    FormatAmount = ""
+                    Select Case keyAscii
+                        Case Asc("0") To Asc("9")
+                            'Numeric character pressed, so start the amount with it
+                            FormatAmount = CurrencyUtils.FormatAmount(CStr(Convert.ToChar(keyAscii)), currencyExponent)
+                        Case Else
+                            FormatAmount = ""
+                    End Select
                 End If
             End If
         End If
