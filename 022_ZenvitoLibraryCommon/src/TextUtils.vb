@@ -204,6 +204,10 @@ Public Class TextUtils
                     ' Remove negative sign
                     If value.Substring(0, 1) = "-" Then
                         value = value.Substring(1)
+                        ' A sign with no digits after it is not a number
+                        If value.Length = 0 Then
+                            result = False
+                        End If
                     End If
 
                     ' Convert to Ascii at the character level for comparison with acceptable characters 
@@ -864,9 +868,10 @@ Public Class TextUtils
         Try
             If (Not inputValue Is Nothing) AndAlso (inputValue.Length > 0) Then
                 ' The separator is removed only for the digit check. Double.Parse receives the
-                ' original text and uses cultureInfo. The check accepts only "." as a decimal
-                ' point, so "1.234,5" with separator "." fails and returns 0.
-                If IsNumeric(inputValue.Replace(separator, ""), True, True) Then
+                ' original text and uses cultureInfo. For the check, the culture's decimal mark is
+                ' read as ".", so "1.234,5" with separator "." passes when that mark is ",".
+                If IsNumeric(inputValue.Replace(separator, "").Replace( _
+                    System.Globalization.NumberFormatInfo.GetInstance(cultureInfo).NumberDecimalSeparator, "."), True, True) Then
                     result = Double.Parse(inputValue, cultureInfo)
                 End If
             End If
