@@ -39,6 +39,7 @@ Public Class VB6Wrapper
       End If
       Return inputString.Substring(extractFromPosition - 1, extractCharacterCount)
     Catch ex As ArgumentOutOfRangeException
+      If extractFromPosition - 1 >= inputString.Length Then Return ""
       Return inputString.Substring(extractFromPosition - 1)
     Catch ex As Exception
       Return ""
@@ -90,7 +91,7 @@ Public Class VB6Wrapper
   End Function
 
   Public Shared Function Left(inputString As String, extractCharacterCount As Integer) As String
-    Return inputString.Substring(0, extractCharacterCount)
+    Return inputString.Substring(0, Math.Min(extractCharacterCount, inputString.Length))
   End Function
 
   Public Shared Function Chr(asciiCode As Int16) As String

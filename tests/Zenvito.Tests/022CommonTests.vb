@@ -93,4 +93,10 @@ Public Class CommonTests
         Assert.Contains(";411111******1111=3012101?", masked)
     End Sub
 
+    <Fact>
+    Public Sub VB6WrapperLeftAndMidPastTheEndGiveWhatTheStringHolds()
+        Assert.Equal("ab", VB6Wrapper.Left("ab", 4))
+        Assert.Equal("", VB6Wrapper.Mid("ab", 4, 1))
+    End Sub
+
 End Class
