@@ -154,10 +154,10 @@ Public Class WindowsServices
                 ApplicationLog.logException(ex, ex.ErrorCode, _errorInfo)
                 _errorInfo.ErrorMessage = "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString
+                                    "Exception: " & Convert.ToString(ex.InnerException)
                 _errorInfo.ErrorMessage = "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString
+                                    "Exception: " & Convert.ToString(ex.InnerException)
             Catch ex As InvalidOperationException
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & _
                                     "" & ex.InnerException.Message, 0, _errorInfo)
@@ -286,10 +286,10 @@ Public Class WindowsServices
             Catch ex As ComponentModel.Win32Exception
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                    "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
                 _errorInfo.ErrorMessage = "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString
+                                    "Exception: " & Convert.ToString(ex.InnerException)
             Catch ex As InvalidOperationException
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & _
                                     "" & ex.InnerException.Message, 0, _errorInfo)
@@ -345,7 +345,7 @@ Public Class WindowsServices
             Next
         Catch ex As ComponentModel.Win32Exception
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & "Message: " & ex.Message & vbNewLine & _
-                                "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
         Catch ex As InvalidOperationException
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & "" & ex.InnerException.Message, 0, _errorInfo)
         Catch ex As System.Exception
@@ -400,10 +400,10 @@ Public Class WindowsServices
             Catch ex As ComponentModel.Win32Exception
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                    "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
                 _errorInfo.ErrorMessage = "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString
+                                    "Exception: " & Convert.ToString(ex.InnerException)
             Catch ex As InvalidOperationException
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & _
                                     "" & ex.InnerException.Message, 0, _errorInfo)
@@ -477,10 +477,10 @@ Public Class WindowsServices
                 End If
             Else
                 ' ErrorMessage is whatever the last failing call on this instance wrote. The
-                ' comparison is against the whole text, ignoring case only, so any other
-                ' wording goes to the failure branch.
+                ' text is searched for the already-running message, ignoring case only, so any
+                ' other wording goes to the failure branch.
                 Dim strError As String = _errorInfo.ErrorMessage
-                If UCase(strError) = "AN INSTANCE OF THE SERVICE IS ALREADY RUNNING." Then
+                If InStr(UCase(strError), "AN INSTANCE OF THE SERVICE IS ALREADY RUNNING.") > 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogInfo, "Service " & DisplayName & " on machine " & _
                                         ComputerName & " already started.", 0, _errorInfo)
                     Result = 0
@@ -533,10 +533,10 @@ Public Class WindowsServices
             Catch ex As ComponentModel.Win32Exception
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                    "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
                 _errorInfo.ErrorMessage = "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString
+                                    "Exception: " & Convert.ToString(ex.InnerException)
             Catch ex As InvalidOperationException
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & _
                                     "" & ex.InnerException.Message, 0, _errorInfo)
@@ -624,7 +624,7 @@ Public Class WindowsServices
             Next
         Catch ex As ComponentModel.Win32Exception
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & "Message: " & ex.Message & vbNewLine & _
-                                "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
         Catch ex As InvalidOperationException
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & "" & ex.InnerException.Message, 0, _errorInfo)
         Catch ex As System.Exception
@@ -675,7 +675,7 @@ Public Class WindowsServices
 
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                    "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
 
             Catch ex As InvalidOperationException
 
@@ -724,7 +724,7 @@ Public Class WindowsServices
 
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                     "Message: " & ex.Message & vbNewLine & _
-                                    "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                    "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
 
             Catch ex As InvalidOperationException
 
@@ -773,7 +773,7 @@ Public Class WindowsServices
         Catch ex As ComponentModel.Win32Exception
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, "Error Code: " & ex.ErrorCode & vbNewLine & _
                                 "Message: " & ex.Message & vbNewLine & _
-                                "Exception: " & ex.InnerException.ToString, 0, _errorInfo)
+                                "Exception: " & Convert.ToString(ex.InnerException), 0, _errorInfo)
         Catch ex As InvalidOperationException
             ApplicationLog.log(ApplicationLog.LogFileSeverity.LogException, ex.Message & vbNewLine & _
                                 "" & ex.InnerException.Message, 0, _errorInfo)
@@ -893,6 +893,7 @@ Public Class WindowsServices
                             ReDim Preserve _servicesUsed(serviceInfoCount)
                         End If
                         _servicesUsed(serviceInfoCount) = objService.ServiceName
+                        serviceInfoCount = serviceInfoCount + 1
                         ' A disabled service leaves rtrn unchanged. ErroronDisabledServices
                         ' only picks the log severity.
                         If IsServiceDisabled(objService.ServiceName) Then
@@ -1018,9 +1019,9 @@ Public Class WindowsServices
 
     ''' <summary>
     ''' Fills servicesList with local or remote services that are in the state for status, or in
-    ''' any state for AnyStatus. Each must also have an upper-cased display name matching the
-    ''' regex for tServiceControl. rtrn is set to 0 at the end of every loop pass, so a failure
-    ''' before the first pass or a failed detail lookup returns 1.
+    ''' any state for AnyStatus. Except with VIEW_ALL, each must also have an upper-cased
+    ''' display name matching the regex for tServiceControl. rtrn is set to 0 at the end of
+    ''' every loop pass, so a failure before the first pass or a failed detail lookup returns 1.
     ''' </summary>
     Public Function ReadServiceInformation(ByVal tServiceControl As ViewServices, ByVal computerName As String, ByVal status As ServiceStatus, ByRef servicesList As INSTALLED_SERVICES(), Optional ByVal servicePattern As String = "") As Integer
         Dim rtrn As Integer = 1
@@ -1075,12 +1076,11 @@ Public Class WindowsServices
 
             For Each objService In objSrvcCtlr
                 ApplicationLog.log(ApplicationLog.LogFileSeverity.LogInfo, "Service : " & objService.DisplayName)
-                If objService.Status.Equals(eStatus) OrElse _
-                    status = ServiceStatus.AnyStatus Then
-                    If System.Text.RegularExpressions.Regex.IsMatch(objService.DisplayName.ToUpper, strServicePattern) Then
-                        bFoundValidService = True
-                    End If
-                ElseIf (status = ServiceStatus.StartService OrElse status = ServiceStatus.AnyStatus) AndAlso tServiceControl = ViewServices.VIEW_ALL Then
+                If (objService.Status.Equals(eStatus) OrElse _
+                    status = ServiceStatus.AnyStatus) AndAlso _
+                    System.Text.RegularExpressions.Regex.IsMatch(objService.DisplayName.ToUpper, strServicePattern) Then
+                    bFoundValidService = True
+                ElseIf ((status = ServiceStatus.StartService AndAlso objService.Status.Equals(eStatus)) OrElse status = ServiceStatus.AnyStatus) AndAlso tServiceControl = ViewServices.VIEW_ALL Then
                     bFoundValidService = True
                 ElseIf objService.Status.Equals(eStatus) AndAlso tServiceControl = ViewServices.VIEW_ALL Then
                     bFoundValidService = True
@@ -1101,10 +1101,12 @@ Public Class WindowsServices
                     _stServices(_lServiceCount).strName = objService.ServiceName
                     _stServices(_lServiceCount).strDisplayName = objService.DisplayName
 
+                    Dim iDepCtr As Integer = 0
                     For Each objServiceDependents In objService.DependentServices
-                        ReDim Preserve _stServices(_lServiceCount).strDependentServices(iSrvcCtr)
-                        _stServices(_lServiceCount).strDependentServices(iSrvcCtr) = _
+                        ReDim Preserve _stServices(_lServiceCount).strDependentServices(iDepCtr)
+                        _stServices(_lServiceCount).strDependentServices(iDepCtr) = _
                         objServiceDependents.ServiceName.ToString()
+                        iDepCtr = iDepCtr + 1
                         iSrvcCtr = iSrvcCtr + 1
                     Next
                     ApplicationLog.log(ApplicationLog.LogFileSeverity.LogInfo, "Populating info for service : " & objService.DisplayName)
@@ -1367,6 +1369,7 @@ Public Class WindowsServices
         Catch ex As System.Exception
             ApplicationLog.logException(ex, , _errorInfo)
         Finally
+            If objProcess IsNot Nothing Then objProcess.Dispose()
             objProcess = Nothing
         End Try
         Return rtrn
