@@ -67,9 +67,9 @@ Partial Public Class EncryptedSocketDevice
         Dim ipLocalEp As New IPEndPoint(address, _connectionInfo.RemotePortNumber)
         Try
 #If OSNamespace = "Posix" Then
-            _socket = New TcpClient(address.ToString, _connectionInfo.RemotePortNumber)
+            _socket.Connect(ipLocalEp)
 #Else
-            _socket = New TcpClient(address.ToString, _connectionInfo.RemotePortNumber)
+            _socket.Connect(ipLocalEp)
 #End If
         Catch ex As System.ArgumentNullException
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -126,6 +126,10 @@ Partial Public Class EncryptedSocketDevice
                     Catch ex As Exception
                         ApplicationLog.LogException(ex, 0, _errorInfo, -1)
                     End Try
+                    If result <> 0 Then
+                        If _sslStream IsNot Nothing Then _sslStream.Close()
+                        _socket.Close()
+                    End If
                 End If
             Catch err As SocketException
                 ApplicationLog.LogException(err, 0, _errorInfo, -1)
@@ -262,7 +266,7 @@ Partial Public Class EncryptedSocketDevice
                     ' A 5 ms timeout makes this probe read return quickly when no data is pending,
                     ' so a timeout still counts as intact if Connected is True.
                     _socket.ReceiveTimeout = 5 'Millisec.
-                    _sslStream.Read(buf, 0, buf.Length)
+                    _socket.Client.Receive(buf, 0, buf.Length, SocketFlags.Peek)
                     result = _socket.Connected
                 Catch ex As SocketException
                     If ex.ErrorCode = 10060 Then '10060 = connection timeout
@@ -380,8 +384,11 @@ Partial Public Class EncryptedSocketDevice
                 attempts += 1
             Loop
         Catch ex1 As ArgumentNullException
+            ApplicationLog.LogException(ex1, 0, _errorInfo, -1)
         Catch ex2 As ArgumentOutOfRangeException
+            ApplicationLog.LogException(ex2, 0, _errorInfo, -1)
         Catch ex3 As ArgumentException
+            ApplicationLog.LogException(ex3, 0, _errorInfo, -1)
         Catch exBase As SocketException
             ApplicationLog.LogException(exBase, 0, _errorInfo, -1)
         End Try
@@ -399,7 +406,11 @@ Partial Public Class EncryptedSocketDevice
 
         Try
             ' Shutdown ends both directions before Close releases the socket.
-            _socket.Client.Shutdown(SocketShutdown.Both)
+            Try
+                _socket.Client.Shutdown(SocketShutdown.Both)
+            Catch ignore As SocketException
+                ' The link is already down; closing still proceeds
+            End Try
             _socket.Client.Blocking = True
             _socket.Close()
 
@@ -440,11 +451,12 @@ Partial Public Class EncryptedSocketDevice
         End If
 
         result = InternalSend(outgoingData, 0)
-        ' Runs only after a failed write, sleeping MaxWriteTimeout ms per pass. Example: 3
-        ' attempts at 200 ms wait 600 ms before returning.
+        ' Runs only after a failed write, sleeping MaxWriteTimeout ms before each new write.
+        ' Example: 3 attempts at 200 ms wait up to 600 ms.
         Do While attempts < _connectionInfo.SendAttempts And result = 1
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Waiting for data to be sent", 0, Nothing, -1)
             If _connectionInfo.MaxWriteTimeout > 0 Then Thread.Sleep(_connectionInfo.MaxWriteTimeout)
+            result = InternalSend(outgoingData, 0)
             attempts += 1
         Loop
 
