@@ -100,8 +100,8 @@ Public Class HttpSSLListener
             Dim headerValues As New Text.StringBuilder("")
             Dim requestDetails As New Text.StringBuilder("")
             Dim result_ As String = ""
-            ' Cleared only after the response has been written, so an exception in between leaves
-            ' it set.
+            ' Cleared after the response has been written, and again in the Finally block so an
+            ' exception in between does not leave it set.
             _isTransactioninProgress = True
 
             'log this information
@@ -133,7 +133,16 @@ Public Class HttpSSLListener
             _isTransactioninProgress = False
         Catch ex As Exception
             ApplicationLog.LogException(ex, , New ErrorInfo)
+            If response IsNot Nothing Then
+                Try
+                    response.StatusCode = CType(HttpStatusCode.InternalServerError, Int32)
+                    response.Close()
+                Catch
+                    response.Abort()
+                End Try
+            End If
         Finally
+            _isTransactioninProgress = False
             ' Make sure to always call the next get context or the service will not recieve requests
             ListenForRequests()
         End Try

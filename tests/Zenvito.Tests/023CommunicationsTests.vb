@@ -164,4 +164,31 @@ Public Class CommunicationsTests
         Assert.Equal("HI", received.Single())
     End Sub
 
+    ' A request whose handler throws is answered with an error status, not left waiting.
+    <Fact>
+    Public Sub HttpListenerAnswersARequestWhoseHandlerFails()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim url As String = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
+        probe.Stop()
+        Dim listener As New HttpSSLListener(New HttpListenerParameters With {.Prefix = url},
+                                            Function(body As String) As String
+                                                Throw New InvalidOperationException("handler failed")
+                                            End Function)
+        listener.StartServer()
+        Try
+            Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
+            request.Method = "POST"
+            request.Timeout = 5000
+            Using body As New IO.StreamWriter(request.GetRequestStream())
+                body.Write("<Request />")
+            End Using
+            Dim failure As WebException = Assert.Throws(Of WebException)(Sub() request.GetResponse())
+            Assert.Equal(WebExceptionStatus.ProtocolError, failure.Status)
+            Assert.Equal(HttpStatusCode.InternalServerError, CType(failure.Response, HttpWebResponse).StatusCode)
+        Finally
+            listener.StopServer()
+        End Try
+    End Sub
+
 End Class
