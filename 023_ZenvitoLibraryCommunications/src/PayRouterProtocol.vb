@@ -124,6 +124,7 @@ Public Class PayRouterProtocol
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Timed out reading packet from device", 0, _errorInfo, -1)
             ElseIf (_cancel) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationWarning, "Read cancelled", 0, Nothing, -1)
+                _cancel = False
                 returnCode = 2
             ElseIf commandReceived Then
                 If isEncryptedPacket = False Then
