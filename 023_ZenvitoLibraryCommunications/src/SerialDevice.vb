@@ -97,9 +97,9 @@ Friend Class SerialDevice : Implements IDevice
                 ApplicationLog.LogException(ex, 0, _errorInfo, -1)
             Catch ex As TimeoutException
                 ApplicationLog.LogException(ex, 0, _errorInfo, -1)
-                ' A write timeout still counts as success here, so Send goes on to wait for
-                ' BytesToWrite to drain rather than failing at once.
-                returnValue = 0
+                ' A write timeout counts as failure here, since the unsent remainder is not
+                ' written and Send must not report success.
+                returnValue = 1
             End Try
         End If
 
