@@ -357,7 +357,7 @@ Friend Class SocketDevice
                         _socket.SendTimeout = _connectionInfo.MaxWriteTimeout
                         _socket.ReceiveTimeout = _connectionInfo.MaxReadTimeout
                         ' If the Linger option is enabled with a zero time-out interval, Close() releases the port immediately. Pending data is not sent
-                        _socket.LingerState.LingerTime = 1
+                        _socket.LingerState = New LingerOption(_socket.LingerState.Enabled, 1)
                         ' This handle text serves as the connection identifier, as in
                         ' InternalConnect.
                         _socketNumber = TextUtils.ConvertToInt(CStr(CInt(_socket.Handle)))
@@ -548,7 +548,11 @@ Friend Class SocketDevice
             Try
                 ' Shutdown the socket and close it after releasing any managed resources. When the calling application is fully complete with the socket it must call Close() to close it.
                 ' Retrieve any pending data before the close
-                _socket.Shutdown(SocketShutdown.Both)
+                Try
+                    _socket.Shutdown(SocketShutdown.Both)
+                Catch ignore As SocketException
+                    ' The link is already down or was never up; closing still proceeds
+                End Try
                 _socket.Blocking = True
                 _socket.Close()
                 _socket = Nothing
