@@ -52,6 +52,7 @@ Public Class SocketListener
                 _socketListenerArray = New ArrayList
                 ' Listens on all local interfaces at the configured port.
                 _tcpServer = New TcpListener(IPAddress, _connectionInfo.PortNumber)
+                _stopServer = False
                 _tcpServer.Start()
                 ServerStartThread()
             End If
@@ -104,7 +105,7 @@ Public Class SocketListener
         If _stopServer = False Then
             Try
                 socket = _tcpServer.EndAcceptSocket(result)
-                socket.LingerState.LingerTime = 1
+                socket.LingerState = New LingerOption(True, 1)
                 ' A new parameters object is made for each connection. The field holds only the
                 ' latest one.
                 _socketDeviceParameters = New SocketDeviceParameters
@@ -119,11 +120,14 @@ Public Class SocketListener
                     ' used.
                     _acceptIncoming.Invoke(dev)
                 End If
-                ' The next accept is posted only when every step above succeeded.
-                ListenForClient()
             Catch ex As Exception
                 ApplicationLog.Log(LogFileSeverity._error, "Exception Occurred in SocketListener.AcceptConnections" & ex.Message, 0, Nothing, -1)
+                If socket Is Nothing = False Then
+                    socket.Close()
+                End If
             End Try
+            ' The next accept is posted whether or not the steps above succeeded.
+            ListenForClient()
         End If
     End Sub
 

@@ -14,15 +14,17 @@ Public Class CommunicationsTests
     Private ReadOnly _listener As SocketListener
     Private ReadOnly _client As Device
     Private _server As Device
+    Private ReadOnly _port As Integer
+    Private _failAccept As Boolean
 
     Public Sub New()
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        _port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        _listener = New SocketListener(New SocketListenerParameters With {.PortNumber = port}, AddressOf Accept)
+        _listener = New SocketListener(New SocketListenerParameters With {.PortNumber = _port}, AddressOf Accept)
         _listener.StartServer()
-        _client = New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = port}, AddressOf Sanitise)
+        _client = New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = _port}, AddressOf Sanitise)
         _client.Configure()
         Assert.Equal(0, _client.Connect())
         Dim deadline As DateTime = DateTime.Now.AddSeconds(5)
@@ -32,6 +34,10 @@ Public Class CommunicationsTests
     End Sub
 
     Private Function Accept(ByRef device As Device) As Integer
+        If _failAccept Then
+            _failAccept = False
+            Throw New InvalidOperationException("handler failed")
+        End If
         Volatile.Write(_server, device)
         Return 0
     End Function
@@ -78,6 +84,27 @@ Public Class CommunicationsTests
         Assert.True(_server.Connected())
         Assert.Equal(0, _client.Send(New Byte() {1, 2, 3}))
         Assert.Equal(New Byte() {1, 2, 3}, ReadRaw(_server, 3))
+    End Sub
+
+    ' A connection whose handling throws does not stop the listener: the next one is handed over.
+    <Fact>
+    Public Sub SocketListenerGoesOnAcceptingAfterAConnectionFails()
+        Dim first As Device = _server
+        _failAccept = True
+        Dim clients As New List(Of Device)
+        For attempt As Integer = 1 To 2
+            clients.Add(New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = _port}, AddressOf Sanitise))
+            clients.Last().Configure()
+            Assert.Equal(0, clients.Last().Connect())
+        Next
+        Dim deadline As DateTime = DateTime.Now.AddSeconds(5)
+        While Volatile.Read(_server) Is first AndAlso DateTime.Now < deadline
+            Thread.Sleep(10)
+        End While
+        clients.ForEach(Sub(client) client.Disconnect())
+        first.Disconnect()
+        Assert.False(_failAccept)
+        Assert.NotSame(first, Volatile.Read(_server))
     End Sub
 
     <Fact>
