@@ -372,7 +372,9 @@ Public Class WebSocketDevice
         If (Not (_connectionInfo.Socket) Is Nothing) Then
 
           _webSocket = _connectionInfo.Socket
-          _webSocket.Options.KeepAliveInterval = New TimeSpan(0, 0, 0, _connectionInfo.ConnectTimeout)
+          If (_webSocket.State = WebSocketState.None) Then
+            _webSocket.Options.KeepAliveInterval = New TimeSpan(0, 0, 0, _connectionInfo.ConnectTimeout)
+          End If
 
           If (_webSocket.State = WebSocketState.Open) Then
             _connected = True
@@ -399,9 +401,10 @@ Public Class WebSocketDevice
         'Try to connect to a websocket
         Do While ((attemptCount < _connectionInfo.ConnectionAttempts) And (result = 1))
 
+          _webSocket = New System.Net.WebSockets.ClientWebSocket
           _webSocket.Options.KeepAliveInterval = New TimeSpan(0, 0, 0, _connectionInfo.ConnectTimeout)
 
-          If (InternalConnect(ipAddresses(maxAttempts)) <> 0) Then
+          If (InternalConnect(ipAddresses(maxAttempts - attemptCount Mod (maxAttempts + 1))) <> 0) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Connection attempt (", CStr(attemptCount + 1), ") failed.", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
           Else
             _connected = True
@@ -414,20 +417,22 @@ Public Class WebSocketDevice
       End If
 
     Catch ex As ArgumentNullException
-
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As ArgumentOutOfRangeException
-
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As ArgumentException
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As OperationCanceledException
-
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As ObjectDisposedException
-
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As AggregateException
+      ApplicationLog.LogException(ex, 0, _errorInfo, -1)
 
     Catch ex As Exception
       ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -472,7 +477,7 @@ Public Class WebSocketDevice
 
     'Send the data
     bytesSent = InternalSend(outgoingData, 0)
-    If (bytesSent = -1) Then
+    If (bytesSent <= 0) Then
       ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed sending data", 0, _errorInfo, -1)
       Return result
     ElseIf (bytesSent = outgoingData.Length) Then
@@ -630,6 +635,7 @@ Public Class WebSocketDevice
 
       _webSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, "Disconnect", cts.Token).Wait()
 
+      _connected = False
       result = 0
 
     Catch ex As Exception
@@ -656,7 +662,7 @@ Public Class WebSocketDevice
       Dim cts As Object = New CancellationTokenSource
       cts.CancelAfter(_connectionInfo.ConnectTimeout)
 
-      _webSocket.CloseAsync(WebSocketCloseStatus.Empty, "ShutdownSocket", cts.Token).Wait()
+      _webSocket.CloseAsync(WebSocketCloseStatus.Empty, Nothing, cts.Token).Wait()
 
       result = 0
 
