@@ -74,8 +74,6 @@ Public Class WebSocketDeviceParameters
 
         End If
 
-        connectionString.Append("ws://")
-
         Return connectionString.ToString()
 
     End Function
