@@ -53,7 +53,7 @@ Public Class XmlProtocol
 
     ''' <summary>
     ''' Returns 0 when text with an extractable schema name arrives, 2 when Cancel has been called,
-    ''' and 3 on timeout with nothing read. A device or buffer read error gives 1.
+    ''' and 3 on timeout with no such text read. A device or buffer read error gives 1.
     ''' </summary>
     Public Function ReadPacket(ByRef packet As String) As Integer Implements IProtocol.ReadPacket
 
@@ -82,7 +82,7 @@ Public Class XmlProtocol
             timeoutTime = DateTime.Now.AddMilliseconds(_parameters.ReadPacketTimeout)
 
             'Keep polling until we get a packet or we've hit the timeout or there is a serious error
-            While DateTime.Compare(DateTime.Now, timeoutTime) < 0 And Not packetRead
+            While DateTime.Compare(DateTime.Now, timeoutTime) < 0 And Not packetRead And Not _cancel
 
                 ' Pumps the Windows Forms message queue during the busy poll, so UI event handlers
                 ' can run re-entrantly here.
@@ -123,8 +123,6 @@ Public Class XmlProtocol
                         ' Whitespace-only text keeps the loop polling.
                         If packet.Trim <> "" Then
 
-                            packetDetected = True
-
                             'CLF
                             _device.LogData(Device.LogCommunicationsType.LogReadData, Nothing, rawData, Nothing, Nothing)
 
@@ -132,6 +130,7 @@ Public Class XmlProtocol
                             ' ValidateXML does not change the status.
                             If CommunicationUtils.ExtractSchemaName(packet, schemaName) = 0 Then
                                 CommunicationUtils.ValidateXML(packet, _parameters.XSDLocation, schemaName)
+                                packetDetected = True
                                 Exit While
                             End If
 
@@ -152,6 +151,7 @@ Public Class XmlProtocol
             ElseIf _cancel Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Read cancelled", 0, Nothing, -1)
                 status = 2
+                _cancel = False
             ElseIf packetDetected Then
                 status = 0
             End If
@@ -241,14 +241,15 @@ Public Class XmlProtocol
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Not connected", 0, _errorInfo, -1)
         Else
 
-            ' The prefix is the character count of the trimmed text as an Int32, reversed from
+            ' The prefix is the byte count of the UTF-8 text as an Int32, reversed from
             ' BitConverter's little-endian order. For example, 300 gives 2C 01 00 00, which is
             ' sent as 00 00 01 2C.
             If (_parameters.IsOPIImplementation) Then
-                sizeInBytes = BitConverter.GetBytes(packet.Trim().Length())
+                data = TextUtils.GetUtf8ByteArray(packet)
+                sizeInBytes = BitConverter.GetBytes(data.Length)
                 sizeInBytes = ReverseBytes(sizeInBytes)
 
-                data = ByteArrayUtils.Concatenate(sizeInBytes, TextUtils.GetUtf8ByteArray(packet), Nothing)
+                data = ByteArrayUtils.Concatenate(sizeInBytes, data, Nothing)
             Else
                 data = TextUtils.GetUtf8ByteArray(packet)
             End If
@@ -300,7 +301,7 @@ Public Class XmlProtocol
 
 
     ''' <summary>
-    ''' The flag is never reset, so every later read on this instance also reports cancellation.
+    ''' The flag is cleared once a read has reported the cancellation.
     ''' </summary>
     Public Sub Cancel() Implements IProtocol.Cancel
         _cancel = True
