@@ -228,7 +228,7 @@ Public Class ZontalkProtocol
                     'extract 2 bh and packet itself
 
                     'Read the input buffer
-                    If _device.InputBufferSize > 2 Then
+                    If _device.InputBufferSize > 2 OrElse tempBuffer IsNot Nothing Then
 
                         'We have enough bytes. 2BH not extracted yet
                         If tempBuffer Is Nothing Then
@@ -255,15 +255,16 @@ Public Class ZontalkProtocol
                         ElseIf Not inputData Is Nothing Then
                             ' The last two bytes are the received CRC. For a 10-byte payload, the
                             ' CRC is computed over bytes 0 to 7 and compared with bytes 8 and 9.
-                            arrCrc = ByteArrayUtils.Extract(inputData, inputData.Length - 2, inputData.Length - 1)
+                            arrActualCrc = Nothing
 
                             If inputData.Length > 2 Then
+                                arrCrc = ByteArrayUtils.Extract(inputData, inputData.Length - 2, inputData.Length - 1)
                                 arrActualCrc = CheckCharacters.CalculateCRC16(ByteArrayUtils.Extract(inputData, 0,
                                                                                                      inputData.Length - 3),
                                                                               CheckCharacters.Crc16Type.Standard)
                             End If
 
-                            If inputData.Length >= 2 _
+                            If arrActualCrc IsNot Nothing _
                                 AndAlso (arrCrc.SequenceEqual(arrActualCrc)) Then
                                 _device.Send(Construct2BHPacket(ACK))
                                 LogData(Device.LogCommunicationsType.LogSentData, Nothing, Construct2BHPacket(ACK), Nothing)
@@ -280,6 +281,11 @@ Public Class ZontalkProtocol
                                 tempBuffer = Nothing
                                 packet = Nothing
                                 packetDetected = False
+                            Else
+                                ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Maximum NAK count reached", 0, _errorInfo, -1)
+                                packet = Nothing
+                                packetDetected = False
+                                packetRead = True
                             End If
 
                         End If
