@@ -8,8 +8,8 @@ Imports Zenvito.Library.Common
 
 ''' <summary>
 ''' Wraps an IDataRecord so that reads never throw for bad names, DBNull or type mismatches.
-''' Each typed getter logs the problem and returns its type's default instead. The one exception
-''' is GetDoubleValue, described there.
+''' Each typed getter logs the problem and returns its type's default instead. GetDoubleValue
+''' also tries a float read before doing so.
 ''' </summary>
 Public Class DatabaseRecord
 
@@ -277,7 +277,12 @@ Public Class DatabaseRecord
                 End If
             End If
         Catch fex As InvalidCastException
-            GetDoubleValue = Me._dataRecord.GetFloat(i)
+            Try
+                GetDoubleValue = Me._dataRecord.GetFloat(i)
+            Catch gex As Exception
+                ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error_, TextUtils.Concatenate("FieldName=", fieldName))
+                ApplicationLog.LogException(gex)
+            End Try
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error_, TextUtils.Concatenate("FieldName=", fieldName))
             ApplicationLog.LogException(ex)
