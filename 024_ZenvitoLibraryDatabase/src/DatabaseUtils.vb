@@ -253,7 +253,7 @@ Public Class DatabaseUtils
             Return returnValue
         End If
 
-        fieldDefinition.AddField(returnFieldName, SqlFieldDefinition.FieldType.FieldTypeInteger, 0)
+        fieldDefinition.AddField(returnFieldName, SqlFieldDefinition.FieldType.FieldTypeString, 0)
 
         sql.Append("SELECT ")
         sql.Append(returnFieldName)
@@ -461,18 +461,24 @@ Public Class DatabaseUtils
 
             Dim myKey As String
 
-            For Each myKey In My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False).GetValueNames
-                If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
-                    found = True
+            Using machineKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False)
+                If machineKey IsNot Nothing Then
+                    For Each myKey In machineKey.GetValueNames
+                        If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
+                            found = True
+                        End If
+                    Next
                 End If
-            Next
+            End Using
 
             If Not found Then
-                For Each myKey In My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False).GetValueNames
-                    If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
-                        found = True
-                    End If
-                Next
+                Using userKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False)
+                    For Each myKey In userKey.GetValueNames
+                        If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
+                            found = True
+                        End If
+                    Next
+                End Using
             End If
 
             If found Then returnValue = 0
