@@ -8,6 +8,7 @@ Friend Class OdbcDatabaseReader
     Private _transaction As OdbcTransaction
     Private _transactional As Boolean = False
     Private _reader As OdbcDataReader
+    Private _command As OdbcCommand
     Private _errorInfo As ErrorInfo
     Private _cancelQuery As Boolean = False
     Private _executionTime As Integer = 0
@@ -33,6 +34,11 @@ Friend Class OdbcDatabaseReader
 
     Public Sub CloseReader() Implements IDatabaseReader.CloseReader
         If _reader IsNot Nothing AndAlso Not _reader.IsClosed Then _reader.Close()
+        _reader = Nothing
+        If _command IsNot Nothing Then
+            _command.Dispose()
+            _command = Nothing
+        End If
     End Sub
 
     Public Function GetDataTable() As System.Data.DataTable Implements IDatabaseReader.GetDataTable
@@ -49,6 +55,7 @@ Friend Class OdbcDatabaseReader
             retDataTable.Load(_reader)
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+            retDataTable = Nothing
         End Try
 
 
@@ -69,7 +76,10 @@ Friend Class OdbcDatabaseReader
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "_connection object is nothing", 0, _errorInfo, -1)
             ElseIf _connection.State() = ConnectionState.Open Then
 
+                CloseReader()
+
                 Dim command As OdbcCommand = New OdbcCommand
+                _command = command
 
                 queryParameters.PopulateOdbcCommandParameters(command)
 
@@ -118,6 +128,8 @@ Friend Class OdbcDatabaseReader
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "_connection object is nothing", 0, _errorInfo, -1)
             ElseIf _connection.State() = ConnectionState.Open Then
 
+                CloseReader()
+
                 Dim command As OdbcCommand
 
                 If _transactional Then
@@ -125,6 +137,7 @@ Friend Class OdbcDatabaseReader
                 Else
                     command = New OdbcCommand(sql, _connection)
                 End If
+                _command = command
 
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.DebugSeverity, sql, 0, Nothing, -1)
 
@@ -172,7 +185,7 @@ Friend Class OdbcDatabaseReader
         Get
             Dim returnValue As Boolean
 
-            If _connection Is Nothing Then
+            If _connection Is Nothing OrElse _reader Is Nothing Then
                 returnValue = False
             Else
                 returnValue = _reader.HasRows
