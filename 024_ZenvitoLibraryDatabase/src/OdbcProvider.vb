@@ -110,7 +110,7 @@ Friend Class OdbcProvider
     End Sub
 
     Public Function ExecuteNonQuery(ByVal sql As String, ByVal asyncExecute As Boolean) As Integer Implements IDatabaseProvider.ExecuteNonQuery
-        Dim odbcCommand As OdbcCommand
+        Dim odbcCommand As OdbcCommand = Nothing
         ExecuteNonQuery = -1
         Try
             If sql Is Nothing Then
@@ -143,6 +143,8 @@ Friend Class OdbcProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If odbcCommand IsNot Nothing Then odbcCommand.Dispose()
         End Try
 
     End Function
@@ -152,7 +154,7 @@ Friend Class OdbcProvider
     ''' A Nothing queryParameters raises inside the Try, is logged, and the method returns -1.
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal sql As String, ByVal asyncExecute As Boolean, ByRef queryParameters As QueryParameters) As Integer Implements IDatabaseProvider.ExecuteNonQuery
-        Dim odbcCommand As OdbcCommand
+        Dim odbcCommand As OdbcCommand = Nothing
         ExecuteNonQuery = -1
         Try
             If sql Is Nothing Then
@@ -188,13 +190,15 @@ Friend Class OdbcProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If odbcCommand IsNot Nothing Then odbcCommand.Dispose()
         End Try
 
     End Function
 
 
     Public Function ExecuteScaler(ByVal sql As String, ByRef retrievedValue As String, ByRef fieldDefinition As SqlFieldDefinition) As Integer Implements IDatabaseProvider.ExecuteScaler
-        Dim odbcCommand As OdbcCommand
+        Dim odbcCommand As OdbcCommand = Nothing
         ExecuteScaler = 1
         Try
             If sql Is Nothing Then
@@ -223,13 +227,15 @@ Friend Class OdbcProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If odbcCommand IsNot Nothing Then odbcCommand.Dispose()
         End Try
 
     End Function
 
 
     Public Function ExecuteScaler(ByVal sql As String, ByRef retrievedValue As String, ByRef fieldDefinition As SqlFieldDefinition, ByRef queryParameters As QueryParameters) As Integer Implements IDatabaseProvider.ExecuteScaler
-        Dim odbcCommand As OdbcCommand
+        Dim odbcCommand As OdbcCommand = Nothing
         ExecuteScaler = 1
         Try
             If sql Is Nothing Then
@@ -261,6 +267,8 @@ Friend Class OdbcProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If odbcCommand IsNot Nothing Then odbcCommand.Dispose()
         End Try
 
     End Function
