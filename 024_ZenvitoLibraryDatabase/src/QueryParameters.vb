@@ -4,6 +4,7 @@ Option Strict On
 Imports System.Data.Odbc
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
+Imports System.Linq
 Imports Zenvito.Library.Common
 
 ''' <summary>
@@ -236,7 +237,8 @@ Public Class QueryParameters
             sqlParameterized = sqlQuery
 
             '/ Find all parameters in the query and replace them with ?
-            For n = 0 To _parameterCount - 1
+            '/ Longer names are replaced first so a name that is a prefix of another does not split it.
+            For Each n In Enumerable.Range(0, _parameterCount).OrderByDescending(Function(i) _parameters(i).name.Length)
                 ' Every occurrence of a name becomes its own "?", e.g. "WHERE a=@a AND b=@b" gives
                 ' "WHERE a=? AND b=?". Because binding is positional, each name must appear once
                 ' and in the order added.
@@ -257,8 +259,8 @@ Public Class QueryParameters
             Dim n As Integer = 0
             sqlForLogging = parameterizedSql
 
-            '/ For each parameter, replace the name with the corresponding value
-            For n = 0 To _parameterCount - 1
+            '/ For each parameter, longest name first, replace the name with the corresponding value
+            For Each n In Enumerable.Range(0, _parameterCount).OrderByDescending(Function(i) _parameters(i).name.Length)
                 ' The mask has a fixed length, so the trace does not reveal the length of the
                 ' value either.
                 If _parameters(n).sensitive = True Then
@@ -278,7 +280,7 @@ Public Class QueryParameters
     '/ in the value doubled so that it can't end the string.
     Public Function GetSqlForExecution(parameterizedSql As String) As String
         Dim sql As String = parameterizedSql
-        For n As Integer = 0 To _parameterCount - 1
+        For Each n As Integer In Enumerable.Range(0, _parameterCount).OrderByDescending(Function(i) _parameters(i).name.Length)
             sql = sql.Replace(_parameters(n).name, "'" & _parameters(n).value.ToString().Replace("'", "''") & "'")
         Next
         Return sql

@@ -115,4 +115,14 @@ Public Class DatabaseTests
         Assert.Equal("UPDATE Clients_T SET Checksum='**********' WHERE ClientName='Shop'", p.GetSqlForLogging(sql))
     End Sub
 
+    <Fact>
+    Public Sub AParameterNameThatStartsAnotherKeepsTheOtherWhole()
+        Dim p As New QueryParameters
+        p.AddParameter("@client", SqlFieldDefinition.FieldType.STRING, "till 1")
+        p.AddParameter("@clientId", SqlFieldDefinition.FieldType.INTEGER, 90001)
+        Dim sql As String = "SELECT COUNT(*) FROM Clients_T WHERE ClientName=@client AND ClientId=@clientId"
+        Assert.Equal("SELECT COUNT(*) FROM Clients_T WHERE ClientName=? AND ClientId=?", p.GetOdbcParameterizedQuery(sql))
+        Assert.Equal("SELECT COUNT(*) FROM Clients_T WHERE ClientName='till 1' AND ClientId='90001'", p.GetSqlForExecution(sql))
+    End Sub
+
 End Class
