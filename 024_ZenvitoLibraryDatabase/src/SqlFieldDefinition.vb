@@ -208,7 +208,7 @@ Public Class SqlFieldDefinition
 
     Public Function GetFieldType(fieldIndex As Integer) As FieldType
         Dim type As FieldType = FieldType.FieldTypeUnknown
-        If (fieldIndex + 1) > _fieldCount Then
+        If fieldIndex < 0 Or (fieldIndex + 1) > _fieldCount Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Invalid field index value (", CStr(fieldIndex), ")"), 0, New ErrorInfo())
         Else
             type = _fields(fieldIndex).type
@@ -220,7 +220,7 @@ Public Class SqlFieldDefinition
     Public Function GetFieldMaxLength(fieldIndex As Integer) As Integer
         Dim value As Integer = 0
 
-        If (fieldIndex + 1) > _fieldCount Then
+        If fieldIndex < 0 Or (fieldIndex + 1) > _fieldCount Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Invalid field index value (", CStr(fieldIndex), ")"), 0, New ErrorInfo())
         Else
             value = _fields(fieldIndex).maxStringLength
