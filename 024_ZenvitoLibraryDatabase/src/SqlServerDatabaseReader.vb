@@ -54,6 +54,7 @@ Friend Class SqlServerDatabaseReader
                 _reader.Close()
             End If
         End If
+        _reader = Nothing
     End Sub
 
 
@@ -76,6 +77,7 @@ Friend Class SqlServerDatabaseReader
                 table.Load(_reader)
             Catch ex As Exception
                 ApplicationLog.LogException(ex, 0, _errorInfo)
+                table = Nothing
             End Try
         End If
 
@@ -95,6 +97,7 @@ Friend Class SqlServerDatabaseReader
 
         Try
             _executionTime = 0
+            _cancelQuery = False
 
             If sql Is Nothing Or fieldDefinition Is Nothing Or queryParameters Is Nothing Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", _
@@ -105,6 +108,8 @@ Friend Class SqlServerDatabaseReader
                            0, _errorInfo)
                 Else
                     If _connection.State = ConnectionState.Open Then
+
+                        CloseReader()
 
                         '/ Create the query parameters
                         command = New SqlCommand()
@@ -167,8 +172,13 @@ Friend Class SqlServerDatabaseReader
                                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Sql execution timedout ", 0, _errorInfo)
                                 End If
 
-                                '/ In any of these cases, we don't set _reader to nothing because we attempt to read from
-                                '/ the stream by retrieving records, and that would generate an ugly error
+                                '/ In any of these cases, the pending reader is ended; _reader stays nothing, so
+                                '/ retrieving records returns nothing instead of rows from an earlier query
+                                Try
+                                    command.EndExecuteReader(asyncResult).Close()
+                                Catch ex As Exception
+                                    '/ A cancelled execution normally ends with an exception here
+                                End Try
 
                                 returnValue = -1
                             Else
@@ -206,6 +216,7 @@ Friend Class SqlServerDatabaseReader
 
         Try
             _executionTime = 0
+            _cancelQuery = False
 
             If sql Is Nothing Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo)
@@ -214,6 +225,8 @@ Friend Class SqlServerDatabaseReader
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "_connection object is nothing", 0, _errorInfo)
                 Else
                     If _connection.State = ConnectionState.Open Then
+
+                        CloseReader()
 
                         If _transactional Then
                             command = New SqlCommand(sql, _connection, _transaction)
@@ -260,8 +273,13 @@ Friend Class SqlServerDatabaseReader
                                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Sql execution timedout ", 0, _errorInfo)
                                 End If
 
-                                '/ In any of these cases, we don't set _reader to nothing because we attempt to read from
-                                '/ the stream by retrieving records, and that would generate an ugly error
+                                '/ In any of these cases, the pending reader is ended; _reader stays nothing, so
+                                '/ retrieving records returns nothing instead of rows from an earlier query
+                                Try
+                                    command.EndExecuteReader(asyncResult).Close()
+                                Catch ex As Exception
+                                    '/ A cancelled execution normally ends with an exception here
+                                End Try
 
                                 returnValue = -1
                             Else
@@ -307,7 +325,7 @@ Friend Class SqlServerDatabaseReader
 
     Public ReadOnly Property HaveRecords() As Boolean Implements IDatabaseReader.HaveRecords
         Get
-            If _connection IsNot Nothing Then
+            If _connection IsNot Nothing And _reader IsNot Nothing Then
                 Return _reader.HasRows
             Else
                 Return False
