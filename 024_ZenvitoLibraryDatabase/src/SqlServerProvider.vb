@@ -242,6 +242,7 @@ Friend Class SqlServerProvider
 
                 Dim startQueryTime As DateTime
                 startQueryTime = Date.Now()
+                _cancelQuery = False
                 returnedAsyncResult = cmd.BeginExecuteNonQuery()
 
                 ' Polls every 100 ms and pumps the Windows Forms message queue. This keeps the
@@ -255,9 +256,13 @@ Friend Class SqlServerProvider
 
                 If _cancelQuery = True Then
 
-                    ' The command is cancelled without calling EndExecuteNonQuery, so no row
+                    ' The command is cancelled and its pending operation is ended, so no row
                     ' count is returned and _executionTime stays 0.
                     cmd.Cancel()
+                    Try
+                        cmd.EndExecuteNonQuery(returnedAsyncResult)
+                    Catch ex As SqlException
+                    End Try
                     returnValue = -2
 
                 Else
@@ -358,6 +363,7 @@ Friend Class SqlServerProvider
 
                 Dim startQueryTime As DateTime
                 startQueryTime = Date.Now()
+                _cancelQuery = False
                 returnedAsyncResult = cmd.BeginExecuteNonQuery()
 
                 Do While returnedAsyncResult.IsCompleted = False And _cancelQuery = False
@@ -368,6 +374,10 @@ Friend Class SqlServerProvider
                 If _cancelQuery = True Then
 
                     cmd.Cancel()
+                    Try
+                        cmd.EndExecuteNonQuery(returnedAsyncResult)
+                    Catch ex As SqlException
+                    End Try
                     returnValue = -2
 
                 Else
