@@ -190,7 +190,10 @@ Friend Class SqlServiceCommand
             Case ErrorCodes.SQL_NO_MORE_DATA
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Not expecting 'no more data' error from sql service", 0, _errorInfo, -1)
             Case ErrorCodes.NO_ERROR
-                sqlServicePacket.BreakOutResponsePacket(_protocolVersion, sqlServiceResponse, connectionBuilder.Salt)
+                If sqlServicePacket.BreakOutResponsePacket(_protocolVersion, sqlServiceResponse, connectionBuilder.Salt) <> ErrorCodes.NO_ERROR Then
+                    ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed breaking out sql service response packet", 0, _errorInfo, -1)
+                    Return returnCode
+                End If
                 returnCode = TextUtils.ConvertToInt(sqlServicePacket.GetResponseField(SqlServicePacket.ResponseFields.SqlServiceData))
             Case ErrorCodes.GENERAL_ERROR_CODE
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed processing sqlservice request packet", 0, _errorInfo, -1)
@@ -301,6 +304,11 @@ Friend Class SqlServiceCommand
         ' first row from an earlier reader.
         _hasRows = False
         _firstRow = ""
+        _queue = Nothing
+        _createQueue = True
+        _getNextRecordFromQueue = False
+        _firstRowProcessed = False
+        _cancelQuery = False
         _fieldDefinition = fieldDefinition
 
         If BuildFieldDefinition(fieldDefinition, fieldDefinitonList) <> ErrorCodes.NO_ERROR Then
@@ -353,6 +361,10 @@ Friend Class SqlServiceCommand
                                     "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
                         ProcessDestroyRequest(device, connectionBuilder, _sqlQueryId)
                         Return returnCode
+                    Case ErrorCodes.CANCEL_ERROR_CODE
+                        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Verbose, "Execution cancelled", 0, Nothing, -1)
+                        ProcessDestroyRequest(device, connectionBuilder, _sqlQueryId)
+                        Return -1
                     Case ErrorCodes.NO_ERROR
                         ' When the caller supplied no fields, the definition is rebuilt from
                         ' the names the server returned, with every field typed as a string.
@@ -429,7 +441,7 @@ Friend Class SqlServiceCommand
                     ' sent only after every queued record has been handed out. Below V15, each
                     ' fetched value is treated as a single row.
                     If _protocolVersion.Version >= ProtocolVersion.SupportedVersions.V15 Then
-                        If _queue.Count > 0 Then
+                        If _queue IsNot Nothing AndAlso _queue.Count > 0 Then
                             _getNextRecordFromQueue = True
                         Else
                             _getNextRecordFromQueue = False
