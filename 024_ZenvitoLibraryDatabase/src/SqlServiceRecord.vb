@@ -52,7 +52,7 @@ Class SqlServiceRecord
             Else
                 ' The count check above makes _fields.Length equal FieldCount, so this bound
                 ' matches the definition too.
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     If (_fields(i) = "1") Then
@@ -115,7 +115,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     doubleValue = TextUtils.ConvertToDouble(_fields(i))
@@ -149,7 +149,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     guidValue = New Guid(_fields(i))
@@ -178,7 +178,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     int32Value = TextUtils.ConvertToInt(_fields(i))
@@ -202,7 +202,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     int64Value = TextUtils.ConvertToLong(_fields(i))
@@ -227,7 +227,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fieldDefinition.FieldCount) Then
+                If (i < 0 Or i >= _fieldDefinition.FieldCount) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     fieldName = _fieldDefinition.GetFieldNameByIndex(i)
@@ -245,7 +245,7 @@ Class SqlServiceRecord
     Public Function GetOrdinal(name As String) As Integer Implements IDataRecord.GetOrdinal
         Dim fieldIndex As Integer = -1
 
-        If (name Is Nothing) Then
+        If (name Is Nothing Or _fieldDefinition Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, "Null value(s) passed", 0, New Zenvito.Library.Common.ErrorInfo(), -1)
         Else
             Return _fieldDefinition.FindFieldByName(name)
@@ -267,7 +267,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     stringValue = _fields(i)
@@ -294,7 +294,7 @@ Class SqlServiceRecord
             If (_fields.Length <> _fieldDefinition.FieldCount) Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("field count (", CStr(_fields.Length), ") is not equal to field definition count (", CStr(_fieldDefinition.FieldCount), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
             Else
-                If (i >= _fields.Length) Then
+                If (i < 0 Or i >= _fields.Length) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationErrors, TextUtils.Concatenate("Field index (", CStr(i), ") is greater than size of fields array (", CStr(_fields.Length), ")", "", "", "", "", "", "", "", "", "", ""), 0, New Zenvito.Library.Common.ErrorInfo(), -1)
                 Else
                     obj = _fields(i)
