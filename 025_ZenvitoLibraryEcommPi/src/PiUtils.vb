@@ -91,7 +91,8 @@ Friend Class PiUtils
 	Public Shared Function GenerateVendorTransactionCode() As String
 		' The millisecond is not zero-padded, so at 14:05:09.007 the last two parts are "140509"
 		' and "7" rather than "007".
-		Return TextUtils.Concatenate("VTXNC-", DateTime.Now.ToString("yyyy"), "-", DateTime.Now.ToString("MMdd"), "-", DateTime.Now.ToString("HHmmss"), "-", CStr(DateTime.Now.Millisecond), "", "", "", "", "", "", "")
+		Dim now As DateTime = DateTime.Now
+		Return TextUtils.Concatenate("VTXNC-", now.ToString("yyyy"), "-", now.ToString("MMdd"), "-", now.ToString("HHmmss"), "-", CStr(now.Millisecond), "", "", "", "", "", "", "")
 	End Function
 
 End Class
