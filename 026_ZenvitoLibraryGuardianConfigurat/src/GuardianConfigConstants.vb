@@ -754,8 +754,12 @@ Public Module GuardianConfigConstants
             Dim m_ConfigFileReader As StreamReader
             ' The reader opens the file after any save above, so it sees the normalised text.
             m_ConfigFileReader = New StreamReader(m_GuardianConfig)
-            Dim m_XmlSerializer As New XmlSerializer(GetType(GuardianConfig))
-            e = m_XmlSerializer.Deserialize(m_ConfigFileReader)
+            Try
+                Dim m_XmlSerializer As New XmlSerializer(GetType(GuardianConfig))
+                e = m_XmlSerializer.Deserialize(m_ConfigFileReader)
+            Finally
+                m_ConfigFileReader.Dispose()
+            End Try
 
             'get the GuardianConfig object
             guardianConfig = New GuardianConfig
@@ -850,6 +854,8 @@ Public Module GuardianConfigConstants
             i = 0
         Catch ex As Exception
             Call LogException(ex, 0, New Common.ErrorInfo)
+        Finally
+            If m_ConfigFileReader IsNot Nothing Then m_ConfigFileReader.Dispose()
         End Try
 
         Return i
@@ -975,9 +981,9 @@ Public Module GuardianConfigConstants
             If (guardianConfig.ServerConfig.ConfigurationMode = CFGMODE_SEMIINTEGRATED _
             OrElse guardianConfig.ServerConfig.ConfigurationMode = CFGMODE_SEMI_TCPIP) Then
                 ' Both receipt-information modes are reached only with confirmation on the
-                ' terminal. Confirmation on the till combined with receipt lookup falls through to
+                ' till. Confirmation on the terminal combined with receipt lookup falls through to
                 ' MODE_FULLYINTEGRATED.
-                If guardianConfig.ServerConfig.ReceiptConfirmMode = SEMIMODE_CONFIRMONTERMINAL AndAlso _
+                If guardianConfig.ServerConfig.ReceiptConfirmMode = SEMIMODE_CONFIRMONTILL AndAlso _
                 guardianConfig.ServerConfig.ReceiptInfoMode = RECEIPTINFO_AFTERALLTRANS Then
                     mode = OPERATINGMODE.MODE_SEMICONFIRMBYTILL_RECEIPTINFOALLTRANS
                     Return mode
@@ -986,7 +992,7 @@ Public Module GuardianConfigConstants
 
             If (guardianConfig.ServerConfig.ConfigurationMode = CFGMODE_SEMIINTEGRATED _
             OrElse guardianConfig.ServerConfig.ConfigurationMode = CFGMODE_SEMI_TCPIP) Then
-                If guardianConfig.ServerConfig.ReceiptConfirmMode = SEMIMODE_CONFIRMONTERMINAL AndAlso _
+                If guardianConfig.ServerConfig.ReceiptConfirmMode = SEMIMODE_CONFIRMONTILL AndAlso _
                 guardianConfig.ServerConfig.ReceiptInfoMode = RECEIPTINFO_AFTERDCCTRANS Then
                     mode = OPERATINGMODE.MODE_SEMICONFIRMBYTILL_RECEIPTINFODCCTRANS
                 End If
@@ -1011,9 +1017,11 @@ Public Module GuardianConfigConstants
         Dim m_XmlSerializer As New XmlSerializer(GetType(TaxfreeProviders))
         Dim o As Object
 
-        o = m_XmlSerializer.Deserialize(m_ConfigFileReader)
-
-        m_ConfigFileReader.Close()
+        Try
+            o = m_XmlSerializer.Deserialize(m_ConfigFileReader)
+        Finally
+            m_ConfigFileReader.Close()
+        End Try
 
         Dim m_providers As New TaxfreeProviders
 
