@@ -57,9 +57,13 @@ Public Class GuardianConfigurationFiles
             zontalkConfigFileLocation = guardianConfigFolder & "ZontalkClient.xml"
 
             objReader = New StreamReader(tmsConfigFileLocation)
-            Serializer = New XmlSerializer(GetType(TmsConfig))
-            Dim o As Object = Serializer.Deserialize(objReader)
-            objReader.Close()
+            Dim o As Object
+            Try
+                Serializer = New XmlSerializer(GetType(TmsConfig))
+                o = Serializer.Deserialize(objReader)
+            Finally
+                objReader.Close()
+            End Try
             tmsConfig = DirectCast(o, TmsConfig)
 
 
@@ -80,9 +84,12 @@ Public Class GuardianConfigurationFiles
                     End If
                 ElseIf (_configClass.ServerConfig.ChipAndPinDevice = "Engage") Then
                     objReaderZontalkClient = New StreamReader(zontalkConfigFileLocation)
-                    SerializerZontalkClient = New XmlSerializer(GetType(ZontalkClientProfiles))
-                    zontalkClientProfiles = DirectCast(SerializerZontalkClient.Deserialize(objReaderZontalkClient), ZontalkClientProfiles)
-                    objReaderZontalkClient.Close()
+                    Try
+                        SerializerZontalkClient = New XmlSerializer(GetType(ZontalkClientProfiles))
+                        zontalkClientProfiles = DirectCast(SerializerZontalkClient.Deserialize(objReaderZontalkClient), ZontalkClientProfiles)
+                    Finally
+                        objReaderZontalkClient.Close()
+                    End Try
 
                     objIniFileReadWrite.UpdateIni(PlatFormName, EngagePlatform)
                     If _configClass.ServerConfig.InstallationType = "TEST" Then
@@ -931,21 +938,22 @@ Public Class GuardianConfigurationFiles
             trigger = trigger.AddMinutes(intervalMinutes) 'Adds the Random number of minute generated to the trigger.
 
             'creating task service
-            Dim ts As New TaskScheduler.TaskService()
-            Dim td As TaskScheduler.TaskDefinition = ts.NewTask()
-            td.RegistrationInfo.Description = "Run Daily TMS Call"
+            Using ts As New TaskScheduler.TaskService()
+                Dim td As TaskScheduler.TaskDefinition = ts.NewTask()
+                td.RegistrationInfo.Description = "Run Daily TMS Call"
 
-            'setting up the task to run once in a day
-            Dim dt As New TaskScheduler.DailyTrigger(1)
-            dt.StartBoundary = trigger
-            dt.DaysInterval = 1
-            td.Triggers.Add(dt)
+                'setting up the task to run once in a day
+                Dim dt As New TaskScheduler.DailyTrigger(1)
+                dt.StartBoundary = trigger
+                dt.DaysInterval = 1
+                td.Triggers.Add(dt)
 
-            'running the tmscall.vbs script from the config folder
-            td.Actions.Add(configFileLocation & "tmscall.vbs", Nothing, configFileLocation)
+                'running the tmscall.vbs script from the config folder
+                td.Actions.Add(configFileLocation & "tmscall.vbs", Nothing, configFileLocation)
 
-            'registering the above created task
-            ts.RootFolder.RegisterTaskDefinition("DailyTMSCall", td)
+                'registering the above created task
+                ts.RootFolder.RegisterTaskDefinition("DailyTMSCall", td)
+            End Using
 
             CreateScheduledTMSTask = Zenvito.Library.Common.ErrorInfo.ErrorCodes.Success
         Catch ex As Exception
