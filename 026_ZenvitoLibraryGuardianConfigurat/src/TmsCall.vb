@@ -29,8 +29,9 @@ Public Class TmsCall
 
     ''' <summary>
     ''' Rewrites tmscall.vbs in place, line by line. A line is replaced only when it contains a
-    ''' known "CONST name", matched case-insensitively. All other lines are kept as read. Errors are
-    ''' swallowed and nothing is reported.
+    ''' known "CONST name", matched case-insensitively. All other lines are kept as read. An error
+    ''' raised here, such as a failed write when the rewritten file is closed, is passed on to the
+    ''' caller; a script that does not open is only logged by FileSystem.
     ''' </summary>
     Public Sub UpdateTmsScript(ByVal strMerchantId As String, ByVal strClientID As String, ByVal strScriptLocation As String, ByVal strCurrency As String,
         ByVal strAcquirer As String, ByVal strFuelType As String, ByVal bSwipeOnTill As Boolean, ByVal strComPort As String, ByVal strChipAndPinDevice As String, ByVal p2pePed As Boolean, ByVal onlinePin As Boolean)
@@ -156,7 +157,7 @@ Public Class TmsCall
 
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
