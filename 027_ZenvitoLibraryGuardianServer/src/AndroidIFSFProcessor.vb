@@ -26,6 +26,7 @@ Public Class AndroidIFSFProcessor
 	Private _configuration As GuardianConfig = Nothing
 
 	Private _deviceRequestListener As Threading.Thread
+	Private _listenerAssigned As New Threading.ManualResetEvent(False)
 
 	Private _socketListenerParams As SocketListenerParameters
 	Private _deviceRequestListenerPort As Integer = 0
@@ -178,10 +179,13 @@ Public Class AndroidIFSFProcessor
 
 #Region " Device Request Listener "
 	Private Function StartDeviceRequestListener() As Integer
-		' The listener starts on its own thread and this returns 0 without waiting. A failure
-		' to start is only logged on that thread.
+		' The listener starts on its own thread. This waits only until the listener has been
+		' started (or starting it failed), then returns 0. A failure to start is only logged on
+		' that thread.
+		_listenerAssigned.Reset()
 		_deviceRequestListener = New Threading.Thread(AddressOf OnStartDeviceRequesterListener)
 		_deviceRequestListener.Start()
+		_listenerAssigned.WaitOne()
 		Return (0)
 	End Function
 
@@ -198,8 +202,10 @@ Public Class AndroidIFSFProcessor
 
 			_socketListener = New SocketListener(_socketListenerParams, AddressOf HandleDeviceRequest)
 			_socketListener.StartServer()
+			_listenerAssigned.Set()
 		Catch ex As Exception
 			ApplicationLog.LogException(ex)
+			_listenerAssigned.Set()
 		End Try
 	End Sub
 
@@ -456,7 +462,7 @@ Public Class AndroidIFSFProcessor
 			returnValue = 0
 
 		Catch ex As Exception
-
+			ApplicationLog.LogException(ex)
 		End Try
 
 		Return returnValue
