@@ -333,9 +333,9 @@ Friend Class CreateReport
             PrintLine(Common.TextUtils.LeftRightJustifyData("TOTAL SALE", Common.CurrencyUtils.FormatAmount(TotalSale, currencyExponent), MAX_LENGTH))
             PrintLine(Common.TextUtils.LeftRightJustifyData("TOTAL REFUND", Common.TextUtils.Concatenate("-", Common.CurrencyUtils.FormatAmount(TotalRefund, currencyExponent)), MAX_LENGTH))
             PrintLine(UNDERLINE)
-            ' The fuel grand total is sale + cashback - refund. Gratuity and donation are left out
-            ' here, although the per-scheme TOTAL above includes them.
-            PrintLine(Common.TextUtils.LeftRightJustifyData("TOTAL", Common.CurrencyUtils.FormatAmount(TotalSale + TotalCash - TotalRefund, currencyExponent), MAX_LENGTH))
+            ' The fuel grand total is sale + cashback + gratuity + donation - refund, as in the
+            ' per-scheme TOTAL above.
+            PrintLine(Common.TextUtils.LeftRightJustifyData("TOTAL", Common.CurrencyUtils.FormatAmount(TotalSale + TotalCash + TotalGratuity + TotalDonation - TotalRefund, currencyExponent), MAX_LENGTH))
             PrintLine(UNDERLINE)
             PrintLine("")
             PrintLine(Common.TextUtils.CentreText("END OF REPORT", MAX_LENGTH))
@@ -409,7 +409,7 @@ Friend Class CreateReport
         If Not firstLine Then
           csv.BreakOutFields(fields, fieldCount, recordDetail)
 
-          If (fieldCount < FLD_CARDSCHEME) Then
+          If (fieldCount <= FLD_CARDSCHEME) Then
             Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Error, Common.TextUtils.Concatenate("Invalid number of fields in report record [", recordDetail, "]"), 0, _errorInfo, -1)
             badRecord = True
           Else
