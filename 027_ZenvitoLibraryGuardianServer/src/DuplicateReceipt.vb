@@ -101,7 +101,7 @@ Public Class DuplicateReceipt
                                               , _configuration.ServerConfig.PrintCustomerHeader, True) Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed getting receipt data", 0, _errorInfo, -1)
-                    GuardianServerUtils.DisplayErrorMessage(_deviceRequestHandler, GuardianServerUtils.ErrorMessage.errorMsgVoidTransaction, "")
+                    GuardianServerUtils.DisplayErrorMessage(_deviceRequestHandler, GuardianServerUtils.ErrorMessage.errorMsgDuplicateTransaction, "")
                     Return ErrorCodes.ERROR_GENERAL
                 End If
 
