@@ -2,6 +2,7 @@ Imports Zenvito.Library.Common
 Imports Zenvito.Library.Encryption
 Imports Zenvito.Library.Communications
 Imports Zenvito.Library.TransactionData
+Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -320,11 +321,13 @@ Public Class EcommTokenProcessor
 
             ' A non-success HTTP status or a network failure throws here and is caught below,
             ' so the method returns 1 with response unchanged.
-            Dim reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-            Dim responseStream As Stream = reply.GetResponseStream()
-            Dim reader As New StreamReader(responseStream)
-
-            response = reader.ReadToEnd()
+            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                Using responseStream As Stream = reply.GetResponseStream()
+                    Using reader As New StreamReader(responseStream)
+                        response = reader.ReadToEnd()
+                    End Using
+                End Using
+            End Using
             _log.LogReadData("HTTPS", response)
 
             SendPostRequest = 0
@@ -385,7 +388,7 @@ Public Class EcommTokenProcessor
             dicRequest.Add(RequestKeyTxCode, _vendorTxCode)
             ' TransactionAmount is in minor units and is sent in major units, e.g. "1250"
             ' becomes 12.5 and is sent as "12.5".
-            dicRequest.Add(RequestKeyAmount, CStr(TextUtils.ConvertToDouble(_transactionInfo.TransactionAmount) / 100))
+            dicRequest.Add(RequestKeyAmount, (TextUtils.ConvertToDouble(_transactionInfo.TransactionAmount) / 100).ToString("R", CultureInfo.InvariantCulture))
             dicRequest.Add(RequestKeyDescription, "first Auth request")
             dicRequest.Add(RequestKeyAccountType, _ecommAccountType)
             dicRequest.Add(RequestKeyStoreToken, "1")
@@ -519,11 +522,13 @@ Public Class EcommTokenProcessor
             stream.Write(bytePostData, 0, bytePostData.Length)
             stream.Close()
 
-            Dim reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-            Dim responseStream As Stream = reply.GetResponseStream()
-            Dim reader As New StreamReader(responseStream)
-
-            response = reader.ReadToEnd()
+            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
+                Using responseStream As Stream = reply.GetResponseStream()
+                    Using reader As New StreamReader(responseStream)
+                        response = reader.ReadToEnd()
+                    End Using
+                End Using
+            End Using
             _log.LogReadData("HTTPS", response)
 
             SendMSPPostRequest = 0
