@@ -304,7 +304,7 @@ Public Class GuardianServerUtils
         Dim _receiptFileHandle As Integer
         Dim _counter As Integer
 
-        If tillInformation Is Nothing Or receiptFileLocation Is Nothing Then
+        If tillInformation Is Nothing Or receiptFileLocation Is Nothing Or receiptLines Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed")
             Return
         End If
@@ -372,7 +372,7 @@ Public Class GuardianServerUtils
 
         End If
 
-        ' receiptLines must not be Nothing. An empty array writes an empty file.
+        ' A Nothing receiptLines is rejected above. An empty array writes an empty file.
         While _counter <= receiptLines.Length - 1
 
             ' A failed line is logged and writing goes on with the next, so the file can end up
@@ -1674,6 +1674,8 @@ Public Class GuardianServerUtils
                     ' A suppressed customer copy counts as success.
                     _returnValue = True
                 End If
+            Else
+                _returnValue = True
             End If
         Else
             _returnValue = True
@@ -1957,11 +1959,12 @@ Public Class GuardianServerUtils
 
             If Not _clientResponse.Success Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed printing report")
+                Return (_returnValue)
             End If
         End If
 
-        ' Once the file has opened, the result is True whether printing worked or not. False comes
-        ' only from Nothing arguments or a file that would not open.
+        ' Once the file has opened, the result is True unless the device fails to print. False
+        ' also comes from Nothing arguments or a file that would not open.
         Return True
     End Function
 
