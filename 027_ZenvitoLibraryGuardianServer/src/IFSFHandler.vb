@@ -234,8 +234,8 @@ Public Class IFSFHandler
     End Sub
 
     ''' <summary>
-    ''' Side effects: sets _requestType and _deserializedObject, which SocketRead, ProcessRequest,
-    ''' CheckForCancelTransaction and SocketReadResponse all share. Returns SUCCESS only when a
+    ''' Side effects: sets _requestType and _deserializedObject, which SocketRead, ProcessRequest
+    ''' and CheckForCancelTransaction all share. Returns SUCCESS only when a
     ''' non-null object was deserialised. The second argument is not read.
     ''' </summary>
     Private Function GetObjectfromXML(ByVal buffer As String, ByVal requestType As String) As Integer
@@ -303,7 +303,7 @@ Public Class IFSFHandler
                     cardRequest = _deserializedObject
                     _originalCardServiceRequest = New CardServiceRequest
                     ' The request is kept here because _deserializedObject is overwritten whenever
-                    ' a DeviceResponse is read during the transaction. PrepareCardServiceResponse
+                    ' another packet is read during the transaction. PrepareCardServiceResponse
                     ' reads RequestID and OriginalTransaction from this copy, not from
                     ' _deserializedObject.
                     _originalCardServiceRequest = cardRequest
@@ -598,6 +598,7 @@ Public Class IFSFHandler
         Dim returnCode As Integer = FAILURE
 
         Dim count = 0
+        Dim connected As Boolean = False
         Try
             If details.TypeofRequest <> RequestConstants.RequestType.GetString _
             AndAlso details.TypeofRequest <> RequestConstants.RequestType.GetNumber _
@@ -690,7 +691,7 @@ Public Class IFSFHandler
                 End If
                 If details.TypeofRequest = RequestConstants.RequestType.Receipt Then
                     ' Receipt text fills indexes 1 to ReceiptTextLines.Count.
-                    ReDim outputText(details.ReceiptTextLines.Count)
+                    ReDim Preserve outputText(details.ReceiptTextLines.Count)
                     For index As Integer = 0 To details.ReceiptTextLines.Count - 1
                         outputText(index + 1) = New DeviceRequestOutputTextLine
                         outputText(index + 1).Value = details.ReceiptTextLines(index)
@@ -757,6 +758,7 @@ Public Class IFSFHandler
                     Return FAILURE
 
                 End If
+                connected = True
                 ' Every occurrence is replaced, including any in message text, not only the one in
                 ' the XML declaration.
                 deviceRequestXml = deviceRequestXml.Replace("utf-8", "UTF-8")
@@ -783,11 +785,16 @@ Public Class IFSFHandler
                 End If
                 ' Each prompt uses its own outbound connection, opened in CreateDevice and closed
                 ' here after the exchange.
+                connected = False
                 _outputDevice.Disconnect()
             End If
 
         Catch ex As Exception
             ApplicationLog.LogException(ex)
+            _waitingForResponse = False
+            If connected Then
+                _outputDevice.Disconnect()
+            End If
         End Try
 
         Return returnCode
@@ -818,9 +825,18 @@ Public Class IFSFHandler
             Else
                 If readError = SUCCESS Then
                     If buffer.Trim <> "" Then
-                        If GetObjectfromXML(buffer, buffer) = SUCCESS Then
+                        Dim packetUtils As New Zenvito.Library.IfsfPacket.IFSFUtils
+                        Dim msg As String = ""
+                        Dim parsed As Boolean = False
+                        Try
+                            packetUtils.BreakoutPacket(buffer, msg)
+                            parsed = Not packetUtils.DeserializedObject Is Nothing
+                        Catch ex As Exception
+                            ApplicationLog.LogException(ex)
+                        End Try
+                        If parsed Then
                             Dim dr As New DeviceResponse
-                            dr = _deserializedObject
+                            dr = packetUtils.DeserializedObject
                             response = dr
                             endRead = True
                         End If

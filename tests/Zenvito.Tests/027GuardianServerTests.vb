@@ -569,6 +569,17 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
+    Public Sub ReceiptIsPrintedOnTheTillBelowItsMessageLine()
+        _till.SetConfig("ServerConfig/PrintReceipts", "16")
+        StartServer()
+        Assert.Equal(RequestResultType.Success, _till.Card(CardRequestType.Purchase, 12.5D).OverallResult)
+        Dim stored() As String = File.ReadAllLines(Directory.GetFiles(Path.Combine(_till.Drive, "norsato", "guardian", "receipts"), "C_*.rcpt").Single())
+        Dim printed As DeviceRequest = _till.Prompts.Single(Function(p) p.Output(0).OutDeviceTarget = DeviceType.Printer)
+        ' The till (004 ClientIFSFHandler) shows the first line and prints the lines after it.
+        Assert.Equal(stored, printed.Output(0).TextLine.Skip(1).Select(Function(line) If(line.Value, "")))
+    End Sub
+
+    <Fact>
     Public Sub PurchaseAndRefundArePromptedOnTheTillAndApproved()
         ' Receipts older than DeleteReceiptDays (10) and reports older than DeleteReportDays (60) go after each transaction.
         Dim kept As New Dictionary(Of String, Integer) From {{"receipts/old.rcpt", -11}, {"receipts/new.rcpt", -9}, {"reports/old.txt", -61}, {"reports/new.txt", -59}}
