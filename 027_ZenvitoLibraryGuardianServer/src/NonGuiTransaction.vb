@@ -67,6 +67,7 @@ Public Class NonGuiTransaction
 
         ' Each call creates a new timer. Its Tick fires every 200 ms, and only while this
         ' thread's messages are pumped.
+        If _statusMessageTimer IsNot Nothing Then _statusMessageTimer.Stop()
         _statusMessageTimer = New Timer()
         AddHandler _statusMessageTimer.Tick, AddressOf HandleStatusMessageTimerEvent
         _statusMessageTimer.Interval = 200
@@ -195,7 +196,7 @@ Public Class NonGuiTransaction
                     _performAction = _transactionProcessor.NextActionToPerform
 
                     ' Only the NOACTION branch, magstripe fallback and a failed card read end
-                    ' the loop. A successful card enquiry, PAA_GETPRCARD and any action not
+                    ' the loop. A successful card enquiry or PAA_GETPRCARD read and any action not
                     ' listed here leave finished False. The router is then asked again with
                     ' the updated transactionInfo, and a later pass decides returnCode.
                     Select Case _performAction
@@ -279,9 +280,12 @@ Public Class NonGuiTransaction
                             returnCode = TRANSACTION_RETURNCODE.RETURNCODE_SUCCESS
 
                         Case PayRouterProcessor.PerformAction.PAA_GETPRCARD
-                            ' This result is not final. finished stays False, so the loop
+                            ' A successful read is not final. finished stays False, so the loop
                             ' authorises again using the card read under the referral limits.
                             returnCode = CardEnquiry(transactionInfo, _allowedDataEntryTypes, False, True)
+                            If returnCode = TRANSACTION_RETURNCODE.RETURNCODE_FAILED Or returnCode = TRANSACTION_RETURNCODE.RETURNCODE_MAGSTRIPEFALLBACK Then
+                                finished = True
+                            End If
 
                     End Select
                 Else
@@ -324,6 +328,7 @@ Public Class NonGuiTransaction
         ' Clearing the flag here discards any AbortTransaction call made before this point.
         ' Only an abort that arrives while the polling loop below runs takes effect.
         _abortTransaction = False
+        _cancelledByCustomer = False
 
         Call StartStatusMessageTimer()
 
@@ -449,9 +454,8 @@ Public Class NonGuiTransaction
 
                 Case PayRouterProcessor.CurrentCardReaderStatus.CARDREADERSTATUS_ABORTREQUESTED
                     finished = True
-                    ' Nothing in this class sets this back to False, so after one customer
-                    ' abort CancelledByCustomer stays True for later transactions on this
-                    ' instance. The abort flag is not set, so the result is RETURNCODE_FAILED.
+                    ' This is set back to False at the start of each card enquiry. The abort
+                    ' flag is not set, so the result is RETURNCODE_FAILED.
                     _cancelledByCustomer = True
 
                 Case PayRouterProcessor.CurrentCardReaderStatus.CARDREADERSTATUS_INSERTCARDPRESENT
@@ -803,6 +807,7 @@ Public Class NonGuiTransaction
         If transactionInfoString = "" Then
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_ERROR, "Failed serailizing transaction", 0, _errorInfo, -1)
             _errorMessage = GetLocalisedString(MessageStrings.MSG_SYSTEM_ERROR)
+            fSys.CloseFile(fileHandle)
             Return returnCode
         End If
 
@@ -810,6 +815,7 @@ Public Class NonGuiTransaction
         If fSys.WriteLineToFile(fileHandle, transactionInfoString) <> 0 Then
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_ERROR, "Failed saving serialized transaction", 0, _errorInfo, -1)
             _errorMessage = GetLocalisedString(MessageStrings.MSG_SYSTEM_ERROR)
+            fSys.CloseFile(fileHandle)
             Return returnCode
         End If
 
