@@ -150,7 +150,7 @@ Public Class ProcessReport
 					' survives a restart.
 					If reportType = REPORTHOOK_REPORTTYPE.REPORTHOOK_RT_ZREPORT Then
 						'we set the Date of the Last Z Report here because the transactions after this would be from next report
-						_configuration.ServerConfig.LastZReportDate = Concatenate(Date.Now.ToString("yyyyMMdd"), Date.Now.ToString("HHmmss"), "", "", "", "", "", "", "", "", "", "", "", "", "")
+						_configuration.ServerConfig.LastZReportDate = toDate
 						GuardianConfiguration.GuardianConfigConstants.WriteConfigFile("c:\norsato\guardian\", _configuration)
 					End If
 
