@@ -190,6 +190,8 @@ Public Class SplitTenderController
                                     If _tenders.Count = 0 Then
                                         tenderTransactionsProcessed = True
                                         returnCode = ErrorCodes.OK
+                                    Else
+                                        _allTransactionsCancelled = False
                                     End If
 
 
@@ -213,18 +215,13 @@ Public Class SplitTenderController
 
                     'check state of all transactions
                     'revert to the first transaction in the collection that is not in an authorised state
-                    If _tendersTransactionInfo.Count = 1 AndAlso _tendersTransactionInfo(0).CurrentTransactionState <> TransactionInfo.TransactionState.Authorised Then
-                        transactionStateIndex = 0
-                        revertTransaction = True
-
-                    ElseIf _tendersTransactionInfo.Count > 1 AndAlso _tendersTransactionInfo(1).CurrentTransactionState <> TransactionInfo.TransactionState.Authorised Then
-                        transactionStateIndex = 1
-                        revertTransaction = True
-
-                    ElseIf _tendersTransactionInfo.Count > 2 AndAlso _tendersTransactionInfo(2).CurrentTransactionState <> TransactionInfo.TransactionState.Authorised Then
-                        transactionStateIndex = 2
-                        revertTransaction = True
-                    End If
+                    For stateIndex As Integer = 0 To _tendersTransactionInfo.Count - 1
+                        If _tendersTransactionInfo(stateIndex).CurrentTransactionState <> TransactionInfo.TransactionState.Authorised Then
+                            transactionStateIndex = stateIndex
+                            revertTransaction = True
+                            Exit For
+                        End If
+                    Next
 
                     ' After a revert, OK is returned only if every still-authorised tender was
                     ' reversed. transInfo is replaced below either way.
