@@ -93,7 +93,11 @@ Public Class TaxfreeOperation
                 EnableDisableButton(_deviceRequestHandler, ButtonType.buttonReprintTaxfreeForm, False, False)
                 EnableDisableButton(_deviceRequestHandler, ButtonType.buttonReissueTaxfreeForm, False, False)
 
-                tmpState = OperationState.StatePerformOperation
+                If _operation = GuardianServerUtils.TaxfreeOperation.SelectOperation Then
+                    tmpState = OperationState.StateCancelled
+                Else
+                    tmpState = OperationState.StatePerformOperation
+                End If
                 exitLoop = True
             Else
                 Application.DoEvents()
@@ -129,8 +133,8 @@ Public Class TaxfreeOperation
     End Function
 
     ''' <summary>
-    ''' Returns True for any recognised button, and sets _operation only for Issue, Reprint and
-    ''' Void.
+    ''' Returns True for any recognised button, and sets _operation for Issue, Reprint and Void,
+    ''' or to SelectOperation for Cancel.
     ''' </summary>
     Private Function DoesOperatorWantToProcessOperation() As Boolean
         Dim tmpReturnValue As Boolean = False
@@ -150,9 +154,10 @@ Public Class TaxfreeOperation
 
         tmpRequestDetails = _deviceRequestHandler.Invoke(tmpRequestDetails)
         If (tmpRequestDetails.Success) Then
-            ' A taxfree Cancel press also returns True, but leaves _operation unchanged.
+            ' A taxfree Cancel press also returns True, and sets _operation to SelectOperation.
             If tmpRequestDetails.TaxfreeCancelButtonPressed Then
                 tmpReturnValue = tmpRequestDetails.TaxfreeCancelButtonPressed
+                _operation = GuardianServerUtils.TaxfreeOperation.SelectOperation
             ElseIf tmpRequestDetails.TaxfreeIssueButtonPressed Then
                 tmpReturnValue = tmpRequestDetails.TaxfreeIssueButtonPressed
                 _operation = GuardianServerUtils.TaxfreeOperation.IssueNewForm
@@ -435,7 +440,7 @@ Public Class TaxfreeOperation
 
                                             Case PayRouterProcessor.CurrentCardReaderStatus.StatusWaitingForCardManualEntryRequested
 
-                                                transactionInfo.DataEntry = TransactionInfo.DataEntryType.EntryTypeContactless
+                                                transactionInfo.DataEntry = TransactionInfo.DataEntryType.EntryTypeKeyed
 
                                                 tmpState = OperationState.StateCardEnquiry
                                                 exitLoop = True
@@ -489,6 +494,7 @@ Public Class TaxfreeOperation
                                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Errors, "Card Enquiry request failed", 0, _errorInfo)
                                             _secondaryErrorMessage = _transactionProcessor.ErrorInformation.ErrorMessage
                                             _userFriendlyErrorMessage = GuardianServerUtils.ErrorMessage.errorMsgTransactionProcessing
+                                            tmpState = OperationState.StateErrorOccurred
                                             wait = False
                                         ' wait stays True here: the error is shown, the
                                         ' chip-and-PIN device is reset, and StartTransaction is
