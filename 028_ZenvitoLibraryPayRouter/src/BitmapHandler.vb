@@ -116,7 +116,7 @@ Public Class BitmapHandler
             If eSearchTable = SectionManager.SearchTable.NONE Then
                 _errorMessage = "no principal table found"
                 Count = -1
-                Exit Function
+                Return Count
             End If
 
             Select Case eSearchTable
@@ -274,7 +274,8 @@ Public Class BitmapHandler
     End Function
 
     ''' <summary>
-    ''' Returns -1 when field lookup fails or an exception is caught. Returns 1 when the first
+    ''' Returns -1 when field lookup fails, the query cannot be run or finds no rows, or an
+    ''' exception is caught. Returns 1 when the first
     ''' matched row is another record. Otherwise returns 0.
     ''' </summary>
     Public Function createBitmaps(ByRef dataRow As DataRow, ByRef OutputArray As String()) As Integer
@@ -331,14 +332,18 @@ Public Class BitmapHandler
 
             If db.Connect <> DatabaseAccessor.ConnectionResult.SUCCESS Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Failed connecting to Payrouter database", 0, New ErrorInfo())
+                r = -1
             Else
                 reader = db.GetDatabaseReader
                 If reader Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Database reader is nothing", 0, New ErrorInfo())
+                    r = -1
                 ElseIf reader.ExecuteReader(sql.ToString, False, Fields) <> DatabaseAccessor.ConnectionResult.SUCCESS Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, TextUtils.Concatenate("Failed executing reader. Sql=[", sql.ToString, "]"), 0, New ErrorInfo())
+                    r = -1
                 ElseIf Not reader.HaveRecords Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Error executing " & sql.ToString, 0, New ErrorInfo())
+                    r = -1
                 Else
                     Dim datatable As DataTable
                     Dim row As DataRow
