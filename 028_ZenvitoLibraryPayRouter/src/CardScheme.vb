@@ -535,6 +535,8 @@ Public Class CardScheme
                 schemeid = CardSchemeId.AllstarVirtual
             Case SchemeNameKeyfuels
                 schemeid = CardSchemeId.Keyfuels
+            Case SchemeNameMyFuel
+                schemeid = CardSchemeId.Myfuel
             Case SchemeNameAllstarChip
                 schemeid = CardSchemeId.AllstarChip
             Case SchemeNamePumpPrice
@@ -695,6 +697,8 @@ Public Class CardScheme
                 schemeName = SchemeNameGreenFuelCardds
             Case CardSchemeId.Dkv
                 schemeName = SchemeNameDkv
+            Case CardSchemeId.GibOil
+                schemeName = SchemeNameGibOil
             Case CardSchemeId.Topup
                 schemeName = SchemeNameTopup
             Case CardSchemeId.ZappaTag
