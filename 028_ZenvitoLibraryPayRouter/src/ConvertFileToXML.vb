@@ -44,6 +44,7 @@ Public Class ConvertFiletoXML
     ''' Handle returned by OpenFile. A value of 0 or less means the open failed.
     ''' </summary>
     Private _fileHandle As Integer = 0
+    Private _writeFailed As Boolean = False
 
     Private Const SECTION_ROOT As String = "OFFLINECARDCONFIGURATION"
     Private Const SECTION_GENERAL As String = "GENERAL"
@@ -79,9 +80,13 @@ Public Class ConvertFiletoXML
                 inFileLocation &= "\"
             End If
 
-            ' Replace is case-sensitive and affects every occurrence. "offline.cfg" gives
-            ' "offline.xml", but an upper-case ".CFG" is not replaced.
-            _outputFileName = inFileName.Replace(".cfg", ".xml")
+            ' Replace ignores case and affects every occurrence. "offline.cfg" and "offline.CFG"
+            ' give "offline.xml". A name without ".cfg" would be its own output and is refused.
+            _outputFileName = Replace(inFileName, ".cfg", ".xml", Compare:=CompareMethod.Text)
+            If (String.Compare(_outputFileName, inFileName, StringComparison.OrdinalIgnoreCase) = 0) Then
+                _errorMessage = "Output file name matches input file name [" & inFileName & "]"
+                Return FAIL
+            End If
 
             ' The whole input is read into fields first, so the output file is only opened once
             ' reading has returned PASS.
@@ -95,6 +100,7 @@ Public Class ConvertFiletoXML
 
                 Else
                     '...Header Info
+                    _writeFailed = False
                     WriteData(StartTag(SECTION_ROOT), True)
                     WriteData("", True)
                     '...Section Data
@@ -137,7 +143,7 @@ Public Class ConvertFiletoXML
                     WriteData("", True)
                     WriteData(EndTag(SECTION_ROOT), True)
                     _file.CloseFile(_fileHandle)
-                    ret = PASS
+                    If (Not _writeFailed) Then ret = PASS
                 End If
 
             End If
@@ -180,6 +186,7 @@ Public Class ConvertFiletoXML
             ApplicationLog.LogException(ex, 0, New ErrorInfo, -1)
         End Try
 
+        If (ret <> PASS) Then _writeFailed = True
         Return ret
 
     End Function
@@ -200,7 +207,7 @@ Public Class ConvertFiletoXML
             ' one allocated slot even when it finds no records.
             For iRec = 0 To (NoRecords - 1)
 
-                WriteData(vbTab & vbTab & StartTag("RECORD") & Records(iRec) & EndTag("RECORD"), True)
+                WriteData(vbTab & vbTab & StartTag("RECORD") & Records(iRec).Replace("&", "&amp;").Replace("<", "&lt;") & EndTag("RECORD"), True)
 
             Next
 

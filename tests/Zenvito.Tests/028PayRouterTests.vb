@@ -246,6 +246,19 @@ Public Class PayRouterDatabaseToolsTests
     End Sub
 
     <Fact>
+    Public Sub UpperCaseConfigurationIsConvertedBesideItWithItsTextEscaped()
+        Dim source() As String = {"[GENERAL]", "TransRefNo=1", "ClientPrivileges=0", "ReceiptRules=28:1:1:0", "PosFeatures=0", "MaxValue=0", "MaxTransactions=0", "MaxDays=0", "",
+            "[ACQUIRER]", "1=visa,GBP,28000001,28000002,0800 028 028,Call Smith & Co,1"}
+        File.WriteAllLines(_folder & "SITE.CFG", source)
+        Dim converter As New ConvertFiletoXML
+        Assert.Equal(PASS, converter.ConvertCfgFileToXml(_folder, "SITE.CFG"))
+        Assert.Equal(source, File.ReadAllLines(_folder & "SITE.CFG"))
+        Dim xml As New XmlDocument
+        xml.Load(_folder & converter.OutputFileName)
+        Assert.Equal("visa,GBP,28000001,28000002,0800 028 028,Call Smith & Co,1", xml.SelectSingleNode("/OFFLINECARDCONFIGURATION/ACQUIRER/RECORD").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub SiteManagerExportListsTheMerchantsClientsAndTerminals()
         Assert.Equal(0, New SiteManagerImportFile().CreateFile(_db, 6, "PR028M", "PR028C", _folder))
         Assert.Equal({"H,1", "AUM,TEMPLATEMERCHANT,TEMPLATECLIENT,PR028M,PR028 Merchant,1 High Street,,,PR028C,1,,,,,28000001,PR028CO,,,,,,,,0,,1,28000002,2826-2891-:visa", "T,1"},
