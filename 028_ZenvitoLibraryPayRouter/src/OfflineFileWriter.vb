@@ -315,6 +315,7 @@ Public Class OfflineFileWriter
                 ' deleted so no empty config is left behind.
                 If _clientID = 0 Or _merchantID = 0 Then
                     Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.ERR, Common.TextUtils.Concatenate("Failed opening file [", _outputPath & _filename, "]"), 0, New Common.ErrorInfo)
+                    _file.CloseFile(_fileHandle)
                     _file.DeleteFile(_outputPath & _filename)
 
                 Else
@@ -753,7 +754,7 @@ Public Class OfflineFileWriter
             End If
         Catch ex As Exception
             _errorMessage = "Error in getLimitsData: " & ex.Message
-            GetLimitsData = -1
+            rtnval = -1
         End Try
         GetLimitsData = rtnval
     End Function
@@ -963,6 +964,10 @@ Public Class OfflineFileWriter
 
             End If
         Catch ex As Exception
+            Common.ApplicationLog.LogException(ex, 0, _errorInfo)
+        Finally
+            If dbReader IsNot Nothing Then dbReader.CloseReader()
+            If dbAccessor IsNot Nothing Then dbAccessor.Disconnect()
         End Try
     End Function
 
@@ -1062,6 +1067,9 @@ Public Class OfflineFileWriter
         Catch ex As Exception
             Common.ApplicationLog.LogException(ex, 0, _errorInfo)
             fieldNum = -1
+        Finally
+            If dbReader IsNot Nothing Then dbReader.CloseReader()
+            dbAccessor.Disconnect()
         End Try
         ExtractRowFromDatabase = fieldNum
     End Function
@@ -1130,6 +1138,9 @@ Public Class OfflineFileWriter
             End If
         Catch ex As Exception
             Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.CRITICAL, "Error in ExtractRowFromDatabase: " & ex.Message)
+        Finally
+            If dbReader IsNot Nothing Then dbReader.CloseReader()
+            dbAccessor.Disconnect()
         End Try
         ExtractRowWithXKeys = fieldNum
     End Function
@@ -1527,6 +1538,7 @@ Public Class OfflineFileWriter
                 End Select
 
                 If getAcquirerData = Zenvito.Library.TransactionData.ReturnCode.SUCCESS Then
+                    getAcquirerData = -1
 
                     outputArray(6) = bitmapArray(1)
                     'now get the rest of the fields following the procedure:
@@ -1642,6 +1654,7 @@ Public Class OfflineFileWriter
             End If
         Catch ex As Exception
             Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.CRITICAL, "Error in getAcquirerData: " & ex.Message)
+            getAcquirerData = -1
         End Try
 
     End Function
@@ -1850,9 +1863,9 @@ Public Class OfflineFileWriter
 
             For i = 0 To numElems - 1
                 commandPresent = False
-                ' A Nothing element is left out together with its comma. With A, Nothing, C
-                ' the line is 1=A,C. With A, B, Nothing it is 1=A,B, because B has already
-                ' appended its comma.
+                ' A Nothing element is written as an empty value, keeping its comma. With A,
+                ' Nothing, C the line is 1=A,,C. With A, B, Nothing it is 1=A,B, because B has
+                ' already appended its comma.
                 If OutputArray(i) IsNot Nothing Then
                     ' A value is quoted when it contains a comma or starts with a double
                     ' quote. Any double quotes inside it are doubled first. For example, ab,"c
@@ -1872,9 +1885,9 @@ Public Class OfflineFileWriter
                         OutputArray(i) = OutputArray(i).Trim()
                     End If
                     lineOutput.Append(OutputArray(i))
-                    If i < numElems - 1 Then lineOutput.Append(",")
 
                 End If
+                If i < numElems - 1 Then lineOutput.Append(",")
             Next i
             'write line to file
             If WriteData(lineOutput.ToString, True) <> Zenvito.Library.TransactionData.ReturnCode.SUCCESS Then
