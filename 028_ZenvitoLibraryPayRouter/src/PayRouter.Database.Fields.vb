@@ -1505,7 +1505,7 @@ Public Class PayRouterDatabaseFields
                     dataEntryTypeCode = DataEntryType.Swiped
                 Case "D"
                     dataEntryTypeCode = DataEntryType.Chipped
-                Case "T"
+                Case "C"
                     dataEntryTypeCode = DataEntryType.Tapped
             End Select
 
@@ -1799,7 +1799,7 @@ Public Class PayRouterDatabaseFields
                         returnValue = "Unconfirmed"
                     Case "S"
                         returnValue = "Suspended"
-                    Case "T"
+                    Case "B"
                         returnValue = "Ready to Batch"
                     Case "E"
                         returnValue = "Error Transaction"
