@@ -16,6 +16,8 @@ Partial Public Class PayRouterProcessor
     Public Function ReceiptInfo(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByVal owningClient As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo, ByRef currencyInfo As CurrencyInfo, ByVal validateCurrencies As Boolean) As Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.ReceiptInfo
 
         Dim returnCode As Common.MethodReturnCodes.MethodReturnCode = Common.MethodReturnCodes.MethodReturnCode.GeneralError
+        Dim clientToStop As PrClient.PRClientSession = Nothing
+        Dim loginToClose As PrClient.PRClientLogin = Nothing
 
         Try
 
@@ -55,6 +57,7 @@ Partial Public Class PayRouterProcessor
                     Else
 
                         LoginClient.Session = TransClient
+                        clientToStop = TransClient
 
                         'Code change to login with secure password or plain text password. Validating password length. Moving block of code from Login function to here 
                         If (password.Length > 0) Then
@@ -67,6 +70,7 @@ Partial Public Class PayRouterProcessor
 
                         If (returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Success) Then
                             PayRouterOpen = True
+                            loginToClose = LoginClient
                         End If
                     End If
 
@@ -318,6 +322,7 @@ Partial Public Class PayRouterProcessor
 
                     If Me._maintainConnection = False Then
                         'Attempt to logout
+                        loginToClose = Nothing
                         LoginClient.Logout()
                     End If
 
@@ -328,6 +333,7 @@ Partial Public Class PayRouterProcessor
                     ' In per-call mode the client is always stopped once StartClient has been
                     ' called, even if login or the lookup failed. Logout, above, runs only
                     ' after a successful login.
+                    clientToStop = Nothing
                     TransClient.StopClient()
                 Else
                     ' Unrecoverable comms errors leave returnCode at GeneralError, so on a
@@ -347,9 +353,15 @@ Partial Public Class PayRouterProcessor
         Catch ex As Exception
 
             ' Exceptions go to a new ErrorInfo rather than _errorInfo. The closing XML node
-            ' and the disconnect steps after the failure point are skipped, and returnCode
-            ' keeps the last value it had.
+            ' is skipped, a per-call client still open is logged out and stopped, and
+            ' returnCode keeps the last value it had.
             ApplicationLog.LogException(ex, 0, New Zenvito.Library.Common.ErrorInfo, -1)
+            Try
+                If loginToClose IsNot Nothing Then loginToClose.Logout()
+                If clientToStop IsNot Nothing Then clientToStop.StopClient()
+            Catch cleanupEx As Exception
+                ApplicationLog.LogException(cleanupEx, 0, New Zenvito.Library.Common.ErrorInfo, -1)
+            End Try
 
         End Try
 
