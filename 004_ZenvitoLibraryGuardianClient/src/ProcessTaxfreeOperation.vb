@@ -243,6 +243,7 @@ Friend Class ProcessTaxfreeOperation
 				writer.Close()
 				writer.Dispose()
 				writer = Nothing
+				returnCode = 0 ' SUCCESS
 			End If
 		Catch ex As Exception
 			ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
@@ -283,12 +284,16 @@ Friend Class ProcessTaxfreeOperation
 					returnCode = 0
 				End If
 			End If
-			' Cut and close also run when Print reports failure. They are skipped only by an
-			' exception.
+			' Cut also runs when Print reports failure; only an exception skips it. Close
+			' always runs.
 			_oPrinter.Cutpaper()
-			_oPrinter.Close()
 		Catch ex As Exception
 
+		Finally
+			Try
+				_oPrinter.Close()
+			Catch ex As Exception
+			End Try
 		End Try
 
 		Return returnCode
