@@ -221,10 +221,12 @@ Public Class FuelProductInfo
     ''' </returns>
     Public Function CopyObject() As FuelProductInfo
 
-        ' MemberwiseClone makes a shallow copy. The copy shares the product and receipt arrays and
-        ' _errorInfo with the original, so flag changes made through one are seen by the other,
-        ' until either side reallocates an array with ReDim.
+        ' MemberwiseClone makes a shallow copy, so the copy is given its own transaction products
+        ' and the exclude flags set on one are not seen by the other.
         CopyObject = CType(MemberwiseClone(), FuelProductInfo)
+        If _transactionProducts IsNot Nothing Then
+            CopyObject._transactionProducts = CType(_transactionProducts.Clone(), TransactionProduct())
+        End If
 
     End Function
 
