@@ -3,7 +3,7 @@ Imports Zenvito.Library.Common
 
 ''' <summary>
 ''' Runs queries on a connection and transaction owned by the provider that created it; nothing here
-''' opens or closes them. Holds the result of the last successful ExecuteReader.
+''' opens or closes them. Holds the result of the last ExecuteReader until CloseReader or the next one.
 ''' </summary>
 Friend Class OleDbDatabaseReader
     Implements IDatabaseReader
@@ -12,6 +12,7 @@ Friend Class OleDbDatabaseReader
     Dim _transaction As OleDbTransaction
     Dim _transactional As Boolean = False
     Dim _reader As OleDbDataReader
+    Dim _command As OleDbCommand
     Dim _errorInfo As ErrorInfo
     Dim _cancelQuery As Boolean = False
     Dim _executionTime As Integer = 0
@@ -40,21 +41,18 @@ Friend Class OleDbDatabaseReader
     End Sub
 
     ''' <summary>
-    ''' Returns without action when no query has run or the reader is already closed.
+    ''' Closes the reader, if open, and releases it and its command.
     ''' </summary>
     Public Sub CloseReader() Implements IDatabaseReader.CloseReader
-        If _reader Is Nothing Then
-            Exit Sub
-        Else
-            If _reader.IsClosed Then Exit Sub
-        End If
-        _reader.Close()
+        If _reader IsNot Nothing AndAlso Not _reader.IsClosed Then _reader.Close()
+        _reader = Nothing
+        If _command IsNot Nothing Then _command.Dispose()
+        _command = Nothing
     End Sub
 
     ''' <summary>
-    ''' Load consumes all remaining rows, so GetRecord returns Nothing afterwards. If Load fails,
-    ''' the table created before it is still returned with whatever rows were loaded. The result is
-    ''' Nothing only when no query has run.
+    ''' Load consumes all remaining rows, so GetRecord returns Nothing afterwards. The result is
+    ''' Nothing when no query has run or Load fails.
     ''' </summary>
     Public Function GetDataTable() As DataTable Implements IDatabaseReader.GetDataTable
         Dim dataTable As DataTable = Nothing
@@ -67,6 +65,7 @@ Friend Class OleDbDatabaseReader
                 dataTable.Load(_reader)
             Catch Ex As Exception
                 ApplicationLog.LogException(Ex, 0, _errorInfo, -1)
+                dataTable = Nothing
             End Try
         End If
 
@@ -75,7 +74,7 @@ Friend Class OleDbDatabaseReader
 
 
     ''' <summary>
-    ''' Returns 0 on success and 1 on failure; on failure _reader keeps the previous result. Any of
+    ''' Returns 0 on success and 1 on failure; on a failure to execute no rows are held. Any of
     ''' the three arguments being Nothing counts as a failure.
     ''' </summary>
     Public Function ExecuteReader(ByVal sql As String, ByVal asyncExecute As Boolean, ByRef fieldDefinition As SqlFieldDefinition, ByRef queryParameters As QueryParameters) As Integer Implements IDatabaseReader.ExecuteReader
@@ -90,7 +89,9 @@ Friend Class OleDbDatabaseReader
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "_connection object is nothing", 0, _errorInfo, -1)
 
             ElseIf _connection.State = ConnectionState.Open Then
+                CloseReader()
                 oleDBCommand = New OleDbCommand
+                _command = oleDBCommand
 
                 queryParameters.PopulateOleDbCommandParameters(oleDBCommand)
                 ' The statement is logged before it runs, so it appears in the log even when
@@ -132,11 +133,13 @@ Friend Class OleDbDatabaseReader
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "_connection object is nothing", 0, _errorInfo, -1)
 
             ElseIf _connection.State = ConnectionState.Open Then
+                CloseReader()
                 If _transactional Then
                     oleDBCommand = New OleDbCommand(sql, _connection, _transaction)
                 Else
                     oleDBCommand = New OleDbCommand(sql, _connection)
                 End If
+                _command = oleDBCommand
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.SQL, sql, 0, Nothing, -1)
 
                 oleDBCommand.CommandTimeout = _commandTImeout
@@ -175,13 +178,12 @@ Friend Class OleDbDatabaseReader
     End Function
 
     ''' <summary>
-    ''' Reports whether the result has any rows at all, not whether unread rows remain. When the
-    ''' connection is set, this needs a prior successful ExecuteReader, because _reader is read
-    ''' without a check.
+    ''' Reports whether the result has any rows at all, not whether unread rows remain. False
+    ''' when no query result is held.
     ''' </summary>
     Public ReadOnly Property HaveRecords As Boolean Implements IDatabaseReader.HaveRecords
         Get
-            If _connection Is Nothing Then Return False
+            If _connection Is Nothing Or _reader Is Nothing Then Return False
             Return _reader.HasRows
         End Get
     End Property
