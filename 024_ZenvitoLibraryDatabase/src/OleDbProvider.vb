@@ -110,7 +110,7 @@ Friend Class OleDbProvider
     End Sub
 
     Public Function ExecuteNonQuery(ByVal sql As String, ByVal asyncExecute As Boolean) As Integer Implements IDatabaseProvider.ExecuteNonQuery
-        Dim dBCommandObj As OleDbCommand
+        Dim dBCommandObj As OleDbCommand = Nothing
         ExecuteNonQuery = -1
         Try
             If sql Is Nothing Then
@@ -142,6 +142,8 @@ Friend Class OleDbProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If dBCommandObj IsNot Nothing Then dBCommandObj.Dispose()
         End Try
 
     End Function
@@ -151,7 +153,7 @@ Friend Class OleDbProvider
     ''' A Nothing queryParameters raises inside the Try, is logged, and the method returns -1.
     ''' </summary>
     Public Function ExecuteNonQuery(ByVal sql As String, ByVal asyncExecute As Boolean, ByRef queryParameters As QueryParameters) As Integer Implements IDatabaseProvider.ExecuteNonQuery
-        Dim oleDBCommand As OleDbCommand
+        Dim oleDBCommand As OleDbCommand = Nothing
         ExecuteNonQuery = -1
         Try
             If sql Is Nothing Then
@@ -186,13 +188,15 @@ Friend Class OleDbProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If oleDBCommand IsNot Nothing Then oleDBCommand.Dispose()
         End Try
 
     End Function
 
 
     Public Function ExecuteScaler(ByVal sql As String, ByRef retrievedValue As String, ByRef fieldDefinition As SqlFieldDefinition) As Integer Implements IDatabaseProvider.ExecuteScaler
-        Dim dBCommandObj As OleDbCommand
+        Dim dBCommandObj As OleDbCommand = Nothing
         ExecuteScaler = 1
         Try
             If sql Is Nothing Then
@@ -220,13 +224,15 @@ Friend Class OleDbProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If dBCommandObj IsNot Nothing Then dBCommandObj.Dispose()
         End Try
 
     End Function
 
 
     Public Function ExecuteScaler(ByVal sql As String, ByRef retrievedValue As String, ByRef fieldDefinition As SqlFieldDefinition, ByRef queryParameters As QueryParameters) As Integer Implements IDatabaseProvider.ExecuteScaler
-        Dim oleDBCommand As OleDbCommand
+        Dim oleDBCommand As OleDbCommand = Nothing
         ExecuteScaler = 1
         Try
             If sql Is Nothing Then
@@ -256,6 +262,8 @@ Friend Class OleDbProvider
 
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, _errorInfo, -1)
+        Finally
+            If oleDBCommand IsNot Nothing Then oleDBCommand.Dispose()
         End Try
 
     End Function
