@@ -382,6 +382,9 @@ Public Class BitmapHandler
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Error in CreateBitmaps: " & ex.Message)
             r = -1
+        Finally
+            If reader IsNot Nothing Then reader.CloseReader()
+            db.Disconnect()
         End Try
 
         createBitmaps = r
