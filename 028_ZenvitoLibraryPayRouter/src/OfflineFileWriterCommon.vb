@@ -176,10 +176,12 @@ Public Class OfflineFileWriterCommon
 		myDBAccess = dbAccessor.GetDatabaseReader()
 		If myDBAccess Is Nothing Then
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, "Database reader is nothing", 0, New ErrorInfo, -1)
+			dbAccessor.Disconnect()
 			Exit Function
 		End If
 		If myDBAccess.ExecuteReader(sql.ToString, False, fd) <> 0 Then
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, TextUtils.Concatenate("Failed executing reader. Sql=[", sql.ToString, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, New ErrorInfo, -1)
+			dbAccessor.Disconnect()
 			Exit Function
 		End If
 		' If several rows match, the last row read wins.
@@ -195,6 +197,8 @@ Public Class OfflineFileWriterCommon
 		Else
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, "No Records matching", 0, New ErrorInfo, -1)
 		End If
+		myDBAccess.CloseReader()
+		dbAccessor.Disconnect()
 	End Function
 
 	''' <summary>
@@ -220,10 +224,12 @@ Public Class OfflineFileWriterCommon
 		myDBAccess = dbAccessor.GetDatabaseReader()
 		If myDBAccess Is Nothing Then
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, "Database reader is nothing", 0, New ErrorInfo, -1)
+			dbAccessor.Disconnect()
 			Exit Function
 		End If
 		If myDBAccess.ExecuteReader(sql.ToString, False, fd) <> 0 Then
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, TextUtils.Concatenate("Failed executing reader. Sql=[", sql.ToString, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, New ErrorInfo, -1)
+			dbAccessor.Disconnect()
 			Exit Function
 		End If
 		If myDBAccess.HaveRecords Then
@@ -239,6 +245,8 @@ Public Class OfflineFileWriterCommon
 		Else
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERRORS, "No Records matching", 0, New ErrorInfo, -1)
 		End If
+		myDBAccess.CloseReader()
+		dbAccessor.Disconnect()
 	End Function
 
 	''' <summary>
@@ -298,6 +306,9 @@ Public Class OfflineFileWriterCommon
 		Catch ex As Exception
 			ApplicationLog.LogException(ex, 0, Me._errorInfo, -1)
 			Return -1
+		Finally
+			If myDBAccess IsNot Nothing Then myDBAccess.CloseReader()
+			dbAccessor.Disconnect()
 		End Try
 
 	End Function
