@@ -603,7 +603,7 @@ Public Class GuardianServerUtils
     ''' -----------------------------------------------------------------------------
     Public Shared Function GetReceiptFileDate() As String
         ' This is the same yyyyMMdd_HHmmss layout StoreReceiptFile puts into receipt file names.
-        Return TextUtils.Concatenate(DateTime.Now.ToString("yyyyMMdd"), "_", DateTime.Now.ToString("HHmmss"))
+        Return DateTime.Now.ToString("yyyyMMdd_HHmmss")
 
     End Function
 
