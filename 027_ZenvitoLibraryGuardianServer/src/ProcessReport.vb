@@ -74,7 +74,7 @@ Public Class ProcessReport
 			Dim debitValue As Integer = 0
 			' Gives a name of the form TMP_yyyyMMdd_HHmmss.txt, so each run gets its own details
 			' file.
-			Dim detailsFile As String = Concatenate("TMP_", Date.Now.ToString("yyyyMMdd"), "_", Date.Now.ToString("HHmmss"), ".txt", "", "", "", "", "", "", "", "", "", "")
+			Dim detailsFile As String = Concatenate("TMP_", Date.Now.ToString("yyyyMMdd_HHmmss"), ".txt", "", "", "", "", "", "", "", "", "", "", "", "")
 			' The report covers everything from the last Z report up to now. Both ends use the
 			' yyyyMMddHHmmss format.
 			Dim fromDate As String = _configuration.ServerConfig.LastZReportDate
