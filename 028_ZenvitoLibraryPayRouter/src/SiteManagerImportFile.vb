@@ -86,7 +86,7 @@ Public Class SiteManagerImportFile
         ' outputFolder is joined with no separator added, so it must already end with one. The
         ' name follows PREXPORT_yyyyMMdd_HHmmss.csv with one-second resolution, so two runs in the
         ' same second produce the same file name.
-        Dim outputFile As String = TextUtils.Concatenate(outputFolder, "PREXPORT_", Date.Now.ToString("yyyyMMdd"), "_", Date.Now.ToString("HHmmss"), ".csv")
+        Dim outputFile As String = TextUtils.Concatenate(outputFolder, "PREXPORT_", Date.Now.ToString("yyyyMMdd_HHmmss"), ".csv")
         Dim ctr As Integer = 0
         Dim recordText As String = ""
 
