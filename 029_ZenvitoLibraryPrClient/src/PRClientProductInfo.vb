@@ -278,7 +278,7 @@ Public Class PRClientProductInfo
                 If LastUpdateTime <> -1 Then
                     ' The comparison is against midnight today, not against 24 hours ago. A fetch
                     ' at 23:59 yesterday is due again at 00:01 today.
-                    If LastUpdateTime < DateTimeUtils.DateToUtc(New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day)) Then
+                    If LastUpdateTime < DateTimeUtils.DateToUtc(Date.Today) Then
                         bIsServerCallRequired = True
                     End If
                 Else
