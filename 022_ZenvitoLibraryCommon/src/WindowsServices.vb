@@ -200,16 +200,17 @@ Public Class WindowsServices
 
         If StopServicebyName(serviceName, ComputerName) = 0 Then
             'look for the Service to be stopped.
-            MaxWait = DateAndTime.Timer + _lMaxOperationTime
+            ' Seconds from the ticks of the clock, which unlike Timer do not start again at midnight.
+            MaxWait = DateTime.Now.Ticks / TimeSpan.TicksPerSecond + _lMaxOperationTime
             ' Status starts at 0, which is no ServiceControllerStatus member, so at least one
             ' poll always happens. There is no sleep, so it polls as fast as GetServiceStatus
             ' returns.
-            Do While (DateAndTime.Timer < MaxWait) And (Status <> ServiceControllerStatus.Stopped)
+            Do While (DateTime.Now.Ticks / TimeSpan.TicksPerSecond < MaxWait) And (Status <> ServiceControllerStatus.Stopped)
                 Status = GetServiceStatus(serviceName, ComputerName)
                 Application.DoEvents()
                 ' Elapsed whole seconds for the progress display. CInt rounds to the nearest
                 ' integer, halves to even: with 14.6 s left, 20 - 15 = 5.
-                _lCurrentOperationTime = _lMaxOperationTime - CInt(MaxWait - DateAndTime.Timer)
+                _lCurrentOperationTime = _lMaxOperationTime - CInt(MaxWait - DateTime.Now.Ticks / TimeSpan.TicksPerSecond)
 
             Loop
             If Status <> ServiceControllerStatus.Stopped Then
@@ -446,12 +447,12 @@ Public Class WindowsServices
 
             If StartServicebyName(serviceName, ComputerName) = 0 Then
 
-                MaxWait = DateAndTime.Timer + _lMaxOperationTime
+                MaxWait = DateTime.Now.Ticks / TimeSpan.TicksPerSecond + _lMaxOperationTime
                 ' Status starts at 0, matching no state, so the loop polls at least once.
-                Do While (DateAndTime.Timer <= MaxWait) And Status <> ServiceControllerStatus.Running
+                Do While (DateTime.Now.Ticks / TimeSpan.TicksPerSecond <= MaxWait) And Status <> ServiceControllerStatus.Running
                     Status = GetServiceStatus(serviceName, ComputerName)
                     Application.DoEvents()
-                    _lCurrentOperationTime = _lMaxOperationTime - CInt(MaxWait - DateAndTime.Timer)
+                    _lCurrentOperationTime = _lMaxOperationTime - CInt(MaxWait - DateTime.Now.Ticks / TimeSpan.TicksPerSecond)
                 Loop
                 If Status <> ServiceControllerStatus.Running Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogInfo, "Failed starting service '" & DisplayName & "' on machine '" & ComputerName & "'", 0, _errorInfo)
@@ -463,8 +464,8 @@ Public Class WindowsServices
                     ' Status was set to Running above so this loop polls at least once. Any
                     ' other state seen within these 3 seconds ends the loop and fails the
                     ' start.
-                    MaxWait = DateAndTime.Timer + 3
-                    Do While (DateAndTime.Timer < MaxWait) And Status = ServiceControllerStatus.Running
+                    MaxWait = DateTime.Now.Ticks / TimeSpan.TicksPerSecond + 3
+                    Do While (DateTime.Now.Ticks / TimeSpan.TicksPerSecond < MaxWait) And Status = ServiceControllerStatus.Running
                         Status = GetServiceStatus(serviceName, ComputerName)
                         Application.DoEvents()
                     Loop
