@@ -155,11 +155,11 @@ Partial Public Class PayRouterProcessor
 
             _xmlTransactionInfoParameters = New XMLTransactionInfoParameters
 
+            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
             'Replace .xml at end of logXmlTransactionFile with "Start" + _currentDate + ".xml"
             _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
-            ' Replace changes every ".xml" in the path, not only the extension. A path with no
-            ' ".xml" is left unchanged, so both files are created at the path exactly as
-            ' passed. Both files are created here, before any transaction is sent.
+            ' Replace changes every ".xml" in the path, not only the extension. Both files are
+            ' created here, before any transaction is sent.
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
 
             'Replace .xml at end of logXmlTransactionFile with "End" + _currentDate + ".xml"
@@ -202,6 +202,7 @@ Partial Public Class PayRouterProcessor
 
             _xmlTransactionInfoParameters = New XMLTransactionInfoParameters
 
+            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
             'Replace .xml at end of logXmlTransactionFile with "Start" + _currentDate + ".xml"
             _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
