@@ -805,7 +805,7 @@ Public Class AndroidIFSFProcessor
 
 			clientInstruction = simpleClientInstruction
 
-			CreateDeviceResponse(clientInstruction, protocol)
+			CreateDeviceResponse(clientInstruction, protocol, deviceRequest.RequestID)
 
 		Catch ex As Exception
 			ApplicationLog.Log(ApplicationLog.LogFileSeverity.Exception, "Exception in AndroidIFSFProcessor.InterpretDeviceRequest." + vbCrLf + ex.Message)
@@ -906,14 +906,14 @@ Public Class AndroidIFSFProcessor
 	''' Returns the response it built, or Nothing if building failed. In either case exceptions
 	''' are only logged.
 	''' </summary>
-	Private Function CreateDeviceResponse(ByVal clientInstruction As AndroidIFSFClientInstruction, ByRef protocol As XmlProtocol) As IfsfPacket.DeviceResponse
+	Private Function CreateDeviceResponse(ByVal clientInstruction As AndroidIFSFClientInstruction, ByRef protocol As XmlProtocol, ByVal requestId As String) As IfsfPacket.DeviceResponse
 		Dim deviceResponseXML As String = ""
 		Dim deviceResponse As IfsfPacket.DeviceResponse = Nothing
 
 		Try
 			deviceResponse = New IfsfPacket.DeviceResponse
 			deviceResponse.ApplicationSender = "Guardian "
-			deviceResponse.RequestID = "1"
+			deviceResponse.RequestID = requestId
 			deviceResponse.WorkstationID = "PCCM"
 			' PrintData and DisplayMessageWithOkButton match neither case, so RequestType
 			' keeps its default value.
