@@ -465,16 +465,13 @@ Partial Public Class XMLTransactionInfoParameters
                         _allowedProductsString &= _fuelProductCode & FS &
                             _fuelProductDescription & FS & FS & FS & RS
                     Next
-                    ' When there are no allowed products nothing is passed, so whatever allowed
-                    ' products FuelProductInfo already held are not replaced by this step.
+                    ' Cleared before the allowed products are set, as clearing empties those too. When
+                    ' there are no allowed products nothing is passed, so none are held.
+                    transactionInfo.FuelProductInfo.ClearAllProducts()
                     If _allowedProductsString.Length > 0 Then
                         transactionInfo.FuelProductInfo.SetAllowedProducts(_allowedProductsString, False)
                     End If
 
-                    ' This sits between setting the allowed products and adding the transaction
-                    ' products. Whatever it clears, the transaction products added below are added
-                    ' after it and are kept.
-                    transactionInfo.FuelProductInfo.ClearAllProducts()
                     For _loop = 0 To CInt(xmlSubNode.SelectSingleNode("TransactionProductCount").InnerText()) - 1
                         Dim xmlItemNode As XmlNode = xmlSectionNode.SelectSingleNode("descendant::TransactionProduct[@Id=""" & _loop.ToString & """]")
                         _fuelProductCode = xmlItemNode.SelectSingleNode("ProductCode").InnerText
