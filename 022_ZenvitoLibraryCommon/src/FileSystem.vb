@@ -1952,9 +1952,8 @@ Public Class FileSystem
                 If append Then
                     _fileStream = New System.IO.FileStream(filePathAndName, FileMode.Append)
                 Else
-                    ' OpenOrCreate keeps existing content and starts writing at position 0.
-                    ' Writing fewer bytes than the file holds leaves the old tail in place.
-                    _fileStream = New System.IO.FileStream(filePathAndName, FileMode.OpenOrCreate)
+                    ' Create empties an existing file, so nothing of its old content is left.
+                    _fileStream = New System.IO.FileStream(filePathAndName, FileMode.Create)
                 End If
 
                 returnCode = 0

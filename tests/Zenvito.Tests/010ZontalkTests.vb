@@ -115,6 +115,19 @@ Public Class ZontalkTests
     End Sub
 
     <Fact>
+    Public Sub OpenPacketReplacesALongerFileOfThatName()
+        Directory.CreateDirectory(Path.Combine(_root, "work"))
+        File.WriteAllText(Path.Combine(_root, "work", "part.bin"), "old content")
+        Dim packet As New TZontalkPacket, openPacket As String = "", writePacket As String = ""
+        packet.BuildOpenFilePacket(openPacket, "part.bin", False, 3)
+        packet.BuildWriteDataToFilePacket(writePacket, "new", 3)
+        Using server As New ScriptedServer(openPacket, writePacket, "C", "S")
+            Assert.Equal(0, New RunZontalkProfile().RunProfile(Profile(ZontalkProfile.Modes.ZontalkServiceClientDownloadFiles, server.Port)))
+        End Using
+        Assert.Equal("new", File.ReadAllText(Path.Combine(_root, "work", "part.bin")))
+    End Sub
+
+    <Fact>
     Public Sub ProfilesAreAddedUpdatedAndSavedAsZontalkClientXml()
         Dim config As New ZontalkConfiguration
         config.ReadConfiguration(_root)
