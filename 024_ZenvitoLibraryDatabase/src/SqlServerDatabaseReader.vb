@@ -57,6 +57,14 @@ Friend Class SqlServerDatabaseReader
         _reader = Nothing
     End Sub
 
+    Private Shared Sub EndCancelledReader(command As SqlCommand, asyncResult As IAsyncResult)
+        Try
+            command.EndExecuteReader(asyncResult).Close()
+        Catch ex As Exception
+            '/ A cancelled execution normally ends with an exception here
+        End Try
+    End Sub
+
 
     '/ *****************  FUNCTIONS  *************************
 
@@ -174,11 +182,7 @@ Friend Class SqlServerDatabaseReader
 
                                 '/ In any of these cases, the pending reader is ended; _reader stays nothing, so
                                 '/ retrieving records returns nothing instead of rows from an earlier query
-                                Try
-                                    command.EndExecuteReader(asyncResult).Close()
-                                Catch ex As Exception
-                                    '/ A cancelled execution normally ends with an exception here
-                                End Try
+                                EndCancelledReader(command, asyncResult)
 
                                 returnValue = -1
                             Else
@@ -275,11 +279,7 @@ Friend Class SqlServerDatabaseReader
 
                                 '/ In any of these cases, the pending reader is ended; _reader stays nothing, so
                                 '/ retrieving records returns nothing instead of rows from an earlier query
-                                Try
-                                    command.EndExecuteReader(asyncResult).Close()
-                                Catch ex As Exception
-                                    '/ A cancelled execution normally ends with an exception here
-                                End Try
+                                EndCancelledReader(command, asyncResult)
 
                                 returnValue = -1
                             Else

@@ -321,12 +321,8 @@ Public Class EcommTokenProcessor
 
             ' A non-success HTTP status or a network failure throws here and is caught below,
             ' so the method returns 1 with response unchanged.
-            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-                Using responseStream As Stream = reply.GetResponseStream()
-                    Using reader As New StreamReader(responseStream)
-                        response = reader.ReadToEnd()
-                    End Using
-                End Using
+            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse), reader As New StreamReader(reply.GetResponseStream())
+                response = reader.ReadToEnd()
             End Using
             _log.LogReadData("HTTPS", response)
 
@@ -522,12 +518,8 @@ Public Class EcommTokenProcessor
             stream.Write(bytePostData, 0, bytePostData.Length)
             stream.Close()
 
-            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-                Using responseStream As Stream = reply.GetResponseStream()
-                    Using reader As New StreamReader(responseStream)
-                        response = reader.ReadToEnd()
-                    End Using
-                End Using
+            Using reply As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse), reader As New StreamReader(reply.GetResponseStream())
+                response = reader.ReadToEnd()
             End Using
             _log.LogReadData("HTTPS", response)
 
