@@ -101,30 +101,21 @@ Public Class ZontalkTests
         Assert.False(File.Exists(Path.Combine(_root, "escaped.txt")))
     End Sub
 
-    <Fact>
-    Public Sub AppendPacketAddsToTheFileAlreadyInTheWorkingFolder()
+    ' An append packet adds to the file already in the working folder; an open packet replaces
+    ' it, even when the old file is longer.
+    <Theory>
+    <InlineData("A", "abc", "def", "abcdef")>
+    <InlineData("O", "old content", "new", "new")>
+    Public Sub OpenAndAppendPacketsWriteTheFileInTheWorkingFolder(packetType As String, before As String, data As String, after As String)
         Directory.CreateDirectory(Path.Combine(_root, "work"))
-        File.WriteAllText(Path.Combine(_root, "work", "part.bin"), "abc")
-        Dim packet As New TZontalkPacket, appendPacket As String = "", writePacket As String = ""
-        packet.BuildOpenFilePacket(appendPacket, "part.bin", False, 6)
-        packet.BuildWriteDataToFilePacket(writePacket, "def", 3)
-        Using server As New ScriptedServer("A" & appendPacket.Substring(1), writePacket, "C", "S")
-            Assert.Equal(0, New RunZontalkProfile().RunProfile(Profile(ZontalkProfile.Modes.ZontalkServiceClientDownloadFiles, server.Port)))
-        End Using
-        Assert.Equal("abcdef", File.ReadAllText(Path.Combine(_root, "work", "part.bin")))
-    End Sub
-
-    <Fact>
-    Public Sub OpenPacketReplacesALongerFileOfThatName()
-        Directory.CreateDirectory(Path.Combine(_root, "work"))
-        File.WriteAllText(Path.Combine(_root, "work", "part.bin"), "old content")
+        File.WriteAllText(Path.Combine(_root, "work", "part.bin"), before)
         Dim packet As New TZontalkPacket, openPacket As String = "", writePacket As String = ""
-        packet.BuildOpenFilePacket(openPacket, "part.bin", False, 3)
-        packet.BuildWriteDataToFilePacket(writePacket, "new", 3)
-        Using server As New ScriptedServer(openPacket, writePacket, "C", "S")
+        packet.BuildOpenFilePacket(openPacket, "part.bin", False, after.Length)
+        packet.BuildWriteDataToFilePacket(writePacket, data, data.Length)
+        Using server As New ScriptedServer(packetType & openPacket.Substring(1), writePacket, "C", "S")
             Assert.Equal(0, New RunZontalkProfile().RunProfile(Profile(ZontalkProfile.Modes.ZontalkServiceClientDownloadFiles, server.Port)))
         End Using
-        Assert.Equal("new", File.ReadAllText(Path.Combine(_root, "work", "part.bin")))
+        Assert.Equal(after, File.ReadAllText(Path.Combine(_root, "work", "part.bin")))
     End Sub
 
     <Fact>

@@ -51,38 +51,38 @@ Public Class DatabaseTests
         RunStatementsAndRollBack(New DatabaseAccessor(OdbcInfo(), False))
     End Sub
 
-    <Fact>
-    Public Sub SqlServiceProviderRunsNonQueryScalarAndReaderThroughTheSwitch()
+    ''' <summary>Runs work on an accessor that reaches the database through the stand-in switch.</summary>
+    Private Shared Sub ThroughTheSwitch(work As Action(Of DatabaseAccessor))
         Dim settings As New PayRouterSwitch.SwitchSettings With {.OdbcConnectionString = "DSN=payrouter;UID=zenvito;PWD=zenvito", .SqlSalt = "salt"}
         Dim switch As New PayRouterSwitch.SwitchServer(settings)
         switch.Start()
         Try
-            RunStatementsAndRollBack(New DatabaseAccessor(New DatabaseConnectionInfo("127.0.0.1", switch.Port, 10000, "salt", "", "payrouter", False)))
+            work(New DatabaseAccessor(New DatabaseConnectionInfo("127.0.0.1", switch.Port, 10000, "salt", "", "payrouter", False)))
         Finally
             switch.Stop()
         End Try
     End Sub
 
     <Fact>
+    Public Sub SqlServiceProviderRunsNonQueryScalarAndReaderThroughTheSwitch()
+        ThroughTheSwitch(AddressOf RunStatementsAndRollBack)
+    End Sub
+
+    <Fact>
     Public Sub SqlServiceReaderReturnsARowWhoseOnlyValueIsEmptyOnce()
-        Dim settings As New PayRouterSwitch.SwitchSettings With {.OdbcConnectionString = "DSN=payrouter;UID=zenvito;PWD=zenvito", .SqlSalt = "salt"}
-        Dim switch As New PayRouterSwitch.SwitchServer(settings)
-        switch.Start()
-        Try
-            Dim db As New DatabaseAccessor(New DatabaseConnectionInfo("127.0.0.1", switch.Port, 10000, "salt", "", "payrouter", False))
-            Assert.Equal(0, db.Connect())
-            db.BeginTransaction()
-            db.ExecuteNonQuery("INSERT INTO Clients_T (ClientId, MerchantId, ClientName) VALUES (90001, 90001, '')", False)
-            Dim fields As New SqlFieldDefinition
-            fields.AddField("ClientName", SqlFieldDefinition.FieldType.STRING, 32)
-            Dim records() As DatabaseRecord = Nothing
-            Assert.Equal(1, DatabaseUtils.GetRecord(db, fields, "SELECT ClientName FROM Clients_T WHERE ClientId=90001", records))
-            Assert.Equal("", records(0).GetStringValue("ClientName"))
-            db.RollbackTransaction()
-            db.Disconnect()
-        Finally
-            switch.Stop()
-        End Try
+        ThroughTheSwitch(
+            Sub(db)
+                Assert.Equal(0, db.Connect())
+                db.BeginTransaction()
+                db.ExecuteNonQuery("INSERT INTO Clients_T (ClientId, MerchantId, ClientName) VALUES (90001, 90001, '')", False)
+                Dim fields As New SqlFieldDefinition
+                fields.AddField("ClientName", SqlFieldDefinition.FieldType.STRING, 32)
+                Dim records() As DatabaseRecord = Nothing
+                Assert.Equal(1, DatabaseUtils.GetRecord(db, fields, "SELECT ClientName FROM Clients_T WHERE ClientId=90001", records))
+                Assert.Equal("", records(0).GetStringValue("ClientName"))
+                db.RollbackTransaction()
+                db.Disconnect()
+            End Sub)
     End Sub
 
     <Fact>
