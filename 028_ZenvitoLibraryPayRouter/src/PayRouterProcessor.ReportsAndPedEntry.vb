@@ -398,23 +398,22 @@ Partial Public Class PayRouterProcessor
 	''' <summary>
 	''' Returns ReaderUnavailable unless the status request succeeds. There is no argument
 	''' validation; any exception, such as a null password reaching password.Length, is swallowed by
-	''' the empty Catch and also gives ReaderUnavailable.
+	''' the Catch and also gives ReaderUnavailable.
 	''' </summary>
 	Public Function GetCardReaderStatus(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, Optional ByRef transactionInfo As TransactionInfo = Nothing) As CurrentCardReaderStatus Implements ITransactionProcessor.GetCardReaderStatus
 		Dim mrc As MethodReturnCodes.MethodReturnCode
 		Dim ccrs As CurrentCardReaderStatus = CurrentCardReaderStatus.ReaderUnavailable
 		' Starts as CommsError, not UnhandledError, and only changes on the per-call login path.
 		mrc = MethodReturnCodes.MethodReturnCode.CommsError
+		Dim [continue] As Boolean = False
+
+		Dim session As New PRClientSession
+		Dim clientLogin As New PRClientLogin
 		Try
 			If _logXmlTransaction Then
 				' The start node logs the initial ReaderUnavailable value.
 				_xmlTransactionInfoParameters.AddCurrentCardReaderStatusNode(_pathAndFileNameStart, "GetCardReaderStatus", ccrs)
 			End If
-
-			Dim [continue] As Boolean = False
-
-			Dim session As New PRClientSession
-			Dim clientLogin As New PRClientLogin
 
 			If Not _maintainConnection Then
 				Dim prClientParameters As PRClientParms = GetPrClientParametersObject(connectionInfo)
@@ -489,7 +488,12 @@ Partial Public Class PayRouterProcessor
 			End If
 
 		Catch ex As Exception
-
+			If Not _maintainConnection Then
+				If [continue] Then
+					clientLogin.Logout()
+				End If
+				session.StopClient()
+			End If
 		End Try
 
 		Return ccrs
@@ -501,15 +505,15 @@ Partial Public Class PayRouterProcessor
 	''' maximumLength go to the PIN pad unchecked.
 	''' </summary>
 	Public Function GetCv2DataEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetCv2DataEntry
-		' Starts as CommsError, so a PIN pad failure or an exception swallowed by the empty Catch
-		' is reported as CommsError.
+		' Starts as CommsError, so a PIN pad failure is reported as CommsError; an exception
+		' caught below is logged and reported as UnhandledError.
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CommsError
 
-		Try
-			Dim [continue] As Boolean = False
+		Dim [continue] As Boolean = False
 
-			Dim session As New PRClientSession
-			Dim clientLogin As New PRClientLogin
+		Dim session As New PRClientSession
+		Dim clientLogin As New PRClientLogin
+		Try
 
 			If _logXmlTransaction Then
 				_xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameStart, "GetCv2DataEntry", transactionInfo, _errorInfo, returnCode)
@@ -573,7 +577,14 @@ Partial Public Class PayRouterProcessor
 			End If
 
 		Catch ex As Exception
-
+			ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Cv2 entry failed [", ex.Message, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
+			returnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
+			If Not _maintainConnection Then
+				If [continue] Then
+					clientLogin.Logout()
+				End If
+				session.StopClient()
+			End If
 		End Try
 
 		Return returnCode
@@ -587,11 +598,11 @@ Partial Public Class PayRouterProcessor
 	Public Function GetExpiryDateEntry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetExpiryDateEntry
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CommsError
 
-		Try
-			Dim [continue] As Boolean = False
+		Dim [continue] As Boolean = False
 
-			Dim session As New PRClientSession
-			Dim clientLogin As New PRClientLogin
+		Dim session As New PRClientSession
+		Dim clientLogin As New PRClientLogin
+		Try
 
 			If _logXmlTransaction Then
 				_xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameStart, "GetExpiryDateEntry", transactionInfo, _errorInfo, returnCode)
@@ -662,7 +673,14 @@ Partial Public Class PayRouterProcessor
 			End If
 
 		Catch ex As Exception
-
+			ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Expiry date entry failed [", ex.Message, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
+			returnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
+			If Not _maintainConnection Then
+				If [continue] Then
+					clientLogin.Logout()
+				End If
+				session.StopClient()
+			End If
 		End Try
 
 		Return returnCode
