@@ -15,16 +15,16 @@ Partial Public Class PayRouterProcessor
 
     ''' <summary>
     ''' Runs a voice referral on the card terminal and writes the outcome into transactionInfo.
-    ''' Exceptions are caught silently, and the code assigned last is returned.
+    ''' Exceptions are logged and returned as a comms error.
     ''' </summary>
     Public Function PedReferral(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As Zenvito.Library.TransactionData.TransactionInfo, referralPassword As String) As Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.PedReferral
         ' This starts as a comms error, so any path that never reaches the referral reports a
         ' comms error. That includes missing parameters and a failed StartClient.
         Dim returnCode As MethodReturnCodes.MethodReturnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
+        Dim clientAuthorised As Boolean = False
+        Dim session As New PRClientSession()
+        Dim login As New PRClientLogin()
         Try
-            Dim clientAuthorised As Boolean = False
-            Dim session As New PRClientSession()
-            Dim login As New PRClientLogin()
 
             If _logXmlTransaction = True Then
                 _xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameStart, "PedReferral", transactionInfo, _errorInfo, returnCode)
@@ -135,7 +135,14 @@ Partial Public Class PayRouterProcessor
                 _xmlTransactionInfoParameters.AddTransactionInfoNode(_pathAndFileNameEnd, "PedReferral", transactionInfo, _errorInfo, returnCode)
             End If
         Catch ex As Exception
-
+            ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
+            returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
+            If _maintainConnection = False Then
+                If clientAuthorised Then
+                    login.Logout()
+                End If
+                session.StopClient()
+            End If
         End Try
         Return returnCode
     End Function
@@ -375,9 +382,7 @@ Partial Public Class PayRouterProcessor
                     TextUtils.Concatenate(
                             "Bulk Cloud Payments Status failed [", cloudPaymentsStatus.ErrorInformation.ErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""),
                             cloudPaymentsStatus.ErrorInformation.ErrorNumber, _errorInfo, -1)
-                    If PayRouterErrors.ConvertErrorCode(cloudPaymentsStatus.ErrorInformation.ErrorNumber) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-                        returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
-                    End If
+                    returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                 Else
                     returnCode = MethodReturnCodes.MethodReturnCode.Success
                 End If
@@ -489,6 +494,7 @@ Partial Public Class PayRouterProcessor
                 report.Session = session
                 report.lReportType = PRClientReport.PRREPORT_REPORTTYPE.HISTORY
                 report.lResponseType = PRClientReport.PRREPORT_RESPONSETYPE.BINARYREPORT
+                report.strClientID = reportClientId
 
                 ' Null dates were already rejected above, so only an empty string skips setting
                 ' the start filter.
@@ -542,9 +548,7 @@ Partial Public Class PayRouterProcessor
                 ' the gateway's reason, and they are logged before returnCode is chosen.
                 If report.GenerateReport(True, reportLocation, reportName) <> 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, TextUtils.Concatenate("Report request failed [", report.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), report.lErrorCode, _errorInfo, -1)
-                    If PayRouterErrors.ConvertErrorCode(report.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-                        returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
-                    End If
+                    returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                 Else
                     returnCode = MethodReturnCodes.MethodReturnCode.Success
                 End If
@@ -680,9 +684,7 @@ Partial Public Class PayRouterProcessor
 
                 If report.GenerateReport(True, reportLocation, reportName) <> 0 Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, TextUtils.Concatenate("Report request failed [", report.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), report.lErrorCode, _errorInfo, -1)
-                    If PayRouterErrors.ConvertErrorCode(report.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-                        returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
-                    End If
+                    returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                 Else
                     returnCode = MethodReturnCodes.MethodReturnCode.Success
                 End If
