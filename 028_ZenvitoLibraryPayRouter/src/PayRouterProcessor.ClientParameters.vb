@@ -148,7 +148,8 @@ Partial Public Class PayRouterProcessor
             If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction).Length > 0 Then
                 prparms.lTfsTimeout = TextUtils.ConvertToInt(connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction))
             End If
-            If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction).Length > 0 Then
+            If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction).Length > 0 AndAlso _
+                connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction).Length = 0 Then
                 prparms.lTfsTimeout = TextUtils.ConvertToInt(connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction))
             End If
             If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.FuelBalanceTimeout).Length > 0 Then
