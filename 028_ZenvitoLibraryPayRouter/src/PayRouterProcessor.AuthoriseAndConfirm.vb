@@ -129,9 +129,10 @@ Partial Public Class PayRouterProcessor
             prClientTfsSave.strShopNumber = transactionInfo.TaxFreeSiteId
             prClientTfsSave.strTouristName = transactionInfo.TaxFreeTouristName
             ' Local time is sent as eight digits of year, month and day, then six digits of
-            ' 24-hour hour, minute and second. The two values come from separate Now reads.
-            prClientTfsSave.strTransactionDate = Date.Now.ToString("yyyyMMdd")
-            prClientTfsSave.strTransactionTime = Date.Now.ToString("HHmmss")
+            ' 24-hour hour, minute and second. Both values come from a single Now read.
+            Dim transactionNow As Date = Date.Now
+            prClientTfsSave.strTransactionDate = transactionNow.ToString("yyyyMMdd")
+            prClientTfsSave.strTransactionTime = transactionNow.ToString("HHmmss")
             prClientTfsSave.strUserRefText1 = transactionInfo.ReferenceText1
             prClientTfsSave.strUserRefText2 = transactionInfo.ReferenceText2
             prClientTfsSave.strVatAmount = transactionInfo.TaxFreeVatAmount
