@@ -452,19 +452,20 @@ Partial Public Class PayRouterProcessor
                             methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
                         End If
                     Else
+                        Dim debitFailed As Boolean = False
                         ' No debit is sent when the balance is zero or negative.
                         If prClientGiftCardAdmin.lCardBalance > 0 Then
                             ' The debit amount is the balance negated. For example, a balance
                             ' of 1500 is sent as -1500 to empty the card. The second card
                             ' details go empty for this call and for the cancel.
-                            prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_DEBIT, cardDetails1, "", currencyCode, prClientGiftCardAdmin.lCardBalance * -1, referenceText, "")
+                            If prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_DEBIT, cardDetails1, "", currencyCode, prClientGiftCardAdmin.lCardBalance * -1, referenceText, "") <> 0 Then
+                                debitFailed = True
+                            End If
                         End If
 
-                        ' The results of the debit and the cancel are not looked at. Only the
-                        ' de-issue result below decides the return code and the error mapped
-                        ' afterwards.
-                        prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_CANCEL, cardDetails1, "", currencyCode, 0, referenceText, "")
-                        If prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_DEISSUE, cardDetails1, cardDetails2, currencyCode, amount, referenceText, "") <> 0 Then
+                        ' A failed debit or cancel stops the sequence. The first failing call
+                        ' decides the return code and the error mapped afterwards.
+                        If debitFailed OrElse prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_CANCEL, cardDetails1, "", currencyCode, 0, referenceText, "") <> 0 OrElse prClientGiftCardAdmin.GiftcardAdmin(PrClient.PRClientGiftCardAdmin.PRGIFTCARD_ADMINFUNCTION.PRGIFTCARDADMINFUNCTION_DEISSUE, cardDetails1, cardDetails2, currencyCode, amount, referenceText, "") <> 0 Then
                             'Card admin failed
                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientGiftCardAdmin.strErrorMessage, prClientGiftCardAdmin.lErrorCode, _errorInfo, -1)
                             If PayRouterErrors.ConvertErrorCode(prClientGiftCardAdmin.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
