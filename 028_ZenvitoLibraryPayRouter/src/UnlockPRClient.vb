@@ -153,6 +153,8 @@ End Function
         Dim dbRecord As DatabaseRecord = Nothing
 
         Try
+            _numMerchants = 0
+            _numClients = 0
             If dbConnectionInfo Is Nothing Then
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warn, "Null value(s) passed", 0, New ErrorInfo)
                 Exit Try
@@ -223,9 +225,8 @@ End Function
                         EOF = True
                     Else
                         ' Grows the array by one per row, so after the n-th row it holds n
-                        ' elements and the newest is at index n-1. _numMerchants is not reset at
-                        ' the start, so a second call on the same instance appends to the
-                        ' merchants found earlier and scans them all again.
+                        ' elements and the newest is at index n-1. _numMerchants is reset at
+                        ' the start of each call.
                         ReDim Preserve _Merchants(_numMerchants)
                         _Merchants(_numMerchants).merchantiD = dbRecord.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.MerchantId))
                         _numMerchants += 1
@@ -301,7 +302,7 @@ End Function
                                 _Merchants(i).clientsIds(_Merchants(i).numClients) = dbRecord.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.ClientId))
                                 _Merchants(i).numClients += 1
                                 ' _numClients is the total over all merchants and, like
-                                ' _numMerchants, is not reset here.
+                                ' _numMerchants, is reset at the start of each call.
                                 _numClients += 1
                             End If
 
@@ -317,7 +318,7 @@ End Function
             End If
 
         Catch ex As Exception
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warn, "Database reader is nothing", 0, New ErrorInfo)
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warn, ex.Message, 0, New ErrorInfo)
 
         End Try
 
