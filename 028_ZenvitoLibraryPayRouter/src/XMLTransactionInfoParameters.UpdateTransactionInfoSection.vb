@@ -112,9 +112,12 @@ Partial Public Class XMLTransactionInfoParameters
         ' The file is opened again on every call, so changes to it are seen on the next read.
         If (System.IO.File.Exists(_configPathAndFileName)) Then
 
-            ' Load sits outside the Try, so a file that exists but is not well-formed XML raises
-            ' an exception to the caller instead of returning EXCEPTION.
-            xmlDocument.Load(_configPathAndFileName)
+            ' A file that exists but is not well-formed XML returns EXCEPTION.
+            Try
+                xmlDocument.Load(_configPathAndFileName)
+            Catch ex As Exception
+                Return XMLTransactionInfoParameters.PARSEFILETYPE.EXCEPTION
+            End Try
 
             ' make sure root is found
             If (IsNothing(xmlDocument.SelectSingleNode("/" & _rootNodeName))) Then
@@ -482,12 +485,11 @@ Partial Public Class XMLTransactionInfoParameters
                         ' transaction products
                         If NodeFoundReadContent(parentNode2, "TransactionProductCount", transactionProductCount) Then
                             ' The count is read again straight from the TransactionProductCount
-                            ' child and, unlike the other counts, goes to CInt with no numeric
-                            ' check. A non-numeric or out-of-range value throws, the catch below
-                            ' returns EXCEPTION, and every field after this point in the file is
-                            ' left unread.
+                            ' child. Like the other counts, non-numeric text is reported as
+                            ' DATA_NOT_INTEGER and the later fields are still read.
                             transactionProductCount = parentNode2.SelectSingleNode("TransactionProductCount").InnerText
                             ' As above, a count of zero or less reads no transaction products.
+                            If TextUtils.IsNumeric(transactionProductCount) Then
                             For ProductLineItemIndex = 0 To CInt(transactionProductCount) - 1
                                 If NodeFoundGetit(parentNode2, "descendant::TransactionProduct[@Id=""" & ProductLineItemIndex.ToString() & """]", transactionProductNode) Then
                                     If NodeFoundReadContent(transactionProductNode, "ProductCode", productcode) Then
@@ -514,6 +516,9 @@ Partial Public Class XMLTransactionInfoParameters
                                     End If
                                 End If
                             Next
+                            Else
+                                parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
+                            End If
                         End If
 
                         NodeFoundReadContent(parentNode2, "ReceiptLineCount", recieptLineCount)
