@@ -48,7 +48,7 @@ Partial Public Class XMLTransactionInfoParameters
                 If section.Length > 0 Then
                     If IsNothing(xmlDoc.SelectSingleNode("/" + _rootNodeName + "/" + section)) Then
                         _xmlErrorFound = "Section node '" + section + "' not found within '" + _rootNodeName + "' root node"
-                        Exit Function
+                        Return XMLTransactionInfoParameters.PARSEFILETYPE.NODE_MISSING
                     End If
                 End If
                 Try
@@ -163,7 +163,7 @@ Partial Public Class XMLTransactionInfoParameters
                 If section.Length > 0 Then
                     If IsNothing(xmlDoc.SelectSingleNode("/" + rootNodeName + "/" + section)) Then
                         _xmlErrorFound = "Section node '" + section + "' not found within '" + rootNodeName + "' root node"
-                        Exit Function
+                        Return XMLTransactionInfoParameters.PARSEFILETYPE.NODE_MISSING
                     End If
                 End If
                 Try
