@@ -18,7 +18,8 @@ Partial Public Class XMLTransactionInfoParameters
 
     ''' <summary>
     ''' Holds one parsed document per path string. It is filled on first use by any Add or
-    ''' Replace method. Later calls edit and save this in-memory copy and never reread the file.
+    ''' Replace method. Later calls edit and save this in-memory copy and reread the file only
+    ''' after CreateXmlFileForTransactionInfoParameters has written it afresh.
     ''' Changes made to the file by anything else after the first load are overwritten by the
     ''' next Save. Paths are compared as exact strings, so two spellings of the same file get
     ''' two separate documents.
@@ -33,8 +34,8 @@ Partial Public Class XMLTransactionInfoParameters
         Try
 
             ' Opening the path for writing replaces any existing file with a document holding
-            ' only an empty Test_results root. A document already cached for this path is not
-            ' reset, so the next Add or Replace saves its old steps back over the new file.
+            ' only an empty Test_results root. A document already cached for this path is
+            ' dropped once the file is written, so the next Add or Replace loads the new file.
             Dim simulatorConfigXml As New XmlTextWriter(pathAndFileName, System.Text.Encoding.UTF8)
 
             ' Writes the XML declaration with standalone set to no.
@@ -51,6 +52,7 @@ Partial Public Class XMLTransactionInfoParameters
 
             simulatorConfigXml.WriteEndDocument()
             simulatorConfigXml.Close()
+            _fileXmlDocumentDict.Remove(pathAndFileName)
 
         Catch ex As Exception
             ' Failures are logged and not rethrown, and the caller gets no sign that the file
