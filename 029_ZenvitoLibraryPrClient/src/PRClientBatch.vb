@@ -442,6 +442,7 @@ BuildExit:
             .bUploadBatchFiles = m_bUploadBatchFiles
             .bSubmitOneDaysFiles = m_bSubmitOneDaysFiles
             .strEndSettlementDate = m_strEndSettlementDate
+            .lCardClass = m_lCardClass
             ' Reading does not advance the number; BreakOutBatchPayload does that after a
             ' successful response. Batch and enquiry therefore send the same current number. If
             ' the file cannot be read or created, this gives 0.

@@ -424,10 +424,13 @@ Friend Class TPrBatchPacket
     End Get
   End Property
 
-  Public ReadOnly Property lCardClass() As INTPRBATCH_CARDCLASS
+  Public Property lCardClass() As INTPRBATCH_CARDCLASS
     Get
       Return m_lCardClass
     End Get
+    Set(ByVal Value As INTPRBATCH_CARDCLASS)
+      m_lCardClass = Value
+    End Set
   End Property
 
   Public ReadOnly Property lShiftNumber() As Long
