@@ -39,9 +39,11 @@ Public Class PRClientBatchNumber
             Else
 
                 tr = File.OpenText(configFile + FILENAME_CLIENTBATCH)
-                cbn = xs.Deserialize(tr)
-                GetClientBatchNumber = cbn.CurrentBatchNo
-                tr.Close()
+                Using tr
+                    cbn = xs.Deserialize(tr)
+                    GetClientBatchNumber = cbn.CurrentBatchNo
+                    tr.Close()
+                End Using
             End If
 
             cbn = Nothing
@@ -68,8 +70,10 @@ Public Class PRClientBatchNumber
 
             If c.DoesFileExist(configFile + FILENAME_CLIENTBATCH) = True Then
                 tr = File.OpenText(configFile + FILENAME_CLIENTBATCH)
-                cbn = xs.Deserialize(tr)
-                tr.Close()
+                Using tr
+                    cbn = xs.Deserialize(tr)
+                    tr.Close()
+                End Using
                 ' The maximum itself is still issued: with the defaults, 60000 is followed by 1.
                 If cbn.CurrentBatchNo + 1 > cbn.MaxBatchNo Then
                     cbn.CurrentBatchNo = cbn.StartBatchNo
@@ -79,8 +83,10 @@ Public Class PRClientBatchNumber
 
                 ' CreateText overwrites the whole file with the updated record.
                 tw = File.CreateText(configFile + FILENAME_CLIENTBATCH)
-                xs.Serialize(tw, cbn)
-                tw.Close()
+                Using tw
+                    xs.Serialize(tw, cbn)
+                    tw.Close()
+                End Using
                 xs = Nothing
             End If
         Catch ex As Exception
