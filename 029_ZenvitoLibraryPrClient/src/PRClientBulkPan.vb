@@ -141,7 +141,7 @@ Public Class PRClientBulkPan
                                                 False,
                                                 Nothing)
                 Case Is <> 0
-                    _errorInfo = New ErrorInfo With {.ErrorMessage = pktHeader.strErrorMessage, .ErrorNumber = pktHeader.lErrorCode}
+                    _errorInfo = New ErrorInfo With {.ErrorMessage = _session.strErrorMessage, .ErrorNumber = _session.lErrorCode}
                     GoTo GetBulkPanExit
 
                 Case 0
