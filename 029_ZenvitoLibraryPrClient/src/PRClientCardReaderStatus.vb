@@ -44,10 +44,9 @@ Public Class PRClientCardReaderStatus
             End If
 
 
-            oHeader = New TPRHeaderPkt(Session)
             ' Status packets are polled often, so logging is muted for the exchange unless asked
             ' for. It is switched back on further down.
-            If Session.Parameters.bLogCardReaderStatusPackets = False Then
+            If Session IsNot Nothing AndAlso Session.Parameters.bLogCardReaderStatusPackets = False Then
                 TPRClientLog.TurnOffLogging()
             End If
             'Validate that all operations associated with this object are valid
@@ -61,6 +60,7 @@ Public Class PRClientCardReaderStatus
                 m_strErrorMessage = Session.strErrorMessage
                 m_lErrorcode = Session.lErrorCode
             Else
+                oHeader = New TPRHeaderPkt(Session)
                 ' The request payload is the reader index and a trailing comma, for example index
                 ' 2 gives "2,", with a payload length of 2.
                 sPayload = CStr(Session.Parameters.lSmartManagerReaderIndex) & ","
@@ -113,7 +113,7 @@ Public Class PRClientCardReaderStatus
 
             ' Logging is restored before the error is written below, otherwise a muted exchange
             ' would also lose its error line.
-            If (Session.Parameters.bLoggingEnabled = True) Then
+            If (Session IsNot Nothing AndAlso Session.Parameters.bLoggingEnabled = True) Then
                 TPRClientLog.TurnOnLogging()
             End If
             If (lReturnVal = 1) Then
@@ -124,6 +124,10 @@ Public Class PRClientCardReaderStatus
             m_strErrorMessage = "PRClientCardReaderStatus.GetCardReaderStatus() Failed - " & exErr.Message
             m_lErrorcode = 30000
             lReturnVal = 1
+            If (Session IsNot Nothing AndAlso Session.Parameters IsNot Nothing AndAlso Session.Parameters.bLoggingEnabled = True) Then
+                TPRClientLog.TurnOnLogging()
+            End If
+            TPRClientLog.LogErrorCodeAndMsg(m_lErrorcode, m_strErrorMessage)
         End Try
 
         Return lReturnVal
