@@ -127,8 +127,8 @@ Public Class PRClientCardToken
                                                          strRspPayload,
                                                          False,
                                                          Nothing) <> 0 Then
-                            m_strErrorMessage = oTPRHeaderPkt.strErrorMessage
-                            m_lErrorCode = oTPRHeaderPkt.lErrorCode
+                            m_strErrorMessage = _session.strErrorMessage
+                            m_lErrorCode = _session.lErrorCode
                         Else
                             If oTPRHeaderPkt.BreakOutPacket(strRspHeaderPkt) <> 0 Then
                                 m_strErrorMessage = oTPRHeaderPkt.strErrorMessage
