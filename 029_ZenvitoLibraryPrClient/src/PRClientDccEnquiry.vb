@@ -287,8 +287,8 @@ Public Class PRClientDccEnquiry
             If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DCCENQUIRY, _
                     TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_DCCENQUIRY, _
                     strSendPacket, strPacket, strResponsePacket, False, Nothing) <> SUCCESS) Then
-                m_strErrorMessage = clsPrHeaderPkt.strErrorMessage
-                m_lErrorCode = clsPrHeaderPkt.lErrorCode
+                m_strErrorMessage = _session.strErrorMessage
+                m_lErrorCode = _session.lErrorCode
                 GoTo ExitWithError
             End If
 
