@@ -70,7 +70,7 @@ Public Class PRClientEVoucher
     ''' Returns SUCCESS even when no line was kept. The error fields are not cleared on success.
     ''' </summary>
     Public Function FillEVoucherPANs(ByVal strConfigFileLoc As String) As Long
-        Dim xmlRead As XmlReader
+        Dim xmlRead As XmlReader = Nothing
         Dim xmlReadSet As XmlReaderSettings
         Dim strEVoucherInfo As String
         Dim arrEVoucherInfo() As String = {""}
@@ -123,6 +123,10 @@ Public Class PRClientEVoucher
 
             FillEVoucherPANs = SUCCESS
         Catch ex As Exception
+            If xmlRead IsNot Nothing Then
+                xmlRead.Close()
+                xmlRead = Nothing
+            End If
             m_strErrorMessage = "PRClientEVoucher.FillEVoucherPANs() Failed - " & ex.Message
             m_lErrorCode = 30000
             FillEVoucherPANs = FAILURE
