@@ -829,7 +829,7 @@ Public Const ERRMSG_STARTTXN_RESPCODEINVALID As String = "Invalid response code 
 Public Const ERRNO_STARTTXN_RESPCODEINVALID As Long = ERRNO_BASE + 262
 
 Public Const ERRMSG_PRPAYLOADPACKET_BREAKNOTIFYCONFIRM As String = "Error breaking Smart Manager notify confirm packet"
-Public Const ERRNO_PRPAYLOADPACKET_BREAKNOTIFYCONFIRM As Long = ERRNO_BASE + 268
+Public Const ERRNO_PRPAYLOADPACKET_BREAKNOTIFYCONFIRM As Long = ERRNO_BASE + 317
 
 Public Const ERRMSG_PRPAYLOADPACKET_BUILDSTARTTRANSACTION As String = "Error building Smart Manager strat transaction packet"
 Public Const ERRNO_PRPAYLOADPACKET_BUILDSTARTTRANSACTION As Long = ERRNO_BASE + 267
@@ -921,7 +921,7 @@ Public Const ERRMSG_PEDDEVICEINFO_FAILEDGETTINGDEVICEINFO As String = "Failed ge
 Public Const ERRNO_PEDDEVICEINFO_FAILEDGETTINGDEVICEINFO As Integer = ERRNO_BASE + 293
 
 Public Const ERRMSG_PREAUTHINFO_BUILDPACKET As String = "Failed build preauth info request packet"
-Public Const ERRNO_PREAUTHINFO_BUILDPACKET As Integer = ERRNO_BASE + 293
+Public Const ERRNO_PREAUTHINFO_BUILDPACKET As Integer = ERRNO_BASE + 318
 
 ''' <summary>
 ''' The text states the rule for this response: its field count must equal the request's field
