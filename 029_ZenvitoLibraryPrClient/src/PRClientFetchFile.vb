@@ -166,8 +166,8 @@ Public Class PRClientFetchFile
                 ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_FETCHFILE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_FETCHFILE, strHeader & strPayLoad,
                                        strRspPacket, strRspPayLoad, False, Nothing) <> 0) Then
                     ' Failed
-                    m_strErrorMessage = oHeader.strErrorMessage
-                    m_lErrorCode = oHeader.lErrorCode
+                    m_strErrorMessage = Session.strErrorMessage
+                    m_lErrorCode = Session.lErrorCode
 
                     ' Packet sent successfully among with its required response handle the response
                 ElseIf (oHeader.BreakOutPacket(strRspPacket) <> 0) Then
