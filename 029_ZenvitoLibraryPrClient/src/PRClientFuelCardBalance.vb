@@ -151,8 +151,8 @@ Public Class PRClientFuelCardBalance
                 ElseIf (Session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GIFTCARDADMIN, strHeader & strPayLoad,
                                        strRspPacket, strRspPayLoad, False, Nothing) <> 0) Then
                     ' Failed
-                    m_strErrorMessage = oHeader.strErrorMessage
-                    m_lErrorCode = oHeader.lErrorCode
+                    m_strErrorMessage = Session.strErrorMessage
+                    m_lErrorCode = Session.lErrorCode
 
                     ' Packet sent successfully among with its required response handle the response
                 ElseIf (oHeader.BreakOutPacket(strRspPacket) <> 0) Then
