@@ -349,7 +349,7 @@ Partial Public Class PRClientParms
 #End Region
 
     Public Function IsLoggingTypeEnabled(ByVal lType As PRPARMS_LOGBITMAP) As Boolean
-        Return Not ((m_lLoggingBitmap And lType) <> 0)
+        Return ((m_lLoggingBitmap And lType) <> 0)
     End Function
 
 #Region " Calling Parameters ... Properties "
