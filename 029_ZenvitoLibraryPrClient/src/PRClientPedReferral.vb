@@ -90,8 +90,11 @@ Public Class PRClientPedReferral
         ' anything is sent.
         If authorisationMessage Is Nothing Or voicePhoneNumber Is Nothing Or password Is Nothing Then
             'Do not allow nulls values to be passed in here
+            _errorInfo = New ErrorInfo
+            _errorInfo.ErrorMessage = "Null value(s) passed"
+            _errorInfo.ErrorNumber = 30000
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error_, "Null value(s) passed", 0, _errorInfo, -1)
-            Exit Function
+            Return 1
         End If
         ' Starts as failure. Only a reply of the referral packet type that BreakOutPayload accepts
         ' sets it to 0.
@@ -147,8 +150,8 @@ Public Class PRClientPedReferral
                           pktReply + pktPayload, _
                           pktReply, pktReplyPayload, True, transInfo) <> 0 Then
                             _errorInfo = New ErrorInfo
-                            _errorInfo.ErrorMessage = pktHdrObj.strErrorMessage
-                            _errorInfo.ErrorNumber = pktHdrObj.lErrorCode
+                            _errorInfo.ErrorMessage = _session.strErrorMessage
+                            _errorInfo.ErrorNumber = _session.lErrorCode
                         Else
                             ' Break open the header for the reply - mainly to determine the packet type
                             If pktHdrObj.BreakOutPacket(pktReply) <> 0 Then
