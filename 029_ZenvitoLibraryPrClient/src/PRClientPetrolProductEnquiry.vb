@@ -343,6 +343,8 @@ Public Class PRClientPetrolProductEnquiry
 
         End If
 
+        oProductCodes.CloseFile()
+
         ' Zero matches still count as success, giving an empty list and a count of zero.
         For i = 0 To lProductCount - 1
             ' Codes below 1000 are zero-padded to three digits, so 7 becomes 007 and 42 becomes
