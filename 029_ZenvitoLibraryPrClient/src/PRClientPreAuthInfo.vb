@@ -284,8 +284,8 @@ Public Class PRClientPreAuthInfo
                                 strResponsePacket, strResponsePayload, False, Nothing)
 
                     If lStatus <> 0 Then
-                        m_strErrorMessage = hdr.strErrorMessage
-                        m_lErrorCode = hdr.lErrorCode
+                        m_strErrorMessage = _session.strErrorMessage
+                        m_lErrorCode = _session.lErrorCode
                     Else
                         If hdr.BreakOutPacket(strResponsePacket) <> 0 Then
                             m_strErrorMessage = hdr.strErrorMessage
