@@ -114,6 +114,8 @@ Public Class PRClientProductInfo
 								' stays due.
 								_session.FilterPayRouterError(TextUtils.ConvertToInt(oTxInfo.strAuthCode), oTxInfo.strMessage, lPrErrorCode, strPrErrorMsg)
 								oTxInfo.strAuthCode = CStr(lPrErrorCode)
+								m_lErrorCode = lPrErrorCode
+								m_strErrorMessage = strPrErrorMsg
 							Else
 								' Recorded only here, after a good reply, so a failed fetch is
 								' retried on the next call.
