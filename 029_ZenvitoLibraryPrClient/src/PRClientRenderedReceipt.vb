@@ -198,9 +198,7 @@ Public Class PRClientRenderedReceipt
             _errorInfo.ErrorNumber = 30095
 
          ElseIf BuildPacket(_session.GetCurrentClientID, lTransRefNo, uniqueClientReference, bitmap, payload) <> 0 Then
-            _errorInfo = New ErrorInfo
-            _errorInfo.ErrorMessage = payloadCls.strErrorMessage
-            _errorInfo.ErrorNumber = payloadCls.lErrorCode
+            ' BuildPacket has already recorded its error details in _errorInfo.
 
          Else
             hdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHSRPKT_PT_RENDEREDRECEIPT
@@ -223,8 +221,8 @@ Public Class PRClientRenderedReceipt
                                           pkthdr & payload,
                                           hdrResponse, strResponse, False, Nothing) <> 0 Then
                   _errorInfo = New ErrorInfo
-                  _errorInfo.ErrorMessage = hdr.strErrorMessage
-                  _errorInfo.ErrorNumber = hdr.lErrorCode
+                  _errorInfo.ErrorMessage = _session.strErrorMessage
+                  _errorInfo.ErrorNumber = _session.lErrorCode
 
                ElseIf hdr.BreakOutPacket(hdrResponse) <> 0 Then
                   _errorInfo = New ErrorInfo
@@ -280,6 +278,7 @@ Public Class PRClientRenderedReceipt
          _errorInfo = New ErrorInfo
          _errorInfo.ErrorMessage = "PRClientRenderedReceipt.GetReceipts() Failed - " & ex.Message
          _errorInfo.ErrorNumber = 30000
+         Return 1
       End Try
    End Function
 
