@@ -637,8 +637,8 @@ Public Class PRClientReport
                                        strPacketHeader & strPacketPayLoad,
                                        strReturnPacketHeader,
                                        strReturnPacketPayLoad, False, Nothing) <> 0 Then
-                                m_strErrorMessage = objHeaderPkt.strErrorMessage
-                                m_lErrorCode = objHeaderPkt.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
 
                             ElseIf objHeaderPkt.BreakOutPacket(strReturnPacketHeader) <> 0 Then
                                 m_strErrorMessage = objHeaderPkt.strErrorMessage
@@ -1070,6 +1070,12 @@ Public Class PRClientReport
                 Case Else
                     strFields(24) = FLD_DB_BOTH
             End Select
+
+            ' Card class: only fuel transactions are asked for by letter; credit/debit leaves
+            ' this slot empty.
+            If m_lCardClass = PRREPORT_CARDCLASS.PRREPORT_CC_FUELTRANSACTIONS Then
+                strFields(25) = FLD_CARDCLASS_PETROL
+            End If
 
             ' 2.1.0 02/08/05 L83 - Add SC-GUI Loyalty Data to Repeat Online/Offline Auth Request 
             If _session.Parameters.lPrProtocolVersion.Version >= 22 Then
