@@ -159,6 +159,7 @@ Public Class PRClientStartPayRouter
     Private Function GenerateSessionKeyAndIv(ByRef strSessionKey As String, ByRef strIV As String) As Integer
         Try
             Dim aesCpt As New Aes
+            GenerateSessionKeyAndIv = 1
 
             ' Level 2 encryption passes 0 to GenerateKey. Every other level passes 1.
             If aesCpt.GenerateKey(IIf(_session.Parameters.lEncryptionType = PRClientParms.PRPARMS_ENCRYPTION.PRPARMS_EC_LEVEL2, 0, 1), strSessionKey) <> 0 Then
