@@ -203,8 +203,8 @@ Public Class PRClientTerminateClient
         Exit Try
       End If
 
-      ' At least two fields are required, although only field 0 is read. A reply of just "A" fails
-      ' with 30076.
+      ' At least two fields are required: the response type and the host name. A reply of just "A"
+      ' fails with 30076.
       If nFldCnt < 2 Then
         'Else the response type field is missing
         m_strErrorMessage = "Too few fields in PayRouter End Session Payload Packet"
@@ -215,6 +215,7 @@ Public Class PRClientTerminateClient
       ' Set before the Select, so only an unknown type turns this back to 1. In that case
       ' m_lResponseType is left unchanged.
       lFuncResult = 0
+      m_strPayRouterHostName = asFields(FLDID_RSP_HOSTNAME)
       Select Case asFields(FLDID_RSP_RSPTYPE)
         Case RT_SUCCEEDED
           m_lResponseType = PRTERMINATECLIENT_RESPONSETYPE.PRTERMINATECLIENT_RT_SUCCEEDED
