@@ -185,8 +185,8 @@ Public Class PRClientTfsReceiptInfo
                                 strHeader & strPayload, _
                                 strInPacket, _
                                 strInPayload) <> FUNCTION_RETURN_SUCCESS) Then
-                    m_strErrorMessage = PktHdr.strErrorMessage
-                    m_lErrorCode = PktHdr.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                 ' Break out the header
                 ElseIf (PktHdr.BreakOutPacket(strInPacket) <> FUNCTION_RETURN_SUCCESS) Then
