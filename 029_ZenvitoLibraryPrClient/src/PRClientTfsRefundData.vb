@@ -183,8 +183,8 @@ Public Class PRClientTfsRefundData
                         ' The request on the wire is the header followed by the payload.
                         fSendResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSREFUNDDATA, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, (strSendHeader + strPayLoad), strCompletePacket, strBrokenOutCompletePacketPayLoad, False, Nothing)
                         If (fSendResult <> FUNCTION_RETURN_SUCCESS) Then
-                            m_strErrorMessage = .strErrorMessage
-                            m_lErrorCode = .lErrorCode
+                            m_strErrorMessage = _session.strErrorMessage
+                            m_lErrorCode = _session.lErrorCode
 
                         ElseIf (.BreakOutPacket(strCompletePacket) <> FUNCTION_RETURN_SUCCESS) Then
                             m_strErrorMessage = .strErrorMessage
