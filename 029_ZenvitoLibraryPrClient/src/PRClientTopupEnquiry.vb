@@ -190,8 +190,8 @@ Public Class PRClientTopUpEnquiry
                 lResult = _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TOPUPENQUIRY,
                                                   strRequestHdr & strRequestPayload, strResponseData, strResponseBody, False, Nothing)
                 If lResult Then
-                    m_strErrorMessage = stHeader.strErrorMessage
-                    m_lErrorCode = stHeader.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
                     Exit Do
                 End If
 
