@@ -168,8 +168,8 @@ Public Class PRClientTransactionLimits
 						' PayRouter communications object created - send out request
 						If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LIMITSENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_LIMITSENQUIRY, strHeader & strPayload, strRecvData, strRecvPayLoad, False, Nothing) <> FUNCTION_RETURN_SUCCESS Then
 							' Problem communicating with PayRouter
-							m_strErrorMessage = objHeader.strErrorMessage
-							m_lErrorCode = objHeader.lErrorCode
+							m_strErrorMessage = _session.strErrorMessage
+							m_lErrorCode = _session.lErrorCode
 						Else
 							If objHeader.BreakOutPacket(strRecvData) <> FUNCTION_RETURN_SUCCESS Then
 								' Bog standard response packet was not that good
