@@ -154,9 +154,9 @@ Public Class PRClientPayRouterAdmin
                       TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_STARTPAYROUTER, _
                       pktReply + pktPayload, _
                       pktReply, pktReplyPayload, False, adminResponse) <> 0 Then
-                        ' error processing data - copy error code and message from the header object for return
-                        _errorInfo.ErrorMessage = pktHdrObj.strErrorMessage
-                        _errorInfo.ErrorNumber = pktHdrObj.lErrorCode
+                        ' error processing data - copy error code and message from the session for return
+                        _errorInfo.ErrorMessage = _session.strErrorMessage
+                        _errorInfo.ErrorNumber = _session.lErrorCode
 
                     Else
                         ' Break open the header for the reply - mainly to determine the packet type
