@@ -26,7 +26,7 @@ Public Class PrClientCertificateConfiguration
     ''' The first failing step's error is copied into ErrorInformation.
     ''' </summary>
     Public Function ProcessCertificateConfigurations() As Integer
-        Dim rtnValue As Integer
+        Dim rtnValue As Integer = 1
         Dim success As Integer = 1
 
         Try
