@@ -127,8 +127,8 @@ Public Class PrClientCertificateValidation
                                                          False,
                                                          Nothing) <> 0 Then
                     Me._errorInfo = New ErrorInfo With {
-                        .ErrorMessage = oTPRHeaderPkt.strErrorMessage,
-                        .ErrorNumber = oTPRHeaderPkt.lErrorCode
+                        .ErrorMessage = _session.strErrorMessage,
+                        .ErrorNumber = _session.lErrorCode
                     }
                 ElseIf oTPRHeaderPkt.BreakOutPacket(strRspHeaderPkt) <> 0 Then
                     Me._errorInfo = New ErrorInfo With {
@@ -183,6 +183,7 @@ Public Class PrClientCertificateValidation
                 .ErrorMessage = "PrClientCertificateValidation.ProcessCertificateValidation() Failed - " + ex.Message,
                 .ErrorNumber = 30000
             }
+            Return 1
         End Try
     End Function
 
