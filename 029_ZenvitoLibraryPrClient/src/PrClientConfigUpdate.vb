@@ -121,8 +121,8 @@ Public Class PrClientConfigUpdate
                                        TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                                        strPacket + strTmpPayload, strRetPkt, strRetPayload, True, transInfo) <> 0 Then
                 _errorInfo = New Common.ErrorInfo
-                _errorInfo.ErrorMessage = headerPkt.strErrorMessage
-                _errorInfo.ErrorNumber = headerPkt.lErrorCode
+                _errorInfo.ErrorMessage = _session.strErrorMessage
+                _errorInfo.ErrorNumber = _session.lErrorCode
                 GoTo Cleanup
             End If
 
