@@ -63,6 +63,7 @@ Public Class SqlServicePacket
 
         If salt Is Nothing Or version Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.err, "Null value(s) passed", 0, _errorInfo, _logFileIndex)
+            BuildRequestPacket = 1
             Exit Function
         End If
 
@@ -103,10 +104,11 @@ Public Class SqlServicePacket
 
         csv.BreakOutFields(fields, fieldCount, packet)
 
-        ' Only v4_0 must supply 3 fields. Every other version, newer ones included, is checked
-        ' against 2.
+        ' Every field the hash below reads must be present: 4 from v4_8, 3 from v4_0, else 2.
         Select Case version.Version
-            Case ProtocolVersion.SupportedVersions.v4_0
+            Case Is >= ProtocolVersion.SupportedVersions.v4_8
+                RequiredResponseFieldCount = SqlServiceResponseFieldCount.ResponseFieldCount_v48
+            Case Is >= ProtocolVersion.SupportedVersions.v4_0
                 RequiredResponseFieldCount = SqlServiceResponseFieldCount.ResponseFieldCount_v40
             Case Else
                 RequiredResponseFieldCount = SqlServiceResponseFieldCount.ResponseFieldCount_v36
