@@ -92,7 +92,7 @@ Class TLongBitMap
             Dim lReturnValue As Integer = 0
             Dim iPower As Integer
             For iPower = 0 To 31
-                lReturnValue += m_iBitMap(iPower) * (2 ^ iPower)
+                lReturnValue = lReturnValue Or (CInt(m_iBitMap(iPower)) << iPower)
             Next
 
             'Set the return value
