@@ -430,6 +430,7 @@ Friend Class TPRCardConfiguration
             m_strCardRange = ""
             m_strSchemeRule = ""
             m_strCardType = ""
+            m_strEmvAid = ""
             ReDim m_strExtraFields(0)
             ReDim m_strLimit(0)
             ReDim m_strAcquirer(0)
@@ -437,6 +438,7 @@ Friend Class TPRCardConfiguration
             m_lCardRangeCount = 0
             m_lSchemeRuleCount = 0
             m_lCardTypeCount = 0
+            m_lEmvAidCount = 0
             m_lExtraFieldsCount = 0
             m_lLimitCount = 0
             m_lAcquirerCount = 0
