@@ -103,9 +103,7 @@ Friend Class TPRClientChipFuelRequirement
         Else
             ' Extract fields from the packet
             _validationData = fieldValues(ResponseFieldValidData)
-            If fieldValues(ResponseFieldCommercialFuel) = "C" Then
-                _commercialFuel = True
-            End If
+            _commercialFuel = (fieldValues(ResponseFieldCommercialFuel) = "C")
             _registration = fieldValues(ResponseFieldRegsistration)
             _supplementaryId = fieldValues(ResponseFieldSupplementaryId)
             _dateTimeRestriction = fieldValues(ResponseFieldDateTimeRestrict)
