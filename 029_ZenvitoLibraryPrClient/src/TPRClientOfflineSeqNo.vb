@@ -56,10 +56,10 @@ Friend Class TPRClientOfflineSeqNo
         Dim serialiser As New System.Xml.Serialization.XmlSerializer(GetType(TOfflineSeqNo))
 
         Try
-            Dim reader As System.IO.TextReader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
-            Dim logSettings As TOfflineSeqNo = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
-            GetOfflineSequenceNumber = logSettings.CurrentSeqNo
-            reader.Close()
+            Using reader As System.IO.TextReader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
+                Dim logSettings As TOfflineSeqNo = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
+                GetOfflineSequenceNumber = logSettings.CurrentSeqNo
+            End Using
             serialiser = Nothing
 
         Catch ex As Exception
@@ -76,8 +76,11 @@ Friend Class TPRClientOfflineSeqNo
 
         Try
             reader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
-            logSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
-            reader.Close()
+            Try
+                logSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
+            Finally
+                reader.Close()
+            End Try
 
             ' Wraps back to StartSeqNo past MaxSeqNo. Example: Start 1, Max 9999999, Current
             ' 9999999 gives 1.
