@@ -262,7 +262,7 @@ Friend Class TPRClientReceiptInfo
     End Function
 
     ''' <summary>
-    ''' Fields are written in a fixed order (P, I, E, V, G, S, N), whatever order they were parsed
+    ''' Fields are written in a fixed order (P, I, E, V, G, S, N, A), whatever order they were parsed
     ''' in. Any exception leaves a partial string in strReceiptInfo.
     ''' </summary>
     Public Sub BuildReceiptInfo(ByRef strReceiptInfo As String)
@@ -312,6 +312,11 @@ Friend Class TPRClientReceiptInfo
                     strReceiptInfo = strReceiptInfo & ID_CUSTNAME
                     bBuiltItem = True
                 End If
+                If m_bMerchAuthSource Then
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    strReceiptInfo = strReceiptInfo & ID_AUTHSOURCE
+                    bBuiltItem = True
+                End If
                 ' This is set even if no merchant field was written. As a result, the second "="
                 ' below is added only when there is no merchant receipt.
                 bBuiltItem = True
@@ -321,6 +326,7 @@ Friend Class TPRClientReceiptInfo
                 strReceiptInfo = strReceiptInfo & RECEIPT_SEPERATOR
                 ' With no merchant receipt, the output starts with "==".
                 If Not bBuiltItem Then strReceiptInfo = strReceiptInfo & RECEIPT_SEPERATOR
+                bBuiltItem = False
                 If m_bCustPan Then
                     strReceiptInfo = strReceiptInfo & ID_PAN
                     If m_lCustPanLength > -1 Then
@@ -357,6 +363,11 @@ Friend Class TPRClientReceiptInfo
                 If m_bCustCustName Then
                     If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
                     strReceiptInfo = strReceiptInfo & ID_CUSTNAME
+                    bBuiltItem = True
+                End If
+                If m_bCustAuthSource Then
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    strReceiptInfo = strReceiptInfo & ID_AUTHSOURCE
                 End If
             End If
 
