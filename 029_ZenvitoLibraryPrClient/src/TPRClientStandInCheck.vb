@@ -273,7 +273,7 @@ L0:
             oReturnedTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED
 
             oReturnedTxInfo.lTransactionType = oTxInfo.lTransactionType
-            oReturnedTxInfo.lCurrencyExponent = 2
+            oReturnedTxInfo.lCurrencyExponent = lIsoCurrCodeExponent
 
             'Header information 
             'Used to generate the header to smart manager.
