@@ -322,6 +322,7 @@ Friend Class TPRConfirmFile
                Dim oFileSys As New FileSystem
 
                Dim bError As Boolean
+               Dim bDeleted As Boolean = False
                Dim strConfirmTrailer As String = ""
                Dim strConfirmPacket As String = ""
                Dim lSourceFile As Integer = 0
@@ -354,9 +355,8 @@ Friend Class TPRConfirmFile
                Else
                    Dim lTxCount As Integer = CInt(GetTransactionCountFromHeader(strConfirmTrailer))
 
-                   ' Both counts are set to one less than the old header before the scan starts,
-                   ' whether or not a matching record turns up. For example, "H,4" becomes "H,3"
-                   ' and "T,3".
+                   ' Both counts are set to one less than the old header. For example, "H,4"
+                   ' becomes "H,3" and "T,3". The new file is used only if a record was dropped.
                    Dim strHeaderRecord As String = "H," & (lTxCount - 1)
                    Dim strTrailerRecord As String = "T," & (lTxCount - 1)
 
@@ -408,6 +408,7 @@ Friend Class TPRConfirmFile
                                    'Add the transaction to the new file if it is not the one we are looking for...
                                    If (strMerchIdFromFile = strMerchantId And strTxOwner = oConfirmPacket.strClientID And oConfirmPacket.lTransRefNo = lTransRefNo) Then
                                        'We are not going to add this record to the file...
+                                       bDeleted = True
                                    Else
                                        ' Every record that does not match all three of merchant,
                                        ' the packet's client ID and the transaction reference is
@@ -446,7 +447,10 @@ Friend Class TPRConfirmFile
                    oFileSys.CloseFile(lSourceFile)
                End If
 
-               If (bError = False) Then
+               If (bError = False And bDeleted = False) Then
+                   ' No record matched, so the file is left as it was.
+                   DeleteRecord = ERR_NO_ERROR
+               ElseIf (bError = False) Then
                    'Copy the temp file
                    If (oFileSys.CopyFile(m_strConfirmFileLocation & strTmpFilename, m_strConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                        m_strErrorMessage = "Failed copying temporary file to confirm transaction file " & oFileSys.ErrorInformation.ErrorMessage
