@@ -74,7 +74,7 @@ Friend Class TPrEncryptionKeyFile
     Public Function ReadConfiguration(strKeyFileLocation As String) As Integer
 
         Dim oXmlSerializer As New XmlSerializer(GetType(PRKeyFile))
-        Dim oFileReader As TextReader
+        Dim oFileReader As TextReader = Nothing
         Dim oKeyData As New PRKeyFile
 
         Try
@@ -135,6 +135,7 @@ Friend Class TPrEncryptionKeyFile
             oXmlSerializer = Nothing
 
         Catch ex As Exception
+            If oFileReader IsNot Nothing Then oFileReader.Close()
             m_strErrorMessage = "TPrEncryptionKeyFile.ReadConfiguration() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ReadConfiguration = FAILURE
