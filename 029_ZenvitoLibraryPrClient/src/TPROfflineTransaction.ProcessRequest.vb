@@ -527,6 +527,7 @@ Partial Friend Class TPROfflineTransaction
 
                                         Else
                                             lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_TRANSCHECKS, TRANSACTION_STATE.TRANS_ST_ERROR)
+                                            lRetValue = 1
                                         End If
                                     End If
                                 End If
