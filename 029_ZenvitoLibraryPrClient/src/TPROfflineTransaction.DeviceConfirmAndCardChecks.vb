@@ -105,8 +105,8 @@ Partial Friend Class TPROfflineTransaction
 
             'Send transaction info and receive the response
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PRIVATESAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strHeaderPacket & strOutPayload, strError, strResponsePacket, True, Nothing) <> 0 Then
-                m_strErrorMessage = oHeader.strErrorMessage
-                m_lErrorCode = oHeader.lErrorCode
+                m_strErrorMessage = _session.strErrorMessage
+                m_lErrorCode = _session.lErrorCode
                 Exit Try
             End If
 
@@ -403,15 +403,19 @@ Partial Friend Class TPROfflineTransaction
                             If _session.GetCardHolderTlvData.Length = 0 Then
                                 oSwipeData = New TPRSwipeData(_session)
 
-                                ' PAN and expiry are copied from oSwipeData after this call
-                                ' whatever it returns.
-                                oSwipeData.GetTrack2Data(oTxInfo.strTrack2Data)
-
-                                oTxInfo.strPan = oSwipeData.strCardNumber
-                                oTxInfo.strExpiryDate = oSwipeData.strExpiryDate
+                                ' PAN and expiry are copied from oSwipeData only when this
+                                ' call succeeds.
+                                If oSwipeData.GetTrack2Data(oTxInfo.strTrack2Data) <> 0 Then
+                                    m_strErrorMessage = oSwipeData.strErrorMessage
+                                    m_lErrorCode = oSwipeData.lErrorCode
+                                    bErrorOccuredWhileGettingSwipData = True
+                                Else
+                                    oTxInfo.strPan = oSwipeData.strCardNumber
+                                    oTxInfo.strExpiryDate = oSwipeData.strExpiryDate
+                                End If
                             End If
                         End If
-                        If oTxInfo.lDataEntry <> PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_NONE Then
+                        If oTxInfo.lDataEntry <> PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_NONE And Not bErrorOccuredWhileGettingSwipData Then
 
                             'If we are not in a mixed scenario then do the other card checks
                             oCardChecks = New TPRCardChecks()
