@@ -291,8 +291,9 @@ Partial Friend Class TPROfflineTransaction
 							If (TextUtils.ConvertToInt(oTxInfo.strCashAmount) > lMaxCashAmount) Then
 								m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.mREFUND_FAILED)
 								m_lErrorCode = 2602
-							ElseIf (TextUtils.ConvertToInt(oTxInfo.strCashAmount) <= lCashStandInFloorLimit) And (bCanDoOffline = True) Then
-								bCanDoOffline = True
+								bTransAmountExceeded = True
+							ElseIf (TextUtils.ConvertToInt(oTxInfo.strCashAmount) > lCashStandInFloorLimit) Then
+								bCanDoOffline = False
 							End If
 						End If
 
@@ -301,6 +302,7 @@ Partial Friend Class TPROfflineTransaction
 						If (TextUtils.ConvertToInt(oTxInfo.strCashAmount) > lMaxCashAmount) Then
 							m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.mREFUND_FAILED)
 							m_lErrorCode = 2602
+							bTransAmountExceeded = True
 						ElseIf (TextUtils.ConvertToInt(oTxInfo.strCashAmount) <= lCashStandInFloorLimit) Then
 							bCanDoOffline = True
 						End If
