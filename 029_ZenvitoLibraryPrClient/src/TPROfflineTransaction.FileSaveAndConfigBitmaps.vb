@@ -212,7 +212,7 @@ Partial Friend Class TPROfflineTransaction
 
         If VB6Wrapper.Len(CStr(strAmount)) > 0 Then
             If (VB6Wrapper.IsNumeric(CStr(strAmount))) Then
-                If VB6Wrapper.Instr(CStr(strAmount), "-") = 0 Or VB6Wrapper.Instr(CStr(strAmount), "+") = 0 Or VB6Wrapper.Instr(CStr(strAmount), ".") = 0 Then
+                If VB6Wrapper.Instr(CStr(strAmount), "-") = 0 And VB6Wrapper.Instr(CStr(strAmount), "+") = 0 And VB6Wrapper.Instr(CStr(strAmount), ".") = 0 Then
                     ' not a SIGNED amount - cool
                     ValidateAmountField = True
                 End If
