@@ -229,13 +229,16 @@ Partial Friend Class TPROfflineTransaction
     End Function
 
     Private Sub InitialiseOfflineSequenceNumber()
-        ' Exceptions are swallowed, so a failed sequence-number setup is never reported to the
-        ' caller.
+        ' Exceptions are not rethrown; a failed sequence-number setup sets the error code and
+        ' message.
         Try
             Dim oSeqNo As New TPRClientOfflineSeqNo
             oSeqNo.InitialiseOfflineSeqNoSettings(_session.Parameters.strConfigFileLocation)
             oSeqNo = Nothing
         Catch excp As Exception
+            m_strErrorMessage = "TPROfflineTransaction.InitialiseOfflineSequenceNumber() Failed - " & excp.Message
+            m_lErrorCode = 30000
+            TPRClientLog.Logit(m_strErrorMessage, True)
         End Try
     End Sub
 
