@@ -748,6 +748,8 @@ Partial Friend Class TPRPayLoadPacket
             End If
 
         Catch ex As Exception
+            ' the packet could not be processed, so none of it is returned in readable form
+            strPacket = StrDup(Len(strPacket), "*")
         End Try
     End Sub
 
