@@ -583,9 +583,8 @@ Partial Friend Class TPRPayLoadPacket
             BuildReceiptInfoString(oTxInfo, strReceiptInfo)
             astrPayLoadFields(1) = strReceiptInfo
             astrPayLoadFields(2) = oTxInfo.strReceiptCryptogram
-            ' The count 2 goes with the three slots 0 to 2, the same n-for-0-to-n pairing the save
-            ' request uses.
-            cCsv.BuildPacket(astrPayLoadFields, 2, strPacket)
+            ' The count 3 is passed for the three slots 0 to 2, as the cancel response does.
+            cCsv.BuildPacket(astrPayLoadFields, 3, strPacket)
 
             '**********************************************************************************************************************
             ' Assume success
