@@ -217,7 +217,7 @@ Partial Friend Class TPRPayLoadPacket
                     End If
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= 24 Then
-                    oTxInfo.strToken = TextUtils.ConvertToInt(strFields(78))
+                    oTxInfo.strToken = strFields(78)
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= 41 Then
                     oTxInfo.DCCExtraData = strFields(79)
