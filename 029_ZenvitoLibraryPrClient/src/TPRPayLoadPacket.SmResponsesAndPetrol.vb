@@ -67,7 +67,6 @@ Partial Friend Class TPRPayLoadPacket
                     oTxInfo.lCustomerVerification = GetCvmTypeId(strFields(0))
                 End If
 
-                oTxInfo.lCustomerVerification = GetCvmTypeId(strFields(0))      ' PIN, signature, none
                 oTxInfo.lForceOnline = GetForceOnlineTypeID(strFields(1))       ' force online or not
                 oTxInfo.lResponseCode = GetResponseCodeTypeID(strFields(2))     ' approved, not approved or refer card
                 oTxInfo.strEmvTerminalType = strFields(3)                       ' from EMV/online approval response - visa card
