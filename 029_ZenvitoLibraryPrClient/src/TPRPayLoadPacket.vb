@@ -1229,7 +1229,7 @@ Partial Friend Class TPRPayLoadPacket
 
 #Region "EMVNotifyConfirmreq"
     Const FLDID_EMVNOTIFYCONFIRMREQ_RESPONSECODE As Short = 0
-    Const FLDID_EMVNOTIFYCONFIRMREQ_AUTHCODE As Short = 0
+    Const FLDID_EMVNOTIFYCONFIRMREQ_AUTHCODE As Short = 1
     Const FLDCNT_REQ_EMVNOTIFYCONFIRM As Short = 2
 
 #End Region
