@@ -162,6 +162,9 @@ Partial Friend Class TPRPayLoadPacket
             BuildReceiptInfoString = 0
 
         Catch ex As Exception
+            m_strErrorMessage = "TPRPayloadPacket.BuildReceiptInfoString() Failed - " & ex.Message
+            m_lErrorCode = 30000
+            BuildReceiptInfoString = 1
         End Try
 
     End Function
@@ -278,7 +281,8 @@ Partial Friend Class TPRPayLoadPacket
             vArray(7) = oTxInfo.strISOCode
             vArray(9) = CStr(oTxInfo.lCurrencyExponent)
             ' Local date and time as 14 digits, date first then time, with no separator.
-            vArray(10) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd") & VB6Wrapper.Format(DateTime.Now, "HHmmss")
+            Dim dtNow As Date = DateTime.Now
+            vArray(10) = VB6Wrapper.Format(dtNow, "yyyyMMdd") & VB6Wrapper.Format(dtNow, "HHmmss")
 
             If (_session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6) Then
                 vArray(11) = oTxInfo.strRandomData2
