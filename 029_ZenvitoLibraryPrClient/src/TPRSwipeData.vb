@@ -52,6 +52,8 @@ Class TPRSwipeData
                 oCardConfig.ReadConfiguration(_session.Parameters.strOfflineConfigFileLocation, False, _session.GetCurrentMerchantID, _session.GetCurrentClientID)
                 If VB6Wrapper.Mid(strTrackData, 1, 1) = ";" Then
                     strCardNumber = VB6Wrapper.Mid(strTrackData, 2)
+                Else
+                    strCardNumber = strTrackData
                 End If
                 If oCardConfig.GetCardRangeLength(strCardNumber, lLen) <> 0 Then
                     Me.m_strErrorMessage = "Failed retrieving Pan ans Expiry date from swiped data"
