@@ -79,6 +79,7 @@ Class TPRVerifyConfirmFile
 
             FixConfirmFile = VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FAILEDFIXINGFILE
             m_lRecordCount = 0
+            Erase m_stRecords
 
             strBackupFileName = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd") & "_" & VB6Wrapper.Format(DateTime.Now, "HHmmss") & "_PRCLIENTCONFIRM.csv"
             m_strBackupFile = FileSystem.ParsePath(strLocation, FileSystem.OS.Windows) & strBackupFileName
@@ -124,7 +125,7 @@ Class TPRVerifyConfirmFile
             FixConfirmFile = VERIFYFILE_RETURNCODE.VERIFYFILE_RC_SUCCESSFULLYFIXEDFILE
         Catch ex As Exception
             m_strErrorMessage = "TPRverifyCONfirmFile.FixConfirmFile() Failed - " & ex.Message
-            FixConfirmFile = VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FILEDOESNOTEXIST
+            FixConfirmFile = VERIFYFILE_RETURNCODE.VERIFYFILE_RC_FAILEDFIXINGFILE
         End Try
     End Function
     Private Sub AddRecordToArray(strRecord As String)
