@@ -1054,7 +1054,12 @@ Friend Class TPayRouterComms
 
                 ' With E2EE enabled, every packet type except those listed is encrypted at level 4
                 ' with the SmartManager key before sending. The listed types are sent as given.
-                EncryptPacket(strOutPacket, strOutPacketAll, oHdr.lPacketType, True)
+                If EncryptPacket(strOutPacket, strOutPacketAll, oHdr.lPacketType, True) <> 0 Then
+                    m_bBlockCommunications = False
+                    StartIdleTimeMonitor()
+                    TPRClientLog.SetCommsLink(TPRClientLog.PRLOG_COMMSLINK.PRLOG_CL_PAYROUTER)
+                    Exit Function
+                End If
                 strOutPacket = strOutPacketAll
 
             End If
