@@ -143,8 +143,11 @@ Friend Class TPrClientIPController
         ' check if ipfallback.xml list file exists 
         If fs.DoesFileExist(m_strConfigFileLoc & FILENAME_IPFALLBACK) = True Then
           vTextReader = File.OpenText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-          ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
-          vTextReader.Close()
+          Try
+            ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
+          Finally
+            vTextReader.Close()
+          End Try
 
           m_bIPFallbackEnabled = ipfb.Enabled
           ' A maximum of 0 means the stored backup address is never preferred, because
@@ -571,8 +574,11 @@ Friend Class TPrClientIPController
       ' CreateText replaces the whole file, so all four fields are set above rather than merged
       ' with the old content.
       vTextWriter = File.CreateText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-      vXmlSerializer.Serialize(vTextWriter, ipfb)
-      vTextWriter.Close()
+      Try
+        vXmlSerializer.Serialize(vTextWriter, ipfb)
+      Finally
+        vTextWriter.Close()
+      End Try
       ' The in-memory state is cleared only after the write has succeeded.
       m_lCurrentFallbackTransactions = 0
       m_strCurrentFallbackIP = ""
@@ -598,16 +604,22 @@ Friend Class TPrClientIPController
         ' The file is read and closed before CreateText truncates it, so the other stored fields
         ' carry over.
         vTextReader = File.OpenText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-        ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
-        vTextReader.Close()
+        Try
+          ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
+        Finally
+          vTextReader.Close()
+        End Try
 
         vTextWriter = File.CreateText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-        ' The in-memory count is raised before the write, so it is higher than the file if
-        ' serializing fails. GetConnectionDetails uses this in-memory value.
-        m_lCurrentFallbackTransactions = m_lCurrentFallbackTransactions + 1
-        ipfb.CurrentTransactionCount = m_lCurrentFallbackTransactions
-        vXmlSerializer.Serialize(vTextWriter, ipfb)
-        vTextWriter.Close()
+        Try
+          ' The in-memory count is raised before the write, so it is higher than the file if
+          ' serializing fails. GetConnectionDetails uses this in-memory value.
+          m_lCurrentFallbackTransactions = m_lCurrentFallbackTransactions + 1
+          ipfb.CurrentTransactionCount = m_lCurrentFallbackTransactions
+          vXmlSerializer.Serialize(vTextWriter, ipfb)
+        Finally
+          vTextWriter.Close()
+        End Try
       End If
     Catch ex As Exception
     End Try
@@ -635,15 +647,21 @@ Friend Class TPrClientIPController
         ' here we load the ipfallback.xml file with this information and store it for managing... throughout POS usage only.  
         ' upon close this resets to default values and stores the default value in the ipfallback.xml file.
         vTextReader = File.OpenText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-        ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
-        vTextReader.Close()
+        Try
+          ipfb = CType(vXmlSerializer.Deserialize(vTextReader), TIPFallback)
+        Finally
+          vTextReader.Close()
+        End Try
 
         ' The reader was closed above, because this truncates the same file.
         vTextWriter = File.CreateText(m_strConfigFileLoc & FILENAME_IPFALLBACK)
-        ipfb.IpAddress = m_strIPAddressInUse
-        ipfb.CurrentTransactionCount = 0
-        vXmlSerializer.Serialize(vTextWriter, ipfb)
-        vTextWriter.Close()
+        Try
+          ipfb.IpAddress = m_strIPAddressInUse
+          ipfb.CurrentTransactionCount = 0
+          vXmlSerializer.Serialize(vTextWriter, ipfb)
+        Finally
+          vTextWriter.Close()
+        End Try
         m_lCurrentFallbackTransactions = 0
         m_strCurrentFallbackIP = m_strIPAddressInUse
       ElseIf m_strIPAddressInUse = m_strFirstIP Then
