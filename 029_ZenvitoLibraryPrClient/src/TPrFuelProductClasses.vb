@@ -313,7 +313,7 @@ Friend Class TPrFuelProductMap
     Public Function ReadConfiguration(ByVal strConfigFileLocation As String) As Long
 
         Dim lReturn As Long
-        Dim configReader As XmlReader
+        Dim configReader As XmlReader = Nothing
         Dim configReaderSettings As New XmlReaderSettings
         Dim inputData As String
         Dim csvRecord As Common.CSVRecord
@@ -370,6 +370,8 @@ Friend Class TPrFuelProductMap
             m_strErrorMessage = "TPrFuelProductMap.ReadConfiguration() Failed - " & ex.Message
             m_lErrorCode = 30000
             lReturn = 1
+        Finally
+            If configReader IsNot Nothing Then configReader.Close()
         End Try
 
         Return lReturn
