@@ -151,6 +151,13 @@ Friend Class TPrFuelcardChecks
         Dim validate As AllstarValidation = New AllstarValidation
         Dim cardRequirement As TPRClientChipFuelRequirement = New TPRClientChipFuelRequirement(_session)
 
+        ' With bIgnoreCardSchemeName True, the scheme name already held in
+        ' m_strCardSchemeName is kept.
+        If Not bIgnoreCardSchemeName Then
+            m_strCardSchemeName = oSchemeRec.GetCardSchemeField(TPrFuelCfgReader.PRFUEL_CARDSCHEME.
+                                                                    PRFUEL_CS_FLD_SCHEMENAME)
+        End If
+
         ' FuelRequirement returns True on failure.
         If cardRequirement.FuelRequirement(m_strCardSchemeName) Then
             m_strErrorMessage = cardRequirement.ErrorInformation.ErrorMessage
@@ -232,12 +239,6 @@ Friend Class TPrFuelcardChecks
                     End If
                 End If
 
-                ' With bIgnoreCardSchemeName True, the scheme name already held in
-                ' m_strCardSchemeName is kept.
-                If Not bIgnoreCardSchemeName Then
-                    m_strCardSchemeName = oSchemeRec.GetCardSchemeField(TPrFuelCfgReader.PRFUEL_CARDSCHEME.
-                                                                            PRFUEL_CS_FLD_SCHEMENAME)
-                End If
                 ' Stored only on success. ProcessAllstarAuthorisationStage and
                 ' GetAllstarAllowedProductsForFuelCard read it back and fail without it.
                 Call _session.StoreAllstarValidationObject(validate)
@@ -594,6 +595,7 @@ Friend Class TPrFuelcardChecks
             liProductCodes(liAllowedProducts).bAllowed = True
             liAllowedProducts += 1
         End While
+        oProductCode.CloseFile()
 
         'Fetch the product information passed in
         oPetrolProductInfo = New PRClientPetrolProductInfo
@@ -739,9 +741,9 @@ Friend Class TPrFuelcardChecks
 
                         'If chip card do special processing of authorisation
                         If oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED Then
-                            ' Chip cards go to the Allstar path here, and its return value becomes
-                            ' the result.
-                            CardCheckAuthorisationStage = ProcessAllstarAuthorisationStage(strConfigFilePath, oTxInfo)
+                            ' Chip cards that pass the standard checks go to the Allstar path
+                            ' here, and its return value becomes the result.
+                            If Not bNoCardType Then CardCheckAuthorisationStage = ProcessAllstarAuthorisationStage(strConfigFilePath, oTxInfo)
                         Else
                             If Not bNoCardType Then
 
@@ -984,6 +986,7 @@ Friend Class TPrFuelcardChecks
                 liAllowedProducts = liAllowedProducts + 1
             End If
         End While
+        oProductCodes.CloseFile()
 
         'Build the product information string returned to client for allowed products
         lLoop1 = 1
