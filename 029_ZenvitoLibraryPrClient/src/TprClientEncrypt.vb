@@ -222,7 +222,7 @@ Friend Class TPRClientEncrypt
 						Dim cVisibleCharacter As New VisibleCharacter
 
 						If cVisibleCharacter.Decrypt(sPktParts(1), strDecryptPkt) <> RTN_SUCCESS Then
-							m_strErrorMessage = cAes.ErrorInformation.ErrorMessage
+							m_strErrorMessage = cVisibleCharacter.ErrorInformation.ErrorMessage
 							m_lErrorCode = 30068
 							bBreakPktError = True
 						End If
