@@ -92,6 +92,7 @@ Public Class PRClientTfsProductValidation
         Finally
             'Tidy up. Free any used memory
             objTaxfreeProducts = Nothing
+            If objStreamReader IsNot Nothing Then objStreamReader.Close()
             objStreamReader = Nothing
             fsFile = Nothing
         End Try
@@ -160,6 +161,7 @@ Public Class PRClientTfsProductValidation
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Exception, "Exception in WriteProductsList " & ex.Message)
         Finally
+            If writer IsNot Nothing Then writer.Close()
         End Try
         Return lRetVal
     End Function
