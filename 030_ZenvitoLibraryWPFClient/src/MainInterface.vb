@@ -732,6 +732,7 @@ Public Class MainInterface
             End If
 
         Catch ex As Exception
+            ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
         End Try
 
         Return returnValue
@@ -797,12 +798,13 @@ Public Class MainInterface
         End If
 
         _taxfreeTokenWindow.RequestDetails = _request
-        ' Blocks until a choice is made. The window object is kept and reused on the next call.
+        ' Blocks until a choice is made. The closed window is dropped so the next call builds a fresh one.
         _taxfreeTokenWindow.ShowDialog()
 
         _gbCardPressed = _taxfreeTokenWindow.GBCardPressed
         _phoneNumberPressed = _taxfreeTokenWindow.PhoneNumberPressed
         _passportPressed = _taxfreeTokenWindow.PassportPressed
+        _taxfreeTokenWindow = Nothing
 
         Return returnValue
 
