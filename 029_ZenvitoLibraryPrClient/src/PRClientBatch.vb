@@ -154,10 +154,10 @@ Public Class PRClientBatch
             Select Case _session.SendAndReceive _
            (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCH, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
 
-                ' A send or receive failure is reported through the header object's error fields.
+                ' A send or receive failure is reported through the session's error fields.
                 Case Is <> 0
-                    m_strErrorMessage = pktHeader.strErrorMessage
-                    m_lErrorCode = pktHeader.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                     GoTo BatchExit
 
@@ -314,8 +314,8 @@ BatchExit:
            (TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCHENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_BATCHENQUIRY, strHdrPkt & strPayLoadPkt, strRcvPacket, strReturnedPayload, False, Nothing)
 
                 Case Is <> 0
-                    m_strErrorMessage = pktHeader.strErrorMessage
-                    m_lErrorCode = pktHeader.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                     GoTo BatchEnquiryExit
 

@@ -159,8 +159,8 @@ Public Class PRClientBulkCloudPaymentsStatus
                                                False,
                                                Nothing) <> 0 Then
                         _errorInfo = New ErrorInfo
-                        _errorInfo.ErrorMessage = packet.strErrorMessage
-                        _errorInfo.ErrorNumber = packet.lErrorCode
+                        _errorInfo.ErrorMessage = _session.strErrorMessage
+                        _errorInfo.ErrorNumber = _session.lErrorCode
                     Else ' Break apart encrypted packet
                         If packet.BreakOutPacket(responsePacket) <> 0 Then
                             _errorInfo = New ErrorInfo

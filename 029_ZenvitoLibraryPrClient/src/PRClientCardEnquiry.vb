@@ -275,8 +275,8 @@ errorHandler:
                             m_lErrorCode = objPkt.lErrorCode
                         Else
                             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDENQUIRY, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDENQUIRY, strHeaderPacket & strPayLoad, strResponse, strPktBody, False, Nothing) <> FUNC_SUCCESS Then
-                                m_strErrorMessage = objPkt.strErrorMessage
-                                m_lErrorCode = objPkt.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
                             ElseIf objPkt.BreakOutPacket(strResponse) <> FUNC_SUCCESS Then
                                 m_strErrorMessage = objPkt.strErrorMessage
                                 m_lErrorCode = objPkt.lErrorCode

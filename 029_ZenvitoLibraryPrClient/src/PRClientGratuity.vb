@@ -137,8 +137,8 @@ Public Class PRClientGratuity
                        ' payload come back separately.
                        If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SEPPACKETSTYPEMIN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_GRATUITY, strFixedHeaderPacket & strPayLoadPacket, strReplyData, strReplyPayLoad, False, Nothing) <> 0) Then
 
-                           m_strErrorMessage = oFixedHeaderPacket.strErrorMessage
-                           m_lErrorCode = oFixedHeaderPacket.lErrorCode
+                           m_strErrorMessage = _session.strErrorMessage
+                           m_lErrorCode = _session.lErrorCode
 
                        ElseIf (oFixedHeaderPacket.BreakOutPacket(strReplyData) <> 0) Then
                            m_strErrorMessage = oFixedHeaderPacket.strErrorMessage

@@ -105,11 +105,10 @@ Public Class PRClientPasswordUpdate
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
                     m_lErrorCode = clsPRHdrPkt.lErrorCode
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CHANGEPASSWORD, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
-                    ' A send failure is reported with the header packet's error fields, not
-                    ' the session's.
-                    m_strErrorMessage = clsPRHdrPkt.strErrorMessage
+                    ' A send failure is reported with the session's error fields.
+                    m_strErrorMessage = _session.strErrorMessage
 
-                    m_lErrorCode = clsPRHdrPkt.lErrorCode
+                    m_lErrorCode = _session.lErrorCode
                 ElseIf clsPRHdrPkt.BreakOutPacket(strResponse) Then
                     'Analyse the response packet
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
@@ -220,9 +219,9 @@ Public Class PRClientPasswordUpdate
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage
                     m_lErrorCode = clsPRHdrPkt.lErrorCode
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CHANGEPASSWORD, strPacket & strPasswordRequest, strResponse, strPayLoad, False, Nothing) Then
-                    m_strErrorMessage = clsPRHdrPkt.strErrorMessage
+                    m_strErrorMessage = _session.strErrorMessage
 
-                    m_lErrorCode = clsPRHdrPkt.lErrorCode
+                    m_lErrorCode = _session.lErrorCode
                 ElseIf clsPRHdrPkt.BreakOutPacket(strResponse) Then
                     'Analyse the response packet
                     m_strErrorMessage = clsPRHdrPkt.strErrorMessage

@@ -313,8 +313,8 @@ Public Class PRClientPaymentStatus
                     _errorInfo.ErrorNumber = clsPRHdrPkt.lErrorCode
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CHECKPAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PAYMENT, strHeaderPacket & strPayload, strResponse, strResponsePayload, False, clsTransInfo) Then
                     _errorInfo = New ErrorInfo
-                    _errorInfo.ErrorMessage = clsPRHdrPkt.strErrorMessage
-                    _errorInfo.ErrorNumber = clsPRHdrPkt.lErrorCode
+                    _errorInfo.ErrorMessage = _session.strErrorMessage
+                    _errorInfo.ErrorNumber = _session.lErrorCode
                 ElseIf clsPRHdrPkt.BreakOutPacket(strResponse) Then
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = clsPRHdrPkt.strErrorMessage

@@ -777,8 +777,8 @@ Public Class PRClientReport
                                                   strReturnPacketHeader,
                                                   strReturnPacketPayLoad, False, Nothing) <> 0 Then
 
-                                m_strErrorMessage = objHeaderPkt.strErrorMessage
-                                m_lErrorCode = objHeaderPkt.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
 
                             ElseIf objHeaderPkt.BreakOutPacket(strReturnPacketHeader) <> 0 Then
                                 m_strErrorMessage = objHeaderPkt.strErrorMessage

@@ -162,8 +162,8 @@ Public Class PRClientTfsConfirm
 
             'Now send and receive the message into the PayRouter
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, strHdrPacket & strPayLoad, strReturnPacket, strReturnPayLoad) <> COMMS_SUCCESS Then
-                m_strErrorMessage = pktHeader.strErrorMessage
-                m_lErrorCode = pktHeader.lErrorCode
+                m_strErrorMessage = _session.strErrorMessage
+                m_lErrorCode = _session.lErrorCode
                 Exit Try
             End If
 

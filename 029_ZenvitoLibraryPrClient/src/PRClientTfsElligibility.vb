@@ -169,8 +169,8 @@ Public Class PRClientTfsElligibility
                     'Now send and receive the message into the PayRouter
                     If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSCONFIRM, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, header & body, returnHeader, returnBody) <> COMMS_SUCCESS Then
                         _errorInfo = New ErrorInfo()
-                        _errorInfo.ErrorMessage = pktHeader.strErrorMessage
-                        _errorInfo.ErrorNumber = pktHeader.lErrorCode
+                        _errorInfo.ErrorMessage = _session.strErrorMessage
+                        _errorInfo.ErrorNumber = _session.lErrorCode
 
                     ElseIf pktHeader.BreakOutPacket(returnHeader) <> COMMS_SUCCESS Then
                         _errorInfo = New ErrorInfo()

@@ -149,8 +149,8 @@ Public Class PRClientTfsTokenLookup
                             ' The header goes first and the payload is appended directly after it.
                             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFTOKENLOOKUP, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TFS, headerPktBuf & payloadPktBuf, recvPktBuf, strReplyPayload, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
                                 _errorInfo = New Zenvito.Library.Common.ErrorInfo
-                                _errorInfo.ErrorMessage = pHdr.strErrorMessage
-                                _errorInfo.ErrorNumber = pHdr.lErrorCode
+                                _errorInfo.ErrorMessage = _session.strErrorMessage
+                                _errorInfo.ErrorNumber = _session.lErrorCode
                             Else
                                 ' BreakOutPacket refills pHdr from the reply. lPacketType below is
                                 ' therefore the reply's type, not the request type set above.

@@ -208,8 +208,8 @@ Public Class PRClientTopupAuthorisation
                             ' Uses the e-top-up timeout range rather than the standard timeout
                             ' used for other requests.
                             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPAUTH, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_TOPUPAUTH, strHeaderPacket & strPayLoadPacket, strRecvPacket, strReplyPayLoad, False, Nothing) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
-                                m_strErrorMessage = pHdr.strErrorMessage
-                                m_lErrorCode = pHdr.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
                             Else
                                 ' BreakOutPacket refills pHdr from the reply. lPacketType below is
                                 ' therefore the reply's type.

@@ -201,8 +201,8 @@ Public Class PRClientTransaction
                                     m_lErrorCode = oHeaderPkt.lErrorCode
 
                                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_AUTHORISE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_AUTHORISE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, oTxInfo) <> RETURNCODE_SUCCEEDED Then
-                                    m_strErrorMessage = oHeaderPkt.strErrorMessage
-                                    m_lErrorCode = oHeaderPkt.lErrorCode
+                                    m_strErrorMessage = _session.strErrorMessage
+                                    m_lErrorCode = _session.lErrorCode
 
                                 ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                                     m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -827,8 +827,8 @@ LocalError:
                                 m_lErrorCode = oHeaderPkt.lErrorCode
 
                             ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLAUTHREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_AUTHORISE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                                m_strErrorMessage = oHeaderPkt.strErrorMessage
-                                m_lErrorCode = oHeaderPkt.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
 
                             ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                                 m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1043,8 +1043,8 @@ LocalError:
                                 m_lErrorCode = oHeaderPkt.lErrorCode
 
                             ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLAUTHREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_AUTHORISE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                                m_strErrorMessage = oHeaderPkt.strErrorMessage
-                                m_lErrorCode = oHeaderPkt.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
 
                             ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                                 m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1204,8 +1204,8 @@ LocalError:
                         m_lErrorCode = oHeaderPkt.lErrorCode
 
                     ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                        m_strErrorMessage = oHeaderPkt.strErrorMessage
-                        m_lErrorCode = oHeaderPkt.lErrorCode
+                        m_strErrorMessage = _session.strErrorMessage
+                        m_lErrorCode = _session.lErrorCode
 
                     ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                         m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1304,8 +1304,8 @@ LocalError:
                     m_lErrorCode = oHeaderPkt.lErrorCode
 
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVEREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PETROLSAVE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                    m_strErrorMessage = oHeaderPkt.strErrorMessage
-                    m_lErrorCode = oHeaderPkt.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                 ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                     m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1430,8 +1430,8 @@ LocalError:
                         m_lErrorCode = oHeaderPkt.lErrorCode
 
                     ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CANCELTRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CANCEL, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                        m_strErrorMessage = oHeaderPkt.strErrorMessage
-                        m_lErrorCode = oHeaderPkt.lErrorCode
+                        m_strErrorMessage = _session.strErrorMessage
+                        m_lErrorCode = _session.lErrorCode
 
                     ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                         m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1529,8 +1529,8 @@ LocalError:
                     m_lErrorCode = oHeaderPkt.lErrorCode
 
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CANCELTRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CANCEL, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                    m_strErrorMessage = oHeaderPkt.strErrorMessage
-                    m_lErrorCode = oHeaderPkt.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                 ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                     m_strErrorMessage = oHeaderPkt.strErrorMessage
@@ -1642,8 +1642,8 @@ LocalError:
                     m_lErrorCode = oHeaderPkt.lErrorCode
 
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPINBYPASS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_AUTHORISE, strHeaderPacket & strPayloadPacket, strOutHeaderPacket, strOutPayloadPacket, False, Nothing) <> RETURNCODE_SUCCEEDED Then
-                    m_strErrorMessage = oHeaderPkt.strErrorMessage
-                    m_lErrorCode = oHeaderPkt.lErrorCode
+                    m_strErrorMessage = _session.strErrorMessage
+                    m_lErrorCode = _session.lErrorCode
 
                 ElseIf oHeaderPkt.BreakOutPacket(strOutHeaderPacket) <> RETURNCODE_SUCCEEDED Then
                     m_strErrorMessage = oHeaderPkt.strErrorMessage

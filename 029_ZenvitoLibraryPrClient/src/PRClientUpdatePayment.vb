@@ -192,8 +192,8 @@ Public Class PRClientUpdatePayment
 				' The header is sent directly ahead of the payload as one string.
 				If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYMENT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PAYMENT, strHeader & strPayload, strReply, strErrorReply, False, Nothing) <> SUCCESS) Then
 					_errorInfo = New ErrorInfo
-					_errorInfo.ErrorMessage = oHeaderPkt.strErrorMessage
-					_errorInfo.ErrorNumber = oHeaderPkt.lErrorCode
+					_errorInfo.ErrorMessage = _session.strErrorMessage
+					_errorInfo.ErrorNumber = _session.lErrorCode
 					GoTo Exit_UpdatePayment
 				End If
 

@@ -165,8 +165,8 @@ Public Class PrClientBulkToken
             '
             If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKTOKEN, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDTOKEN, strBuilt & strBuiltPayload, strReceived, strErrMessage, False, Nothing) <> 0 Then
                 _errorInfo = New ErrorInfo
-                _errorInfo.ErrorMessage = header.strErrorMessage
-                _errorInfo.ErrorNumber = header.lErrorCode
+                _errorInfo.ErrorMessage = _session.strErrorMessage
+                _errorInfo.ErrorNumber = _session.lErrorCode
                 Exit Try
             End If
 

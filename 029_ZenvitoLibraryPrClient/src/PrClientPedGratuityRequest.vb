@@ -149,8 +149,8 @@ Public Class PRClientPedGratuityRequest
                 Else
                     If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GRATUITYAMOUNTREQUEST, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, strFixedHeaderPacket & strPayloadPacket, strReplyFixedHeaderPacket, strReplyPayloadPacket, True, respTransInfo) <> COMMS_STATUS_SUCCESS) Then
                         _errorInfo = New ErrorInfo
-                        _errorInfo.ErrorMessage = fixedHeaderPacketBuilder.strErrorMessage
-                        _errorInfo.ErrorNumber = fixedHeaderPacketBuilder.lErrorCode
+                        _errorInfo.ErrorMessage = _session.strErrorMessage
+                        _errorInfo.ErrorNumber = _session.lErrorCode
                     ElseIf (fixedHeaderPacketBuilder.BreakOutPacket(strReplyFixedHeaderPacket) <> COMMS_STATUS_SUCCESS) Then
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = fixedHeaderPacketBuilder.strErrorMessage

@@ -301,8 +301,8 @@ Friend Class TPRSubmitOfflineTransactions
                             ' Send packet and receive packet
 
                             If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SAVE, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
-                                m_strErrorMessage = oHeader.strErrorMessage
-                                m_lErrorCode = oHeader.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
                             Else
                                 ' Check packet type
                                 If (oHeader.BreakOutPacket(strPayRouterResponse) <> 0) Then
@@ -392,8 +392,8 @@ Friend Class TPRSubmitOfflineTransactions
                         Else
                             ' Send packet and receive packet
                             If (_session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVE, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_PETROLSAVE, strOldPacket & strNewPacket, strPayRouterResponse, strPayRouterError, False, Nothing) <> 0) Then
-                                m_strErrorMessage = oHeader.strErrorMessage
-                                m_lErrorCode = oHeader.lErrorCode
+                                m_strErrorMessage = _session.strErrorMessage
+                                m_lErrorCode = _session.lErrorCode
                             Else
                                 ' Check packet type
                                 If (oHeader.BreakOutPacket(strPayRouterResponse) <> 0) Then
