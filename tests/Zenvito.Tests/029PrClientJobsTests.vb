@@ -339,6 +339,29 @@ Public Class PrClientJobsTests
         session.StopClient()
     End Sub
 
+    ' A failed exchange reports the session's comms error, not the empty one of the header packet.
+    <Theory>
+    <InlineData("auth")>
+    <InlineData("limits")>
+    Public Sub RequestsTellWhyTheSwitchCouldNotBeReached(request As String)
+        Dim session As PRClientSession = LogIn(Config(False))
+        Dim transaction As New PRClientTransaction With {.Session = session}
+        Dim limits As New PRClientTransactionLimits With {.Session = session}
+        _switch.Stop()
+        Try
+            If request = "auth" Then
+                Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(Visa, "100")))
+                Assert.Equal(30001, transaction.lErrorCode)
+            Else
+                Assert.NotEqual(0, limits.LimitsEnquiry())
+                Assert.Equal(30001, limits.lErrorCode)
+            End If
+        Finally
+            _switch.Start()
+        End Try
+        session.StopClient()
+    End Sub
+
     ' A client id shorter than the "-TM" suffix gets its local confirmation, and no error.
     <Fact>
     Public Sub ShortClientIdSaleWritesItsLocalConfirmation()

@@ -175,6 +175,21 @@ Public Class PrClientTests
         Assert.Equal("3", packet.GetResponseField(SqlServicePacket.ResponseFields.RecordCount))
         Assert.Equal(1, New SqlServicePacket().BreakOutResponsePacket(New ProtocolVersion("4.0"), response, "salt"))
     End Sub
+
+    ' A fuel card batch asks for the fuel card class: "P" in payload field 7.
+    <Fact>
+    Public Sub FuelBatchIsSentWithTheFuelCardClass()
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L", {Packet("3.6", "L", "A,20250101,120000,0,0")}, {Packet("3.6", "E", "refused")}))
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        SignIn(session)
+        session.Parameters.lBatchTimeout = 5
+        Call New PRClientBatch With {.Session = session, .lCardClass = PRClientBatch.PRBATCH_CARDCLASS.PRBATCHCARD_FUELCARD}.Batch()
+        session.StopClient()
+        peer.Stop()
+        Assert.Equal("B", Fields(peer.Received(1))(2))
+        Assert.Equal("P", Fields(peer.Received(1))(8 + 7))
+    End Sub
+
     ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
     ' offline up to 50.00, 100.00 at most, voice referral allowed above 50.00. PANs are stored
     ' under PayRouter's RSA key.
