@@ -401,9 +401,10 @@ Class TPRCardChecks
                 ' Setting up date made up of nYear, nMonth and nDay
                 dDateObject = VB6Wrapper.DateSerial(nYear, nMonth, nDay)
 
-                ' A start date on or before today passes. A 4-digit start date uses day 1, so
-                ' the card is accepted from the first day of its start month.
-                If (dDateObject > VB6Wrapper.Today()) Then
+                ' A start date on or before today passes, if its month and day exist. A 4-digit
+                ' start date uses day 1, so the card is accepted from the first day of its start
+                ' month.
+                If (dDateObject > VB6Wrapper.Today()) Or dDateObject.Month <> nMonth Or dDateObject.Day <> nDay Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(119)
                     m_lErrorCode = 3100
                 Else
