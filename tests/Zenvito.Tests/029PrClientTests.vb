@@ -174,6 +174,8 @@ Public Class PrClientTests
         Assert.Equal(0, packet.BreakOutResponsePacket(New ProtocolVersion("4.8"), response, "salt"))
         Assert.Equal("3", packet.GetResponseField(SqlServicePacket.ResponseFields.RecordCount))
         Assert.Equal(1, New SqlServicePacket().BreakOutResponsePacket(New ProtocolVersion("4.0"), response, "salt"))
+        ' A 4.8 response short of the fields its hash covers is refused, not thrown on.
+        Assert.Equal(1, New SqlServicePacket().BreakOutResponsePacket(New ProtocolVersion("4.8"), "rows," & sha1, "salt"))
     End Sub
 
     ' A fuel card batch asks for the fuel card class: "P" in payload field 7.
@@ -239,6 +241,14 @@ Public Class PrClientTests
         ' Above the maximum nothing is approved.
         Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "10001")))
         Assert.Equal(2600, transaction.lErrorCode)
+        ' Cash above its maximum (0 here) is refused, with a sale or alone.
+        For Each type As PRClientTransInfo.PRTRANSINFO_TRANSTYPES In {PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SWC, PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_CASHADV}
+            Dim cash As PRClientTransInfo = KeyedSale(GoodCard, "3012", If(type = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SWC, "100", "0"))
+            cash.strCashAmount = "100"
+            cash.lTransactionType = type
+            Assert.NotEqual(0, transaction.AuthTransaction(cash))
+            Assert.Equal(2602, transaction.lErrorCode)
+        Next
     End Sub
 
     <Fact>
@@ -247,6 +257,9 @@ Public Class PrClientTests
         Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale("4111111111111112", "3012", "100")))
         Assert.Equal(2800, transaction.lErrorCode)
         Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "2001", "100")))
+        Assert.Equal(2900, transaction.lErrorCode)
+        ' Month 13 is no date, not January of the next year.
+        Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3013", "100")))
         Assert.Equal(2900, transaction.lErrorCode)
     End Sub
 
