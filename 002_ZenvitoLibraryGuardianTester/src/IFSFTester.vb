@@ -578,9 +578,10 @@ Public Class IFSFTester
         Dim receiptFileSystem As New FileSystem
         Dim fileId As Integer
 
-        filename.Append(DateTime.Now.ToString("yyyyMMdd"))
+        Dim receiptTime As DateTime = DateTime.Now
+        filename.Append(receiptTime.ToString("yyyyMMdd"))
         filename.Append("_")
-        filename.Append(DateTime.Now.ToString("HHmmss"))
+        filename.Append(receiptTime.ToString("HHmmss"))
         filename.Append(".rcpt")
 
         ' Receipts go to a fixed folder and are named to the second, so two receipts within one

@@ -125,8 +125,9 @@ Friend Class HtmlReceipt
         Dim headerSection As New StringBuilder("")
         ' These fallbacks read the clock on every call. Copies built separately for a
         ' transaction with no usable date or time can therefore show different times.
-        Dim dateString As String = DateTime.Now.ToString("dd/MM/yy")
-        Dim timeString As String = DateTime.Now.ToString("HH:mm:ss")
+        Dim receiptTime As DateTime = DateTime.Now
+        Dim dateString As String = receiptTime.ToString("dd/MM/yy")
+        Dim timeString As String = receiptTime.ToString("HH:mm:ss")
 
         ' The bordered outer table opened here, and the inner table opened below, both stay
         ' open. The card details and amount sections add rows only, and BuildTrailorSection

@@ -56,9 +56,10 @@ Friend Class LogFile
                     archiveFile(1) = _archiveFolder
                     archiveFile(2) = FileSystem.GetFilenameWithNoExtension(_logfilename)
                     archiveFile(3) = "-"
-                    archiveFile(4) = DateTime.Now.ToString("yyyyMMdd")
+                    Dim archiveTime As DateTime = DateTime.Now
+                    archiveFile(4) = archiveTime.ToString("yyyyMMdd")
                     archiveFile(5) = "-"
-                    archiveFile(6) = DateTime.Now.ToString("HHmmss")
+                    archiveFile(6) = archiveTime.ToString("HHmmss")
                     archiveFile(7) = "."
                     archiveFile(8) = FileSystem.GetFilenameExtension(_logfilename)
                     If fs.DoesFolderExist(_logfilePath & _archiveFolder) Then

@@ -34,8 +34,9 @@ Public Class PRClientTfsTokenLookup
         Dim csvRecord As New Zenvito.Library.Common.CSVRecord
         payload = ""                ' Initialise the output parameter
         ' The date is formatted as yyyyMMdd and the time as HHmmss, so 14:05:09 becomes "140509".
-        recordToSave(0) = System.DateTime.Now.ToString("yyyyMMdd")
-        recordToSave(1) = System.DateTime.Now.ToString("HHmmss")
+        Dim dtNow As DateTime = System.DateTime.Now
+        recordToSave(0) = dtNow.ToString("yyyyMMdd")
+        recordToSave(1) = dtNow.ToString("HHmmss")
         Select Case _tokenType
             Case PRClientTfsSave.PRTFSSAVE_TOKENTYPE.PRTFSSAVE_TOKENTYPE_GLOBALBLUECARD
                 recordToSave(2) = "G"

@@ -368,14 +368,15 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
     ReDim strFields(lNewFieldCount)
 
     ' Set fields to be converted to a packet
+    Dim dtNow As Date = DateTime.Now
     If m_strTransactionDate = "" Then
-      strFields(FLD_REQ_DATE) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd")
+      strFields(FLD_REQ_DATE) = VB6Wrapper.Format(dtNow, "yyyyMMdd")
     Else
       strFields(FLD_REQ_DATE) = m_strTransactionDate
     End If
 
     If m_strTransactionTime = "" Then
-      strFields(FLD_REQ_TIME) = VB6Wrapper.Format(DateTime.Now, "HHmmss")
+      strFields(FLD_REQ_TIME) = VB6Wrapper.Format(dtNow, "HHmmss")
     Else
       strFields(FLD_REQ_TIME) = m_strTransactionTime
     End If

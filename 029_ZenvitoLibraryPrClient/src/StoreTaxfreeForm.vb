@@ -83,7 +83,8 @@ Public Class StoreTaxfreeForm
             If tfData.Length > 14 Then
 
                 'Check taxfree form is less than 24 hours old
-                If DateTimeUtils.DateTimeToUTC(System.DateTime.Now, System.DateTime.Now.ToString("HHmmss")) - DateTimeUtils.YYYYMMDDhhmmsstoUTC(tfData.Substring(0, 14), False) <= 86400 Then
+                Dim dtNow As DateTime = System.DateTime.Now
+                If DateTimeUtils.DateTimeToUTC(dtNow, dtNow.ToString("HHmmss")) - DateTimeUtils.YYYYMMDDhhmmsstoUTC(tfData.Substring(0, 14), False) <= 86400 Then
                     'Use this value in taxfree process
                     _taxfreeForm = tfData.Substring(14)
 

@@ -107,6 +107,7 @@ Partial Friend Class TPROfflineTransaction
 			End If
 
 			' check fields that all transactions need
+			Dim dtNow As Date = DateTime.Now
 			If (bRet) Then
 
 				bRet = False
@@ -114,7 +115,7 @@ Partial Friend Class TPROfflineTransaction
 				' only has to be eight numeric characters.
 				If (VB6Wrapper.Len(oTxInfo.strTransactionDate) = 0) Then
 
-					oTxInfo.strTransactionDate = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd")
+					oTxInfo.strTransactionDate = VB6Wrapper.Format(dtNow, "yyyyMMdd")
 					bRet = True
 				Else
 
@@ -132,7 +133,7 @@ Partial Friend Class TPROfflineTransaction
 				' An empty time is filled with the current local time as HHmmss. A supplied time
 				' only has to be six numeric characters.
 				If (VB6Wrapper.Len(oTxInfo.strTransactionTime) = 0) Then
-					oTxInfo.strTransactionTime = VB6Wrapper.Format(DateTime.Now, "HHmmss")
+					oTxInfo.strTransactionTime = VB6Wrapper.Format(dtNow, "HHmmss")
 					bRet = True
 				Else
 					If Not (VB6Wrapper.Len(oTxInfo.strTransactionTime) = 6) Or Not VB6Wrapper.IsNumeric(oTxInfo.strTransactionTime) Then

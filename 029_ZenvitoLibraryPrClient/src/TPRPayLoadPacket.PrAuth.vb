@@ -78,16 +78,17 @@ Partial Friend Class TPRPayLoadPacket
 
             ' An empty date or time falls back to the local clock: eight digits as yyyyMMdd and
             ' six as HHmmss.
+            Dim dtNow As Date = DateTime.Now
             If oTxInfo.strTransactionDate <> "" Then
                 arrFields(0) = oTxInfo.strTransactionDate
             Else
-                arrFields(0) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd")
+                arrFields(0) = VB6Wrapper.Format(dtNow, "yyyyMMdd")
             End If
 
             If oTxInfo.strTransactionTime <> "" Then
                 arrFields(1) = oTxInfo.strTransactionTime
             Else
-                arrFields(1) = VB6Wrapper.Format(DateTime.Now, "HHmmss")
+                arrFields(1) = VB6Wrapper.Format(dtNow, "HHmmss")
             End If
 
 

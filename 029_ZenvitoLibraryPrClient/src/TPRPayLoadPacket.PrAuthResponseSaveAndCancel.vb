@@ -162,12 +162,13 @@ Partial Friend Class TPRPayLoadPacket
             cCsv = New Common.CSVRecord
 
             ' Always transaction date
+            Dim dtNow As Date = Date.Now()
             If oTxInfo.strTransactionDate <> "" Then
                 astrPayLoadFields(0) = oTxInfo.strTransactionDate
             Else
                 ' The current date is used only when the caller left the date empty. It is eight
                 ' digits: year, month, day.
-                astrPayLoadFields(0) = VB6Wrapper.Format(Date.Now(), "yyyyMMdd")  ' duplicates "YYYYMMDD"
+                astrPayLoadFields(0) = VB6Wrapper.Format(dtNow, "yyyyMMdd")  ' duplicates "YYYYMMDD"
             End If
             ' Always transaction time
             If oTxInfo.strTransactionTime <> "" Then
@@ -175,7 +176,7 @@ Partial Friend Class TPRPayLoadPacket
             Else
                 ' The current time is used only when the caller left the time empty. It is six
                 ' digits in 24-hour form.
-                astrPayLoadFields(1) = VB6Wrapper.Format(Date.Now(), "HHmmss")  ' duplicates "HHNNSS"
+                astrPayLoadFields(1) = VB6Wrapper.Format(dtNow, "HHmmss")  ' duplicates "HHNNSS"
             End If
             ' Always transaction type
             astrPayLoadFields(2) = GetTransTypeStr(oTxInfo.lTransactionType, oTxInfo.bTransactionCancelled)

@@ -231,18 +231,19 @@ Partial Friend Class TPRPayLoadPacket
             Dim oCsv As New CSVRecord
 
             ' 0 - transaction date
+            Dim dtNow As Date = DateTime.Now
             If oTxInfo.strTransactionDate <> "" Then
                 strFields(0) = oTxInfo.strTransactionDate
             Else
                 ' Date and time fall back to the local clock independently, so a caller who
                 ' supplies only one of them gets the other from now.
-                strFields(0) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd")
+                strFields(0) = VB6Wrapper.Format(dtNow, "yyyyMMdd")
             End If
             ' 1 - transaction time
             If oTxInfo.strTransactionTime <> "" Then
                 strFields(1) = oTxInfo.strTransactionTime
             Else
-                strFields(1) = VB6Wrapper.Format(DateTime.Now, "HHmmss")
+                strFields(1) = VB6Wrapper.Format(dtNow, "HHmmss")
             End If
             strFields(2) = GetTransTypeStr(oTxInfo.lTransactionType, oTxInfo.bTransactionCancelled)     ' 2 - transaction type
             strFields(3) = GetDataEntryTypeStr(oTxInfo.lDataEntry)                                      ' 3 - data entry
@@ -493,16 +494,17 @@ Partial Friend Class TPRPayLoadPacket
             Dim oCsv As New CSVRecord
 
             ' 0 - transaction date
+            Dim dtNow As Date = DateTime.Now
             If oTxInfo.strTransactionDate <> "" Then
                 strFields(0) = oTxInfo.strTransactionDate
             Else
-                strFields(0) = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd")
+                strFields(0) = VB6Wrapper.Format(dtNow, "yyyyMMdd")
             End If
             ' 1 - transaction time
             If oTxInfo.strTransactionTime <> "" Then
                 strFields(1) = oTxInfo.strTransactionTime
             Else
-                strFields(1) = VB6Wrapper.Format(DateTime.Now, "HHmmss")
+                strFields(1) = VB6Wrapper.Format(dtNow, "HHmmss")
             End If
             strFields(2) = GetTransTypeStr(oTxInfo.lTransactionType, oTxInfo.bTransactionCancelled)     ' 2 - transaction type
             strFields(3) = GetDataEntryTypeStr(oTxInfo.lDataEntry)                                      ' 3 - data entry

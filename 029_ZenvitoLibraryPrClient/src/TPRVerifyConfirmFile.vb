@@ -81,7 +81,8 @@ Class TPRVerifyConfirmFile
             m_lRecordCount = 0
             Erase m_stRecords
 
-            strBackupFileName = VB6Wrapper.Format(DateTime.Now, "yyyyMMdd") & "_" & VB6Wrapper.Format(DateTime.Now, "HHmmss") & "_PRCLIENTCONFIRM.csv"
+            Dim dtNow As Date = DateTime.Now
+            strBackupFileName = VB6Wrapper.Format(dtNow, "yyyyMMdd") & "_" & VB6Wrapper.Format(dtNow, "HHmmss") & "_PRCLIENTCONFIRM.csv"
             m_strBackupFile = FileSystem.ParsePath(strLocation, FileSystem.OS.Windows) & strBackupFileName
             oFile.CopyFile(FileSystem.ParsePath(strLocation, FileSystem.OS.Windows) & strFile, FileSystem.ParsePath(strLocation, FileSystem.OS.Windows) & strBackupFileName, 5)
             lFileHandle = oFile.OpenFile(FileSystem.ParsePath(strLocation, FileSystem.OS.Windows) & strFile, FileSystem.OpenFileMode.OpenForRead)
