@@ -163,6 +163,27 @@ Public Class PrClientTests
     End Sub
 
     <Fact>
+    Public Sub ReceiptInfoKeepsTheCardTokenAsSent()
+        ' 5.7: the receipt info response carries the PAN replacement token in field 78.
+        Dim receipt(78) As String
+        receipt(0) = "20250101" : receipt(1) = "120000" : receipt(2) = "A" : receipt(3) = "K" : receipt(4) = "P"
+        receipt(6) = "GBP" : receipt(7) = "2" : receipt(11) = "1250" : receipt(36) = "PR4:E:A=PR4:A" : receipt(45) = "7"
+        receipt(78) = "TK00A1B2C3D4E5F6"
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L",
+            {Packet("5.7", "L", "A,20250101,120000,0,0,0,R,0,0")}, {Packet("5.7", "z", String.Join(",", receipt))}))
+        Dim session As PRClientSession = StartSession(peer.Port, "5.7", False)
+        SignIn(session)
+        session.Parameters.lReceiptInfoTimeout = 5
+        Dim info As New PRClientTransInfo
+        Dim lookup As New PRClientReceiptInfo With {.Session = session}
+        Dim result As Integer = lookup.ReceiptInfo(ClientId, 7, "", info)
+        session.StopClient()
+        peer.Stop()
+        Assert.True(0 = result, lookup.lErrorCode & " " & lookup.strErrorMessage)
+        Assert.Equal("TK00A1B2C3D4E5F6", info.strToken)
+    End Sub
+
+    <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
         Dim hasher As New Hash
