@@ -32,7 +32,7 @@ Partial Public Class PayRouterProcessor
 	  ByVal settledTransactions As Boolean _
 	 ) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.FormattedDetailReport
 
-		' Stays UnhandledError when validation fails, and also when the report fails with an
+		' Is UnhandledError when validation fails, and also when the report fails with an
 		' unrecoverable comms error. In the maintained case that value is what drops the shared
 		' login further down.
 		Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
@@ -135,10 +135,12 @@ Partial Public Class PayRouterProcessor
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Report request failed [", payRouterClientReport.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), payRouterClientReport.lErrorCode, _errorInfo, -1)
 
 					' An unrecoverable comms error is deliberately not turned into CommsError. It
-					' leaves returnCode at UnhandledError so that a maintained connection is
-					' logged out below.
+					' sets returnCode back to UnhandledError, over a per-call login's Success, so
+					' that a maintained connection is logged out below.
 					If PayRouterErrors.ConvertErrorCode(payRouterClientReport.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
+					Else
+						returnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
 					End If
 				Else
 					returnCode = MethodReturnCodes.MethodReturnCode.Success
@@ -254,6 +256,8 @@ Partial Public Class PayRouterProcessor
 
 					If PayRouterErrors.ConvertErrorCode(payRouterClientReport.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
+					Else
+						returnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
 					End If
 				Else
 					returnCode = MethodReturnCodes.MethodReturnCode.Success
