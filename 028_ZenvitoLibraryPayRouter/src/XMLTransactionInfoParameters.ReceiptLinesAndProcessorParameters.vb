@@ -37,10 +37,13 @@ Partial Public Class XMLTransactionInfoParameters
         Dim merchantReceiptLine As String = ""
         Dim customerReceiptLine As String = ""
 
-        ' Load sits outside the Try, so a missing file returns FILE_NOT_FOUND but malformed XML
-        ' raises to the caller instead of returning EXCEPTION.
+        ' A missing file returns FILE_NOT_FOUND and malformed XML returns EXCEPTION.
         If File.Exists(_configPathAndFileName) Then
-            xmlDoc.Load(_configPathAndFileName)
+            Try
+                xmlDoc.Load(_configPathAndFileName)
+            Catch ex As Exception
+                Return XMLTransactionInfoParameters.PARSEFILETYPE.EXCEPTION
+            End Try
             If IsNothing(xmlDoc.SelectSingleNode("/" + _rootNodeName)) Then
                 _xmlErrorFound = "Root Node '" + _rootNodeName + "' not found in XML file"
                 status = XMLTransactionInfoParameters.PARSEFILETYPE.NODE_MISSING
@@ -155,7 +158,11 @@ Partial Public Class XMLTransactionInfoParameters
         Dim status As XMLTransactionInfoParameters.PARSEFILETYPE = XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_OK
 
         If File.Exists(pathAndFileName) Then
-            xmlDoc.Load(pathAndFileName)
+            Try
+                xmlDoc.Load(pathAndFileName)
+            Catch ex As Exception
+                Return XMLTransactionInfoParameters.PARSEFILETYPE.EXCEPTION
+            End Try
             If IsNothing(xmlDoc.SelectSingleNode("/" + rootNodeName)) Then
                 _xmlErrorFound = "Root Node '" + rootNodeName + "' not found in XML file"
                 status = XMLTransactionInfoParameters.PARSEFILETYPE.NODE_MISSING
