@@ -170,12 +170,12 @@ Public Class CloudPayRouterProcessor
                 Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, "logXmlTransactionFile = " + logXmlTransactionFile, 0, Nothing)
                 _xmlTransactionInfoParameters = New PayRouter.XMLTransactionInfoParameters
                 ' Start and end files share one timestamp, so a pair can be matched. For example,
-                ' "trans.xml" becomes "transStart_<timestamp>.xml". A name without ".xml" gets it
-                ' first, so the two files never share a path.
-                If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
-                _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+                ' "trans.xml" becomes "transStart_<timestamp>.xml". A name not ending in ".xml"
+                ' gets it first, so the two files never share a path.
+                If Not logXmlTransactionFile.EndsWith(".xml") Then logXmlTransactionFile &= ".xml"
+                _pathAndFileNameStart = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
-                _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+                _pathAndFileNameEnd = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameEnd)
             End If
 
@@ -226,10 +226,10 @@ Public Class CloudPayRouterProcessor
                 Dim dateOfNow As DateTime = DateTime.Now
                 Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, "logXmlTransactionFile = " + logXmlTransactionFile, 0, Nothing)
                 _xmlTransactionInfoParameters = New PayRouter.XMLTransactionInfoParameters
-                If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
-                _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+                If Not logXmlTransactionFile.EndsWith(".xml") Then logXmlTransactionFile &= ".xml"
+                _pathAndFileNameStart = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "Start_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
-                _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+                _pathAndFileNameEnd = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "End_" & dateOfNow.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
                 _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameEnd)
             End If
 

@@ -76,13 +76,13 @@ Public Class TransactionSimulator
         If _logXmlTransaction Then
             Dim time As DateTime = DateTime.Now
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "logXmlTransactionFile = " & logXmlTransactionFile)
-            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
+            If Not logXmlTransactionFile.EndsWith(".xml") Then logXmlTransactionFile &= ".xml"
             'Create file for recording transaction info parameters
-            _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & time.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+            _pathAndFileNameStart = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "Start_" & time.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
             ' Both record files are created here, before any call is made. A run therefore has a
             ' Start file and an End file even if no recorded call follows.
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
-            _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & time.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+            _pathAndFileNameEnd = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "End_" & time.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameEnd)
         End If
 

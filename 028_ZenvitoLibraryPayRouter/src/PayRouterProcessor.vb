@@ -155,15 +155,15 @@ Partial Public Class PayRouterProcessor
 
             _xmlTransactionInfoParameters = New XMLTransactionInfoParameters
 
-            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
+            If Not logXmlTransactionFile.EndsWith(".xml") Then logXmlTransactionFile &= ".xml"
             'Replace .xml at end of logXmlTransactionFile with "Start" + _currentDate + ".xml"
-            _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
-            ' Replace changes every ".xml" in the path, not only the extension. Both files are
-            ' created here, before any transaction is sent.
+            _pathAndFileNameStart = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
+            ' Only the final ".xml" is replaced, so a folder name holding ".xml" is kept. Both
+            ' files are created here, before any transaction is sent.
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
 
             'Replace .xml at end of logXmlTransactionFile with "End" + _currentDate + ".xml"
-            _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+            _pathAndFileNameEnd = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "End_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameEnd)
         End If
 
@@ -202,13 +202,13 @@ Partial Public Class PayRouterProcessor
 
             _xmlTransactionInfoParameters = New XMLTransactionInfoParameters
 
-            If Not logXmlTransactionFile.Contains(".xml") Then logXmlTransactionFile &= ".xml"
+            If Not logXmlTransactionFile.EndsWith(".xml") Then logXmlTransactionFile &= ".xml"
             'Replace .xml at end of logXmlTransactionFile with "Start" + _currentDate + ".xml"
-            _pathAndFileNameStart = logXmlTransactionFile.Replace(".xml", "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+            _pathAndFileNameStart = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "Start_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameStart)
 
             'Replace .xml at end of logXmlTransactionFile with "End" + _currentDate + ".xml"
-            _pathAndFileNameEnd = logXmlTransactionFile.Replace(".xml", "End_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff") & ".xml")
+            _pathAndFileNameEnd = logXmlTransactionFile.Insert(logXmlTransactionFile.LastIndexOf(".xml"), "End_" & currentDate.ToString("dd-MMM-yyyy_HH-mm-ss-fff"))
             _xmlTransactionInfoParameters.CreateXmlFileForTransactionInfoParameters(_pathAndFileNameEnd)
         End If
 
