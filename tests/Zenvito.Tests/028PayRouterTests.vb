@@ -132,6 +132,14 @@ Public Class PayRouterTests
         Assert.NotNull(endLog.SelectSingleNode("/Test_results/AuthoriseTransaction"))
     End Sub
 
+    <Fact>
+    Public Sub RecordFilesAreMadeInAFolderWhoseNameHoldsXml()
+        Dim records As String = _folder & "records.xml" & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(records)
+        Dim processor As New PayRouterProcessor(False, _folder & "PrclientConfig.xml", True, records & "trace.log")
+        Assert.Equal(2, Directory.GetFiles(records, "trace.log*_*.xml").Length)
+    End Sub
+
 End Class
 
 Public Class PayRouterRulesTests
@@ -269,6 +277,8 @@ Public Class PayRouterDatabaseToolsTests
     Public Sub LockedClientIsUnlockedWithANewChecksum()
         Dim unlock As New UnlockPRClient
         Assert.Equal(0, unlock.GetClientstoUnlock(_db, "PR028M", "PR028C"))
+        Assert.Equal(0, unlock.GetClientstoUnlock(_db, "PR028M", "PR028C"))   ' again: the lists start afresh
+        Assert.Equal({1, 1}, {unlock.NumberofMerchants, unlock.NumberofClients})
         Assert.Equal(28002, unlock.GetClientId(0, 0))
         Assert.Equal(0, unlock.UnlockClient(_db, 28001, 28002))
         Assert.Equal(0, unlock.UnlockClient(_db, 28001, 28002))   ' already unlocked: still a success
