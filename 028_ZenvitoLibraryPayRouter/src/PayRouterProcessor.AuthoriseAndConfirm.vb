@@ -156,6 +156,8 @@ Partial Public Class PayRouterProcessor
                 ' Connection lost with server?...
                 If PayRouterErrors.ConvertErrorCode(prClientTfsSave.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                     retVal = RET_VAL_FAILED_CONNECT
+                Else
+                    retVal = MethodReturnCode.UnrecoverableCommsError
                 End If
             Else
 
@@ -327,7 +329,7 @@ Partial Public Class PayRouterProcessor
                     retVal = MethodReturnCode.Success
                 Case Else
                     Log(LogFileSeverity.Alert, prClientTransaction.strErrorMessage, prClientTransaction.lErrorCode, _errorInfo, -1)
-                    If PayRouterErrors.ConvertErrorCode(prClientTransaction.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT
+                    If PayRouterErrors.ConvertErrorCode(prClientTransaction.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT Else retVal = MethodReturnCode.UnrecoverableCommsError
             End Select
 
             ' Release internal PayRouter resources...
@@ -543,7 +545,7 @@ Partial Public Class PayRouterProcessor
                 ' Only the message is logged, with code 0. Here lErrorCode is used only to
                 ' choose the result.
                 Log(LogFileSeverity.Alert, confirmPayment.strErrorMessage, 0, _errorInfo, -1)
-                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT
+                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT Else retVal = MethodReturnCode.UnrecoverableCommsError
             Else
                 transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.OK
                 retVal = MethodReturnCode.Success
@@ -656,7 +658,7 @@ Partial Public Class PayRouterProcessor
             ' reference set above.
             If confirmPayment.ConfirmTransaction(ownerClientId, transactionInfo.TransactionReference, PRClientConfirmTransaction.PRCONFIRMTRANS_CONFIRMTYPE.PRCONFIRMTRANS_CONFIRMTYPE_CANCEL, "", True, prClientTransInfo, PRClientConfirmTransaction.PRCONFIRMTRANS_CARDCLASS.PRCONFIRMTRANS_CARDCLASS_DEFAULT) <> 0 Then
                 Log(LogFileSeverity.Alert, confirmPayment.strErrorMessage, 0, _errorInfo, -1)
-                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT
+                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT Else retVal = MethodReturnCode.UnrecoverableCommsError
             Else
                 transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Cancelled
                 retVal = MethodReturnCode.Success
@@ -795,6 +797,8 @@ Partial Public Class PayRouterProcessor
                 ' Connection lost with server?...
                 If PayRouterErrors.ConvertErrorCode(prClientTfsConfirm.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                     retVal = RET_VAL_FAILED_CONNECT
+                Else
+                    retVal = MethodReturnCode.UnrecoverableCommsError
                 End If
             Else
                 transactionInfo.CurrentTransactionState = TransactionInfo.TransactionState.Cancelled
@@ -946,7 +950,7 @@ Partial Public Class PayRouterProcessor
 
             If confirmPayment.ConfirmTransaction(ownerClientId, transactionInfo.TransactionReference, confirmTypeValue, authorisationCode, False, prClientTransInfo, cardClass) <> 0 Then
                 Log(LogFileSeverity.Alert, confirmPayment.strErrorMessage, 0, _errorInfo, -1)
-                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT
+                If PayRouterErrors.ConvertErrorCode(confirmPayment.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then retVal = RET_VAL_FAILED_CONNECT Else retVal = MethodReturnCode.UnrecoverableCommsError
             Else
                 ' The gateway's message is stored for every successful confirm type, not only
                 ' for authorisations.

@@ -165,11 +165,13 @@ Partial Public Class PayRouterProcessor
 
                 Case 1
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.FileTransfer, prClientCardEnquiry.strErrorMessage, prClientCardEnquiry.lErrorCode, _errorInfo)
-                    ' An UnrecoverableCommsError leaves result at InternalError, so a held
+                    ' An UnrecoverableCommsError sets result to InternalError, so a held
                     ' connection is dropped through LogoutClient below. Other errors return
                     ' CommunicationError and keep the held connection.
                     If PayRouterErrors.ConvertErrorCode(prClientCardEnquiry.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         result = MethodReturnCodes.MethodReturnCode.CommunicationError
+                    Else
+                        result = MethodReturnCodes.MethodReturnCode.InternalError
                     End If
                 ' The card has to be swiped on the till, so this returns InternalError; with a
                 ' held connection that also drops the connection.

@@ -34,10 +34,10 @@ Partial Public Class PayRouterProcessor
     Public Function DccEnquiry(ByVal merchantid As String, ByVal clientid As String, ByVal password As String,
                                       ByRef connectionInfo As ConnectionInfo, ByRef transactionInfo As TransactionInfo) _
         As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.DccEnquiry
-        ' Starts as CriticalError and stays so when validation fails, when the parameters object
-        ' is missing, when login does not return Successful, or when the gateway reports
-        ' UnrecoverableCommsError. With a maintained connection a CriticalError outcome also logs
-        ' the shared client out at the end.
+        ' Starts as CriticalError and stays so when validation fails or the parameters object is
+        ' missing. A failed login returns the login's code, and an UnrecoverableCommsError from
+        ' the gateway sets CriticalError. With a maintained connection a CriticalError outcome
+        ' also logs the shared client out at the end.
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
         Dim continueProcess As Boolean
         Dim session As Library.PrClient.PRClientSession
@@ -162,7 +162,7 @@ Partial Public Class PayRouterProcessor
 
                 ' DccEnquiry returns True on failure. Only errors that do not map to
                 ' UnrecoverableCommsError are downgraded to TransactionError; an unrecoverable
-                ' comms error keeps CriticalError, which drops a maintained connection below.
+                ' comms error sets CriticalError, which drops a maintained connection below.
                 If dccRequest.DccEnquiry Then
                     Log(LogFileSeverity.Error,
                         TextUtils.Concatenate("Dcc enquiry failed [", dccRequest.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""),
@@ -170,6 +170,8 @@ Partial Public Class PayRouterProcessor
                     ' Any other error code, known or not, is reported as TransactionError.
                     If (PayRouterErrors.ConvertErrorCode(dccRequest.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError) Then
                         returnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                    Else
+                        returnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                     End If
                 Else
                     ' When DCC is not allowed the call still succeeds, but no DCC values are added
@@ -290,6 +292,8 @@ Partial Public Class PayRouterProcessor
                     Log(LogFileSeverity.Error, TextUtils.Concatenate("Taxfree refund data request failed [", tfsRefundData.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), tfsRefundData.lErrorCode, _errorInfo, -1)
                     If (PayRouterErrors.ConvertErrorCode(tfsRefundData.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError) Then
                         returnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                    Else
+                        returnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                     End If
                 Else
                     transactionInfo.TaxFreeVatRate = tfsRefundData.strVatRate
@@ -398,6 +402,8 @@ Partial Public Class PayRouterProcessor
                     Log(LogFileSeverity.Error, TextUtils.Concatenate("Taxfree receipt info request failed [", tfsRefundData.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), tfsRefundData.lErrorCode, _errorInfo, -1)
                     If (PayRouterErrors.ConvertErrorCode(tfsRefundData.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError) Then
                         returnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                    Else
+                        returnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                     End If
                 Else
                     transactionInfo.TransactionDate = tfsRefundData.strTransactionDate
@@ -545,6 +551,8 @@ Partial Public Class PayRouterProcessor
                     Log(LogFileSeverity.Error, TextUtils.Concatenate("Taxfree confirmation request failed [", tfsConfirmation.strErrorMessage, "]", "", "", "", "", "", "", "", "", "", "", "", ""), tfsConfirmation.lErrorCode, _errorInfo, -1)
                     If (PayRouterErrors.ConvertErrorCode(tfsConfirmation.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError) Then
                         returnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                    Else
+                        returnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                     End If
                 Else
                     returnCode = MethodReturnCodes.MethodReturnCode.Successful
@@ -629,10 +637,11 @@ Partial Public Class PayRouterProcessor
                 pedData = New PRClientGetDataFromPed(session)
 
                 ' GetCashback returns True on failure. Here a failure is not downgraded to
-                ' TransactionError: it keeps CriticalError, and with a maintained connection that
+                ' TransactionError: it is CriticalError, and with a maintained connection that
                 ' logs the client out.
                 If pedData.GetCashback(minimumLength, maximumLength, maximumValue) Then
                     Log(LogFileSeverity.Error, "Failed getting Cashback from ped", 0, _errorInfo, -1)
+                    returnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                 Else
                     ' Cashback is taken only when the PED value converts to more than zero. A zero
                     ' or empty entry still returns Successful but leaves TransType and CashAmount

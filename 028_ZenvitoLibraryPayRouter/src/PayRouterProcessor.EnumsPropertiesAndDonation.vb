@@ -245,7 +245,7 @@ Partial Public Class PayRouterProcessor
 
     ''' <summary>
     ''' Asks the gateway for a suggested charity donation on transactionInfo's amount and currency.
-    ''' On success it fills DonationAmount and CharityName. The result stays CriticalError when
+    ''' On success it fills DonationAmount and CharityName. The result is CriticalError when
     ''' input is rejected, when not logged in, or on an unrecoverable comms error.
     ''' </summary>
     Public Function DonationEnquiry(
@@ -341,10 +341,12 @@ Partial Public Class PayRouterProcessor
                             ' transactionInfo.
                             If donationEnquiryRequest.DonationEnquiry(transactionInfo.TransactionAmount, transactionInfo.CurrencyCode) <> 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.WARNING1, donationEnquiryRequest.ErrorInformation.ErrorMessage, donationEnquiryRequest.ErrorInformation.ErrorNumber, _errorInfo, -1)
-                                ' An unrecoverable comms error leaves the result at CriticalError.
+                                ' An unrecoverable comms error sets the result to CriticalError.
                                 ' In maintained-connection mode this triggers the logout below.
                                 If PayRouterErrors.ConvertErrorCode(donationEnquiryRequest.ErrorInformation.ErrorNumber) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                                     methodReturnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                                Else
+                                    methodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                                 End If
                             Else
                                 transactionInfo.DonationAmount = donationEnquiryRequest.DonationAmount
@@ -622,11 +624,13 @@ Partial Public Class PayRouterProcessor
                             ' from strErrorMessage and lErrorCode.
                             If report.GenerateReport(True, reportLocation, reportName) <> 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.WARNING1, "Report request failed [" & report.strErrorMessage & "]", report.lErrorCode, _errorInfo, -1)
-                                ' An unrecoverable comms error leaves the result at CriticalError.
+                                ' An unrecoverable comms error sets the result to CriticalError.
                                 ' In maintained-connection mode this makes the shared client log
                                 ' out below.
                                 If PayRouterErrors.ConvertErrorCode(report.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                                     methodReturnCode = MethodReturnCodes.MethodReturnCode.TransactionError
+                                Else
+                                    methodReturnCode = MethodReturnCodes.MethodReturnCode.CriticalError
                                 End If
                             Else
                                 methodReturnCode = MethodReturnCodes.MethodReturnCode.Success

@@ -97,11 +97,12 @@ Partial Public Class PayRouterProcessor
                     Dim lRetVal As Integer = ReceiptClient.ReceiptInfo(owningClient, transactionInfo.TransactionReference, transactionInfo.UniqueClientReference, RequestData, TextUtils.ConvertToLong(transactionInfo.MerchantReferenceNumber))
                     If (lRetVal <> 0) Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ReceiptClient.strErrorMessage, ReceiptClient.lErrorCode, _errorInfo, -1)
-                        ' Only unrecoverable comms errors keep GeneralError, which the caller
+                        ' Only unrecoverable comms errors set GeneralError, which the caller
                         ' reads as a signal to reverse; every other service error becomes
                         ' Fail, so the two outcomes must stay distinct.
                         If PayRouterErrors.ConvertErrorCode(ReceiptClient.lErrorCode) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                             'return code 1 will trigger the client to initiate a reversal
+                            returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.GeneralError
                         Else
                             returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                         End If
@@ -336,7 +337,7 @@ Partial Public Class PayRouterProcessor
                     clientToStop = Nothing
                     TransClient.StopClient()
                 Else
-                    ' Unrecoverable comms errors leave returnCode at GeneralError, so on a
+                    ' Unrecoverable comms errors set returnCode to GeneralError, so on a
                     ' kept-open connection the shared session is also logged out. The next
                     ' call then fails the _loggedIn check until the caller logs in again.
                     If returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.GeneralError Then
@@ -515,6 +516,7 @@ Partial Public Class PayRouterProcessor
                         ' we need to check if this is a recoverable error, if not we need to set 
                         If PayRouterErrors.ConvertErrorCode(PreAuthInfo.lErrorCode) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                             'return code 1 will trigger the client to initiate a reversal
+                            returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.GeneralError
                         Else
                             returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                         End If
@@ -601,7 +603,7 @@ Partial Public Class PayRouterProcessor
                     ' called; logout runs only after a successful login.
                     TransClient.StopClient()
                 Else
-                    ' Unrecoverable comms errors leave returnCode at GeneralError, so on a
+                    ' Unrecoverable comms errors set returnCode to GeneralError, so on a
                     ' kept-open connection the shared session is logged out here and later
                     ' calls fail the _loggedIn check until a new login.
                     If returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.GeneralError Then

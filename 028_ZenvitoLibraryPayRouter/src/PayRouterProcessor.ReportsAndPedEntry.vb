@@ -367,6 +367,8 @@ Partial Public Class PayRouterProcessor
 
 					If PayRouterErrors.ConvertErrorCode(productEnquiry.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
+					Else
+						returnCode = MethodReturnCodes.MethodReturnCode.UnhandledError
 					End If
 				Else
 					' Allowed products are replaced only on success; after a failure
@@ -557,6 +559,7 @@ Partial Public Class PayRouterProcessor
 				' is returned.
 				If getDataFromPed.GetCv2Entry(minimumLength, maximumLength) <> 0 Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed getting cv2 entry from ped", 0, _errorInfo, -1)
+					returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 				Else
 					' Set only on success, from the data read by the PIN pad call.
 					transactionInfo.Cv2Number = getDataFromPed.ReadData
@@ -644,6 +647,7 @@ Partial Public Class PayRouterProcessor
 				Dim getDataFromPed As New PRClientGetDataFromPed(session)
 				If getDataFromPed.GetExpiryDate() <> 0 Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed getting expiry date from ped", 0, _errorInfo, -1)
+					returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 				Else
 					' Only a 4-character reply is used. For example "0327" is stored as "2703".
 					' Any other length leaves ExpiryDate unchanged.

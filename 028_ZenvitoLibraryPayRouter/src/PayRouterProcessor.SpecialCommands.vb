@@ -17,7 +17,7 @@ Partial Public Class PayRouterProcessor
 
     Public Function GratuityTransaction(ByVal merchantid As String, ByVal clientid As String, ByVal password As String, ByRef connectionInfo As ConnectionInfo, ByVal owningClient As String, ByVal transactionReference As Integer, ByVal gratuityAmount As Integer, ByVal voiceAuthorisationCode As String) As Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GratuityTransaction
 
-        ' This stays ProcessingError on bad arguments, a missing parameters object or an
+        ' This is ProcessingError on bad arguments, a missing parameters object or an
         ' unrecoverable comms error. Callers should read it as "no answer from PayRouter", not
         ' as a declined operation.
         Dim methodReturnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
@@ -96,11 +96,13 @@ Partial Public Class PayRouterProcessor
                 If prClientGratuity.Gratuity <> 0 Then
                     'Not success
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientGratuity.strErrorMessage, prClientGratuity.lErrorCode, _errorInfo, -1)
-                    ' Only an error that converts to UnrecoverableCommsError leaves the code
-                    ' at ProcessingError. Every other failure becomes GeneralFailure, and that
+                    ' Only an error that converts to UnrecoverableCommsError sets the code to
+                    ' ProcessingError. Every other failure becomes GeneralFailure, and that
                     ' difference decides below whether a kept connection is dropped.
                     If PayRouterErrors.ConvertErrorCode(prClientGratuity.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                    Else
+                        methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                     End If
                 Else
                     'Success
@@ -205,10 +207,12 @@ Partial Public Class PayRouterProcessor
                 If prClientBatch.Batch <> 0 Then
                     'Batch failed
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientBatch.strErrorMessage, prClientBatch.lErrorCode, _errorInfo, -1)
-                    ' As in GratuityTransaction, an unrecoverable comms error keeps
+                    ' As in GratuityTransaction, an unrecoverable comms error sets
                     ' ProcessingError so that a kept session is dropped below.
                     If PayRouterErrors.ConvertErrorCode(prClientBatch.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                    Else
+                        methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                     End If
                 Else
                     'Batch OK
@@ -318,10 +322,12 @@ Partial Public Class PayRouterProcessor
                 If prClientFuelCardBalance.FuelCardBalance(cardDetails, transactionInfo.CurrencyCode, transactionInfo.ExpiryDate) <> 0 Then
                     'Card balance enquiry failed
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientFuelCardBalance.strErrorMessage, prClientFuelCardBalance.lErrorCode, _errorInfo, -1)
-                    ' A comms failure keeps ProcessingError, and balanceInfo is left
+                    ' An unrecoverable comms error sets ProcessingError, and balanceInfo is left
                     ' untouched.
                     If PayRouterErrors.ConvertErrorCode(prClientFuelCardBalance.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                    Else
+                        methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                     End If
                 Else
                     'We got the balance
@@ -450,6 +456,8 @@ Partial Public Class PayRouterProcessor
                         ' cancelled.
                         If PayRouterErrors.ConvertErrorCode(prClientGiftCardAdmin.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                             methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                        Else
+                            methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                         End If
                     Else
                         Dim debitFailed As Boolean = False
@@ -470,6 +478,8 @@ Partial Public Class PayRouterProcessor
                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientGiftCardAdmin.strErrorMessage, prClientGiftCardAdmin.lErrorCode, _errorInfo, -1)
                             If PayRouterErrors.ConvertErrorCode(prClientGiftCardAdmin.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                                 methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                            Else
+                                methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                             End If
                         Else
                             'Card admin successful
@@ -501,6 +511,8 @@ Partial Public Class PayRouterProcessor
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, prClientGiftCardAdmin.strErrorMessage, prClientGiftCardAdmin.lErrorCode, _errorInfo, -1)
                         If PayRouterErrors.ConvertErrorCode(prClientGiftCardAdmin.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                             methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
+                        Else
+                            methodReturnCode = MethodReturnCodes.MethodReturnCode.ProcessingError
                         End If
                     Else
                         'Card admin successful

@@ -201,11 +201,11 @@ Partial Public Class PayRouterProcessor
 
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, prst.strErrorMessage, prst.lErrorCode, _errorInfo)
 
-                ' An unrecoverable comms error leaves rtn at UNDEFINED_ERROR on purpose, so a
+                ' An unrecoverable comms error sets rtn to UNDEFINED_ERROR on purpose, so a
                 ' kept session is logged out further down. Any other PayRouter error becomes
                 ' VALUE_ERROR and the kept session stays open.
                 If PayRouterErrors.ConvertErrorCode(prst.lErrorCode) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-
+                    rtn = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
                 Else
                     rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code 1001
                 End If
@@ -408,10 +408,10 @@ Partial Public Class PayRouterProcessor
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, prrr.ErrorInformation.ErrorMessage, prrr.ErrorInformation.ErrorNumber, _errorInfo)
 
 
-                ' As in StartTransaction, an unrecoverable comms error keeps rtn at
+                ' As in StartTransaction, an unrecoverable comms error sets rtn to
                 ' UNDEFINED_ERROR, so a kept session is logged out below.
                 If PayRouterErrors.ConvertErrorCode(prrr.ErrorInformation.ErrorNumber) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-
+                    rtn = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
                 Else
                     rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'code 1001
                 End If
@@ -551,10 +551,10 @@ Partial Public Class PayRouterProcessor
             If prc.CheckPaymentStatus(paymentInfo) <> 0 Then
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Check payment status failed [", prc.ErrorInformation.ErrorMessage, "]"), prc.ErrorInformation.ErrorNumber, _errorInfo)
 
-                ' An unrecoverable comms error keeps rtn at UNDEFINED_ERROR, so a kept session
+                ' An unrecoverable comms error sets rtn to UNDEFINED_ERROR, so a kept session
                 ' is logged out below. Other errors give VALUE_ERROR.
                 If PayRouterErrors.ConvertErrorCode(prc.ErrorInformation.ErrorNumber) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-
+                    rtn = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
                 Else
                     rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code 1001
                 End If
@@ -687,10 +687,10 @@ Partial Public Class PayRouterProcessor
             If pru.UpdatePayment(paymentInfo) <> 0 Then
                 Library.Common.ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, TextUtils.Concatenate("Payment update failed [", pru.ErrorInformation.ErrorMessage, "]"), pru.ErrorInformation.ErrorNumber, _errorInfo)
 
-                ' An unrecoverable comms error keeps rtn at UNDEFINED_ERROR, so a kept session
+                ' An unrecoverable comms error sets rtn to UNDEFINED_ERROR, so a kept session
                 ' is logged out below. Other errors give VALUE_ERROR.
                 If PayRouterErrors.ConvertErrorCode(pru.ErrorInformation.ErrorNumber) = PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
-
+                    rtn = MethodReturnCodes.MethodReturnCode.UNDEFINED_ERROR
                 Else
                     rtn = MethodReturnCodes.MethodReturnCode.VALUE_ERROR 'Code 1001
                 End If

@@ -123,10 +123,12 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, prClientCardToken.strErrorMessage, prClientCardToken.lErrorCode, _errorInfo, -1)
 
-                    ' An unrecoverable comms error leaves Failure in place so the kept session
-                    ' is logged out below; other errors report CommunicationError and keep it.
+                    ' An unrecoverable comms error sets Failure so the kept session is logged
+                    ' out below; other errors report CommunicationError and keep it.
                     If PayRouterErrors.ConvertErrorCode(prClientCardToken.lErrorCode) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         returnCode = MethodReturnCode.CommunicationError
+                    Else
+                        returnCode = MethodReturnCode.Failure
                     End If
 
                 Else
@@ -259,10 +261,12 @@ Partial Public Class PayRouterProcessor
 
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, prClientTfsProductValidation.ErrorInformation.ErrorMessage, prClientTfsProductValidation.ErrorInformation.ErrorNumber, _errorInfo, -1)
 
-                        ' Same rule as for tokens: an unrecoverable comms error stays Failure
+                        ' Same rule as for tokens: an unrecoverable comms error sets Failure
                         ' so a kept session is dropped.
                         If PayRouterErrors.ConvertErrorCode(prClientTfsProductValidation.ErrorInformation.ErrorNumber) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                             returnCode = MethodReturnCode.CommunicationError
+                        Else
+                            returnCode = MethodReturnCode.Failure
                         End If
 
                         successful = False
@@ -387,8 +391,9 @@ Partial Public Class PayRouterProcessor
                 prClientTfsProductInfo.TfClientName = tfsClientID
                 prClientTfsProductInfo.TfMerchantName = tfsMerchantID
 
-                ' A non-zero result from either step leaves Failure, never CommunicationError,
-                ' and no gateway error text is logged.
+                ' A non-zero result from either step gives Failure, never CommunicationError,
+                ' also after a per-call login's Success, and no gateway error text is logged.
+                returnCode = MethodReturnCode.Failure
                 If prClientTfsProductInfo.GetProductInfo() = 0 Then
                     Dim prClientTfsProductValidation As New PRClientTfsProductValidation()
                     prClientTfsProductValidation.Session = _session
@@ -488,6 +493,8 @@ Partial Public Class PayRouterProcessor
                 ' still returns Failure.
                 If (prClientTfsTokenLookup.ValidateToken() = 0) AndAlso (prClientTfsTokenLookup.SuccessfulValidation) Then
                     returnCode = MethodReturnCode.Success
+                Else
+                    returnCode = MethodReturnCode.Failure
                 End If
 
             End If
@@ -576,6 +583,8 @@ Partial Public Class PayRouterProcessor
 
                     If PayRouterErrors.ConvertErrorCode(processor.ErrorInformation.ErrorNumber) <> PayRouterErrors.PayRouterErrorCode.UnrecoverableCommsError Then
                         returnCode = MethodReturnCode.CommunicationError
+                    Else
+                        returnCode = MethodReturnCode.Failure
                     End If
 
                 Else
