@@ -112,6 +112,14 @@ Public Class PayRouterTests
     End Sub
 
     <Fact>
+    Public Sub PerCallCashbackThatThePedDoesNotGiveIsAnError()
+        ' The per-call login succeeds; the PED read after it fails (no SmartManager is set), and
+        ' the call must not report the login's Success.
+        Dim processor As New PayRouterProcessor(False, _folder & "PrclientConfig.xml")
+        Assert.Equal(MethodReturnCodes.MethodReturnCode.CriticalError, processor.GetCashbackOnTerminal(MerchantId, ClientId, Password, Nothing, 1, 4, 5000, KeyedSale("100")))
+    End Sub
+
+    <Fact>
     Public Sub ConnectionInfoIsReadFromTheConfigurationFile()
         Dim connection As New ConnectionInfo
         Assert.Equal(PASS, connection.SetFieldValuesFromConfigurationFile(_folder & "PrclientConfig.xml"))
