@@ -147,9 +147,7 @@ Partial Public Class PayRouterProcessor
             End If
             If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction).Length > 0 Then
                 prparms.lTfsTimeout = TextUtils.ConvertToInt(connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction))
-            End If
-            If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction).Length > 0 AndAlso _
-                connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeAuthTransaction).Length = 0 Then
+            ElseIf connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction).Length > 0 Then
                 prparms.lTfsTimeout = TextUtils.ConvertToInt(connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.TaxfreeCancelTransaction))
             End If
             If connectionInfo.GetFieldValue(ConnectionInfo.ConnectionInfoFields.FuelBalanceTimeout).Length > 0 Then

@@ -490,32 +490,32 @@ Partial Public Class XMLTransactionInfoParameters
                             transactionProductCount = parentNode2.SelectSingleNode("TransactionProductCount").InnerText
                             ' As above, a count of zero or less reads no transaction products.
                             If TextUtils.IsNumeric(transactionProductCount) Then
-                            For ProductLineItemIndex = 0 To CInt(transactionProductCount) - 1
-                                If NodeFoundGetit(parentNode2, "descendant::TransactionProduct[@Id=""" & ProductLineItemIndex.ToString() & """]", transactionProductNode) Then
-                                    If NodeFoundReadContent(transactionProductNode, "ProductCode", productcode) Then
-                                        If NodeFoundReadContent(transactionProductNode, "Amount", amount) Then
-                                            ' all these values are mandatory in file - as the PED must be in control of the field
-                                            If TextUtils.IsNumeric(amount) Then
-                                                If NodeFoundReadContent(transactionProductNode, "Litres", litres) Then
-                                                    If NodeFoundReadContent(transactionProductNode, "Quantity", quantity) Then
-                                                        ' all these values are mandatory in file - as the PED must be in control of the field
-                                                        If TextUtils.IsNumeric(quantity) Then
-                                                            ' Amount and Quantity are stored as integers after
-                                                            ' their numeric checks. Litres is passed on as text
-                                                            ' without any check.
-                                                            transactionInfo.FuelProductInfo.AddSingleTransactionProduct(productcode, CInt(amount), litres, CInt(quantity))
-                                                        Else
-                                                            parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
+                                For ProductLineItemIndex = 0 To CInt(transactionProductCount) - 1
+                                    If NodeFoundGetit(parentNode2, "descendant::TransactionProduct[@Id=""" & ProductLineItemIndex.ToString() & """]", transactionProductNode) Then
+                                        If NodeFoundReadContent(transactionProductNode, "ProductCode", productcode) Then
+                                            If NodeFoundReadContent(transactionProductNode, "Amount", amount) Then
+                                                ' all these values are mandatory in file - as the PED must be in control of the field
+                                                If TextUtils.IsNumeric(amount) Then
+                                                    If NodeFoundReadContent(transactionProductNode, "Litres", litres) Then
+                                                        If NodeFoundReadContent(transactionProductNode, "Quantity", quantity) Then
+                                                            ' all these values are mandatory in file - as the PED must be in control of the field
+                                                            If TextUtils.IsNumeric(quantity) Then
+                                                                ' Amount and Quantity are stored as integers after
+                                                                ' their numeric checks. Litres is passed on as text
+                                                                ' without any check.
+                                                                transactionInfo.FuelProductInfo.AddSingleTransactionProduct(productcode, CInt(amount), litres, CInt(quantity))
+                                                            Else
+                                                                parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
+                                                            End If
                                                         End If
                                                     End If
+                                                Else
+                                                    parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
                                                 End If
-                                            Else
-                                                parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
                                             End If
                                         End If
                                     End If
-                                End If
-                            Next
+                                Next
                             Else
                                 parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
                             End If

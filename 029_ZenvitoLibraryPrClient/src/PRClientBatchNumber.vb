@@ -42,7 +42,6 @@ Public Class PRClientBatchNumber
                 Using tr
                     cbn = xs.Deserialize(tr)
                     GetClientBatchNumber = cbn.CurrentBatchNo
-                    tr.Close()
                 End Using
             End If
 
@@ -72,7 +71,6 @@ Public Class PRClientBatchNumber
                 tr = File.OpenText(configFile + FILENAME_CLIENTBATCH)
                 Using tr
                     cbn = xs.Deserialize(tr)
-                    tr.Close()
                 End Using
                 ' The maximum itself is still issued: with the defaults, 60000 is followed by 1.
                 If cbn.CurrentBatchNo + 1 > cbn.MaxBatchNo Then
@@ -85,7 +83,6 @@ Public Class PRClientBatchNumber
                 tw = File.CreateText(configFile + FILENAME_CLIENTBATCH)
                 Using tw
                     xs.Serialize(tw, cbn)
-                    tw.Close()
                 End Using
                 xs = Nothing
             End If

@@ -298,9 +298,9 @@ Public Class PRClientDccPrompt
             End Select
             strFields(FLDID_REQ_BASECURRCODE) = m_strBaseCurrencyCode
             strFields(FLDID_REQ_FOREIGNCURRCODE) = m_strForeignCurrencyCode
-            ' The Double is turned into text by VB's conversion, using the invariant number
-            ' format so the decimal separator is always a point.
-            strFields(FLDID_REQ_EXCHANGERATE) = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(m_dExchangeRate, System.Globalization.NumberFormatInfo.InvariantInfo)
+            ' The Double is turned into text in the invariant number format, so the decimal
+            ' separator is always a point.
+            strFields(FLDID_REQ_EXCHANGERATE) = m_dExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strFields(FLDID_REQ_BASEAMOUNT) = m_strBaseAmount
             strFields(FLDID_REQ_FOREIGNAMOUNT) = m_strForeignAmount
             strFields(FLDID_REQ_RATESOURCE) = m_strRateSource

@@ -302,10 +302,7 @@ Class TPRCardChecks
                 ' The year and month tests apply to both formats. A 4-digit date passes them
                 ' and reaches the final Else, so it stays valid until the end of its expiry
                 ' month.
-                If dDateObject.Month <> nMonth Or dDateObject.Day <> nDay Then
-                    m_strErrorMessage = LocalisationLibrary.GetLocalisedString(113)
-                    m_lErrorCode = 2900
-                ElseIf VB6Wrapper.Year(dDateObject) < VB6Wrapper.Year(VB6Wrapper.Today()) Then
+                If dDateObject.Month <> nMonth Or dDateObject.Day <> nDay Or VB6Wrapper.Year(dDateObject) < VB6Wrapper.Year(VB6Wrapper.Today()) Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(113)
                     m_lErrorCode = 2900
                 ElseIf VB6Wrapper.Year(dDateObject) = VB6Wrapper.Year(VB6Wrapper.Today()) And VB6Wrapper.Month(dDateObject) < VB6Wrapper.Month(VB6Wrapper.Today()) Then
