@@ -252,7 +252,7 @@ Public Class OracleOPIServer
 
             ' If New received Nothing parameters, _oracleOPIParameters is Nothing and this throws.
             ' The outer Catch logs it and no listener is created.
-            Call ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.ToLogFile, _oracleOPIParameters.LogFile, True, 63, 26, True, False, True)
+            Call ApplicationLog.InitialiseLogging(ApplicationLog.LogOutputType.ToLogFile, _oracleOPIParameters.LogFile, True, ApplicationLog.LogFileSeverity.All, 26, True, False, True)
 
             _httpListenerParams = New HttpListenerParameters
             _httpListenerParams.Prefix = _oracleOPIParameters.Prefix
