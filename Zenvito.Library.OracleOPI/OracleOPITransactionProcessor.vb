@@ -888,10 +888,10 @@ Public Class OracleOPITransactionProcessor
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Populating Transaction Info Successful")
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Transaction type " & opiRequest.TransType)
 
-            Dim oraclePanTokenTransType As OracleUtils.OracleTransactionType
+            Dim oracleTransType As OracleUtils.OracleTransactionType
 
-            oraclePanTokenTransType = OracleUtils.GetTransactionTypeId(opiRequest)
-            Select Case oraclePanTokenTransType
+            oracleTransType = OracleUtils.GetTransactionTypeId(opiRequest)
+            Select Case oracleTransType
 
                 ' A reversal runs as a void of the transaction found through the stored
                 ' sequence record. Any failure is reported to the client as transaction not
