@@ -1023,8 +1023,6 @@ Public Module GuardianConfigConstants
             m_ConfigFileReader.Close()
         End Try
 
-        Dim m_providers As New TaxfreeProviders
-
         'get the TaxfreeProviders object
         Return CType(o, TaxfreeProviders)
     End Function

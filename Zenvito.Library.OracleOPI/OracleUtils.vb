@@ -292,8 +292,6 @@ Public Class OracleUtils
         'Nasty constant embedded here so no longer using database to identify card schemes - TV15.3
         'Added Union pay to fix merchant specific issue with card not supported error
 
-        Dim enumCardscheme As CardScheme = New CardScheme
-
         ' The Integer is compared against the CardScheme.CardSchemeId enum values, so callers must
         ' pass ids in that enum's numbering.
         Select Case cardSchemeId
