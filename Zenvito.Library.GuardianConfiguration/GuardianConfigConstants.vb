@@ -1050,8 +1050,8 @@ Public Module GuardianConfigConstants
                 _booleanValueUpdated = True
             End If
         Else
-            For Each folder As XElement In xElement.Elements
-                ProcessBoolean(folder)  'Recursively iterate thru child nodes
+            For Each childElement As XElement In xElement.Elements
+                ProcessBoolean(childElement)  'Recursively iterate thru child nodes
             Next
         End If
     End Sub
