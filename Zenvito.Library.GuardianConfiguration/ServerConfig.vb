@@ -47,7 +47,7 @@ Public Class ServerConfig
     ''' This field backs GuardianListenerPort, which is a String, while ListenerPort is an Int32.
     ''' The two are separate values and neither is derived from the other.
     ''' </summary>
-    Private _guardianListernerPort As String = ""
+    Private _guardianListenerPort As String = ""
     Private _splitCardTendering As String = ""
     Private _tenderValueasDecimal As Boolean = False
     Private _cardSwipeLocation As String = ""
@@ -533,11 +533,11 @@ Public Class ServerConfig
     ''' </summary>
     Public Property GuardianListenerPort As String
         Get
-            Return _guardianListernerPort
+            Return _guardianListenerPort
         End Get
 
         Set(value As String)
-            _guardianListernerPort = value
+            _guardianListenerPort = value
         End Set
     End Property
 
