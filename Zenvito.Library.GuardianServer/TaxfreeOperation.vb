@@ -581,9 +581,9 @@ Public Class TaxfreeOperation
                     ' "~". For example, 0427 becomes 2704, giving "<card number>~2704". Any other
                     ' length gets a fixed suffix instead.
                     If transactionInfo.ExpiryDate.Length = 4 Then
-                        transactionInfo.TaxfreeCardData = CStr(TextUtils.Concatenate(transactionInfo.CardNumber, "~", transactionInfo.ExpiryDate.Substring(2, 2), transactionInfo.ExpiryDate.Substring(0, 2)))
+                        transactionInfo.TaxfreeCardData = TextUtils.Concatenate(transactionInfo.CardNumber, "~", transactionInfo.ExpiryDate.Substring(2, 2), transactionInfo.ExpiryDate.Substring(0, 2))
                     Else
-                        transactionInfo.TaxfreeCardData = CStr(TextUtils.Concatenate(transactionInfo.CardNumber, "~2512"))
+                        transactionInfo.TaxfreeCardData = TextUtils.Concatenate(transactionInfo.CardNumber, "~2512")
                     End If
 
                 Else
