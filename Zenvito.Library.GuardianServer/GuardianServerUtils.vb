@@ -2090,9 +2090,7 @@ Public Class GuardianServerUtils
 
             If Not String.IsNullOrEmpty(terminalInstructionTrigger) Then
 
-                Dim tildInstructionId As String = terminalInstructionTrigger
-
-                Select Case tildInstructionId
+                Select Case terminalInstructionTrigger
 
                     ' A forced call sets isTmsForcedDone, so the scheduled check below is skipped
                     ' for this call.
