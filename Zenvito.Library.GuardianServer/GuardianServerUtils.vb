@@ -1482,7 +1482,7 @@ Public Class GuardianServerUtils
         Dim _clientResponse As RequestDetails
         Dim _receiptLines As String() = Nothing
         Dim _receiptType As ReceiptType
-        Dim _cardNotPresent As Boolean = False
+        Dim _signatureVerification As Boolean = False
 
         ' receiptHandler may be Nothing; the hand-over to the client is then skipped.
         If configuration Is Nothing Or tillInformation Is Nothing Or deviceHandler Is Nothing Or transactionInfo Is Nothing Then
@@ -1547,7 +1547,7 @@ Public Class GuardianServerUtils
             ' True only for CustomerVerifiedBySignature, not for PIN and signature, which the
             ' merchant receipt check further down does include.
             If transactionInfo.CustomerVerificationMethod = TransactionInfo.CustomerVerification.CustomerVerifiedBySignature Then
-                _cardNotPresent = True
+                _signatureVerification = True
             End If
 
             ' Send receipt to monitor
@@ -1557,7 +1557,7 @@ Public Class GuardianServerUtils
 
                 ' The receipt type passed here is the same one worked out above; the lines are
                 ' joined with CRLF.
-                receiptHandler(GetReceiptType(transactionInfo, merchantReceipt), TextUtils.StringArrayToCrLfString(_receiptLines), transactionInfo.CardNumber, _cardNotPresent)
+                receiptHandler(GetReceiptType(transactionInfo, merchantReceipt), TextUtils.StringArrayToCrLfString(_receiptLines), transactionInfo.CardNumber, _signatureVerification)
             End If
 
             ' Printing through the device happens only when receipts are not handed to the client
