@@ -913,14 +913,14 @@ Public Class IFSFHandler
     ''' previous _cardServiceResponse is left in place.
     ''' </summary>
     Private Function PrepareCardServiceResponse(ByVal transInfo As TransactionData.TransactionInfo, ByVal transResponseCode As Integer, _
-                                                Optional ByVal paymentRevsersal As Boolean = False, Optional ByVal fuelBalanceEnquiry As Boolean = False, Optional ByVal fuelBalance As Integer = 0) As Integer
+                                                Optional ByVal paymentReversal As Boolean = False, Optional ByVal fuelBalanceEnquiry As Boolean = False, Optional ByVal fuelBalance As Integer = 0) As Integer
         PrepareCardServiceResponse = FAILURE
         Try
             Dim response As New CardServiceResponse
             Dim approved As Boolean = False
             Dim cardTypeAsInt As Integer = 0
 
-            If paymentRevsersal Then
+            If paymentReversal Then
                 response.RequestType = CardRequestType.PaymentVoid
             ElseIf fuelBalanceEnquiry Then
                 response.RequestType = CardRequestType.FuelBalanceEnquiry
@@ -944,7 +944,7 @@ Public Class IFSFHandler
             response.RequestID = _originalCardServiceRequest.RequestID
 
             If transResponseCode = ServerTransaction.SUCCESS Then
-                If transInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised Or paymentRevsersal Or fuelBalanceEnquiry Then
+                If transInfo.CurrentTransactionState = TransactionInfo.TransactionState.Authorised Or paymentReversal Or fuelBalanceEnquiry Then
                     response.OverallResult = RequestResultType.Success
                     approved = True
                 Else
