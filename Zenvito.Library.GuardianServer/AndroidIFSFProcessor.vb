@@ -274,16 +274,16 @@ Public Class AndroidIFSFProcessor
 	Private Function GetObjectfromXML(ByVal buffer As String) As Integer
 		' Returns 0 only when the buffer deserialises to a non-null object.
 		Dim returnValue As Integer = 1
-		Dim _ifsf_Utils As New IfsfPacket.IFSFUtils
+		Dim packetUtils As New IfsfPacket.IFSFUtils
 		Dim responseXML As String = ""
 
 		Try
-			_ifsf_Utils.BreakoutPacket(buffer, responseXML)
+			packetUtils.BreakoutPacket(buffer, responseXML)
 			' _requestType and _deserializedObject are instance fields. ProcessRequest reads
 			' them straight after this call, so the two calls must stay in this order for each
 			' request.
-			_requestType = _ifsf_Utils.TypeofRequest
-			_deserializedObject = _ifsf_Utils.DeserializedObject
+			_requestType = packetUtils.TypeofRequest
+			_deserializedObject = packetUtils.DeserializedObject
 
 			'if _deserializedobject is nothing, then return 1 otherwise 0
 			If _deserializedObject IsNot Nothing Then
