@@ -67,12 +67,12 @@ Public Class FullyIntegratedTransaction
     ''' Cleared after a referral has been confirmed in rendered-receipts mode so the result is not
     ''' confirmed twice.
     ''' </summary>
-    Private _transactonConfirmationRequired As Boolean = True
+    Private _transactionConfirmationRequired As Boolean = True
     ''' <summary>
     ''' Records that the referral path already confirmed, so later steps know a confirmation went
     ''' out.
     ''' </summary>
-    Private _transactinOriginallyReferred As Boolean = False
+    Private _transactionOriginallyReferred As Boolean = False
 
     ''' <summary>
     ''' Filled from configuration at the start of each transaction. Token transactions may use the
@@ -1597,8 +1597,8 @@ Public Class FullyIntegratedTransaction
             ' set. Clearing the flag stops CompleteTransaction and the accept path of
             ' PromptToCompleteTransaction from confirming a second time.
             ConfirmTransaction(transactionInfo, False) 'PayRouter only needs empty confirmation with an auth code when DCC sensitive, so always send it.
-            Me._transactinOriginallyReferred = True
-            Me._transactonConfirmationRequired = False
+            Me._transactionOriginallyReferred = True
+            Me._transactionConfirmationRequired = False
         End If
 
         Return returnState
@@ -1615,7 +1615,7 @@ Public Class FullyIntegratedTransaction
         ' FUEL TRANSACTION CONFIRMATION/ECR RECEIPT RESPONSE is sent here
         Dim returnState As TransactionState = TransactionState.StateErrorOccurred
         Dim receiptType As ReceiptType = GuardianServerUtils.ReceiptType.Unknown
-        Dim printTappedCustomerRecepits As Boolean = False
+        Dim printTappedCustomerReceipts As Boolean = False
         Dim receiptPrintedTime As DateTime = Now()
 
         ' Check passed parameters
@@ -1668,21 +1668,21 @@ Public Class FullyIntegratedTransaction
             ' configuration wants the prompt. Otherwise PrintReceipt is called without asking.
             If (IsReceiptPrintingRequired(Me._configuration, transactionInfo, receiptType) _
                      AndAlso PromptToPrintCustomerTappedReceipt(Me._configuration, transactionInfo, receiptType)) Then
-                printTappedCustomerRecepits = PromptToPrintTappedCustomerReceipt(transactionInfo)
+                printTappedCustomerReceipts = PromptToPrintTappedCustomerReceipt(transactionInfo)
             Else
-                printTappedCustomerRecepits = True
+                printTappedCustomerReceipts = True
             End If
 
-            If printTappedCustomerRecepits Then
+            If printTappedCustomerReceipts Then
                 PrintReceipt(Me._configuration, Me._tillInformation, Me._deviceRequestHandler, Me._receiptHandler, transactionInfo, False, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
             End If
 
         Else
-            If (Me._transactinOriginallyReferred AndAlso (Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (Serial) (Rendered Receipts)" _
+            If (Me._transactionOriginallyReferred AndAlso (Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (Serial) (Rendered Receipts)" _
                                 Or Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (TCPIP) (Rendered Receipts)")) Then
                 ' A referred transaction has already been confirmed to PayRouter
 
-                Me._transactonConfirmationRequired = False
+                Me._transactionConfirmationRequired = False
 
             End If
 
@@ -1694,12 +1694,12 @@ Public Class FullyIntegratedTransaction
                 receiptType = GetReceiptType(transactionInfo)
                 If (IsReceiptPrintingRequired(Me._configuration, transactionInfo, receiptType) _
                          AndAlso PromptToPrintCustomerTappedReceipt(Me._configuration, transactionInfo, receiptType)) Then
-                    printTappedCustomerRecepits = PromptToPrintTappedCustomerReceipt(transactionInfo)
+                    printTappedCustomerReceipts = PromptToPrintTappedCustomerReceipt(transactionInfo)
                 Else
-                    printTappedCustomerRecepits = True
+                    printTappedCustomerReceipts = True
                 End If
 
-                If printTappedCustomerRecepits Then
+                If printTappedCustomerReceipts Then
                     PrintReceipt(Me._configuration, Me._tillInformation, Me._deviceRequestHandler, Me._receiptHandler, transactionInfo, False, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
                 End If
 
@@ -1711,7 +1711,7 @@ Public Class FullyIntegratedTransaction
 
                 ' Re-print receipt if necessary. We would only require if it was a transaction approved receipt
                 If Me._configuration.ServerConfig.RePrintReceipt Then
-                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerRecepits, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
+                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerReceipts, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
                 End If
             Else
                 ' Standard case - Thank you receipt is printed first
@@ -1733,12 +1733,12 @@ Public Class FullyIntegratedTransaction
                     receiptType = GetReceiptType(transactionInfo)
                     If (IsReceiptPrintingRequired(Me._configuration, transactionInfo, receiptType) _
                              AndAlso PromptToPrintCustomerTappedReceipt(Me._configuration, transactionInfo, receiptType)) Then
-                        printTappedCustomerRecepits = PromptToPrintTappedCustomerReceipt(transactionInfo)
+                        printTappedCustomerReceipts = PromptToPrintTappedCustomerReceipt(transactionInfo)
                     Else
-                        printTappedCustomerRecepits = True
+                        printTappedCustomerReceipts = True
                     End If
 
-                    If printTappedCustomerRecepits Then
+                    If printTappedCustomerReceipts Then
                         PrintReceipt(Me._configuration, Me._tillInformation, Me._deviceRequestHandler, Me._receiptHandler, transactionInfo, False, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
                     End If
 
@@ -1747,7 +1747,7 @@ Public Class FullyIntegratedTransaction
 
                     ' Re-print receipt if necessary. We would only require if it was a transaction approved receipt
                     If Me._configuration.ServerConfig.RePrintReceipt Then
-                        DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerRecepits, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
+                        DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerReceipts, receiptPrintedTime, Me._suppressCustomerreceiptPrinting)
                     End If
                 End If
             End If
@@ -1790,7 +1790,7 @@ Public Class FullyIntegratedTransaction
         ' When this flag is False nothing is sent, but the method still returns
         ' StateTransactionComplete. Callers therefore cannot tell whether a confirmation went out.
         ' ProcessTransaction sets the flag back to True at the start of every card transaction.
-        If (Me._transactonConfirmationRequired) Then
+        If (Me._transactionConfirmationRequired) Then
             ' Cancel wins over the transaction state. Accepted sends CONFIRM_REP. Every other
             ' state, including declined, referral and blocked, sends DECLINE_REP.
             If (cancelTransaction = True) Then
@@ -2633,7 +2633,7 @@ Public Class FullyIntegratedTransaction
         Dim returnState As TransactionState = TransactionState.StateErrorOccurred
         Dim requestDetails As New RequestDetails
         Dim receiptType As ReceiptType = GuardianServerUtils.ReceiptType.Unknown
-        Dim printTappedCustomerRecepits As Boolean = True
+        Dim printTappedCustomerReceipts As Boolean = True
         Dim exitLoop As Boolean = False
         Dim isDccTransaction As Boolean = False
 
@@ -2691,8 +2691,8 @@ Public Class FullyIntegratedTransaction
                     ' In rendered mode a referred transaction was already confirmed during the
                     ' referral. Confirmation is turned back on here so the rejection still reaches
                     ' PayRouter as CANCEL_REP.
-                    If (Me._transactinOriginallyReferred = True) Then
-                        Me._transactonConfirmationRequired = True
+                    If (Me._transactionOriginallyReferred = True) Then
+                        Me._transactionConfirmationRequired = True
                     End If
                 End If
                 ' Cancel the transaction with PayRouter
@@ -2713,17 +2713,17 @@ Public Class FullyIntegratedTransaction
                 receiptType = GetReceiptType(transactionInfo)
                 If (IsReceiptPrintingRequired(Me._configuration, transactionInfo, receiptType) _
                          AndAlso PromptToPrintCustomerTappedReceipt(Me._configuration, transactionInfo, receiptType)) Then
-                    printTappedCustomerRecepits = PromptToPrintTappedCustomerReceipt(transactionInfo)
+                    printTappedCustomerReceipts = PromptToPrintTappedCustomerReceipt(transactionInfo)
                 Else
-                    printTappedCustomerRecepits = True
+                    printTappedCustomerReceipts = True
                 End If
 
-                If printTappedCustomerRecepits Then
+                If printTappedCustomerReceipts Then
                     PrintReceipt(Me._configuration, Me._tillInformation, Me._deviceRequestHandler, Me._receiptHandler, transactionInfo, False, receiptDate, Me._suppressCustomerreceiptPrinting)
                 End If
 
                 If Me._configuration.ServerConfig.RePrintReceipt = True Then
-                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerRecepits, receiptDate, Me._suppressCustomerreceiptPrinting)
+                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, True, printTappedCustomerReceipts, receiptDate, Me._suppressCustomerreceiptPrinting)
                 End If
 
                 ' Exit loop 
@@ -2731,9 +2731,9 @@ Public Class FullyIntegratedTransaction
             ElseIf requestDetails.QuestionResponse = Common.RequestResponses.RR_YES Then
                 ' Transaction has been accepted
                 ' A referred transaction has already been confirmed to PayRouter
-                If (Me._transactinOriginallyReferred = True AndAlso (Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (Serial) (Rendered Receipts)" _
+                If (Me._transactionOriginallyReferred = True AndAlso (Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (Serial) (Rendered Receipts)" _
                     Or Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (TCPIP) (Rendered Receipts)")) Then
-                    Me._transactonConfirmationRequired = False
+                    Me._transactionConfirmationRequired = False
                 End If
 
                 ' Acknowledge the transaction to PayRouter
@@ -2744,17 +2744,17 @@ Public Class FullyIntegratedTransaction
                 receiptType = GetReceiptType(transactionInfo)
                 If (IsReceiptPrintingRequired(Me._configuration, transactionInfo, receiptType) _
                          AndAlso PromptToPrintCustomerTappedReceipt(Me._configuration, transactionInfo, receiptType)) Then
-                    printTappedCustomerRecepits = PromptToPrintTappedCustomerReceipt(transactionInfo)
+                    printTappedCustomerReceipts = PromptToPrintTappedCustomerReceipt(transactionInfo)
                 Else
-                    printTappedCustomerRecepits = True
+                    printTappedCustomerReceipts = True
                 End If
 
-                If printTappedCustomerRecepits Then
+                If printTappedCustomerReceipts Then
                     PrintReceipt(Me._configuration, Me._tillInformation, Me._deviceRequestHandler, Me._receiptHandler, transactionInfo, False, receiptDate, Me._suppressCustomerreceiptPrinting)
                 End If
 
                 If Me._configuration.ServerConfig.RePrintReceipt = True Then
-                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, False, printTappedCustomerRecepits, receiptDate, Me._suppressCustomerreceiptPrinting)
+                    DisplayCompleteMessageWithReprint(Me._configuration, Me._deviceRequestHandler, Me._receiptHandler, Me._tillInformation, transactionInfo, False, printTappedCustomerReceipts, receiptDate, Me._suppressCustomerreceiptPrinting)
                 End If
 
                 ' Exit loop 
@@ -3110,7 +3110,7 @@ Public Class FullyIntegratedTransaction
         End If
 
         Dim returnState As TransactionState = TransactionState.StateStartTransaction
-        Dim restrictDatEntry As Boolean = False
+        Dim restrictDataEntry As Boolean = False
 
         ' Reset values in case used during a previous transaction
 
@@ -3157,8 +3157,8 @@ Public Class FullyIntegratedTransaction
 
             ' These flags are instance fields. Without this reset, a referral handled in an
             ' earlier call on the same object would suppress confirmation in this one.
-            Me._transactonConfirmationRequired = True
-            Me._transactinOriginallyReferred = False
+            Me._transactionConfirmationRequired = True
+            Me._transactionOriginallyReferred = False
 
             If (Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (Serial) (Print on Till)" _
                 Or Me._configuration.ServerConfig.ConfigurationMode = "Semi Integrated (TCPIP) (Print on Till)" _
@@ -3245,12 +3245,12 @@ Public Class FullyIntegratedTransaction
 
                         ' First check if alternative entry method (e.g. SWIPED/TAPPED)
                         ' have been disallowed on the iBTM for this transaction
-                        returnState = StartTransaction(transactionInfo, restrictDatEntry)
+                        returnState = StartTransaction(transactionInfo, restrictDataEntry)
 
                     Case TransactionState.StateStartTransactionMaintainLogin
 
                         ' This is used for a restart of the StartTransaction function - but keeping the login connection active
-                        returnState = StartTransaction(transactionInfo, restrictDatEntry, True)
+                        returnState = StartTransaction(transactionInfo, restrictDataEntry, True)
 
                     Case TransactionState.StateCardEnquiry
 
@@ -3269,7 +3269,7 @@ Public Class FullyIntegratedTransaction
                     Case TransactionState.StateAuthoriseTransaction
 
                         ' Get authorisation
-                        returnState = AuthoriseTransaction(transactionInfo, restrictDatEntry)
+                        returnState = AuthoriseTransaction(transactionInfo, restrictDataEntry)
 
                     Case TransactionState.StateReferralTransaction
 
