@@ -195,7 +195,7 @@ Friend Class CreateReport
 
         If (PopulateTotalsStructure(reportLocation, reportName, True) = 0) Then
           ' Zero selects the Z heading; any other value gives an X heading.
-          If reportType = 0 Then
+          If reportType = ProcessReport.REPORTHOOK_REPORTTYPE.REPORTHOOK_RT_ZREPORT Then
             PrintLine(Common.TextUtils.CentreText("CREDIT CARD Z-REPORT", MAX_LENGTH))
           Else
             PrintLine(Common.TextUtils.CentreText("CREDIT CARD X-REPORT", MAX_LENGTH))
@@ -276,7 +276,7 @@ Friend Class CreateReport
             TotalGratuity = 0
             TotalCount = 0
 
-            If reportType = 0 Then
+            If reportType = ProcessReport.REPORTHOOK_REPORTTYPE.REPORTHOOK_RT_ZREPORT Then
               PrintLine(Common.TextUtils.CentreText("FUEL CARD Z-REPORT", MAX_LENGTH))
             Else
               PrintLine(Common.TextUtils.CentreText("FUEL CARD X-REPORT", MAX_LENGTH))
