@@ -388,7 +388,7 @@ Public Class OracleOPITransactionProcessor
         Dim printCustomerReceipt As Boolean = False
         Dim opiProtocolVersion As OracleUtils.OracleProtocolVersion
         Dim oracleTransType As OracleUtils.OracleTransactionType
-        Dim errorMessage As String = "TRANSACTION CANCELLED"
+        Dim cancelledText As String = "TRANSACTION CANCELLED"
 
         If (opiResponse Is Nothing Or tranInfo Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, New ErrorInfo)
@@ -413,7 +413,7 @@ Public Class OracleOPITransactionProcessor
             If oracleTransType = OracleUtils.OracleTransactionType.Reversal Then
                 opiResponse.TransType = OracleUtils.GetTransactionTypeString(OracleUtils.OracleTransactionType.Reversal)
                 opiResponse.RespCode = OracleUtils.GetResponseCode(OracleUtils.OracleResponseCode.Approved)
-                opiResponse.RespText = errorMessage
+                opiResponse.RespText = cancelledText
                 If tranInfo.AuthSource = TransactionInfo.AuthorisationSource.Offline Then
                     opiResponse.OfflineFlag = "Y"
                 Else
@@ -535,7 +535,7 @@ Public Class OracleOPITransactionProcessor
                 If oracleTransType = OracleUtils.OracleTransactionType.AuthorisationRelease Or oracleTransType = OracleUtils.OracleTransactionType.Void Or oracleTransType = OracleUtils.OracleTransactionType.VoidRefund Then
                     ' Voids and releases carry the fixed "TRANSACTION CANCELLED" text instead
                     ' of the host message.
-                    opiResponse.RespText = errorMessage
+                    opiResponse.RespText = cancelledText
                 Else
                     opiResponse.RespText = tranInfo.AuthorisationMessage
                 End If
