@@ -40,7 +40,7 @@ Public Class CloudPayRouterProcessor
     ''' <summary>
     ''' Sent to the terminal as AllowCharityDonation.
     ''' </summary>
-    Private _allowAllowDonation As Boolean = False
+    Private _allowDonation As Boolean = False
     ''' <summary>
     ''' Never Nothing after construction: either loaded from JSON or replaced with a default
     ''' instance.
@@ -180,7 +180,7 @@ Public Class CloudPayRouterProcessor
             End If
 
             _configurationFile = configurationFile
-            _allowAllowDonation = allowDonation
+            _allowDonation = allowDonation
             _allowCashback = allowCashback
             _allowDcc = allowDcc
             _allowGratuity = allowGratuity
@@ -234,7 +234,7 @@ Public Class CloudPayRouterProcessor
             End If
 
             _configurationFile = configurationFile
-            _allowAllowDonation = allowDonation
+            _allowDonation = allowDonation
             _allowCashback = allowCashback
             _allowDcc = allowDcc
             _allowGratuity = allowGratuity
@@ -274,8 +274,8 @@ Public Class CloudPayRouterProcessor
 
                 configurationFileName = Common.FileSystem.Combine(pathOfFile, configurationFileName)
                 If fsys.DoesFileExist(configurationFileName) Then
-                    Dim spinnerConfigContent As String = System.IO.File.ReadAllText(configurationFileName)
-                    _cloudPayRouterConfiguration = JsonConvert.DeserializeObject(Of CloudPayRouterConfiguration)(spinnerConfigContent)
+                    Dim configurationContent As String = System.IO.File.ReadAllText(configurationFileName)
+                    _cloudPayRouterConfiguration = JsonConvert.DeserializeObject(Of CloudPayRouterConfiguration)(configurationContent)
                     ' If the file holds JSON null, this line throws. The catch then returns -1,
                     ' and the constructor replaces the Nothing with a default configuration.
                     Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Debug, $"_cloudPayRouterConfiguration.RequestTimeout: {_cloudPayRouterConfiguration.RequestTimeout}", 0)
@@ -715,7 +715,7 @@ Public Class CloudPayRouterProcessor
         targetTerminal.AllowDcc = _allowDcc
         targetTerminal.AllowCashback = _allowCashback
         targetTerminal.AllowGratuity = _allowGratuity
-        targetTerminal.AllowCharityDonation = _allowAllowDonation
+        targetTerminal.AllowCharityDonation = _allowDonation
     End Sub
     ''' <summary>
     ''' Unlike the cancel, complete and inquiry mappers, this one has no Try block. An exception
