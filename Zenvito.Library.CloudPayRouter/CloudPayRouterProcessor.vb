@@ -190,7 +190,7 @@ Public Class CloudPayRouterProcessor
         ' Logging is set up before the configuration is loaded, so load errors go to this file.
         ' The Debug lines above are written before this call.
         Common.ApplicationLog.InitialiseLogging(Common.ApplicationLog.LogOutputType.File,
-            logFileName, True, 63, 26,
+            logFileName, True, Common.ApplicationLog.LogFileSeverity.All, 26,
             True, False, True, 1048576, True)
         ' Password is replaced from the Guardian configuration only when the JSON file loaded.
         ' When loading fails, a default configuration is used and no password is set from
