@@ -32,7 +32,7 @@ Public Class PiProcessor
     Private Uri_GetTransactionDetails As String = "/api/v1/transactions/"
 
     Private Enum HttpType
-        httptPost
+        httpPost
         httpGet
     End Enum
 #End Region
@@ -105,17 +105,17 @@ Public Class PiProcessor
     ''' Builds the same three fields as the authorise request: a new vendor code, the Token as
     ''' reference, and the amount rounded with CInt.
     ''' </summary>
-    Private Function BuildRefundRequest(ByRef transactionInfo As TransactionInfo, ByRef authoriseRequest As PiRefundRequest) As Integer
+    Private Function BuildRefundRequest(ByRef transactionInfo As TransactionInfo, ByRef refundRequest As PiRefundRequest) As Integer
 
         Dim Answer As Integer = DO_NOT_PROCESS
 
-        If transactionInfo Is Nothing Or authoriseRequest Is Nothing Then
+        If transactionInfo Is Nothing Or refundRequest Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Null value(s) passed", 0, _errorInfo)
         Else
 
-            authoriseRequest.vendorTxCode = PiUtils.GenerateVendorTransactionCode
-            authoriseRequest.referenceTransactionId = transactionInfo.Token
-            authoriseRequest.amount = CInt(transactionInfo.TransactionAmount)
+            refundRequest.vendorTxCode = PiUtils.GenerateVendorTransactionCode
+            refundRequest.referenceTransactionId = transactionInfo.Token
+            refundRequest.amount = CInt(transactionInfo.TransactionAmount)
 
             Answer = PROCESS_OK
 
@@ -140,7 +140,7 @@ Public Class PiProcessor
                 Dim response As String = ""
                 Dim iError As New PiError
 
-                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httptPost) <> PROCESS_OK Then
+                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httpPost) <> PROCESS_OK Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Failed authorising transaction", 0, _errorInfo)
                 Else
                     If IsErrorResponse(response, iError) Then
@@ -174,7 +174,7 @@ Public Class PiProcessor
 
                 ' Refunds post to the same transactions resource as authorise and payment.
                 ' Only the request body differs.
-                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httptPost) <> PROCESS_OK Then
+                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httpPost) <> PROCESS_OK Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Failed refunding transaction", 0, _errorInfo)
                 Else
                     If IsErrorResponse(response, iError) Then
@@ -212,7 +212,7 @@ Public Class PiProcessor
                 Dim response As String = ""
                 Dim iError As New PiError
 
-                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httptPost) <> PROCESS_OK Then
+                If SendAndReceive(Uri_Authorise, iRequest, response, HttpType.httpPost) <> PROCESS_OK Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Failed payment transaction", 0, _errorInfo)
                 Else
                     If IsErrorResponse(response, iError) Then
