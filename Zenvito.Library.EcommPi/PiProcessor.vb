@@ -539,7 +539,6 @@ Public Class PiProcessor
     ''' </summary>
     Public Function CompleteTransaction(ByRef transactionInfo As TransactionInfo) As Integer
         Dim Answer As Integer = DO_NOT_PROCESS
-        Dim request As New Text.StringBuilder("")
 
         If transactionInfo Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Null value(s) passed", 0, _errorInfo)
@@ -607,7 +606,6 @@ Public Class PiProcessor
 
     Public Function RefundTransaction(ByRef transactionInfo As TransactionInfo) As Integer
         Dim Answer As Integer = DO_NOT_PROCESS
-        Dim request As New Text.StringBuilder("")
 
         If transactionInfo Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Null value(s) passed", 0, _errorInfo)
@@ -651,7 +649,6 @@ Public Class PiProcessor
     ''' </summary>
     Public Function GetTransactionDetails(ByRef transactionInfo As TransactionInfo, ByRef cardIdentifier As String) As Integer
         Dim Answer As Integer = DO_NOT_PROCESS
-        Dim request As New Text.StringBuilder("")
 
         If transactionInfo Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fault, "Null value(s) passed", 0, _errorInfo)
