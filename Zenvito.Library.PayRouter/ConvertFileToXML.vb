@@ -278,7 +278,7 @@ Public Class ConvertFiletoXML
     ''' Entries after a gap are not read, so keys 1, 2 and 4 give two records.
     ''' </summary>
     Private Sub ReadIniFileSection(ByVal fileLoc As String, ByVal fileName As String, ByRef oIni As IniFileReadWrite, ByRef Records() As String, ByRef NoRecords As Integer, ByVal Section As String)
-        Dim bConTest As Boolean = False
+        Dim sectionEnded As Boolean = False
         Dim value As String = ""
         Dim iRec As Integer = Nothing
 
@@ -290,7 +290,7 @@ Public Class ConvertFiletoXML
             ' until a value is found.
             ReDim Records(0)
 
-            Do While bConTest = False
+            Do While sectionEnded = False
 
                 value = ""
                 value = oIni.GetSectionValue(fileLoc, fileName, Section, CStr(iRec), "")
@@ -303,7 +303,7 @@ Public Class ConvertFiletoXML
                     NoRecords += 1
 
                 Else
-                    bConTest = True
+                    sectionEnded = True
 
                 End If
 

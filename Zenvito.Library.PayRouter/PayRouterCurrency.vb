@@ -47,7 +47,7 @@ Public Class PayRouterCurrency
       Dim fields As SqlFieldDefinition
       Dim reader As IDatabaseReader = Nothing
       Dim record As DatabaseRecord = Nothing
-      Dim temp As New StringBuilder("")
+      Dim sql As New StringBuilder("")
       Dim fatalError As Boolean = False
 
       ' Or evaluates both sides, which is harmless here because both are plain Nothing checks.
@@ -67,12 +67,12 @@ Public Class PayRouterCurrency
       fields.AddField(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.Symbol), SqlFieldDefinition.FieldType.FT_STRING, 8)
 
       '/- Now create the select statement
-      temp.Append("SELECT ")
-      temp.Append(fields.GetFieldList())
-      temp.Append(" FROM ")
+      sql.Append("SELECT ")
+      sql.Append(fields.GetFieldList())
+      sql.Append(" FROM ")
       ' With no WHERE or ORDER BY, the index order is whatever order the database returns the
       ' rows in.
-      temp.Append(dbConnectionInfo.ConstructTableName(PayRouterDatabaseTables.GetTableName(PayRouterDatabaseTables.DatabaseTable.Currency)))
+      sql.Append(dbConnectionInfo.ConstructTableName(PayRouterDatabaseTables.GetTableName(PayRouterDatabaseTables.DatabaseTable.Currency)))
 
       reader = database.GetDatabaseReader()
 
@@ -83,7 +83,7 @@ Public Class PayRouterCurrency
       End If
 
       '/- Now get the records...
-      If reader.ExecuteReader(temp.ToString(), False, fields) <> 0 Then
+      If reader.ExecuteReader(sql.ToString(), False, fields) <> 0 Then
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERROR_, "Failed getting currency records", 0, _errorInfo, -1)
          Return retVal
       End If
