@@ -17,7 +17,7 @@ Partial Public Class PayRouterProcessor
         Dim prClientParameters As PRClientParms
         Dim prClientCardEnquiry As PRClientCardEnquiry
         Dim prClientDccEnquiry As PRClientDccEnquiry
-        Dim prClientTransInfo As PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE
+        Dim prClientTransactionMode As PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE
         Dim prClientDataEntry As PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY
         Dim track2 As String
         Dim track1 As String
@@ -136,13 +136,13 @@ Partial Public Class PayRouterProcessor
             ' Manual mode maps to POS, and any mode other than eCommerce, Manual or MailOrder
             ' is sent as unknown.
             If transactionInfo.TransMode = TransactionInfo.TransactionMode.eCommerce Then
-                prClientTransInfo = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_RESERVED1
+                prClientTransactionMode = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_RESERVED1
             ElseIf transactionInfo.TransMode = TransactionInfo.TransactionMode.Manual Then
-                prClientTransInfo = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_POS
+                prClientTransactionMode = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_POS
             ElseIf transactionInfo.TransMode = TransactionInfo.TransactionMode.MailOrder Then
-                prClientTransInfo = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_MAIL_ORDER
+                prClientTransactionMode = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_MAIL_ORDER
             Else
-                prClientTransInfo = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_UNKNOWN
+                prClientTransactionMode = PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TRANSACTIONMODE_UNKNOWN
             End If
 
             prClientCardEnquiry = New PRClientCardEnquiry
@@ -161,7 +161,7 @@ Partial Public Class PayRouterProcessor
             ' Return 0 carries the card details, 1 is an error and 2 to 4 ask the caller to
             ' act. Any other value adds nothing to transactionInfo and leaves result at
             ' InternalError.
-            Select Case prClientCardEnquiry.CardEnquiry(prClientTransInfo, track2, track1, prClientDataEntry, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CARD_CREDIT)
+            Select Case prClientCardEnquiry.CardEnquiry(prClientTransactionMode, track2, track1, prClientDataEntry, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CARD_CREDIT)
 
                 Case 1
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.FileTransfer, prClientCardEnquiry.strErrorMessage, prClientCardEnquiry.lErrorCode, _errorInfo)
@@ -530,37 +530,37 @@ Partial Public Class PayRouterProcessor
                             If getCustomerCountryCode AndAlso (transactionInfo.DataEntry = TransactionInfo.DataEntryType.Keyed Or transactionInfo.DataEntry = TransactionInfo.DataEntryType.Contactless) Then
 
                                 Dim prClientAddAmount As New PRClientAddAmount
-                                Dim prClientTransInfo2 As New PRClientTransInfo
+                                Dim addAmountTransInfo As New PRClientTransInfo
 
                                 prClientAddAmount.Session = prClientSession
 
                                 ' The add-amount request is always sent in POS mode, whatever
                                 ' the transaction mode.
-                                prClientTransInfo2.lTransactionMode = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_POS
+                                addAmountTransInfo.lTransactionMode = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_POS
 
                                 If transactionInfo.DataEntry = TransactionInfo.DataEntryType.Keyed Then
-                                    prClientTransInfo2.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_KEYED
+                                    addAmountTransInfo.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_KEYED
                                 Else
-                                    prClientTransInfo2.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_CONTACTLESS
+                                    addAmountTransInfo.lDataEntry = PrClient.PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DATAENTRY_CONTACTLESS
                                 End If
 
-                                prClientTransInfo2.strISOCode = transactionInfo.CurrencyCode
-                                prClientTransInfo2.strSaleAmount = transactionInfo.TransactionAmount
+                                addAmountTransInfo.strISOCode = transactionInfo.CurrencyCode
+                                addAmountTransInfo.strSaleAmount = transactionInfo.TransactionAmount
 
                                 ' Auth, Payment and PreAuthCancellation are sent as a
                                 ' pre-auth; every other type is sent as a purchase.
                                 If transactionInfo.TransType = TransactionInfo.TransactionType.Auth Or transactionInfo.TransType = TransactionInfo.TransactionType.Payment Or transactionInfo.TransType = TransactionInfo.TransactionType.PreAuthCancellation Then
-                                    prClientTransInfo2.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PREAUTH
+                                    addAmountTransInfo.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PREAUTH
                                 Else
-                                    prClientTransInfo2.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PURCHASE
+                                    addAmountTransInfo.lTransactionType = PrClient.PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TRANS_PURCHASE
                                 End If
 
                                 ' A failed add-amount request is only logged; result stays
                                 ' Success and CustomerCountryCode is left unchanged.
-                                If prClientAddAmount.PerformAddAmountRequest(prClientTransInfo2) <> 0 Then
+                                If prClientAddAmount.PerformAddAmountRequest(addAmountTransInfo) <> 0 Then
                                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.FileTransfer, "AddAmount processing failed", 0, _errorInfo)
                                 Else
-                                    transactionInfo.CustomerCountryCode = prClientTransInfo2.strCountryCode
+                                    transactionInfo.CustomerCountryCode = addAmountTransInfo.strCountryCode
                                 End If
 
                             End If
