@@ -75,10 +75,10 @@ Partial Public Class XMLTransactionInfoParameters
         Dim dataFieldReqName As String = ""
         Dim dataField As TransactionInfo.DataFields
 
-        Dim receiptRules As New ReceiptRules
+        Dim merchantReceiptRules As New ReceiptRules
         ' Customer and merchant rules use separate instances, so the two SetReceiptRules calls
         ' never receive the same object.
-        Dim receiptRules2 As New ReceiptRules
+        Dim customerReceiptRules As New ReceiptRules
         Dim allowedTransactionTypes As String = ""
         Dim transactionFeatures As String = ""
         Dim transactionSetting As String = ""
@@ -248,22 +248,22 @@ Partial Public Class XMLTransactionInfoParameters
 
                     ' customer receipt rules
                     If (NodeFoundGetit(parentNode, "CustomerReceiptRules", parentNode2)) Then
-                        If NodeFoundReadContent(parentNode2, "ObscureDigits", receiptRules2.ObscureDigits) Then
+                        If NodeFoundReadContent(parentNode2, "ObscureDigits", customerReceiptRules.ObscureDigits) Then
                             If NodeFoundReadContent(parentNode2, "ObscureDigitCount", obscureDigitCount) Then
                                 If TextUtils.IsNumeric(obscureDigitCount) Then
-                                    receiptRules2.ObscureDigitCount = CInt(obscureDigitCount)
+                                    customerReceiptRules.ObscureDigitCount = CInt(obscureDigitCount)
                                 Else
                                     parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
                                 End If
                             End If
-                            NodeFoundReadContent(parentNode2, "ObscureDigitsLeft", receiptRules2.ObscureDigitsLeft)
-                            NodeFoundReadContent(parentNode2, "PrintCardNumber", receiptRules2.PrintCardNumber)
-                            NodeFoundReadContent(parentNode2, "PrintExpiryDate", receiptRules2.PrintExpiryDate)
-                            NodeFoundReadContent(parentNode2, "PrintStartDate", receiptRules2.PrintStartDate)
-                            NodeFoundReadContent(parentNode2, "PrintIssueNumber", receiptRules2.PrintIssueNumber)
-                            NodeFoundReadContent(parentNode2, "PrintSignatureLine", receiptRules2.PrintSignatureLine)
-                            NodeFoundReadContent(parentNode2, "PrintCvm", receiptRules2.PrintCvm)
-                            transactionInfo.SetReceiptRules(False, receiptRules2)
+                            NodeFoundReadContent(parentNode2, "ObscureDigitsLeft", customerReceiptRules.ObscureDigitsLeft)
+                            NodeFoundReadContent(parentNode2, "PrintCardNumber", customerReceiptRules.PrintCardNumber)
+                            NodeFoundReadContent(parentNode2, "PrintExpiryDate", customerReceiptRules.PrintExpiryDate)
+                            NodeFoundReadContent(parentNode2, "PrintStartDate", customerReceiptRules.PrintStartDate)
+                            NodeFoundReadContent(parentNode2, "PrintIssueNumber", customerReceiptRules.PrintIssueNumber)
+                            NodeFoundReadContent(parentNode2, "PrintSignatureLine", customerReceiptRules.PrintSignatureLine)
+                            NodeFoundReadContent(parentNode2, "PrintCvm", customerReceiptRules.PrintCvm)
+                            transactionInfo.SetReceiptRules(False, customerReceiptRules)
                         End If
                     End If
 
@@ -542,25 +542,25 @@ Partial Public Class XMLTransactionInfoParameters
 
                     ' merchant receipt rules
                     If (NodeFoundGetit(parentNode, "MerchantReceiptRules", parentNode2)) Then
-                        If NodeFoundReadContent(parentNode2, "ObscureDigits", receiptRules.ObscureDigits) Then
+                        If NodeFoundReadContent(parentNode2, "ObscureDigits", merchantReceiptRules.ObscureDigits) Then
                             ' obscureDigitCount is shared with the customer block, but it is only
                             ' used after a fresh read succeeds, so a customer count never leaks
                             ' into the merchant rules.
                             If NodeFoundReadContent(parentNode2, "ObscureDigitCount", obscureDigitCount) Then
                                 If TextUtils.IsNumeric(obscureDigitCount) Then
-                                    receiptRules.ObscureDigitCount = CInt(obscureDigitCount)
+                                    merchantReceiptRules.ObscureDigitCount = CInt(obscureDigitCount)
                                 Else
                                     parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER
                                 End If
                             End If
-                            NodeFoundReadContent(parentNode2, "ObscureDigitsLeft", receiptRules.ObscureDigitsLeft)
-                            NodeFoundReadContent(parentNode2, "PrintCardNumber", receiptRules.PrintCardNumber)
-                            NodeFoundReadContent(parentNode2, "PrintExpiryDate", receiptRules.PrintExpiryDate)
-                            NodeFoundReadContent(parentNode2, "PrintStartDate", receiptRules.PrintStartDate)
-                            NodeFoundReadContent(parentNode2, "PrintIssueNumber", receiptRules.PrintIssueNumber)
-                            NodeFoundReadContent(parentNode2, "PrintSignatureLine", receiptRules.PrintSignatureLine)
-                            NodeFoundReadContent(parentNode2, "PrintCvm", receiptRules.PrintCvm)
-                            transactionInfo.SetReceiptRules(True, receiptRules)
+                            NodeFoundReadContent(parentNode2, "ObscureDigitsLeft", merchantReceiptRules.ObscureDigitsLeft)
+                            NodeFoundReadContent(parentNode2, "PrintCardNumber", merchantReceiptRules.PrintCardNumber)
+                            NodeFoundReadContent(parentNode2, "PrintExpiryDate", merchantReceiptRules.PrintExpiryDate)
+                            NodeFoundReadContent(parentNode2, "PrintStartDate", merchantReceiptRules.PrintStartDate)
+                            NodeFoundReadContent(parentNode2, "PrintIssueNumber", merchantReceiptRules.PrintIssueNumber)
+                            NodeFoundReadContent(parentNode2, "PrintSignatureLine", merchantReceiptRules.PrintSignatureLine)
+                            NodeFoundReadContent(parentNode2, "PrintCvm", merchantReceiptRules.PrintCvm)
+                            transactionInfo.SetReceiptRules(True, merchantReceiptRules)
                         End If
                     End If
                     NodeFoundReadContent(parentNode, "MerchantReferenceNumber", transactionInfo.MerchantReferenceNumber)
