@@ -453,8 +453,9 @@ Public Class PiProcessor
             merchantReceiptRules.PrintSignatureLine = True
             merchantReceiptRules.PrintCvm = True
 
-            ' True selects the customer receipt and False the merchant receipt, matching the
-            ' two rule sets built above.
+            ' SetReceiptRules's first argument is forMerchant, so True stores
+            ' customerReceiptRules as the merchant rules and False stores merchantReceiptRules as
+            ' the customer rules.
             transactionInfo.SetReceiptRules(True, customerReceiptRules)
             transactionInfo.SetReceiptRules(False, merchantReceiptRules)
 
