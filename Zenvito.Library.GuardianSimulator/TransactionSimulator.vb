@@ -44,7 +44,6 @@ Public Class TransactionSimulator
     Dim _errorString As String = ""
 
     Public Sub New(autoTestConfigurationFile As String, ByRef transactionInfo As TransactionInfo, logXmlTransaction As Boolean, logXmlTransactionFile As String)
-        Dim simulatorConfig As New GuardianConfig
         Dim responseCode As XMLTransactionInfoParameters.PARSEFILETYPE = XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_PASS
         ' logXmlTransactionFile may be Nothing when recording is off, because it is only needed to
         ' build the record file names.
