@@ -1237,10 +1237,9 @@ Public Class TransactionSimulator
     End Function
 
     Public Function GetCv2DataEntry(merchantid As String, clientid As String, password As String, ByRef connectionInfo As ConnectionInfo, minimumLength As Integer, maximumLength As Integer, ByRef transactionInfo As TransactionInfo) As MethodReturnCodes.MethodReturnCode Implements ITransactionProcessor.GetCv2DataEntry
-        ' This call has no argument or login checks, and transactionInfo, which is optional in the
-        ' signature, is passed on even when Nothing. COMMAND_UNSUPPORTED is only what the Start
-        ' record shows. The configured ReturnCode is what gets returned. The minimum and maximum
-        ' lengths are not used.
+        ' This call has no argument or login checks, and transactionInfo is passed on even when
+        ' Nothing. COMMAND_UNSUPPORTED is only what the Start record shows. The configured
+        ' ReturnCode is what gets returned. The minimum and maximum lengths are not used.
         Dim returnCode As MethodReturnCodes.MethodReturnCode = MethodReturnCodes.MethodReturnCode.COMMAND_UNSUPPORTED
         Dim functionName As String = "GetCv2DataEntry"
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.LOG_INFO, "Simulator:" & functionName)
