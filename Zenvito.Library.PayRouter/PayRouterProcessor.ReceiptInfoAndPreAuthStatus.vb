@@ -42,43 +42,43 @@ Partial Public Class PayRouterProcessor
 
                 Dim PayRouterOpen As Boolean = False
 
-                Dim TransClient As PrClient.PRClientSession = New PrClient.PRClientSession
+                Dim prClientSession As PrClient.PRClientSession = New PrClient.PRClientSession
 
-                Dim LoginClient As PrClient.PRClientLogin = New PrClient.PRClientLogin
+                Dim prClientLogin As PrClient.PRClientLogin = New PrClient.PRClientLogin
 
                 If Me._maintainConnection = False Then
 
-                    Dim xClientParms As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
-                    If xClientParms Is Nothing Then
+                    Dim prClientParameters As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
+                    If prClientParameters Is Nothing Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
-                    ElseIf TransClient.StartClient(xClientParms, False, False, "en-IE") <> 0 Then
+                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                     Else
 
-                        LoginClient.Session = TransClient
-                        clientToStop = TransClient
+                        prClientLogin.Session = prClientSession
+                        clientToStop = prClientSession
 
                         'Code change to login with secure password or plain text password. Validating password length. Moving block of code from Login function to here 
                         If (password.Length > 0) Then
                             'Attempt to login to PayRouter service
-                            returnCode = Me.InternalLogin(LoginClient, merchantid, clientid, password, connectionInfo)
+                            returnCode = Me.InternalLogin(prClientLogin, merchantid, clientid, password, connectionInfo)
                         Else
                             'Attempt to login to PayRouter service
-                            returnCode = Me.InternalLogin(LoginClient, merchantid, clientid, Me._securePass, connectionInfo)
+                            returnCode = Me.InternalLogin(prClientLogin, merchantid, clientid, Me._securePass, connectionInfo)
                         End If
 
                         If (returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Success) Then
                             PayRouterOpen = True
-                            loginToClose = LoginClient
+                            loginToClose = prClientLogin
                         End If
                     End If
 
                 Else
 
                     ' In kept-open mode the freshly created session is replaced by the shared
-                    ' one, and LoginClient is never used on this path.
-                    TransClient = Me._session
+                    ' one, and prClientLogin is never used on this path.
+                    prClientSession = Me._session
                     PayRouterOpen = True
                 End If
 
@@ -88,7 +88,7 @@ Partial Public Class PayRouterProcessor
                     Dim RequestData As PrClient.PRClientTransInfo = New PrClient.PRClientTransInfo
                     Dim ReceiptClient As PrClient.PRClientReceiptInfo = New PrClient.PRClientReceiptInfo
 
-                    ReceiptClient.Session = TransClient
+                    ReceiptClient.Session = prClientSession
 
                     RequestData.TransactionUniqueId = transactionInfo.TransactionUniqueId
                     ' The merchant reference is sent as a Long converted from the record's
@@ -264,7 +264,7 @@ Partial Public Class PayRouterProcessor
                         StoreReceiptPrintingRules(transactionInfo, RequestData)
 
                         If (RequestData.strPetrolProductInfo.Length > 0) Then
-                            SetFuelProductInfoFromReceiptInfo(transactionInfo, TransClient, RequestData.strPetrolProductInfo)
+                            SetFuelProductInfoFromReceiptInfo(transactionInfo, prClientSession, RequestData.strPetrolProductInfo)
                         End If
 
                         ' This must follow the fuel product step above, because the product
@@ -324,7 +324,7 @@ Partial Public Class PayRouterProcessor
                     If Me._maintainConnection = False Then
                         'Attempt to logout
                         loginToClose = Nothing
-                        LoginClient.Logout()
+                        prClientLogin.Logout()
                     End If
 
                 End If
@@ -335,7 +335,7 @@ Partial Public Class PayRouterProcessor
                     ' called, even if login or the lookup failed. Logout, above, runs only
                     ' after a successful login.
                     clientToStop = Nothing
-                    TransClient.StopClient()
+                    prClientSession.StopClient()
                 Else
                     ' Unrecoverable comms errors set returnCode to GeneralError, so on a
                     ' kept-open connection the shared session is also logged out. The next
@@ -413,9 +413,9 @@ Partial Public Class PayRouterProcessor
 
                 Dim PayRouterOpen As Boolean = False
 
-                Dim TransClient As PrClient.PRClientSession = New PrClient.PRClientSession
+                Dim prClientSession As PrClient.PRClientSession = New PrClient.PRClientSession
 
-                Dim LoginClient As PrClient.PRClientLogin = New PrClient.PRClientLogin
+                Dim prClientLogin As PrClient.PRClientLogin = New PrClient.PRClientLogin
 
                 Dim accountToken As String = ""
                 Dim dccExchangeRateSource As String = ""
@@ -426,18 +426,18 @@ Partial Public Class PayRouterProcessor
 
                 If Me._maintainConnection = False Then
 
-                    Dim xClientParms As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
-                    If xClientParms Is Nothing Then
+                    Dim prClientParameters As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
+                    If prClientParameters Is Nothing Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
-                    ElseIf TransClient.StartClient(xClientParms, False, False, "en-IE") <> 0 Then
+                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                     Else
 
-                        LoginClient.Session = TransClient
+                        prClientLogin.Session = prClientSession
 
                         'Attempt to login to PayRouter service
-                        returnCode = Me.InternalLogin(LoginClient, merchantid, clientid, password, connectionInfo)
+                        returnCode = Me.InternalLogin(prClientLogin, merchantid, clientid, password, connectionInfo)
                         If (returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Success) Then
                             PayRouterOpen = True
                         End If
@@ -446,8 +446,8 @@ Partial Public Class PayRouterProcessor
                 Else
 
                     ' In kept-open mode the freshly created session is replaced by the shared
-                    ' one, and LoginClient stays unused.
-                    TransClient = Me._session
+                    ' one, and prClientLogin stays unused.
+                    prClientSession = Me._session
                     PayRouterOpen = True
                 End If
 
@@ -457,7 +457,7 @@ Partial Public Class PayRouterProcessor
                     Dim RequestData As PrClient.PRClientTransInfo = New PrClient.PRClientTransInfo
                     Dim PreAuthInfo As PrClient.PRClientPreAuthInfo = New PrClient.PRClientPreAuthInfo
 
-                    PreAuthInfo.Session = TransClient
+                    PreAuthInfo.Session = prClientSession
 
                     ' Maps the caller's entry mode onto the request. An unlisted mode leaves
                     ' lDataEntry as the new object holds it.
@@ -591,7 +591,7 @@ Partial Public Class PayRouterProcessor
 
                     If Me._maintainConnection = False Then
                         'Attempt to logout
-                        LoginClient.Logout()
+                        prClientLogin.Logout()
                     End If
 
 
@@ -601,7 +601,7 @@ Partial Public Class PayRouterProcessor
                 If Me._maintainConnection = False Then
                     ' In per-call mode the client is always stopped once StartClient has been
                     ' called; logout runs only after a successful login.
-                    TransClient.StopClient()
+                    prClientSession.StopClient()
                 Else
                     ' Unrecoverable comms errors set returnCode to GeneralError, so on a
                     ' kept-open connection the shared session is logged out here and later
