@@ -51,7 +51,7 @@ Friend Class TFilterErrors
             Dim xmlErrorList As XmlNodeList
             Dim xmlErrorRetry As XmlNodeList
             Dim strAlternateMsg As String = ""
-            Dim lSeparetorPos As Long
+            Dim lSeparatorPos As Long
 
             'Instantiate initial values ===================================================
             ReadConfiguration = 1
@@ -82,16 +82,16 @@ Friend Class TFilterErrors
             If xmlAlternateMsgList.Count > 0 Then
                 For scnt = 0 To xmlAlternateMsgList(0).ChildNodes.Count - 1
                     strAlternateMsg = VB6Wrapper.Trim(xmlAlternateMsgList(0).ChildNodes(scnt).InnerText)
-                    lSeparetorPos = VB6Wrapper.Instr(strAlternateMsg, "=")
+                    lSeparatorPos = VB6Wrapper.Instr(strAlternateMsg, "=")
                     ' Instr is 1-based. A line with no "=" or starting with "=" is skipped.
                     ' For "123=Text" the position is 4, and the code comes from characters 1
                     ' to 3.
-                    If lSeparetorPos > 1 Then
+                    If lSeparatorPos > 1 Then
                         ' The array grows by one for each accepted entry, and the count tracks
                         ' the entries used.
                         ReDim Preserve m_stAlternateErrorMsgs(m_lNoAlternateErrorMsgs)
-                        m_stAlternateErrorMsgs(m_lNoAlternateErrorMsgs).lErrorCode = TextUtils.ConvertToInt(VB6Wrapper.Trim(VB6Wrapper.Mid(strAlternateMsg, 1, lSeparetorPos - 1)))
-                        m_stAlternateErrorMsgs(m_lNoAlternateErrorMsgs).strErrorMessage = VB6Wrapper.Trim(VB6Wrapper.Mid(strAlternateMsg, lSeparetorPos + 1, -1))
+                        m_stAlternateErrorMsgs(m_lNoAlternateErrorMsgs).lErrorCode = TextUtils.ConvertToInt(VB6Wrapper.Trim(VB6Wrapper.Mid(strAlternateMsg, 1, lSeparatorPos - 1)))
+                        m_stAlternateErrorMsgs(m_lNoAlternateErrorMsgs).strErrorMessage = VB6Wrapper.Trim(VB6Wrapper.Mid(strAlternateMsg, lSeparatorPos + 1, -1))
                         m_lNoAlternateErrorMsgs = m_lNoAlternateErrorMsgs + 1
                     End If
                 Next

@@ -36,7 +36,7 @@ Friend Class TPRClientChipFuelRequirement
     ''' </summary>
     Private Const ResponseFieldValidData As Short = 0
     Private Const ResponseFieldCommercialFuel As Short = 1
-    Private Const ResponseFieldRegsistration As Short = 2
+    Private Const ResponseFieldRegistration As Short = 2
     Private Const ResponseFieldSupplementaryId As Short = 3
     Private Const ResponseFieldDateTimeRestrict As Short = 4
     Private Const ResponseFieldAllowedProducts As Short = 5
@@ -104,7 +104,7 @@ Friend Class TPRClientChipFuelRequirement
             ' Extract fields from the packet
             _validationData = fieldValues(ResponseFieldValidData)
             _commercialFuel = (fieldValues(ResponseFieldCommercialFuel) = "C")
-            _registration = fieldValues(ResponseFieldRegsistration)
+            _registration = fieldValues(ResponseFieldRegistration)
             _supplementaryId = fieldValues(ResponseFieldSupplementaryId)
             _dateTimeRestriction = fieldValues(ResponseFieldDateTimeRestrict)
             _allowedProducts = fieldValues(ResponseFieldAllowedProducts)
@@ -115,8 +115,8 @@ Friend Class TPRClientChipFuelRequirement
             If _allowedProducts.Length > 0 AndAlso AllowedProducts.Length Mod 3 = 0 Then
                 'Allowed products are (and should) always be three digits.
                 For index As Integer = 0 To _allowedProducts.Length - 1 Step 3
-                    Dim producCode As String = Me._allowedProducts.Substring(index, 3)
-                    TPRClientLog.Logit("PRODUCT=" & producCode, False)
+                    Dim productCode As String = Me._allowedProducts.Substring(index, 3)
+                    TPRClientLog.Logit("PRODUCT=" & productCode, False)
                 Next
             End If
 

@@ -17,7 +17,7 @@ Partial Friend Class TPROfflineTransaction
 
         Dim bRetVal As Boolean = False
         Dim oSwipeData As TPRSwipeData
-        Dim bErrorOccuredWhileGettingSwipData As Boolean = False
+        Dim bErrorOccurredWhileGettingSwipeData As Boolean = False
 
         If (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Or (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED) Then
             oSwipeData = New TPRSwipeData(_session)
@@ -29,14 +29,14 @@ Partial Friend Class TPROfflineTransaction
                     If oSwipeData.GetTrack2Data(oTxInfo.strTrack2Data) <> 0 Then
                         m_strErrorMessage = oSwipeData.strErrorMessage
                         m_lErrorCode = oSwipeData.lErrorCode
-                        bErrorOccuredWhileGettingSwipData = True
+                        bErrorOccurredWhileGettingSwipeData = True
                     Else
                         oTxInfo.strPan = oSwipeData.strCardNumber
                         oTxInfo.strExpiryDate = oSwipeData.strExpiryDate
                     End If
                 End If
             End If
-            If Not bErrorOccuredWhileGettingSwipData Then
+            If Not bErrorOccurredWhileGettingSwipeData Then
                 If oCardConfig.GetCardInfo(oTxInfo.strPan, False, "", False) <> 0 Then
                     m_strErrorMessage = oCardConfig.strErrorMessage
                     m_lErrorCode = oCardConfig.lErrorCode
@@ -370,7 +370,7 @@ Partial Friend Class TPROfflineTransaction
         Dim lRV As Integer
         Dim oSwipeData As New TPRSwipeData(_session)
         Dim oCardChecks As TPRCardChecks
-        Dim bErrorOccuredWhileGettingSwipData As Boolean
+        Dim bErrorOccurredWhileGettingSwipeData As Boolean
         Dim strServiceCode As String = ""
         Dim strTempPan As String = ""
         Dim bDipped, bFallback As Boolean
@@ -381,7 +381,7 @@ Partial Friend Class TPROfflineTransaction
 
             'v5.1 Specific to card validation when end-points performed on card, code copied from TPROfflineTransaction.DeterminePRAuthCardHandling
 
-            bErrorOccuredWhileGettingSwipData = False
+            bErrorOccurredWhileGettingSwipeData = False
             If oTxInfo.lTransactionType = PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_CHEQUEAUTH Then
 
                 'Cheque Authorisation.
@@ -392,7 +392,7 @@ Partial Friend Class TPROfflineTransaction
                     If (oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CARDTYPE) = 0) Or (oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_SCHEMERULES) = 0) Then
                         'Some major information is missing from the card config
                         SetTransactionErrorCodeAndMessage(TRANSACTION_ERRORTYPES.TRANS_ET_TRANSNOTSUPPORTED, oTxInfo)
-                        bErrorOccuredWhileGettingSwipData = True
+                        bErrorOccurredWhileGettingSwipeData = True
                     Else
                         'Get the scheme name - needed for the json payload
                         oTxInfo.strScheme = oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CARDRANGE, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_SCHEMENAME, 0)
@@ -408,14 +408,14 @@ Partial Friend Class TPROfflineTransaction
                                 If oSwipeData.GetTrack2Data(oTxInfo.strTrack2Data) <> 0 Then
                                     m_strErrorMessage = oSwipeData.strErrorMessage
                                     m_lErrorCode = oSwipeData.lErrorCode
-                                    bErrorOccuredWhileGettingSwipData = True
+                                    bErrorOccurredWhileGettingSwipeData = True
                                 Else
                                     oTxInfo.strPan = oSwipeData.strCardNumber
                                     oTxInfo.strExpiryDate = oSwipeData.strExpiryDate
                                 End If
                             End If
                         End If
-                        If oTxInfo.lDataEntry <> PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_NONE And Not bErrorOccuredWhileGettingSwipData Then
+                        If oTxInfo.lDataEntry <> PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_NONE And Not bErrorOccurredWhileGettingSwipeData Then
 
                             'If we are not in a mixed scenario then do the other card checks
                             oCardChecks = New TPRCardChecks()
@@ -424,7 +424,7 @@ Partial Friend Class TPROfflineTransaction
                                 If oCardChecks.CardChecks(False, oTxInfo, oCardConfig, "") <> 0 Then
                                     m_strErrorMessage = oCardChecks.strErrorMessage
                                     m_lErrorCode = oCardChecks.lErrorCode
-                                    bErrorOccuredWhileGettingSwipData = True
+                                    bErrorOccurredWhileGettingSwipeData = True
                                 End If
                             End If
                         End If 'oTxInfo.lDataEntry="NONE"
@@ -437,7 +437,7 @@ Partial Friend Class TPROfflineTransaction
 
                 End If
 
-                If Not bErrorOccuredWhileGettingSwipData Then
+                If Not bErrorOccurredWhileGettingSwipeData Then
                     lRV = 0
                 End If
             Else
@@ -462,7 +462,7 @@ Partial Friend Class TPROfflineTransaction
                         If oSwipeData.GetTrack2Data(oTxInfo.strTrack2Data) <> 0 Then
                             m_strErrorMessage = oSwipeData.strErrorMessage
                             m_lErrorCode = oSwipeData.lErrorCode
-                            bErrorOccuredWhileGettingSwipData = True
+                            bErrorOccurredWhileGettingSwipeData = True
                         Else
                             oTxInfo.strPan = oSwipeData.strCardNumber
                             oTxInfo.strExpiryDate = oSwipeData.strExpiryDate
@@ -470,7 +470,7 @@ Partial Friend Class TPROfflineTransaction
                     End If
                 End If
 
-                If Not bErrorOccuredWhileGettingSwipData Then
+                If Not bErrorOccurredWhileGettingSwipeData Then
                     ' Base scheme on CardRange if swiped OR
                     ' an EMV refund (EMV refunds can be swiped or keyed so need to detect if EMV refund here)
                     Dim bSmartAndMagstripe As Boolean   'Used to handle smart cards which fall back to magstripe
@@ -492,7 +492,7 @@ Partial Friend Class TPROfflineTransaction
                         'issue getting card information (may indicate a problem with initialisation data)
                         m_strErrorMessage = oCardConfig.strErrorMessage
                         m_lErrorCode = oCardConfig.lErrorCode
-                        bErrorOccuredWhileGettingSwipData = True
+                        bErrorOccurredWhileGettingSwipeData = True
                     Else
                         ' Dipped sales need EMV AID records and scheme rules. All other entries
                         ' need a card range record, card types and scheme rules. Each missing
@@ -502,11 +502,11 @@ Partial Friend Class TPROfflineTransaction
                             If oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EMVAIDS) = 0 Then
                                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.EMV_NO_SUPPORTED_CARDS)
                                 m_lErrorCode = 11900
-                                bErrorOccuredWhileGettingSwipData = True
+                                bErrorOccurredWhileGettingSwipeData = True
                             ElseIf oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_SCHEMERULES) = 0 Then
                                 'We do not have any scheme rules, so, we should not allow the transaction
                                 SetTransactionErrorCodeAndMessage(TRANSACTION_ERRORTYPES.TRANS_ET_TRANSNOTSUPPORTED, oTxInfo)
-                                bErrorOccuredWhileGettingSwipData = True
+                                bErrorOccurredWhileGettingSwipeData = True
                             Else
                                 'Now get the scheme name - needed for the JSON payload
                                 oTxInfo.strScheme = oCardConfig.CardScheme
@@ -516,12 +516,12 @@ Partial Friend Class TPROfflineTransaction
                             'this is returned if no records are returned (card does not exist in card range table)
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.EMV_NO_SUPPORTED_CARDS)
                             m_lErrorCode = 11900
-                            bErrorOccuredWhileGettingSwipData = True
+                            bErrorOccurredWhileGettingSwipeData = True
 
                         ElseIf (oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CARDTYPE) = 0) Or (oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_SCHEMERULES) = 0) Then
                             'Some major information is missing from the card config
                             SetTransactionErrorCodeAndMessage(TRANSACTION_ERRORTYPES.TRANS_ET_TRANSNOTSUPPORTED, oTxInfo)
-                            bErrorOccuredWhileGettingSwipData = True
+                            bErrorOccurredWhileGettingSwipeData = True
 
                         Else
                             'Now get the scheme name - needed for the json payload
@@ -536,7 +536,7 @@ Partial Friend Class TPROfflineTransaction
                                 If oSwipeData.GetTrack2Fields(oSwipeData.strTrack2Data, oCardConfig, oSwipeData.strExpiryDate) <> 0 Then
                                     m_strErrorMessage = oSwipeData.strErrorMessage
                                     m_lErrorCode = oSwipeData.lErrorCode
-                                    bErrorOccuredWhileGettingSwipData = True
+                                    bErrorOccurredWhileGettingSwipeData = True
                                 Else
                                     oTxInfo.strIssueNo = oSwipeData.strIssueNo
                                     oTxInfo.strStartDate = oSwipeData.strStartDate
@@ -545,7 +545,7 @@ Partial Friend Class TPROfflineTransaction
                             End If
                         End If
 
-                        If Not bErrorOccuredWhileGettingSwipData Then
+                        If Not bErrorOccurredWhileGettingSwipeData Then
                             'Do card checks on data
 
                             oCardChecks = New TPRCardChecks()
@@ -560,7 +560,7 @@ Partial Friend Class TPROfflineTransaction
                                     m_strErrorMessage = oCardChecks.strErrorMessage
                                     m_lErrorCode = oCardChecks.lErrorCode
 
-                                    bErrorOccuredWhileGettingSwipData = True
+                                    bErrorOccurredWhileGettingSwipeData = True
                                 End If
 
                             ElseIf (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Or ((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED) And bDipped) Then
@@ -580,21 +580,21 @@ Partial Friend Class TPROfflineTransaction
                                         ' not used here.
                                         m_strErrorMessage = oCardChecks.strErrorMessage
                                         m_lErrorCode = oCardChecks.lErrorCode
-                                        bErrorOccuredWhileGettingSwipData = True
+                                        bErrorOccurredWhileGettingSwipeData = True
 
                                     End If
                                 End If
 
-                                If Not bErrorOccuredWhileGettingSwipData Then
+                                If Not bErrorOccurredWhileGettingSwipeData Then
                                     'EMV Refund handling now fits with swipe handling described below.
                                     'Need to ensure that the fallback switch occurs before any data is sent to the PT
                                     'and card validation occurs before changes to txinfo.lDataEntry (ready for ED).
-                                    'if the card doesn't support swipe then set  bErrorOccuredWhileGettingSwipData flag
+                                    'if the card doesn't support swipe then set  bErrorOccurredWhileGettingSwipeData flag
                                     'that way we won't send the swipe charge trans to be processed on the PT
                                     If ((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) And ((lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CARDENQUIRY) Or (lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_AUTHORISE))) Then
                                         If ProcessFallbackRequest(lRequestType, oTxInfo, bFallback, False) <> 0 Then
                                             'Action when card does not support swipe.
-                                            bErrorOccuredWhileGettingSwipData = True
+                                            bErrorOccurredWhileGettingSwipeData = True
                                         End If
                                     ElseIf ((oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_DIPPED) And ((lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_CARDENQUIRY) Or (lRequestType = TRANSACTION_REQUESTTYPE.TRANS_RT_AUTHORISE))) Then
 
@@ -604,7 +604,7 @@ Partial Friend Class TPROfflineTransaction
                                             oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED
                                             If ProcessFallbackRequest(lRequestType, oTxInfo, bFallback, False) <> 0 Then
                                                 'Cannot fallback; S0101 error already set accordingly.
-                                                bErrorOccuredWhileGettingSwipData = True
+                                                bErrorOccurredWhileGettingSwipeData = True
                                             Else
                                                 'Fall back passed, can proceed online if required
                                                 If bFallback Then
@@ -613,15 +613,15 @@ Partial Friend Class TPROfflineTransaction
                                             End If
                                         End If
                                     End If
-                                End If 'Not bErrorOccuredWhileGettingSwipData
+                                End If 'Not bErrorOccurredWhileGettingSwipeData
                             End If 'entry method "NONE" or "SWIPED"
                         End If
                     End If 'GetCardInfo
                     ' One flag collects every failure above, so the result is 1 if any step set
                     ' it.
-                    lRV = VB6Wrapper.Iif(bErrorOccuredWhileGettingSwipData, 1, 0)
+                    lRV = VB6Wrapper.Iif(bErrorOccurredWhileGettingSwipeData, 1, 0)
 
-                End If 'bErrorOccuredWhileGettingSwipData
+                End If 'bErrorOccurredWhileGettingSwipeData
             End If 'Cheque Auth
 
 

@@ -45,7 +45,7 @@ Partial Friend Class TPROfflineTransaction
         Dim lRetValue As Integer
         Dim oCardConfiguration As TPRCardConfiguration
         Dim strIsoCurrCodeNumeric As String = ""
-        Dim lCurrenyExp As Integer
+        Dim lCurrencyExp As Integer
 
         Dim lStateMachine As TRANSACTION_STATE
         Dim lOldDataEntry As PRClientTransInfo.PRTRANSINFO_DATAENTRY
@@ -320,14 +320,14 @@ Partial Friend Class TPROfflineTransaction
                         Case TRANSACTION_STATE.TRANS_ST_EMVADDAMOUNT
 
                             ' Get the currency numeric and exponent.
-                            If (oCardConfiguration.GetIsoCurrencyCodeNumericAndExponent(oTxInfo.strISOCode, strIsoCurrCodeNumeric, lCurrenyExp) <> 0) Then
+                            If (oCardConfiguration.GetIsoCurrencyCodeNumericAndExponent(oTxInfo.strISOCode, strIsoCurrCodeNumeric, lCurrencyExp) <> 0) Then
                                 m_strErrorMessage = oCardConfiguration.strErrorMessage
                                 m_lErrorCode = oCardConfiguration.lErrorCode
                                 lRetValue = 1
                                 lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_EMVADDAMOUNT, TRANSACTION_STATE.TRANS_ST_ERROR)
                             Else
                                 oExtraInfo.strIsoCurrCodeNumeric = strIsoCurrCodeNumeric
-                                oTxInfo.lCurrencyExponent = lCurrenyExp
+                                oTxInfo.lCurrencyExponent = lCurrencyExp
 
                                 lRetValue = HandleEmvRequestAndResponse(EMV_PACKETTYPE.EMV_PT_ADDAMOUNT, oTxInfo, oExtraInfo)
 
@@ -339,7 +339,7 @@ Partial Friend Class TPROfflineTransaction
                                         ' get clear text PAN data from smart mate
                                         oExtraInfo.lCardReaderIndex = -2
                                         oExtraInfo.strIsoCurrCodeNumeric = strIsoCurrCodeNumeric
-                                        oTxInfo.lCurrencyExponent = lCurrenyExp
+                                        oTxInfo.lCurrencyExponent = lCurrencyExp
                                         lRetValue = HandleEmvRequestAndResponse(EMV_PACKETTYPE.EMV_PT_ADDAMOUNT, oTxInfo, oExtraInfo)
 
                                         ' save clear text PAN in extra info object
@@ -560,7 +560,7 @@ Partial Friend Class TPROfflineTransaction
                                     ' get clear text PAN data from smart mate
                                     oExtraInfo.lCardReaderIndex = -2
                                     oExtraInfo.strIsoCurrCodeNumeric = strIsoCurrCodeNumeric
-                                    oTxInfo.lCurrencyExponent = lCurrenyExp
+                                    oTxInfo.lCurrencyExponent = lCurrencyExp
                                     lRetValue = HandleEmvRequestAndResponse(EMV_PACKETTYPE.EMV_PT_ADDAMOUNT, oTxInfo, oExtraInfo)
 
                                     ' save clear text PAN in extra info object

@@ -47,7 +47,7 @@ Friend Class TPRClientGetDataFromPed
         _session = session
     End Sub
 
-    Private Function BuildPayload(ByVal type As DataType, ByVal minmimumLength As Integer, ByVal maximumLength As Integer, ByVal maximumValue As Integer, ByRef payload As String) As Integer
+    Private Function BuildPayload(ByVal type As DataType, ByVal minimumLength As Integer, ByVal maximumLength As Integer, ByVal maximumValue As Integer, ByRef payload As String) As Integer
         Dim rtn As Integer = 1
         Const sourceFunction = "TPRClientGetDataFromPed.BuildPayload"
         Dim dataArray() As String
@@ -74,7 +74,7 @@ Friend Class TPRClientGetDataFromPed
         ' The enum converts to its number, so Cv2 is sent as "4".
         dataArray(RequestFieldEntryType) = CType(type, String)
         ' Str puts a leading space before non-negative numbers, so 6 is sent as " 6".
-        dataArray(RequestFieldMinLength) = Str(minmimumLength)
+        dataArray(RequestFieldMinLength) = Str(minimumLength)
         dataArray(RequestFieldMaxLength) = Str(maximumLength)
 
         If CInt(_session.Parameters.lSmProtocolVersion.Version) >= 48 Then
