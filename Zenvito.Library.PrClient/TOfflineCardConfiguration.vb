@@ -91,7 +91,7 @@ Friend Class TOfflineCardConfiguration
         oXmlDoc.XmlResolver = Nothing ' Mitigation for XXE vulnerability
         Dim oXmlSections As System.Xml.XmlNodeList
         Dim lLoop As Long
-        Dim strConfigFictitiousFile As String
+        Dim strConfigFile As String
         Dim configurationFileSettings As New XmlReaderSettings()
         ' Prohibit makes any file that contains a DOCTYPE fail to load, which ends in the
         ' 30248 branch.
@@ -101,7 +101,7 @@ Friend Class TOfflineCardConfiguration
 
         Try
 
-            strConfigFictitiousFile = TextUtils.Concatenate(FileSystem.ParsePath(strConfigFileLoc), strConfigFileName, CONFIGFILE_EXTENSION)
+            strConfigFile = TextUtils.Concatenate(FileSystem.ParsePath(strConfigFileLoc), strConfigFileName, CONFIGFILE_EXTENSION)
 
             Dim fs As New FileSystem
             If Not fs.DoesFileExist(strConfigFileLoc + strConfigFileName + CONFIGFILE_EXTENSION) Then
@@ -111,7 +111,7 @@ Friend Class TOfflineCardConfiguration
 
                 ' Loading through the reader applies these settings. The Using releases the
                 ' file handle once the document is in memory.
-                Using objReader As XmlReader = XmlReader.Create(strConfigFictitiousFile, configurationFileSettings)
+                Using objReader As XmlReader = XmlReader.Create(strConfigFile, configurationFileSettings)
                     oXmlDoc.Load(objReader)
                 End Using
 
