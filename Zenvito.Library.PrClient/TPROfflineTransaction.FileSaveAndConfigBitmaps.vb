@@ -535,7 +535,7 @@ Partial Friend Class TPROfflineTransaction
 
         Dim lCounter As Integer
         Dim lCount As Integer
-        Dim lCounter3 As Integer
+        Dim lCurrencyPos As Integer
         Dim lLen As Integer
         Dim strTempCurrencies As String
         Dim strCurrency As String
@@ -583,15 +583,15 @@ Partial Friend Class TPROfflineTransaction
                 ' ISO code and exponent pairs listed in the allowed currencies table
                 lCounter = 0
                 lCount = oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CURRENCY)
-                lCounter3 = 1
+                lCurrencyPos = 1
                 lLen = VB6Wrapper.Len(strTempCurrencies)
                 ' For example, "826978" is read at positions 1 and 4.
-                While (lCounter3 < lLen)
+                While (lCurrencyPos < lLen)
 
                     For lCounter = 0 To lCount - 1
                         ' A code with no entry in the currency table is skipped without an error.
                         ' Only the first matching currency record is used.
-                        If oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CURRENCY, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_CURRISOCODE, lCounter) = VB6Wrapper.Mid(strTempCurrencies, lCounter3, 3) Then
+                        If oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CURRENCY, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_CURRISOCODE, lCounter) = VB6Wrapper.Mid(strTempCurrencies, lCurrencyPos, 3) Then
                             ' Each pair is the ISO code followed by its exponent, such as "8262".
                             ' The result is appended to whatever the caller passed in, because
                             ' strAllowedCurrencies is not cleared here.
@@ -600,7 +600,7 @@ Partial Friend Class TPROfflineTransaction
                         End If
                     Next lCounter
 
-                    lCounter3 = lCounter3 + 3
+                    lCurrencyPos = lCurrencyPos + 3
 
                 End While
 
