@@ -353,15 +353,14 @@ Class TPRCardChecks
         Dim nYear As Short 'for year in 4 characters format
         Dim nDay As Short 'integer for day
         Dim dDateObject As Date ' date object for year, month, and day  set to particular day
-        ' As named here, nFULL_LENGTH is 4 (YYMM) and nSHORT_LENGTH is 6 (YYMMDD).
-        Const nFULL_LENGTH As Short = CShort(4) 'length of normal dat format
-        Const nSHORT_LENGTH As Short = CShort(6) 'length of date format with day
+        Const nYYMM_LENGTH As Short = CShort(4) 'length of normal dat format
+        Const nYYMMDD_LENGTH As Short = CShort(6) 'length of date format with day
         Try
             StartDate = 1
 
             ' Check for really dud things before we muddy our hands with them
             'Bath Card code - Checking for YYMMDD format. We allow 4 and 6 digit date formats. 
-            If VB6Wrapper.Len(strStartDate) <> nFULL_LENGTH And VB6Wrapper.Len(strStartDate) <> nSHORT_LENGTH Then
+            If VB6Wrapper.Len(strStartDate) <> nYYMM_LENGTH And VB6Wrapper.Len(strStartDate) <> nYYMMDD_LENGTH Then
                 ' We're definitely in trouble here, input data is neither 4 nor 6 digits long
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(119)
                 m_lErrorCode = 3100
@@ -378,7 +377,7 @@ Class TPRCardChecks
 
                 'Bath Card code - If the start date is in YYMMDD format then get the Day
                 'of start date
-                If VB6Wrapper.Len(strStartDate) = nSHORT_LENGTH Then
+                If VB6Wrapper.Len(strStartDate) = nYYMMDD_LENGTH Then
                     ' Non-digit characters make a CShort conversion throw, which gives code
                     ' 30000 from the Catch rather than 3100.
                     nDay = CShort(VB6Wrapper.Mid(strStartDate, 5, 2))
