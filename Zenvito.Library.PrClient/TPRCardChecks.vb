@@ -162,14 +162,14 @@ Class TPRCardChecks
             Else
 
                 ' Get the length of the card number
-                lLength = CInt(VB6Wrapper.Len(strCardNumber))
+                lLength = VB6Wrapper.Len(strCardNumber)
 
                 ' Since we don't use all of the elements of the array we
                 ' waste a little bit of space - sorry
                 ReDim nProduct(lLength)
 
                 ' Get check digit from last digit of the card number
-                nCheckDigit = CShort(VB6Wrapper.Mid(strCardNumber, CInt(lLength), CInt(1)))
+                nCheckDigit = CShort(VB6Wrapper.Mid(strCardNumber, lLength, 1))
                 ' Starting at 1 means the first flip inside the loop gives 2. The digit next
                 ' to the check digit is therefore doubled, and the weights then alternate 1,
                 ' 2, 1, 2 towards the left.
@@ -196,7 +196,7 @@ Class TPRCardChecks
                     ' Worked case 79927398713: from the right, the weighted digits reduce to
                     ' 2,7,7,9,6,7,4,9,9,7. Their sum is 67, and 10 - (67 Mod 10) = 3, which
                     ' equals the check digit, so the number passes.
-                    nProduct(i - 1) = CShort(CShort(VB6Wrapper.Mid(strCardNumber, i, CInt(1))) * nFactor)
+                    nProduct(i - 1) = CShort(CShort(VB6Wrapper.Mid(strCardNumber, i, 1)) * nFactor)
                     If (nProduct(i - 1) > 9) Then
                         ' A doubled digit is at most 18, so 1 plus its last digit gives its
                         ' digit sum. For example 7*2 = 14 adds 1+4 = 5, and 9*2 = 18 adds 9.
@@ -367,10 +367,10 @@ Class TPRCardChecks
             Else
 
                 ' Read the year from the first two numbers
-                nYear = CShort(VB6Wrapper.Mid(strStartDate, CInt(1), CInt(2)))
+                nYear = CShort(VB6Wrapper.Mid(strStartDate, 1, 2))
 
                 ' Read the month from the next two numbers
-                nMonth = CShort(VB6Wrapper.Mid(strStartDate, CInt(3), CInt(2)))
+                nMonth = CShort(VB6Wrapper.Mid(strStartDate, 3, 2))
 
                 'Initialise Day 
                 nDay = 1
@@ -386,12 +386,12 @@ Class TPRCardChecks
                 'Make sure we test the year against 60 before adding the
                 ' offset to the YY value. We were adding the century offset and then testing against 60!'
 
-                If CInt(nYear) <= CInt(60) Then
+                If CInt(nYear) <= 60 Then
                     ' This is the same 60 pivot as ExpiryDate: YY 00-60 maps to the 2000s and
                     ' 61-99 to the 1900s.
-                    nYear = CShort(CInt(2000) + nYear)
+                    nYear = CShort(2000 + nYear)
                 Else
-                    nYear = CShort(CInt(1900) + nYear)
+                    nYear = CShort(1900 + nYear)
                 End If
 
                 ' Setting up date made up of nYear, nMonth and nDay
@@ -434,7 +434,7 @@ Class TPRCardChecks
             ' an empty, non-numeric or wrong-length issue number apart.
             IssueNumber = 1
 
-            If VB6Wrapper.Len(strIssueNo) = CInt(0) Then
+            If VB6Wrapper.Len(strIssueNo) = 0 Then
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(115)
                 m_lErrorCode = 4100
             Else
@@ -525,10 +525,10 @@ Class TPRCardChecks
             ServiceCode = 1
 
             ' An empty service code is treated as a pass, with no changes to oTxInfo.
-            If VB6Wrapper.Len(strServiceCode) = CInt(0) Then
+            If VB6Wrapper.Len(strServiceCode) = 0 Then
                 ServiceCode = 0
 
-            ElseIf VB6Wrapper.Len(strServiceCode) <> CInt(3) Then
+            ElseIf VB6Wrapper.Len(strServiceCode) <> 3 Then
                 ' Any other length, or any non-numeric content, fails with 3300 before any
                 ' digit is read. In that case oTxInfo is left unchanged.
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(116)
