@@ -27,7 +27,7 @@ Friend Class TPROfflineStatus
 	End Sub
 
 	Public Sub GetCurrentSettings(ByVal strConfigFileLocation As String)
-        Dim x As New XmlSerializer(GetType(TOfflineStatus))
+        Dim serializer As New XmlSerializer(GetType(TOfflineStatus))
 
 		Try
 			' The file name is appended directly, so the location must end with a path separator.
@@ -35,13 +35,13 @@ Friend Class TPROfflineStatus
                 ResetSettings(strConfigFileLocation)
             Else
                 Dim reader As TextReader = File.OpenText(strConfigFileLocation & STATUS_FILE)
-                Dim p As TOfflineStatus = CType(x.Deserialize(reader), TOfflineStatus)
-                m_lValue = CInt(p.lOfflineValue)
-                m_lNumTransactions = CInt(p.lNumOfflineTransactions)
-                m_strStartTime = p.strOfflineStartDate
-                p = Nothing
+                Dim offlineStatus As TOfflineStatus = CType(serializer.Deserialize(reader), TOfflineStatus)
+                m_lValue = CInt(offlineStatus.lOfflineValue)
+                m_lNumTransactions = CInt(offlineStatus.lNumOfflineTransactions)
+                m_strStartTime = offlineStatus.strOfflineStartDate
+                offlineStatus = Nothing
                 reader.Close()
-                x = Nothing
+                serializer = Nothing
             End If
 		Catch e As Exception
 		End Try
@@ -50,46 +50,46 @@ Friend Class TPROfflineStatus
 	
 	Public Sub SetSettings(ByVal strConfigFileLocation As String, ByVal lValue As Integer, ByVal lNoTransactions As Integer, Optional ByVal strStartTime As String = "")
 	
-        Dim x As New XmlSerializer(GetType(TOfflineStatus))
+        Dim serializer As New XmlSerializer(GetType(TOfflineStatus))
         Dim writer As TextWriter
         Dim reader As TextReader
-        Dim p As New TOfflineStatus
+        Dim offlineStatus As New TOfflineStatus
 
 		Try
             ' The file must already exist. Otherwise the exception is swallowed and nothing is
             ' saved.
             reader = File.OpenText(strConfigFileLocation & STATUS_FILE)
-            p = CType(x.Deserialize(reader), TOfflineStatus)
+            offlineStatus = CType(serializer.Deserialize(reader), TOfflineStatus)
             reader.Close()
-            p.lOfflineValue = lValue
-            p.lNumOfflineTransactions = lNoTransactions
+            offlineStatus.lOfflineValue = lValue
+            offlineStatus.lNumOfflineTransactions = lNoTransactions
             'new field - offline start date
-            If p.strOfflineStartDate = "" Then
-                p.strOfflineStartDate = strStartTime
+            If offlineStatus.strOfflineStartDate = "" Then
+                offlineStatus.strOfflineStartDate = strStartTime
             End If
 
             writer = File.CreateText(strConfigFileLocation & STATUS_FILE)
-            x.Serialize(writer, p)
+            serializer.Serialize(writer, offlineStatus)
             writer.Close()
-            x = Nothing
+            serializer = Nothing
         Catch e As Exception
         End Try
 
     End Sub
 
 	Public Sub ResetSettings(ByVal strConfigFileLocation As String)
-        Dim x As New XmlSerializer(GetType(TOfflineStatus))
+        Dim serializer As New XmlSerializer(GetType(TOfflineStatus))
         Dim writer As TextWriter
-        Dim p As New TOfflineStatus
+        Dim offlineStatus As New TOfflineStatus
 
         Try
-            p.lOfflineValue = 0
-            p.lNumOfflineTransactions = 0
+            offlineStatus.lOfflineValue = 0
+            offlineStatus.lNumOfflineTransactions = 0
             'new field - offline start date
-            p.strOfflineStartDate = ""
+            offlineStatus.strOfflineStartDate = ""
 
             writer = File.CreateText(strConfigFileLocation & STATUS_FILE)
-            x.Serialize(writer, p)
+            serializer.Serialize(writer, offlineStatus)
             writer.Close()
         Catch e As Exception
         End Try
