@@ -53,7 +53,7 @@ Partial Friend Class TPROfflineTransaction
         Dim strErrorMessage As String = ""
 
         Dim lErrorCode As Integer
-        Dim bl_Transaction As Boolean
+        Dim bAllowFallback As Boolean
 
         Dim lReturn As Integer
 
@@ -95,7 +95,7 @@ Partial Friend Class TPROfflineTransaction
 
                 ' A nonzero return skips the state machine altogether. lRetValue stays 1 and
                 ' the error is mapped below.
-                lReturn = ProcessFallbackRequest(lRequestType, oTxInfo, bl_Transaction, False)
+                lReturn = ProcessFallbackRequest(lRequestType, oTxInfo, bAllowFallback, False)
 
             End If
 
