@@ -21,7 +21,7 @@ Friend Class TPrFuelcardChecks
     Private Const SC_EXPIRYDATE As Short = 2
 
     'Fuel Card Checks (Petrol)
-    Private Const PC_SWIPEDMILAGE As Short = 1
+    Private Const PC_SWIPEDMILEAGE As Short = 1
     Private Const PC_SWIPEDREG As Short = 2
     Private Const PC_SWIPEDADDCARD As Short = 4
     Private Const PC_CHANGECARDTYPE As Short = 8
@@ -29,7 +29,7 @@ Friend Class TPrFuelcardChecks
     Private Const PC_RELEASECODE As Short = 64
     Private Const PC_LOCALACCOUNT As Short = 128
     Private Const PC_REGNUMBER As Short = 256
-    Private Const PC_KEYEDMILAGE As Short = 512
+    Private Const PC_KEYEDMILEAGE As Short = 512
     Private Const PC_KEYEDREGNUMBER As Short = 1024
     Private Const PC_GETCODING As Short = 2048
     Private Const PC_BPLOCALCARD As Short = 16384
@@ -55,10 +55,10 @@ Friend Class TPrFuelcardChecks
     Private Const PC_OIL As Short = 2
     Private Const PC_SHOP As Short = 4
     Private Const PC_WASH As Short = 8
-    Private Const PC_MAINTANCE As Short = 16
+    Private Const PC_MAINTENANCE As Short = 16
     Private Const PC_DIESEL As Short = 32
 
-    Private Const PC_CHECKFEUL As Short = 1
+    Private Const PC_CHECKFUEL As Short = 1
     Private Const PC_CHECKOIL As Short = 2
     Private Const PC_CHECKSHOP As Short = 4
     Private Const PC_CHECKWASH As Short = 8
@@ -402,14 +402,14 @@ Friend Class TPrFuelcardChecks
                                     End If
 
                                     'Check if km requirement at enquiry stage
-                                    If (lFuelChecksBitmap And PC_KEYEDMILAGE) And oTxInfo.lDataEntry =
+                                    If (lFuelChecksBitmap And PC_KEYEDMILEAGE) And oTxInfo.lDataEntry =
                                            PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED Then
                                         ' Bit 64 asks for mileage. The authorisation stage rejects
                                         ' an odometer reading of 0 under the same flags.
                                         lDataFieldRequirements = lDataFieldRequirements Or 64
                                     End If
 
-                                    If (lFuelChecksBitmap And PC_SWIPEDMILAGE) And oTxInfo.lDataEntry =
+                                    If (lFuelChecksBitmap And PC_SWIPEDMILEAGE) And oTxInfo.lDataEntry =
                                         PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED Then
                                         lDataFieldRequirements = lDataFieldRequirements Or 64
                                     End If
@@ -814,7 +814,7 @@ Friend Class TPrFuelcardChecks
                                 End If
 
                                 'Check keyed mileage on keyed transaction
-                                If (Not bNoCardType) And (lFuelChecksBitmap And PC_KEYEDMILAGE) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED) Then
+                                If (Not bNoCardType) And (lFuelChecksBitmap And PC_KEYEDMILEAGE) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED) Then
                                     ' An odometer reading of 0 counts as not entered.
                                     If oTxInfo.lOdometerReading = 0 Then
                                         m_strErrorMessage = "Invalid milage"
@@ -849,7 +849,7 @@ Friend Class TPrFuelcardChecks
                                 End If
 
                                 'Check milage required for swipe transction
-                                If (Not bNoCardType) And (lFuelChecksBitmap And PC_SWIPEDMILAGE) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Then
+                                If (Not bNoCardType) And (lFuelChecksBitmap And PC_SWIPEDMILEAGE) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Then
                                     If (oTxInfo.lOdometerReading = 0) Then
                                         m_strErrorMessage = "Invalid milage"
                                         m_lErrorCode = 30229
