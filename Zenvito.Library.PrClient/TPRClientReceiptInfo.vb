@@ -32,8 +32,8 @@ Friend Class TPRClientReceiptInfo
     ''' The receipt separator divides the merchant part from the customer part. The field separator
     ''' divides the fields within one part.
     ''' </summary>
-    Const RECEIPT_SEPERATOR As String = "="
-    Const FIELD_SEPERATOR As String = ":"
+    Const RECEIPT_SEPARATOR As String = "="
+    Const FIELD_SEPARATOR As String = ":"
 
     ''' <summary>
     ''' Each field is named by its first letter. Letters are read without regard to case and always
@@ -79,7 +79,7 @@ Friend Class TPRClientReceiptInfo
                 m_bMerchantReceipt = False
                 m_bCustomerReceipt = False
             Else
-                iSepPos = VB6Wrapper.Instr(strReceiptInfo, RECEIPT_SEPERATOR)
+                iSepPos = VB6Wrapper.Instr(strReceiptInfo, RECEIPT_SEPARATOR)
                 ' With no "=", the whole string is the merchant part and there is no customer
                 ' receipt.
                 If iSepPos = 0 Then
@@ -247,7 +247,7 @@ Friend Class TPRClientReceiptInfo
             ExtractField = ""
 
             If VB6Wrapper.Len(strRecord) > 0 Then
-                iSepPos = VB6Wrapper.Instr(strRecord, FIELD_SEPERATOR)
+                iSepPos = VB6Wrapper.Instr(strRecord, FIELD_SEPARATOR)
                 If iSepPos > 0 Then
                     ExtractField = VB6Wrapper.Mid(strRecord, 1, iSepPos - 1)
                     strRecord = VB6Wrapper.Mid(strRecord, iSepPos + 1, -1)
@@ -283,37 +283,37 @@ Friend Class TPRClientReceiptInfo
                 End If
                 If m_bMerchIssueNo Then
                     ' ":" is written only between items, never before the first one.
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_ISSUENO
                     bBuiltItem = True
                 End If
                 If m_bMerchExpiryDate Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_EXPDATE
                     bBuiltItem = True
                 End If
                 If m_bMerchStartDate Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_STARTDATE
                     bBuiltItem = True
                 End If
                 If m_bMerchGratuity Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_GRATUITY
                     bBuiltItem = True
                 End If
                 If m_bMerchSignature Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_SIGNATURE
                     bBuiltItem = True
                 End If
                 If m_bMerchCustName Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_CUSTNAME
                     bBuiltItem = True
                 End If
                 If m_bMerchAuthSource Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_AUTHSOURCE
                     bBuiltItem = True
                 End If
@@ -323,9 +323,9 @@ Friend Class TPRClientReceiptInfo
             End If
 
             If m_bCustomerReceipt Then
-                strReceiptInfo = strReceiptInfo & RECEIPT_SEPERATOR
+                strReceiptInfo = strReceiptInfo & RECEIPT_SEPARATOR
                 ' With no merchant receipt, the output starts with "==".
-                If Not bBuiltItem Then strReceiptInfo = strReceiptInfo & RECEIPT_SEPERATOR
+                If Not bBuiltItem Then strReceiptInfo = strReceiptInfo & RECEIPT_SEPARATOR
                 bBuiltItem = False
                 If m_bCustPan Then
                     strReceiptInfo = strReceiptInfo & ID_PAN
@@ -336,37 +336,37 @@ Friend Class TPRClientReceiptInfo
                     bBuiltItem = True
                 End If
                 If m_bCustIssueNo Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_ISSUENO
                     bBuiltItem = True
                 End If
                 If m_bCustExpiryDate Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_EXPDATE
                     bBuiltItem = True
                 End If
                 If m_bCustStartDate Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_STARTDATE
                     bBuiltItem = True
                 End If
                 If m_bCustGratuity Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_GRATUITY
                     bBuiltItem = True
                 End If
                 If m_bCustSignature Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_SIGNATURE
                     bBuiltItem = True
                 End If
                 If m_bCustCustName Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_CUSTNAME
                     bBuiltItem = True
                 End If
                 If m_bCustAuthSource Then
-                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPERATOR
+                    If bBuiltItem Then strReceiptInfo = strReceiptInfo & FIELD_SEPARATOR
                     strReceiptInfo = strReceiptInfo & ID_AUTHSOURCE
                 End If
             End If
