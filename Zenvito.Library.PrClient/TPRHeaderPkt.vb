@@ -295,7 +295,7 @@ Friend Class TPRHeaderPkt
             strFields(FLDID_PROTOCOLVER) = GetProtocolVersion(m_lPacketType, bForceSmPacket)
             strFields(FLDID_PACKETLEN) = CStr(m_lPayloadLength)
             strFields(FLDID_PACKETTYPE) = GetPacketTypeIDStr(m_lPacketType)
-            strFields(FLDID_PACKETDIR) = GetPacketDirectrionStr(m_lPacketDirection)
+            strFields(FLDID_PACKETDIR) = GetPacketDirectionStr(m_lPacketDirection)
             strFields(FLDID_ATTEMPT) = CStr(m_lAttempt)
             strFields(FLDID_ERRORCODE) = CStr(m_lPktErrorCode)
             strFields(FLDID_CLIENTID) = m_strClientID
@@ -400,12 +400,12 @@ Friend Class TPRHeaderPkt
     ''' Every value other than REQUEST is written as "P". Reading maps everything other than "Q"
     ''' back to RESPONSE, so the round trip is stable.
     ''' </summary>
-    Private Function GetPacketDirectrionStr(ByVal lType As PRHEADERPKT_PACKETDIRECTION) As String
+    Private Function GetPacketDirectionStr(ByVal lType As PRHEADERPKT_PACKETDIRECTION) As String
         Select Case lType
             Case PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
-                GetPacketDirectrionStr = PKTDIR_REQUEST
+                GetPacketDirectionStr = PKTDIR_REQUEST
             Case Else
-                GetPacketDirectrionStr = PKTDIR_RESPONSE
+                GetPacketDirectionStr = PKTDIR_RESPONSE
         End Select
     End Function
 

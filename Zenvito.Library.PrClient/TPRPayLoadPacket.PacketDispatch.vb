@@ -84,10 +84,10 @@ Partial Friend Class TPRPayLoadPacket
 
     ''' <summary>
     ''' Matching is exact and case-sensitive, so "i" or "I " fall through. Nothing and unknown
-    ''' letters give NOTRECURRING. This is the inverse of GetRecurrringPaymentStr, and
+    ''' letters give NOTRECURRING. This is the inverse of GetRecurringPaymentStr, and
     ''' NOTRECURRING round-trips through "".
     ''' </summary>
-    Private Function GetRecurrringPaymentId(ByVal paymentType As String) As PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT
+    Private Function GetRecurringPaymentId(ByVal paymentType As String) As PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT
         Dim paymentIdentifier As PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT = PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT.PRTRANSINFO_TFS_NOTRECURRING
 
         If paymentType IsNot Nothing Then
@@ -104,10 +104,10 @@ Partial Friend Class TPRPayLoadPacket
     End Function
 
     ''' <summary>
-    ''' NOTRECURRING and any unlisted value give "", which GetRecurrringPaymentId maps back to
+    ''' NOTRECURRING and any unlisted value give "", which GetRecurringPaymentId maps back to
     ''' NOTRECURRING.
     ''' </summary>
-    Private Function GetRecurrringPaymentStr(ByVal paymentType As PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT) As String
+    Private Function GetRecurringPaymentStr(ByVal paymentType As PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT) As String
         Dim paymentIdentifier As String = ""
         Select Case paymentType
             Case PRClientTransInfo.PRTRANSINFO_RECURRINGPAYMENT.PRTRANSINFO_TFS_FIRSTPAYMENTFUTURERECURRING

@@ -301,7 +301,7 @@ Partial Friend Class TPRPayLoadPacket
                 arrFields(74) = oTxInfo.ClientBatchNumber
             End If
             If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_2 Then
-                arrFields(75) = GetRecurrringPaymentStr(oTxInfo.RecurringPayment)
+                arrFields(75) = GetRecurringPaymentStr(oTxInfo.RecurringPayment)
                 arrFields(76) = oTxInfo.DigitalWallet
             End If
             If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_5 Then
