@@ -1365,8 +1365,8 @@ Friend Class TPayRouterComms
     ''' Callers use only outPacket.
     ''' </summary>
     Private Function SanitisePacket(ByVal inPacket As String, ByRef outPacket As String) As Integer
-        Dim PayRoutPkt As New TPRPayLoadPacket(_session)
-        Call PayRoutPkt.ObscureSensitiveDataInPacket(inPacket, False)
+        Dim oPayLoadPacket As New TPRPayLoadPacket(_session)
+        Call oPayLoadPacket.ObscureSensitiveDataInPacket(inPacket, False)
         outPacket = inPacket
     End Function
 
