@@ -199,11 +199,11 @@ Friend Class TPRClientEncrypt
 			If lEncryptionType <> PRENCRYPT_ENCRYPTIONTYPES.PRENCRYPT_TYPE_NOENCRYPTION Then
 				' With no comma InStr gives 0, so Mid is asked for length -1 and throws. The Catch
 				' then returns RTN_ERROR with 30000.
-				Dim itmp As Short = InStr(strInPacket, ",")
-                sPktParts(0) = Trim(Mid(strInPacket, 1, itmp - 1))
+				Dim iCommaPos As Short = InStr(strInPacket, ",")
+                sPktParts(0) = Trim(Mid(strInPacket, 1, iCommaPos - 1))
                 ' Everything after the first comma is ciphertext, so any later commas stay part of
                 ' it.
-                sPktParts(1) = Mid(strInPacket, itmp + 1)
+                sPktParts(1) = Mid(strInPacket, iCommaPos + 1)
 
                 ' Only the tag selects this path. Other packets are decrypted according to the
                 ' lEncryptionType passed in, not their tag.
