@@ -15,7 +15,7 @@ Public Class PRClientClearFallback
     ''' <returns>0 or PR_SUCCESS on success, otherwise an error number</returns>
     Public Function ClearFallback() As Integer
         ' Returns 1 on failure and PR_SUCCESS otherwise.
-        Dim clearFallback_ As Integer
+        Dim returnValue As Integer
 
         Dim strTmpPkt As String = ""
         Dim strTmpPayload As String = ""
@@ -24,7 +24,7 @@ Public Class PRClientClearFallback
 
         Try
             '--- presume failure
-            clearFallback_ = 1
+            returnValue = 1
 
             '--- create CPRHeaderPkt object for rest of function
             Dim objHeaderPkt As New TPRHeaderPkt(_session)
@@ -117,21 +117,21 @@ Public Class PRClientClearFallback
             End If
 
             '--- success
-            clearFallback_ = PayRouter.PR_SUCCESS
+            returnValue = PayRouter.PR_SUCCESS
 
 Cleanup:
             ' Exceptions skip this log. They are reported only through strErrorMessage and
             ' lErrorCode, with code 30000.
-            If clearFallback_ = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
+            If returnValue = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         Catch excep As Exception
 
             m_strErrorMessage = "PRClienClearFallback() Failed - " & excep.Message
             m_lErrorCode = 30000
-            clearFallback_ = 1
+            returnValue = 1
 
         End Try
 
-        Return clearFallback_
+        Return returnValue
     End Function
 
     ''' <summary>
@@ -141,11 +141,11 @@ Cleanup:
     ''' <returns>0 on success, otherwise an error number</returns>
     Private Function BuildPacket(ByRef strPacket As String) As Integer
         ' The payload carries only the clear-fallback flag and an empty PRClientTransInfo.
-        Dim buildPacket_ As Integer
+        Dim returnValue As Integer
 
         Try
             '--- presume failure
-            buildPacket_ = 1
+            returnValue = 1
 
             '--- create packet objects for rest of function
             Dim objPayloadPacket As New TPRPayLoadPacket(_session)
@@ -166,20 +166,20 @@ Cleanup:
             End If
 
             '--- success
-            buildPacket_ = PayRouter.PR_SUCCESS
+            returnValue = PayRouter.PR_SUCCESS
 
-' Nothing runs here. On the failure path buildPacket_ stays 1 and the error fields are already
+' Nothing runs here. On the failure path returnValue stays 1 and the error fields are already
 ' set.
 Cleanup:
         Catch excep As Exception
 
             m_strErrorMessage = "PRClientClearFallback.ClearFallback() Failed - " & excep.Message
             m_lErrorCode = 30000
-            buildPacket_ = 1
+            returnValue = 1
 
         End Try
 
-        Return buildPacket_
+        Return returnValue
 
     End Function
 
