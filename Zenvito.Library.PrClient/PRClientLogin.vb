@@ -169,13 +169,13 @@ Public Class PRClientLogin
     Private Const PRIV_SWIPEENTRY As Short = 32
     Private Const PRIV_DIPPEDENTRY As Short = 64
     Private Const PRIV_GRATUITYCLIENTONLY As Short = 128
-    Private Const PRIV_GRATUOTYALL As Short = 256
+    Private Const PRIV_GRATUITYALL As Short = 256
     Private Const PRIV_REPORTCLIENTONLY As Short = 512
     Private Const PRIV_REPORTALL As Short = 1024
     Private Const PRIV_ARCHIVEDATABASE As Short = 2048
     Private Const PRIV_BATCHUPLOAD As Short = 4096
     Private Const PRIV_BATCHENQUIRYCLIENTONLY As Short = 8192
-    Private Const PRIV_BATCHENQQUIRYALL As Short = 16384
+    Private Const PRIV_BATCHENQUIRYALL As Short = 16384
     ''' <summary>
     ''' From here the masks are Integer because 32768 is one past Short.MaxValue (32767). The Short
     ''' constants above widen to Integer when And-ed with m_lPrivileges.
@@ -762,7 +762,7 @@ Public Class PRClientLogin
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_GRATUITYCLIENTONLY
                     ClientPrivilege = CBool(m_lPrivileges And PRIV_GRATUITYCLIENTONLY)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_GRATUOTYALL
-                    ClientPrivilege = CBool(m_lPrivileges And PRIV_GRATUOTYALL)
+                    ClientPrivilege = CBool(m_lPrivileges And PRIV_GRATUITYALL)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_REPORTCLIENTONLY
                     ClientPrivilege = CBool(m_lPrivileges And PRIV_REPORTCLIENTONLY)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_REPORTALL
@@ -774,7 +774,7 @@ Public Class PRClientLogin
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_BATCHENQUIRYCLIENTONLY
                     ClientPrivilege = CBool(m_lPrivileges And PRIV_BATCHENQUIRYCLIENTONLY)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_BATCHENQQUIRYALL
-                    ClientPrivilege = CBool(m_lPrivileges And PRIV_BATCHENQQUIRYALL)
+                    ClientPrivilege = CBool(m_lPrivileges And PRIV_BATCHENQUIRYALL)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_CLIENTCONFIGURATION
                     ClientPrivilege = CBool(m_lPrivileges And PRIV_CLIENTCONFIGURATION)
                 Case PRLOGIN_PRIVILEGES.PRLOGIN_PRIV_CONFIRMTRANSCLIENTONLY
@@ -970,7 +970,7 @@ Public Class PRClientLogin
                 Case PRClientParms.PRPARMS_LOCALPRIVILEGE.PRPARMS_LP_SELF
                     m_lPrivileges = m_lPrivileges Or PRIV_GRATUITYCLIENTONLY
                 Case PRClientParms.PRPARMS_LOCALPRIVILEGE.PRPARMS_LP_ALL
-                    m_lPrivileges = m_lPrivileges Or PRIV_GRATUOTYALL
+                    m_lPrivileges = m_lPrivileges Or PRIV_GRATUITYALL
             End Select
 
             Select Case _session.Parameters.lLocalPrivReport
@@ -984,7 +984,7 @@ Public Class PRClientLogin
                 Case PRClientParms.PRPARMS_LOCALPRIVILEGE.PRPARMS_LP_SELF
                     m_lPrivileges = m_lPrivileges Or PRIV_BATCHENQUIRYCLIENTONLY
                 Case PRClientParms.PRPARMS_LOCALPRIVILEGE.PRPARMS_LP_ALL
-                    m_lPrivileges = m_lPrivileges Or PRIV_BATCHENQQUIRYALL
+                    m_lPrivileges = m_lPrivileges Or PRIV_BATCHENQUIRYALL
             End Select
 
             Select Case _session.Parameters.lLocalPrivSearchTransaction

@@ -383,7 +383,7 @@ Partial Public Class PRClientParms
                             m_lBarcodeInterval = TextUtils.ConvertToInt(Trim(xmlNodeList(0).ChildNodes(CInt(itemCount)).InnerText))
 
                         Case UCase(ITEM_TERMINALINSTRUCTIONTIMEOUT)
-                            m_terminalInstrctionTimeOut = TextUtils.ConvertToInt(Trim(xmlNodeList(0).ChildNodes(CInt(itemCount)).InnerText))
+                            m_terminalInstructionTimeOut = TextUtils.ConvertToInt(Trim(xmlNodeList(0).ChildNodes(CInt(itemCount)).InnerText))
 
                     End Select
                 Next

@@ -282,7 +282,7 @@ Partial Public Class PRClientParms
         m_lLastUpdateTime = 0
         ' Unlike the other Boolean settings here, the PED beep starts switched on.
         m_bPedBeep = True
-        m_terminalInstrctionTimeOut = 0
+        m_terminalInstructionTimeOut = 0
         m_strRemoveCardTransErrorMessage = ""
 
 

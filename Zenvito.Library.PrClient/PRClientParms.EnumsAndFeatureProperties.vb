@@ -974,10 +974,10 @@ Partial Public Class PRClientParms
 
     Public Property lTerminalInstrctionTimeOut() As Integer
         Get
-            Return m_terminalInstrctionTimeOut
+            Return m_terminalInstructionTimeOut
         End Get
         Set(ByVal value As Integer)
-            m_terminalInstrctionTimeOut = value
+            m_terminalInstructionTimeOut = value
         End Set
     End Property
 

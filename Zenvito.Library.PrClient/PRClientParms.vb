@@ -416,7 +416,7 @@ Partial Public Class PRClientParms
     Private m_lCardTokenTimeout As Long
     Private m_lPaymentTimeout As Integer
     Private m_lBarcodeInterval As Integer
-    Private m_terminalInstrctionTimeOut As Integer
+    Private m_terminalInstructionTimeOut As Integer
 
     'INTERNAL USE : Log File Settings
     Private m_strLogFilePath As String

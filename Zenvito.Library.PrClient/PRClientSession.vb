@@ -367,11 +367,11 @@ Public Class PRClientSession
                 'first entry !
                 m_strCardHolderTlvData = strTlvData
             End If
-            RemoveDuplicteEntriesFromTlvData()
+            RemoveDuplicateEntriesFromTlvData()
         End If
     End Sub
 
-    Private Sub RemoveDuplicteEntriesFromTlvData()
+    Private Sub RemoveDuplicateEntriesFromTlvData()
         If m_strCardHolderTlvData.Length > 0 Then
             Dim str As String = ""
             Dim strArray() As String

@@ -2192,7 +2192,7 @@ LocalError:
     Private Function CheckIfPayRouterInStandin(ByRef oTxInfo As PRClientTransInfo) As Long
         Dim lReturnValue As Long
         Dim lActionResult As Long
-        Dim oStancInCheck As TPRClientStandInCheck
+        Dim oStandInCheck As TPRClientStandInCheck
 
         Try
 
@@ -2200,19 +2200,19 @@ LocalError:
 
             ' Check if we are using standin for this transaction
             If _session.Parameters.bStandInCheck Then
-                oStancInCheck = New TPRClientStandInCheck(_session)
+                oStandInCheck = New TPRClientStandInCheck(_session)
 
-                lActionResult = oStancInCheck.DoStandInCheck(oTxInfo, "", "")
+                lActionResult = oStandInCheck.DoStandInCheck(oTxInfo, "", "")
                 Select Case lActionResult
                     Case TPRClientStandInCheck.STANDINCHECK_RETURNCODE.STANDINCHECK_RC_ERROR
-                        m_strErrorMessage = oStancInCheck.strErrorMessage
-                        m_lErrorCode = oStancInCheck.lErrorCode
+                        m_strErrorMessage = oStandInCheck.strErrorMessage
+                        m_lErrorCode = oStandInCheck.lErrorCode
                         TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                     Case TPRClientStandInCheck.STANDINCHECK_RETURNCODE.STANDINCHECK_RC_INSTANDIN
                         TPRClientLog.Logit("PayRouter is in standin", False)
                         ' Whatever StandInReConnect returns is passed straight back.
                         ' AuthTransaction proceeds only when this is 0.
-                        lReturnValue = _session.StandInReConnect(oTxInfo, oStancInCheck)
+                        lReturnValue = _session.StandInReConnect(oTxInfo, oStandInCheck)
                     Case TPRClientStandInCheck.STANDINCHECK_RETURNCODE.STANDINCHECK_RC_NOTINSTANDIN
                         lReturnValue = RETURNCODE_SUCCEEDED
                 End Select

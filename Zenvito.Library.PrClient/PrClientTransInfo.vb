@@ -552,7 +552,7 @@ Public Class PRClientTransInfo
     Private m_bFuelBunkerCard As Boolean = False
     Private _additionalInfo As String = ""
     Private _deliveryNote As Boolean = False
-    Private _unEncyrptedId As String = ""
+    Private _unEncryptedId As String = ""
     Private _workOrder As String = ""
 
     ''' <summary>
@@ -2358,11 +2358,11 @@ Public Class PRClientTransInfo
     ''' </summary>
     Public Property UnEncryptedId() As String
         Get
-            Return _unEncyrptedId
+            Return _unEncryptedId
         End Get
         Set(ByVal value As String)
 
-            _unEncyrptedId = TextUtils.ConvertNothingToString(value)
+            _unEncryptedId = TextUtils.ConvertNothingToString(value)
         End Set
     End Property
     ''' <summary>
