@@ -125,14 +125,14 @@ Public Class PrClientDonationEnquiry
     ''' logged-in check, and the send uses the short timeout.
     ''' </summary>
     Public Function DonationEnquiry(ByVal saleAmount As String, ByVal currencyCode As String) As Integer
-        Dim exitFunction As Integer = RTN_ERR
+        Dim returnValue As Integer = RTN_ERR
 
         Dim payloadBuffer As String = ""
         Dim headerBuffer As String = ""
-        Dim tplBuffer As String = ""
+        Dim requestHeader As String = ""
         Dim responsePacket As String = ""
 
-        Dim helpToFollow As String = ""
+        Dim serverMessage As String = ""
 
         Try
             ' Build the transaction detail information
@@ -163,7 +163,7 @@ Public Class PrClientDonationEnquiry
                 headerPacket.strClientId = _session.GetCurrentClientID
                 headerPacket.strMerchantId = _session.GetCurrentMerchantID()
 
-                If headerPacket.BuildPacket(tplBuffer, False) <> RTN_OK Then
+                If headerPacket.BuildPacket(requestHeader, False) <> RTN_OK Then
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = headerPacket.strErrorMessage
                     _errorInfo.ErrorNumber = headerPacket.lErrorCode
@@ -171,7 +171,7 @@ Public Class PrClientDonationEnquiry
                 ' Send the request packet
                 ElseIf _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DONATIONENQUIRY, _
                                     TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_CARDENQUIRY, _
-                                    tplBuffer & _
+                                    requestHeader & _
                                     payloadBuffer, _
                                     headerBuffer, _
                                     responsePacket, False, Nothing) <> RTN_OK Then
@@ -192,14 +192,14 @@ Public Class PrClientDonationEnquiry
 
                             'Convert payload to error description
                             _errorInfo = New ErrorInfo
-                            ' On success helpToFollow receives the server's message text.
-                            If _session.BreakoutErrorMessage(responsePacket, helpToFollow) <> RTN_OK Then
+                            ' On success serverMessage receives the server's message text.
+                            If _session.BreakoutErrorMessage(responsePacket, serverMessage) <> RTN_OK Then
                                 _errorInfo.ErrorMessage = _session.strErrorMessage
                                 _errorInfo.ErrorNumber = _session.lErrorCode
                             Else
                                 ' Set error code and error message number
                                 _errorInfo.ErrorNumber = headerPacket.lPktErrorCode
-                                _errorInfo.ErrorMessage = helpToFollow
+                                _errorInfo.ErrorMessage = serverMessage
                             End If
 
                             'Perform any code translations (This is not v30+)
@@ -213,7 +213,7 @@ Public Class PrClientDonationEnquiry
                             'Take the response packet apart
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DONATIONENQUIRY
                             ' This is the only path that can return RTN_OK.
-                            exitFunction = BreakOutPayload(responsePacket)
+                            returnValue = BreakOutPayload(responsePacket)
                         Case Else
                             _errorInfo = New ErrorInfo
                             _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
@@ -223,7 +223,7 @@ Public Class PrClientDonationEnquiry
             End If
 
             ' log error code and message number
-            If exitFunction = RTN_ERR Then
+            If returnValue = RTN_ERR Then
                 ' Every failure branch above sets _errorInfo before reaching here, so it is
                 ' not Nothing.
                 TPRClientLog.LogErrorCodeAndMsg(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
@@ -236,7 +236,7 @@ Public Class PrClientDonationEnquiry
             Return RTN_ERR
         End Try
 
-        Return exitFunction
+        Return returnValue
     End Function
 
 #End Region
