@@ -820,14 +820,14 @@ Public Class PRClientLogin
     ''' branch must stay after the branches for later versions.
     ''' </summary>
     Public Function BreakOutPayload(ByVal strPayload As String) As PRLOGIN_LOGINRESPONSE
-        Dim lResponse(0) As String
+        Dim astrFields(0) As String
         Dim lFields As Short
         Dim lFieldNoValue As Integer = 0
 
         Try
             ' Starts as an error so that any early exit reports PRLOGIN_LR_ERROR.
             BreakOutPayload = PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_ERROR
-            Dim lCsvR As New CSVRecord()
+            Dim oCsvRecord As New CSVRecord()
 
             ' Find out how many delimiters there should be  
             If Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
@@ -855,7 +855,7 @@ Public Class PRClientLogin
             End If
 
             ' Break it out and check for errors
-            If lCsvR.BreakOutFields(lResponse, lFields, strPayload) <> 0 Then
+            If oCsvRecord.BreakOutFields(astrFields, lFields, strPayload) <> 0 Then
                 ' When the CSV cannot be split, the raw payload is put into the error message.
                 m_strErrorMessage = "Error breaking out login response payload packet - " & strPayload
                 m_lErrorCode = 30038
@@ -863,7 +863,7 @@ Public Class PRClientLogin
                 m_strErrorMessage = "Invalid number of fields in login response payload packet"
                 m_lErrorCode = 30039
             Else
-                Select Case lResponse(FLDID_RESPONSE)
+                Select Case astrFields(FLDID_RESPONSE)
                     Case RSP_LOGGEDIN
                         BreakOutPayload = PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_LOGGEDIN
                     Case RSP_INVALIDDATETIME
@@ -888,48 +888,48 @@ Public Class PRClientLogin
                 ' invalid password or an unknown code still overwrites the GMT date and time, the
                 ' privileges and the session values. Date and time are kept as sent, trimmed, with
                 ' no format check.
-                m_strGMTdate = Trim(lResponse(FLDID_GMTDATE))
-                m_strGMTtime = Trim(lResponse(FLDID_GMTTIME))
-                m_lPrivileges = TextUtils.ConvertToInt(Trim(lResponse(FLDID_PRIVILEGES)))
+                m_strGMTdate = Trim(astrFields(FLDID_GMTDATE))
+                m_strGMTtime = Trim(astrFields(FLDID_GMTTIME))
+                m_lPrivileges = TextUtils.ConvertToInt(Trim(astrFields(FLDID_PRIVILEGES)))
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_6 Then
-                    _posFeatures = TextUtils.ConvertToInt(lResponse(FLDID_POSFEATURES))
+                    _posFeatures = TextUtils.ConvertToInt(astrFields(FLDID_POSFEATURES))
                     _session.SetPosFeatures(_posFeatures)
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3 Then
-                    _privileges2 = TextUtils.ConvertToInt(lResponse(FLDID_PRIVILEGES2))
+                    _privileges2 = TextUtils.ConvertToInt(astrFields(FLDID_PRIVILEGES2))
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                     ' The same random data becomes both the session random data and the Ped
                     ' authentication data.
-                    _session.SetRandomData(lResponse(FLDID_RANDOMDATA1))
-                    _session.SetPedAuthenticationData(lResponse(FLDID_RANDOMDATA1))
-                    _session.SetKeySlotIndex(TextUtils.ConvertToInt(lResponse(FLDID_KEYSLOTINDEX)))
+                    _session.SetRandomData(astrFields(FLDID_RANDOMDATA1))
+                    _session.SetPedAuthenticationData(astrFields(FLDID_RANDOMDATA1))
+                    _session.SetKeySlotIndex(TextUtils.ConvertToInt(astrFields(FLDID_KEYSLOTINDEX)))
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_0 Then
-                    _terminalInstructionTrigger = lResponse(FLDID_TERMINALINSTRUCTIONTRIGGER)
+                    _terminalInstructionTrigger = astrFields(FLDID_TERMINALINSTRUCTIONTRIGGER)
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
-                    _onlinePinIndex = TextUtils.ConvertToInt(lResponse(FLDID_ONLINEPININDEX))
+                    _onlinePinIndex = TextUtils.ConvertToInt(astrFields(FLDID_ONLINEPININDEX))
                     _session.SetOnlinePinIndex(_onlinePinIndex)
                 End If
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_9 Then
-                    _posfeatures2 = TextUtils.ConvertToInt(lResponse(FLDID_POSFEATURES2))
+                    _posfeatures2 = TextUtils.ConvertToInt(astrFields(FLDID_POSFEATURES2))
                 End If
 
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_7 Then
-                    _session.SupportedCardSchemes = lResponse(FLDID_SUPPORTEDCARDSCHEMES)
+                    _session.SupportedCardSchemes = astrFields(FLDID_SUPPORTEDCARDSCHEMES)
                 End If
 
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_9 Then
-                    _session.CardSchemePinSlots = lResponse(FLDID_CARDSCHEMEPINSLOTS)
+                    _session.CardSchemePinSlots = astrFields(FLDID_CARDSCHEMEPINSLOTS)
                 End If
 
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_6 Then
-                    _merchantFlags = TextUtils.ConvertToInt(lResponse(FLDID_MERCHANTFLAGS))
+                    _merchantFlags = TextUtils.ConvertToInt(astrFields(FLDID_MERCHANTFLAGS))
                 End If
 
                 If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_5 Then
-                    _session.SupportedDataEntries = lResponse(FLDID_SUPPORTEDDATAENTRIES)
+                    _session.SupportedDataEntries = astrFields(FLDID_SUPPORTEDDATAENTRIES)
                 End If
 
             End If
