@@ -88,7 +88,7 @@ Public Class PrClientPedDonationPrompt
         Dim numDetectedFields As Integer
         Dim numExpectedFields As Integer
 
-        numExpectedFields = CInt(RESPONSE_FIELDCOUNT)
+        numExpectedFields = RESPONSE_FIELDCOUNT
 
         recordBreakOutTool.BreakOutFields(fieldData, numDetectedFields, payload)
 

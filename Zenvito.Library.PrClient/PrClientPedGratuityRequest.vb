@@ -83,7 +83,7 @@ Public Class PRClientPedGratuityRequest
         Dim numDetectedFields As Integer
         Dim numExpectedFields As Integer
 
-        numExpectedFields = CInt(RESPONSE_FIELDCOUNT_V1)
+        numExpectedFields = RESPONSE_FIELDCOUNT_V1
 
         recordBreakOutTool.BreakOutFields(fieldData, numDetectedFields, payload)
 
