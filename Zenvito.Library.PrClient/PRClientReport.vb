@@ -579,7 +579,7 @@ Public Class PRClientReport
         ' Generate a Report populates the member variables: m_strReportID,
         ' m_lNoReportLines and m_strReportExpiryDateTime.
         '
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
         Dim strPacketHeader As String = ""
         Dim strPacketPayLoad As String = ""
         Dim strReturnPacketHeader As String = ""
@@ -663,9 +663,9 @@ Public Class PRClientReport
                                         m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REPORT
-                                        ' This is the only path that sets bReturn to 0. Every
+                                        ' This is the only path that sets lReturn to 0. Every
                                         ' other branch of the request leaves it at 1.
-                                        bReturn = BreakOutReportPayload(strReturnPacketPayLoad)
+                                        lReturn = BreakOutReportPayload(strReturnPacketPayLoad)
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
@@ -686,26 +686,26 @@ Public Class PRClientReport
 
             ' The file is written only after the report exists on the gateway, because its line
             ' count and id are needed to fetch the lines.
-            If bReturn = 0 And bWriteReportToFile Then
+            If lReturn = 0 And bWriteReportToFile Then
                 ' Get and write all the report records, if necessary.
                 '
-                bReturn = WriteReportToFile(strReportFilePath, strReportFileName)
+                lReturn = WriteReportToFile(strReportFilePath, strReportFileName)
             End If
 
             ' Failures are logged here. An exception caught below sets the error fields but does
             ' not reach this call.
-            If (bReturn = 1) Then
+            If (lReturn = 1) Then
                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.GenerateReport() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        GenerateReport = bReturn
+        GenerateReport = lReturn
 
     End Function
 
@@ -718,7 +718,7 @@ Public Class PRClientReport
         ' The second function call to get each report record.
         ' Get Report Record populates the member variable: m_strReportRecord.
         '
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
         Dim strPacketHeader As String = ""
         Dim strPacketPayLoad As String = ""
         Dim strReturnPacketHeader As String = ""
@@ -802,7 +802,7 @@ Public Class PRClientReport
                                         m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_INFORMATION
-                                        bReturn = BreakOutReportInfoPayload(strReturnPacketPayLoad)
+                                        lReturn = BreakOutReportInfoPayload(strReturnPacketPayLoad)
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
@@ -818,7 +818,7 @@ Public Class PRClientReport
             ' After a successful fetch, m_strReportRecord may hold converted dates or verbose text
             ' rather than the raw gateway record. That converted form is what WriteReportToFile
             ' writes.
-            If (bReturn = 1) Then
+            If (lReturn = 1) Then
                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             Else
                 ' The scheme field depends on the report fields requested and order
@@ -832,11 +832,11 @@ Public Class PRClientReport
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.GetReportRecord() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        GetReportRecord = bReturn
+        GetReportRecord = lReturn
 
     End Function
 
@@ -856,7 +856,7 @@ Public Class PRClientReport
         Dim lCurReportLine As Integer
         Dim hOutputFileHandle As Integer
         Dim bOK As Boolean
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
         Dim strReportHeader As String = ""
 
         Try
@@ -918,7 +918,7 @@ Public Class PRClientReport
                         ' to delete a file that is still open.
                         objFileSystem.DeleteFile(strReportFilePath & strReportFileName)
                     Else
-                        bReturn = 0
+                        lReturn = 0
 
                     End If
 
@@ -929,11 +929,11 @@ Public Class PRClientReport
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.WriteReportToFile() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        WriteReportToFile = bReturn
+        WriteReportToFile = lReturn
 
     End Function
 
@@ -944,7 +944,7 @@ Public Class PRClientReport
         Dim objPayLoadPkt As CSVRecord
         Dim strFields() As String
         Dim fieldCount As Integer = 0	' 2.1.0 19/07/05 L19 - initialise field count
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
 
         Try
             objPayLoadPkt = New CSVRecord
@@ -1107,17 +1107,17 @@ Public Class PRClientReport
                 m_strErrorMessage = "Error building PayRouter Report Payload Packet"
                 m_lErrorCode = ERRNO_PRREPORT_BUILDPACKET
             Else
-                bReturn = 0
+                lReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        BuildReportPayload = bReturn
+        BuildReportPayload = lReturn
 
     End Function
 
@@ -1129,7 +1129,7 @@ Public Class PRClientReport
         '
         Dim objPayLoadPkt As CSVRecord
         Dim strFields(2) As String
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
 
         Try
             objPayLoadPkt = New CSVRecord
@@ -1141,17 +1141,17 @@ Public Class PRClientReport
                 m_strErrorMessage = "Error building PayRouter Report Information Payload Packet"
                 m_lErrorCode = ERRNO_PRREPORT_BUILDINFOPACKET
             Else
-                bReturn = 0
+                lReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportInfoPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        BuildReportInfoPayload = bReturn
+        BuildReportInfoPayload = lReturn
 
     End Function
 
@@ -1162,7 +1162,7 @@ Public Class PRClientReport
         Dim objPayLoadPkt As CSVRecord
         Dim strFields(0) As String
         Dim lFieldsPresent As Short
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
 
         Try
             objPayLoadPkt = New CSVRecord
@@ -1180,17 +1180,17 @@ Public Class PRClientReport
                 m_strReportID = strFields(FLDID_RSPRPT_REPORTID)
                 m_lNoReportLines = TextUtils.ConvertToInt(strFields(FLDID_RSPRPT_NORPTLINES))
                 m_strReportExpiryDateTime = strFields(FLDID_RSPRPT_RPTEXPIRYDATE)
-                bReturn = 0
+                lReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BreakOutReportPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        BreakOutReportPayload = bReturn
+        BreakOutReportPayload = lReturn
 
     End Function
 
@@ -1201,7 +1201,7 @@ Public Class PRClientReport
         Dim objPayLoadPkt As CSVRecord
         Dim strFields(0) As String
         Dim lFieldsPresent As Short
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
 
         Try
             objPayLoadPkt = New CSVRecord
@@ -1233,17 +1233,17 @@ Public Class PRClientReport
                         m_strReportRecord = Mid(m_strReportRecord, 1, Len(m_strReportRecord) - 1)
                     End If
                 End If
-                bReturn = 0
+                lReturn = 0
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BreakOutReportInfoPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        BreakOutReportInfoPayload = bReturn
+        BreakOutReportInfoPayload = lReturn
 
     End Function
 
@@ -1417,7 +1417,7 @@ Public Class PRClientReport
         '
         Dim objCSVRecord As CSVRecord
         Dim strFields(0) As String
-        Dim bReturn As Integer = 1
+        Dim lReturn As Integer = 1
 
         Dim nHeaderFields As Short
 
@@ -1431,7 +1431,7 @@ Public Class PRClientReport
                 ' FindConvertableFieldsInReportBitmap and ConvertReportRecord.
                 If m_lReportFields = 0 Then
                     strRptHeader = RPT_DETAIL_HEADER
-                    bReturn = 0
+                    lReturn = 0
                 Else
                     ' Example: m_lReportFields = RPTFLD_TRANSTIME Or RPTFLD_SALEAMT, which is 1 Or
                     ' 1024 = 1025. That gives four names: Merchant ID, Client ID, Transaction Time
@@ -1662,21 +1662,21 @@ Public Class PRClientReport
                         m_strErrorMessage = "Error building Report Header"
                         m_lErrorCode = ERRNO_PRREPORT_BUILDHEADER
                     Else
-                        bReturn = 0
+                        lReturn = 0
                     End If
                 End If
             Else
                 strRptHeader = RPT_SUMM_HEADER
-                bReturn = 0
+                lReturn = 0
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientReport.BuildReportHeader() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            bReturn = 1
+            lReturn = 1
 
         End Try
 
-        BuildReportHeader = bReturn
+        BuildReportHeader = lReturn
 
     End Function
 
