@@ -1039,7 +1039,7 @@ Public Class PRClientLogin
         Dim currentgmtDateTime As Date
         Dim strgmtDate As String
         Dim strgmtTime As String
-        Dim strCsvRecord As New CSVRecord
+        Dim oCsvRecord As New CSVRecord
         Dim intQuantityOfReqFields As Integer = 0
         Dim arrRequestFields() As String = {}
         Dim strHashDateTime As String = ""
@@ -1152,7 +1152,7 @@ Public Class PRClientLogin
                 arrRequestFields(RequestFields.FieldPrLocaleId) = _prLocaleId
             End If
 
-            strCsvRecord.BuildPacket(arrRequestFields, intQuantityOfReqFields, strOutPayload)
+            oCsvRecord.BuildPacket(arrRequestFields, intQuantityOfReqFields, strOutPayload)
 
             GetPayload = 0
 
@@ -1175,7 +1175,7 @@ Public Class PRClientLogin
         Dim currentgmtDateTime As Date
         Dim strgmtDate As String
         Dim strgmtTime As String
-        Dim strCsvRecord As New CSVRecord
+        Dim oCsvRecord As New CSVRecord
         Dim intQuantityOfReqFields As Integer = 0
         Dim arrRequestFields() As String = {}
         Dim strHashDateTime As String = ""
@@ -1270,7 +1270,7 @@ Public Class PRClientLogin
                 arrRequestFields(RequestFields.FieldPrLocaleId) = _prLocaleId
             End If
 
-            strCsvRecord.BuildPacket(arrRequestFields, intQuantityOfReqFields, strOutPayload)
+            oCsvRecord.BuildPacket(arrRequestFields, intQuantityOfReqFields, strOutPayload)
 
             GetPayload = 0
 
