@@ -23,8 +23,6 @@ Partial Public Class PRClientParms
            ByVal ipAddress1 As String, ByVal ipAddress2 As String, ByVal ipAddress3 As String, ByVal portNumber1 As Integer,
            ByVal portNumber2 As Integer, ByVal portNumber3 As Integer)
 
-        Const THIS_METHOD As String = "[UpdateConnectionInfoSection]"
-
         ' The ports are value types and cannot be Nothing, so only the string arguments are
         ' checked. Empty strings pass this check and are written as empty elements. Or
         ' evaluates every operand, which does no harm here because each is a plain Nothing
@@ -107,8 +105,6 @@ Partial Public Class PRClientParms
     ''' </summary>
     Public Sub UpdateConfigurationFolders(ByVal configFileLocation As String, ByVal configFileName As String, ByVal newConfigFolder As String)
 
-        Const THIS_METHOD As String = "[UpdateConfigurationFolders]"
-
         ' Empty strings pass this check, so an empty newConfigFolder is written into all six
         ' elements.
         If (configFileLocation Is Nothing) Or
@@ -166,8 +162,6 @@ Partial Public Class PRClientParms
     ''' object's own flag is not changed.
     ''' </summary>
     Public Sub UpdateClientInfoSection(ByVal configFileLocation As String, ByVal configFileName As String, ByVal automaticDcc As Boolean)
-
-        Const THIS_METHOD As String = "[UpdateClientInfoSection]"
 
         If (configFileLocation Is Nothing) Or
            (configFileName Is Nothing) Then

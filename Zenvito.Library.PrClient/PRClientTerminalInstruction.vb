@@ -16,8 +16,6 @@ Public Class PRClientTerminalInstruction
 
   Public Function GetTerminalInstruction() As Integer
 
-    Const PG_NAME = "PRClientTerminalInstruction.GetTerminalInstruction"
-
     Dim lFuncResult As Integer
     Dim sHeaderPkt As String = ""
     Dim sPayLoadPkt As String = ""

@@ -184,8 +184,6 @@ Public Class PRClientTerminateClient
   ''' </summary>
   Private Function BreakOutPayLoad(ByVal strPayLoad As String) As Integer
 
-    Const PG_NAME As String = "PRClientTerminateClient.BreakOutPayload"
-
     Dim lFuncResult As Integer
     Dim asFields(0) As String
     Dim nFldCnt As Short
