@@ -75,7 +75,6 @@ Partial Public Class PRClientParms
             ' according to the field it sets.
             If xmlNodeList.Count > 0 Then
                 For itemCount = 0 To xmlNodeList(0).ChildNodes.Count - 1
-                    Dim strNodeName = xmlNodeList(0).ChildNodes(CInt(itemCount)).Name
 
                     Select Case Trim(UCase(xmlNodeList(0).ChildNodes(CInt(itemCount)).Name))
                         Case UCase(ITEM_CLIENTID)

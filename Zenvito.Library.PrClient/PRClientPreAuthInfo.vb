@@ -221,7 +221,6 @@ Public Class PRClientPreAuthInfo
         Dim lStatus As Integer
 
         Dim strHeaderPkt As String = ""
-        Dim strPayloadPkt As String = ""
         Dim strReqPayLoad As String = ""
         Dim strResponsePacket As String = ""
         Dim strResponsePayload As String = ""

@@ -569,7 +569,6 @@ Public Class PRClientTopUpEnquiry
     ''' </summary>
     Private Sub BreakOutStringToArray(ByRef strArray() As String, ByRef lFieldCount As Integer, ByVal strValue As String)
 
-        Dim strTmpValues(0) As String
         Dim lValues As Short
 
         Try
