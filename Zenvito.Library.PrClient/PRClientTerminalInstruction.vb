@@ -21,7 +21,7 @@ Public Class PRClientTerminalInstruction
     Dim sPayLoadPkt As String = ""
     Dim sPacket As String = ""
     Dim sResponsePkt As String = ""
-    Dim Payload As New PRClientTransInfo()
+    Dim oTxInfo As New PRClientTransInfo()
 
     Try
 
@@ -103,13 +103,13 @@ Public Class PRClientTerminalInstruction
 
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINALINSTRUCTION
 
-              If payLoadPacket.BreakOutPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPYLDPKT_PT_TERMINALINSTRUCTION, Payload, sResponsePkt, Nothing) <> 0 Then
+              If payLoadPacket.BreakOutPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPYLDPKT_PT_TERMINALINSTRUCTION, oTxInfo, sResponsePkt, Nothing) <> 0 Then
                 m_strErrorMessage = payLoadPacket.strErrorMessage
                 m_lErrorCode = payLoadPacket.lErrorCode
               Else
                 ' The trigger is updated only here. A failed call leaves the previous value in
                 ' place.
-                _terminalInstructionTrigger = Payload.TerminalInstructionType
+                _terminalInstructionTrigger = oTxInfo.TerminalInstructionType
 
                 lFuncResult = 0
               End If
