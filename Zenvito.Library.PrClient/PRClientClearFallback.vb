@@ -26,7 +26,7 @@ Public Class PRClientClearFallback
             '--- presume failure
             returnValue = 1
 
-            '--- create CPRHeaderPkt object for rest of function
+            '--- create TPRHeaderPkt object for rest of function
             Dim objHeaderPkt As New TPRHeaderPkt(_session)
 
             '--- check if we haven't created our communications object yet
@@ -184,7 +184,7 @@ Cleanup:
     End Function
 
     ''' <summary>
-    ''' Get the long descriptive error message relating to the last error. Refer to PR_ERROR codes in Payrouter.bas
+    ''' Get the long descriptive error message relating to the last error. Refer to PR_ERROR codes in PayRouter.vb
     ''' </summary>
     ''' <value>The current value of strErrorMessage</value>
     Public ReadOnly Property strErrorMessage() As String
