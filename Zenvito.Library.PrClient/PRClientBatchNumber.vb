@@ -22,11 +22,11 @@ Public Class PRClientBatchNumber
             Dim tw As TextWriter
             Dim cbn As ClientBatchNumber
 
-            Dim c As New FileSystem()
+            Dim oFs As New FileSystem()
 
             ' The name is appended by plain concatenation, so configFile must end with a path
             ' separator.
-            If c.DoesFileExist(configFile + FILENAME_CLIENTBATCH) = False Then
+            If oFs.DoesFileExist(configFile + FILENAME_CLIENTBATCH) = False Then
                 cbn = New ClientBatchNumber
                 cbn.StartBatchNo = 1
                 cbn.CurrentBatchNo = 1
@@ -64,10 +64,10 @@ Public Class PRClientBatchNumber
         Dim tr As TextReader
         Dim tw As TextWriter
         Dim cbn As New ClientBatchNumber
-        Dim c As New FileSystem()
+        Dim oFs As New FileSystem()
         Try
 
-            If c.DoesFileExist(configFile + FILENAME_CLIENTBATCH) = True Then
+            If oFs.DoesFileExist(configFile + FILENAME_CLIENTBATCH) = True Then
                 tr = File.OpenText(configFile + FILENAME_CLIENTBATCH)
                 Using tr
                     cbn = xs.Deserialize(tr)
