@@ -24,13 +24,13 @@ Public Class PRClientBulkCloudPaymentsStatus
     ''' </summary>
     Private Function BuildPayload(ByRef paymentInfo As PaymentInfo,
                                   ByRef payload As String) As Integer
-        Dim subFn = 1
+        Dim returnValue = 1
         Dim fields() As String
         Dim csvRec As CSVRecord
 
         If paymentInfo Is Nothing Or payload Is Nothing Then
             TPRClientLog.LogErrorCodeAndMsg(0, "Null value(s) passed")
-            Return subFn
+            Return returnValue
         End If
 
         ' The upper bound 4 gives five slots (indices 0 to 4), which must match the count of 5
@@ -46,8 +46,8 @@ Public Class PRClientBulkCloudPaymentsStatus
 
         csvRec.BuildPacket(fields, 5, payload)
 
-        subFn = 0
-        Return subFn
+        returnValue = 0
+        Return returnValue
     End Function
 
     ''' <summary>
@@ -56,7 +56,7 @@ Public Class PRClientBulkCloudPaymentsStatus
     ''' </summary>
     Private Function BreakoutPayload(ByRef paymentInfo As PaymentInfo,
                                      ByVal payload As String) As Integer
-        Dim subFn = 1
+        Dim returnValue = 1
         Dim fields() As String
         Dim fieldCount As Integer
         Dim csvRec As CSVRecord
@@ -65,7 +65,7 @@ Public Class PRClientBulkCloudPaymentsStatus
         ' ------------------------------
         If paymentInfo Is Nothing Or payload Is Nothing Then
             TPRClientLog.LogErrorCodeAndMsg(0, "Null value(s) passed")
-            Return subFn
+            Return returnValue
         End If
 
         ' The count starts at zero and the array starts empty, so the check below depends only
@@ -81,7 +81,7 @@ Public Class PRClientBulkCloudPaymentsStatus
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Too few fields in Payment Status response packet"
             _errorInfo.ErrorNumber = 30270
-            Return subFn
+            Return returnValue
         End If
 
         ' RecordCount goes through TextUtils.ConvertToInt. CloudPaymentData keeps the raw
@@ -89,8 +89,8 @@ Public Class PRClientBulkCloudPaymentsStatus
         paymentInfo.RecordCount = TextUtils.ConvertToInt(fields(0))
         paymentInfo.CloudPaymentData = fields(1)
 
-        subFn = 0
-        Return subFn
+        returnValue = 0
+        Return returnValue
     End Function
 
     ''' <summary>
@@ -99,7 +99,7 @@ Public Class PRClientBulkCloudPaymentsStatus
     ''' reply type leaves the failure value and sets ErrorInformation.
     ''' </summary>
     Public Function BulkCloudPaymentsStatus(ByRef paymentInfo As PaymentInfo) As Integer
-        Dim subFn = 1
+        Dim returnValue = 1
         Dim packet As TPRHeaderPkt
         Dim headerPacket As String = ""
         Dim paymentStatusPayload As String = ""
@@ -194,12 +194,12 @@ Public Class PRClientBulkCloudPaymentsStatus
                                     _errorInfo.ErrorMessage = "Connection to PayRouter closed"
                                     _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
-                                ' This is the only branch that can succeed. subFn takes the
+                                ' This is the only branch that can succeed. returnValue takes the
                                 ' result of BreakoutPayload.
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GETBULKCLOUDPAYMENTS
                                     ' Break out the response payload containing the
                                     ' responses
-                                    subFn = BreakoutPayload(paymentInfo, responsePayload)
+                                    returnValue = BreakoutPayload(paymentInfo, responsePayload)
 
                                 Case Else
                                     _errorInfo = New ErrorInfo
@@ -212,11 +212,11 @@ Public Class PRClientBulkCloudPaymentsStatus
             End If
 
             ' Failures are logged once here rather than in each branch.
-            If subFn = 1 Then
+            If returnValue = 1 Then
                 TPRClientLog.LogErrorCodeAndMsg(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
             End If
 
-            BulkCloudPaymentsStatus = subFn
+            BulkCloudPaymentsStatus = returnValue
 
         Catch ex As Exception
             _errorInfo = New ErrorInfo

@@ -20,26 +20,26 @@ Public Class PRClientGetDataFromPed
     End Sub
 
     Public Function GetCv2Entry(minimumLength As Integer, maximumLength As Integer) As Integer
-        Dim fn As Integer = 1
+        Dim returnValue As Integer = 1
 
         Dim getData As New TPRClientGetDataFromPed(_session)
 
         If getData.GetData(TPRClientGetDataFromPed.DataType.Cv2, minimumLength, maximumLength, 0) <> 0 Then
             Log(LogFileSeverity.WARNING, "Failed reading CV2 data", NO_ERROR, _errorInfo, -1)
-            Return fn
+            Return returnValue
         Else
             ' ReadData is replaced only on success. A failed read leaves the previous value in
             ' place.
             _readData = getData.ReadData
         End If
 
-        fn = 0
+        returnValue = 0
 
-        Return fn
+        Return returnValue
     End Function
 
     Public Function GetExpiryDate() As Integer
-        Dim fn As Integer = 1
+        Dim returnValue As Integer = 1
 
         Dim getData As New TPRClientGetDataFromPed(_session)
 
@@ -47,32 +47,32 @@ Public Class PRClientGetDataFromPed
         ' maximum length are both 4.
         If getData.GetData(TPRClientGetDataFromPed.DataType.ExpiryDate, 4, 4, 0) <> 0 Then
             Log(LogFileSeverity.WARNING, "Failed reading expiry date", NO_ERROR, _errorInfo, -1)
-            Return fn
+            Return returnValue
         Else
             _readData = getData.ReadData
         End If
 
-        fn = 0
+        returnValue = 0
 
-        Return fn
+        Return returnValue
     End Function
 
     Public Function GetCashback(minimumLength As Integer, maximumLength As Integer, maxValue As Integer) As Integer
-        Dim fn As Integer = 1
+        Dim returnValue As Integer = 1
 
         Dim getData As New TPRClientGetDataFromPed(_session)
 
         ' maxValue is passed through as the upper limit for the cashback entry.
         If getData.GetData(TPRClientGetDataFromPed.DataType.CashbackAmount, minimumLength, maximumLength, maxValue) <> 0 Then
             Log(LogFileSeverity.WARNING, "Failed reading cashback", NO_ERROR, _errorInfo, -1)
-            Return fn
+            Return returnValue
         Else
             _readData = getData.ReadData
         End If
 
-        fn = 0
+        returnValue = 0
 
-        Return fn
+        Return returnValue
     End Function
 
     Public ReadOnly Property ErrorInformation As ErrorInfo

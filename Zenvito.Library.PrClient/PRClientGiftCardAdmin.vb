@@ -163,7 +163,7 @@ Public Class PRClientGiftCardAdmin
                            ByVal strReferenceText As String,
                            Optional ByVal expiryDate As String = "") As Integer
 
-        Dim fn As Integer
+        Dim returnValue As Integer
         Dim packet As TPRHeaderPkt
         Dim strPayload As String = ""
         Dim strHeaderPkt As String = ""
@@ -173,7 +173,7 @@ Public Class PRClientGiftCardAdmin
         Try
             ' Starting at FAIL means every path that does not reach BreakOutPayLoad reports
             ' failure.
-            fn = FAIL
+            returnValue = FAIL
 
             'Create a new packet object
             'Populate it with the supplied data
@@ -258,7 +258,7 @@ Public Class PRClientGiftCardAdmin
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_GIFTCARDADMIN
                             ' This is the only path that can return SUCCEED.
-                            fn = BreakOutPayLoad(responsePayload)
+                            returnValue = BreakOutPayLoad(responsePayload)
 
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
@@ -268,16 +268,16 @@ Public Class PRClientGiftCardAdmin
             End If
 
             ' Failures are logged once here rather than in each branch.
-            If fn = FAIL Then
+            If returnValue = FAIL Then
                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.GiftcardAdmin() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            fn = FAIL
+            returnValue = FAIL
         End Try
-        Return fn
+        Return returnValue
     End Function
 
 
@@ -292,13 +292,13 @@ Public Class PRClientGiftCardAdmin
                                   ByVal strReferenceText As String,
                                   ByRef strPacket As String,
                                   ByVal expiryDate As String) As Integer
-        Dim fn As Integer
+        Dim returnValue As Integer
         Dim csvRecord As CSVRecord
         Dim arrFields() As String
         Dim fieldCount As Integer = 0
 
         Try
-            fn = FAIL
+            returnValue = FAIL
             csvRecord = New CSVRecord
 
             ' These version thresholds size the array and must match the checks below that
@@ -363,7 +363,7 @@ Public Class PRClientGiftCardAdmin
                 m_strErrorMessage = "Error building giftcard admin payload packet"
                 m_lErrorCode = ERRNO_PRGIFTCARDADMIN_BUILDPAYLOAD
             Else
-                fn = SUCCEED
+                returnValue = SUCCEED
             End If
 
             csvRecord = Nothing
@@ -371,9 +371,9 @@ Public Class PRClientGiftCardAdmin
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.BuildPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            fn = FAIL
+            returnValue = FAIL
         End Try
-        Return fn
+        Return returnValue
     End Function
 
     ''' <summary>
@@ -381,14 +381,14 @@ Public Class PRClientGiftCardAdmin
     ''' there are too few fields.
     ''' </summary>
     Private Function BreakOutPayLoad(ByVal strPacket As String) As Integer
-        Dim fn As Integer
+        Dim returnValue As Integer
         Dim csvRecord As CSVRecord
         Dim arrFields(0 To 0) As String
         Dim fieldsExpected As Integer = 0
         Dim fieldCount As Short
 
         Try
-            fn = FAIL
+            returnValue = FAIL
             csvRecord = New CSVRecord
 
             If Session.Parameters.lPrProtocolVersion.Version >= 23 Then
@@ -430,15 +430,15 @@ Public Class PRClientGiftCardAdmin
                     _merchantReferenceNumber = TextUtils.ConvertToInt(arrFields(FLDID_RSP_MERCHANTREFERENCENUMBER))
                 End If
 
-                fn = SUCCEED
+                returnValue = SUCCEED
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientGiftcardAdmin.BreakOutPayload() Failed - " & ex.Message
             m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
-            fn = FAIL
+            returnValue = FAIL
         End Try
-        Return fn
+        Return returnValue
     End Function
 
     '--------------------------------------------------------------------------------
