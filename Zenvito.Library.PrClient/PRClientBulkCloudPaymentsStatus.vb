@@ -77,10 +77,10 @@ Public Class PRClientBulkCloudPaymentsStatus
         csvRec.BreakOutFields(fields, fieldCount, payload)
 
         If fieldCount < FIELD_COUNT Then
-            TPRClientLog.LogErrorCodeAndMsg(30270, "Too few fields in Payment Status response packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_PRPAYMENTSTATUS_TOOFEWFIELDS, "Too few fields in Payment Status response packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Too few fields in Payment Status response packet"
-            _errorInfo.ErrorNumber = 30270
+            _errorInfo.ErrorNumber = ERRNO_PRPAYMENTSTATUS_TOOFEWFIELDS
             Return returnValue
         End If
 

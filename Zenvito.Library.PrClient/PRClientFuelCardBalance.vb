@@ -284,7 +284,7 @@ Public Class PRClientFuelCardBalance
             If oCSVBuilder.BuildPacket(strFields, lRequestCount, strPacket) <> 0 Then
                 ' Error
                 m_strErrorMessage = "Failed building fuel card balance payload"
-                m_lErrorCode = 30251
+                m_lErrorCode = ERRNO_FUELBALANCE_BUILDPAYLOAD
                 Exit Try
             End If
 
@@ -319,14 +319,14 @@ Public Class PRClientFuelCardBalance
 
             If (oCSVBreakout.BreakOutFields(strFields, lNoRecFlds, strPacket) <> 0) Then
                 m_strErrorMessage = "Failed breaking out fuel card balance payload"
-                m_lErrorCode = 30252
+                m_lErrorCode = ERRNO_FUELBALANCE_BREAKOUTPACKET
                 Exit Try
             End If
 
             ' Check no fields
             If (lNoRecFlds < FLDCNT_RSP) Then
                 m_strErrorMessage = "Too few fields in fuel card balacse response payload"
-                m_lErrorCode = 30253
+                m_lErrorCode = ERRNO_FUELBALANCE_TOOFEWFIELDS
                 Exit Try
             End If
 

@@ -102,7 +102,7 @@ Public Class PRClientGratuity
 
                ElseIf (Not _session.IsClientLoggedIn()) Then
                    m_strErrorMessage = "Client not currently logged into PayRouter"
-                   m_lErrorCode = 30006
+                   m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                ElseIf (_session.IsConnectionIntact("") <> 0) Then
                    m_strErrorMessage = _session.strErrorMessage
@@ -110,7 +110,7 @@ Public Class PRClientGratuity
 
                ElseIf (_session.InOfflineMode()) Then
                    m_strErrorMessage = "Offline mode not supported for this request type"
-                   m_lErrorCode = 30095
+                   m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                    'Build the Gratuity Payload
                ElseIf (BuildPayLoad(strPayLoadPacket) = 0) Then
@@ -241,7 +241,7 @@ Public Class PRClientGratuity
                'Create the packet fields to be sent in the payload
                If (oCSVRecord.BuildPacket(strFieldData, REQPKT_FLDCNT, strPacket) <> 0) Then
                    m_strErrorMessage = "Error building PayRouter Gratuity Payload Packet"
-                   m_lErrorCode = 30034
+                   m_lErrorCode = ERRNO_PRGRATUITY_BUILDPAYLOAD
                Else
                    nReturnValue = 0
                End If
@@ -275,11 +275,11 @@ Public Class PRClientGratuity
                'Break out the CSV record payload into its composit fields
                If (oCSVRecord.BreakOutFields(strFieldData, nFieldCount, strPacket) <> 0) Then
                    m_strErrorMessage = "Error breaking out PayRouter Gratuity Payload Packet"
-                   m_lErrorCode = 30035
+                   m_lErrorCode = ERRNO_PRGRATUITY_BREAKOUTPAYLOAD
 
                ElseIf (nFieldCount < RSPPKT_FLDCNT) Then
                    m_strErrorMessage = "Invalid number of fields in PayRouter Gratuity Payload Packet"
-                   m_lErrorCode = 30036
+                   m_lErrorCode = ERRNO_PRGRATUITY_TOOFEWFIELDS
 
                Else
                    'Use each field as required

@@ -863,7 +863,7 @@ Public Class PRClientSession
                                         'if we get here then something is wrong with applying the
                                         'supplied RSA key. to exchange session keys
                                         'try to obtain another public key from the server again
-                                        If oSessionKey.lErrorCode = 30073 Then
+                                        If oSessionKey.lErrorCode = ERRNO_PRSESSION_REJECTEDKEY Then
                                             If GetNewRsaPublicKey(oKeyFile, True) = 0 Then
                                                 If oSessionKey.SendSessionKey(oKeyFile.strKey, m_strAesSessionKey, m_strAesInitVector, oKeyFile.lKeyIndex) <> 0 Then
                                                     m_strErrorMessage = oSessionKey.strErrorMessage
@@ -1113,7 +1113,7 @@ Public Class PRClientSession
             If m_lCommsMode = COMMUNICATIONS_MODE.CM_ONLINE Then
                 If m_oComm.bConnectionClosed Then
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                 Else
                     IsConnectionIntact = CommsResult.PRRES_SUCCESS
                 End If
@@ -1417,7 +1417,7 @@ Public Class PRClientSession
                                 'if we get here then something is wrong with applying the
                                 'supplied RSA key. to exchange session keys
                                 'try to obtain another public key from the server again
-                                If oSessionKey.lErrorCode = 30073 Then
+                                If oSessionKey.lErrorCode = ERRNO_PRSESSION_REJECTEDKEY Then
                                     If GetNewRsaPublicKey(oKeyFile, True) = 0 Then
                                         If oSessionKey.SendSessionKey(oKeyFile.strKey, m_strAesSessionKey, m_strAesInitVector, oKeyFile.lKeyIndex) <> 0 Then
                                             m_strErrorMessage = oSessionKey.strErrorMessage
@@ -1740,7 +1740,7 @@ Public Class PRClientSession
             Dim oCsv As New CSVRecord
             If oCsv.BreakOutFields(strFields, lFieldCount, payload) <> 0 Then
                 m_strErrorMessage = "Failed breaking out Error response packet"
-                m_lErrorCode = 30312
+                m_lErrorCode = ERRNO_ERRORRESPONSE_BREAKOUT_ERROR
             Else
                 If lFieldCount > 0 Then
                     errorMessage = strFields(0)

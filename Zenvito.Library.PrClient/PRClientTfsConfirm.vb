@@ -135,7 +135,7 @@ Public Class PRClientTfsConfirm
             End If
             If _session.InOfflineMode Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
                 Exit Try
             End If
 
@@ -265,7 +265,7 @@ Public Class PRClientTfsConfirm
             ' BuildPacket reports success with 0.
             If oCsvRecord.BuildPacket(fieldArray, iFieldCount, strRecord) <> 0 Then
                 m_strErrorMessage = "Failed building tfs confirm packet"
-                m_lErrorCode = 30245
+                m_lErrorCode = ERRNO_TFSCONFIRM_BUILDPACKET
 
             Else
                 lReturnCode = COMMS_SUCCESS
@@ -296,11 +296,11 @@ Public Class PRClientTfsConfirm
             oCsvRecord = New CSVRecord()
             If oCsvRecord.BreakOutFields(strFields, iFieldCount, strRecord) <> 0 Then
                 m_strErrorMessage = "Failed breaing out tfs confrim packet"
-                m_lErrorCode = 30246
+                m_lErrorCode = ERRNO_TFSCONFIRM_BREAKOUTPACKET
 
             ElseIf iFieldCount < FLDCNT_RSP Then
                 m_strErrorMessage = "Too few fields in tfs confirm response packet"
-                m_lErrorCode = 30247
+                m_lErrorCode = ERRNO_TFSCONFIRM_TOOFEWFIELDS
 
             Else
                 m_lTransactionReference = Zenvito.Library.Common.TextUtils.ConvertToInt(strFields(FLDID_RSP_TRANSREF))

@@ -144,7 +144,7 @@ Public Class PRClientTfsElligibility
             ElseIf _session.InOfflineMode Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                _errorInfo.ErrorNumber = 30095
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ElseIf BuildPayload(cardNumber, customerCountryCode, tfMerchantName, tfClientName, body) <> COMMS_SUCCESS Then
 

@@ -89,7 +89,7 @@ Public Class PRClientTfsProductInfo
         ' A reply with fewer than three fields records error 30289 here.
         If fieldCount < ResponseFieldCount.FieldCount_v42 Then
                 _errorInfo = New ErrorInfo()
-                _errorInfo.ErrorNumber = 30289
+                _errorInfo.ErrorNumber = ERRNO_TFPRODUCTINFO_INVALIDFIELDCOUNT
                 _errorInfo.ErrorMessage = "Invalid number of fields in tf product info response packet"
         Else
             _productCategory = payLoadFields(0)
@@ -146,7 +146,7 @@ Public Class PRClientTfsProductInfo
             ElseIf _session.InOfflineMode Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                _errorInfo.ErrorNumber = 30095
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ElseIf BuildPayload(body) <> COMMS_SUCCESS Then
 

@@ -95,10 +95,10 @@ Public Class PrClientPedDonationPrompt
         ' This failure is logged here and, because the return stays COMMS_STATUS_FAIL, again by
         ' DonationPrompt.
         If (numDetectedFields < numExpectedFields) Then
-            Call TPRClientLog.LogErrorCodeAndMsg(30312, "Invalid number of fields in donation prompt response packet")
+            Call TPRClientLog.LogErrorCodeAndMsg(ERRNO_DONATIONPROMPT_INVALIDFIELDCOUNT, "Invalid number of fields in donation prompt response packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in donation prompt response packet"
-            _errorInfo.ErrorNumber = 30312
+            _errorInfo.ErrorNumber = ERRNO_DONATIONPROMPT_INVALIDFIELDCOUNT
         Else
             ' Only "A" and "D" are recognised. Any other code gives PRTRANSINFO_RC_NONE with a
             ' success return.
