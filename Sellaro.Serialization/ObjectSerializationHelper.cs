@@ -129,9 +129,9 @@ namespace Sellaro.Serialization {
 
 		void InvokeEach( IEnumerable< MethodInfo > methodStack, object obj, StreamingContext context )
 		{
-			foreach ( var clazz in methodStack )
+			foreach ( var method in methodStack )
 			{
-				clazz.Invoke( obj, new object[] { context } );
+				method.Invoke( obj, new object[] { context } );
 			}
 		}
 
