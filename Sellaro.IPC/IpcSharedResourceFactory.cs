@@ -58,21 +58,21 @@ namespace Sellaro.IPC
         /// </summary>
         public MemoryMappedFile GetSharedMemory(string name)
         {
-            var name2 = @"Global\" + this._hubIdentifier + name;
+            var globalName = @"Global\" + this._hubIdentifier + name;
 
             const MemoryMappedFileAccess memoryMappedFileAccess = MemoryMappedFileAccess.ReadWrite;
             const MemoryMappedFileOptions memoryMappedFileOptions = MemoryMappedFileOptions.DelayAllocatePages;
             const HandleInheritability handleInheritability = HandleInheritability.Inheritable;
 
             if (this._isServer)
-                return MemoryMappedFile.CreateOrOpen(name2,
+                return MemoryMappedFile.CreateOrOpen(globalName,
                     this._bufferSize,
                     memoryMappedFileAccess,
                     memoryMappedFileOptions,
                     MemoryMappedFileSecurity,
                     handleInheritability);
 
-            return MemoryMappedFile.OpenExisting(name2);
+            return MemoryMappedFile.OpenExisting(globalName);
         }
 
         private SecurityIdentifier EveryoneSid() =>
