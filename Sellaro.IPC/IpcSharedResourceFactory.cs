@@ -46,9 +46,9 @@ namespace Sellaro.IPC
         {
             name = @"Global\" + this._hubIdentifier + name;
 
-            var wh = new EventWaitHandle(isSet, EventResetMode.AutoReset, name, out var doesntExist, EventWaitHandleSecurity);
+            var wh = new EventWaitHandle(isSet, EventResetMode.AutoReset, name, out var createdNew, EventWaitHandleSecurity);
 
-            this._log.Debug("GetEventWaitHandle: " + name + "; is new = " + doesntExist);
+            this._log.Debug("GetEventWaitHandle: " + name + "; is new = " + createdNew);
 
             return wh;
         }
