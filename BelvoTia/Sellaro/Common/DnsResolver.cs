@@ -86,7 +86,7 @@ namespace Sellaro.Common
 
 				// A nonzero return is a Win32 error code, so Win32Exception turns it into a
 				// readable message.
-				int returnVal = (int)DnsQuery(ref host, QueryTypes.DNS_TYPE_A, BypassCache ? QueryOptions.DNS_QUERY_BYPASS_CACHE : QueryOptions.DNS_QUERY_STANDARD, optionsPtr, ref queryResultsSet, 0);
+				int returnVal = DnsQuery(ref host, QueryTypes.DNS_TYPE_A, BypassCache ? QueryOptions.DNS_QUERY_BYPASS_CACHE : QueryOptions.DNS_QUERY_STANDARD, optionsPtr, ref queryResultsSet, 0);
 				if (returnVal != 0)
 				{
 					throw new Win32Exception(returnVal);
