@@ -109,7 +109,7 @@ namespace BelvoTia.Common.Data
         }
 
         [OnDeserialized]
-        private void EnsureCashDrawsListIsInitialised(StreamingContext sc)
+        private void EnsureCashDrawersListIsInitialised(StreamingContext sc)
         {
             // Objects stored before CashDrawers existed deserialize it as null; this makes it an
             // empty list.
