@@ -413,13 +413,13 @@ namespace BelvoTia.Common.Data
             // with an M suffix, and 1,500 becomes 1.5 with K. Negative values are never scaled.
             if (_value >= 1000000)
             {
-                decimal tinyVal = _value/1000000;
-                return string.Format("{0:C1}M", tinyVal);
+                decimal millions = _value/1000000;
+                return string.Format("{0:C1}M", millions);
             }
             if (_value >= 1000)
             {
-                decimal tinyVal = _value/1000;
-                return string.Format("{0:C1}K", tinyVal);
+                decimal thousands = _value/1000;
+                return string.Format("{0:C1}K", thousands);
             }
 
             return string.Format("{0:C}", _value);
