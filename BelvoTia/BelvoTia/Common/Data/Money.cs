@@ -388,10 +388,10 @@ namespace BelvoTia.Common.Data
         public string ToStringWithoutCurrencySymbol()
         {
             //Format with the specified decimal digits and decimal symbol but no currency symbol.
-            string decimalDigits = "0." + new string('0', MoneyCulture.NumberFormat.CurrencyDecimalDigits);
+            string format = "0." + new string('0', MoneyCulture.NumberFormat.CurrencyDecimalDigits);
             // Formatting uses the number separator, which is then swapped for the currency
             // separator; the two can differ in some cultures.
-            return ToString(decimalDigits).Replace(NumberDecimalSeparator, CurrencyDecimalSeparator);
+            return ToString(format).Replace(NumberDecimalSeparator, CurrencyDecimalSeparator);
         }
 
         /// <summary>
