@@ -43,11 +43,11 @@ namespace Sellaro.Validation.Utilities
         {
             // Only the part before the first dot is parsed, so "guid.tar.gz" passes; a null name
             // throws.
-            var withoutExtention = filename.Contains(".")
+            var withoutExtension = filename.Contains(".")
                 ? filename.Substring(0, filename.IndexOf(".", StringComparison.Ordinal))
                 : filename;
             Guid result;
-            return Guid.TryParse(withoutExtention, out result);
+            return Guid.TryParse(withoutExtension, out result);
         }
     }
 }
