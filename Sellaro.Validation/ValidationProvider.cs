@@ -52,7 +52,7 @@ namespace Sellaro.Validation
 		/// Holds every problem from validators, including ones skipped in the new UI; it is only
 		/// reported when Using.NewValidation is false.
 		/// </summary>
-		private ProblemBuilder _noneNewUiProblemBuilder = new ProblemBuilder();
+		private ProblemBuilder _nonNewUiProblemBuilder = new ProblemBuilder();
 
 		private readonly ValidationMappings _validationMappings = new ValidationMappings();
 		private readonly IDictionary<object, HashSet<ValidationIssue>> _issuesByObject = new Dictionary<object, HashSet<ValidationIssue>>();
@@ -104,7 +104,7 @@ namespace Sellaro.Validation
 
 				// methods using DeletionValidatorFor will call AddProblem( ... IsRedundantInNewUi = true), since they are a hack for
 				// the prenewui world, so they don't need migrating in the newui world
-				_noneNewUiProblemBuilder.Add(builder.GetProblems());
+				_nonNewUiProblemBuilder.Add(builder.GetProblems());
 
 				// Only problems that are not marked redundant in the new UI become per-object
 				// issues; the full list was already stored above for the old path.
@@ -197,7 +197,7 @@ namespace Sellaro.Validation
 				// methods using DeletionValidatorFor will call AddProblem( ... IsRedundantInNewUi = true)
 				// which are a hack for prenewui world, so don't make sense in the newui world where we don't
 				// do any preemptive validation
-				_noneNewUiProblemBuilder.Add(problemBuilder.GetProblems());
+				_nonNewUiProblemBuilder.Add(problemBuilder.GetProblems());
 
 				isValid &= !problemBuilder.AnyProblems();
 
@@ -295,9 +295,9 @@ namespace Sellaro.Validation
 				}
 				else
 				{
-					if (_noneNewUiProblemBuilder.AnyProblems())
+					if (_nonNewUiProblemBuilder.AnyProblems())
 					{
-						return new ValidationException(_noneNewUiProblemBuilder.GetProblems());
+						return new ValidationException(_nonNewUiProblemBuilder.GetProblems());
 					}
 				}
 
@@ -312,7 +312,7 @@ namespace Sellaro.Validation
 		private void ClearIssuesAndProblems()
 		{
 			_issuesByObject.Clear();
-			_noneNewUiProblemBuilder = new ProblemBuilder();
+			_nonNewUiProblemBuilder = new ProblemBuilder();
 		}
 
 		public void AddIssue(object obj, string message)
@@ -421,7 +421,7 @@ namespace Sellaro.Validation
 			}
 
 			// The old path always gets a NonUniqueProblem, whichever branch ran above.
-			_noneNewUiProblemBuilder.Add(new NonUniqueProblem(message));
+			_nonNewUiProblemBuilder.Add(new NonUniqueProblem(message));
 		}
 
 		public void RaiseValidationEvents(ValidationException validationException)
