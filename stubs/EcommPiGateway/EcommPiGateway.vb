@@ -201,7 +201,7 @@ Public Class EcommPiGateway
             PiError(context, 400, 1000, "Invalid JSON")
             Return
         End Try
-        Dim amount As Long = CLng(If(request.Value(Of Long?)("amount"), 0))
+        Dim amount As Long = If(request.Value(Of Long?)("amount"), 0)
         Dim reference As PiTransactionRecord = Nothing
         _transactions.TryGetValue(If(request.Value(Of String)("referenceTransactionId"), ""), reference)
         If amount <= 0 Then
