@@ -120,7 +120,7 @@ Public Class RetailCloudEndpoint
             Return
         End If
         Dim header As JObject = If(TryCast(message("Header"), JObject), New JObject)
-        Dim attempt As Integer = CInt(If(header.Value(Of Integer?)("Attempt"), 1))
+        Dim attempt As Integer = If(header.Value(Of Integer?)("Attempt"), 1)
         Dim busyStatus As Integer
         SyncLock _lock
             Attempts.Add(attempt)
@@ -169,7 +169,7 @@ Public Class RetailCloudEndpoint
     End Sub
 
     Private Function Payment(header As JObject, detail As JObject) As JObject
-        Dim amount As Long = CLng(If(detail.Value(Of Long?)("TransactionAmount"), 0))
+        Dim amount As Long = If(detail.Value(Of Long?)("TransactionAmount"), 0)
         Dim currency As String = If(detail.Value(Of String)("TransactionCurrency"), "")
         Dim type As String = If(detail.Value(Of String)("TransactionType"), "")
         Dim reference As String = If(header.Value(Of String)("ClientTransactionReference"), "")
@@ -214,7 +214,7 @@ Public Class RetailCloudEndpoint
         If record Is Nothing Then
             code = "E"
         ElseIf record("Detail").Value(Of String)("ResponseCode") <> "A" OrElse
-               record("Detail").Value(Of Long)("TransactionAmount") <> CLng(If(detail.Value(Of Long?)("OriginalTransactionAmount"), -1)) Then
+               record("Detail").Value(Of Long)("TransactionAmount") <> If(detail.Value(Of Long?)("OriginalTransactionAmount"), -1) Then
             code = "D"
         Else
             code = "A"
