@@ -364,14 +364,14 @@ namespace Sellaro.Validation
 				var groupObject = (group.Key ?? NoObjectKey);
 
 				var allProps = groupObject.GetType().GetProperties(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic);
-				var dict = new Dictionary<Type, PropertyInfo>();
+				var propertiesByProblemType = new Dictionary<Type, PropertyInfo>();
 				foreach (var prop in allProps)
 				{
 					foreach (var attrib in prop.GetCustomAttributesCached<ValidationProblem>())
 					{
 						// Dictionary.Add throws if two properties carry the same problem attribute
 						// type.
-						dict.Add(attrib.GetType(), prop);
+						propertiesByProblemType.Add(attrib.GetType(), prop);
 					}
 				}
 
@@ -384,7 +384,7 @@ namespace Sellaro.Validation
 					else
 					{
 						PropertyInfo relevantProp;
-						if (dict.TryGetValue(validationProblem.GetType(), out relevantProp))
+						if (propertiesByProblemType.TryGetValue(validationProblem.GetType(), out relevantProp))
 						{
 							var result = new ValidationResult(validationProblem.SummaryText, new[] { relevantProp.Name });
 							AddIssue(groupObject, result);
