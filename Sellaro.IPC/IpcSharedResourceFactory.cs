@@ -46,11 +46,11 @@ namespace Sellaro.IPC
         {
             name = @"Global\" + this._hubIdentifier + name;
 
-            var wh = new EventWaitHandle(isSet, EventResetMode.AutoReset, name, out var createdNew, EventWaitHandleSecurity);
+            var waitHandle = new EventWaitHandle(isSet, EventResetMode.AutoReset, name, out var createdNew, EventWaitHandleSecurity);
 
             this._log.Debug("GetEventWaitHandle: " + name + "; is new = " + createdNew);
 
-            return wh;
+            return waitHandle;
         }
 
         /// <summary>
