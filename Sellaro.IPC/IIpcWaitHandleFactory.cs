@@ -7,6 +7,6 @@ namespace Sellaro.IPC
     {
         EventWaitHandle GetEventWaitHandle(string name, bool signaled = false);
 
-        MemoryMappedFile GetSharedMemory(string database);
+        MemoryMappedFile GetSharedMemory(string name);
     }
 }
