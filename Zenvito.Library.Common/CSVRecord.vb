@@ -61,7 +61,7 @@ Public Class CSVRecord
     Private Function ExtractEnclosedField(ByVal inputRecord As String, _
                                           ByRef outputField As String, _
                                           ByRef recordOffset As Int32) As Int32
-        Dim NOK As Int32 = 1
+        Dim returnCode As Int32 = 1
         Dim CLOSEDQUOTECharacter = Convert.ToChar(34)
         Dim SpaceCharacter As Char = Convert.ToChar(32)
         Dim fieldBuilder As StringBuilder = New StringBuilder("")
@@ -72,7 +72,7 @@ Public Class CSVRecord
         If (inputRecord Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                    "Null value(s) passed", 0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         If (recordOffset < inputRecord.Length) Then
@@ -106,17 +106,17 @@ Public Class CSVRecord
             If (bClosingQuoteDetected = True) Then
                 If (recordOffset < inputRecord.Length) Then
 
-                    While (recordOffset < inputRecord.Length And NOK = 1 And bInvalidCharacterDetected = False)
+                    While (recordOffset < inputRecord.Length And returnCode = 1 And bInvalidCharacterDetected = False)
                         Select Case inputRecord.Substring(recordOffset, 1)
                             Case _seperatorCharacter
                                 recordOffset = recordOffset + 1
-                                NOK = 0
+                                returnCode = 0
                             ' Spaces after the closing quote are allowed. If the record ends in
                             ' them, the field is accepted.
                             Case SpaceCharacter
                                 recordOffset = recordOffset + 1
                                 If (recordOffset >= inputRecord.Length) Then
-                                    NOK = 0
+                                    returnCode = 0
                                 End If
                             Case Else
                                 bInvalidCharacterDetected = True
@@ -124,10 +124,10 @@ Public Class CSVRecord
                     End While
                 Else
                     'End of the string
-                    NOK = 0
+                    returnCode = 0
                 End If
 
-                If (NOK = 0) Then
+                If (returnCode = 0) Then
                     outputField = fieldBuilder.ToString
                     outputField = outputField.Substring(1, outputField.Length - 2)
                 End If
@@ -135,7 +135,7 @@ Public Class CSVRecord
             End If
         End If
 
-        Return NOK
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -145,7 +145,7 @@ Public Class CSVRecord
     Private Function ExtractNonEnclosedField(ByVal inputRecord As String, _
                                              ByRef outputField As String, _
                                              ByRef recordOffset As Int32) As Int32
-        Dim NOK As Int32 = 1
+        Dim returnCode As Int32 = 1
         Dim fieldBuilder As StringBuilder = New StringBuilder("")
         Dim bEndOfField As Boolean = False
 
@@ -153,7 +153,7 @@ Public Class CSVRecord
         If (inputRecord Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                    "Null value(s) passed", 0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         If (recordOffset < inputRecord.Length) Then
@@ -180,10 +180,10 @@ Public Class CSVRecord
             ' Steps over the separator. At the end of the record this leaves the offset at Length
             ' + 1, which the caller's >= tests still treat as the end.
             recordOffset = recordOffset + 1
-            NOK = 0
+            returnCode = 0
         End If
 
-        Return NOK
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -191,7 +191,7 @@ Public Class CSVRecord
     ''' entries are replaced by their quoted or trimmed form.
     ''' </summary>
     Public Function BuildPacket(ByRef csvFields() As String, ByVal fieldCount As Integer, ByRef csvRecord As String) As Integer
-        Dim NOK As Int32 = 1
+        Dim returnCode As Int32 = 1
         Dim CLOSEDQUOTECharacter = Convert.ToChar(34)
         Dim fieldBuilder As StringBuilder = New StringBuilder("")
         Dim bSpecialCharactersDetected As Boolean = False
@@ -201,7 +201,7 @@ Public Class CSVRecord
         If (csvFields Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                    "Null value(s) passed", 0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         ' Entries beyond fieldCount are ignored.
@@ -213,7 +213,7 @@ Public Class CSVRecord
                                                    fieldCount, ")", _
                                                    "", "", "", "", "", "", "", "", "", ""), _
                                0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         For i = 0 To fieldCount - 1
@@ -249,8 +249,8 @@ Public Class CSVRecord
 
         Next
         csvRecord = fieldBuilder.ToString()
-        NOK = 0
-        Return NOK
+        returnCode = 0
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -258,7 +258,7 @@ Public Class CSVRecord
     ''' writes as an empty field, because its ToString is "".
     ''' </summary>
     Public Function BuildPacket(ByRef csvRow As DataRow, ByVal fieldCount As Integer, ByRef csvRecord As String) As Integer
-        Dim NOK As Int32 = 1
+        Dim returnCode As Int32 = 1
         Dim CLOSEDQUOTECharacter = Convert.ToChar(34)
         Dim fieldBuilder As StringBuilder = New StringBuilder("")
         Dim bSpecialCharactersDetected As Boolean = False
@@ -269,7 +269,7 @@ Public Class CSVRecord
         If (csvRow Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                    "Null value(s) passed", 0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         If (csvRow.Table.Columns.Count < fieldCount) Then
@@ -280,7 +280,7 @@ Public Class CSVRecord
                                                    fieldCount, ")", _
                                                    "", "", "", "", "", "", "", "", "", ""), _
                                0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         ' Sized to the column count, but only the first fieldCount slots are filled.
@@ -319,8 +319,8 @@ Public Class CSVRecord
         Next
         csvRecord = fieldBuilder.ToString()
 
-        NOK = 0
-        Return NOK
+        returnCode = 0
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -328,7 +328,7 @@ Public Class CSVRecord
     ''' field on, so entries left from an earlier call beyond the new count are dropped.
     ''' </summary>
     Public Function BreakOutFields(ByRef csvFields() As String, ByRef fieldCount As Integer, ByVal csvRecord As String) As Integer
-        Dim NOK As Int32 = 1
+        Dim returnCode As Int32 = 1
         Dim CLOSEDQUOTECharacter = Convert.ToChar(34)
         Dim recordByteOffset As Integer = 0
         Dim outputField As String = ""
@@ -337,7 +337,7 @@ Public Class CSVRecord
         If (csvRecord Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                    "Null value(s) passed", 0, _errorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         recordByteOffset = 0
@@ -352,7 +352,7 @@ Public Class CSVRecord
         ' An empty record (or, with trimming, a blank one) succeeds with fieldCount 0 and leaves
         ' csvFields as passed.
         If (csvRecord.Length = 0) Then
-            NOK = 0
+            returnCode = 0
             Exit Function
         End If
 
@@ -400,10 +400,10 @@ Public Class CSVRecord
         End While
 
         If (recordEndFound = False) Then
-            NOK = 0
+            returnCode = 0
         End If
 
-        Return NOK
+        Return returnCode
     End Function
 
     Public ReadOnly Property ErrorInformation() As ErrorInfo

@@ -13,13 +13,13 @@ Public Class Colors
     Public Shared Function GetColorObject(ByVal colorString As String, _
                                           ByRef color As System.Drawing.Color) As Integer
 
-        Dim NOK As Integer = 1
+        Dim returnCode As Integer = 1
         Dim converter As ColorConverter
 
         If (colorString Is Nothing) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, _
                                "Null value(s) passed", 0, New ErrorInfo, -1)
-            Return NOK
+            Return returnCode
         End If
 
         Try
@@ -27,13 +27,13 @@ Public Class Colors
             ' color is assigned only after a successful conversion, so on failure the caller's
             ' value is unchanged.
             color = CType(converter.ConvertFromString(colorString), System.Drawing.Color)
-            NOK = 0
+            returnCode = 0
         Catch oException As Exception
             ApplicationLog.LogException(oException, _
                                         0, New ErrorInfo, -1)
         End Try
 
-        Return NOK
+        Return returnCode
     End Function
 
 #End Region

@@ -16,7 +16,7 @@ Public Class ComboBoxUtils
                                     ByVal CurrentValue As Integer) As Integer
 
         Dim SelectedIndex As Integer = 0
-        Dim NOK As Integer = 1
+        Dim returnCode As Integer = 1
         Dim index As Integer = 0
 
 
@@ -31,10 +31,10 @@ Public Class ComboBoxUtils
             Next
 
             oBox.SelectedIndex = SelectedIndex
-            NOK = 0
+            returnCode = 0
         Catch oException As Exception
         End Try
-        Return NOK
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -48,7 +48,7 @@ Public Class ComboBoxUtils
 
 
         Dim SelectedIndex As Integer = 0
-        Dim NOK As Integer = 1
+        Dim returnCode As Integer = 1
         Dim i As Integer
 
         Dim comboSource As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -65,12 +65,12 @@ Public Class ComboBoxUtils
             oBox.DisplayMember = "Value"
             oBox.ValueMember = "Key"
             oBox.SelectedIndex = SelectedIndex
-            NOK = 0
+            returnCode = 0
         Catch oException As Exception
         End Try
 
 
-        Return NOK
+        Return returnCode
     End Function
 
 #End Region
