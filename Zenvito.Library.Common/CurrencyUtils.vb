@@ -157,8 +157,8 @@ Public Class CurrencyUtils
     ''' </summary>
     Private Shared Function RoundDouble(ByVal precise As Double, ByVal threeDigitExponent As Boolean) As Double
 
-        Dim tempDouble As Long = CLng(precise)
-        Dim rounded As Double = CDbl(tempDouble)
+        Dim roundedToEven As Long = CLng(precise)
+        Dim rounded As Double = CDbl(roundedToEven)
         Dim remainder As Double = precise - rounded
         Dim difference As Double = 0
 
