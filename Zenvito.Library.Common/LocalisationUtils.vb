@@ -15,13 +15,13 @@ Public Class LocalisationUtils
 
         Dim count As Integer = 0
 
-        Dim pathnName As String = ""
+        Dim parsedPath As String = ""
 
         Try
 
-            pathnName = FileSystem.ParsePath(path, FileSystem.OS.WindowsDesktop)
+            parsedPath = FileSystem.ParsePath(path, FileSystem.OS.WindowsDesktop)
 
-            Dim ll As LanguageList = LoadLanguageCodes(pathnName)
+            Dim ll As LanguageList = LoadLanguageCodes(parsedPath)
 
             For Each lang As Language In ll.Languages
 
@@ -42,11 +42,11 @@ Public Class LocalisationUtils
         Dim ser As XmlSerializer
         Dim o As Object
 
-        Dim configFolder As String = ""
+        Dim languagesFile As String = ""
         ' The file name is appended to the parsed folder with no separator inserted.
-        configFolder = TextUtils.Concatenate(FileSystem.ParsePath(path, FileSystem.OS.WindowsDesktop), LanguagesConfigName)
+        languagesFile = TextUtils.Concatenate(FileSystem.ParsePath(path, FileSystem.OS.WindowsDesktop), LanguagesConfigName)
 
-        sr = New StreamReader(configFolder)
+        sr = New StreamReader(languagesFile)
         Try
             ser = New XmlSerializer(GetType(LanguageList))
             o = ser.Deserialize(sr)
