@@ -37,7 +37,6 @@ Public Class LocalisationUtils
         Return languageCodes
     End Function
     Public Shared Function LoadLanguageCodes(path As String) As LanguageList
-        Dim ll As LanguageList = Nothing
         Dim sr As StreamReader
         Dim ser As XmlSerializer
         Dim o As Object
@@ -54,8 +53,6 @@ Public Class LocalisationUtils
             sr.Close()
         End Try
 
-        ll = DirectCast(o, LanguageList)
-
-        Return ll
+        Return DirectCast(o, LanguageList)
     End Function
 End Class
