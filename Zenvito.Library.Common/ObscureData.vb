@@ -12,7 +12,7 @@ Public Class ObscureData
     ''' </summary>
     Public Shared Function ObscurePortionOfString(inputBuffer As String, showStartCharacterCount As Integer, showEndCharacterCount As Integer) As String
         Dim returnBuffer As StringBuilder = New StringBuilder("")
-        Dim obScureChar As Char = "*"c
+        Dim obscureChar As Char = "*"c
         Dim totalStringLen As Integer
 
         If inputBuffer Is Nothing Then 'inputBuffer is a string for printing during logging...non-null must be asserted
@@ -24,11 +24,11 @@ Public Class ObscureData
                 ' in full rather than shown whole.
                 If totalStringLen > showStartCharacterCount + showEndCharacterCount Then
                     returnBuffer.Append(inputBuffer.Substring(0, showStartCharacterCount))
-                    returnBuffer.Append(obScureChar, totalStringLen - (showStartCharacterCount + showEndCharacterCount))
+                    returnBuffer.Append(obscureChar, totalStringLen - (showStartCharacterCount + showEndCharacterCount))
                     returnBuffer.Append(inputBuffer.Substring(totalStringLen - showEndCharacterCount, showEndCharacterCount))
                 Else
                     'string is too small a value to obscure
-                    returnBuffer.Append(obScureChar, totalStringLen)
+                    returnBuffer.Append(obscureChar, totalStringLen)
                 End If
             End If
         End If
@@ -42,7 +42,7 @@ Public Class ObscureData
     Public Shared Function ObscurePortionOfByte(inputBuffer As Byte(), showStartCharacterCount As Integer, showEndCharacterCount As Integer) As List(Of Byte)
         Dim returnBuffer As List(Of Byte) = New List(Of Byte)
         Dim i As Integer = 0
-        Dim obScureChar As Byte = 42
+        Dim obscureChar As Byte = 42
         Dim totalByteLen As Integer
 
         If inputBuffer Is Nothing Then 'inputBuffer is a byte buffer for printing during logging...non-null must be asserted
@@ -55,7 +55,7 @@ Public Class ObscureData
                         returnBuffer.Add(inputBuffer(i))
                     Next
                     For i = 1 To totalByteLen - (showStartCharacterCount + showEndCharacterCount)
-                        returnBuffer.Add(obScureChar)
+                        returnBuffer.Add(obscureChar)
                     Next i
                     For i = totalByteLen - showEndCharacterCount To totalByteLen - 1
                         returnBuffer.Add(inputBuffer(i))
@@ -63,7 +63,7 @@ Public Class ObscureData
                 Else
                     'string is too small a value to obscure
                     For i = 1 To totalByteLen
-                        returnBuffer.Add(obScureChar)
+                        returnBuffer.Add(obscureChar)
                     Next i
                 End If
             End If
@@ -209,16 +209,16 @@ Public Class ObscureData
     ''' </summary>
     Public Shared Function ConstructCardNumber(firstSix As String, lastFour As String, panLength As Integer) As String
         Dim panBuffer As StringBuilder = New StringBuilder("")
-        Dim byteSegmentExtraction As PadExtract = New PadExtract
+        Dim padExtractor As PadExtract = New PadExtract
 
         If firstSix Is Nothing Or lastFour Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Enm_Warning_Condition, "Null value(s) passed", 0, New ErrorInfo(), -1)
         Else
             If firstSix.Length < 6 Then
-                firstSix = byteSegmentExtraction.PadString(firstSix, PadExtract.PaddingType.RightJustifiedZeroPadded, 6)
+                firstSix = padExtractor.PadString(firstSix, PadExtract.PaddingType.RightJustifiedZeroPadded, 6)
             End If
             If lastFour.Length < 4 Then
-                lastFour = byteSegmentExtraction.PadString(lastFour, PadExtract.PaddingType.RightJustifiedZeroPadded, 4)
+                lastFour = padExtractor.PadString(lastFour, PadExtract.PaddingType.RightJustifiedZeroPadded, 4)
             End If
 
             If firstSix.Length + lastFour.Length <= panLength Then
