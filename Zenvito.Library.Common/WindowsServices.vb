@@ -1229,11 +1229,11 @@ Public Class WindowsServices
         Dim objParams As ManagementBaseObject
         Dim objOutParams As ManagementBaseObject
         Dim iStatus As Integer
-        Dim strObj As String
-        strObj = ""
+        Dim objectPath As String
+        objectPath = ""
 
         Try
-            objService = New ManagementObject(New ManagementPath(strObj))
+            objService = New ManagementObject(New ManagementPath(objectPath))
             If objService("StartMode").ToString <> startMode Then
                 objParams = objService.GetMethodParameters("ChangeStartMode")
                 objParams("StartMode") = startMode
