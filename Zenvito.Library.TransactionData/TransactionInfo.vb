@@ -2863,17 +2863,17 @@ Abort:
 
         Else
 
-            Dim cntObj As Integer = 0
+            Dim currencyIndex As Integer = 0
 
-            While cntObj < _allowedCurrencies.Length AndAlso currencyFound = False
+            While currencyIndex < _allowedCurrencies.Length AndAlso currencyFound = False
 
-                If isoCurrencyCode = _allowedCurrencies(cntObj).isoCurrencyCode Then
+                If isoCurrencyCode = _allowedCurrencies(currencyIndex).isoCurrencyCode Then
 
                     currencyFound = True
 
                 Else
 
-                    cntObj += 1
+                    currencyIndex += 1
 
                 End If
 
@@ -2900,24 +2900,24 @@ Abort:
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warnings, TextUtils.Concatenate("Currency code value is invalid (", _currencyCode, ")"), 0, New ErrorInfo)
 
         Else
-            Dim retObj As Integer = 0
+            Dim currencyIndex As Integer = 0
             Dim currencyFound As Boolean = False
 
-            While retObj < _allowedCurrencies.Length AndAlso currencyFound = False
+            While currencyIndex < _allowedCurrencies.Length AndAlso currencyFound = False
 
-                If _currencyCode = _allowedCurrencies(retObj).isoCurrencyCode Then
+                If _currencyCode = _allowedCurrencies(currencyIndex).isoCurrencyCode Then
 
                     currencyFound = True
 
                 Else
 
-                    retObj += 1
+                    currencyIndex += 1
 
                 End If
 
             End While
             If currencyFound Then
-                retVal = _allowedCurrencies(retObj).currencyExponent
+                retVal = _allowedCurrencies(currencyIndex).currencyExponent
             End If
 
         End If
