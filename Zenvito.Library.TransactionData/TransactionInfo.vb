@@ -1840,7 +1840,7 @@ Public Class TransactionInfo
                     ' leaving an admin fee of 2400 - 1800 = 600. Because the field is overwritten,
                     ' a second call in this mode reads the amount 1800 as a percentage.
                     Dim nRefundAmount As Double = (TextUtils.ConvertToInt(_transactionAmount) * TextUtils.ConvertToInt(_taxFreeRefundAmount)) / 10000
-                    _taxFreeRefundAmount = TextUtils.ConvertToInt(CStr(CDbl(nRefundAmount))).ToString
+                    _taxFreeRefundAmount = TextUtils.ConvertToInt(CStr(nRefundAmount)).ToString
                     _taxFreeAdminFee = CStr(vatAmount - TextUtils.ConvertToInt(_taxFreeRefundAmount))
 
             End Select
