@@ -212,7 +212,7 @@ Friend Class SqlServiceCommand
         Dim sqlServiceResponse As String = ""
         Dim queryIdentifier As Integer = 0
         Dim fetchData As String = ""
-        Dim fieldDefinitonList As String = ""
+        Dim fieldDefinitionList As String = ""
         Dim fieldNames As String = ""
 
         If device Is Nothing Or connectionBuilder Is Nothing Or sql Is Nothing Then
@@ -222,13 +222,13 @@ Friend Class SqlServiceCommand
 
         sqlServicePacket = New SqlServicePacket
 
-        If BuildFieldDefinition(fieldDefinition, fieldDefinitonList) <> ErrorCodes.NO_ERROR Then
+        If BuildFieldDefinition(fieldDefinition, fieldDefinitionList) <> ErrorCodes.NO_ERROR Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Build field type definition field failed", 0, _errorInfo, -1)
             Return returnCode
         End If
 
         sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceCommand, sql.Trim)
-        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, fieldDefinitonList.Trim)
+        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, fieldDefinitionList.Trim)
         SetProtocolVersion(connectionBuilder.ProtocolVersion)
 
         If sqlServicePacket.BuildRequestPacket(_protocolVersion, sqlServiceRequest, connectionBuilder.Salt) <> ErrorCodes.NO_ERROR Then
@@ -289,7 +289,7 @@ Friend Class SqlServiceCommand
         Dim sqlServicePacket As SqlServicePacket
         Dim sqlServiceRequest As String = ""
         Dim sqlServiceResponse As String = ""
-        Dim fieldDefinitonList As String = ""
+        Dim fieldDefinitionList As String = ""
         Dim fieldNames As String = ""
         Dim requestResult As Integer = ErrorCodes.GENERAL_ERROR_CODE
 
@@ -311,13 +311,13 @@ Friend Class SqlServiceCommand
         _cancelQuery = False
         _fieldDefinition = fieldDefinition
 
-        If BuildFieldDefinition(fieldDefinition, fieldDefinitonList) <> ErrorCodes.NO_ERROR Then
+        If BuildFieldDefinition(fieldDefinition, fieldDefinitionList) <> ErrorCodes.NO_ERROR Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Build field type definition field failed", 0, _errorInfo, -1)
             Return returnCode
         End If
 
         sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceCommand, sql.Trim)
-        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, fieldDefinitonList.Trim)
+        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, fieldDefinitionList.Trim)
         SetProtocolVersion(connectionBuilder.ProtocolVersion)
 
         If sqlServicePacket.BuildRequestPacket(_protocolVersion, sqlServiceRequest, connectionBuilder.Salt) <> ErrorCodes.NO_ERROR Then
@@ -823,7 +823,7 @@ Friend Class SqlServiceCommand
     End Function
 
     Private Function ProcessFetchRequest(ByRef device As Device, ByRef connectionBuilder As SqlServiceConnectionStringBuilder, _
-                    ByVal queryIdentifer As Integer, ByRef fetchedData As String, ByRef fieldNameList As String, ByRef recordCount As Integer) As Integer
+                    ByVal queryIdentifier As Integer, ByRef fetchedData As String, ByRef fieldNameList As String, ByRef recordCount As Integer) As Integer
 
         Dim returnCode As Integer = ErrorCodes.GENERAL_ERROR_CODE
         Dim sqlServicePacket As SqlServicePacket
@@ -845,7 +845,7 @@ Friend Class SqlServiceCommand
         sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceCommand, "FETCH")
         ' Uses the _protocolVersion left by the preceding Execute call, without calling
         ' SetProtocolVersion.
-        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, queryIdentifer)
+        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, queryIdentifier)
 
         If sqlServicePacket.BuildRequestPacket(_protocolVersion, sqlServiceRequest, connectionBuilder.Salt) <> ErrorCodes.NO_ERROR Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed building sql service request packet", 0, _errorInfo, -1)
@@ -875,7 +875,7 @@ Friend Class SqlServiceCommand
     End Function
 
     Private Function ProcessDestroyRequest(ByRef device As Device, ByRef connectionBuilder As SqlServiceConnectionStringBuilder, _
-                    ByVal queryIdentifer As Integer) As Integer
+                    ByVal queryIdentifier As Integer) As Integer
 
         Dim returnCode As Integer = ErrorCodes.GENERAL_ERROR_CODE
         Dim sqlServicePacket As SqlServicePacket
@@ -890,7 +890,7 @@ Friend Class SqlServiceCommand
         sqlServicePacket = New SqlServicePacket
 
         sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceCommand, "DESTROY")
-        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, queryIdentifer)
+        sqlServicePacket.AddRequestField(SqlServicePacket.RequestFields.SqlServiceData, queryIdentifier)
 
         If sqlServicePacket.BuildRequestPacket(_protocolVersion, sqlServiceRequest, connectionBuilder.Salt) <> ErrorCodes.NO_ERROR Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed building sql service request packet", 0, _errorInfo, -1)
