@@ -165,7 +165,7 @@ Public Class SqlFieldDefinition
         Dim k As Integer = 0
         ' ReDim Preserve below allocates a new array, so this variable still holds the old one and
         ' can be read while _fields is rewritten.
-        Dim dummyFields() As FieldDefinition = _fields '/ Keep the original fields
+        Dim originalFields() As FieldDefinition = _fields '/ Keep the original fields
 
         '/ Increase the array size by one to accommodate the new field
         ReDim Preserve _fields(_fieldCount)
@@ -180,9 +180,9 @@ Public Class SqlFieldDefinition
                 _fields(n).type = type
                 _fields(n).maxStringLength = maxStringLength
             Else
-                _fields(n).name = dummyFields(k).name
-                _fields(n).type = dummyFields(k).type
-                _fields(n).maxStringLength = dummyFields(k).maxStringLength
+                _fields(n).name = originalFields(k).name
+                _fields(n).type = originalFields(k).type
+                _fields(n).maxStringLength = originalFields(k).maxStringLength
                 k += 1
             End If
         Next
