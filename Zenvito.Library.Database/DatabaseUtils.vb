@@ -459,12 +459,12 @@ Public Class DatabaseUtils
 
         Try
 
-            Dim myKey As String
+            Dim dataSourceName As String
 
             Using machineKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False)
                 If machineKey IsNot Nothing Then
-                    For Each myKey In machineKey.GetValueNames
-                        If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
+                    For Each dataSourceName In machineKey.GetValueNames
+                        If dsn.Trim.ToUpper = dataSourceName.Trim.ToUpper Then
                             found = True
                         End If
                     Next
@@ -473,8 +473,8 @@ Public Class DatabaseUtils
 
             If Not found Then
                 Using userKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources", False)
-                    For Each myKey In userKey.GetValueNames
-                        If dsn.Trim.ToUpper = myKey.Trim.ToUpper Then
+                    For Each dataSourceName In userKey.GetValueNames
+                        If dsn.Trim.ToUpper = dataSourceName.Trim.ToUpper Then
                             found = True
                         End If
                     Next
