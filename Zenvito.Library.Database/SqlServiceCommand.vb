@@ -741,7 +741,6 @@ Friend Class SqlServiceCommand
         Dim payRouterPacket As PayRouterPacket = New PayRouterPacket
         Dim request As String = ""
         Dim response As String = ""
-        Dim rh As RequestHandler
 
         If device Is Nothing Or requestPayload Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo, -1)
@@ -772,10 +771,9 @@ Friend Class SqlServiceCommand
             Return returnCode
         End If
 
-        rh = _process
         ' TERMINATED maps to CANCEL_ERROR_CODE. PROCESSING and any unlisted code return
         ' GENERAL_ERROR_CODE. Only COMPLETED goes on to parse the response.
-        Select Case rh.HandleRequest(payRouterProtocol, request, response, False)
+        Select Case _process.HandleRequest(payRouterProtocol, request, response, False)
             Case RequestHandler.RequestHandlerReturnCodes.TERMINATED
                 Return ErrorCodes.CANCEL_ERROR_CODE
             Case RequestHandler.RequestHandlerReturnCodes.PROCESSING
