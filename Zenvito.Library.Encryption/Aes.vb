@@ -88,7 +88,7 @@ Public Class Aes
    ''' gives an empty string.
    ''' </summary>
    Private Function PadInput(blockSizeInBits As Long, inputData As String) As String
-      Dim count = 0
+      Dim blockSizeInBytes = 0
       Dim inputDataLength = 0
       Dim padLength = 0
 
@@ -103,12 +103,12 @@ Public Class Aes
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Block size in bits MOD 8 <> 0", 0, _errorInfo)
       Else
 
-         count = CInt(blockSizeInBits / 8)
+         blockSizeInBytes = CInt(blockSizeInBits / 8)
          ' The extra 4 reserves room for the trailing length field.
          inputDataLength = Encoding.UTF8.GetByteCount(inputData) + 4
          ' The outer Mod gives no fill when the text already ends on a block boundary, instead of
          ' a whole block of dashes.
-         padLength = ((count - (inputDataLength Mod count)) Mod count)
+         padLength = ((blockSizeInBytes - (inputDataLength Mod blockSizeInBytes)) Mod blockSizeInBytes)
          paddedStringBuilder.Append(inputData)
          paddedStringBuilder.Append("-"c, padLength)
          ' The original length goes last because RemoveAesPadding reads exactly the final four
@@ -127,16 +127,16 @@ Public Class Aes
    ''' </summary>
    Private Function RemoveAesPadding(inputData As String) As String
       Dim returnValue = ""
-      Dim padString = ""
+      Dim lengthField = ""
 
       If inputData Is Nothing Then
          ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Null value(s) passed", 0, _errorInfo)
       ElseIf inputData.Length >= 4 Then
-         padString = inputData.Substring(inputData.Length - 4, 4)
-         If TextUtils.IsNumeric(padString) Then
+         lengthField = inputData.Substring(inputData.Length - 4, 4)
+         If TextUtils.IsNumeric(lengthField) Then
             ' A length larger than the text makes Substring throw; Decrypt catches this, logs it
             ' and returns 1.
-            returnValue = inputData.Substring(0, CInt(padString))
+            returnValue = inputData.Substring(0, CInt(lengthField))
          End If
       End If
 
