@@ -542,7 +542,7 @@ Friend Class TextReceipt
         Dim cardDetailsSection As New StringBuilder(EMPTY_STRING)
         ' Every printing rule is looked up for this copy, so the merchant and customer copies
         ' can differ.
-        Dim sourcePrintingEnabled As Boolean = transactionInfo.GetReceiptRules(merchantCopy).PrintExpiryDate
+        Dim expiryDatePrintingEnabled As Boolean = transactionInfo.GetReceiptRules(merchantCopy).PrintExpiryDate
         Dim startDatePrintingEnabled As Boolean = transactionInfo.GetReceiptRules(merchantCopy).PrintStartDate
         Dim issueNumberPrintingEnabled As Boolean = transactionInfo.GetReceiptRules(merchantCopy).PrintIssueNumber
         Dim appLabel As String = EMPTY_STRING
@@ -596,7 +596,7 @@ Friend Class TextReceipt
             If transactionInfo.EmvApplicationIdentifier.Length > 0 Then
                 AddLine(cardDetailsSection, Concatenate(LocalisationLibrary.GetLocalisedString(MessageStrings.PRNMSG_AID), transactionInfo.EmvApplicationIdentifier))
             End If
-            If sourcePrintingEnabled Then
+            If expiryDatePrintingEnabled Then
                 If transactionInfo.ExpiryDate.Length > 0 Then
                     expiryDateString = Concatenate(LocalisationLibrary.GetLocalisedString(MessageStrings.PRNMSG_APPEXPDATE), FormatDate(transactionInfo.ExpiryDate))
                 End If
@@ -682,7 +682,7 @@ Friend Class TextReceipt
                 End If
 
             End If
-            If sourcePrintingEnabled Then
+            If expiryDatePrintingEnabled Then
                 If transactionInfo.ExpiryDate.Length > 0 Then
                     expiryDateString = Concatenate(LocalisationLibrary.GetLocalisedString(MessageStrings.PRNMSG_APPEXPDATE), FormatDate(transactionInfo.ExpiryDate))
                 End If
@@ -720,7 +720,7 @@ Friend Class TextReceipt
         ' Swiped, keyed and unknown entry. The PAN carries the expiry on its right only when
         ' expiry printing is enabled for this copy.
         If Not transactionInfo.DataEntry = TransactionInfo.DataEntryType.Chipped And Not transactionInfo.DataEntry = TransactionInfo.DataEntryType.Tapped Then
-            If sourcePrintingEnabled Then
+            If expiryDatePrintingEnabled Then
                 If Not merchantCopy Or (merchantCopy AndAlso _obscurePanMerchantCopy = True) Then
                     If Not String.IsNullOrEmpty(transactionInfo.CardNumber) Then
                         AddLine(cardDetailsSection, LeftRightJustifyData(InsertSpaceCharacters(ObscureData.ObscureCardNumber(transactionInfo.CardNumber, 4), 4), FormatDate(transactionInfo.ExpiryDate), _printWidth))
