@@ -42,7 +42,7 @@ Public Class SendMail
 
     'SMTP SERVER CLASS INSTANCE
     Public Sub New(ByVal smtpIpAddress As String, ByVal smtpPortNumber As Integer, ByVal smtpUserid As String, ByVal smtpPassword As String, ByVal smtpDomain As String, ByVal sslEncryption As Boolean)
-        Dim x As Char
+        Dim passwordCharacter As Char
 
         ' All operands are Is Nothing tests, so the non-short-circuit Or cannot throw here.
         If smtpIpAddress Is Nothing Or smtpUserid Is Nothing Or smtpPassword Is Nothing Then
@@ -61,8 +61,8 @@ Public Class SendMail
             'Create a secure string
             _smtpSecurePass = New SecureString
             If smtpPassword IsNot Nothing Then
-                For Each x In smtpPassword
-                    _smtpSecurePass.AppendChar(x)
+                For Each passwordCharacter In smtpPassword
+                    _smtpSecurePass.AppendChar(passwordCharacter)
                 Next
             End If
         End If
@@ -94,7 +94,7 @@ Public Class SendMail
     ''' SecureString, so credentials carry an empty password.
     ''' </summary>
     Public Sub New(ByVal smtpIpAddress As String, ByVal smtpPortNumber As Integer, ByVal smtpUserid As String, ByVal smtpPassword As String, ByVal smtpDomain As String, ByVal sslEncryption As Boolean, ByVal encoding As System.Text.Encoding, ByVal htmlBody As Boolean)
-        Dim x As Char
+        Dim passwordCharacter As Char
 
         If smtpIpAddress Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Null value(s) passed", 0, _errorInfo, -1)
@@ -114,8 +114,8 @@ Public Class SendMail
             'Create a secure string
             _smtpSecurePass = New SecureString
             If smtpPassword IsNot Nothing Then
-                For Each x In smtpPassword
-                    _smtpSecurePass.AppendChar(x)
+                For Each passwordCharacter In smtpPassword
+                    _smtpSecurePass.AppendChar(passwordCharacter)
                 Next
             End If
         End If
