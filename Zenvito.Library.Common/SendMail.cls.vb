@@ -416,7 +416,6 @@ Public Class SendMail
                 Dim i As Integer = 0
                 Dim failed As Boolean = False
                 mailClient = GetSmtpClient()
-                Dim y As Integer = 0
                 If mailClient Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Failed creating smtp client object", 0, _errorInfo, -1)
                 Else
