@@ -1030,7 +1030,6 @@ Public Class WindowsServices
 
         Dim iCtr As Integer = 0
         Dim iSrvcCtr As Integer = 0     'to track dependent services
-        Dim bSrvcFound As Boolean
         Dim eStatus As ServiceControllerStatus
         Dim lpDependentServiceList() As String
         Dim strServicePattern As String = ""
