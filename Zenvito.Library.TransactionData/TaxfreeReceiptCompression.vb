@@ -19,7 +19,7 @@ Public Class TaxfreeReceiptCompression
         ' Get the byte array of the string 
         Dim receiptBytes As Byte() = Nothing
         Dim receiptBytesOut As Byte() = New Byte(10000) {}
-        Dim compressedOK As Boolean = False
+        Dim decompressedOK As Boolean = False
 
         Try
             ' Cleared first so that a failed decompression leaves "" rather than the previous
@@ -29,15 +29,15 @@ Public Class TaxfreeReceiptCompression
             If Not convertFromBase64Only Then
                 ' Decompress the string
                 If DeCompressBytes(receiptString, receiptBytesOut) = 0 Then
-                    compressedOK = True
+                    decompressedOK = True
                 End If
             Else
                 ' The string has already been decompressed
-                compressedOK = True
+                decompressedOK = True
                 receiptBytesOut = receiptBytes
             End If
 
-            If compressedOK Then
+            If decompressedOK Then
                 ' Put the decompressed data into a string
                 For Each x As Byte In receiptBytesOut
                     _decompressedReceipt += ChrW(x)
@@ -51,9 +51,9 @@ Public Class TaxfreeReceiptCompression
     End Function
 
     ' Function to decompress the stringToDecompress
-    ' TempBuffer is an array of Bytes which is modified within
+    ' decompressedBytes is an array of Bytes which is modified within
     ' the method to contain the decompressed data
-    Private Function DeCompressBytes(ByVal stringToDecompress As String, ByRef TempBuffer As Byte()) As Integer
+    Private Function DeCompressBytes(ByVal stringToDecompress As String, ByRef decompressedBytes As Byte()) As Integer
         Dim RetVal As Integer = 1
 
         Try
@@ -77,10 +77,10 @@ Public Class TaxfreeReceiptCompression
                 End Using
             End Using
 
-            ' TempBuffer is replaced only on success. On failure the caller's array is left as it
+            ' decompressedBytes is replaced only on success. On failure the caller's array is left as it
             ' was.
             Array.Resize(DestinationBuffer, totalRead)
-            TempBuffer = DestinationBuffer
+            decompressedBytes = DestinationBuffer
             RetVal = 0
 
         Catch ex As Exception
