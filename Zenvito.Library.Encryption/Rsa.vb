@@ -23,8 +23,7 @@ Public Class Rsa
    ''' <param name="outputData">Encrypted output string</param>
    ''' <returns>0 Success, 1 Error</returns>
    ''' <remarks>
-   ''' This function only returns a 0 value if the encryption is successful, a warning
-   ''' is logged if the input strings are too long and truncation occurs
+   ''' This function only returns a 0 value if the encryption is successful
    ''' </remarks>
    Public Function Encrypt(rsaKey As String,
                            inputData As String,
