@@ -139,7 +139,6 @@ Public Class ClientIFSFHandler
             ' logged.
             Select Case _requestType
                 Case IFSFConstants.RequestType.DeviceRequest
-                    deserializedDeviceRequest = New DeviceRequest
                     ' Late-bound cast: an object of another type throws InvalidCastException,
                     ' which the catch logs.
                     deserializedDeviceRequest = _deserializedObject
@@ -155,7 +154,6 @@ Public Class ClientIFSFHandler
                         Case DeviceRequestType.CurrentError
 
                         Case Else
-                            details = New RequestDetails
                             ' All other device requests go to the handler and get a response.
                             details = Me.InterpretDeviceRequest(deserializedDeviceRequest)
                             If Not details Is Nothing Then
@@ -163,7 +161,6 @@ Public Class ClientIFSFHandler
                             End If
                     End Select
                 Case Else
-                    deserializedCardResponse = New CardServiceResponse
                     deserializedCardResponse = _deserializedObject
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "ClientIFSFHandler CardServieResponse", 0, Nothing, -1)
 

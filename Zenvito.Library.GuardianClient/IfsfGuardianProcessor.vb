@@ -585,7 +585,6 @@ Friend Class IfsfGuardianProcessor
     Try
       Select Case _requestType
         Case IFSFConstants.RequestType.DeviceRequest
-          request = New DeviceRequest
           request = CType(_deserializedObject, DeviceRequest)
 
           Select Case request.RequestType
@@ -602,7 +601,6 @@ Friend Class IfsfGuardianProcessor
           End Select
         Case IFSFConstants.RequestType.CardRequest
         Case IFSFConstants.RequestType.CardResponse
-          cardResponse = New CardServiceResponse
           cardResponse = CType(_deserializedObject, CardServiceResponse)
       End Select
 

@@ -213,8 +213,6 @@ Partial Public Class GuardianTester
         Dim volume As String = ""
         Dim oPadExtract As New PadExtract()
 
-        oPadExtract = New PadExtract()
-
 
         lstFuel.Items.Clear()
         For i = 0 To _fuelProductInfoCount - 1

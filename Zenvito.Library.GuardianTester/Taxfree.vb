@@ -237,7 +237,6 @@ Public Class TaxFree
         Dim count As Integer
         Dim padExtract As New PadExtract
 
-        padExtract = New PadExtract()
         lstProducts.Items.Clear()
 
         For count = 0 To _fuelProductInfoCount - 1

@@ -111,7 +111,6 @@ Public Class DirectPrinter
                 ' styles before its text is appended.
                 While endOfFile = False
                     'Process line by line
-                    LineAction = New LineAction
                     LineAction = ReceiptLineInterpreter.GetNextAction
                     If LineAction IsNot Nothing Then
                         ' Only the first flag set on an action is applied, in this order.

@@ -75,7 +75,6 @@ Public Class OposPrinter
                 Do Until endOFtransmission
 
                     'Get the next instruction from the queue of instruction set
-                    action = New Zenvito.Library.Printer.LineAction
                     action = interpreter.GetNextAction()
 
                     ' The ElseIf chain means only the first flag set on an action is honoured. A
