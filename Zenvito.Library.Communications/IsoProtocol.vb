@@ -231,14 +231,12 @@ Public Class IsoProtocol
 
     Public Function InternalSendPacket(ByVal packet() As Byte) As Integer
         Dim returnValue As Integer = ErrorInfo.PaymentsError
-        Dim storedErrorInformation As New StringBuilder("")
         Dim checkCharacter(0) As Byte
         Dim timeout As DateTime
         Dim errorReadingPacket As Boolean = False
         ' The first send counts as attempt 1. With SendAttempts 3, a third NAK fails the send.
         Dim sendIteration As Integer = 1
         Dim ackReceived As Boolean = False
-        Dim bufferSent() As Byte = {}
         Dim bufferRead() As Byte = {}
         Dim writeBuffer() As Byte = {}
 

@@ -170,7 +170,6 @@ Friend Class SocketDevice
     ''' Callers check _connectionInfo first, because it is read here unguarded.
     ''' </summary>
     Private Function IsSocketIntact() As Boolean
-        Dim segmentedOutOfOrder As Boolean = False
         Dim localSocketException As SocketException
         Dim localException As Exception
         Dim isConnected As Boolean = False

@@ -227,7 +227,6 @@ Public Class XmlProtocol
         Dim status As Integer = 1
         Dim output As String = ""
         Dim encrypted As Boolean = False
-        Dim friendlyText As New System.Text.StringBuilder("")
         Dim data() As Byte = Nothing
         Dim sizeInBytes() As Byte
 

@@ -132,7 +132,6 @@ Public Class ZontalkProtocol
     Public Function StartProtocol() As Integer Implements IProtocol.StartProtocol
 
         Dim status As Integer = 1
-        Dim cleantext As New System.Text.StringBuilder("")
         Dim inputData() As Byte = Nothing
         Dim packetRead As Boolean = False
         Dim timeoutTime As DateTime

@@ -469,7 +469,6 @@ Public Class GuardianClientUtils
         Finally
             reader.Close()
         End Try
-        Dim taxfreeProductsClient As New TaxfreeProducts
         Return CType(products, TaxfreeProducts)
     End Function
 

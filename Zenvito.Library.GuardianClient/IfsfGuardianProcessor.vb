@@ -580,7 +580,6 @@ Friend Class IfsfGuardianProcessor
     Dim retVal As Integer = 1
     Dim request As DeviceRequest
     Dim cardResponse As CardServiceResponse
-    Dim instruction As New ClientInstruction
 
     Try
       Select Case _requestType
@@ -594,7 +593,6 @@ Friend Class IfsfGuardianProcessor
             Case DeviceRequestType.StatusReport
             Case DeviceRequestType.DeviceAbort
             Case DeviceRequestType.Input, DeviceRequestType.Output
-              Dim responsePacket As New ClientInstruction
 
               InterpretDeviceRequest(request, protocol)
 
@@ -613,7 +611,6 @@ Friend Class IfsfGuardianProcessor
 
   Private Function InterpretDeviceRequest(ByRef request As DeviceRequest, ByRef protocol As XmlProtocol) As ClientInstruction
     Dim retVal As New ClientInstruction
-    Dim returnString As New StringBuilder("")
     Dim instruction As ClientInstruction
     Dim returnStrings() As String = New String() {""}
 

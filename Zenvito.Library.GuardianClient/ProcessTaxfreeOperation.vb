@@ -494,7 +494,6 @@ Friend Class ProcessTaxfreeOperation
 		'Finished sending data - inform client and close waiting window
 		Dim requestDetails As New RequestDetails
 		requestDetails.TypeofRequest = RequestType.CLOSE_TRANSACTION_FORM
-		Dim reponse As New RequestDetails
 		' The waiting window closes only when CloseTransForm returned 0. Otherwise it stays
 		' open.
 		If DeviceRequestHandler(requestDetails).Success = True Then

@@ -72,7 +72,6 @@ Public Class CustomerValidation
     End Sub
 
     Private Sub cmdValidate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdValidate.Click
-        Dim tranInfo As New TransactionInfo
         Dim validationResult As Boolean = False
         Dim promptForCvv As Boolean = False
         Dim customerPresent As Boolean = False

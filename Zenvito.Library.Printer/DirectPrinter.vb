@@ -501,7 +501,6 @@ Public Class DirectPrinter
         Dim strData As String = ""
 
         Dim charArray() As Char = formNumber.ToCharArray(0, formNumber.Length)
-        Dim hexString As New System.Text.StringBuilder("")
         Dim barCodeStringAscii As String = ""
 
         Select Case barcodeID

@@ -980,7 +980,6 @@ end_of_function:
         Dim digit As Integer = 99
         Dim letterDisplayed As String = ""
         Dim maxLen As Integer
-        Dim nooflinesAllowed As Integer
 
         ProcessKeyPress = 1
 

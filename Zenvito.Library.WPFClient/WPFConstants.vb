@@ -147,7 +147,6 @@ Public Module WPFConstants
         Dim formatted As String = ""
         Dim intChar As Integer = 99
 
-        Dim decimalDisplay As String = ""
         Dim noDecimals As Boolean = False
         ' decimalPlaces only switches decimal formatting on or off. The exponent passed to
         ' ExpFormat is always 2.
