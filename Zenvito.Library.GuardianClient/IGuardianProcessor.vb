@@ -8,6 +8,6 @@ Friend Interface IGuardianProcessor
     Function ProcessTransaction(ByRef transactionInfo As TransactionData.TransactionInfo, ByVal customerReceiptDisabled As Boolean) As Integer
     Function VoidTransaction(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer
     Function DuplicateReceipt(ByRef transactionInfo As TransactionData.TransactionInfo) As Integer
-    Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionData.TransactionInfo) As Integer
+    Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactionInfo As TransactionData.TransactionInfo) As Integer
     Function GenerateReport(ByVal reportType As ReportHook.REPORTHOOK_REPORTTYPE, ByRef reportAsString As String) As Integer
 End Interface

@@ -89,13 +89,13 @@ Friend Class SocketGuardianProcessor
     ''' <summary>
     ''' A card balance enquiry; the server answers with the balance on an approved response.
     ''' </summary>
-    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactiuonInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
+    Public Function FuelBalanceEnquiry(ByRef balanceInfo As FuelBalanceInfo, ByRef transactionInfo As TransactionData.TransactionInfo) As Integer Implements IGuardianProcessor.FuelBalanceEnquiry
         Dim packet As String = ""
         _ifsfUtils.CreateXMLFromObject(New CardServiceRequest With {.RequestType = CardRequestType.FuelBalanceEnquiry, .ApplicationSender = "GuardianClient", .RequestID = "1"}, "CardRequest")
 
-        If SendRequest(packet) <> 0 OrElse IfsfGuardianProcessor.BreakOutCardServiceResponse(packet, transactiuonInfo) <> 0 OrElse _ifsfUtils.BreakoutPacket(packet) <> 0 Then Return 1
+        If SendRequest(packet) <> 0 OrElse IfsfGuardianProcessor.BreakOutCardServiceResponse(packet, transactionInfo) <> 0 OrElse _ifsfUtils.BreakoutPacket(packet) <> 0 Then Return 1
         balanceInfo.CardBalance = CType(_ifsfUtils.DeserializedObject, CardServiceResponse).Tender.Authorization.CardBalance
-        balanceInfo.ResponseCode = If(transactiuonInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Approved, FuelBalanceInfo.FuelBalanceResponseCode.Authorised, FuelBalanceInfo.FuelBalanceResponseCode.Declined)
+        balanceInfo.ResponseCode = If(transactionInfo.CurrentTransactionState = TransactionData.TransactionInfo.TransactionState.Approved, FuelBalanceInfo.FuelBalanceResponseCode.Authorised, FuelBalanceInfo.FuelBalanceResponseCode.Declined)
         Return 0
     End Function
 
