@@ -70,10 +70,10 @@ Public Class ReceiptHook
             End If
 
             'Create a 'ProcessTransaction' object
-            Dim lCrd As New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As New ProcessTransaction(tillInformation, _drive)
 
             'Attempt to print the duplicate receipt
-            If lCrd.ProcessDuplicateReceipt(transactionReference) = 0 Then
+            If processTrans.ProcessDuplicateReceipt(transactionReference) = 0 Then
 
                 bRes = True
 
@@ -105,10 +105,10 @@ Public Class ReceiptHook
             End If
 
             'Create a 'ProcessTransaction' object
-            Dim lCrd As New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As New ProcessTransaction(tillInformation, _drive)
 
             'Attempt to print the duplicate receipt
-            If lCrd.ProcessDuplicateReceipt(transactionReference, transactionRRN, cloudClientTransactionReference) = 0 Then
+            If processTrans.ProcessDuplicateReceipt(transactionReference, transactionRRN, cloudClientTransactionReference) = 0 Then
 
                 bRes = True
 
@@ -363,10 +363,10 @@ Public Class ReportHook
             End If
 
             'Create a 'ProcessTransaction' object
-            Dim lCrd As New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As New ProcessTransaction(tillInformation, _drive)
 
             'Attempt to process transaction
-            If lCrd.ProcessReport(reportType, _report) = 0 Then
+            If processTrans.ProcessReport(reportType, _report) = 0 Then
 
                 bRes = True
 
@@ -511,12 +511,12 @@ Public Class RunTaskHook
 
         Try
             'Create a 'ProcessTransaction' object
-            Dim lCrd As New ProcessTransaction(New TillInformation, _drive)
+            Dim processTrans As New ProcessTransaction(New TillInformation, _drive)
 
             ' Runs with a new, empty TillInformation because Run takes no till from the
             ' caller. The result of ProcessRunTask is ignored and Run returns nothing, so a
             ' failed task shows only in the log.
-            lCrd.ProcessRunTask(task)
+            processTrans.ProcessRunTask(task)
 
         Catch ex As Exception
             ' Exceptions are logged here and never reach the COM caller.
