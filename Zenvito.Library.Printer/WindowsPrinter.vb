@@ -39,7 +39,7 @@ Public Class WindowsPrinter
     ''' The whole text is drawn in one call at (3, 3). HasMorePages is left False, so one page
     ''' prints and overflowing text is not carried to another.
     ''' </summary>
-    Private Sub PrinterHander(ByVal sender As Object, ByVal args As PrintPageEventArgs)
+    Private Sub PrintPageHandler(ByVal sender As Object, ByVal args As PrintPageEventArgs)
         'Print the string to the graphics stream
         If _parameters.FontBold Then
             args.Graphics.DrawString(_dataToPrint, _
@@ -84,7 +84,7 @@ Public Class WindowsPrinter
 
             myPD.PrinterSettings.Copies = 1
 
-            AddHandler myPD.PrintPage, AddressOf PrinterHander
+            AddHandler myPD.PrintPage, AddressOf PrintPageHandler
 
             ' Runs the PrintPage handler before returning, so the field still holds this call's
             ' text.
@@ -117,9 +117,9 @@ Public Class WindowsPrinter
     ''' is empty, else Print's result.
     ''' </summary>
     Function Print(ByVal dataToPrint() As String) As Integer Implements IPrinter.Print
-        Const FUNCTION_RETURN_SUCCESS As Integer = 1
+        Const FUNCTION_RETURN_FAILURE As Integer = 1
 
-        Dim result As Integer = FUNCTION_RETURN_SUCCESS
+        Dim result As Integer = FUNCTION_RETURN_FAILURE
 
         Dim fullData As New System.Text.StringBuilder("")
         For counter As Integer = 0 To dataToPrint.Length - 1
