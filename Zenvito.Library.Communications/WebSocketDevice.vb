@@ -222,9 +222,9 @@ Public Class WebSocketDevice
       Dim receiveStatus As System.Threading.Tasks.Task(Of System.Net.WebSockets.WebSocketReceiveResult)
       Do
 
-        Dim Receive_Buffer As New ArraySegment(Of Byte)(receivedData, totalBytesReceived, BlockSize)
+        Dim receiveBuffer As New ArraySegment(Of Byte)(receivedData, totalBytesReceived, BlockSize)
         ' Reading in from the websocket. 
-        receiveStatus = _webSocket.ReceiveAsync(Receive_Buffer, cts.Token)
+        receiveStatus = _webSocket.ReceiveAsync(receiveBuffer, cts.Token)
         receiveStatus.Wait()
 
         totalBytesReceived += receiveStatus.Result.Count

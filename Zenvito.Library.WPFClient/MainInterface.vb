@@ -84,8 +84,8 @@ Public Class MainInterface
         Get
             Return _okClicked
         End Get
-        Set(ByVal klicked As Boolean)
-            _okClicked = klicked
+        Set(ByVal clicked As Boolean)
+            _okClicked = clicked
         End Set
     End Property
 
