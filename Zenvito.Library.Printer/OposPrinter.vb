@@ -101,7 +101,7 @@ Public Class OposPrinter
                             Me.Print(printData)
                             printData = ""
                             printData = printData & normalText & centreText
-                            If _parameters.BarcodeType = 0 Then
+                            If _parameters.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue Then
                                 ' The whole receipt line is the barcode data. BarcodeType 0
                                 ' selects the first symbology value and any other type selects the
                                 ' second.
@@ -122,7 +122,7 @@ Public Class OposPrinter
                             printData = ""
                             printData = printData & normalText & centreText
 
-                            If _parameters.BarcodeType = 0 Then
+                            If _parameters.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue Then
                                 _parameters.PrinterObject.PrintBarCode(2, printLine, 106, _parameters.BarcodeHeight, _parameters.BarcodeWidth, -2, -13)
                             Else
                                 _parameters.PrinterObject.PrintBarCode(2, printLine, 120, _parameters.BarcodeHeight, _parameters.BarcodeWidth, -2, -13)
