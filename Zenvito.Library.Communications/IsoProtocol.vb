@@ -23,7 +23,7 @@ Public Class IsoProtocol
     ''' One-byte arrays so the framing bytes can be passed straight to LogData.
     ''' </summary>
     Private _headerIdentifier(0) As Byte
-    Private _trailorIdentifier(0) As Byte
+    Private _trailerIdentifier(0) As Byte
     Private _usingPayRouterPackets As Boolean = False
 
     Public Sub New(ByRef device As Device, ByRef parameters As IsoProcotocolParameters, ByVal usingPayRouterPackets As Boolean)
@@ -38,7 +38,7 @@ Public Class IsoProtocol
         _parameters = parameters
         ' StartCharacter and EndCharacter are narrowed from Int16 to Byte here.
         _headerIdentifier(0) = _parameters.StartCharacter
-        _trailorIdentifier(0) = _parameters.EndCharacter
+        _trailerIdentifier(0) = _parameters.EndCharacter
         _usingPayRouterPackets = usingPayRouterPackets
     End Sub
 
@@ -57,7 +57,7 @@ Public Class IsoProtocol
             Case IsoProcotocolParameters.PacketValidation.Lrc
                 ' The end character is included in the calculation, the start character is not. A
                 ' sender and receiver must agree on this.
-                calculatedCheckCharacters(0) = CheckCharacters.CalculateLrc(packet, _trailorIdentifier(0))
+                calculatedCheckCharacters(0) = CheckCharacters.CalculateLrc(packet, _trailerIdentifier(0))
                 returnValue = ErrorInfo.NoError
             ' Unsupported methods leave returnValue as PaymentsError.
             Case Else
@@ -73,7 +73,7 @@ Public Class IsoProtocol
         Dim timeout As DateTime
         Dim errorReadingPacket As Boolean = False
         Dim bufferRead(-1) As Byte
-        Dim headerTrailorCheckCharacters(0) As Byte
+        Dim headerTrailerCheckCharacters(0) As Byte
         ' Starts at 1, so with MaximumNakCount 3 only two NAKs are sent before the read fails.
         Dim nakCount As Integer = 1
         Dim packetLength As Integer = 0
@@ -144,7 +144,7 @@ Public Class IsoProtocol
                                         _device.LogData(Device.LogCommunicationsType.LogReadData, Nothing, bufferRead, Nothing, Nothing)
                                     End If
                                 Case ReadPacketState.WaitEndIdentifier
-                                    If bufferRead(0) = _trailorIdentifier(0) Then
+                                    If bufferRead(0) = _trailerIdentifier(0) Then
                                         timeout = DateTime.Now.AddMilliseconds(_parameters.ReadPacketTimeout)
                                         currentState = ReadPacketState.WaitCheckCharacter
                                     Else
@@ -157,7 +157,7 @@ Public Class IsoProtocol
                                 Case ReadPacketState.WaitCheckCharacter
                                     ' On a first attempt with no data between start and end
                                     ' characters, packet is Nothing and the read ends in error.
-                                    If CalculateCheckCharacters(packet, headerTrailorCheckCharacters) <> ErrorInfo.NoError Then
+                                    If CalculateCheckCharacters(packet, headerTrailerCheckCharacters) <> ErrorInfo.NoError Then
                                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.important, "Error calculating check character", , _errorInfo)
                                         errorReadingPacket = True
                                     Else
@@ -174,15 +174,15 @@ Public Class IsoProtocol
                                             CommunicationUtils.ReadHeader(TextUtils.ConvertByteArrayToUTF8String(packet), index, packetVersion, packetType, isEncryptedPacket)
                                             'check to make sure that its not an encrypted packet
                                             If Not isEncryptedPacket Then
-                                                _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, packet, _trailorIdentifier, bufferRead)
+                                                _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, packet, _trailerIdentifier, bufferRead)
                                             Else
-                                                _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, System.Text.Encoding.UTF8.GetBytes(TextUtils.Concatenate(packetType, " ... (encrypted packet) ... ")), _trailorIdentifier, bufferRead)
+                                                _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, System.Text.Encoding.UTF8.GetBytes(TextUtils.Concatenate(packetType, " ... (encrypted packet) ... ")), _trailerIdentifier, bufferRead)
                                             End If
                                         Else
-                                            _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, packet, _trailorIdentifier, bufferRead)
+                                            _device.LogData(Device.LogCommunicationsType.LogReadData, _headerIdentifier, packet, _trailerIdentifier, bufferRead)
                                         End If
 
-                                        If headerTrailorCheckCharacters(0) = bufferRead(0) Then
+                                        If headerTrailerCheckCharacters(0) = bufferRead(0) Then
                                             If _device.Send(ackIdentifier) <> ErrorInfo.NoError Then
                                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.important, "Failed sending ACK character", , _errorInfo)
                                                 errorReadingPacket = True
@@ -294,8 +294,8 @@ Public Class IsoProtocol
             End If
         End If
 
-        ByteArrayUtils.Concatenate(ByteArrayUtils.Concatenate(_headerIdentifier, packet, _trailorIdentifier), checkCharacter, Nothing)
-        _device.LogData(Device.LogCommunicationsType.LogSentData, _headerIdentifier, packet, _trailorIdentifier, checkCharacter)
+        ByteArrayUtils.Concatenate(ByteArrayUtils.Concatenate(_headerIdentifier, packet, _trailerIdentifier), checkCharacter, Nothing)
+        _device.LogData(Device.LogCommunicationsType.LogSentData, _headerIdentifier, packet, _trailerIdentifier, checkCharacter)
         ' Not restarted on a resend, so the whole exchange, retries included, must finish within
         ' AckTimeout.
         timeout = DateTime.Now.AddMilliseconds(_parameters.AckTimeout)
@@ -324,7 +324,7 @@ Public Class IsoProtocol
                                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.important, "Failed sending packet", , _errorInfo)
                                             errorReadingPacket = True
                                         Else
-                                            _device.LogData(Device.LogCommunicationsType.LogSentData, _headerIdentifier, packet, _trailorIdentifier, checkCharacter)
+                                            _device.LogData(Device.LogCommunicationsType.LogSentData, _headerIdentifier, packet, _trailerIdentifier, checkCharacter)
                                             sendIteration += 1
                                         End If
                                     Else

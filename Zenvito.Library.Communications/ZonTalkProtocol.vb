@@ -88,7 +88,7 @@ Public Class ZontalkProtocol
     Private Sub LogData(logType As Device.LogCommunicationsType,
                         header As Byte(),
                         data As Byte(),
-                        trailor As Byte())
+                        trailer As Byte())
 
         If data Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Null value(s) passed", 0, _errorInfo, -1)
@@ -101,7 +101,7 @@ Public Class ZontalkProtocol
         End If
 
         If data.Length > 1 AndAlso Convert.ToChar(data(0)) = "W" Then
-            _device.LogData(logType, header, System.Text.Encoding.UTF8.GetBytes("W (Zontalk write packet) ..."), trailor, Nothing)
+            _device.LogData(logType, header, System.Text.Encoding.UTF8.GetBytes("W (Zontalk write packet) ..."), trailer, Nothing)
         ElseIf header Is Nothing AndAlso data.Length > 3 AndAlso Convert.ToChar(data(2)) = "W" Then
             'rare scenario but can happen if the write packet is read first - the CLI or CMI could have a packet like this
             'W<nul><nul><data>     Note: instead of  <2-byte header><W><data>
@@ -109,10 +109,10 @@ Public Class ZontalkProtocol
             _device.LogData(logType,
                             ByteArrayUtils.Extract(data, 0, 2),
                             System.Text.Encoding.UTF8.GetBytes("W (Zontalk write packet) ..."),
-                            trailor,
+                            trailer,
                             Nothing)
         Else
-            _device.LogData(logType, header, data, trailor, Nothing)
+            _device.LogData(logType, header, data, trailer, Nothing)
         End If
 
     End Sub
