@@ -238,8 +238,8 @@ Friend Class ProcessTaxfreeOperation
 			' non-blank. A Nothing property throws and is logged.
 			If Not tillInfo.MerchantName.Trim() = "" AndAlso Not tillInfo.Address1.Trim() = "" Then
 				writer = New System.IO.StreamWriter(fileName)
-				Dim x = New System.Xml.Serialization.XmlSerializer(tillInfo.[GetType]())
-				x.Serialize(writer, tillInfo)
+				Dim serializer = New System.Xml.Serialization.XmlSerializer(tillInfo.[GetType]())
+				serializer.Serialize(writer, tillInfo)
 				writer.Close()
 				writer.Dispose()
 				writer = Nothing

@@ -779,8 +779,8 @@ Class ProcessTransaction
                 ' The path is fixed and ignores _defaultDrive. StreamWriter replaces any existing
                 ' file, and the folder must already exist.
                 Dim fs As New System.IO.StreamWriter("C:\norsato\guardian\TillInformation.xml")
-                Dim x As New XmlSerializer(tillData.GetType)
-                x.Serialize(fs, tillData)
+                Dim serializer As New XmlSerializer(tillData.GetType)
+                serializer.Serialize(fs, tillData)
                 fs.Close()
                 fs.Dispose()
                 fs = Nothing
