@@ -15,7 +15,7 @@ Module ZonCopyFiles
     ''' <returns>
     ''' Offline config file name
     ''' </returns>
-    Private Function GetOffineConfigFileName(ByVal inputFileName As String) As String
+    Private Function GetOfflineConfigFileName(ByVal inputFileName As String) As String
         Dim offlineFileName As String = ""
 
         ' Validate parameters
@@ -126,7 +126,7 @@ Module ZonCopyFiles
                             ' Only type 3 files get their names shortened at the last hyphen.
                             ' Other types keep their source name.
                             If fileType = 3 Then
-                                targetFileName = GetOffineConfigFileName(FileSystem.ExtractFilename(fullFileNames(i), FileSystem.OS.Windows))
+                                targetFileName = GetOfflineConfigFileName(FileSystem.ExtractFilename(fullFileNames(i), FileSystem.OS.Windows))
                             Else
                                 targetFileName = FileSystem.ExtractFilename(fullFileNames(i), FileSystem.OS.Windows)
                             End If
