@@ -173,7 +173,7 @@ Module CertificateAction
     ''' Removes the named certificate from the machine's personal store. Returns 1 only for empty
     ''' names or an exception.
     ''' </summary>
-    Private Function UnInstallCertificates(ByVal rootCertficateName As String, ByVal certificateName As String) As Integer
+    Private Function UnInstallCertificates(ByVal rootCertificateName As String, ByVal certificateName As String) As Integer
         Dim returnValue As Integer = 1
         Dim certificate As X509Certificate2
 
@@ -187,7 +187,7 @@ Module CertificateAction
 
         ' Both names must be non-empty. This check runs before either store is opened, so
         ' returning here needs no Close.
-        If rootCertficateName = "" Or certificateName = "" Then
+        If rootCertificateName = "" Or certificateName = "" Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.E_ERROR, "Null value(s) passed", 0, New ErrorInfo)
             Return returnValue
         End If
