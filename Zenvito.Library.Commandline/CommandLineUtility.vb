@@ -292,7 +292,7 @@ Public Class CommandLineUtility
     End Function
 
     '-----------------------------------------------------------------------------
-    ' GetMaximumPayRouterNameLength
+    ' GetMaximumParameterNameLength
     '-----------------------------------------------------------------------------
     'Description:   This function returns the length of the longest command line
     '               parameter name
@@ -300,7 +300,7 @@ Public Class CommandLineUtility
     'Returns:       Integer
     'Throws:        No exceptions thrown
     '-----------------------------------------------------------------------------
-    Private Function GetMaximumPayRouterNameLength() As Integer
+    Private Function GetMaximumParameterNameLength() As Integer
         Dim maximumNameLength As Integer = 0
         Dim i As Integer = 0
 
@@ -326,7 +326,7 @@ Public Class CommandLineUtility
     '-----------------------------------------------------------------------------
     Private Function GetPermittedValuesList(ByVal index As Integer) As String
         Dim i As Integer = 0
-        Dim learnedList As String = ""
+        Dim permittedList As String = ""
 
         If index >= _parameterCount Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Exception, Concatenate("Passed Index value (", index, ") is greater than current number of parameters (", _parameterCount & ")"), 0, _errorInfo)
@@ -336,10 +336,10 @@ Public Class CommandLineUtility
         ' Each value is quoted and followed by a space, so the list ends with a space. Two values
         ' a and b give "'a' 'b' ". The list is empty when there are no permitted values.
         For i = 0 To _parameters(index).PermittedValueCount - 1
-            learnedList = Concatenate(learnedList, "'", _parameters(index).PermittedValues(i), "' ")
+            permittedList = Concatenate(permittedList, "'", _parameters(index).PermittedValues(i), "' ")
         Next i
 
-        Return learnedList
+        Return permittedList
     End Function
 
     '-----------------------------------------------------------------------------
@@ -1773,7 +1773,7 @@ Public Class CommandLineUtility
         ' Any exception is swallowed, so the listing may stop partway and the caller is not told.
         Try
             padRoutine = New PadExtract
-            maxParameterWidth = GetMaximumPayRouterNameLength()
+            maxParameterWidth = GetMaximumParameterNameLength()
             logSeverity = ConvertToInt(GetParameterValue(LogLevel))
             _logFile = GetLoggingParameterValue()
             ' A level of 0 or below keeps the default 31. For example, -loglevel 63 adds LogSql
