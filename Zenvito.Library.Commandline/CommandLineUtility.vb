@@ -765,14 +765,14 @@ Public Class CommandLineUtility
     '-----------------------------------------------------------------------------
     'Description:   This function adds all of the logging parameters to the utility
     Public Sub AddLoggingParameter()
-        Dim permittedDbProviders() As String = New String() {}
+        Dim noPermittedValues() As String = New String() {}
 
         'Add all the parameter info
-        AddParameter(LogFile, CommandLineParameterType.Text, False, "Log path and file name", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(ObscureNumerics, CommandLineParameterType.Bool, False, "Obscure numeric strings", 0, 0, False, False, permittedDbProviders, 0, False)
+        AddParameter(LogFile, CommandLineParameterType.Text, False, "Log path and file name", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(ObscureNumerics, CommandLineParameterType.Bool, False, "Obscure numeric strings", 0, 0, False, False, noPermittedValues, 0, False)
         ' The level is a decimal bitmap of the listed flags. Validation checks only its length (up
         ' to 10 characters) and that it is numeric.
-        AddParameter(LogLevel, CommandLineParameterType.Numeric, False, "Logging level bitmap. LogInfo=0x1,LogError=0x2,LogTraffic=0x4,LogWarning=0x8,LogException=0x10,LogSql=0x20", 0, 10, False, False, permittedDbProviders, 0, False)
+        AddParameter(LogLevel, CommandLineParameterType.Numeric, False, "Logging level bitmap. LogInfo=0x1,LogError=0x2,LogTraffic=0x4,LogWarning=0x8,LogException=0x10,LogSql=0x20", 0, 10, False, False, noPermittedValues, 0, False)
         _haveLogfileParameter = True
 
     End Sub
@@ -782,19 +782,19 @@ Public Class CommandLineUtility
     '-----------------------------------------------------------------------------
     'Description:   This function adds all of the smtp email parameters to the utility
     Public Sub AddEmailParameters()
-        Dim permittedDbProviders() As String = New String() {}
+        Dim noPermittedValues() As String = New String() {}
 
         'Add all the parameter info
-        AddParameter(SmtpIpAddress, CommandLineParameterType.Text, False, "SMTP email server IP address", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpPortNumber, CommandLineParameterType.Numeric, False, "SMTP email server port number", 0, 10, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpUserId, CommandLineParameterType.Text, False, "SMTP email user id", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpPassword, CommandLineParameterType.Text, False, "SMTP email password", 0, 512, False, True, permittedDbProviders, 0, False)
-        AddParameter(SmtpDomain, CommandLineParameterType.Text, False, "SMTP email domain", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpSslEncryption, CommandLineParameterType.Bool, False, "SMTP email encryption", 0, 0, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpFromAddress, CommandLineParameterType.Text, False, "SMTP 'from' email address", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(SmtpToAddress, CommandLineParameterType.Text, False, "SMTP 'to' email address list (semi-colon delimited)", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(smtpCcAddress, CommandLineParameterType.Text, False, "SMTP 'cc' email address list (semi-colon delimited)", 0, 512, False, False, permittedDbProviders, 0, False)
-        AddParameter(smtpBccAddress, CommandLineParameterType.Text, False, "SMTP 'bcc' email address list (semi-colon delimited)", 0, 512, False, False, permittedDbProviders, 0, False)
+        AddParameter(SmtpIpAddress, CommandLineParameterType.Text, False, "SMTP email server IP address", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpPortNumber, CommandLineParameterType.Numeric, False, "SMTP email server port number", 0, 10, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpUserId, CommandLineParameterType.Text, False, "SMTP email user id", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpPassword, CommandLineParameterType.Text, False, "SMTP email password", 0, 512, False, True, noPermittedValues, 0, False)
+        AddParameter(SmtpDomain, CommandLineParameterType.Text, False, "SMTP email domain", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpSslEncryption, CommandLineParameterType.Bool, False, "SMTP email encryption", 0, 0, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpFromAddress, CommandLineParameterType.Text, False, "SMTP 'from' email address", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(SmtpToAddress, CommandLineParameterType.Text, False, "SMTP 'to' email address list (semi-colon delimited)", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(smtpCcAddress, CommandLineParameterType.Text, False, "SMTP 'cc' email address list (semi-colon delimited)", 0, 512, False, False, noPermittedValues, 0, False)
+        AddParameter(smtpBccAddress, CommandLineParameterType.Text, False, "SMTP 'bcc' email address list (semi-colon delimited)", 0, 512, False, False, noPermittedValues, 0, False)
         _haveEmailParameters = True
 
     End Sub
@@ -804,9 +804,9 @@ Public Class CommandLineUtility
     '-----------------------------------------------------------------------------
     'Description:   This function adds change process owner parameter to the utility
     Public Sub AddChangeProcessOwnerParameter()
-        Dim permittedDbProviders() As String = New String() {}
+        Dim noPermittedValues() As String = New String() {}
 
-        AddParameter(ChangeProcessOwner, CommandLineParameterType.Bool, False, "Run utility as user specified in the registry", 0, 0, False, False, permittedDbProviders, 0, False)
+        AddParameter(ChangeProcessOwner, CommandLineParameterType.Bool, False, "Run utility as user specified in the registry", 0, 0, False, False, noPermittedValues, 0, False)
         _haveChangeProcessOwnerParameter = True
 
     End Sub
@@ -817,10 +817,10 @@ Public Class CommandLineUtility
     'Description:   This function adds the utility help parameter
     Public Sub AddHelpParameter()
 
-        Dim permittedDbProviders() As String = New String() {}
+        Dim noPermittedValues() As String = New String() {}
 
         'Add all the parameter info
-        AddParameter(Help, CommandLineParameterType.Bool, False, "Provide info on command line options", 0, 0, False, False, permittedDbProviders, 0, False)
+        AddParameter(Help, CommandLineParameterType.Bool, False, "Provide info on command line options", 0, 0, False, False, noPermittedValues, 0, False)
         _haveHelpParameter = True
 
     End Sub
