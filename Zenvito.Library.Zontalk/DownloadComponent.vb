@@ -7,7 +7,7 @@ Public Class DownloadComponent
     Private _errorInfo As ErrorInfo
     Private _currentFile As String = ""
     Private _currentFileSize As Long = 0
-    Private _currentFilePostion As Long = 0
+    Private _currentFilePosition As Long = 0
     Private _statusMessage As String = ""
     Private _downloadedFiles(-1) As String
     Private _downloadedFileCount As Integer = 0
@@ -41,12 +41,12 @@ Public Class DownloadComponent
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, _
                              TextUtils.Concatenate("File name outside working folder [", _currentFile, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
             _currentFile = ""
-            _currentFilePostion = 0
+            _currentFilePosition = 0
             _currentFileSize = 0
             Return ERRNO_FILE
         End If
 
-        _currentFilePostion = 0
+        _currentFilePosition = 0
         _currentFileSize = zontalkPacket.lFileSize
 
         _fileHandle = _file.OpenFileStream(_currentFile, openFileMode = FileSystem.OpenFileMode.AppendMode)
@@ -54,7 +54,7 @@ Public Class DownloadComponent
             Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, _
                              TextUtils.Concatenate("Failed opening file [", _currentFile, "", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
             _currentFile = ""
-            _currentFilePostion = 0
+            _currentFilePosition = 0
             _currentFileSize = 0
             Return ERRNO_FILE
         End If
@@ -99,7 +99,7 @@ Public Class DownloadComponent
             Return ERRNO_WRITETOFILE
         End If
 
-        _currentFilePostion += zontalkPacket.lDataSize
+        _currentFilePosition += zontalkPacket.lDataSize
         Return 0
 
     End Function
@@ -181,7 +181,7 @@ Public Class DownloadComponent
                     End If
 
                     zontalkPacket.SetDataSizeAndoffset(readData)
-                    _currentFilePostion += zontalkPacket.lDataSize
+                    _currentFilePosition += zontalkPacket.lDataSize
 
                 Else
 
@@ -332,7 +332,7 @@ Public Class DownloadComponent
 
     Public ReadOnly Property CurrentFilePosition() As Long
         Get
-            Return _currentFilePostion
+            Return _currentFilePosition
         End Get
     End Property
 

@@ -19,7 +19,7 @@ Public Class DownloadTerminal
     ''' Bytes of the current file written so far. Set by open and append packets, and increased by
     ''' each write-data packet.
     ''' </summary>
-    Private _currentFilePostion As Long
+    Private _currentFilePosition As Long
     Private _statusMessage As String
     Private _currentPacketType As PacketType
     ''' <summary>
@@ -52,7 +52,7 @@ Public Class DownloadTerminal
 
         _currentFile = ""
         _currentFileSize = 0
-        _currentFilePostion = 0
+        _currentFilePosition = 0
         _statusMessage = ""
         _currentPacketType = PacketType.None
         _componentsDownloaded = False
@@ -506,7 +506,7 @@ Public Class DownloadTerminal
 
         Dim protocolParameters As New ZontalkProtocolParameters
         Dim protocolClient As ZontalkProtocol
-        Dim protcolServer As ZontalkProtocol
+        Dim protocolServer As ZontalkProtocol
 
         Dim blnInError As Boolean = False
         Dim packetFromClient() As Byte = Nothing
@@ -524,7 +524,7 @@ Public Class DownloadTerminal
         profile.SetZontalkProtocolParameters(protocolParameters)
 
         protocolClient = New ZontalkProtocol(client, protocolParameters)
-        protcolServer = New ZontalkProtocol(server, protocolParameters)
+        protocolServer = New ZontalkProtocol(server, protocolParameters)
 
         server.Configure()
         client.Configure()
@@ -582,10 +582,10 @@ Public Class DownloadTerminal
                             If protocolClient.ReadPacket(packetFromServer) <> 0 Then 'reply to enquiry - file download (configuration/release)
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "Failed reading packet from server", 0, _errorInfo, -1)
                                 blnInError = True
-                            ElseIf protcolServer.SendPacket(packetFromServer) <> 0 Then
+                            ElseIf protocolServer.SendPacket(packetFromServer) <> 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "Failed sending packet to client", 0, _errorInfo, -1)
                                 blnInError = True
-                            ElseIf protcolServer.ReadPacket(packetFromClient) <> 0 Then
+                            ElseIf protocolServer.ReadPacket(packetFromClient) <> 0 Then
                                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "Failed reading packet to client", 0, _errorInfo, -1)
                                 blnInError = True
                             ElseIf protocolClient.SendPacket(packetFromClient) <> 0 Then
@@ -604,7 +604,7 @@ Public Class DownloadTerminal
 
                                         ' On a resume, one extra packet goes from client to server.
                                         ' That round is not parsed for progress.
-                                        If protocolClient.ReadPacket(packetFromServer) <> 0 OrElse protcolServer.SendPacket(packetFromServer) <> 0 Then
+                                        If protocolClient.ReadPacket(packetFromServer) <> 0 OrElse protocolServer.SendPacket(packetFromServer) <> 0 Then
                                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ErrorSeverity, "Failed relaying resume packet", 0, _errorInfo, -1)
                                             blnInError = True
                                         End If
@@ -625,14 +625,14 @@ Public Class DownloadTerminal
                                         ' restarts at 0.
                                         Case TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_OPENFILE
                                             _currentFile = objPacket.strFilename
-                                            _currentFilePostion = 0
+                                            _currentFilePosition = 0
                                             _currentFileSize = objPacket.lFileSize
                                         Case TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_APPENDTOFILE
                                             _currentFile = objPacket.strFilename
-                                            _currentFilePostion = objPacket.lDataOffset
+                                            _currentFilePosition = objPacket.lDataOffset
                                             _currentFileSize = objPacket.lFileSize
                                         Case TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_WRITEDATA
-                                            _currentFilePostion += objPacket.lDataSize
+                                            _currentFilePosition += objPacket.lDataSize
                                         Case TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_MESSAGE
                                             _statusMessage = objPacket.strData
                                         Case TZontalkPacket.ZONTALK_PACKETTYPE.ZONTALK_PT_SESSIONSUCCESS
@@ -723,7 +723,7 @@ Public Class DownloadTerminal
 
     Public ReadOnly Property CurrentFilePosition() As Long Implements IRunProfile.CurrentFilePosition
         Get
-            Return _currentFilePostion
+            Return _currentFilePosition
         End Get
     End Property
 
