@@ -28,16 +28,16 @@ Public Class ZontalkPlusDatabaseTables
     End Function
 
     Public Shared Function GetTableDefinition(table As DatabaseTable) As SqlFieldDefinition
-        Dim fldDefintion As New SqlFieldDefinition
+        Dim fieldDefinition As New SqlFieldDefinition
         Select Case table
             Case DatabaseTable.Downloads
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), SqlFieldDefinition.FieldType.INT_TYP, 0)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.TMSTerminalID), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
-                fldDefintion.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadId), SqlFieldDefinition.FieldType.INT_TYP, 0)
+                fieldDefinition.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), SqlFieldDefinition.FieldType.INT_TYP, 0)
+                fieldDefinition.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
+                fieldDefinition.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.TMSTerminalID), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
+                fieldDefinition.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), SqlFieldDefinition.FieldType.CHAR_TYP, 32)
+                fieldDefinition.AddField(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadId), SqlFieldDefinition.FieldType.INT_TYP, 0)
         End Select
-        Return fldDefintion
+        Return fieldDefinition
     End Function
 
     ''' <summary>
