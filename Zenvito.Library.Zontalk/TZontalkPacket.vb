@@ -96,7 +96,7 @@ Public Class TZontalkPacket
         Dim lErrPosition As Integer = 1
         ' Build the Zontalk download request packet
 
-        Dim cslFields As New CSVRecord
+        Dim csvFields As New CSVRecord
         Dim strFields(11) As String
 
         strFields(0) = "VFI"
@@ -117,7 +117,7 @@ Public Class TZontalkPacket
         strPacket = ""
         ' Fields 10 and 11 (release and config titles) are counted only when
         ' bZenvitoZontalkService is set; the count passed is 12 or 10.
-        Call cslFields.BuildPacket(strFields, CInt(IIf(bZenvitoZontalkService, 12, 10)), strPacket)
+        Call csvFields.BuildPacket(strFields, CInt(IIf(bZenvitoZontalkService, 12, 10)), strPacket)
 
         Return 0
 VB_ErrorHandler:
@@ -137,7 +137,7 @@ VB_ErrorHandler:
         Dim lErrPosition As Integer = 1
         ' Build the Zontalk download request packet
 
-        Dim cslFields As New CSVRecord
+        Dim csvFields As New CSVRecord
         ' The array holds 19 slots, but only indices 0-17 are filled and a count of 18 is passed.
         Dim strFields(18) As String
 
@@ -163,7 +163,7 @@ VB_ErrorHandler:
 
         ' Build the packet
         strPacket = ""
-        Call cslFields.BuildPacket(strFields, 18, strPacket)
+        Call csvFields.BuildPacket(strFields, 18, strPacket)
 
         Return 0
 VB_ErrorHandler:
@@ -680,9 +680,9 @@ VB_ErrorHandler:
             Dim dlResponse As String() = New String() {}
             Dim nFieldCount As Integer = 0
             Dim strDownloads As String() = New String() {}
-            Dim colSeperator As String = "$"
-            Dim strComponentDttls As String() = New String() {}
-            Dim kvSeperator As String = "~"
+            Dim componentSeparator As String = "$"
+            Dim strComponentDetails As String() = New String() {}
+            Dim versionSeparator As String = "~"
 
             csvFields.BreakOutFields(dlResponse, nFieldCount, packet)
 
@@ -690,19 +690,19 @@ VB_ErrorHandler:
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, dlResponse(8), 0, Nothing, -1)
                 nResult = 2
             Else
-                strDownloads = TextUtils.BreakoutListOfFieldValues(dlResponse(9), colSeperator)
+                strDownloads = TextUtils.BreakoutListOfFieldValues(dlResponse(9), componentSeparator)
                 If (strDownloads.Length = 0) Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.CriticalError, "No downloads in response ", 0, New ErrorInfo(), -1)
                 Else
                     _components = New Components(strDownloads.Length - 1) {}
                     _componentCount = 0
                     For i As Integer = 0 To strDownloads.Length - 1
-                        strComponentDttls = TextUtils.BreakoutListOfFieldValues(strDownloads(i), kvSeperator)
+                        strComponentDetails = TextUtils.BreakoutListOfFieldValues(strDownloads(i), versionSeparator)
                         ' Entries that split into nothing keep an empty slot in _components and
                         ' are not counted.
-                        If strComponentDttls.Length > 0 Then
-                            _components(i).componentName = strComponentDttls(0)
-                            If strComponentDttls.Length > 1 Then _components(i).version = strComponentDttls(1)
+                        If strComponentDetails.Length > 0 Then
+                            _components(i).componentName = strComponentDetails(0)
+                            If strComponentDetails.Length > 1 Then _components(i).version = strComponentDetails(1)
                             _componentCount += 1
                         End If
                     Next
