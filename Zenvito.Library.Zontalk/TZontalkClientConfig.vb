@@ -129,7 +129,7 @@ Public Class TZontalkClientConfig
 
     ''' <summary>
     ''' CopyCofiguration casts this to ZontalkProfile.CommunicationMode by number. GetServerMode and
-    ''' CommuincationMode map it member by member.
+    ''' GetCommunicationMode map it member by member.
     ''' </summary>
     Public Enum ZONTALKCONFIG_COMMSMODE
         ZONTALKCONFIG_CM_TCPIP = 0
@@ -833,7 +833,7 @@ CatchAllErrorHandler:
                 objProfile.LogControlPackets = m_bLogControlPackets
                 objProfile.LogProcessingPackets = m_bLogProcessingPackets
                 Dim serverComMode = m_lServerMode
-                objProfile.ServerCommunicationsMode = CommuincationMode(serverComMode)
+                objProfile.ServerCommunicationsMode = GetCommunicationMode(serverComMode)
                 objProfile.ServerIPAddress = m_strServerIPAddress1
                 objProfile.ServerIPAddress2 = m_strServerIPAddress2
                 objProfile.ServerIPAddress3 = m_strServerIPAddress3
@@ -852,7 +852,7 @@ CatchAllErrorHandler:
                 objProfile.ServerConnectTimeout = m_lServerConnectTimeout
 
                 Dim clientComMode = m_lClientMode
-                objProfile.ClientCommunicationsMode = CommuincationMode(clientComMode)
+                objProfile.ClientCommunicationsMode = GetCommunicationMode(clientComMode)
                 objProfile.ClientIPAddress = m_strClientIPAddress1
                 objProfile.ClientIPAddress2 = m_strClientIPAddress2
                 objProfile.ClientIPAddress3 = m_strClientIPAddress3
@@ -900,9 +900,9 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' Each pass-through type is mapped by member. Any other value becomes DownloadFilesToTerminal.
     ''' </summary>
-    Private Function GetPassThroughType(ByVal m_lPassThruType As ZONTALKCONFIG_PASSTHRUTYPE) As ZontalkProfile.PassThruType
+    Private Function GetPassThroughType(ByVal lPassThruType As ZONTALKCONFIG_PASSTHRUTYPE) As ZontalkProfile.PassThruType
         GetPassThroughType = ZontalkProfile.PassThruType.DownloadFilesToTerminal
-        Select Case m_lPassThruType
+        Select Case lPassThruType
             Case ZONTALKCONFIG_PASSTHRUTYPE.ZONTALKCONFIG_PT_DOWNLOADFILESTODEVICE
                 GetPassThroughType = ZontalkProfile.PassThruType.DownloadFilesToTerminal
             Case ZONTALKCONFIG_PASSTHRUTYPE.ZONTALKCONFIG_PT_FORCEFULLDOWNLOAD
@@ -915,15 +915,15 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' Serial maps to Serial. Everything else, including values outside the enum, maps to TcpIp.
     ''' </summary>
-    Private Function CommuincationMode(ByVal mode As ZONTALKCONFIG_COMMSMODE) As ZontalkProfile.CommunicationMode
-        CommuincationMode = ZontalkProfile.CommunicationMode.TcpIp
+    Private Function GetCommunicationMode(ByVal mode As ZONTALKCONFIG_COMMSMODE) As ZontalkProfile.CommunicationMode
+        GetCommunicationMode = ZontalkProfile.CommunicationMode.TcpIp
         Select Case mode
             Case ZONTALKCONFIG_COMMSMODE.ZONTALKCONFIG_CM_TCPIP
-                CommuincationMode = ZontalkProfile.CommunicationMode.TcpIp
+                GetCommunicationMode = ZontalkProfile.CommunicationMode.TcpIp
             Case ZONTALKCONFIG_COMMSMODE.ZONTALKCONFIG_CM_SERIAL
-                CommuincationMode = ZontalkProfile.CommunicationMode.Serial
+                GetCommunicationMode = ZontalkProfile.CommunicationMode.Serial
             Case Else
-                CommuincationMode = ZontalkProfile.CommunicationMode.TcpIp
+                GetCommunicationMode = ZontalkProfile.CommunicationMode.TcpIp
         End Select
     End Function
 
