@@ -243,7 +243,7 @@ Public Module ZontalkPlusEntitiesDBExtension
 
                         tableRecords(0) = New TTableRecord()
 
-                        tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), CInt(downloads.EntryId), False)
+                        tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), downloads.EntryId, False)
                         tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), downloads.DownloadType, False)
                         tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.TMSTerminalID), downloads.TMSTerminalID, False)
                         tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), downloads.AppName, False)
@@ -267,7 +267,7 @@ Public Module ZontalkPlusEntitiesDBExtension
                     tableRecords(0) = New TTableRecord()
                     ' All five fields are written back, so the update overwrites DownloadId and
                     ' the other columns with the values held in downloads.
-                    tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), CInt(downloads.EntryId), False)
+                    tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.EntryId), downloads.EntryId, False)
                     tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.DownloadType), downloads.DownloadType, False)
                     tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.TMSTerminalID), downloads.TMSTerminalID, False)
                     tableRecords(0).AddFieldValue(ZontalkPlusDatabaseFields.GetFieldName(ZontalkPlusDatabaseFields.DatabaseField.AppName), downloads.AppName, False)
