@@ -83,7 +83,7 @@ Public Class TIsoProtocol
         Exit Function
 
 Error_Renamed:
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         m_strErrorMessage = "TIsoProtocol.InitialiseObject() Failed - " & Err.Description
         InitialiseObject = 1
 
@@ -217,7 +217,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.SendPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         SendPacket = 1
     End Function
 
@@ -307,7 +307,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.ReadArbitraryData() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         ReadArbitraryData = 1
     End Function
 
@@ -358,7 +358,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.SendABitraryData() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         SendArbitraryData = 1
     End Function
 
@@ -408,7 +408,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.WaitForEnq() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         WaitForEnq = 1
     End Function
 
@@ -502,7 +502,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.ReadPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         ReadPacket = 1
 
     End Function
@@ -663,7 +663,7 @@ Error_Renamed:
 
 Error_Renamed:
         m_strErrorMessage = "TIsoProtocol.InternalReadPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         InternalReadPacket = ISO_READPACKETRESPONSE.ISO_RR_FATALERROR
     End Function
 

@@ -69,7 +69,7 @@ Public Class TSerialComms
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TSerialComms.Connect() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     End Function
 
@@ -225,7 +225,7 @@ CatchAllError:
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TSerialComms.Disconnect() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Disconnect = 1
 
     End Function
@@ -373,7 +373,7 @@ Public Class TSocketComms
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TSocketComms.Connect() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     End Function
 
@@ -403,7 +403,7 @@ CatchAllError:
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TSocketComms.Disconnect() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Disconnect = 1
 
     End Function
@@ -650,7 +650,7 @@ Public Class TTmsAppDownload
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TTmsAppDownload.Download() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     End Function
 
@@ -731,7 +731,7 @@ CatchAllError:
 Exit Function
 CatchAllError:
         m_strErrorMessage = "TTmsAppDownload.ReadListFile() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     End Function
 

@@ -325,7 +325,7 @@ Public Class TZontalkClientConfig
 
 CatchAllErrorHandler:
         m_strErrorMessage = "TZontalkClientConfig.ReadApplications() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         ReadApplications = 1
     End Function
 
@@ -362,7 +362,7 @@ CatchAllErrorHandler:
 
 CatchAllErrorHandler:
         m_strErrorMessage = "TZontalkClientConfig.GetProfileNamesAndCount() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         GetProfileNamesAndCount = 1
     End Function
 
@@ -484,7 +484,7 @@ CatchAllErrorHandler:
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogFileSeverity_Errors, ex.ToString, 0, Nothing, -1)
             m_strErrorMessage = "TZontalkClientConfig.GetConfiguration() Failed - " & ex.Message
-            m_lErrorCode = 1000000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function
@@ -892,7 +892,7 @@ CatchAllErrorHandler:
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogFileSeverity_Errors, ex.ToString, 0, Nothing, -1)
             m_strErrorMessage = "TZontalkClientConfig.SaveConfiguration() Failed - " & ex.Message
-            m_lErrorCode = 1000000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             SaveConfiguration = 1
         End Try
     End Function

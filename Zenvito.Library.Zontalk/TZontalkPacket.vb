@@ -122,7 +122,7 @@ Public Class TZontalkPacket
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildDownloadResquestPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
 
@@ -168,7 +168,7 @@ VB_ErrorHandler:
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildComponentDownloadRequestPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
 
@@ -333,7 +333,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BreakOutPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -389,7 +389,7 @@ VB_ErrorHandler:
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BreakOutOpenFilePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -426,7 +426,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildOpenFilePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -450,7 +450,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildConfigSysPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -464,7 +464,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildSetDirectoryPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -477,7 +477,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildCloseFilePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -509,7 +509,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildCloseFilePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         MsgBox(Err.Description)
         Return 1
 
@@ -539,7 +539,7 @@ VB_ErrorHandler:
 
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BuildCloseFilePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
     End Function
 
@@ -747,7 +747,7 @@ VB_ErrorHandler:
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BreakOutTimePacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -780,7 +780,7 @@ VB_ErrorHandler:
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BreakOutWriteDataPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
@@ -815,7 +815,7 @@ VB_ErrorHandler:
         Return 0
 VB_ErrorHandler:
         m_strErrorMessage = "TZontalkPacket.BreakOutSingleFieldPacket() Failed - " & Err.Description
-        m_lErrorCode = 1000000
+        m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         Return 1
 
     End Function
