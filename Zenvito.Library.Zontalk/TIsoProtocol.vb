@@ -203,13 +203,13 @@ Error_Renamed:
                     ' again.
                     If Not bAckRcvd And Not bNakRcvd And Not bPacketReceived Then
                         m_strErrorMessage = "Timed out reading ISO packet"
-                        m_lErrorCode = 1000011
+                        m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
                         bPacketReceived = True
                     End If
                 End If
             Else
                 m_strErrorMessage = "Timed out reading ISO packet"
-                m_lErrorCode = 1000011
+                m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
                 bPacketReceived = True
             End If
         Loop
@@ -293,7 +293,7 @@ Error_Renamed:
         ' kept and the return stays 1.
         If Not bSingleByteRcvd And Not bComplete Then
             m_strErrorMessage = "Timed out reading ISO packet"
-            m_lErrorCode = 1000011
+            m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
             Exit Function
         End If
 
@@ -401,7 +401,7 @@ Error_Renamed:
             Exit Function
         Else
             m_strErrorMessage = "Failed reading ENQ character"
-            m_lErrorCode = 1000012
+            m_lErrorCode = ERRNO_ISOCOMMS_NOENQ
             WaitForEnq = 1
         End If
         Exit Function
@@ -458,7 +458,7 @@ Error_Renamed:
                     Else
                         'Have timed out, exit after max number of attempts
                         m_strErrorMessage = "Timed out reading ISO packet"
-                        m_lErrorCode = 1000011
+                        m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
                         bComplete = True
                     End If
 
@@ -484,7 +484,7 @@ Error_Renamed:
                         Else
                             'Have timed out, exit after max number of attempts
                             m_strErrorMessage = "Timed out reading ISO packet"
-                            m_lErrorCode = 1000011
+                            m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
                             bComplete = True
                         End If
                     End If

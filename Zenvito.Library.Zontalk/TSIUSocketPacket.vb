@@ -35,7 +35,7 @@ Public Class TSerialComms
         '  Check configuration values
         If oConnInfo.lConnectionAttempts <= 0 Then
             m_strErrorMessage = "Connection Attempts configuration value is invalid"
-            m_lErrorCode = 1000010
+            m_lErrorCode = ERRNO_PRCONFIG_CONNECTIONATTEMPTS
             Exit Function
         End If
 
@@ -54,7 +54,7 @@ Public Class TSerialComms
             ' branch.
             If m_oComPort.Connect() Then
                 m_strErrorMessage = m_oComPort.ErrorInformation.ErrorMessage
-                m_lErrorCode = 1000018
+                m_lErrorCode = ERRNO_PRSCOMMS_OPENPORT
                 lRetries = lRetries + 1
                 m_oLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                 ' Waits 250 ms after every failed attempt, including the last. With 3 attempts
@@ -210,7 +210,7 @@ CatchAllError:
             ' later Disconnect tries again.
             If m_oComPort.Disconnect() Then
                 m_strErrorMessage = m_oComPort.ErrorInformation.ErrorMessage
-                m_lErrorCode = 1000013
+                m_lErrorCode = ERRNO_PRSCOMMS_CLOSEPORT
                 m_oLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                 Disconnect = 1
                 Exit Function
@@ -305,7 +305,7 @@ Public Class TSocketComms
         '  Check configuration values
         If oConnInfo.lConnectionAttempts <= 0 Then
             m_strErrorMessage = "Connection Attempts configuration value is invalid"
-            m_lErrorCode = 1000010
+            m_lErrorCode = ERRNO_PRCONFIG_CONNECTIONATTEMPTS
             Exit Function
         End If
 
@@ -674,7 +674,7 @@ CatchAllError:
         lFileHandle = oFileSystem.OpenFile(strListFileName, Common.FileSystem.OpenFileMode.K_OPEN_FILE_READONLY)
         If lFileHandle <= 0 Then
             m_strErrorMessage = "Failed opening TMS application list file"
-            m_lErrorCode = 1000031
+            m_lErrorCode = ERRNO_TMS_FAILEDOPENLISTFILE
             Exit Function
         End If
 
@@ -722,7 +722,7 @@ CatchAllError:
         '  Check if the cards list is empty
         If m_lDownloadFileCount = 0 Then
             m_strErrorMessage = "No files found from list file"
-            m_lErrorCode = 1000032
+            m_lErrorCode = ERRNO_TMS_NOFILESFOUND
             Exit Function
         End If
 

@@ -324,7 +324,7 @@ VB_ErrorHandler:
             Case Else
 
                 m_strErrorMessage = "Unknown zontalk packet type"
-                m_lErrorCode = 1000022
+                m_lErrorCode = ERRNO_ZONPKT_UNKNOWNPKT
                 Return 1
 
         End Select
@@ -362,7 +362,7 @@ VB_ErrorHandler:
         ' is accepted and gives an empty file name.
         If Len(strPacket) <= 39 Then
             m_strErrorMessage = "Invalid zontalk pakcet length"
-            m_lErrorCode = 1000023
+            m_lErrorCode = ERRNO_ZONPKT_INVALIDPACKETLEN
             Return 1
         End If
         ' Break out the file type
@@ -731,7 +731,7 @@ VB_ErrorHandler:
         m_iSecond = 0
         If Len(strPacket) < 15 Then
             m_strErrorMessage = "Invalid zontalk pakcet length"
-            m_lErrorCode = 1000023
+            m_lErrorCode = ERRNO_ZONPKT_INVALIDPACKETLEN
             Return 1
         End If
 
@@ -765,7 +765,7 @@ VB_ErrorHandler:
         m_lDataOffset = 0
         If Len(strPacket) < 7 Then
             m_strErrorMessage = "Invalid zontalk pakcet length"
-            m_lErrorCode = 1000023
+            m_lErrorCode = ERRNO_ZONPKT_INVALIDPACKETLEN
             Return 1
         End If
 
