@@ -155,7 +155,7 @@ Partial Public Class ZontalkConfig
                 ' the previous mode set them.
                 Select Case OpModeVal
                     Case ZontalkProfile.Modes.ZONTALK_SERVICE_CLIENT_FILE_DOWNLOAD
-                        capDescription.Text = DESC_ZONTALKSERICECLIENT
+                        capDescription.Text = DESC_ZONTALKSERVICECLIENT
                         fraClient.Enabled = True
                         SetClientSectionVisible(True)
                         ' chkInjectPublicKey is enabled only in the two pass-thru modes.
@@ -163,14 +163,14 @@ Partial Public Class ZontalkConfig
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
                     Case ZontalkProfile.Modes.ZONTALK_SERVICE_CLIENT_FILE_UPLOAD
-                        capDescription.Text = DESC_ZONTALKSERICECLIENTUPLOADFILE
+                        capDescription.Text = DESC_ZONTALKSERVICECLIENTUPLOADFILE
                         fraClient.Enabled = True
                         SetClientSectionVisible(False)
                         chkInjectPublicKey.Enabled = False
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
                     Case ZontalkProfile.Modes.ZONTALK_SERVICE_CLIENT_TMS_ENQUIRY
-                        capDescription.Text = DESC_ZONTALKSERICECLIENTTMSENQUIRY
+                        capDescription.Text = DESC_ZONTALKSERVICECLIENTTMSENQUIRY
                         fraClient.Enabled = True
                         SetClientSectionVisible(False)
                         chkInjectPublicKey.Enabled = False
@@ -184,7 +184,7 @@ Partial Public Class ZontalkConfig
                         ZontalkCommon.gEnableDisableField(False, cboPassThruType)
 
                     Case ZontalkProfile.Modes.VERIFONE_SERIAL_TO_ZONTALK_SERVICE_PASSTHRU
-                        capDescription.Text = DESC_VERIFONETOZONTALKSERICEPASSTHRU
+                        capDescription.Text = DESC_VERIFONETOZONTALKSERVICEPASSTHRU
                         fraClient.Enabled = True
                         SetClientSectionVisible(True)
                         chkInjectPublicKey.Enabled = True
@@ -193,7 +193,7 @@ Partial Public Class ZontalkConfig
                         ZontalkCommon.gEnableDisableField(True, cboPassThruType)
 
                     Case ZontalkProfile.Modes.VERIFONE_SERIAL_TO_VERIFONE_SERIAL_PASSTHRU
-                        capDescription.Text = DESC_vERIFONETOVERIFONEPASSTHRU
+                        capDescription.Text = DESC_VERIFONETOVERIFONEPASSTHRU
                         ' This is the only mode that disables the client frame.
                         fraClient.Enabled = False
                         SetClientSectionVisible(True)

@@ -51,12 +51,12 @@ Partial Public Class ZontalkConfig
     ''' These description strings reach the user word for word, so any change to their text or
     ''' spelling shows on screen. Each operating mode has one fixed description of its own.
     ''' </summary>
-    Private Const DESC_ZONTALKSERICECLIENT As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and pulls down any files that are ready for download"
-    Private Const DESC_ZONTALKSERICECLIENTUPLOADFILE As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and uploads files"
-    Private Const DESC_ZONTALKSERICECLIENTTMSENQUIRY As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and and pulls down components (TMS Enquiry)"
+    Private Const DESC_ZONTALKSERVICECLIENT As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and pulls down any files that are ready for download"
+    Private Const DESC_ZONTALKSERVICECLIENTUPLOADFILE As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and uploads files"
+    Private Const DESC_ZONTALKSERVICECLIENTTMSENQUIRY As String = "Zontalk client connects to PayRouter Zontalk Service over an IP connection and and pulls down components (TMS Enquiry)"
     Private Const DESC_VERIFONETERMINALCLIENT As String = "Zontalk client connects to verifone Device over a serial connection and pulls down files from the Verifone device"
-    Private Const DESC_VERIFONETOZONTALKSERICEPASSTHRU As String = "Zontalk client acts as a pass-thru middle man. Zontalk client establishes an iP connection to PayRouter Zontalk Service. Zontalk client then creates a serial connection to a Verifone device. The Verifone device acts as a client to the PayRouter Zontalk Service"
-    Private Const DESC_vERIFONETOVERIFONEPASSTHRU As String = "Zontalk Client acts as a pass-thru middle man. Zontalk client to establishes a serial connection to a Verifone device which acts as the server. Zontalk client establishes a connection to a second verifone device which then acts as a client to the first Verifone device"
+    Private Const DESC_VERIFONETOZONTALKSERVICEPASSTHRU As String = "Zontalk client acts as a pass-thru middle man. Zontalk client establishes an iP connection to PayRouter Zontalk Service. Zontalk client then creates a serial connection to a Verifone device. The Verifone device acts as a client to the PayRouter Zontalk Service"
+    Private Const DESC_VERIFONETOVERIFONEPASSTHRU As String = "Zontalk Client acts as a pass-thru middle man. Zontalk client to establishes a serial connection to a Verifone device which acts as the server. Zontalk client establishes a connection to a second verifone device which then acts as a client to the first Verifone device"
 
     ''' <summary>
     ''' Holds the configuration this form works against. It is Nothing until assigned, so members
