@@ -223,7 +223,7 @@ Partial Public Class ZontalkConfig
 		Try
 			Dim aryLanguages As List(Of LookupValuePair(Of String, String))
 			Dim lLanguage As LanguageList
-			Dim Lplts As List(Of String)
+			Dim platformNames As List(Of String)
 
 			txtProfileName.Text = ""
 			aryLanguages = New List(Of LookupValuePair(Of String, String))
@@ -254,13 +254,13 @@ Partial Public Class ZontalkConfig
 
 			' DL config
 			' Plt Combo
-			Lplts = ZontalkClientProfileLookups.PlatformInfos.Select(
+			platformNames = ZontalkClientProfileLookups.PlatformInfos.Select(
 			 Function(x) x.PlatFormName).ToList()
 			' The item list is replaced only when the lookups supply names; otherwise the existing
 			' items stay.
-			If Lplts.Any() Then
+			If platformNames.Any() Then
 				cboPlatForm.Items.Clear()
-				cboPlatForm.Items.AddRange(Lplts.ToArray())
+				cboPlatForm.Items.AddRange(platformNames.ToArray())
 			End If
 			If cboPlatForm.Items.Count > 0 Then
 				cboPlatForm.SelectedIndex = 0
@@ -332,22 +332,22 @@ Partial Public Class ZontalkConfig
 		Try
 			If cboPlatForm.SelectedIndex >= 0 Then
 
-				Dim eprms As List(Of String)
-				eprms = ZontalkClientProfileLookups.PlatformInfos.Where(Function(x) x.PlatFormName.Equals(cboPlatForm.Text)).Select(Function(y) y.EpromId).ToList()
+				Dim epromIds As List(Of String)
+				epromIds = ZontalkClientProfileLookups.PlatformInfos.Where(Function(x) x.PlatFormName.Equals(cboPlatForm.Text)).Select(Function(y) y.EpromId).ToList()
 				cboEprom.Items.Clear()
-				If eprms.Any() Then
-					cboEprom.Items.AddRange(eprms.ToArray())
+				If epromIds.Any() Then
+					cboEprom.Items.AddRange(epromIds.ToArray())
 				End If
 				If cboEprom.Items.Count > 0 Then
 					cboEprom.SelectedIndex = 0
 				End If
 
-				Dim Lappls As List(Of String)
-				Lappls = ZontalkClientProfileLookups.PlatformInfos.Where(Function(x) x.PlatFormName.Equals(cboPlatForm.Text)).
+				Dim applicationNames As List(Of String)
+				applicationNames = ZontalkClientProfileLookups.PlatformInfos.Where(Function(x) x.PlatFormName.Equals(cboPlatForm.Text)).
 					Select(Function(y) y.ApplicationName).ToList()
 				cboApp.Items.Clear()
-				If Lappls.Any() Then
-					cboApp.Items.AddRange(Lappls.ToArray())
+				If applicationNames.Any() Then
+					cboApp.Items.AddRange(applicationNames.ToArray())
 				End If
 				If cboApp.Items.Count > 0 Then
 					cboApp.SelectedIndex = 0
