@@ -63,12 +63,12 @@ Public Class ZontalkClient
             ' Read the configuration, run the profile at index 4 and clear the content of the list
             Dim cnfg As New ZontalkConfiguration
             Dim profile As ZontalkProfile
-            Dim x As New RunZontalkProfile
+            Dim profileRunner As New RunZontalkProfile
             cnfg.ReadConfiguration("c:\sagepay\guardian\config\")
             profile = cnfg.GetProfileByIndex(4)
             ' The list is cleared only when the run returns without throwing; on failure the error
             ' is logged and the items stay.
-            x.RunProfile(profile)
+            profileRunner.RunProfile(profile)
             Me.lstFiles.Items.Clear()
 
         Catch ex As Exception
