@@ -88,7 +88,7 @@ Public Class MainGuardianConfiguration
             _connInfo = New GuardianConfigurationFiles().ReadConfiguration(_configFileLocation)
             ' Mapping must run before SelectedObject is set so each grid opens showing the loaded
             ' values.
-            MapOrigialToCustomConfig()
+            MapOriginalToCustomConfig()
             _customServerConfig.ConnInfo = _connInfo
             ServerConfig.SelectedObject = _customServerConfig
             ClientConfig.SelectedObject = _customClientConfig
@@ -375,7 +375,7 @@ Public Class MainGuardianConfiguration
     ''' grid property at its current value. An exception ends the mapping early, and the fields
     ''' after it keep their defaults.
     ''' </summary>
-    Private Sub MapOrigialToCustomConfig()
+    Private Sub MapOriginalToCustomConfig()
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Mapping Config File to Display Property Grid")
         Try
 
