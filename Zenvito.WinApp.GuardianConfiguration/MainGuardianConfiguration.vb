@@ -1099,8 +1099,8 @@ Public Class MainGuardianConfiguration
             taskMinute = New Random().Next(1, 119)
 
             Dim timenow As DateTime = DateTime.Now()
-            Dim todayatarbitartytime As New DateTime(timenow.Year, timenow.Month, timenow.Day, taskTime, 0, 0, 0)
-            todayatarbitartytime = todayatarbitartytime.AddMinutes(taskMinute)
+            Dim taskStart As New DateTime(timenow.Year, timenow.Month, timenow.Day, taskTime, 0, 0, 0)
+            taskStart = taskStart.AddMinutes(taskMinute)
 
 
             Dim ts As New TaskService
@@ -1109,7 +1109,7 @@ Public Class MainGuardianConfiguration
             task.RegistrationInfo.Description = ("Run Daily TMS Call")
 
             Dim daily As New DailyTrigger()
-            daily.StartBoundary = todayatarbitartytime
+            daily.StartBoundary = taskStart
             daily.DaysInterval = 1
             task.Triggers.Add(daily)
 
