@@ -303,8 +303,8 @@ Public Class MainGuardianConfiguration
                         tms.UpdateTmsScript(_configClass.ServerConfig.PayrouterMerchantID, _configClass.ServerConfig.PayrouterClientID,
                                             _configFileLocation, _configClass.ServerConfig.MerchantsCurrency, _configClass.ServerConfig.MerchantsAcquirer,
                                             configFiles.GetZontalkAppPrefix(_configFileLocation, _configClass.ServerConfig.MerchantsFuelType), Not runSwipeCardForm, "COM" & _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
-                        Dim swipeCardForm As New TMSForm
-                        swipeCardForm.ShowDialog()
+                        Dim tmsTypeForm As New TMSForm
+                        tmsTypeForm.ShowDialog()
                         configFileLocation = _configFileLocation
                         ' DoTmsCall receives the config folder with a trailing backslash added
                         ' when missing.
@@ -313,8 +313,8 @@ Public Class MainGuardianConfiguration
                         End If
 
                         ' A TMSType of -1 or below from the dialog means no call is made.
-                        If swipeCardForm.TMSType > -1 Then
-                            tms.DoTmsCall(configFileLocation, swipeCardForm.TMSType)
+                        If tmsTypeForm.TMSType > -1 Then
+                            tms.DoTmsCall(configFileLocation, tmsTypeForm.TMSType)
                         End If
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Configuration and installation successful")
 
@@ -1244,16 +1244,16 @@ Public Class MainGuardianConfiguration
         tms.UpdateTmsScript(_configClass.ServerConfig.PayrouterMerchantID, _configClass.ServerConfig.PayrouterClientID,
                                       _configFileLocation, _configClass.ServerConfig.MerchantsCurrency, _configClass.ServerConfig.MerchantsAcquirer,
                                       New GuardianConfigurationFiles().GetZontalkAppPrefix(_configFileLocation, _configClass.ServerConfig.MerchantsFuelType), Not runSwipeCardForm, "COM" & _configClass.ServerConfig.ChipandPinComPort, _configClass.ServerConfig.ChipAndPinDevice, _configClass.ServerConfig.P2PEped, _configClass.ServerConfig.OnlinePin)
-        Dim swipeCardForm As New TMSForm
-        swipeCardForm.ShowDialog()
+        Dim tmsTypeForm As New TMSForm
+        tmsTypeForm.ShowDialog()
         configFileLocation = _configFileLocation
         If VB6Wrapper.Right(configFileLocation, 1) <> "\" Then
             configFileLocation = configFileLocation & "\"
         End If
 
         ' A TMSType of -1 or below means the dialog was closed without choosing a call.
-        If swipeCardForm.TMSType > -1 Then
-            tms.DoTmsCall(configFileLocation, swipeCardForm.TMSType)
+        If tmsTypeForm.TMSType > -1 Then
+            tms.DoTmsCall(configFileLocation, tmsTypeForm.TMSType)
         End If
     End Sub
 
