@@ -1229,7 +1229,7 @@ Public Class MainGuardianConfiguration
     ''' Uses _configClass as it was last loaded or mapped. Grid edits not yet passed through
     ''' MapCustomToOriginalConfig by Finish are not used for this call.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRunTMS.Click
+    Private Sub btnRunTMS_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRunTMS.Click
         Dim configFileLocation As String = ""
         Dim runSwipeCardForm As Boolean = False
         ' The card is swiped on the till unless this text matches exactly. The flag is negated
