@@ -122,12 +122,12 @@ Public Class CustomTMSConfig
     Private Sub SetIsReadOnlyProperty(ByVal fieldName As String, ByVal isReadOnly As Boolean)
         ' Descriptors are looked up by type, not instance, so the change reaches every
         ' CustomTMSConfig in this process, not only this one.
-        Dim _assignmentModeProperties = Me.GetType
-        Dim assignmentModeServicesPropertyDescriptorCollection = TypeDescriptor.GetProperties(_assignmentModeProperties)
+        Dim configType = Me.GetType
+        Dim propertyDescriptors = TypeDescriptor.GetProperties(configType)
         ' fieldName must match a property name exactly; otherwise Item returns Nothing and the
         ' next line throws.
-        Dim assignmentModeServicesPropertyDescriptor = assignmentModeServicesPropertyDescriptorCollection.Item(fieldName)
-        Dim attributeCollection = assignmentModeServicesPropertyDescriptor.Attributes
+        Dim propertyDescriptor = propertyDescriptors.Item(fieldName)
+        Dim attributeCollection = propertyDescriptor.Attributes
         ' Each target property declares its own ReadOnly(False), so each has its own attribute
         ' instance to change.
         Dim isReadOnlyAttribute = CType(attributeCollection(GetType(ReadOnlyAttribute)), ReadOnlyAttribute)
