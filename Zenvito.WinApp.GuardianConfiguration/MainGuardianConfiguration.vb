@@ -282,7 +282,7 @@ Public Class MainGuardianConfiguration
                         configFiles.DeleteTask()
                         ' The task is recreated only when both call type 1 and DailyTMSCall are
                         ' set.
-                        If _configClass.ServerConfig.TMSCallType = 1 AndAlso _configClass.ServerConfig.DailyTMSCall = True Then
+                        If _configClass.ServerConfig.TMSCallType = TMSCallTypes.Scheduled AndAlso _configClass.ServerConfig.DailyTMSCall = True Then
                             configFiles.CreateScheduledTMSTask(_configClass, _configFileLocation)
                         End If
 
@@ -673,15 +673,15 @@ Public Class MainGuardianConfiguration
             _customTMSConfig.TaskName = _configClass.ServerConfig.TMSTaskName
             _customTMSConfig.TaskDescription = _configClass.ServerConfig.TMSTaskDescription
             Select Case _configClass.ServerConfig.TMSCallType
-                Case 0
+                Case TMSCallTypes.None
                     ' Call type 0 shows as an empty choice. On save, any text not listed there
                     ' maps back to 0.
                     _customTMSConfig.TaskEnabled = ""
-                Case 1
+                Case TMSCallTypes.Scheduled
                     _customTMSConfig.TaskEnabled = "Scheduled TMS call as Windows Task"
-                Case 2
+                Case TMSCallTypes.AfterFist
                     _customTMSConfig.TaskEnabled = "Perform TMS call after first transaction of the day"
-                Case 3
+                Case TMSCallTypes.IFSFService
                     _customTMSConfig.TaskEnabled = "Allow IFSF service to perfom TMS call"
             End Select
 
@@ -1049,13 +1049,13 @@ Public Class MainGuardianConfiguration
             ' Any other text, including the empty choice, saves as call type 0.
             Select Case _customTMSConfig.TaskEnabled
                 Case "Scheduled TMS call as Windows Task"
-                    _configClass.ServerConfig.TMSCallType = 1
+                    _configClass.ServerConfig.TMSCallType = TMSCallTypes.Scheduled
                 Case "Perform TMS call after first transaction of the day"
-                    _configClass.ServerConfig.TMSCallType = 2
+                    _configClass.ServerConfig.TMSCallType = TMSCallTypes.AfterFist
                 Case "Allow IFSF service to perfom TMS call"
-                    _configClass.ServerConfig.TMSCallType = 3
+                    _configClass.ServerConfig.TMSCallType = TMSCallTypes.IFSFService
                 Case Else
-                    _configClass.ServerConfig.TMSCallType = 0
+                    _configClass.ServerConfig.TMSCallType = TMSCallTypes.None
             End Select
 
             ' Text that matches no case leaves the stored window unchanged.
