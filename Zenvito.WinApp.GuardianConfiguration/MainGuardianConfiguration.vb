@@ -686,11 +686,11 @@ Public Class MainGuardianConfiguration
             End Select
 
             Select Case _configClass.ServerConfig.TMSTaskWindow
-                Case 1
+                Case TMSCallTimes.elevenToOne
                     _customTMSConfig.TMSRunTime = "11PM - 1AM"
-                Case 2
+                Case TMSCallTimes.oneToThree
                     _customTMSConfig.TMSRunTime = "1AM - 3AM"
-                Case 3
+                Case TMSCallTimes.threeToFive
                     _customTMSConfig.TMSRunTime = "3AM - 5AM"
             End Select
 
@@ -1061,11 +1061,11 @@ Public Class MainGuardianConfiguration
             ' Text that matches no case leaves the stored window unchanged.
             Select Case _customTMSConfig.TMSRunTime
                 Case "11PM - 1AM"
-                    _configClass.ServerConfig.TMSTaskWindow = 1
+                    _configClass.ServerConfig.TMSTaskWindow = TMSCallTimes.elevenToOne
                 Case "1AM - 3AM"
-                    _configClass.ServerConfig.TMSTaskWindow = 2
+                    _configClass.ServerConfig.TMSTaskWindow = TMSCallTimes.oneToThree
                 Case "3AM - 5AM"
-                    _configClass.ServerConfig.TMSTaskWindow = 3
+                    _configClass.ServerConfig.TMSTaskWindow = TMSCallTimes.threeToFive
             End Select
 
 
@@ -1088,11 +1088,11 @@ Public Class MainGuardianConfiguration
         Try
 
             Select Case _configClass.ServerConfig.TMSTaskWindow
-                Case 1
+                Case TMSCallTimes.elevenToOne
                     taskTime = 23
-                Case 2
+                Case TMSCallTimes.oneToThree
                     taskTime = 1
-                Case 3
+                Case TMSCallTimes.threeToFive
                     taskTime = 3
             End Select
 
