@@ -439,8 +439,8 @@ CatchAllErrorHandler:
                 m_iServerDatabits = GetUIDataBits(profile.ServerDatabits)
                 m_dServerStopBit = GetUIStopbit(profile.ServerStopbit)
                 ' Flow control is held as 0 for none, 1 for XonXoff and 2 for RtsCts, matching the
-                ' numbers that GetServerFlowControl reads back.
-                m_iServerFlowControl = GetUIServerFlowControl(profile.ServerFlowControl)
+                ' numbers that GetFlowControl reads back.
+                m_iServerFlowControl = GetUIFlowControl(profile.ServerFlowControl)
                 m_lServerConnectTimeout = profile.ServerConnectTimeout
 
                 m_lClientMode = GetServerMode(profile.ClientCommunicationsMode)
@@ -458,7 +458,7 @@ CatchAllErrorHandler:
                 m_strClientParity = ReturnsUIParity(profile.ClientParity)
                 m_iClientDatabits = GetUIDataBits(profile.ClientDatabits)
                 m_dClientStopBit = GetUIStopbit(profile.ClientStopbit)
-                m_iClientFlowControl = GetUIServerFlowControl(profile.ClientFlowControl)
+                m_iClientFlowControl = GetUIFlowControl(profile.ClientFlowControl)
                 m_lClientConnectTimeout = profile.ClientConnectTimeout
 
                 ' TIMEOUTS ETC
@@ -557,8 +557,8 @@ CatchAllErrorHandler:
             profile.ServerParity = GetSerialParity(m_strServerParity)
         End If
         profile.ServerStopbit = GetStopbit(m_dServerStopBit)
-        profile.ServerDatabits = GetServerDataBits(m_iServerDatabits)
-        profile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl)
+        profile.ServerDatabits = GetDataBits(m_iServerDatabits)
+        profile.ServerFlowControl = GetFlowControl(m_iServerFlowControl)
         profile.ServerConnectTimeout = m_lServerConnectTimeout
 
         Dim clientComMode = m_lClientMode
@@ -577,9 +577,9 @@ CatchAllErrorHandler:
         If Not String.IsNullOrEmpty(m_strClientParity) And m_strClientParity <> "NONE" Then
             profile.ClientParity = GetSerialParity(m_strClientParity)
         End If
-        profile.ClientDatabits = GetServerDataBits(m_iClientDatabits)
+        profile.ClientDatabits = GetDataBits(m_iClientDatabits)
         profile.ClientStopbit = GetStopbit(m_dClientStopBit)
-        profile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl)
+        profile.ClientFlowControl = GetFlowControl(m_iClientFlowControl)
         profile.ClientConnectTimeout = m_lClientConnectTimeout
 
         ' TIMEOUTS ETC
@@ -643,27 +643,27 @@ CatchAllErrorHandler:
     ''' <summary>
     ''' 0, 1 and 2 map to None, XonXoff and RtsCts. Any other number becomes None.
     ''' </summary>
-    Private Function GetServerFlowControl(serverFlowControl As Short) As SerialDeviceParameters.SerialFlowControl
-        GetServerFlowControl = SerialDeviceParameters.SerialFlowControl.None
-        Select Case serverFlowControl
+    Private Function GetFlowControl(flowControl As Short) As SerialDeviceParameters.SerialFlowControl
+        GetFlowControl = SerialDeviceParameters.SerialFlowControl.None
+        Select Case flowControl
             Case 0
-                GetServerFlowControl = SerialDeviceParameters.SerialFlowControl.None
+                GetFlowControl = SerialDeviceParameters.SerialFlowControl.None
             Case 1
-                GetServerFlowControl = SerialDeviceParameters.SerialFlowControl.XonXoff
+                GetFlowControl = SerialDeviceParameters.SerialFlowControl.XonXoff
             Case 2
-                GetServerFlowControl = SerialDeviceParameters.SerialFlowControl.RtsCts
+                GetFlowControl = SerialDeviceParameters.SerialFlowControl.RtsCts
         End Select
     End Function
 
-    Private Function GetUIServerFlowControl(serverFlowControl As SerialDeviceParameters.SerialFlowControl) As Short
-        GetUIServerFlowControl = 0
-        Select Case serverFlowControl
+    Private Function GetUIFlowControl(flowControl As SerialDeviceParameters.SerialFlowControl) As Short
+        GetUIFlowControl = 0
+        Select Case flowControl
             Case SerialDeviceParameters.SerialFlowControl.None
-                GetUIServerFlowControl = 0
+                GetUIFlowControl = 0
             Case SerialDeviceParameters.SerialFlowControl.XonXoff
-                GetUIServerFlowControl = 1
+                GetUIFlowControl = 1
             Case SerialDeviceParameters.SerialFlowControl.RtsCts
-                GetUIServerFlowControl = 2
+                GetUIFlowControl = 2
         End Select
     End Function
 
@@ -671,22 +671,22 @@ CatchAllErrorHandler:
     ''' Only 5 to 8 are mapped. Any other count leaves the result as Nothing, which for an enum is
     ''' its zero value.
     ''' </summary>
-    Private Function GetServerDataBits(serverDatabits As Short) As SerialDeviceParameters.SerialDataBits
-        GetServerDataBits = Nothing
-        Select Case serverDatabits
+    Private Function GetDataBits(databits As Short) As SerialDeviceParameters.SerialDataBits
+        GetDataBits = Nothing
+        Select Case databits
             Case 5
-                GetServerDataBits = SerialDeviceParameters.SerialDataBits.Five
+                GetDataBits = SerialDeviceParameters.SerialDataBits.Five
             Case 6
-                GetServerDataBits = SerialDeviceParameters.SerialDataBits.Six
+                GetDataBits = SerialDeviceParameters.SerialDataBits.Six
             Case 7
-                GetServerDataBits = SerialDeviceParameters.SerialDataBits.Seven
+                GetDataBits = SerialDeviceParameters.SerialDataBits.Seven
             Case 8
-                GetServerDataBits = SerialDeviceParameters.SerialDataBits.Eight
+                GetDataBits = SerialDeviceParameters.SerialDataBits.Eight
         End Select
     End Function
 
     Private Function GetUIDataBits(Databits As SerialDeviceParameters.SerialDataBits) As Short
-        ' 4 is returned for any data-bits value not listed. GetServerDataBits does not map 4, so
+        ' 4 is returned for any data-bits value not listed. GetDataBits does not map 4, so
         ' saving it back stores the enum's zero value.
         GetUIDataBits = 4
         Select Case Databits
@@ -847,8 +847,8 @@ CatchAllErrorHandler:
                 ' other text is saved as SerialParity.None.
                 objProfile.ServerParity = ReturnsParity(m_strServerParity)
                 objProfile.ServerStopbit = GetStopbit(m_dServerStopBit)
-                objProfile.ServerDatabits = GetServerDataBits(m_iServerDatabits)
-                objProfile.ServerFlowControl = GetServerFlowControl(m_iServerFlowControl)
+                objProfile.ServerDatabits = GetDataBits(m_iServerDatabits)
+                objProfile.ServerFlowControl = GetFlowControl(m_iServerFlowControl)
                 objProfile.ServerConnectTimeout = m_lServerConnectTimeout
 
                 Dim clientComMode = m_lClientMode
@@ -864,8 +864,8 @@ CatchAllErrorHandler:
                 objProfile.ClientBaudRate = m_lClientBaudRate
                 objProfile.ClientParity = ReturnsParity(m_strClientParity)
                 objProfile.ClientStopbit = GetStopbit(m_dClientStopBit)
-                objProfile.ClientDatabits = GetServerDataBits(m_iClientDatabits)
-                objProfile.ClientFlowControl = GetServerFlowControl(m_iClientFlowControl)
+                objProfile.ClientDatabits = GetDataBits(m_iClientDatabits)
+                objProfile.ClientFlowControl = GetFlowControl(m_iClientFlowControl)
                 objProfile.ClientConnectTimeout = m_lClientConnectTimeout
 
                 ' TIMEOUTS ETC
