@@ -78,7 +78,7 @@ Public Class PRClientActivation
 			Return lReturnValue
 		Catch ex As Exception
 			m_strErrorMessage = "PRClientActivation.BuildPayload() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			Return 1
 		End Try
 
@@ -126,7 +126,7 @@ Public Class PRClientActivation
 			Return lReturnValue
 		Catch ex As Exception
 			m_strErrorMessage = "PRClientActivation.BreakOutPayload() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			Return 1
 		End Try
     End Function
@@ -148,11 +148,11 @@ Public Class PRClientActivation
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf _session.IsClientLoggedIn = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") = 0 Then
                 If _session.InOfflineMode Then
@@ -214,7 +214,7 @@ Public Class PRClientActivation
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             'Got terminate packet from PayRouter. Client needs to logon again
                                             m_strErrorMessage = "Connection to PayRouter closed"
-                                            m_lErrorCode = 30001
+                                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_ACTIVATION
                                             'Expected packet
@@ -222,7 +222,7 @@ Public Class PRClientActivation
 
                                         Case Else
                                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                            m_lErrorCode = 30002
+                                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                     End Select
                                 End If
                             End If
@@ -248,7 +248,7 @@ Public Class PRClientActivation
             ' Any exception becomes 30000, with the method name in front of its message, and is
             ' not logged.
             m_strErrorMessage = "PRClientActivation.SetClientActivationCode() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

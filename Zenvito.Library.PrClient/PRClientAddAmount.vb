@@ -92,7 +92,7 @@ Public Class PRClientAddAmount
 						ElseIf oHdrPrc.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE Then
 							'Got terminate packet from PayRouter. Client needs to logon again
 							m_strErrorMessage = "Connection to PayRouter closed"
-							m_lErrorCode = 30001
+							m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
 						ElseIf oHdrPrc.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMADDAMOUNT Then
 							'Got the expected packet
@@ -104,7 +104,7 @@ Public Class PRClientAddAmount
 						Else
 							'Got some other packet. Connection could now be out of synch
 							m_strErrorMessage = "Got unexpected packet from PayRouter"
-							m_lErrorCode = 30002
+							m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 							lReturnValue = 1
 						End If
 					End If
@@ -114,7 +114,7 @@ Public Class PRClientAddAmount
 			Return lReturnValue
 		Catch ex As Exception
 			m_strErrorMessage = "PRClientAddAmount.PerformAddAmountRequest() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			Return 1
 		End Try
 	End Function

@@ -61,11 +61,11 @@ Public Class PRClientArchive
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf _session.IsClientLoggedIn = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") = 0 Then
                 If _session.InOfflineMode Then
@@ -130,7 +130,7 @@ Public Class PRClientArchive
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         'Got terminate packet from PayRouter. Client needs to logon again
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = 30001
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     ' The archive reply's payload is not inspected. A matching
                                     ' packet type alone counts as success.
@@ -140,7 +140,7 @@ Public Class PRClientArchive
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = 30002
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
                             End If
                         End If
@@ -162,7 +162,7 @@ Public Class PRClientArchive
             Return lReturnValue
         Catch ex As Exception
             m_strErrorMessage = "PRClientArchive.ArchiveTransactions() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

@@ -190,7 +190,7 @@ Public Class PrClientBarcode
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> READ_SUCCESS Then
                 _errorInfo = New ErrorInfo()
                 _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -239,13 +239,13 @@ Public Class PrClientBarcode
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             _errorInfo = New ErrorInfo()
                             _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                            _errorInfo.ErrorNumber = 30001
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CLOSESCANRSP, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_OPENSCANRSP, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_READBARCODERSP
                             result = BreakOutPayload(reply)
                         Case Else
                             _errorInfo = New ErrorInfo()
                             _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                            _errorInfo.ErrorNumber = 30002
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -259,7 +259,7 @@ Public Class PrClientBarcode
         Catch ex As Exception
             _errorInfo = New ErrorInfo()
             _errorInfo.ErrorMessage = "PRClientBarcode.InternalSendReceive() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
     End Function

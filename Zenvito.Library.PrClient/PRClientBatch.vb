@@ -98,14 +98,14 @@ Public Class PRClientBatch
             ' First check connection to Payrouter is OK
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 GoTo BatchExit
             End If
 
             ' Check Client is logged in
             If Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 GoTo BatchExit
             End If
 
@@ -201,7 +201,7 @@ Public Class PRClientBatch
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     GoTo BatchExit
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCH
@@ -218,7 +218,7 @@ Public Class PRClientBatch
 
                     ' Unexpected packet
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = 30002
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
             End Select
 
@@ -234,7 +234,7 @@ BatchExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.Batch() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Batch = 1
 
         End Try
@@ -260,14 +260,14 @@ BatchExit:
             ' First check connection to Payrouter is OK
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 GoTo BatchEnquiryExit
             End If
 
             ' Check Client is logged in
             If Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 GoTo BatchEnquiryExit
             End If
 
@@ -355,7 +355,7 @@ BatchExit:
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     GoTo BatchEnquiryExit
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BATCHENQUIRY
@@ -366,7 +366,7 @@ BatchExit:
 
                     ' Unexpected packet
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = 30002
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
             End Select
 
@@ -380,7 +380,7 @@ BatchEnquiryExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.BatchEnquiry() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BatchEnquiry = 1
 
         End Try
@@ -418,7 +418,7 @@ BuildExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.BuildBatchPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildBatchPayload = 1 ' Failure
 
         End Try
@@ -482,7 +482,7 @@ BuildExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.BuildBatchEnquiryPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildBatchEnquiryPayload = 1 ' Failure
 
         End Try
@@ -529,7 +529,7 @@ BreakOutExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.BreakOutBatchPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutBatchPayload = 1
 
         End Try
@@ -565,7 +565,7 @@ BreakOutBatchEnquiryExit:
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientBatch.BreakOutBatchEnquiryPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutBatchEnquiryPayload = 1 ' Failure
 
         End Try

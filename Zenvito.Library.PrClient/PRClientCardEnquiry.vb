@@ -222,10 +222,10 @@ errorHandler:
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> FUNC_SUCCESS Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -299,14 +299,14 @@ errorHandler:
                                         _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = 30001
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDENQUIRY
                                         iReturnCode = IIf(BreakOutPayload(strPktBody) = FUNC_SUCCESS, FUNC_SUCCESS, FUNC_FAILURE)
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = 30002
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                                 End Select
 
@@ -364,7 +364,7 @@ errorHandler:
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardEnquiry.CardEnquiry() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iReturnCode = FUNC_FAILURE
             If Not (_session Is Nothing) Then _session.SetRemoveCardStatusToError()
         End Try
@@ -865,7 +865,7 @@ errorHandler:
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardEnquiry.BuildPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iReturnCode = FUNC_FAILURE
         End Try
 
@@ -1007,7 +1007,7 @@ errorHandler:
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardEnquiry.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iReturnCode = FUNC_FAILURE
         End Try
 
@@ -1666,7 +1666,7 @@ errorHandler:
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardEnquiry.OfflineCardEnquiry() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iReturnCode = FUNC_FAILURE
         End Try
 
@@ -1796,7 +1796,7 @@ errorHandler:
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardEnquiry.FuelCardEnquiry() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iReturnCode = FUNC_FAILURE
         End Try
 

@@ -52,10 +52,10 @@ Public Class PRClientCardReaderStatus
             'Validate that all operations associated with this object are valid
             If Session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorcode = 30003
+                m_lErrorcode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Session.IsClientLoggedIn() = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorcode = 30006
+                m_lErrorcode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf Session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = Session.strErrorMessage
                 m_lErrorcode = Session.lErrorCode
@@ -98,14 +98,14 @@ Public Class PRClientCardReaderStatus
                             Session.FilterPayRouterError(m_lErrorcode, m_strErrorMessage, m_lErrorcode, m_strErrorMessage)
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorcode = 30001
+                            m_lErrorcode = ERRNO_GENERAL_TERMINATE
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDREADERSTATUS
                             ' The return value comes from the parse, so a malformed status reply
                             ' still fails with its own error code.
                             lReturnVal = BreakOutPayload(strPacketPayload)
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorcode = 30002
+                            m_lErrorcode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -122,7 +122,7 @@ Public Class PRClientCardReaderStatus
         Catch exErr As Exception
             ' Any exception becomes code 30000 with the method name prefixed to the message.
             m_strErrorMessage = "PRClientCardReaderStatus.GetCardReaderStatus() Failed - " & exErr.Message
-            m_lErrorcode = 30000
+            m_lErrorcode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnVal = 1
             If (Session IsNot Nothing AndAlso Session.Parameters IsNot Nothing AndAlso Session.Parameters.bLoggingEnabled = True) Then
                 TPRClientLog.TurnOnLogging()
@@ -241,7 +241,7 @@ Public Class PRClientCardReaderStatus
             End If
         Catch exErr As Exception
             m_strErrorMessage = "PRClientCardReaderStatus.BreakOutPayload() Failed - " & exErr.Message
-            m_lErrorcode = 30000
+            m_lErrorcode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnVal = 1
         End Try
         Return lReturnVal

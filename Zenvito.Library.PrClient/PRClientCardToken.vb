@@ -94,10 +94,10 @@ Public Class PRClientCardToken
             ' The first failing check sets the error, and nothing is sent.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -153,14 +153,14 @@ Public Class PRClientCardToken
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = 30001
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDTOKEN
                                         TokenAction = BreakOutPayLoad(strRspPayload)
 
                                     Case Else
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = 30002
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
                             End If
                         End If
@@ -178,7 +178,7 @@ Public Class PRClientCardToken
         Catch ex As Exception
             ApplicationLog.LogException(ex, 0, New ErrorInfo(), -1)
             m_strErrorMessage = "PRClientCardToken.TokenAction() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TokenAction = 1
         End Try
     End Function
@@ -252,7 +252,7 @@ Public Class PRClientCardToken
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardToken.BuildPayload() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = 1
         End Try
     End Function
@@ -276,7 +276,7 @@ Public Class PRClientCardToken
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientCardToken.BreakOutPayload() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayLoad = 1
         End Try
     End Function

@@ -126,7 +126,7 @@ Cleanup:
         Catch excep As Exception
 
             m_strErrorMessage = "PRClienClearFallback() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             returnValue = 1
 
         End Try
@@ -174,7 +174,7 @@ Cleanup:
         Catch excep As Exception
 
             m_strErrorMessage = "PRClientClearFallback.ClearFallback() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             returnValue = 1
 
         End Try

@@ -227,14 +227,14 @@ Public Class PRClientDccEnquiry
             ' done by the Admin object at login time...
             If (_session Is Nothing) Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 GoTo ExitWithError
             End If
 
             ' Is the client currently logged in
             If (Not _session.IsClientLoggedIn) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 GoTo ExitWithError
             End If
 
@@ -319,7 +319,7 @@ Public Class PRClientDccEnquiry
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     GoTo ExitWithError
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DCCENQUIRY
@@ -330,7 +330,7 @@ Public Class PRClientDccEnquiry
 
                 Case Else
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = 30002
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     GoTo ExitWithError
             End Select
 
@@ -356,7 +356,7 @@ ExitWithError:
 
         Catch Ex As Exception
             m_strErrorMessage = "PRClientDccEnquiry.DccEnquiry() Failed - " & Ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             DccEnquiry = FAILURE
         End Try
     End Function
@@ -490,7 +490,7 @@ ExitWithError:
 
         Catch Ex As Exception
             m_strErrorMessage = "PRClientDccEnquiry.BuildPayload() Failed - " & Ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = FAILURE
         End Try
     End Function
@@ -601,7 +601,7 @@ ExitWithError:
 
         Catch Ex As Exception
             m_strErrorMessage = "PRClientDccEnquiry.BreakOutPayload() Failed - " & Ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayLoad = FAILURE
         End Try
     End Function

@@ -148,11 +148,11 @@ Public Class PRClientDccPrompt
             ' fields and skips the send.
             If Me.Session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf Me.Session.IsClientLoggedIn() = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             'check connection is intact
             ElseIf Me.Session.IsConnectionIntact("") <> RTN_OK Then
@@ -213,7 +213,7 @@ Public Class PRClientDccPrompt
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                             'Take the response packet apart
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMDCCPROMPT
@@ -223,7 +223,7 @@ Public Class PRClientDccPrompt
                         Case Else
 
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                     End Select
                 End If
@@ -239,7 +239,7 @@ Public Class PRClientDccPrompt
         Catch exp As System.Exception
             ' An exception skips the log call above, so it is logged here.
             m_strErrorMessage = "PRClientDccPrompt.DccPrompt() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             DccPrompt = RTN_ERR
 
@@ -375,7 +375,7 @@ Public Class PRClientDccPrompt
 
         Catch exp As Exception
             m_strErrorMessage = "PRClientDccPrompt.BreakOutPayload() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayLoad = RTN_ERR
         End Try
     End Function

@@ -128,7 +128,7 @@ Public Class PRClientEVoucher
                 xmlRead = Nothing
             End If
             m_strErrorMessage = "PRClientEVoucher.FillEVoucherPANs() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             FillEVoucherPANs = FAILURE
         End Try
 
@@ -157,7 +157,7 @@ Public Class PRClientEVoucher
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientEVoucher.GetEVoucherInfo() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetEVoucherInfo = FAILURE
         End Try
 

@@ -339,7 +339,7 @@ Public Class PRClientLogin
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -434,14 +434,14 @@ Public Class PRClientLogin
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 ' Got the response, so extract the parameters responded back
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN
                                     'Breakout the login payload response packet
                                     lResLogin = Me.BreakOutPayload(strResponsePayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -482,7 +482,7 @@ Public Class PRClientLogin
             ' Any exception anywhere in the method, including in the post-login calls, turns the
             ' result into PRLOGIN_LR_ERROR with code 30000.
             m_strErrorMessage = "TPRClientLogin.Login() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lResLogin = PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_ERROR
         End Try
         Return lResLogin
@@ -507,7 +507,7 @@ Public Class PRClientLogin
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -588,14 +588,14 @@ Public Class PRClientLogin
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 ' Got the response, so extract the parameters responded back
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN
                                     'Breakout the login payload response packet
                                     lResLogin = Me.BreakOutPayload(strResponsePayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -623,7 +623,7 @@ Public Class PRClientLogin
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRClientLogin.Login() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lResLogin = PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_ERROR
         End Try
         Return lResLogin
@@ -647,7 +647,7 @@ Public Class PRClientLogin
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -702,12 +702,12 @@ Public Class PRClientLogin
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGOUT
                                     Logout = 0
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -725,7 +725,7 @@ Public Class PRClientLogin
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientLogin.Logout() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Logout = 1
         End Try
 
@@ -937,7 +937,7 @@ Public Class PRClientLogin
             ' Any exception while parsing gives PRLOGIN_LR_ERROR with code 30000. Fields stored
             ' before it keep their new values.
             m_strErrorMessage = "PRClientLogin.BreakOutPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_ERROR
         End Try
 
@@ -1159,7 +1159,7 @@ Public Class PRClientLogin
         Catch ex As Exception
 
             m_strErrorMessage = "TPRClientLogin.GetPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 0
         End Try
 
@@ -1277,7 +1277,7 @@ Public Class PRClientLogin
         Catch ex As Exception
 
             m_strErrorMessage = "TPRClientLogin.GetPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 0
         End Try
 

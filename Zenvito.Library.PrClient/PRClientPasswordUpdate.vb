@@ -57,7 +57,7 @@ Public Class PRClientPasswordUpdate
             ' after the connection check passes.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -135,7 +135,7 @@ Public Class PRClientPasswordUpdate
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD
                             ' check response values
@@ -154,7 +154,7 @@ Public Class PRClientPasswordUpdate
                         Case Else
                             'Message return is not acceptable for other call
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -168,7 +168,7 @@ Public Class PRClientPasswordUpdate
             ' An exception always ends as ERROR with code 30000, and the exception text is
             ' appended to the message.
             m_strErrorMessage = "PRClientPassword.UpdatePassword() Failed - " + e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_ERROR
         End Try
 
@@ -193,7 +193,7 @@ Public Class PRClientPasswordUpdate
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -240,7 +240,7 @@ Public Class PRClientPasswordUpdate
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PASSWORD
                             ' check response values
@@ -259,7 +259,7 @@ Public Class PRClientPasswordUpdate
                         Case Else
                             'Message return is not acceptable for other call
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -269,7 +269,7 @@ Public Class PRClientPasswordUpdate
             End If
         Catch e As Exception
             m_strErrorMessage = "PRClientPassword.UpdatePassword() Failed - " + e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_ERROR
         End Try
 

@@ -285,11 +285,11 @@ Public Class PRClientPaymentStatus
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = 30006
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -336,7 +336,7 @@ Public Class PRClientPaymentStatus
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             _errorInfo = New ErrorInfo
                             _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                            _errorInfo.ErrorNumber = 30001
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CHECKPAYMENT
                             ' This is the only assignment that can set returnValue to 0.
@@ -346,7 +346,7 @@ Public Class PRClientPaymentStatus
                             'Message return is not acceptable for other call
                             _errorInfo = New ErrorInfo
                             _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                            _errorInfo.ErrorNumber = 30002
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -359,7 +359,7 @@ Public Class PRClientPaymentStatus
             ' BreakoutPayload had already returned.
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientpaymentStatus.CheckPaymentStatus() Failed - " + e.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
         Return returnValue

@@ -135,7 +135,7 @@ Public Class PRClientPedDeviceInfo
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 _errorInfo = New ErrorInfo
                 'Copy error info returned from client (low level Comms object)
@@ -172,7 +172,7 @@ Public Class PRClientPedDeviceInfo
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientPedDeviceInfo.ProcessDeviceInfo() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function
@@ -249,7 +249,7 @@ Public Class PRClientPedDeviceInfo
                                 ' Server has requested the client disconnect
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                _errorInfo.ErrorNumber = 30001
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDDEVICEINFO
                                 ' Expected type of packet
                                 functionReturnValue = BreakOutPayload(pktReplyPayload)
@@ -257,7 +257,7 @@ Public Class PRClientPedDeviceInfo
                                 ' Send back and error and ignore the packet
                                 _errorInfo = New ErrorInfo
                                 _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                _errorInfo.ErrorNumber = 30002
+                                _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                         End Select
                     End If
                 End If
@@ -271,7 +271,7 @@ Public Class PRClientPedDeviceInfo
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientPedDeviceInfo.ProcessPedReqInfo() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

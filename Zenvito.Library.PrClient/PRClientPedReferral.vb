@@ -113,11 +113,11 @@ Public Class PRClientPedReferral
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = 30006
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 _errorInfo = New ErrorInfo
                 'Copy error info returned from client (low level Comms object)
@@ -181,7 +181,7 @@ Public Class PRClientPedReferral
                                         ' Server has requested the client disconnect
                                         _errorInfo = New ErrorInfo
                                         _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                        _errorInfo.ErrorNumber = 30001
+                                        _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMPEDREFERRAL
                                         ' Expected type of packet
                                         functionReturnValue = BreakOutPayload(pktReplyPayload)
@@ -189,7 +189,7 @@ Public Class PRClientPedReferral
                                         ' Send back and error and ignore the packet
                                         _errorInfo = New ErrorInfo
                                         _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                        _errorInfo.ErrorNumber = 30002
+                                        _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
                             End If
                         End If
@@ -205,7 +205,7 @@ Public Class PRClientPedReferral
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientPedReferral.ProcessReferral() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
         ' 0 only when the reply was a referral packet with at least two fields, otherwise 1.

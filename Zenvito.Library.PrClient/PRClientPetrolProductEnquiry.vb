@@ -103,7 +103,7 @@ Public Class PRClientPetrolProductEnquiry
             '' Ensure the session object has been created
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 Return RET_FAILURE
             End If
 
@@ -111,7 +111,7 @@ Public Class PRClientPetrolProductEnquiry
             '' Ensure the client is logged in
             If Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 Return RET_FAILURE
             End If
 
@@ -424,7 +424,7 @@ Public Class PRClientPetrolProductEnquiry
         Catch TheException As Exception
 
             m_strErrorMessage = "PRClientPetrolProductEnquiry.FindProductCodeRecord() Failed - " & TheException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return RET_FAILURE
 
         End Try

@@ -164,7 +164,7 @@ Public Class PRClientPetrolProductInfo
         Catch TheException As Exception
 
             m_strErrorMessage = "PRClientPetrolProductInfo.BreakOutProducts() Failed - " & TheException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return RET_FAILURE
 
         End Try
@@ -206,7 +206,7 @@ Public Class PRClientPetrolProductInfo
         Catch TheException As Exception
 
             m_strErrorMessage = "PRClientPetrolProductInfo.GetProductInfo() Failed - " & TheException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return RET_FAILURE
 
         End Try

@@ -81,10 +81,10 @@ Public Class PRClientPinVerification
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf (_session.IsClientLoggedIn() = False) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -140,13 +140,13 @@ Public Class PRClientPinVerification
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PINVERIFY
                                     ' Got the response expected
                                     lRc = BreakOutPayload(strRespPayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -165,7 +165,7 @@ Public Class PRClientPinVerification
 
         Catch exp As Exception
             m_strErrorMessage = "PRClientPinVerification.VerifyPin() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRc = 1
         End Try
 
@@ -212,10 +212,10 @@ Public Class PRClientPinVerification
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf (_session.IsClientLoggedIn() = False) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -282,13 +282,13 @@ Public Class PRClientPinVerification
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PINVERIFY
                                     ' Got the response expected
                                     lRc = BreakOutPayload(strRespPayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -307,7 +307,7 @@ Public Class PRClientPinVerification
 
         Catch exp As Exception
             m_strErrorMessage = "PRClientPinVerification.VerifyFuelCardPin() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRc = 1
         End Try
 
@@ -363,7 +363,7 @@ Public Class PRClientPinVerification
 
         Catch exp As Exception
             m_strErrorMessage = "PRClientPinVerification.BuildPayload() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRc = 1
         End Try
 
@@ -421,7 +421,7 @@ Public Class PRClientPinVerification
 
         Catch exp As Exception
             m_strErrorMessage = "PRClientPinVerification.BreakoutPayload() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRc = 1
         End Try
 

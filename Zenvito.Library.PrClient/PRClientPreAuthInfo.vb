@@ -246,10 +246,10 @@ Public Class PRClientPreAuthInfo
             ' The null check must come first because every later branch calls into _session.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -305,13 +305,13 @@ Public Class PRClientPreAuthInfo
                                     _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PREAUTHINFO
                                     iRetVal = BreakOutPayLoad(strResponsePayload)
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -329,7 +329,7 @@ Public Class PRClientPreAuthInfo
         Catch ex As Exception
             ' Any exception maps to code 30000, with the exception message appended.
             m_strErrorMessage = "PRClientPreAuthInfo.PreAuthInfo() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iRetVal = 1
         End Try
         Return iRetVal
@@ -449,7 +449,7 @@ Public Class PRClientPreAuthInfo
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientPreauthInfo.BuildPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iRetVal = 1
         End Try
         Return iRetVal
@@ -522,7 +522,7 @@ Public Class PRClientPreAuthInfo
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientPreAuthInfo.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             iRetVal = 1
         End Try
         Return iRetVal

@@ -51,10 +51,10 @@ Public Class PRClientProductInfo
 
 			If _session Is Nothing Then
 				m_strErrorMessage = "Communications object not created. Must start client"
-				m_lErrorCode = 30003
+				m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 			ElseIf Not _session.IsClientLoggedIn() Then
 				m_strErrorMessage = "Client not currently logged into PayRouter"
-				m_lErrorCode = 30006
+				m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 			ElseIf _session.IsConnectionIntact("") <> 0 Then
 				m_strErrorMessage = _session.strErrorMessage
 				m_lErrorCode = _session.lErrorCode
@@ -99,7 +99,7 @@ Public Class PRClientProductInfo
 
 						Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 							m_strErrorMessage = "Connection to PayRouter closed"
-							m_lErrorCode = 30001
+							m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
 						Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLENQUIRY
 							If oPayLoad.BreakOutPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPAYLOAD_PT_PPI, oTxInfo, strPacket) <> 0 Then
@@ -129,7 +129,7 @@ Public Class PRClientProductInfo
 
 							' I do not understand the reply
 							m_strErrorMessage = "Got unexpected packet from PayRouter"
-							m_lErrorCode = 30002
+							m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 					End Select
 				End If
 			Else
@@ -141,7 +141,7 @@ Public Class PRClientProductInfo
 			If nError = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 		Catch ex As Exception
 			m_strErrorMessage = "PRClientReceiptInfo.ReceiptInfo() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			nError = 1
 		End Try
 
@@ -380,7 +380,7 @@ Public Class PRClientProductInfo
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPetrolProductInfoResponse() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             nError = 1
         End Try
         Return nError

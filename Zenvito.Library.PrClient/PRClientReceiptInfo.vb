@@ -76,11 +76,11 @@ Public Class PRClientReceiptInfo
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
@@ -133,7 +133,7 @@ Public Class PRClientReceiptInfo
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_RECEIPTINFO
                             ' Break out the receipt information response
@@ -158,7 +158,7 @@ Public Class PRClientReceiptInfo
                         Case Else
                             ' I do not understand the reply
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -167,7 +167,7 @@ Public Class PRClientReceiptInfo
             If nError = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         Catch ex As Exception
             m_strErrorMessage = "PRClientReceiptInfo.ReceiptInfo() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             nError = 1
         End Try
 
@@ -247,7 +247,7 @@ Public Class PRClientReceiptInfo
             nError = 0
         Catch ex As Exception
             m_strErrorMessage = "PRClientReceiptInfo.BuildPayload() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             nError = 1
         End Try
         Return nError

@@ -34,10 +34,10 @@ Public Class PRClientRemoveCard
          ' first check that fails sets the error and skips the send.
          If _session Is Nothing Then
             m_strErrorMessage = "Communications object not created. Must start client"
-            m_lErrorCode = 30003
+            m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
          ElseIf Not _session.IsClientLoggedIn Then
             m_strErrorMessage = "Client not currently logged into PayRouter"
-            m_lErrorCode = 30006
+            m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
          ElseIf _session.IsConnectionIntact("") <> 0 Then
             m_strErrorMessage = _session.strErrorMessage
             m_lErrorCode = _session.lErrorCode
@@ -95,14 +95,14 @@ Public Class PRClientRemoveCard
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                            m_strErrorMessage = "Connection to PayRouter closed"
-                           m_lErrorCode = 30001
+                           m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REMOVECARD
                            lResult = 0
 
                         Case Else
                            m_strErrorMessage = "Got unexpected packet from PayRouter"
-                           m_lErrorCode = 30002
+                           m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                      End Select
                   End If
@@ -115,7 +115,7 @@ Public Class PRClientRemoveCard
 
       Catch ex As Exception
          m_strErrorMessage = "PRClientRemoveCard.RemoveCard() Failed - " & ex.Message
-         m_lErrorCode = 30000
+         m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
          lResult = 1
       End Try
 

@@ -111,7 +111,7 @@ Public Class PRClientRenderedReceipt
       Catch ex As Exception
          _errorInfo = New ErrorInfo
          _errorInfo.ErrorMessage = "PRClientRenderedReceipt.BuildPacket() Failed - " & ex.Message
-         _errorInfo.ErrorNumber = 30000
+         _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
          BuildPacket = 1
       End Try
    End Function
@@ -183,11 +183,11 @@ Public Class PRClientRenderedReceipt
          If _session Is Nothing Then
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-            _errorInfo.ErrorNumber = 30003
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
          ElseIf Not _session.IsClientLoggedIn Then
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-            _errorInfo.ErrorNumber = 30006
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
          ElseIf _session.IsConnectionIntact("") <> 0 Then
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = _session.strErrorMessage
@@ -251,7 +251,7 @@ Public Class PRClientRenderedReceipt
                      Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                        _errorInfo.ErrorNumber = 30001
+                        _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                         Exit Select
 
                      Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHSRPKT_PT_RENDEREDRECEIPT
@@ -261,7 +261,7 @@ Public Class PRClientRenderedReceipt
                      Case Else
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                        _errorInfo.ErrorNumber = 30002
+                        _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                   End Select
                End If
             End If
@@ -277,7 +277,7 @@ Public Class PRClientRenderedReceipt
       Catch ex As Exception
          _errorInfo = New ErrorInfo
          _errorInfo.ErrorMessage = "PRClientRenderedReceipt.GetReceipts() Failed - " & ex.Message
-         _errorInfo.ErrorNumber = 30000
+         _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
          Return 1
       End Try
    End Function

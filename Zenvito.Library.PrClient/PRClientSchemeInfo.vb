@@ -48,7 +48,7 @@ Public Class PRClientSchemeInfo
 			m_strErrorMessage = "PRClientSchemeInfo.GetMidAndTidForScheme() Failed - " & ex.Message
 			' 30000 marks a thrown exception rather than a lookup failure reported by the card
 			' configuration.
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			Return 1
 		End Try
 	End Function

@@ -49,7 +49,7 @@ Public Class PRClientStartPayRouter
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -90,12 +90,12 @@ Public Class PRClientStartPayRouter
                             _session.FilterPayRouterError(m_lErrorCode, m_strErrorMessage, m_lErrorCode, m_strErrorMessage)
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STARTPAYROUTER
                             StartPayRouter = BreakOutPayLoad(strReplyPayLoad)
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -103,7 +103,7 @@ Public Class PRClientStartPayRouter
             If StartPayRouter = 1 Then TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         Catch excep As Exception
             m_strErrorMessage = "PRClientStartPayRouter.StartPayRouter() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             StartPayRouter = 1
         End Try
     End Function
@@ -147,7 +147,7 @@ Public Class PRClientStartPayRouter
 
         Catch excep As Exception
             m_strErrorMessage = "PRClientStartPayRouter.StartPayRouter() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayLoad = 1
         End Try
     End Function
@@ -177,7 +177,7 @@ Public Class PRClientStartPayRouter
 
         Catch excep As Exception
             m_strErrorMessage = "PRClientStartPayRouter.GenerateSessionKeyAndIv() Failed - " + excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GenerateSessionKeyAndIv = 1
             Exit Function
         End Try

@@ -125,12 +125,12 @@ Public Class PrClientStartTransaction
             'Validate session
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 'Check Pr Client is Logged into Pr
             ElseIf Not _session.IsClientLoggedIn Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") Then
                 ' IsConnectionIntact returns True when the check fails, so the session's own
@@ -200,7 +200,7 @@ Public Class PrClientStartTransaction
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         ' BreakOutPayload returns "0" or "1" as a String. With Option Strict
                         ' Off it converts to the Long result.
@@ -210,7 +210,7 @@ Public Class PrClientStartTransaction
 
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                     End Select
                 End If
@@ -232,7 +232,7 @@ Public Class PrClientStartTransaction
         Catch excep As Exception
             ' An exception skips the logout and only sets the remove-card status to error.
             m_strErrorMessage = "PRClientStartTransaction.StartTransaction() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             StartTransaction = 1
             _session?.SetRemoveCardStatusToError()
 
@@ -461,7 +461,7 @@ Public Class PrClientStartTransaction
 
         Catch excep As Exception
             m_strErrorMessage = "PRClientStartTransaction.BuildPayload() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = 1
 
         End Try
@@ -507,7 +507,7 @@ Public Class PrClientStartTransaction
 
         Catch excep As Exception
             m_strErrorMessage = "PRClientStartTransaction.breakOutPayload() Failed - " & excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayload = 1
 
         End Try

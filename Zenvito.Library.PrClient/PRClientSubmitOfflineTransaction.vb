@@ -19,7 +19,7 @@ Public Class PRClientSubmitOfflineTransaction
       If (_session Is Nothing) Then
         _errorInfo = New Common.ErrorInfo()
         _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-        _errorInfo.ErrorNumber = 30003
+        _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
       ElseIf (_session.IsConnectionIntact("") <> 0) Then
         _errorInfo = New Common.ErrorInfo()
@@ -58,7 +58,7 @@ Public Class PRClientSubmitOfflineTransaction
       ' Any exception gives error 30000 and a return of 1.
       _errorInfo = New Common.ErrorInfo()
       _errorInfo.ErrorMessage = "PRClientUpdatePayment.UpdatePayment() Failed - " & ex.Message
-      _errorInfo.ErrorNumber = 30000
+      _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
     End Try
 
     Return 1

@@ -35,11 +35,11 @@ Public Class PRClientTerminalInstruction
       ' first one that fails sets the error, and nothing is sent.
       If (_session Is Nothing) Then
         m_strErrorMessage = "Communications object not created. Must start client"
-        m_lErrorCode = 30003
+        m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
       ElseIf Not _session.IsClientLoggedIn Then
         m_strErrorMessage = "Client not currently logged into PayRouter"
-        m_lErrorCode = 30006
+        m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
         ' Check connection still intact
       ElseIf (_session.IsConnectionIntact("") <> 0) Then
@@ -99,7 +99,7 @@ Public Class PRClientTerminalInstruction
             ' The server ended the connection instead of answering.
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
               m_strErrorMessage = "Connection to PayRouter closed"
-              m_lErrorCode = 30001
+              m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINALINSTRUCTION
 
@@ -116,7 +116,7 @@ Public Class PRClientTerminalInstruction
 
             Case Else
               m_strErrorMessage = "Got unexpected packet from PayRouter"
-              m_lErrorCode = 30002
+              m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
           End Select
         End If
@@ -130,7 +130,7 @@ Public Class PRClientTerminalInstruction
 
     Catch ex As Exception
       m_strErrorMessage = "PRClientReceiptInfo.ReceiptInfo() Failed - " & ex.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       lFuncResult = 1
     End Try
 

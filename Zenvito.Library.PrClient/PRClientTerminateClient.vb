@@ -70,11 +70,11 @@ Public Class PRClientTerminateClient
 
       If (_session Is Nothing) Then
         m_strErrorMessage = "Communications object not created. Must start client"
-        m_lErrorCode = 30003
+        m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
       ElseIf Not _session.IsClientLoggedIn Then
         m_strErrorMessage = "Client not currently logged into PayRouter"
-        m_lErrorCode = 30006
+        m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
       ElseIf (_session.AutoResponseEndSession) Then
         ' When the session auto-responds to end session, this reports success without hashing or
@@ -150,7 +150,7 @@ Public Class PRClientTerminateClient
 
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
               m_strErrorMessage = "Connection to PayRouter closed"
-              m_lErrorCode = 30001
+              m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONEND
               ' The result of the whole call depends on parsing the reply payload.
@@ -158,7 +158,7 @@ Public Class PRClientTerminateClient
 
             Case Else
               m_strErrorMessage = "Got unexpected packet from PayRouter"
-              m_lErrorCode = 30002
+              m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
           End Select
         End If
@@ -170,7 +170,7 @@ Public Class PRClientTerminateClient
 
     Catch ex As Exception
       m_strErrorMessage = "PRClientTerminateClient.TerminateClient() Failed - " & ex.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       lFuncResult = 1
     End Try
 
@@ -230,7 +230,7 @@ Public Class PRClientTerminateClient
 
     Catch ex As Exception
       m_strErrorMessage = "PRClientTerminateClient.BreakOutPayload() Failed - " & ex.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       lFuncResult = 1
     End Try
 

@@ -51,7 +51,7 @@ Public Class PRClientTerminateServer
       ' in is not required.
       If (_session Is Nothing) Then
         m_strErrorMessage = "Communications object not created. Must start client"
-        m_lErrorCode = 30003
+        m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
         ' Check connection still intact
       ElseIf (_session.IsConnectionIntact("") <> 0) Then
@@ -116,11 +116,11 @@ Public Class PRClientTerminateServer
             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
               ' A terminate reply is reported as a closed connection, error 30001.
               m_strErrorMessage = "Connection to PayRouter closed"
-              m_lErrorCode = 30001
+              m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
             Case Else
               m_strErrorMessage = "Got unexpected packet from PayRouter"
-              m_lErrorCode = 30002
+              m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
           End Select
         End If
@@ -133,7 +133,7 @@ Public Class PRClientTerminateServer
 
     Catch ex As Exception
       m_strErrorMessage = "PRClientTerminaetServer.TerminateServer() Failed - " & ex.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       ' Any exception gives error 30000 and a return of 1.
       lFuncResult = 1
     End Try

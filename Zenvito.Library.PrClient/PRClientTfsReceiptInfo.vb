@@ -147,10 +147,10 @@ Public Class PRClientTfsReceiptInfo
             ' Perform checks
             If (_session Is Nothing) Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> FUNCTION_RETURN_SUCCESS Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -212,7 +212,7 @@ Public Class PRClientTfsReceiptInfo
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSRECEIPTINFO
                             ' Break out the payload
@@ -220,7 +220,7 @@ Public Class PRClientTfsReceiptInfo
 
                         Case Else
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                     End Select
                 End If
@@ -234,7 +234,7 @@ Public Class PRClientTfsReceiptInfo
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientTfsCancel.ReceiptInfo() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = FUNCTION_RETURN_FAILURE
         End Try
 
@@ -344,7 +344,7 @@ Public Class PRClientTfsReceiptInfo
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientTfsReceiptInfo.BreakOutPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = FUNCTION_RETURN_FAILURE
         End Try
 
@@ -417,7 +417,7 @@ Public Class PRClientTfsReceiptInfo
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientTfsReceiptInfo.BuildPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetVal = FUNCTION_RETURN_FAILURE
         End Try
 

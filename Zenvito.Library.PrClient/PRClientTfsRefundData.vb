@@ -149,10 +149,10 @@ Public Class PRClientTfsRefundData
             ' sending.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then        ' Check if client is logged in
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf (_session.IsConnectionIntact("") <> FUNCTION_RETURN_SUCCESS) Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -209,14 +209,14 @@ Public Class PRClientTfsRefundData
 
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     m_strErrorMessage = "Connection to PayRouter closed"
-                                    m_lErrorCode = 30001
+                                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSREFUNDDATA  ' Checking if reply has same packet type as message we sent
                                     fResult = BreakOutPayload(strBrokenOutCompletePacketPayLoad)
 
                                 Case Else
                                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                    m_lErrorCode = 30002
+                                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
 
                         End If

@@ -112,11 +112,11 @@ Public Class PRClientTfsTokenLookup
             If _session Is Nothing Then
                 _errorInfo = New Zenvito.Library.Common.ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf Not _session.IsClientLoggedIn() Then
                 _errorInfo = New Zenvito.Library.Common.ErrorInfo
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = 30006
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             Else
                 ' The connection check comes before the offline check. On failure the session's
                 ' own error code and message are passed on.
@@ -177,7 +177,7 @@ Public Class PRClientTfsTokenLookup
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             _errorInfo = New Zenvito.Library.Common.ErrorInfo
                                             _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                            _errorInfo.ErrorNumber = 30001
+                                            _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFTOKENLOOKUP
                                             ' This is the only branch that can turn returnValue
                                             ' into success.
@@ -185,7 +185,7 @@ Public Class PRClientTfsTokenLookup
                                         Case Else
                                             _errorInfo = New Zenvito.Library.Common.ErrorInfo
                                             _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                            _errorInfo.ErrorNumber = 30002
+                                            _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                     End Select
                                 End If 'If pHdr.BreakOutPacket(recvPktBuf) <> ...
                             End If
@@ -203,7 +203,7 @@ Public Class PRClientTfsTokenLookup
             ' appended.
             _errorInfo = New Zenvito.Library.Common.ErrorInfo
             _errorInfo.ErrorMessage = "PRClientTfsTokenLookup.ValidateToken() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             Return PayRouterReturnCodes.PRRTRNCD_FAILURE
         End Try
     End Function

@@ -174,10 +174,10 @@ Public Class PRClientTopupAuthorisation
 
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsClientLoggedIn() = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             Else
                 If _session.IsConnectionIntact("") <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
                     m_strErrorMessage = _session.strErrorMessage
@@ -235,7 +235,7 @@ Public Class PRClientTopupAuthorisation
 
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             m_strErrorMessage = "Connection to PayRouter closed"
-                                            m_lErrorCode = 30001
+                                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPAUTH
                                             ' Any result from BreakOutPayload other than success
@@ -244,7 +244,7 @@ Public Class PRClientTopupAuthorisation
 
                                         Case Else
                                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                            m_lErrorCode = 30002
+                                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                     End Select
                                 End If
                             End If
@@ -263,7 +263,7 @@ Public Class PRClientTopupAuthorisation
             ' Exceptions are not rethrown. They become error 30000 with the exception message
             ' appended.
             m_strErrorMessage = "PRClientTopupAuthorisation.TopupAuth() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TopupAuth = PayRouterReturnCodes.PRRTRNCD_FAILURE
         End Try
 
@@ -351,7 +351,7 @@ Public Class PRClientTopupAuthorisation
         Catch ex As Exception
 
             m_strErrorMessage = "PRClientTopupAuthorisation.BuildPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = PayRouterReturnCodes.PRRTRNCD_FAILURE
 
         End Try
@@ -427,7 +427,7 @@ Public Class PRClientTopupAuthorisation
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientTopupAuthorisation.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPayload = PayRouterReturnCodes.PRRTRNCD_FAILURE
         End Try
 

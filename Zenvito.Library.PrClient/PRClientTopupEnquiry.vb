@@ -139,13 +139,13 @@ Public Class PRClientTopUpEnquiry
                 'Make sure we have an active connection to PayRouter, and that we are logged in
                 If _session Is Nothing Then
                     m_strErrorMessage = "Communications object not created. Must start client"
-                    m_lErrorCode = 30003
+                    m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                     Exit Do
                 End If
 
                 If Not _session.IsClientLoggedIn Then
                     m_strErrorMessage = "Client not currently logged into PayRouter"
-                    m_lErrorCode = 30006
+                    m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                     Exit Do
                 End If
 
@@ -220,7 +220,7 @@ Public Class PRClientTopUpEnquiry
                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                         'Got a command to terminate
                         m_strErrorMessage = "Connection to PayRouter closed"
-                        m_lErrorCode = 30001
+                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TOPUPENQUIRY
                         ' The payload result is compared against zero, so a zero return from
@@ -230,7 +230,7 @@ Public Class PRClientTopUpEnquiry
                     Case Else
                         'Got something that we do not expect
                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                        m_lErrorCode = 30002
+                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                 End Select
             Loop While False
@@ -240,7 +240,7 @@ Public Class PRClientTopUpEnquiry
 
         Catch ex As System.Exception
             m_strErrorMessage = "PRClientTopupEnquiry.TopupEnquiry() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = PR_FAILURE
 
         End Try
@@ -302,7 +302,7 @@ Public Class PRClientTopUpEnquiry
 
         Catch ex As System.Exception
             m_strErrorMessage = "PRClientTopupEnquiry.BuildPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = PR_FAILURE
 
         End Try
@@ -369,7 +369,7 @@ Public Class PRClientTopUpEnquiry
 
         Catch ex As System.Exception
             m_strErrorMessage = "PRClientTopupEnquiry.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = PR_FAILURE
 
         End Try
@@ -495,7 +495,7 @@ Public Class PRClientTopUpEnquiry
 
         Catch ex As System.Exception
             m_strErrorMessage = "PRClientTopupEnquiry.PopulateOptionsStructure() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = PR_FAILURE
 
         End Try

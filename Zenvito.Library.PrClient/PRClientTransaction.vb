@@ -94,12 +94,12 @@ Public Class PRClientTransaction
             ' Check that session object is created
             If (_session Is Nothing) Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Check client has logged in
             ElseIf Not (_session.IsClientLoggedIn()) Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check that the session is connected any comms errors are stored in _session object
             ElseIf (_session.IsConnectionIntact("") <> RETURNCODE_SUCCEEDED) Then
@@ -230,7 +230,7 @@ Public Class PRClientTransaction
 
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                             m_strErrorMessage = "Connection to PayRouter closed"
-                                            m_lErrorCode = 30001
+                                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_AUTHORISE
                                             ' Break out the returned payload packet and update txn params
@@ -251,7 +251,7 @@ Public Class PRClientTransaction
                                         Case Else
                                             ' Unexpected packet returned
                                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                            m_lErrorCode = 30002
+                                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                     End Select
                                 End If
                             End If
@@ -426,7 +426,7 @@ Public Class PRClientTransaction
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.AuthTransaction() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             'Reset already removed status if general error occured
             If Not (_session Is Nothing) Then
@@ -856,7 +856,7 @@ LocalError:
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = 30001
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     ' Both an auth response and a petrol auth response are
                                     ' accepted, since either request type can be sent.
@@ -886,7 +886,7 @@ LocalError:
                                     Case Else
                                         ' Unexpected packet returned
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = 30002
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
 
                             End If
@@ -927,7 +927,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.PetrolAuthTransaction() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1069,7 +1069,7 @@ LocalError:
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                         m_strErrorMessage = "Connection to PayRouter closed"
-                                        m_lErrorCode = 30001
+                                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                                     Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_AUTHORISE
                                         ' Break out the returned payload packet and update txn params
@@ -1097,7 +1097,7 @@ LocalError:
                                     Case Else
                                         ' Unexpected packet returned
                                         m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                        m_lErrorCode = 30002
+                                        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                                 End Select
 
                             End If
@@ -1122,7 +1122,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.PetrolServerAuthTransaction() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1153,12 +1153,12 @@ LocalError:
             ' Check that session object is created
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Check client has logged in
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check that the session is connected any comms errors are stored in _session object
             ElseIf _session.IsConnectionIntact("PRClientTransaction.SaveTransaction") <> RETURNCODE_SUCCEEDED Then
@@ -1232,7 +1232,7 @@ LocalError:
 
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 m_strErrorMessage = "Connection to PayRouter closed"
-                                m_lErrorCode = 30001
+                                m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SAVETRANS
                                 ' Break out the returned payload packet and update txn params
@@ -1246,7 +1246,7 @@ LocalError:
                             Case Else
                                 ' Unexpected packet returned
                                 m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                m_lErrorCode = 30002
+                                m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                         End Select
                     End If
                 End If
@@ -1258,7 +1258,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.Save() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
         End Try
 
@@ -1330,7 +1330,7 @@ LocalError:
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLSAVE
                             ' Break out the returned payload packet and update txn params
@@ -1344,7 +1344,7 @@ LocalError:
                         Case Else
                             ' Unexpected packet returned
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -1355,7 +1355,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.Save() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1382,12 +1382,12 @@ LocalError:
             ' Check that session object is created
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Check client has logged in
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check that the session is connected any comms errors are stored in _session object
             ElseIf _session.IsConnectionIntact("PRClientTransaction.CancelTransaction") <> RETURNCODE_SUCCEEDED Then
@@ -1456,7 +1456,7 @@ LocalError:
 
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 m_strErrorMessage = "Connection to PayRouter closed"
-                                m_lErrorCode = 30001
+                                m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CANCELTRANS
                                 ' Break out the returned payload packet and update txn params
@@ -1470,7 +1470,7 @@ LocalError:
                             Case Else
                                 ' Unexpected packet returned
                                 m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                m_lErrorCode = 30002
+                                m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                         End Select
                     End If
                 End If
@@ -1482,7 +1482,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.Cancel() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
         End Try
 
@@ -1556,7 +1556,7 @@ LocalError:
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         ' The reply must be a petrol cancel packet. Its payload is parsed as a
                         ' standard cancel response.
@@ -1572,7 +1572,7 @@ LocalError:
                         Case Else
                             ' Unexpected packet returned
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -1583,7 +1583,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.Cancel() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -1610,12 +1610,12 @@ LocalError:
             ' Check that session object is created
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
                 ' Check client has logged in
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
                 ' Check that the session is connected any comms errors are stored in _session object
             ElseIf _session.IsConnectionIntact("") <> RETURNCODE_SUCCEEDED Then
@@ -1669,7 +1669,7 @@ LocalError:
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         ' The reply to a PIN-bypass answer is an ordinary authorisation response.
                         ' It fills oTxInfo the same way AuthTransaction does.
@@ -1685,7 +1685,7 @@ LocalError:
                         Case Else
                             ' Unexpected packet returned
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -1736,7 +1736,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.PinEntryBypass() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = RETURNCODE_FAILED
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
@@ -2179,7 +2179,7 @@ LocalError:
             ' Failures here are logged and stored in the error fields only. This Sub returns
             ' nothing, so the caller's result is not changed.
             m_strErrorMessage = "PRClientTransaction.AddConfirmationToFile() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
     End Sub
@@ -2224,7 +2224,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.CheckIfPayRouterInStandin() Failed - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
 
@@ -2296,7 +2296,7 @@ LocalError:
 
         Catch NonSpecificException As Exception
             m_strErrorMessage = "PRClientTransaction.ValidateFuelProductInfo() Failded - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
 
@@ -2455,7 +2455,7 @@ LocalError:
             ' Any DCC failure is only logged and stored. The calling authorisation continues with
             ' whatever fields were already set on oTxInfo before the exception.
             m_strErrorMessage = "PRClientTransaction.DoAutomaticDcc() Failded - " & NonSpecificException.Message()
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
     End Sub

@@ -133,11 +133,11 @@ Public Class PRClientTransactionLimits
 			If _session Is Nothing Then
 				' No session set
 				m_strErrorMessage = "Communications object not created. Must start client"
-				m_lErrorCode = 30003
+				m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
 			ElseIf _session.IsClientLoggedIn() = False Then
 				' Not logged into PR
 				m_strErrorMessage = "Client not currently logged into PayRouter"
-				m_lErrorCode = 30006
+				m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 			ElseIf _session.IsConnectionIntact("") <> FUNCTION_RETURN_SUCCESS Then
 				' Connection down
 				m_strErrorMessage = _session.strErrorMessage
@@ -198,14 +198,14 @@ Public Class PRClientTransactionLimits
 									Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 										' PayRouter session going down - no point hanging around!
 										m_strErrorMessage = "Connection to PayRouter closed"
-										m_lErrorCode = 30001
+										m_lErrorCode = ERRNO_GENERAL_TERMINATE
 									Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LIMITSENQUIRY
 										' Expected packet so break it out and see what was sent back
 										lRetCode = BreakOutPayload(strRecvPayLoad)
 									Case Else
 										' Got a packet other than that  expected
 										m_strErrorMessage = "Got unexpected packet from PayRouter"
-										m_lErrorCode = 30002
+										m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 								End Select
 							End If
 						End If
@@ -302,7 +302,7 @@ Public Class PRClientTransactionLimits
 		Catch ExcError As Exception
 
 			m_strErrorMessage = "PRClientTransactionLimits.BuildPayload() Failed - " & ExcError.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			lRetCode = FUNCTION_RETURN_FAILED
 
 		End Try
@@ -387,7 +387,7 @@ Public Class PRClientTransactionLimits
 		Catch ExcError As Exception
 
 			m_strErrorMessage = "PRClientTransactionLimits.BreakOutPayload() Failed - " & ExcError.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			lRetCode = FUNCTION_RETURN_FAILED
 
 		End Try
@@ -479,7 +479,7 @@ Public Class PRClientTransactionLimits
 		Catch ExcError As Exception
 
 			m_strErrorMessage = "PRClientTransactionLimits.OfflineLimitEnquiry() Failed - " & ExcError.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			lRetCode = FUNCTION_RETURN_FAILED
 
 		End Try

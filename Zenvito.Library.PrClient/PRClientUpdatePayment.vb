@@ -143,14 +143,14 @@ Public Class PRClientUpdatePayment
 			If (_session Is Nothing) Then
 				_errorInfo = New ErrorInfo
 				_errorInfo.ErrorMessage = "Communications object not created. Must start client"
-				_errorInfo.ErrorNumber = 30003
+				_errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
 			Else
 				' The checks run in order: logged in, then connection intact, then not offline.
 				' Offline mode is rejected for this request type.
 				If (Not _session.IsClientLoggedIn()) Then
 					_errorInfo = New ErrorInfo
 					_errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-					_errorInfo.ErrorNumber = 30006
+					_errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 					GoTo Exit_UpdatePayment
 				End If
 
@@ -221,7 +221,7 @@ Public Class PRClientUpdatePayment
 
 						_errorInfo = New ErrorInfo
 						_errorInfo.ErrorMessage = "Connection to PayRouter closed"
-						_errorInfo.ErrorNumber = 30001
+						_errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
 					Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYMENT
 						lRet = BreakoutPayload(paymentInfo, strErrorReply)
@@ -229,7 +229,7 @@ Public Class PRClientUpdatePayment
 					Case Else
 						_errorInfo = New ErrorInfo
 						_errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-						_errorInfo.ErrorNumber = 30002
+						_errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 				End Select
 			End If
 
@@ -247,7 +247,7 @@ Exit_UpdatePayment:
 		Catch ex As Exception
 			_errorInfo = New ErrorInfo
 			_errorInfo.ErrorMessage = "PRClientUpdatePayment.UpdatePayment() Failed - " & ex.Message
-			_errorInfo.ErrorNumber = 30000
+			_errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
 			UpdatePayment = FAILURE
 		End Try
 

@@ -114,11 +114,11 @@ Public Class PRClientPayRouterAdmin
             ' If it is not, the call fails with 30003.
             If _session Is Nothing Then
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             ElseIf Not _session.IsClientLoggedIn() Then
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = 30006
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
 
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 'Copy error info returned from client (low level Comms object)
@@ -182,7 +182,7 @@ Public Class PRClientPayRouterAdmin
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                     ' Server has requested the client disconnect
                                     _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                                    _errorInfo.ErrorNumber = 30001
+                                    _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
                                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYROUTERADMIN
                                     ' Expected type of packet
@@ -191,7 +191,7 @@ Public Class PRClientPayRouterAdmin
                                 Case Else
                                     ' Send back and error and ignore the packet
                                     _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                                    _errorInfo.ErrorNumber = 30002
+                                    _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             End Select
                         End If
                     End If
@@ -205,7 +205,7 @@ Public Class PRClientPayRouterAdmin
 
         Catch ex As Exception
             _errorInfo.ErrorMessage = "PRClientDccEnquiry.DccEnquiry() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
 
             'Log error message if there is one
             TPRClientLog.LogErrorCodeAndMsg(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage)

@@ -113,14 +113,14 @@ Public Class PrClientBulkToken
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 Exit Try
             End If
 
             If _session.IsClientLoggedIn() = False Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Client not currently logged into PayRouter"
-                _errorInfo.ErrorNumber = 30006
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 Exit Try
             End If
 
@@ -211,7 +211,7 @@ Public Class PrClientBulkToken
                     '
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                    _errorInfo.ErrorNumber = 30001
+                    _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
                     Exit Try
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKTOKEN
@@ -223,7 +223,7 @@ Public Class PrClientBulkToken
 
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                    _errorInfo.ErrorNumber = 30002
+                    _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     Exit Try
 
             End Select
@@ -233,7 +233,7 @@ Public Class PrClientBulkToken
 
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientBulkToken.GetBulkTokens() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
 
         End Try
 

@@ -64,7 +64,7 @@ Public Class PrClientCertificateConfiguration
 
         Catch ex As Exception
             Me._errorInfo.ErrorMessage = "PrClientCertificateConfiguration.CertificateConfigurations() Failed - " + ex.Message
-            Me._errorInfo.ErrorNumber = 30000
+            Me._errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
         Return rtnValue

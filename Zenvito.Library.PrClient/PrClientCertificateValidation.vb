@@ -96,7 +96,7 @@ Public Class PrClientCertificateValidation
             If _session Is Nothing Then
                 Me._errorInfo = New ErrorInfo With {
                     .ErrorMessage = "Communications object not created. Must start client",
-                    .ErrorNumber = 30003
+                    .ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 }
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 Me._errorInfo = New ErrorInfo With {
@@ -156,7 +156,7 @@ Public Class PrClientCertificateValidation
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             Me._errorInfo = New ErrorInfo With {
                                     .ErrorMessage = "Connection to PayRouter closed",
-                                    .ErrorNumber = 30001
+                                    .ErrorNumber = ERRNO_GENERAL_TERMINATE
                                 }
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CERTIFICATEVALIDATION
@@ -165,7 +165,7 @@ Public Class PrClientCertificateValidation
                         Case Else
                             Me._errorInfo = New ErrorInfo With {
                                 .ErrorMessage = "Got unexpected packet from PayRouter",
-                                .ErrorNumber = 30002
+                                .ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                             }
                     End Select
                 End If
@@ -181,7 +181,7 @@ Public Class PrClientCertificateValidation
         Catch ex As Exception
             Me._errorInfo = New ErrorInfo With {
                 .ErrorMessage = "PrClientCertificateValidation.ProcessCertificateValidation() Failed - " + ex.Message,
-                .ErrorNumber = 30000
+                .ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             }
             Return 1
         End Try

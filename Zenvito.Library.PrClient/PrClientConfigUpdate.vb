@@ -177,7 +177,7 @@ Cleanup:
         Catch excep As Exception
             _errorInfo = New Common.ErrorInfo
             _errorInfo.ErrorMessage = "PrClientConfigUpdate.ProcessConfigUpdate() Failed - " & excep.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             rtnCode = 1
         End Try
 

@@ -141,7 +141,7 @@ Public Class PrClientDonationEnquiry
             If _session Is Nothing Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Communications object not created. Must start client"
-                _errorInfo.ErrorNumber = 30003
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED
 
             'Check connection is intact
             ElseIf _session.IsConnectionIntact("") <> RTN_OK Then
@@ -208,7 +208,7 @@ Public Class PrClientDonationEnquiry
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                             _errorInfo = New ErrorInfo
                             _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                            _errorInfo.ErrorNumber = 30001
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 
                             'Take the response packet apart
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_DONATIONENQUIRY
@@ -217,7 +217,7 @@ Public Class PrClientDonationEnquiry
                         Case Else
                             _errorInfo = New ErrorInfo
                             _errorInfo.ErrorMessage = "Got unexpected packet from PayRouter"
-                            _errorInfo.ErrorNumber = 30002
+                            _errorInfo.ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
@@ -231,7 +231,7 @@ Public Class PrClientDonationEnquiry
         Catch ex As Exception
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientDonationEnquiry.DonationEnquiry() Failed - " & ex.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             ' Returns directly, so this error does not pass through the log call above.
             Return RTN_ERR
         End Try

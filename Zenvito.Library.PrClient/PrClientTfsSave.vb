@@ -200,13 +200,13 @@ Public Function SaveTransaction() As Integer
     ' Must have a session set through the Session property before calling.
     If _session Is Nothing Then
       m_strErrorMessage = "Communications object not created. Must start client"
-      m_lErrorCode = 30003
+      m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
       GoTo lblExit
     End If
 
     If (Not _session.IsClientLoggedIn()) Then
       m_strErrorMessage = "Client not currently logged into PayRouter"
-      m_lErrorCode = 30006
+      m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
       GoTo lblExit
     End If
 
@@ -286,7 +286,7 @@ Public Function SaveTransaction() As Integer
       Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 
         m_strErrorMessage = "Connection to PayRouter closed"
-        m_lErrorCode = 30001
+        m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
       Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSSAVE
 
@@ -295,7 +295,7 @@ Public Function SaveTransaction() As Integer
       Case Else
 
         m_strErrorMessage = "Got unexpected packet from PayRouter"
-        m_lErrorCode = 30002
+        m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
     End Select
 
@@ -310,7 +310,7 @@ lblExit:
 
   Catch ex As Exception
     m_strErrorMessage = "PRClientTfsSave.SaveTransaction() Failed - " & ex.Message
-    m_lErrorCode = 30000
+    m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     lReturnCode = 1
 
@@ -477,7 +477,7 @@ Private Function BuildPacket(ByRef strPacket As String) As Integer
 
   Catch ex As Exception
     m_strErrorMessage = "PRClientTfsSave.BuildPacket() Failed - " & ex.Message
-    m_lErrorCode = 30000
+    m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
     lReturnCode = 1
 
   End Try
@@ -566,7 +566,7 @@ Private Function BreakOutPayload(strPacket As String) As Integer
 
   Catch ex As Exception
     m_strErrorMessage = "PRClientTfsSave.BreakOutPacket() Failed - " & ex.Message
-    m_lErrorCode = 30000
+    m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
     lReturnCode = 1
 
   End Try

@@ -128,7 +128,7 @@ Class TPRCardChecks
             ' Code 30000 marks a failure inside the check itself, kept apart from the
             ' card-data error codes.
             m_strErrorMessage = "TPRCardChecks.CardChecks() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             CardChecks = 1
 
         End Try
@@ -223,7 +223,7 @@ Class TPRCardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPRCardChecks.Luhn() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Luhn = 1
 
         End Try
@@ -333,7 +333,7 @@ Class TPRCardChecks
         Catch ex As Exception
 
             m_strErrorMessage = "TPRCardChecks.ExpiryDate() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ExpiryDate = 1
 
         End Try
@@ -411,7 +411,7 @@ Class TPRCardChecks
         Catch ex As Exception
 
             m_strErrorMessage = "TPRCardChecks.StartDate() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             StartDate = 1
 
         End Try
@@ -458,7 +458,7 @@ Class TPRCardChecks
         Catch ex As Exception
 
             m_strErrorMessage = "TPRCardChecks.IssueNumber() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             IssueNumber = 1
 
         End Try
@@ -732,7 +732,7 @@ Class TPRCardChecks
         Catch ex As Exception
 
             m_strErrorMessage = "TPRCardChecks.ServiceCode() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ServiceCode = 1
 
         End Try

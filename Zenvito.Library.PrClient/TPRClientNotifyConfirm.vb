@@ -67,11 +67,11 @@ Public Class TPRClientNotifyConfirm
             ' connection, which reports the session's own error.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
                 GoTo error_exit
             ElseIf Not _session.IsClientLoggedIn() Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
                 GoTo error_exit
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
@@ -127,7 +127,7 @@ Public Class TPRClientNotifyConfirm
                     GoTo error_exit
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     GoTo error_exit
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMNOTIFYCONFIRM
                     ' good packet exit with success status
@@ -138,7 +138,7 @@ Public Class TPRClientNotifyConfirm
 
                 Case Else
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = 30002
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     GoTo error_exit
             End Select
 
@@ -150,7 +150,7 @@ error_exit:
         Catch ex As Exception
             ' Any exception ends with code 30000 and a return of 1.
             m_strErrorMessage = "PRClientDccPrompt.Notify() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Call TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
             Notify = 1
         End Try
@@ -201,7 +201,7 @@ error_exit:
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientDccPrompt.BuildPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = 1
         End Try
 

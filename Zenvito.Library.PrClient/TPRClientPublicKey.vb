@@ -107,7 +107,7 @@ Friend Class TPRClientPublicKey
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                     m_strErrorMessage = "Connection to PayRouter closed"
-                    m_lErrorCode = 30001
+                    m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     Return 1
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PUBLICKEY
@@ -116,7 +116,7 @@ Friend Class TPRClientPublicKey
 
                 Case Else
                     m_strErrorMessage = "Got unexpected packet from PayRouter"
-                    m_lErrorCode = 30002
+                    m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     Return 1
             End Select
 
@@ -125,7 +125,7 @@ GetPublicKey_exit:
 
         Catch ex As Exception
             m_strErrorMessage = "TPRClientPublicKey.GetPublicKey() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
 
@@ -196,7 +196,7 @@ GetPublicKey_exit:
 
         Catch ex As Exception
             m_strErrorMessage = "TPRClientPublicKey.BreakOutPayLoad() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
 

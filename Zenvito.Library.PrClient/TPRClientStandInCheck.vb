@@ -58,10 +58,10 @@ Friend Class TPRClientStandInCheck
             ' The first that fails sets its error and nothing is sent.
             If _session Is Nothing Then
                 m_strErrorMessage = "Communications object not created. Must start client"
-                m_lErrorCode = 30003
+                m_lErrorCode = ERRNO_GENERAL_COMMSOBJNOTCREATED
             ElseIf _session.IsClientLoggedIn = False Then
                 m_strErrorMessage = "Client not currently logged into PayRouter"
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.IsConnectionIntact("") <> 0 Then
                 m_strErrorMessage = _session.strErrorMessage
                 m_lErrorCode = _session.lErrorCode
@@ -149,7 +149,7 @@ Friend Class TPRClientStandInCheck
                             'Client has been told to shutdown
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
                                 m_strErrorMessage = "Connection to PayRouter closed"
-                                m_lErrorCode = 30001
+                                m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                             'We got what is probably a standincheck response packet
                             Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_STANDINCHECK
@@ -169,7 +169,7 @@ Friend Class TPRClientStandInCheck
                             ' stays NOTINSTANDIN.
                             Case Else
                                 m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                m_lErrorCode = 30002
+                                m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                         End Select
 
@@ -180,7 +180,7 @@ Friend Class TPRClientStandInCheck
 
         Catch ex As Exception
             m_strErrorMessage = "TPrClientStandInCheck.SoStandinCheck() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             DoStandInCheck = STANDINCHECK_RETURNCODE.STANDINCHECK_RC_NOTINSTANDIN
         End Try
     End Function
@@ -206,7 +206,7 @@ Friend Class TPRClientStandInCheck
             BuildPayload = 0
         Catch ex As Exception
             m_strErrorMessage = "TPrClientStandinChec1k.BuildPayload() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = 1
         End Try
 
@@ -318,7 +318,7 @@ L0:
                     ElseIf oHeader.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE Then
                         'Client has been shutdown in the meantime
                         m_strErrorMessage = "Connection to PayRouter closed"
-                        m_lErrorCode = 30001
+                        m_lErrorCode = ERRNO_GENERAL_TERMINATE
                     Else
                         ' Any reply that is neither an error nor a terminate is parsed as the
                         ' add-amount response.
@@ -340,7 +340,7 @@ L0:
             End If
         Catch ex As Exception
             m_strErrorMessage = "TPRClientStandinCheck.DoSmartManagerAddAmount() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
         End Try
 

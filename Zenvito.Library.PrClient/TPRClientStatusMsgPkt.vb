@@ -49,7 +49,7 @@ Friend Class TPRClientStatusMsgPkt
             BreakOutPacket = 0
         Catch ex As Exception
             m_strErrorMessage = "TPRClientStatusMsgPkt.BreakOutPacket() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPacket = 1
         End Try
 

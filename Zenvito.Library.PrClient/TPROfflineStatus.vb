@@ -164,7 +164,7 @@ Friend Class TPROfflineStatus
 			
 		Catch ex As Exception
 			m_strErrorMessage = "TPROfflineStatus.IsOfflineTransactionAllowed() Failed - " & ex.Message
-			m_lErrorcode = 30000
+			m_lErrorcode = ERRNO_GENERAL_TRAPPEDERROR
 			IsOfflineTransactionAllowed = 1
 		End Try
 	End Function

@@ -27,7 +27,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.CompleteNonChippedTransaction() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function
@@ -56,7 +56,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.CompleteChippedTransaction() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function
@@ -219,7 +219,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.ConfirmTransaction() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function
@@ -276,7 +276,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.GetCumulativeOfflineAmount() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

@@ -162,7 +162,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.SaveTransactionToDevice() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRV = 1
         End Try
 
@@ -252,7 +252,7 @@ Partial Friend Class TPROfflineTransaction
                             ' Terminate packet received from PayRouter
                             ' ---------------------------------------------------------
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
 
                         Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CONFIRMTX, TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PRIVATECONFIRM
                             ' save the response payload to the original transinfo object - send it back to the calling function.
@@ -260,14 +260,14 @@ Partial Friend Class TPROfflineTransaction
 
                         Case Else ' response not handled or invalid
                             m_strErrorMessage = "Got unexpected packet from PayRouter"
-                            m_lErrorCode = 30002
+                            m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
                     End Select
                 End If
             End If
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.ConfirmTransactionOnDevice() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
 
@@ -309,7 +309,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.BuildConfirmPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
 
@@ -337,7 +337,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.BreakOutConfirmPayload() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
 
@@ -627,7 +627,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.DoCardChecks() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             ' An exception returns 1 with code 30000, ending the method without reaching the final
             ' Return lRV.
@@ -682,7 +682,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.GetCardEnquiryResponseData() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ' On an exception, outputs already written stay on oExtraInfo, and the error code is
             ' 30000.
             Return 1

@@ -206,7 +206,7 @@ Partial Friend Class TPROfflineTransaction
                                             If lReturnCode = -1 Then
                                                 'Yes
                                                 Me.m_strErrorMessage = "Got unexpected packet from PayRouter"
-                                                Me.m_lErrorCode = 30002
+                                                Me.m_lErrorCode = ERRNO_GENERAL_GOTUNEXPECTEDPKT
 
                                                 lOutcome = 1
                                             Else
@@ -291,7 +291,7 @@ Partial Friend Class TPROfflineTransaction
         Catch oExcep As System.Exception
             ' An exception skips the magstripe fallback mapping, so the caller always gets 1 here.
             Me.m_strErrorMessage = "TPROfflineTransaction.HandleEmvRequestAndResponse() Failed - " & oExcep.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lOutcome = 1
         End Try
 
@@ -376,7 +376,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch oExcep As Exception
             Me.m_strErrorMessage = "TPROfflineTransaction.PrepareTransactionObjectForCloseCard() Failed - " & oExcep.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lOutcome = 1
         End Try
 
@@ -557,7 +557,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch oExcep As System.Exception
             Me.m_strErrorMessage = "TPROfflineTransaction.CancelTransaction() Failed - " & oExcep.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lResult = 1
         End Try
 

@@ -223,7 +223,7 @@ Partial Friend Class TPROfflineTransaction
         Catch excp As Exception
             ' Any exception returns 1 with error code 30000 and the exception text.
             m_strErrorMessage = "TPROfflineTransaction.ProcessFallbackRequest() Failed - " & excp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ProcessFallbackRequest = 1
         End Try
     End Function
@@ -237,7 +237,7 @@ Partial Friend Class TPROfflineTransaction
             oSeqNo = Nothing
         Catch excp As Exception
             m_strErrorMessage = "TPROfflineTransaction.InitialiseOfflineSequenceNumber() Failed - " & excp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             TPRClientLog.Logit(m_strErrorMessage, True)
         End Try
     End Sub
@@ -290,7 +290,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch excp As Exception
             m_strErrorMessage = "TPROfflineTransaction.EstablishSecureSmChannel() Failed - " & excp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             EstablishSecureSmChannel = 1
         End Try
     End Function

@@ -121,7 +121,7 @@ Partial Friend Class TPROfflineTransaction
             m_strErrorMessage = "TPROfflineTransaction.SaveTransactionToFile() Failed - " & ex.Message
             ' 30000 is the error code that every catch block in this class uses for an unexpected
             ' exception.
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturnValue = 1
         End Try
 
@@ -357,7 +357,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.GetDataFieldRequirementsBitmap() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetDataFieldRequirementsBitmap = 1
         End Try
 
@@ -510,7 +510,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.GetAllowedTransactionTypesBitmap() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetAllowedTransactionTypesBitmap = 1
         End Try
 
@@ -617,7 +617,7 @@ Partial Friend Class TPROfflineTransaction
 
         Catch ex As Exception
             m_strErrorMessage = "TPROfflineTransaction.GetAllowedCurrencies() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetAllowedCurrencies = 1
         End Try
 

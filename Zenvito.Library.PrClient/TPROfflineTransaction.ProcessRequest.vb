@@ -592,7 +592,7 @@ Partial Friend Class TPROfflineTransaction
         Catch ex As Exception
             ' Set error variables.
             m_strErrorMessage = PROCEDURE_NAME & " Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lRetValue = 1
         End Try
 

@@ -365,7 +365,7 @@ Partial Friend Class TPROfflineTransaction
 			' An exception returns 1 with code 30000. It does not log and it does not try
 			' fallback.
 			m_strErrorMessage = "TPROfflineTransaction.DoTransactionChecks() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			DoTransactionChecks = 1
 		End Try
 	End Function
@@ -426,7 +426,7 @@ Partial Friend Class TPROfflineTransaction
 
 		Catch ex As Exception
 			m_strErrorMessage = "TPROfflineTransaction.getLimitValues() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			GetLimitValues = 1
 
 		End Try

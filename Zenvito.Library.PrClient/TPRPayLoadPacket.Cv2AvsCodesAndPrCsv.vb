@@ -297,7 +297,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch Excep As Exception
 
             m_strErrorMessage = "TPRClientAuthSaveCancelPkt.SetPrintingInfo() Failed - " & Excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             SetPrintingInfo = 1
 
         End Try
@@ -365,7 +365,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch Excep As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BuildPrCsvPacket() Failed - " & Excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrCsvPacket = 1
 
         End Try
@@ -765,7 +765,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch Excep As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrCsvPacket() Failed - " & Excep.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPrCsvPacket = 1
         End Try
 

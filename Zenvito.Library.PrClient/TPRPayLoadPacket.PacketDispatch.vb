@@ -285,7 +285,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Any exception from a builder becomes PR_FAIL with code 30000, and the message
             ' keeps the exception text.
             m_strErrorMessage = "TPRPayloadPacketPkt.BuildPacket() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return PR_FAIL
         End Try
     End Function
@@ -386,7 +386,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPetrolProductInfoResponse() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return PR_FAIL
         End Try
     End Function
@@ -464,7 +464,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPacket() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return PR_FAIL
         End Try
     End Function
@@ -510,7 +510,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutTerminalInstructionResponse() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return PR_FAIL
         End Try
     End Function

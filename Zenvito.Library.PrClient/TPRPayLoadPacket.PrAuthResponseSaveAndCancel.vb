@@ -110,7 +110,7 @@ Partial Friend Class TPRPayLoadPacket
             BuildPrAuthResponse = 0
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildPrAuthResponse() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrAuthResponse = 1
         End Try
     End Function
@@ -475,7 +475,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildPrSaveRequest() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrSaveRequest = 1
         End Try
     End Function
@@ -563,7 +563,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrSaveResponse() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPrSaveResponse = 1
         End Try
     End Function
@@ -592,7 +592,7 @@ Partial Friend Class TPRPayLoadPacket
             BuildPrSaveResponse = 0
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildPrSaveResponse() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrSaveResponse = 1
         End Try
     End Function
@@ -606,7 +606,7 @@ Partial Friend Class TPRPayLoadPacket
             BuildPrCancelRequest = 0
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildPrCancelRequest() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrCancelRequest = 1
         End Try
     End Function
@@ -650,7 +650,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrCancelResponse() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPrCancelResponse = 1
         End Try
     End Function
@@ -686,7 +686,7 @@ Partial Friend Class TPRPayLoadPacket
             BuildPrCancelResponse = 0
         Catch e As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildPrCancelResponse() Failed - " & e.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrCancelResponse = 1
         End Try
     End Function

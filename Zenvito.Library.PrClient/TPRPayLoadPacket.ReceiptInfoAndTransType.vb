@@ -262,7 +262,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Any exception, including an index past the end of strFields, ends up here. Fields
             ' already copied into oTxInfo stay set, so the record may be partly filled.
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrReceiptInfoResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return 1
         End Try
     End Function

@@ -163,7 +163,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildReceiptInfoString() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildReceiptInfoString = 1
         End Try
 
@@ -232,7 +232,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmOpenCardRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmOpenCardRequest = 1
         End Try
 
@@ -303,7 +303,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmAddAmountRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmAddAmountRequest = 1
         End Try
 
@@ -345,7 +345,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmPreOnlineRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmPreOnlineRequest = 1
         End Try
 
@@ -363,7 +363,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmAuthResponseRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmAuthResponseRequest = 1
         End Try
 
@@ -432,7 +432,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmCloseCardRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmCloseCardRequest = 1
         End Try
 
@@ -457,7 +457,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BuildSmPinBypassResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmPinBypassResponse = 1
         End Try
 
@@ -510,7 +510,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutSmOpenCardResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutSmOpenCardResponse = 1
         End Try
 
@@ -643,7 +643,7 @@ Partial Friend Class TPRPayLoadPacket
 
         Catch ex As Exception
             m_strErrorMessage = "TPRPayloadPacket.BreakOutSmAddAmountResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             BreakOutSmAddAmountResponse = 1
         End Try

@@ -114,7 +114,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Any exception, including an index past the parsed fields, is reported as 30000 with
             ' the exception text.
             m_strErrorMessage = "TPRPayloadPacket.BreakOutSmPreOnlineResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutSmPreOnlineResponse = 1
 
         End Try
@@ -207,7 +207,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BreakOutSmCloseCardResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutSmCloseCardResponse = 1
 
         End Try
@@ -311,7 +311,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BuildPrPetrolAuthRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrPetrolAuthRequest = 1
 
         End Try
@@ -370,7 +370,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BuildPrPetrolAuthRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrPetrolAuthResponse = 1
 
         End Try
@@ -465,7 +465,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BreakOutPrPetrolAuthResponse() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BreakOutPrPetrolAuthResponse = 1
 
         End Try
@@ -634,7 +634,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BuildPrPetrolSaveRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPrPetrolSaveRequest = 1
 
         End Try
@@ -701,7 +701,7 @@ Partial Friend Class TPRPayLoadPacket
         Catch ex As Exception
 
             m_strErrorMessage = "TPRPayloadPacket.BuildSmFallbackRequest() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildSmFallbackRequest = 1
 
         End Try

@@ -84,7 +84,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.GetTrack2Data() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetTrack2Data = 1
 
@@ -120,7 +120,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.GetTrack2Fields() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetTrack2Fields = 1
 
@@ -184,7 +184,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.ExtractTrack2Data() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             ExtractTrack2Data = 1
 
@@ -213,7 +213,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.ExtractPanAndExpiryDate() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             ExtractPanAndExpiryDate = 1
 
@@ -247,7 +247,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.GetIssueNumber() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetIssueNumber = 1
 
@@ -278,7 +278,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.GetServiceCode() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetServiceCode = 1
 
@@ -350,7 +350,7 @@ Class TPRSwipeData
         Catch ex As Exception
 
             Me.m_strErrorMessage = "TPRSwipeData.GetStartDate() Failed - " & ex.Message
-            Me.m_lErrorCode = 30000
+            Me.m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetStartDate = 1
 

@@ -166,7 +166,7 @@ Class TPRTransactionFile
 
         Catch oException As Exception
             m_strErrorMessage = "TPRTransactionFile.AddTransaction() Failed - " & oException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             AddTransaction = 1
 
         End Try
@@ -308,7 +308,7 @@ Class TPRTransactionFile
             DeleteRecords = lReturnValue
         Catch oException As Exception
             m_strErrorMessage = "TPRTransactionFile.DeleteRecords() Failed - " & oException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             DeleteRecords = 1
         End Try
 
@@ -358,7 +358,7 @@ Class TPRTransactionFile
 
         Catch oException As Exception
             m_strErrorMessage = "TPRTransactionFile.OpenTransactionFile() Failed - " & oException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             OpenTransactionFile = 1
         End Try
     End Function
@@ -388,7 +388,7 @@ Class TPRTransactionFile
             GetNextRecord = 0
         Catch oException As Exception
             m_strErrorMessage = "TPRTransactionFile.GetNextRecord() Failed - " & oException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetNextRecord = 1
         End Try
 
@@ -472,7 +472,7 @@ Class TPRTransactionFile
             ValidateParameters = VB6Wrapper.Iif(bError = True, 1, 0)
         Catch ex As Exception
             m_strErrorMessage = "TPRTransactionFile.ValidateParameters() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ValidateParameters = 1
         End Try
     End Function

@@ -170,7 +170,7 @@ Friend Class TPayRouterComms
         Catch ex As Exception
             ' 30000 is the code used throughout this class for an unexpected exception.
             m_strErrorMessage = "TPayRouterComms.StartClient() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
     End Function
@@ -511,7 +511,7 @@ Friend Class TPayRouterComms
                                 ' The underlying error is logged, then replaced by code 30001, so
                                 ' the caller sees one code for a lost PayRouter link.
                                 m_strErrorMessage = "Connection to PayRouter closed"
-                                m_lErrorCode = 30001
+                                m_lErrorCode = ERRNO_GENERAL_TERMINATE
                                 m_bBlockCommunications = False
                                 lCommsState = PRCOMMS_COMMSSTATE.PRCOMMS_CS_EXIT
                             Else
@@ -526,7 +526,7 @@ Friend Class TPayRouterComms
                         If m_oComm.ReadPacket(GetTimeout(lPacketTimeoutType), strInHeader, strInPayload, True, True, False) <> 0 Then
                             TPRClientLog.LogErrorCodeAndMsg(m_oComm.lErrorCode, m_oComm.strErrorMessage)
                             m_strErrorMessage = "Connection to PayRouter closed"
-                            m_lErrorCode = 30001
+                            m_lErrorCode = ERRNO_GENERAL_TERMINATE
                             m_bBlockCommunications = False
                             lCommsState = PRCOMMS_COMMSSTATE.PRCOMMS_CS_EXIT
                         Else
@@ -838,7 +838,7 @@ Friend Class TPayRouterComms
             ' The failure path restores the same state as a normal exit, so an exception does not
             ' leave communications blocked or the idle monitor off.
             m_strErrorMessage = "TPayRouterComms.SendAndReceive() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             SendAndReceive = 1
             StartIdleTimeMonitor()
             m_bBlockCommunications = False
@@ -911,7 +911,7 @@ Friend Class TPayRouterComms
 
         Catch ex As Exception
             m_strErrorMessage = "TPayRouterComms.EncryptPacket() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             EncryptPacket = 1
         End Try
 
@@ -993,7 +993,7 @@ Friend Class TPayRouterComms
 
         Catch ex As Exception
             m_strErrorMessage = "TPayRouterComms.DecryptPacket() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             DecryptPacket = 1
         End Try
 
@@ -1171,7 +1171,7 @@ Friend Class TPayRouterComms
         Catch ex As Exception
             TPRClientLog.SetCommsLink(TPRClientLog.PRLOG_COMMSLINK.PRLOG_CL_PAYROUTER)
             m_strErrorMessage = "TPayRouterComms.SmSendAndReceive() Failed - " + ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             SmSendAndReceive = 1
             StartIdleTimeMonitor()
             m_bBlockCommunications = False

@@ -112,7 +112,7 @@ Friend Class TPrFuelAllowedProducts
             ' Any exception returns 1 with code 30000.
             m_strErrorMessage = "TPrFuelAllowedProducts.BreakOutProducts() Failed - " & ex.Message
 
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             lRetCode = 1
 
@@ -187,7 +187,7 @@ Friend Class TPrFuelAllowedProducts
 
             m_strErrorMessage = "PRClientPetrolProductInfo.BuildProductInfo() Failed - " & ex.Message
 
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             lRetCode = 1
 

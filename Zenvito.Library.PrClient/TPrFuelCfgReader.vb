@@ -203,7 +203,7 @@ Friend Class TPrFuelCfgReader
 
     Catch excError As Exception
       m_strErrorMessage = "TPrFuelCfgReader.OpenFile() Failed - " & excError.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
     End Try
 
@@ -283,7 +283,7 @@ Friend Class TPrFuelCfgReader
     Catch excError As Exception
       m_strErrorMessage = "TPrFuelCfgReader.ReadNextRecord() Failed - [" & strRecord & "]" & excError.Message
 
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
     End Try
 
 

@@ -31,7 +31,7 @@ Friend Class TPrFuelPin
 
     Catch excError As Exception
       m_strErrorMessage = "TPRFuelPin.GetPin() Failed - " & excError.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       GetPin = 1
     End Try
 
@@ -140,7 +140,7 @@ Friend Class TPrFuelPin
       GetGarvotixPin = 0 ' Now a success
     Catch excError As Exception
       m_strErrorMessage = "TPrFuelPin.ValidateGarvotixPin() Failed - " & excError.Message
-      m_lErrorCode = 30000
+      m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
       GetGarvotixPin = 1
 
     End Try

@@ -108,7 +108,7 @@ Friend Class TPrFuelProductInfo
 
         Catch ex As Exception
             m_strErrorMessage = "PRClientPetrolProductInfo.BreakOutProducts() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = 1
         End Try
 
@@ -231,7 +231,7 @@ Friend Class TPrFuelProductInfo
             lReturn = 0
         Catch ex As Exception
             m_strErrorMessage = "PRClientPetrolProductInfo.BuildProductInfo() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = 1
         End Try
 
@@ -368,7 +368,7 @@ Friend Class TPrFuelProductMap
             lReturn = 0
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelProductMap.ReadConfiguration() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             lReturn = 1
         Finally
             If configReader IsNot Nothing Then configReader.Close()

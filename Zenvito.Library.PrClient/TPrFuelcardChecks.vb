@@ -510,7 +510,7 @@ Friend Class TPrFuelcardChecks
             ' Any exception returns 1 with error 30000. Outputs already set before the failure are
             ' left as they are.
             m_strErrorMessage = "TPrFuelcardChecks.CardCheckCardEnquiryState() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             CardCheckCardEnquiryStage = 1 'False
         End Try
     End Function
@@ -919,7 +919,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.CardCheckAuthorisationStage() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             CardCheckAuthorisationStage = 1 'False
         End Try
 
@@ -1217,7 +1217,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.GetAllowedProductsForFuelCard() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetAllowedProductsForFuelCard = 1 'False
         End Try
     End Function
@@ -1302,7 +1302,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.GetProductCodesFromConfigurationMask() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetProductCodesFromConfigurationMask = 1 'False
         End Try
 
@@ -1352,7 +1352,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.CheckCard() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
         End Try
 
@@ -1436,7 +1436,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.ReangeCard() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
     End Function
@@ -1619,7 +1619,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.FindCardTypeAnsChemeRecords() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
         End Try
 
     End Function
@@ -1672,7 +1672,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.AppendSwipechecksToFuelChecks() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             AppendSwipeChecksToFuelChecks = 1 'False
         End Try
@@ -1744,7 +1744,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.BPcardChecks() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             BPCardChecks = 1 'False
         End Try
@@ -1828,7 +1828,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.Luhn() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             Luhn = 1 'False
         End Try
@@ -1926,7 +1926,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.CheckAccountCode() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             CheckAccountCode = 1 'False
         End Try
@@ -1998,7 +1998,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.CheckAccountCode() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             CheckAccountCode = 1 'False
         End Try
@@ -2130,7 +2130,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardchecks.CheckCountryCode() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             CheckCountryCode = 1 'False
         End Try
@@ -2191,7 +2191,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.CheckInterChangeDesignator() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             CheckInterChangeDesignator = 1 'False
         End Try
@@ -2261,7 +2261,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.GetPin() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             GetPin = 1 'False
         End Try
@@ -2356,7 +2356,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.DoStandardCardChecks() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             DoStandardCardChecks = 1 ' False
         End Try
@@ -2450,7 +2450,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPRCardChecks.ExpiryDate() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             ExpiryDate = 1 'False
         End Try
     End Function
@@ -2699,7 +2699,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.GetAllowedProductsFromCard() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             GetAllowedProductsFromCard = 1 'False
         End Try
 
@@ -2760,7 +2760,7 @@ Friend Class TPrFuelcardChecks
 
         Catch ex As Exception
             m_strErrorMessage = "TPrFuelCardChecks.FindProductCodeRecord() Failed - " & ex.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 
             FindProductCodeRecord = 1 'False
         End Try

@@ -169,7 +169,7 @@ Friend Class TPRClientEncrypt
 
 		Catch ex As Exception
 			m_strErrorMessage = "TPRClientEncrypt.BuildPacket() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			BuildPacket = RTN_ERROR
 		End Try
 	End Function
@@ -257,7 +257,7 @@ Friend Class TPRClientEncrypt
 
 		Catch ex As Exception
 			m_strErrorMessage = "TPRClientEncrypt.BreakOutPacket() Failed - " & ex.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			BreakOutPacket = RTN_ERROR
 		End Try
 	End Function

@@ -171,7 +171,7 @@ Friend Class TPRClientGetDataFromPed
                     _session.FilterPayRouterError(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage, _errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
 				ElseIf cHead.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE Then
                     _errorInfo.ErrorMessage = "Connection to PayRouter closed"
-                    _errorInfo.ErrorNumber = 30001
+                    _errorInfo.ErrorNumber = ERRNO_GENERAL_TERMINATE
 				Else
                     If BreakPayload(pktResponse) = RTN_SUCCESS Then
                         rtn = RTN_SUCCESS
