@@ -6,7 +6,7 @@ Imports Zenvito.Library.IfsfPacket
 
 Public Class IfsfPacketTests
 
-    ' The schemas ship beside the library (009 src/Schemas, copied to the output folder).
+    ' The schemas ship beside the library (Zenvito.Library.IfsfPacket/Schemas, copied to the output folder).
     Private Shared ReadOnly SchemaFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas") & Path.DirectorySeparatorChar
 
     ' Validates as XmlProtocol does and returns what the validation logged.
