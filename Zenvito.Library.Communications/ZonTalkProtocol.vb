@@ -72,10 +72,10 @@ Public Class ZontalkProtocol
     ''' </summary>
     Private Function Construct2BHPacket(packet As Byte()) As Byte()
 
-        Dim crc() As Byte = CheckCharacters.CalculateTwoByteHeader(packet)
+        Dim header() As Byte = CheckCharacters.CalculateTwoByteHeader(packet)
         Dim combinedPacket() As Byte
 
-        combinedPacket = ByteArrayUtils.Concatenate(crc, packet, Nothing)
+        combinedPacket = ByteArrayUtils.Concatenate(header, packet, Nothing)
 
         Return combinedPacket
 
