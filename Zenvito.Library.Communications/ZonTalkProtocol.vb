@@ -73,11 +73,8 @@ Public Class ZontalkProtocol
     Private Function Construct2BHPacket(packet As Byte()) As Byte()
 
         Dim header() As Byte = CheckCharacters.CalculateTwoByteHeader(packet)
-        Dim combinedPacket() As Byte
 
-        combinedPacket = ByteArrayUtils.Concatenate(header, packet, Nothing)
-
-        Return combinedPacket
+        Return ByteArrayUtils.Concatenate(header, packet, Nothing)
 
     End Function
 
