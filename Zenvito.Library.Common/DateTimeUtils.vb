@@ -511,14 +511,12 @@ Public Class DateTimeUtils
     Public Shared Function DateTimeToUTCDate(ByVal inputDate As DateTime, ByVal hhmmss As String) As DateTime
 
         Dim utc As Integer = 0
-        Dim returnValue As DateTime = DateTime.MinValue
 
         ' An empty date string or a bad time leaves a string that is not 14 digits. The result
         ' is then 0, which is 1970-01-01 00:00:00. An hhmmss of Nothing adds no characters.
         utc = YYYYMMDDhhmmsstoUTC(DateToYYYYMMDD(inputDate) + hhmmss)
-        returnValue = UtcToDate(utc)
 
-        Return returnValue
+        Return UtcToDate(utc)
 
     End Function
 
@@ -530,12 +528,8 @@ Public Class DateTimeUtils
     ''' <returns>Integer - UTC </returns>
     Public Shared Function DateTimeToUTC(ByVal inputDate As DateTime, ByVal hhmmss As String) As Integer
 
-        Dim utc As Integer = 0
-
         ' Same rules as DateTimeToUTCDate, so a failed conversion returns 0.
-        utc = YYYYMMDDhhmmsstoUTC(DateToYYYYMMDD(inputDate) + hhmmss)
-
-        Return utc
+        Return YYYYMMDDhhmmsstoUTC(DateToYYYYMMDD(inputDate) + hhmmss)
 
     End Function
 
