@@ -542,7 +542,7 @@ Public Class DateTimeUtils
         ' For example, 3725 gives "01:02:05". Hours are not wrapped, so 90000 gives
         ' "25:00:00".
         hh = seconds \ 3600
-        min = CInt(seconds \ 60 - hh * 60)
+        min = seconds \ 60 - hh * 60
         seconds = seconds Mod 60
 
         If seconds = 60 Then
