@@ -190,7 +190,6 @@ Public Class IniFileReadWrite
     ''' <param name="fileName">The name of the ini file to be updated</param>
     Public Function WriteIniFile(filePath As String, fileName As String, usingArray As Boolean) As Integer
         Dim retVal As Integer = 1
-        Dim s As String = ""
         Dim i As Integer = 0
 
         If InitialiseFile(filePath, fileName, False) Then
@@ -598,7 +597,6 @@ Public Class IniFileReadWrite
     ''' <param name="fileName">The name of the ini file to be generated</param>
     Public Function WriteIniFile(filePath As String, fileName As String) As Integer
         Dim retVal As Integer = 1
-        Dim s As String = ""
         Dim i As Integer = 0
 
         If InitialiseFile(filePath, fileName, False) Then
