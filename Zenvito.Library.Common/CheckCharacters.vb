@@ -126,7 +126,6 @@ Public Class CheckCharacters
                            ByVal packet() As Byte, _
                            ByVal format As Crc16Type) As Byte()
 
-        Dim message As String = ""
         Dim key As Integer = 0
         Dim textByte As Integer
         Dim bitCount As Integer = 0

@@ -1290,8 +1290,6 @@ Public Class FileSystem
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Zero length value(s) passed", 0, _errorInfo, -1)
             End If
         Else
-            Dim index As Integer = 0
-
             ' The count is zeroed first, so it reads 0 after a failed listing. subFolders keeps
             ' whatever it held before.
             subFolderCount = 0

@@ -18,8 +18,6 @@ Public Class Hex
         Dim oneByte As Byte = 0
         Dim leftByte As Byte = 0
         Dim rightByte As Byte = 0
-        Dim leftHexDigit As String = ""
-        Dim rightHexDigit As String = ""
 
         If inputHexadecimal Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Null value(s) passed", 0, _errorInfo, -1)

@@ -492,7 +492,6 @@ Public Class IniFileReadWrite
 
         Dim eof As Boolean = False
         Dim record As String = ""
-        Dim sectionFound As Boolean = False
         Dim currSection As String = ""
         Dim currField As String = ""
         Dim currSectionInfo As IniSection = Nothing
@@ -597,7 +596,6 @@ Public Class IniFileReadWrite
     ''' <param name="fileName">The name of the ini file to be generated</param>
     Public Function WriteIniFile(filePath As String, fileName As String) As Integer
         Dim retVal As Integer = 1
-        Dim i As Integer = 0
 
         If InitialiseFile(filePath, fileName, False) Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Failed initialising output file (", filePath, fileName, ")"), , _errorInfo)

@@ -20,7 +20,6 @@ Public Class TextUtils
 
         Dim i As Integer = 0
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         For i = 0 To input.Length - 1
             ' Conversion stops at the first zero byte, and anything after it is ignored. An array
@@ -42,7 +41,6 @@ Public Class TextUtils
 
         Dim i As Integer = 0
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         ' Zero bytes are not treated as terminators here; they become characters in the result.
         For i = 0 To input.Length - 1
@@ -83,7 +81,6 @@ Public Class TextUtils
 
         Dim result As Boolean = True
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
         ' Non-ASCII characters encode to "?" (63) and so fail the 48-57 range test. Spaces fail
         ' too, because nothing is trimmed here.
         Dim valueBuffer() As Byte         ' Array to hold individual characters
@@ -123,7 +120,6 @@ Public Class TextUtils
 
         Dim result As Boolean = True
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
         Dim valueBuffer() As Byte   ' Array to hold individual characters
         Dim decimalPointFound As Boolean = False
 
@@ -181,7 +177,6 @@ Public Class TextUtils
 
         Dim result As Boolean = True
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
         Dim valueBuffer() As Byte   ' Array to hold individual characters
         Dim decimalPointFound As Boolean = False
 
@@ -254,7 +249,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.IsHexadecimal"
 
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
         Dim valueBuffer() As Byte         ' Array to hold individual characters
         Dim result As Boolean = True
 
@@ -296,7 +290,6 @@ Public Class TextUtils
 
         Dim result As Boolean = False
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
         Dim valueBuffer() As Byte   'Array to hold individual characters
         Dim invalidValue As Boolean = False
         Dim decimalPointFound As Boolean = False
@@ -351,7 +344,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.RightJustifyData"
 
         Dim result As String = ""
-        Dim errInfo As ErrorInfo
 
         If data Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -372,7 +364,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.LeftRightJustifyData"
 
         Dim result As String = ""
-        Dim errInfo As ErrorInfo
 
         If leftData Is Nothing Or rightData Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -397,7 +388,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.CentreText"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
         Dim remainingAreaToPad As Integer
         Dim centreBuffer As String = ""
 
@@ -455,7 +445,6 @@ Public Class TextUtils
         Dim fieldList() As String
         Dim i As Integer
         Dim fieldValue() As String
-        Dim errInfo As ErrorInfo
 
         ' Break out field list into individual fields:
         fieldList = TextUtils.BreakoutListOfFieldValues(valueList, fieldSeparator)
@@ -483,7 +472,6 @@ Public Class TextUtils
 
         Dim result() As String
 
-        Dim errInfo As ErrorInfo
 
         ' ReDim to -1 gives a zero-length array, so null or empty input returns an empty array
         ' rather than Nothing.
@@ -515,7 +503,6 @@ Public Class TextUtils
 
         Dim result As String = ""
 
-        Dim errInfo As ErrorInfo
 
         ' The following will catch nulls, spaces and empty strings:
         If valueList Is Nothing Or separator Is Nothing Then
@@ -541,7 +528,6 @@ Public Class TextUtils
 
         Dim result As String = ""
         Dim foundCharacter As Integer = -1
-        Dim errInfo As ErrorInfo
         Dim i As Integer = 0
 
         If inputData Is Nothing Then
@@ -581,7 +567,6 @@ Public Class TextUtils
         Dim i As Integer = 0
         ' With null input, this one-element array holding 0 is returned, not Nothing.
         Dim result(0) As Integer
-        Dim errInfo As ErrorInfo
 
         If input Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -603,7 +588,6 @@ Public Class TextUtils
 
         Dim nextChar As Integer
         Dim stopSkip As Boolean = False
-        Dim errInfo As ErrorInfo
 
         If inputData Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -631,7 +615,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.GetAsciiCode"
 
         Dim result As Integer = 0
-        Dim errInfo As ErrorInfo
 
         If inputCharacter Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -682,7 +665,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.Concatenate"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         ' Only string1 and string2 are checked: if either is Nothing, a warning is logged and ""
         ' is returned. Callers pass Integers such as data.Length, which are converted to text on
@@ -715,7 +697,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.InsertSpaceCharacters"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
         Dim i As Integer
 
         If inputData Is Nothing Then
@@ -748,7 +729,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.FormaAmount"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         If amount Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -886,7 +866,6 @@ Public Class TextUtils
     Public Shared Function ConvertToWordArray(ByVal inputValue As String) As String()
         Const procedureName As String = "TextUtils.ConvertToWordArray"
 
-        Dim errInfo As ErrorInfo
         Dim result() As String = Nothing
         Dim outputBuffer As New StringBuilder("")
 
@@ -926,7 +905,6 @@ Public Class TextUtils
     Public Shared Function GetByteArray(ByVal inputData As String) As Byte()
         Const procedureName As String = "TextUtils.GetByteArray"
 
-        Dim errInfo As ErrorInfo
         Dim result() As Byte = Nothing
 
         If inputData Is Nothing Then
@@ -954,7 +932,6 @@ Public Class TextUtils
     Public Shared Function GetUtf8ByteArray(ByVal inputData As String) As Byte()
         Const procedureName As String = "TextUtils.GetUtf8ByteArray"
 
-        Dim errInfo As ErrorInfo
         Dim result() As Byte = Nothing
 
         If inputData Is Nothing Then
@@ -977,7 +954,6 @@ Public Class TextUtils
     Optional ByVal stopAtThisInstance As Integer = 0) As Integer
         Const procedureName As String = "TextUtils.GetCharacterCount"
 
-        Dim errInfo As ErrorInfo
         Dim result As Integer = 0
         Dim index As Integer = 0
 
@@ -1015,7 +991,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.GetNumericsAtEndOfString"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         If inputBuffer Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1044,7 +1019,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.ReverseString"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         If inputBuffer Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1063,7 +1037,6 @@ Public Class TextUtils
     Public Shared Function SplitString(ByVal buffer As String, ByVal subStringLength As Integer) As String()
         Const procedureName As String = "TextUtils.SplitString"
 
-        Dim errInfo As ErrorInfo
         Dim result() As String = Nothing
 
         If buffer Is Nothing Then
@@ -1102,7 +1075,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.ExtractUpToSpecifiedCharacter"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         If inputBuffer Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1137,7 +1109,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.ExtractUpToNonNumericChar"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         If inputBuffer Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1169,7 +1140,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.IsValueInStringArray"
 
         Dim result As Boolean = False
-        Dim errInfo As ErrorInfo
 
         If array Is Nothing Or searchValue Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1200,7 +1170,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.RemoveEnclosingDoubleQuotes"
 
         Dim result As String = ""
-        Dim errInfo As ErrorInfo
 
         If inputBuffer Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1229,7 +1198,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.GenerateRandomString"
 
         Dim result As New StringBuilder("")
-        Dim errInfo As ErrorInfo
 
         ' A negative length, or a length above 10000, logs a warning and returns "". A length of
         ' zero returns "" without a warning.
@@ -1263,7 +1231,6 @@ Public Class TextUtils
 
         Dim result As New StringBuilder("")
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
 
         If input Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1286,7 +1253,6 @@ Public Class TextUtils
         Const procedureName As String = "TextUtils.IsValidEmailFormat"
 
         Dim result As Boolean = False
-        Dim errInfo As ErrorInfo
 
         If emailAddress Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Null value(s) passed")
@@ -1312,7 +1278,6 @@ Public Class TextUtils
 
         Dim result As Boolean = False
         Dim i As Integer = 0
-        Dim errInfo As ErrorInfo
 
         Dim validationError As Boolean = False
 
