@@ -161,7 +161,6 @@ Friend Class TextReceipt
     End Sub
 
     Private Function InternalFormatDccTrailor(ByRef buffer As StringBuilder, ByVal dccReceiptTrailor As String) As Integer
-        Dim returnCode As Integer = 1
         ' Null or empty trailer text adds nothing and returns 1. The trailer section still
         ' adds its blank line after the call.
         If dccReceiptTrailor Is Nothing Then
