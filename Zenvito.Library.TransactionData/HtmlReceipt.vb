@@ -804,7 +804,7 @@ Friend Class HtmlReceipt
 
         ' Format the amount
         Dim amountSection As New StringBuilder("")
-        Dim tempString As String
+        Dim rateFormat As String
 
         If transactionInfo.DccAccepted = True Then ' Dcc Transaction
 
@@ -917,7 +917,7 @@ Friend Class HtmlReceipt
             amountSection.Append(AsciiCharacter.LfCr)
 
 
-            tempString = TextUtils.Concatenate("{0:N", transactionInfo.GetDccFieldValue(TransactionInfo.DccFields.DccRateDisplayDecimals), "}", "", "", "", "", "", "", "", "", "", "", "", "")
+            rateFormat = TextUtils.Concatenate("{0:N", transactionInfo.GetDccFieldValue(TransactionInfo.DccFields.DccRateDisplayDecimals), "}", "", "", "", "", "", "", "", "", "", "", "", "")
             ' The rate line reads "1 <base code> = <ExchangeRate> <DCC code>". ExchangeRate is
             ' printed as held in the DCC fields, without reformatting.
             amountSection.Append(TextUtils.Concatenate("<td align=left class=receipt colspan=3>&nbsp;EX RATE:&nbsp;1&nbsp;", transactionInfo.CurrencyCode, "&nbsp;=&nbsp;", transactionInfo.GetDccFieldValue(TransactionInfo.DccFields.ExchangeRate), "&nbsp;", transactionInfo.GetDccFieldValue(TransactionInfo.DccFields.DccCurencyCode) & "</td>", "", "", "", "", "", "", "", "", ""))
