@@ -4267,7 +4267,7 @@ Abort:
 
         Dim formattedData As New System.Text.StringBuilder("")
         Dim cnt As Integer = 0
-        Dim tmpStr As String = ""
+        Dim productDescription As String = ""
 
         For cnt = 0 To _taxFreeProductInfo.ProductCount - 1
 
@@ -4282,14 +4282,14 @@ Abort:
             ' characters 1 to 15.
             If _taxFreeProductInfo.GetProductDescription(cnt).Length > 15 Then
 
-                tmpStr = _taxFreeProductInfo.GetProductDescription(cnt).Substring(0, 15)
+                productDescription = _taxFreeProductInfo.GetProductDescription(cnt).Substring(0, 15)
 
             Else
-                tmpStr = _taxFreeProductInfo.GetProductDescription(cnt)
+                productDescription = _taxFreeProductInfo.GetProductDescription(cnt)
 
             End If
 
-            formattedData.Append((tmpStr) & "~" & _
+            formattedData.Append((productDescription) & "~" & _
                                           _taxFreeProductInfo.GetProductQuantity(cnt) & "~" & _
                                           _taxFreeProductInfo.GetProductvatRate(cnt) & "~" & _
                                           _taxFreeProductInfo.GetSaleAmount(cnt))
