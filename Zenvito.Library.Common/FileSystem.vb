@@ -106,7 +106,7 @@ Public Class FileSystem
     ''' below it. Returns 0 on success and 1 on bad input or an exception in this folder.
     ''' </summary>
     Private Function InternalDeleteFiles(filePath As String, pattern As String, includeSubfolders As Boolean) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If filePath Is Nothing Or pattern Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -156,11 +156,11 @@ Public Class FileSystem
                             fileIndex += 1
                         End While
                         If Not abortThisFunction Then
-                            i = 0
+                            returnCode = 0
                         End If
                     End If
                 Else
-                    i = 0
+                    returnCode = 0
                 End If
 
             Catch ex As ArgumentNullException
@@ -194,7 +194,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -203,7 +203,7 @@ Public Class FileSystem
     ''' level below. Returns 0 on success and 1 otherwise.
     ''' </summary>
     Private Function InternalGetFilesInFolder(fileFolder As String, filePattern As String, ByRef files() As String, ByRef fileCount As Integer, includeSubfolders As Boolean) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If fileFolder Is Nothing Or filePattern Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -263,11 +263,11 @@ Public Class FileSystem
                             index += 1
                         End While
                         If Not abortThisFunction Then
-                            i = 0
+                            returnCode = 0
                         End If
                     End If
                 Else
-                    i = 0
+                    returnCode = 0
                 End If
             Catch ex As ArgumentNullException
                 If Not (_writingToApplicationLog) Then
@@ -300,7 +300,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -308,7 +308,7 @@ Public Class FileSystem
     ''' on filePatternSeparator. For example, "*.txt;*.csv" with ";" searches for both.
     ''' </summary>
     Private Function InternalGetFilesInFolder(fileFolder As String, filePattern As String, ByRef files() As String, ByRef fileCount As Integer, includeSubfolders As Boolean, filePatternSeparator As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If fileFolder Is Nothing Or filePattern Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -365,11 +365,11 @@ Public Class FileSystem
                             index += 1
                         End While
                         If Not abortThisFunction Then
-                            i = 0
+                            returnCode = 0
                         End If
                     End If
                 Else
-                    i = 0
+                    returnCode = 0
                 End If
             Catch ex As ArgumentNullException
                 If Not (_writingToApplicationLog) Then
@@ -402,7 +402,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -892,7 +892,7 @@ Public Class FileSystem
     End Function
 
     Public Function CopyFile(sourceFile As String, targetFile As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If sourceFile Is Nothing Or targetFile Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -907,7 +907,7 @@ Public Class FileSystem
                 ' True lets the copy replace an existing target; a read-only target still raises
                 ' UnauthorizedAccessException.
                 File.Copy(sourceFile, targetFile, True)
-                i = 0
+                returnCode = 0
             Catch ex As UnauthorizedAccessException
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -943,7 +943,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -951,7 +951,7 @@ Public Class FileSystem
     ''' success and 1 when every try fails or the input is rejected.
     ''' </summary>
     Public Function CopyFile(sourceFile As String, targetFile As String, attempts As Integer) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If sourceFile Is Nothing Or targetFile Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -977,15 +977,15 @@ Public Class FileSystem
             End While
 
             If successfulCopy Then
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function MoveFile(sourceFile As String, targetFile As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If sourceFile Is Nothing Or targetFile Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1000,7 +1000,7 @@ Public Class FileSystem
                 ' File.Move raises IOException when the target already exists, so this never
                 ' replaces a file; the result is then 1.
                 File.Move(sourceFile, targetFile)
-                i = 0
+                returnCode = 0
             Catch ex As ArgumentNullException
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -1032,11 +1032,11 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function MoveDirectory(sourceDirectory As String, destinationDirectory As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If sourceDirectory Is Nothing Or destinationDirectory Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1051,7 +1051,7 @@ Public Class FileSystem
                 ' Directory.Move fails when the destination already exists or sits on another
                 ' volume.
                 Directory.Move(sourceDirectory, destinationDirectory)
-                i = 0
+                returnCode = 0
             Catch ex As UnauthorizedAccessException
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -1079,11 +1079,11 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function CreateFolder(newFolder As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If newFolder Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1099,9 +1099,9 @@ Public Class FileSystem
                 ' every missing parent folder.
                 If Not DoesFolderExist(newFolder) Then
                     Directory.CreateDirectory(newFolder)
-                    i = 0
+                    returnCode = 0
                 Else
-                    i = 0
+                    returnCode = 0
                 End If
             Catch ex As ArgumentNullException
                 If Not _writingToApplicationLog Then
@@ -1134,7 +1134,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function DoesFileExist(pathAndFilename As String) As Boolean
@@ -1178,7 +1178,7 @@ Public Class FileSystem
     End Function
 
     Public Function DeleteFile(file As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If file Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1193,7 +1193,7 @@ Public Class FileSystem
                 ' File.Delete does not throw for a missing file, so a missing file returns 0. A
                 ' missing folder in the path raises DirectoryNotFoundException and returns 1.
                 IO.File.Delete(file)
-                i = 0
+                returnCode = 0
             Catch ex As ArgumentNullException
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -1225,11 +1225,11 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function DeleteFolder(fileFolder As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If fileFolder Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1243,7 +1243,7 @@ Public Class FileSystem
             Try
                 ' True deletes the folder together with all files and folders inside it.
                 Directory.Delete(fileFolder, True)
-                i = 0
+                returnCode = 0
             Catch ex As ArgumentNullException
                 If Not _writingToApplicationLog Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -1275,7 +1275,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function GetListOfSubFolders(parentFolder As String, ByRef subFolders() As String, ByRef subFolderCount As Integer) As Integer
@@ -1337,7 +1337,7 @@ Public Class FileSystem
     ''' first success.
     ''' </summary>
     Public Function DeleteFile(file As String, attempts As Integer) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If file Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1363,11 +1363,11 @@ Public Class FileSystem
             End While
 
             If successfulDelete Then
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
@@ -1607,7 +1607,7 @@ Public Class FileSystem
     End Function
 
     Public Function DeleteFilesOlderThanDays(fileFolder As String, filePattern As String, olderThanDays As Integer) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If fileFolder Is Nothing Or filePattern Is Nothing Then
             ' Logs even while WritingToApplicationLog is set.
@@ -1637,18 +1637,18 @@ Public Class FileSystem
                 End While
 
                 If Not abortThisFunction Then
-                    i = 0
+                    returnCode = 0
                 End If
             Else
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function GetFilesOlderThanDays(fileFolder As String, ByRef files() As String, ByRef fileCount As Integer, filePattern As String, olderThanDays As Integer) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If fileFolder Is Nothing Or filePattern Is Nothing Then
             If Not _writingToApplicationLog Then
@@ -1688,7 +1688,7 @@ Public Class FileSystem
                         'Do nothing
                     End If
                 Next
-                i = 0
+                returnCode = 0
             Catch ex As ArgumentNullException
                 If Not (_writingToApplicationLog) Then
                     ApplicationLog.LogException(ex, 0, _errorInfo, -1)
@@ -1720,7 +1720,7 @@ Public Class FileSystem
             End Try
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function IsFolderEmpty(fileFolder As String) As Boolean
@@ -1762,7 +1762,7 @@ Public Class FileSystem
     End Function
 
     Public Function GetFilesInFolderWithoutLeadingPath(fileFolder As String, filePattern As String, ByRef files() As String, ByRef fileCount As Integer) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         ' fileCount is reset but files is not. The loop below assumes the new names begin at index
         ' 0, which holds when files comes in empty or Nothing.
@@ -1785,15 +1785,15 @@ Public Class FileSystem
                     files(fileIndex) = ExtractFilename(files(fileIndex))
                 Next fileIndex
 
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function GetFilesInFolderWithoutLeadingPath(fileFolder As String, filePattern As String, ByRef files() As String, ByRef fileCount As Integer, filePatternSeparator As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         ' Same rule as the other overload: files should come in empty or Nothing, because the
         ' names at indexes 0 to fileCount - 1 are the ones stripped.
@@ -1816,15 +1816,15 @@ Public Class FileSystem
                     files(fileIndex) = ExtractFilename(files(fileIndex))
                 Next fileIndex
 
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     Public Function CreateEmptyFile(file As String) As Integer
-        Dim i As Integer = 1
+        Dim returnCode As Integer = 1
 
         If file Is Nothing Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, "Null value(s) passed", 0, _errorInfo, -1)
@@ -1838,11 +1838,11 @@ Public Class FileSystem
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.LogError, TextUtils.Concatenate("Failed opening file [", file, "]", "", "", "", "", "", "", "", "", "", "", "", ""), 0, _errorInfo, -1)
             Else
                 CloseFile(fileIndex)
-                i = 0
+                returnCode = 0
             End If
         End If
 
-        Return i
+        Return returnCode
     End Function
 
     ''' <summary>
