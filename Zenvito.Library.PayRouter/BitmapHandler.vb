@@ -363,7 +363,7 @@ Public Class BitmapHandler
                                 ' "K", "S" and "C" for DataEntryMethod give 1 Or 2 Or &H10 = &H13,
                                 ' output as "19".
                                 typeArray(count) = typeArray(count) Or _
-                                  CInt(mappedValueOf(bitmapValue, bitmapFieldNameArray(count)))
+                                  mappedValueOf(bitmapValue, bitmapFieldNameArray(count))
                             Next
                         Next
 
