@@ -18,7 +18,7 @@ Public Class PayRouterCurrency
    ''' One loaded currency row.
    ''' </summary>
    Private Structure CurrencyInfo
-      Dim currrencyId As Integer
+      Dim currencyId As Integer
       Dim isoNumeric As Integer
       Dim isoAlpha As String
       Dim countryId As Integer
@@ -99,7 +99,7 @@ Public Class PayRouterCurrency
          Else
             '/- Get the info from each record
             ReDim Preserve _currencyInfo(_currencyInfoCount)
-            _currencyInfo(_currencyInfoCount).currrencyId = record.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.CurrencyId))
+            _currencyInfo(_currencyInfoCount).currencyId = record.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.CurrencyId))
             _currencyInfo(_currencyInfoCount).countryId = record.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.CountryId))
             _currencyInfo(_currencyInfoCount).currencyName = record.GetStringValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.CurrencyName))
             _currencyInfo(_currencyInfoCount).decimals = record.GetIntegerValue(PayRouterDatabaseFields.GetFieldName(PayRouterDatabaseFields.DatabaseField.Decimals))

@@ -99,7 +99,7 @@ Partial Public Class XMLTransactionInfoParameters
         Dim litres As String = ""
         Dim quantity As String = ""
 
-        Dim recieptLineCount As String = ""
+        Dim receiptLineCount As String = ""
 
         Dim issueNumberLength As String = ""
         ' These are the ASCII FS and RS control characters. They delimit the fields and records of
@@ -521,7 +521,7 @@ Partial Public Class XMLTransactionInfoParameters
                             End If
                         End If
 
-                        NodeFoundReadContent(parentNode2, "ReceiptLineCount", recieptLineCount)
+                        NodeFoundReadContent(parentNode2, "ReceiptLineCount", receiptLineCount)
                         NodeFoundReadContent(parentNode2, "DisallowedProducts", transactionInfo.FuelProductInfo.DisallowedProducts)
 
                     End If
