@@ -39,29 +39,29 @@ Partial Public Class XMLTransactionInfoParameters
     Public Sub WriteStartTransactionDataEntryTypes(ByVal startTransactionDataEntryTypes As Integer, _
                                                           ByRef transactionInfo As TransactionInfo)
         Dim strname As String = ""
-        Dim tt As TransactionInfo.DataEntryType
+        Dim entryType As TransactionInfo.DataEntryType
         Dim str() As String = [Enum].GetNames(GetType(TransactionInfo.DataEntryType))
 
         For Each strname In str
-            tt = [Enum].Parse(GetType(TransactionInfo.DataEntryType), strname)
-            transactionInfo.RemoveStartTransactionDataEntryType(tt)
-            If (startTransactionDataEntryTypes And tt) = tt Then
-                transactionInfo.AddStartTransactionDataEntryType(tt)
+            entryType = [Enum].Parse(GetType(TransactionInfo.DataEntryType), strname)
+            transactionInfo.RemoveStartTransactionDataEntryType(entryType)
+            If (startTransactionDataEntryTypes And entryType) = entryType Then
+                transactionInfo.AddStartTransactionDataEntryType(entryType)
             End If
         Next
     End Sub
     Public Sub WriteTransactionFeatures(ByVal transactionFeatures As Integer, _
                                                   ByRef transactionInfo As TransactionInfo)
         Dim strname As String = ""
-        Dim tt As TransactionInfo.TransactionFeatures
+        Dim feature As TransactionInfo.TransactionFeatures
         Dim str() As String = [Enum].GetNames(GetType(TransactionInfo.TransactionFeatures))
 
         ' Nothing is removed or reset here, so features set by earlier calls stay in place and the
         ' mask can only add more.
         For Each strname In str
-            tt = [Enum].Parse(GetType(TransactionInfo.TransactionFeatures), strname)
-            If (transactionFeatures And tt) = tt Then
-                transactionInfo.AddTransactionFeatures(tt)
+            feature = [Enum].Parse(GetType(TransactionInfo.TransactionFeatures), strname)
+            If (transactionFeatures And feature) = feature Then
+                transactionInfo.AddTransactionFeatures(feature)
             End If
         Next
     End Sub
@@ -72,29 +72,29 @@ Partial Public Class XMLTransactionInfoParameters
         ' Settings are cleared first, so the result reflects only this mask.
         transactionInfo.ResetTransactionSettings()
 
-        Dim tt As TransactionInfo.TransactionSetting
+        Dim setting As TransactionInfo.TransactionSetting
         Dim str() As String = [Enum].GetNames(GetType(TransactionInfo.TransactionSetting))
 
         For Each strname In str
-            tt = [Enum].Parse(GetType(TransactionInfo.TransactionSetting), strname)
-            If (transactionSetting And tt) = tt Then
-                transactionInfo.AddTransactionSettings(tt)
+            setting = [Enum].Parse(GetType(TransactionInfo.TransactionSetting), strname)
+            If (transactionSetting And setting) = setting Then
+                transactionInfo.AddTransactionSettings(setting)
             End If
         Next
     End Sub
     Public Sub CopyDataFieldRequirements(ByRef transactionInfoConfig As TransactionInfo, _
                                          ByRef transactionInfo As TransactionInfo)
         Dim strname As String = ""
-        Dim tt As TransactionInfo.DataFields
+        Dim dataField As TransactionInfo.DataFields
         Dim dfr As TransactionInfo.DataFieldRequirement = 0
         Dim str() As String = [Enum].GetNames(GetType(TransactionInfo.DataFields))
 
         ' Every DataFields member is copied, including ones the config object may hold at a
         ' default requirement.
         For Each strname In str
-            tt = [Enum].Parse(GetType(TransactionInfo.DataFields), strname)
-            dfr = transactionInfoConfig.GetDataFieldRequirement(tt)
-            transactionInfo.AddDataFieldRequirement(tt, dfr)
+            dataField = [Enum].Parse(GetType(TransactionInfo.DataFields), strname)
+            dfr = transactionInfoConfig.GetDataFieldRequirement(dataField)
+            transactionInfo.AddDataFieldRequirement(dataField, dfr)
         Next
 
     End Sub
