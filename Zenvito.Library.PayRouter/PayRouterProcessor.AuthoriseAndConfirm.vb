@@ -67,7 +67,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else
@@ -259,7 +259,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else
@@ -512,7 +512,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else
@@ -619,7 +619,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else
@@ -756,7 +756,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else
@@ -871,7 +871,7 @@ Partial Public Class PayRouterProcessor
                 Log(LogFileSeverity.Alert, "Parameters object is nothing", 0, _errorInfo, -1)
             Else
                 ' Connect to PayRouter gateway...
-                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> 0 Then
+                If prClientCurrentSession.StartClient(params, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     Log(LogFileSeverity.Alert, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     retVal = RET_VAL_FAILED_CONNECT
                 Else

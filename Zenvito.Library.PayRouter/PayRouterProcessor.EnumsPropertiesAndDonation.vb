@@ -304,7 +304,7 @@ Partial Public Class PayRouterProcessor
                                 ' Start a connection to Pay Router
                                 ' ---------------------------------
 
-                                If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                                If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.WARNING1, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 
@@ -510,7 +510,7 @@ Partial Public Class PayRouterProcessor
 
                                 ' Start a connection to Pay Router
                                 ' ---------------------------------
-                                If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                                If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.WARNING1, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                                     methodReturnCode = MethodReturnCodes.MethodReturnCode.TransactionError
                                 Else

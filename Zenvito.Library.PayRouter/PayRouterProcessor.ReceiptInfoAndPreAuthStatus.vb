@@ -51,7 +51,7 @@ Partial Public Class PayRouterProcessor
                     Dim prClientParameters As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
                     If prClientParameters Is Nothing Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
-                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                     Else
@@ -429,7 +429,7 @@ Partial Public Class PayRouterProcessor
                     Dim prClientParameters As PrClient.PRClientParms = GetPrClientParametersObject(connectionInfo)
                     If prClientParameters Is Nothing Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
-                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+                    ElseIf prClientSession.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = Zenvito.Library.Common.MethodReturnCodes.MethodReturnCode.Fail
                     Else

@@ -42,7 +42,7 @@ Partial Public Class PayRouterProcessor
                 If parameters Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Parameters object is nothing", 0, _errorInfo, -1)
                 Else
-                    If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                    If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                     Else
@@ -180,7 +180,7 @@ Partial Public Class PayRouterProcessor
                     Else
                         ' A nonzero result from StartClient means the connection failed. Login is
                         ' not attempted, and the session is still stopped below.
-                        If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                        If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                             ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                             returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                         Else
@@ -340,7 +340,7 @@ Partial Public Class PayRouterProcessor
                 If parameters Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Parameters object is nothing", 0, _errorInfo, -1)
                 Else
-                    If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                    If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                     Else
@@ -463,7 +463,7 @@ Partial Public Class PayRouterProcessor
                 If parameters Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Parameters object is nothing", 0, _errorInfo, -1)
                 Else
-                    If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                    If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                     Else
@@ -603,7 +603,7 @@ Partial Public Class PayRouterProcessor
                 If parameters Is Nothing Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Parameters object is nothing", 0, _errorInfo, -1)
                 Else
-                    If session.StartClient(parameters, False, False, "en-IE") <> 0 Then
+                    If session.StartClient(parameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                         ApplicationLog.Log(ApplicationLog.LogFileSeverity.ApplicationError, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                         returnCode = PayRouterErrors.PayRouterMethodReturnCode.UnrecoverableCommsError
                     Else

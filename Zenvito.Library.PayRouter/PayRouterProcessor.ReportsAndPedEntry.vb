@@ -68,7 +68,7 @@ Partial Public Class PayRouterProcessor
 				Else
 					' A non-zero result means the client did not start. No login is tried, and the
 					' method returns CommsError.
-					If session.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+					If session.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 					Else
@@ -205,7 +205,7 @@ Partial Public Class PayRouterProcessor
 				If prClientParameters Is Nothing Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 				Else
-					If session.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+					If session.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 					Else
@@ -321,7 +321,7 @@ Partial Public Class PayRouterProcessor
 				If prClientParameters Is Nothing Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 				Else
-					If session.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+					If session.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 					Else
@@ -427,7 +427,7 @@ Partial Public Class PayRouterProcessor
 				If prClientParameters Is Nothing Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 				Else
-					If session.StartClient(prClientParameters, False, False, "en-IE") <> 0 Then
+					If session.StartClient(prClientParameters, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						mrc = MethodReturnCodes.MethodReturnCode.CommsError
 					Else
@@ -531,7 +531,7 @@ Partial Public Class PayRouterProcessor
 				If clientParms Is Nothing Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 				Else
-					If session.StartClient(clientParms, False, False, "en-IE") <> 0 Then
+					If session.StartClient(clientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 					Else
@@ -621,7 +621,7 @@ Partial Public Class PayRouterProcessor
 				If clientParms Is Nothing Then
 					ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 				Else
-					If session.StartClient(clientParms, False, False, "en-IE") <> 0 Then
+					If session.StartClient(clientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 						ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
 						returnCode = MethodReturnCodes.MethodReturnCode.CommsError
 					Else

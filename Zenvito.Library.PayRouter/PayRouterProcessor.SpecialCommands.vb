@@ -53,7 +53,7 @@ Partial Public Class PayRouterProcessor
                 If prClientParms Is Nothing Then
                     'Problem getting the client parameters
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Parameters object is nothing", 0, _errorInfo, -1)
-                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     'Failed connecting to prs
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     ' A failed connect returns GeneralFailure, whereas a missing parameters
@@ -168,7 +168,7 @@ Partial Public Class PayRouterProcessor
                 If prClientParms Is Nothing Then
                     'Problem getting the client parameters
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Parameters object is nothing", 0, _errorInfo, -1)
-                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     'Failed connecting to prs
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
@@ -275,7 +275,7 @@ Partial Public Class PayRouterProcessor
                 If prClientParms Is Nothing Then
                     'Problem getting the client parameters
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Parameters object is nothing", 0, _errorInfo, -1)
-                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     'Failed connecting to prs
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure
@@ -415,7 +415,7 @@ Partial Public Class PayRouterProcessor
                 If prClientParms Is Nothing Then
                     'Problem getting the client parameters
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Parameters object is nothing", 0, _errorInfo, -1)
-                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(prClientParms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
                     'Failed connecting to prs
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     methodReturnCode = MethodReturnCodes.MethodReturnCode.GeneralFailure

@@ -55,7 +55,7 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 
-                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     returnCode = MethodReturnCode.CommunicationError
@@ -218,7 +218,7 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 
-                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     returnCode = MethodReturnCode.CommunicationError
@@ -358,7 +358,7 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 
-                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     returnCode = MethodReturnCode.CommunicationError
@@ -455,7 +455,7 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 
-                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     returnCode = MethodReturnCode.CommunicationError
@@ -545,7 +545,7 @@ Partial Public Class PayRouterProcessor
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Parameters object is nothing", 0, _errorInfo, -1)
 
-                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> 0 Then
+                ElseIf prClientSession.StartClient(parms, False, False, "en-IE") <> PrClient.PRClientSession.CommsResult.PRRES_SUCCESS Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed connecting to PayRouter", 0, _errorInfo, -1)
                     returnCode = MethodReturnCode.CommunicationError
