@@ -397,7 +397,7 @@ Public Class PRClientLogin
                 objPktHdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN
                 ' The header carries the payload length in characters from Len, so it must be
                 ' built from the same string that is sent after it.
-                objPktHdr.lPayLoadLength = CInt(Len(strPayload))
+                objPktHdr.lPayLoadLength = Len(strPayload)
                 objPktHdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 objPktHdr.lAttempt = 1
                 objPktHdr.lPktErrorCode = 0
@@ -557,7 +557,7 @@ Public Class PRClientLogin
                 _session.SetPedPtid("")
                 ' Build the header packet
                 objPktHdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGIN
-                objPktHdr.lPayLoadLength = CInt(Len(strPayload))
+                objPktHdr.lPayLoadLength = Len(strPayload)
                 objPktHdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 objPktHdr.lAttempt = 1
                 objPktHdr.lPktErrorCode = 0
@@ -667,7 +667,7 @@ Public Class PRClientLogin
                 ' 1. Build the package and exit with error if failed
                 ' 1.1. the header
                 objPktHdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LOGOUT
-                objPktHdr.lPayLoadLength = CInt(Len(strPayload))
+                objPktHdr.lPayLoadLength = Len(strPayload)
                 objPktHdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 objPktHdr.lAttempt = 1
                 objPktHdr.lPktErrorCode = 0

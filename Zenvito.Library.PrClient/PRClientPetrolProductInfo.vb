@@ -119,7 +119,7 @@ Public Class PRClientPetrolProductInfo
             BreakOutProducts = RET_FAILURE
 
             '' Get the product list length
-            lLength = CInt(VB6Wrapper.Len(strProductList))
+            lLength = VB6Wrapper.Len(strProductList)
 
             ' the product list must be at least 5 characters long
             If lLength < 5 Then
@@ -325,7 +325,7 @@ Public Class PRClientPetrolProductInfo
         Dim strField As String
 
 
-        lLength = CInt(VB6Wrapper.Len(strProductList))
+        lLength = VB6Wrapper.Len(strProductList)
         bSkipTerminator = False
         strField = ""
         Do While lStartPosition <= lLength And bSkipTerminator = False

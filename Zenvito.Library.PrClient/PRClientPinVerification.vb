@@ -103,7 +103,7 @@ Public Class PRClientPinVerification
                     ' ------------------------
 
                     smHdrPkt.lPacketType = lPktType
-                    smHdrPkt.lPayLoadLength = CInt(Len(strPayload))
+                    smHdrPkt.lPayLoadLength = Len(strPayload)
                     smHdrPkt.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                     smHdrPkt.lAttempt = 1
                     smHdrPkt.lPktErrorCode = 0
@@ -244,7 +244,7 @@ Public Class PRClientPinVerification
                     ' ------------------------
 
                     smHdrPkt.lPacketType = lPktType
-                    smHdrPkt.lPayLoadLength = CInt(Len(strPayload))
+                    smHdrPkt.lPayLoadLength = Len(strPayload)
                     smHdrPkt.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                     smHdrPkt.lAttempt = 1
                     smHdrPkt.lPktErrorCode = 0

@@ -101,7 +101,7 @@ Public Class PRClientReceiptInfo
                 oPktHdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_RECEIPTINFO
                 ' The header must carry the payload length in characters, so the payload is built
                 ' before the header.
-                oPktHdr.lPayLoadLength = CInt(Len(strPayload))
+                oPktHdr.lPayLoadLength = Len(strPayload)
                 oPktHdr.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                 oPktHdr.lAttempt = 1
                 oPktHdr.lPktErrorCode = 0

@@ -108,7 +108,7 @@ Public Class PRClientTerminateClient
         header.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SESSIONEND
         ' The length must be taken after the payload is complete. For example, a 40-character
         ' hash, a comma and client ID "C1" give 43.
-        header.lPayLoadLength = CInt(VB6Wrapper.Len(sPayLoadPkt))
+        header.lPayLoadLength = VB6Wrapper.Len(sPayLoadPkt)
         header.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
         header.lAttempt = 1
         header.lPktErrorCode = 0

@@ -72,7 +72,7 @@ Public Class PRClientTerminateServer
         header.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
         ' The payload is a single "0" for reboot or "1" otherwise, so the length is 1. Any value
         ' other than REBOOT, including an undefined enum value, sends "1".
-        header.lPayLoadLength = CInt(VB6Wrapper.Len(sPayLoadPkt))
+        header.lPayLoadLength = VB6Wrapper.Len(sPayLoadPkt)
         header.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
         header.lAttempt = 1
         header.lPktErrorCode = 0

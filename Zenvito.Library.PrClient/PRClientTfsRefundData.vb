@@ -168,7 +168,7 @@ Public Class PRClientTfsRefundData
                     .lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TFSREFUNDDATA
                     ' The header carries the payload length, so it must be built from the final
                     ' payload before being prepended to it.
-                    .lPayLoadLength = CInt(VB6Wrapper.Len(strPayLoad))
+                    .lPayLoadLength = VB6Wrapper.Len(strPayLoad)
                     .lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
                     .lAttempt = 1
                     .lPktErrorCode = 0

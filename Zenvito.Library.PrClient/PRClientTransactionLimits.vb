@@ -154,7 +154,7 @@ Public Class PRClientTransactionLimits
 					' Build and send limit enquiry request as normal
 					objHeader.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_LIMITSENQUIRY
 					' The header carries the payload length in characters.
-					objHeader.lPayLoadLength = CInt(Len(strPayload))
+					objHeader.lPayLoadLength = Len(strPayload)
 					objHeader.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
 					objHeader.lAttempt = 1
 					objHeader.lPktErrorCode = 0

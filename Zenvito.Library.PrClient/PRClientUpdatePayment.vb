@@ -175,7 +175,7 @@ Public Class PRClientUpdatePayment
 				oHeaderPkt.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PAYMENT
 				' The payload length must be set before the header is built, because the header
 				' carries it.
-				oHeaderPkt.lPayLoadLength = CInt(VB6Wrapper.Len(strPayload))
+				oHeaderPkt.lPayLoadLength = VB6Wrapper.Len(strPayload)
 				oHeaderPkt.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
 				oHeaderPkt.lAttempt = 1
 				oHeaderPkt.lPktErrorCode = 0

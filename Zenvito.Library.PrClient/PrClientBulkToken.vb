@@ -147,7 +147,7 @@ Public Class PrClientBulkToken
             header.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKTOKEN
             ' The length must come from the finished payload, so the payload is built before
             ' the header.
-            header.lPayLoadLength = CInt(VB6Wrapper.Len(strBuiltPayload))
+            header.lPayLoadLength = VB6Wrapper.Len(strBuiltPayload)
             header.lPacketDirection = TPRHeaderPkt.PRHEADERPKT_PACKETDIRECTION.PRHDRPKT_PD_REQUEST
             header.lAttempt = 1
             header.lPktErrorCode = 0
