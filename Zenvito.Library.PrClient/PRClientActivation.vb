@@ -70,7 +70,7 @@ Public Class PRClientActivation
 			strPayload = ""
 			If (oCSVRecord.BuildPacket(astrFields, FLD_REQ_CNT, strPayload) <> 0) Then
 				m_strErrorMessage = "Failed building activation request payload packet"
-				m_lErrorCode = 30213
+				m_lErrorCode = ERRNO_ACTIVATION_FAILEDBUILDPACKET
 			Else
 				lReturnValue = 0
 			End If
@@ -95,7 +95,7 @@ Public Class PRClientActivation
 
             If VB6Wrapper.Len(strPayload) = 0 Then
 				m_strErrorMessage = "Failed breaking out activation response payload packet"
-				m_lErrorCode = 30214
+				m_lErrorCode = ERRNO_ACTIVATION_BREAKOUTPAYLOAD
 			Else
                 Dim strResponseCode As String
 
@@ -118,7 +118,7 @@ Public Class PRClientActivation
 
                     Case Else
                         m_strErrorMessage = "Unknown response code in activation response payload packet"
-                        m_lErrorCode = 30214
+                        m_lErrorCode = ERRNO_ACTIVATION_UNKNOWNRESPONSECODE
                         lReturnValue = 1
                 End Select
             End If
@@ -157,7 +157,7 @@ Public Class PRClientActivation
             ElseIf _session.IsConnectionIntact("") = 0 Then
                 If _session.InOfflineMode Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = 30095
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 Else
                     'Build up the activation request payload packet

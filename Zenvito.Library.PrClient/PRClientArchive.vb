@@ -70,7 +70,7 @@ Public Class PRClientArchive
             ElseIf _session.IsConnectionIntact("") = 0 Then
                 If _session.InOfflineMode Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = 30095
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 Else
                     Select Case lBatchMode

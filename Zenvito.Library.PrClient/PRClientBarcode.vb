@@ -338,10 +338,10 @@ Public Class PrClientBarcode
         ' Only the first two fields are read, so extra fields are ignored.
         If responseFieldCount < RESPONSE_FIELDCOUNT Then
             ' Response fields lesser than what is required.
-            TPRClientLog.LogErrorCodeAndMsg(30296, "Field count of Barcode response packet does not match with field count of request packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_BARCODE_INVALIDFIELDCOUNT, "Field count of Barcode response packet does not match with field count of request packet")
             _errorInfo = New ErrorInfo()
             _errorInfo.ErrorMessage = "Field count of Barcode response packet does not match with field count of request packet"
-            _errorInfo.ErrorNumber = 30296
+            _errorInfo.ErrorNumber = ERRNO_BARCODE_INVALIDFIELDCOUNT
             Return result
         End If
 

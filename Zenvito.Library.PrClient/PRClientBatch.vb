@@ -121,7 +121,7 @@ Public Class PRClientBatch
             If _session.InOfflineMode() = True Then
 
                 m_strErrorMessage = $"Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 GoTo BatchExit
 
@@ -282,7 +282,7 @@ BatchExit:
             If _session.InOfflineMode() = True Then
 
                 m_strErrorMessage = $"Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
                 GoTo BatchEnquiryExit
 

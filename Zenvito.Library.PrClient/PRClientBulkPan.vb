@@ -51,9 +51,9 @@ Public Class PRClientBulkPan
         reader.BreakOutFields(list, count, payload)
 
         If count <> panList.Length Then
-            TPRClientLog.LogErrorCodeAndMsg(30295, "Field count of Get Bulk Pan response packet does not match with field count of request packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_BULKPAN_INVALIDFIELDCOUNT, "Field count of Get Bulk Pan response packet does not match with field count of request packet")
             _errorInfo = New ErrorInfo With {.ErrorMessage = "Field count of Get Bulk Pan response packet does not match with field count of request packet",
-                .ErrorNumber = 30295}
+                .ErrorNumber = ERRNO_BULKPAN_INVALIDFIELDCOUNT}
             Return retVal
         End If
         ' Pans is replaced only here, so after a failed call it still holds the previous
@@ -93,13 +93,13 @@ Public Class PRClientBulkPan
 
             'check session
             If _session Is Nothing Then
-                _errorInfo = New ErrorInfo With {.ErrorMessage = "Communications object not created. Must start client", .ErrorNumber = 30003}
+                _errorInfo = New ErrorInfo With {.ErrorMessage = "Communications object not created. Must start client", .ErrorNumber = ERRNO_GENERAL_COMMSOBJNOTCREATED}
                 GoTo GetBulkPanExit
             End If
 
             'check login
             If Not _session.IsClientLoggedIn Then
-                _errorInfo = New ErrorInfo With {.ErrorMessage = "Client not currently logged into PayRouter", .ErrorNumber = 30006}
+                _errorInfo = New ErrorInfo With {.ErrorMessage = "Client not currently logged into PayRouter", .ErrorNumber = ERRNO_GENERAL_CLIENTNOTLOGGEDIN}
                 GoTo GetBulkPanExit
             End If
 
@@ -181,14 +181,14 @@ Public Class PRClientBulkPan
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_TERMINATE
 
-                    _errorInfo = New ErrorInfo With {.ErrorMessage = "Connection to PayRouter closed", .ErrorNumber = 30001}
+                    _errorInfo = New ErrorInfo With {.ErrorMessage = "Connection to PayRouter closed", .ErrorNumber = ERRNO_GENERAL_TERMINATE}
 
                 Case TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_BULKPAN
 
                     retVal = BreakOutPayload(returnedPayload, tokenList)
 
                 Case Else
-                    _errorInfo = New ErrorInfo With {.ErrorMessage = "Got unexpected packet from PayRouter", .ErrorNumber = 30002}
+                    _errorInfo = New ErrorInfo With {.ErrorMessage = "Got unexpected packet from PayRouter", .ErrorNumber = ERRNO_GENERAL_GOTUNEXPECTEDPKT}
 
             End Select
 

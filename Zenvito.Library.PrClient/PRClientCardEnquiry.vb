@@ -231,7 +231,7 @@ errorHandler:
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.IsTokenTransaction(strCardNumber, IIf(lDataEntryType = PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, True, False)) And _session.InOfflineMode Then
                 m_strErrorMessage = "Token transaction not allowed in offline mode"
-                m_lErrorCode = 30258
+                m_lErrorCode = ERRNO_CARDTOKEN_OFFLINETXNNOTALLOWED
             ElseIf _session.InOfflineMode() Then
                 ' Clear-text values from a previous offline enquiry are dropped here.
                 ' OfflineCardEnquiry refills them only in the E2EE mode that hides the PAN.
@@ -460,7 +460,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting supplementary id entry on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = "Failed getting supplementary id entered"
-                            m_lErrorCode = 30286
+                            m_lErrorCode = ERRNO_SMGETDATA_SUPPLEMENTARYID
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting supplementary on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strSupplementaryId = objGetData.ReadData
@@ -480,7 +480,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting vehicle code entry on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = "Failed getting vehicle code entered"
-                            m_lErrorCode = 30308
+                            m_lErrorCode = ERRNO_SMGETDATA_VEHICLECODE
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting vehicle code on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             VehicleCode = objGetData.ReadData
@@ -503,7 +503,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting vehicle code entry on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = "Failed getting vehicle code entered"
-                            m_lErrorCode = 30308
+                            m_lErrorCode = ERRNO_SMGETDATA_VEHICLECODE
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting vehicle code on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             VehicleCode = objGetData.ReadData
@@ -860,7 +860,7 @@ errorHandler:
             Else
                 m_strErrorMessage = "Error building card enquiry payload packet"
 
-                m_lErrorCode = 30025
+                m_lErrorCode = ERRNO_PRCARDENQUIRY_BUILDPAYLOAD
             End If
 
         Catch ex As Exception
@@ -901,7 +901,7 @@ errorHandler:
             Else
                 If iNoOfFields < iNoOfFieldsExpected Then
                     m_strErrorMessage = "Invalid number of fields in card enquiry response payload packet"
-                    m_lErrorCode = 30027
+                    m_lErrorCode = ERRNO_PRCARDENQUIRY_INVALIDNOFIELDS
                 Else
                     m_lAllowedTransactions = TextUtils.ConvertToInt(astrFields(RSPPKT_FLDID_ALLOWEDTRANS))
                     m_lDataFields = TextUtils.ConvertToInt(astrFields(RSPPKT_FLDID_DATAFIELDS))

@@ -160,10 +160,10 @@ Public Class PRClientCardReaderStatus
             'Break the Received packet out
             If (Not (oStringHandler.BreakOutFields(strPayLoadArray, lNumberOfFields, strPacket) = 0)) Then
                 m_strErrorMessage = "Error breaking out Get card reader status response packet"
-                m_lErrorcode = 30154
+                m_lErrorcode = ERRNO_CARDREADERSTSTUS_BREAKOUTPACKET
             ElseIf (lNumberOfFields < lExpectedNumberOfFields) Then
                 m_strErrorMessage = "Too few fields in Get card reader status response packet"
-                m_lErrorcode = 30155
+                m_lErrorcode = ERRNO_CARDREADERSTATUS_TOOFEWFIELDS
             Else
                 ' The failure count is stored before the status is mapped, so it stays updated
                 ' even if a later step throws.

@@ -103,7 +103,7 @@ Public Class PRClientCardToken
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.InOfflineMode() Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             Else
                 If BuildPayload(strPayLoad, strCardNumber, strExpiryDate, lAction, dataEntryMethod, uniqueClientReference) = 0 Then
                     oTPRHeaderPkt.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CARDTOKEN
@@ -243,7 +243,7 @@ Public Class PRClientCardToken
             If oCSVRecord.BuildPacket(strFieldList,
                                       numberOfFields,
                                       strPayLoad) <> 0 Then
-                m_lErrorCode = 30255
+                m_lErrorCode = ERRNO_CARDTOKEN_BUILDPAYLOAD
                 m_strErrorMessage = "Failed building card token payload"
 
             Else
@@ -266,7 +266,7 @@ Public Class PRClientCardToken
             ' The whole payload is taken as the token without CSV splitting. Only an empty payload
             ' is rejected.
             If VB6Wrapper.Len(strPayLoad) = 0 Then
-                m_lErrorCode = 30256
+                m_lErrorCode = ERRNO_CARDTOKEN_TOOFEWFIELDS
                 m_strErrorMessage = "Too few fields in card token payload response"
 
             Else

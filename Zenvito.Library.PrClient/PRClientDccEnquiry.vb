@@ -482,7 +482,7 @@ ExitWithError:
 
             If (clsCsvRecord.BuildPacket(strFields, fieldCount, strPacket) <> PRERR_NOERROR) Then
                 m_strErrorMessage = "Error build PayRouter Dcc Enquiry Payload Packet"
-                m_lErrorCode = 30028
+                m_lErrorCode = ERRNO_PRDCCENQUIRY_BUILDPAYLOAD
                 Exit Function
             End If
 
@@ -522,14 +522,14 @@ ExitWithError:
 
             If (clsCsvRecord.BreakOutFields(strFields, lFieldCount, strPacket) <> PRERR_NOERROR) Then
                 m_strErrorMessage = "Error breaking out PayRouter Dcc Enquiry Payload Packet"
-                m_lErrorCode = 30029
+                m_lErrorCode = ERRNO_PRDCCENQUIRY_BREAKOUTPAYLOAD
                 Exit Function
             End If
 
             ' Extra fields beyond the minimum are accepted, so newer responses still parse.
             If (lFieldCount < fieldCount) Then
                 m_strErrorMessage = "Invalid number of fields in PayRouter Dcc Enquiry Payload Packet"
-                m_lErrorCode = 30030
+                m_lErrorCode = ERRNO_PRDCCENQUIRY_TOOFEWFIELDS
                 Exit Function
             End If
 

@@ -357,7 +357,7 @@ Public Class PRClientDccPrompt
             If iFieldCount < FLDCNT_RSP Then
                 ' An empty or blank payload gives fewer than one field and ends here with 30269.
                 m_strErrorMessage = "Error breaking dcc prompt packet"
-                m_lErrorCode = 30269
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKDCCPROMPT
                 Exit Function
             End If
 

@@ -153,7 +153,7 @@ Public Class PRClientEVoucher
                 GetEVoucherInfo = FAILURE
 
                 m_strErrorMessage = "Error getting EVoucher info line " & lIndex
-                m_lErrorCode = 30210
+                m_lErrorCode = ERRNO_EVOUCHER_GETTINGINFO
             End If
         Catch ex As Exception
             m_strErrorMessage = "PRClientEVoucher.GetEVoucherInfo() Failed - " & ex.Message

@@ -352,10 +352,10 @@ Public Class PRClientLogin
                 m_strErrorMessage = "Client is currently logged into PayRouter"
                 ' A second login is refused with PRLOGIN_LR_ERROR. PRLOGIN_LR_ALREADYLOGGEDIN is
                 ' returned only when the server sends "M".
-                m_lErrorCode = 30007
+                m_lErrorCode = ERRNO_GENERAL_CLIENTCURRENTLYLOGGEDIN
             ElseIf GetPedDeviceInfo() <> 0 Then
                 m_strErrorMessage = "Failed getting device info from Ped"
-                m_lErrorCode = 30293
+                m_lErrorCode = ERRNO_PEDDEVICEINFO_FAILEDGETTINGDEVICEINFO
             ElseIf _session.InOfflineMode() Then
                 ' Offline login sends nothing to the server. The client is marked logged in from
                 ' the details returned by GetOfflineClientDetails.
@@ -518,10 +518,10 @@ Public Class PRClientLogin
             ElseIf _session.IsClientLoggedIn = True Then
                 ' can only login a client once
                 m_strErrorMessage = "Client is currently logged into PayRouter"
-                m_lErrorCode = 30007
+                m_lErrorCode = ERRNO_GENERAL_CLIENTCURRENTLYLOGGEDIN
             ElseIf GetPedDeviceInfo() <> 0 Then
                 m_strErrorMessage = "Failed getting device info from Ped"
-                m_lErrorCode = 30293
+                m_lErrorCode = ERRNO_PEDDEVICEINFO_FAILEDGETTINGDEVICEINFO
             ElseIf _session.InOfflineMode() Then
                 Dim intcurrentPosfeatures As Integer = 0
                 Dim IntkeySlotIndex As Integer = 0
@@ -659,7 +659,7 @@ Public Class PRClientLogin
                 m_strErrorMessage = "Client not currently logged into PayRouter"
                 ' When the client is not logged in, this returns 1 with error 30006 and the call
                 ' is logged as a failure.
-                m_lErrorCode = 30006
+                m_lErrorCode = ERRNO_GENERAL_CLIENTNOTLOGGEDIN
             ElseIf _session.InOfflineMode() Then
                 ' Offline logout sends nothing and only clears the local login state.
                 Logout = 0
@@ -861,7 +861,7 @@ Public Class PRClientLogin
                 m_lErrorCode = 30038
             ElseIf lFields < lFieldNoValue Then
                 m_strErrorMessage = "Invalid number of fields in login response payload packet"
-                m_lErrorCode = 30039
+                m_lErrorCode = ERRNO_PRLOGIN_INVALIDNOFIELDS
             Else
                 Select Case astrFields(FLDID_RESPONSE)
                     Case RSP_LOGGEDIN
@@ -881,7 +881,7 @@ Public Class PRClientLogin
                     Case Else
                         BreakOutPayload = PRLOGIN_LOGINRESPONSE.PRLOGIN_LR_ERROR
                         m_strErrorMessage = "Unknown login response code value in login response payload packet"
-                        m_lErrorCode = 30040
+                        m_lErrorCode = ERRNO_PRLOGIN_UNKNOWNLOGINRESPCODE
                 End Select
 
                 ' These fields and the version-gated ones below are read for every result code. An

@@ -65,7 +65,7 @@ Public Class PRClientPasswordUpdate
                 UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_ACCEPTED
             ElseIf _session.InOfflineMode() Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             Else
                 ' Convert SecureString current password into a zero indexed character array 
                 Dim length As Integer = strCurrentSecPass.Length
@@ -148,7 +148,7 @@ Public Class PRClientPasswordUpdate
                                     UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_CURRENTPASSINVALID
                                 Case Else
                                     m_strErrorMessage = "Unknown Password response code value in password response payload packet"
-                                    m_lErrorCode = 30042
+                                    m_lErrorCode = ERRNO_PRPASSWORD_UNKNOWNPASSRESPCODE
                             End Select
 
                         Case Else
@@ -201,7 +201,7 @@ Public Class PRClientPasswordUpdate
                 UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_ACCEPTED
             ElseIf _session.InOfflineMode() Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             Else
                 ' The layout matches the other overload: new password, then a comma, then the
                 ' current password.
@@ -253,7 +253,7 @@ Public Class PRClientPasswordUpdate
                                     UpdatePassword = PRPASSUPDATE_RETURNCODE.PRPASSUPDATE_RC_CURRENTPASSINVALID
                                 Case Else
                                     m_strErrorMessage = "Unknown Password response code value in password response payload packet"
-                                    m_lErrorCode = 30042
+                                    m_lErrorCode = ERRNO_PRPASSWORD_UNKNOWNPASSRESPCODE
                             End Select
 
                         Case Else

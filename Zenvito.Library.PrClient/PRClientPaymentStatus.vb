@@ -68,10 +68,10 @@ Public Class PRClientPaymentStatus
         csvRecord.BreakOutFields(fields, fieldCount, payload)
 
         If fieldCount < ResponseFieldCount.FieldCount_v36 Then
-            TPRClientLog.LogErrorCodeAndMsg(30270, "Too few fields in Payment Status response packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_PRPAYMENTSTATUS_TOOFEWFIELDS, "Too few fields in Payment Status response packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Too few fields in Payment Status response packet"
-            _errorInfo.ErrorNumber = 30270
+            _errorInfo.ErrorNumber = ERRNO_PRPAYMENTSTATUS_TOOFEWFIELDS
             Return FUNCTIONRETURNERROR
         End If
 
@@ -93,7 +93,7 @@ Public Class PRClientPaymentStatus
             Case Else
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Invalid payment field value"
-                _errorInfo.ErrorNumber = 30271
+                _errorInfo.ErrorNumber = ERRNO_PRPAYMENT_INVALIDFIELDVALUE
                 breakErrorOut = True
                 ' exit if an invalid value found
         End Select
@@ -121,7 +121,7 @@ Public Class PRClientPaymentStatus
             Case Else
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Invalid payment field value"
-                _errorInfo.ErrorNumber = 30271
+                _errorInfo.ErrorNumber = ERRNO_PRPAYMENT_INVALIDFIELDVALUE
                 breakErrorOut = True
                 ' exit if an invalid value found
         End Select
@@ -135,7 +135,7 @@ Public Class PRClientPaymentStatus
                 Case Else
                     _errorInfo = New ErrorInfo
                     _errorInfo.ErrorMessage = "Invalid payment field value"
-                    _errorInfo.ErrorNumber = 30271
+                    _errorInfo.ErrorNumber = ERRNO_PRPAYMENT_INVALIDFIELDVALUE
                     breakErrorOut = True
                     ' exit if an invalid value found
             End Select
@@ -203,7 +203,7 @@ Public Class PRClientPaymentStatus
                     Case Else
                         _errorInfo = New ErrorInfo
                         _errorInfo.ErrorMessage = "Invalid payment field value"
-                        _errorInfo.ErrorNumber = 30271
+                        _errorInfo.ErrorNumber = ERRNO_PRPAYMENT_INVALIDFIELDVALUE
                         breakErrorOut = True
                         ' exit if an invalid value found
                 End Select
@@ -297,7 +297,7 @@ Public Class PRClientPaymentStatus
             ElseIf _session.InOfflineMode() Then
                 _errorInfo = New ErrorInfo
                 _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                _errorInfo.ErrorNumber = 30095
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             ElseIf BuildPayload(paymentInfo, strPayload) = 0 Then
                 clsPRHdrPkt.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_CHECKPAYMENT
                 clsPRHdrPkt.lPayLoadLength = Len(strPayload)

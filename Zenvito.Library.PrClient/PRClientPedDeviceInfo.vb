@@ -105,10 +105,10 @@ Public Class PRClientPedDeviceInfo
         ' Too few fields is a failure. Extra fields are ignored.
         If numberOfFields < expectedFieldCount Then
             ' The caller logs this failure again, so it can appear more than once in the log.
-            TPRClientLog.LogErrorCodeAndMsg(30292, "Invalid number of fields in ped devioe info response packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_PEDDEVICEINFO_INVALIDFIELDCOUNT, "Invalid number of fields in ped devioe info response packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in ped devioe info response packet"
-            _errorInfo.ErrorNumber = 30292
+            _errorInfo.ErrorNumber = ERRNO_PEDDEVICEINFO_INVALIDFIELDCOUNT
         Else
             ' Get the serial number and ptid of the ped
             _serialNumber = fields(FLDID_RSP_SERIALNUMBER)

@@ -281,10 +281,10 @@ Public Class PRClientPedReferral
         csvObj.BreakOutFields(pktPayloadArray, iFields, payload)
         If iFields < RESPONSE_FIELDCOUNT Then
             'Wrong number of fields in the request packet. Log application message
-            TPRClientLog.LogErrorCodeAndMsg(30291, "Invalid number of fields in ped referral response packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_PEDREFERRAL_INVALIDFIELDCOUNT, "Invalid number of fields in ped referral response packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in ped referral response packet"
-            _errorInfo.ErrorNumber = 30291
+            _errorInfo.ErrorNumber = ERRNO_PEDREFERRAL_INVALIDFIELDCOUNT
         Else
             'Get the response code from the relevant packet field
             Select Case pktPayloadArray(FLDID_RSP_RESPONSECODE)

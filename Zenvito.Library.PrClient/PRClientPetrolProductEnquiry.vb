@@ -127,7 +127,7 @@ Public Class PRClientPetrolProductEnquiry
             '' Ensure product enquiry is permitted by the client
             If Not _session.Parameters.bFuelProcessingEnabled Then
                 m_strErrorMessage = "Client not enabled for fuel processing"
-                m_lErrorCode = 30232
+                m_lErrorCode = ERRNO_FUELCHECK_NOFUELPROCESSING
                 Return RET_FAILURE
             End If
 

@@ -124,7 +124,7 @@ Public Class PRClientPetrolProductInfo
             ' the product list must be at least 5 characters long
             If lLength < 5 Then
                 m_strErrorMessage = "Product list length is invalid"
-                m_lErrorCode = 30156
+                m_lErrorCode = ERRNO_PETROLPRODINFO_INVALIDLISTLEN
                 Return RET_FAILURE
             End If
 
@@ -189,7 +189,7 @@ Public Class PRClientPetrolProductInfo
             '' Verify the index is within the range of permitted products
             If (lProductIndex < 1) Or (lProductIndex > m_lProductCount) Then
                 m_strErrorMessage = "Product index value is invalid"
-                m_lErrorCode = 30157
+                m_lErrorCode = ERRNO_PETROLPRODINFO_INVALIDPRODUCTINDEX
                 Return RET_FAILURE
             End If
 
@@ -234,7 +234,7 @@ Public Class PRClientPetrolProductInfo
             '' Verify the index is within the range of permitted products
             If (lProductIndex < 1) Or (lProductIndex > m_lProductCount) Then
                 m_strErrorMessage = "Product index value is invalid"
-                m_lErrorCode = 30157
+                m_lErrorCode = ERRNO_PETROLPRODINFO_INVALIDPRODUCTINDEX
                 Return False
             End If
 

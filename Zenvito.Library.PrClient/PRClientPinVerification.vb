@@ -356,7 +356,7 @@ Public Class PRClientPinVerification
 
             If New CSVRecord().BuildPacket(strFields, lFieldCount, strPayload) <> 0 Then
                 m_strErrorMessage = "Failed building pin verification request packet"
-                m_lErrorCode = 30215
+                m_lErrorCode = ERRNO_PRPINVERIFY_FAILEDBUILDPACKET
             Else
                 lRc = 0
             End If
@@ -386,7 +386,7 @@ Public Class PRClientPinVerification
 
             If Len(strPayload) = 0 Then
                 m_strErrorMessage = "Failed breaking out pin verification response payload packet"
-                m_lErrorCode = 30216
+                m_lErrorCode = ERRNO_PRPINVERIFY_BREAKOUTPAYLOAD
                 Exit Try
             End If
 
@@ -416,7 +416,7 @@ Public Class PRClientPinVerification
 
                 Case Else
                     m_strErrorMessage = "Unknown response code in pin verification response payload packet"
-                    m_lErrorCode = 30217
+                    m_lErrorCode = ERRNO_PRPINVERIFY_UNKNOWNRESPONSECODE
             End Select
 
         Catch exp As Exception

@@ -255,7 +255,7 @@ Public Class PRClientPreAuthInfo
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.InOfflineMode Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
 
             ElseIf BuildPayLoad(pan, txnInfo.strISOCode, txnInfo.lDataEntry, txnInfo.strSaleAmount, txnInfo.lTransactionType, txnInfo.lTransactionMode, txnInfo.strTrack2Data, strReqPayLoad) <> 0 Then
@@ -354,7 +354,7 @@ Public Class PRClientPreAuthInfo
                 ' Below this protocol version nothing is built and strOutPayload is left as
                 ' the caller passed it.
                 m_strErrorMessage = "Preauth status request not supported for payrouter protocol version less than 8.7"
-                m_lErrorCode = 30315
+                m_lErrorCode = ERRNO_PREAUTHSTATUS_REQUEST
 
             Else
 
@@ -471,7 +471,7 @@ Public Class PRClientPreAuthInfo
                 m_lErrorCode = "Error breaking out preauth info response payload packet"
             ElseIf iFldCount < RSPPKT_FLDCNT Then
                 m_strErrorMessage = "Invalid number of fields in preauth info response payload packet"
-                m_lErrorCode = 30086
+                m_lErrorCode = ERRNO_PRPREAUTHINFO_INVALIDNOFIELDS
             Else
                 ' Success
                 ' Got preauth info,

@@ -61,7 +61,7 @@ Public Class PRClientProductInfo
 			' Is PayRouter in offline mode ?
 			ElseIf _session.InOfflineMode Then
 				m_strErrorMessage = "Offline mode not supported for this request type"
-				m_lErrorCode = 30095
+				m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 			ElseIf IsServerCallRequired() Then
 				' Send a product info message to Payrouter
 				oPktHdr.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_PETROLENQUIRY
@@ -325,7 +325,7 @@ Public Class PRClientProductInfo
             Log(ApplicationLog.LogFileSeverity.LogFileSeverity_Debug1, String.Format("TPRPayLoadPacket.BreakOutPetrolProductInfoResponse with strPacket : '{0}'", strPacket))
             If oPPI.BreakOutFields(strFields, nFldCnt, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out Petrol Product Info response packet"
-                m_lErrorCode = 30306
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTPETROLPRODUCTINFOKT
             Else
                 ' Fewer than five fields is rejected before any list is indexed.
                 If nFldCnt < FLDCNT_V3_REQ Then

@@ -89,7 +89,7 @@ Public Class PRClientReceiptInfo
             ' Is PayRouter in offline mode ?
             ElseIf _session.InOfflineMode Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ' Build the receipt info request payload
             ElseIf BuildPacket(strClientName, lTransRefNo, strClientSequenceNumber, merchantReferenceNumber, oTxInfo.TransPRN, oTxInfo.TransactionUniqueId, strPayload) <> 0 Then

@@ -136,7 +136,7 @@ Public Class PRClientRenderedReceipt
          If lNumFields < 4 Then
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in rendered receipt response packet"
-            _errorInfo.ErrorNumber = 30288
+            _errorInfo.ErrorNumber = ERRNO_RENDEREDRECEIPT_INVALIDFIELDCOUNT
          Else
             ' The text fields are stored before the options are converted, so a bad option field
             ' still leaves the new receipt text in place.
@@ -195,7 +195,7 @@ Public Class PRClientRenderedReceipt
          ElseIf _session.InOfflineMode Then
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-            _errorInfo.ErrorNumber = 30095
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
          ElseIf BuildPacket(_session.GetCurrentClientID, lTransRefNo, uniqueClientReference, bitmap, payload) <> 0 Then
             ' BuildPacket has already recorded its error details in _errorInfo.

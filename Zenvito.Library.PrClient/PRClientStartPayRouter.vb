@@ -55,7 +55,7 @@ Public Class PRClientStartPayRouter
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.InOfflineMode() Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             ElseIf GenerateSessionKeyAndIv(strSessionKey, strIV) = 0 Then
                 Dim astrFields() As String = {strMerchantID, strClientID, strPassword, strDbUserID, strDbPassword, strPassPhrase, strSessionKey, strIV}
                 Call New CSVRecord().BuildPacket(astrFields, astrFields.Length, strPayLoad)
@@ -125,7 +125,7 @@ Public Class PRClientStartPayRouter
             ' response type unchanged.
             If Len(strPayLoad) = 0 Then
                 m_strErrorMessage = "Invalid PayRouter Initialisation Response Payload"
-                m_lErrorCode = 30078
+                m_lErrorCode = ERRNO_PRSTARTPAYROUTER_INVALIDPAYLOAD
                 Exit Function
             End If
             BreakOutPayLoad = FUNCTION_RETURN_SUCCESS

@@ -485,7 +485,7 @@ Public Class PrClientStartTransaction
             ' A reply with fewer than 2 fields fails with 30268 before any field is read.
             If lFieldCount < FLDCNT_RSP Then
                 m_strErrorMessage = "Error breaking Smart Manager start transaction packet"
-                m_lErrorCode = 30268
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKSTARTTRANSACTION
                 Exit Function
             End If
 

@@ -30,7 +30,7 @@ Public Class PRClientSubmitOfflineTransaction
       ElseIf _session.InOfflineMode Then
         _errorInfo = New Common.ErrorInfo()
         _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-        _errorInfo.ErrorNumber = 30095  ' Offline mode not supported for this request type
+        _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED  ' Offline mode not supported for this request type
 
       Else
         ' submit the transaction

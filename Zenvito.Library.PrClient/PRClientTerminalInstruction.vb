@@ -48,7 +48,7 @@ Public Class PRClientTerminalInstruction
 
       ElseIf _session.InOfflineMode Then
         m_strErrorMessage = "Offline mode not supported for this request type"
-        m_lErrorCode = 30095  ' Offline mode not supported for this request type
+        m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED  ' Offline mode not supported for this request type
 
       Else
         ' Build the packet to send to PayRouter

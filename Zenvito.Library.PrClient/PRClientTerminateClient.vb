@@ -88,7 +88,7 @@ Public Class PRClientTerminateClient
 
       ElseIf _session.InOfflineMode Then
         m_strErrorMessage = "Offline mode not supported for this request type"
-        m_lErrorCode = 30095  ' Offline mode not supported for this request type
+        m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED  ' Offline mode not supported for this request type
 
         ' Generate the hash for the password
         '-----------------------------------
@@ -206,7 +206,7 @@ Public Class PRClientTerminateClient
       If nFldCnt < 2 Then
         'Else the response type field is missing
         m_strErrorMessage = "Too few fields in PayRouter End Session Payload Packet"
-        m_lErrorCode = 30076
+        m_lErrorCode = ERRNO_PRTERMCLIENT_INVALIDNOFIELDS
         Exit Try
       End If
 
@@ -224,7 +224,7 @@ Public Class PRClientTerminateClient
         Case Else
           lFuncResult = 1
           m_strErrorMessage = "Unknown PayRouter End Session Response Type"
-          m_lErrorCode = 30077
+          m_lErrorCode = ERRNO_PRTERMCLIENT_UNKNOWNTERMCLIENTRESPCODE
 
       End Select
 

@@ -156,7 +156,7 @@ Public Class PRClientTfsReceiptInfo
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.InOfflineMode Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             Else
 
                 ' Build payload
@@ -278,7 +278,7 @@ Public Class PRClientTfsReceiptInfo
 
             If (CsvRec.BreakOutFields(strField, sFieldCount, strPacket) <> FUNCTION_RETURN_SUCCESS) Then
                 m_strErrorMessage = "Failed breaking out tfs receipt info response"
-                m_lErrorCode = 30239
+                m_lErrorCode = ERRNO_TFSRECEIPTINFO_BREAKOUTPAYLOAD
                 Exit Try
             End If
 
@@ -286,7 +286,7 @@ Public Class PRClientTfsReceiptInfo
             ' fields is an error.
             If (sFieldCount < lTotalFieldCount) Then
                 m_strErrorMessage = "Too few fields in tfs receipt info response"
-                m_lErrorCode = 30240
+                m_lErrorCode = ERRNO_TFSRECEIPTINFO_TOOFEWFIELDS
                 Exit Try
             End If
 

@@ -158,7 +158,7 @@ Public Class PRClientTfsRefundData
                 m_lErrorCode = _session.lErrorCode
             ElseIf _session.InOfflineMode() Then
                 m_strErrorMessage = "Offline mode not supported for this request type"
-                m_lErrorCode = 30095
+                m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
             Else
 
                 ' Build up payload from caller's data 
@@ -259,7 +259,7 @@ Public Class PRClientTfsRefundData
 
             If (CSVRecord.BreakOutFields(strField, lNumFields, strPacket) <> FUNCTION_RETURN_SUCCESS) Then
                 m_strErrorMessage = "Failed breaking out tfs refund data response packet"
-                m_lErrorCode = 30243
+                m_lErrorCode = ERRNO_TFSREFUNDDATA_BREAKOUTPAYLOAD
 
             ElseIf lNumFields < ResponseFieldCount.FieldCount_v48 Then
                 m_strErrorMessage = "Too few fields in tfs refund data response packet"

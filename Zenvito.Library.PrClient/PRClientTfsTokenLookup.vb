@@ -81,7 +81,7 @@ Public Class PRClientTfsTokenLookup
                     _errorInfo = New Zenvito.Library.Common.ErrorInfo
                 End If
                 _errorInfo.ErrorMessage = "Invalid number of fields in tf token lookup response packet"
-                _errorInfo.ErrorNumber = 30290
+                _errorInfo.ErrorNumber = ERRNO_TFTOKENLOOKUP_INVALIDFIELDCOUNT
             Else
                 ' Only field 0 is examined. Any value other than "A" leaves the flag unchanged.
                 If fieldList(0) = "A" Then
@@ -127,7 +127,7 @@ Public Class PRClientTfsTokenLookup
                 ElseIf _session.InOfflineMode() Then
                     _errorInfo = New Zenvito.Library.Common.ErrorInfo
                     _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                    _errorInfo.ErrorNumber = 30095
+                    _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
                 Else                            ' Get the PayRouter Lookup token to make sure the token is valid
                     ' BuildPayload has no failure path in the code shown, so the empty branch is
                     ' not taken.

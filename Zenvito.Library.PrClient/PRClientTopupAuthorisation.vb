@@ -184,7 +184,7 @@ Public Class PRClientTopupAuthorisation
                     m_lErrorCode = _session.lErrorCode
                 ElseIf _session.InOfflineMode() = True Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = 30095
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
                 Else
                     ' BuildPayload sets m_strErrorMessage and m_lErrorCode itself on failure.
                     If BuildPayload(strCardNumber, strTrackData, strExpiryDate, lDataEntryType, lTransType, strCurrCode, lAmount, lOptionId, strPayLoadPacket, lProvider, lPaymentMethod, strAcquirerTransRefNo) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
@@ -340,7 +340,7 @@ Public Class PRClientTopupAuthorisation
             If cCSVRecord.BuildPacket(strFieldList, REQPKT_FLDCNT, strPacket) <> PayRouterReturnCodes.PRRTRNCD_SUCCESS Then
 
                 m_strErrorMessage = "Error building topup authorisation payload packet"
-                m_lErrorCode = 30207
+                m_lErrorCode = ERRNO_PRTOPUPAUTH_BUILDPAYLOAD
 
             Else
 
@@ -383,7 +383,7 @@ Public Class PRClientTopupAuthorisation
 
                 ' This check comes before any indexing up to field 20.
                 m_strErrorMessage = "Invalid number of fields in topup authorisation response payload packet"
-                m_lErrorCode = 30209
+                m_lErrorCode = ERRNO_PRTOPUPAUTH_INVALIDNOFIELDS
 
             Else
 

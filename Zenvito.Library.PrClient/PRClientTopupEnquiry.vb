@@ -158,7 +158,7 @@ Public Class PRClientTopUpEnquiry
                 'Check if we are in offline mode
                 If _session.InOfflineMode Then
                     m_strErrorMessage = "Offline mode not supported for this request type"
-                    m_lErrorCode = 30095
+                    m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
                     Exit Do
                 End If
 
@@ -292,7 +292,7 @@ Public Class PRClientTopUpEnquiry
             'Break the payload fields into a CSV record
             If objCSV.BuildPacket(strPayLoadFields, REQPKT_FLDCNT, strPacket) Then
                 m_strErrorMessage = "Error building topup enquiry payload packet"
-                m_lErrorCode = 30204
+                m_lErrorCode = ERRNO_PRTOPUPENQUIRY_BUILDPAYLOAD
                 ' Exit Try skips the success assignment, so the function returns PR_FAILURE with
                 ' error 30204.
                 Exit Try
@@ -332,14 +332,14 @@ Public Class PRClientTopUpEnquiry
             objCSV = New CSVRecord()
             If objCSV.BreakOutFields(strPayLoadFields, lFieldCount, strPacket) Then
                 m_strErrorMessage = "Error breaking out topup enquiry response payload packet"
-                m_lErrorCode = 30205
+                m_lErrorCode = ERRNO_PRTOPUPENQUIRY_BREAKPAYLOAD
                 Exit Try
             End If
 
             'Have we received the right number of fields
             If lFieldCount < RSPPKT_FLDCNT Then
                 m_strErrorMessage = "Invalid number of fields in topup enquiry response payload packet"
-                m_lErrorCode = 30206
+                m_lErrorCode = ERRNO_PRTOPUPENQUIRY_INVALIDNOFIELDS
                 ' Exit Try leaves lReturn at PR_FAILURE, and the fields of any earlier response
                 ' are kept.
                 Exit Try
@@ -460,7 +460,7 @@ Public Class PRClientTopUpEnquiry
                ((lOptionTexts > 1) And (Not (lOptionTexts = lValues))) Or
                ((lOptionTexts > 1) And (Not (lOptionTexts = lOptionIds))) Then
                 m_strErrorMessage = "Error breaking out topup enquiry response payload packet"
-                m_lErrorCode = 30205
+                m_lErrorCode = ERRNO_PRTOPUPENQUIRY_BREAKPAYLOAD
                 Exit Try
             End If
 

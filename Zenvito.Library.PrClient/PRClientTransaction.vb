@@ -112,7 +112,7 @@ Public Class PRClientTransaction
                 ' offline path can store them. In this method the second argument is true only for
                 ' dipped entry.
                 m_strErrorMessage = "Token transaction not allowed in offline mode"
-                m_lErrorCode = 30258
+                m_lErrorCode = ERRNO_CARDTOKEN_OFFLINETXNNOTALLOWED
 
                 'Check this terminal is allowed to work in Dalratix off line mode!
             ElseIf ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < ProtocolVersion.SupportedVersions.v6_0) Or ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And Not _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0) Then
@@ -318,7 +318,7 @@ Public Class PRClientTransaction
                         ' returned as failure 30254 and nothing is written to the confirmations
                         ' file.
                         m_strErrorMessage = "Failed processing transaction (ResponseCode=None)"
-                        m_lErrorCode = 30254
+                        m_lErrorCode = ERRNO_PRAUTH_NORESPONSECODE
                         TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 
                         'Transaction has not failed but as it is not authorised we will return this as FALSE
@@ -611,7 +611,7 @@ LocalError:
             ' checks or sends.
             If Not _session.Parameters.bFuelProcessingEnabled Then
                 m_strErrorMessage = "Client not enabled for fuel processing"
-                m_lErrorCode = 30232
+                m_lErrorCode = ERRNO_FUELCHECK_NOFUELPROCESSING
 
             Else
                 ' First of all send off an enquiry request if enabled on server
@@ -679,12 +679,12 @@ LocalError:
                                     oTxInfo.strPin = "" 'Printing of hashed pin prevented - do not send pin if bypassed
                                 Else
                                     m_strErrorMessage = "Pin bypass not allowed for keyed entry"
-                                    m_lErrorCode = 30251
+                                    m_lErrorCode = ERRNO_FUELCHECK_KEYEDENTRYPINBYPASS
                                     bError = True
                                 End If
                             Else
                                 m_strErrorMessage = "Failed getting pin entry from device - possible problem with device"
-                                m_lErrorCode = 30235
+                                m_lErrorCode = ERRNO_FUELCHECK_GETPINFAILED
                                 bError = True
 
                             End If
@@ -703,7 +703,7 @@ LocalError:
 
                                     Else
                                         m_strErrorMessage = "Pin bypass not allowed for keyed entry"
-                                        m_lErrorCode = 30251
+                                        m_lErrorCode = ERRNO_FUELCHECK_KEYEDENTRYPINBYPASS
                                         'Bypass typed in PIN - decide to cancel transaction
                                         bError = True
 
@@ -712,12 +712,12 @@ LocalError:
                                 ' Display error messages
                                 Case PRClientPinVerification.PRPINVERIFY_RESPONSECODE.PRPINVERIFY_RC_PININCORRECT
                                     m_strErrorMessage = "Invalid pin"
-                                    m_lErrorCode = 30231
+                                    m_lErrorCode = ERRNO_FUELCHECK_INVALIDPIN
                                     bError = True
 
                                 Case PRClientPinVerification.PRPINVERIFY_RESPONSECODE.PRPINVERIFY_RC_PINTIMEOUT
                                     m_strErrorMessage = "Timed out waiting for pin entry"
-                                    m_lErrorCode = 30234
+                                    m_lErrorCode = ERRNO_FUELCHECK_PINTIMEOUT
                                     bError = True
 
                                 Case PRClientPinVerification.PRPINVERIFY_RESPONSECODE.PRPINVERIFY_RC_PINCORRECT
@@ -957,7 +957,7 @@ LocalError:
 
             If (Not _session.Parameters.bFuelProcessingEnabled) Then
                 m_strErrorMessage = "Client not enabled for fuel processing"
-                m_lErrorCode = 30232
+                m_lErrorCode = ERRNO_FUELCHECK_NOFUELPROCESSING
 
             Else
                 ' Product info is validated only when fuel checks are not ignored. Otherwise it is
@@ -1170,7 +1170,7 @@ LocalError:
                 ' Token cards cannot be saved while offline. Here the second argument is true only
                 ' for keyed entry.
                 m_strErrorMessage = "Token transaction not allowed in offline mode"
-                m_lErrorCode = 30258
+                m_lErrorCode = ERRNO_CARDTOKEN_OFFLINETXNNOTALLOWED
 
             ElseIf _session.InOfflineMode() Then
                 ' Offline mode is tested before the petrol check. An offline petrol save therefore
@@ -1399,7 +1399,7 @@ LocalError:
                 ' Token cards cannot be cancelled while offline. Here the second argument is true
                 ' only for keyed entry.
                 m_strErrorMessage = "Token transaction not allowed in offline mode"
-                m_lErrorCode = 30258
+                m_lErrorCode = ERRNO_CARDTOKEN_OFFLINETXNNOTALLOWED
 
             ElseIf _session.InOfflineMode() Then
                 ' Offline mode is tested before the petrol check. An offline petrol cancel
@@ -1699,7 +1699,7 @@ LocalError:
                 ' A None response code after the bypass reply is returned as failure 30254, the
                 ' same as in AuthTransaction.
                 m_strErrorMessage = "Failed processing transaction (ResponseCode=None)"
-                m_lErrorCode = 30254
+                m_lErrorCode = ERRNO_PRAUTH_NORESPONSECODE
                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 
                 'Transaction has not failed but as it is not authorised we will return this as FALSE
@@ -2000,7 +2000,7 @@ LocalError:
 
         If (oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) Then
             m_strErrorMessage = "Offline mode not supported for this request type"
-            m_lErrorCode = 30095
+            m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
         Else
             ' If the system is in offline mode at the end of the day then
             ' need to save details to a local file to be processed later
@@ -2060,7 +2060,7 @@ LocalError:
 
         If (oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) Then
             m_strErrorMessage = "Offline mode not supported for this request type"
-            m_lErrorCode = 30095
+            m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
         Else
             oOfflineTransaction = New TPROfflineTransaction(_session)
             oPayLoadPacket = New TPRPayLoadPacket(_session)
@@ -2267,7 +2267,7 @@ LocalError:
                 ' The product values must add up exactly to the sale amount. Example: products of
                 ' 2000 and 1500 need a sale amount of "3500".
                 m_strErrorMessage = "Sale amount field does not equal sum of fuel product values"
-                m_lErrorCode = 30261
+                m_lErrorCode = ERRNO_FUEL_INVALIDAMOUNT
                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
 
                 ' Check if we have updated configuration to process

@@ -294,7 +294,7 @@ Public Class PRClientTransactionLimits
 			' Build up the actual payload.
 			If objCSVRecord.BuildPacket(strFields, FLDCNT_REQ, strPacket) <> FUNCTION_RETURN_SUCCESS Then
 				m_strErrorMessage = "Error building Transaction limits request packet"
-				m_lErrorCode = 30158
+				m_lErrorCode = ERRNO_PRTRANSLIMITS_BUILDPACKET
 			Else
 				lRetCode = FUNCTION_RETURN_SUCCESS
 			End If
@@ -348,11 +348,11 @@ Public Class PRClientTransactionLimits
 			' Build array of field data.
 			If objCSVRecord.BreakOutFields(strFields, intFieldsCounted, strPacket) <> FUNCTION_RETURN_SUCCESS Then
 				m_strErrorMessage = "Error breaking out Transaction limits response packet"
-				m_lErrorCode = 30159
+				m_lErrorCode = ERRNO_PRTRANSLIMITS_BREAKOUTDATA
 			ElseIf intFieldsCounted < FLDCNT_RSP Then
 				' Not even close to the expected number of fields
 				m_strErrorMessage = "too few fields in Transaction limits response packet"
-				m_lErrorCode = 30160
+				m_lErrorCode = ERRNO_PRTRANSLIMITS_TOOFEWFIELDS
 			Else
 				m_lFloorLimit = TextUtils.ConvertToInt(strFields(FLDID_RSP_FLOORLIMIT))
 				m_lStandInFloorLimit = TextUtils.ConvertToInt(strFields(FLDID_RSP_STANDINFLLIMIT))

@@ -164,7 +164,7 @@ Public Class PRClientUpdatePayment
 				If (_session.InOfflineMode()) Then
 					_errorInfo = New ErrorInfo
 					_errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-					_errorInfo.ErrorNumber = 30095
+					_errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 					GoTo Exit_UpdatePayment
 				End If
 

@@ -79,7 +79,7 @@ Public Class PRClientPayRouterAdmin
             functionReturnValue = 0
         Else
             _errorInfo.ErrorMessage = "Payrouter admin function not authorised"
-            _errorInfo.ErrorNumber = 30282
+            _errorInfo.ErrorNumber = ERRNO_PAYROUTERADMIN_INVALIDRESPONSECODE
             functionReturnValue = 1
         End If
 
@@ -128,7 +128,7 @@ Public Class PRClientPayRouterAdmin
             ElseIf _session.InOfflineMode() Then
                 ' This connection type is not supported in OFFLINE mode
                 _errorInfo.ErrorMessage = "Offline mode not supported for this request type"
-                _errorInfo.ErrorNumber = 30095
+                _errorInfo.ErrorNumber = ERRNO_GENERAL_OFFLINENOTSUPPORTED
 
             ElseIf BuildPayload(adminOperation, payRouterService, pktPayload) = 0 Then
                 'Set the packet type and store the payload

@@ -60,10 +60,10 @@ Public Class PrClientBulkToken
         ' For example, three card numbers sent and two fields returned logs 30294 and leaves
         ' Tokens unchanged.
         If iNrFieldsRetrieved <> iNrFieldsRequested Then
-            TPRClientLog.LogErrorCodeAndMsg(30294, "Field count of Get Bulk Token response packet does not match with field count of request packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_BULKTOKEN_INVALIDFIELDCOUNT, "Field count of Get Bulk Token response packet does not match with field count of request packet")
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Field count of Get Bulk Token response packet does not match with field count of request packet"
-            _errorInfo.ErrorNumber = 30294
+            _errorInfo.ErrorNumber = ERRNO_BULKTOKEN_INVALIDFIELDCOUNT
         Else
             _tokensList = fieldList
             BreakOutPayload = 0

@@ -62,10 +62,10 @@ Public Class PrClientCertificateValidation
         ' throw, which ProcessCertificateValidation reports as 30000.
         oCSVRecord.BreakOutFields(fields, fieldCount, payload)
         If fieldCount < 1 Then
-            TPRClientLog.LogErrorCodeAndMsg(30300, "Invalid number of fields in Certificate validation response packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_CERTVALIDATION_INVALIDFIELDCOUNT, "Invalid number of fields in Certificate validation response packet")
             Me._errorInfo = New ErrorInfo With {
                 .ErrorMessage = "Invalid number of fields in Certificate validation response packet",
-                .ErrorNumber = 30300
+                .ErrorNumber = ERRNO_CERTVALIDATION_INVALIDFIELDCOUNT
             }
         Else
             Me._aid = CInt(fields(FLDID_RSP_AID))

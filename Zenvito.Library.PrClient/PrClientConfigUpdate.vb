@@ -55,7 +55,7 @@ Public Class PrClientConfigUpdate
         If payload.Length > 0 Then
             _errorInfo = New Common.ErrorInfo
             _errorInfo.ErrorMessage = "Failed updating EMV Config"
-            _errorInfo.ErrorNumber = 30299
+            _errorInfo.ErrorNumber = ERRNO_EMV_CONFIGUPDATE
         Else
             rtnCode = 0
         End If

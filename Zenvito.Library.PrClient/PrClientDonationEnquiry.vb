@@ -100,13 +100,13 @@ Public Class PrClientDonationEnquiry
         csvRecord.BreakOutFields(fields, fieldCount, payload)
 
         If fieldCount < minExpectedFields Then
-            Dim errorNumber As Integer = 30316
+            Dim errorNumber As Integer = ERRNO_DONATIONENQUIRY_INVALIDFIELDCOUNT
             Dim errorMessage As String = "Invalid number of fields in donation enquiry response packet"
 
             TPRClientLog.LogErrorCodeAndMsg(errorNumber, errorMessage)
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in donation enquiry response packet"
-            _errorInfo.ErrorNumber = 30316
+            _errorInfo.ErrorNumber = ERRNO_DONATIONENQUIRY_INVALIDFIELDCOUNT
 
             Return RTN_ERR
         End If

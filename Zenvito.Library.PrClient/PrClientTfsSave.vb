@@ -220,7 +220,7 @@ Public Function SaveTransaction() As Integer
     ' than 30095.
     If _session.InOfflineMode() Then
       m_strErrorMessage = "Offline mode not supported for this request type"
-      m_lErrorCode = 30095
+      m_lErrorCode = ERRNO_GENERAL_OFFLINENOTSUPPORTED
       GoTo lblExit
     End If
 
@@ -517,14 +517,14 @@ Private Function BreakOutPayload(strPacket As String) As Integer
       m_strErrorMessage = "Failed breaking out tfs save response packet"
       ' Returns without touching m_lResponseCode or the form numbers, so they keep any earlier
       ' values.
-      m_lErrorCode = 30237
+      m_lErrorCode = ERRNO_TFSSAVE_BREAKOUTPACKET
       GoTo lbl_Exit
     End If
 
     ' Validate minimum fields
     If lNumFields < ResponseFieldCount.FieldCount_v41 Then
       m_strErrorMessage = "Too few fields in tfs save response packet"
-      m_lErrorCode = 30238
+      m_lErrorCode = ERRNO_TFSSAVE_TOOFEWFIELDS
       GoTo lbl_Exit
     End If
     ' Any code other than "U" or "D", including an empty field, leaves the result as NONE.
