@@ -203,7 +203,7 @@ GetBulkPanExit:
             Return retVal
         Catch ex As Exception
             ' Exceptions are recorded but not logged.
-            _errorInfo = New ErrorInfo With {.ErrorMessage = $"PRClientBulkPan.GetBulkPan() Failed - {ex.Message}", .ErrorNumber = 30000}
+            _errorInfo = New ErrorInfo With {.ErrorMessage = $"PRClientBulkPan.GetBulkPan() Failed - {ex.Message}", .ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR}
             Return retVal
         End Try
 

@@ -328,7 +328,7 @@ Public Class PRClientDccPrompt
             ' Any exception while building becomes error 30000. DccPrompt then skips the send and
             ' logs it.
             m_strErrorMessage = "PRClientDccPrompt.BuildPayload() Failed - " & exp.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             BuildPayload = RTN_ERR
         End Try
     End Function

@@ -212,7 +212,7 @@ Public Class PRClientPetrolProductEnquiry
 
             ' Any exception becomes code 30000, with the exception message appended.
             m_strErrorMessage = "PRClientPetrolProductEnquiry.ProductEnquiry() Failed - " & TheException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             Return RET_FAILURE
 
         End Try

@@ -233,7 +233,7 @@ Public Class PRClientTfsRefundData
             ' Any exception is reported as code 30000, with the exception text appended to the
             ' message.
             m_strErrorMessage = "PRClientTfsRefundData.RefundData() Failed - " & objException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             fResult = FUNCTION_RETURN_FAILED
 
         End Try
@@ -296,7 +296,7 @@ Public Class PRClientTfsRefundData
             ' Any exception while reading fields, such as an index beyond the fields returned, is
             ' reported as code 30000.
             m_strErrorMessage = "PRClientTfsRefundData.BreakOutPayload() Failed - " & objException.Message
-            m_lErrorCode = 30000
+            m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
             fResult = FUNCTION_RETURN_FAILED
 
         End Try

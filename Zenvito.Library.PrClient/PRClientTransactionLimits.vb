@@ -229,7 +229,7 @@ Public Class PRClientTransactionLimits
 			' An exception skips the logging and the 12100 check above, so it always returns
 			' FUNCTION_RETURN_FAILED with code 30000.
 			m_strErrorMessage = "PRClientTransactionLimits.LimitsEnquiry() Failed - " & ExcError.Message
-			m_lErrorCode = 30000
+			m_lErrorCode = ERRNO_GENERAL_TRAPPEDERROR
 			lRetCode = FUNCTION_RETURN_FAILED
 
 		End Try

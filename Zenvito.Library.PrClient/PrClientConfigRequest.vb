@@ -173,7 +173,7 @@ Cleanup:
             ' old contents.
             _errorInfo = New Common.ErrorInfo
             _errorInfo.ErrorMessage = "PrClientConfigRequest.ProcessConfigRequest() Failed - " & excep.Message
-            _errorInfo.ErrorNumber = 30000
+            _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
             rtnCode = 1
         End Try
 
