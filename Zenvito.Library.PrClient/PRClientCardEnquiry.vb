@@ -337,11 +337,11 @@ errorHandler:
                 'Test the the card is allowed for a fuel purchase.
                 If ((m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < 27) Or (m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And (Not _session.Parameters.bServerSideFuelProcessingEnabled) And (_session.Parameters.lPrProtocolVersion.Version >= 27))) Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errORITHMS_MISMATCH)
-                    m_lErrorCode = 30305
+                    m_lErrorCode = ERRNO_FUEL_FUELMISCONFIGURATION
                     iReturnCode = FUNC_FAILURE
                 ElseIf m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And _session.InOfflineMode() And _session.Parameters.bServerSideFuelProcessingEnabled Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errBACKGROUND_PROCESSING_FAILURE)
-                    m_lErrorCode = 30302
+                    m_lErrorCode = ERRNO_FUEL_OFFLINENOTALLOWED
                     iReturnCode = FUNC_FAILURE
                 ElseIf m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And _session.Parameters.bFuelProcessingEnabled _
                     And (Not _session.Parameters.bIgnoreFuelChecks) And (Not _session.Parameters.bServerSideFuelProcessingEnabled) Then
@@ -397,7 +397,7 @@ errorHandler:
                         TPRClientLog.Logit("Failed getting expiry date entry on ped for fuel card", False)
                         bGetDataFailure = True
                         m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errEXPIRYMANDATORY)
-                        m_lErrorCode = 30274
+                        m_lErrorCode = ERRNO_SMGETDATA_EXIRYDATE
                     Else
                         TPRClientLog.Logit(TextUtils.Concatenate("Success getting expiry date entry on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                         m_strExpiryDate = objGetData.ReadData
@@ -419,7 +419,7 @@ errorHandler:
                                 TPRClientLog.Logit("Failed getting reg number entry on ped for fuel card", False)
                                 bGetDataFailure = True
                                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errREGNUMBERMANDATORY)
-                                m_lErrorCode = 30279
+                                m_lErrorCode = ERRNO_SMGETDATA_REGISTRATION
                             Else
                                 TPRClientLog.Logit(TextUtils.Concatenate("Success getting reg number entry on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                                 m_strRegistration = objGetData.ReadData
@@ -440,7 +440,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting mileage entry on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errMILEAGEMANDATORY)
-                            m_lErrorCode = 30278
+                            m_lErrorCode = ERRNO_SMGETDATA_MILEAGE
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting expiry mileage entry on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strMileage = objGetData.ReadData
@@ -566,7 +566,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting Clientreference on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errCLIENTREFERENCEMANDATORY)
-                            m_lErrorCode = 30282
+                            m_lErrorCode = ERRNO_SMGETDATA_CLIENTREFERENCE
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting Clientreference on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strClientReference = objGetData.ReadData
@@ -586,7 +586,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting Addtional Info on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errADDITIONALINFOMANDATORY)
-                            m_lErrorCode = 30283
+                            m_lErrorCode = ERRNO_SMGETDATA_ADDITIONALINFO
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting Additional Info on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strAdditionalInfo = objGetData.ReadData
@@ -626,7 +626,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting Work Order on ped for fuel card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errWORKORDERMANDATORY)
-                            m_lErrorCode = 30285
+                            m_lErrorCode = ERRNO_SMGETDATA_WORKORDER
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting Work Orde on ped for fuel card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strWorkOrder = objGetData.ReadData
@@ -646,7 +646,7 @@ errorHandler:
                     'Request the PED to return the expiry date.
                     If objGetData.GetData(TPRClientGetDataFromPed.DataType.ExpiryDate, 4, 4, 0) Then
                         m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errEXPIRYMANDATORY)
-                        m_lErrorCode = 30274
+                        m_lErrorCode = ERRNO_SMGETDATA_EXIRYDATE
                         TPRClientLog.Logit("Failed getting expiry date entry on ped for credit/debit card", False)
                         bGetDataFailure = True
                     Else
@@ -667,7 +667,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting start date entry on ped for credit/debit card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errSTARTDATEMANDATORY)
-                            m_lErrorCode = 30275
+                            m_lErrorCode = ERRNO_SMGETDATA_STARTDATE
                         Else
                             m_lDataFields = m_lDataFields And (Not 4L)
                             m_lDataFields = m_lDataFields And (Not 8L)
@@ -687,7 +687,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting issue number entry on ped for credit/debit card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errISSUENUMBERMANDATORY)
-                            m_lErrorCode = 30277
+                            m_lErrorCode = ERRNO_SMGETDATA_ISSUENUMBER
                         Else
                             m_lDataFields = m_lDataFields And (Not 16L)
                             m_lDataFields = m_lDataFields And (Not 32L)
@@ -713,7 +713,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting cv2 number entry on ped for credit/debit card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errCV2MANDATORY)
-                            m_lErrorCode = 30276
+                            m_lErrorCode = ERRNO_SMGETDATA_CV2
                         Else
                             m_lDataFields = m_lDataFields And (Not 256L)
                             m_lDataFields = m_lDataFields And (Not 512L)
@@ -734,7 +734,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting post code entry on ped for credit/debit card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errPOSTCODEMANDATORY)
-                            m_lErrorCode = 30281
+                            m_lErrorCode = ERRNO_SMGETDATA_POSTCODE
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting post code entry on ped for credit/debit card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strPostCode = objGetData.ReadData
@@ -754,7 +754,7 @@ errorHandler:
                             TPRClientLog.Logit("Failed getting address number entry on ped for credit/debit card", False)
                             bGetDataFailure = True
                             m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errADDRESSDIGITSMANDATORY)
-                            m_lErrorCode = 30280
+                            m_lErrorCode = ERRNO_SMGETDATA_ADDRESSDIGITS
                         Else
                             TPRClientLog.Logit(TextUtils.Concatenate("Success getting address digit entry on ped for credit/debit card. Entered value=", objGetData.ReadData, "", "", "", "", "", "", "", "", "", "", "", "", ""), False)
                             m_strAddressDigits = objGetData.ReadData

@@ -858,7 +858,7 @@ Public Class PRClientLogin
             If oCsvRecord.BreakOutFields(astrFields, lFields, strPayload) <> 0 Then
                 ' When the CSV cannot be split, the raw payload is put into the error message.
                 m_strErrorMessage = "Error breaking out login response payload packet - " & strPayload
-                m_lErrorCode = 30038
+                m_lErrorCode = ERRNO_PRLOGIN_BREAKOUTPACKET
             ElseIf lFields < lFieldNoValue Then
                 m_strErrorMessage = "Invalid number of fields in login response payload packet"
                 m_lErrorCode = ERRNO_PRLOGIN_INVALIDNOFIELDS
@@ -1080,14 +1080,14 @@ Public Class PRClientLogin
                 ' SHA-512 together with the date and time, so the hash sent changes every second
                 ' and the password itself is never put in the payload.
                 m_strErrorMessage = hash.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30037
+                m_lErrorCode = ERRNO_PRLOGIN_PASSWORDHASH
                 Exit Function
             End If
 
             ' now build the unique hash
             If hash.GenerateHash(Encryption.Hash.HashType.HASH_SHA512, strHashedPassword & strgmtDate & strgmtTime, strHashDateTime) <> 0 Then
                 m_strErrorMessage = hash.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30037
+                m_lErrorCode = ERRNO_PRLOGIN_PASSWORDHASH
                 Exit Function
             End If
 
@@ -1206,14 +1206,14 @@ Public Class PRClientLogin
             ' first do a "blind" hash the password text to get the password
             If hash.GenerateHash(Encryption.Hash.HashType.HASH_SHA256, secureString, strHashedPassword) <> 0 Then
                 m_strErrorMessage = hash.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30037
+                m_lErrorCode = ERRNO_PRLOGIN_PASSWORDHASH
                 Exit Function
             End If
 
             ' now build the unique hash
             If hash.GenerateHash(Encryption.Hash.HashType.HASH_SHA512, strHashedPassword & strgmtDate & strgmtTime, strHashDateTime) <> 0 Then
                 m_strErrorMessage = hash.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30037
+                m_lErrorCode = ERRNO_PRLOGIN_PASSWORDHASH
                 Exit Function
             End If
 

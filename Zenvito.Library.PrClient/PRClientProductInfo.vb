@@ -330,7 +330,7 @@ Public Class PRClientProductInfo
                 ' Fewer than five fields is rejected before any list is indexed.
                 If nFldCnt < FLDCNT_V3_REQ Then
                     m_strErrorMessage = "Too few fields in Petrol Product Info response packet"
-                    m_lErrorCode = 30307
+                    m_lErrorCode = ERRNO_PRPAYLOADPACKET_PETROLPRODUCTINFOKTTOOFEWFIELDS
                 Else
                     fuelProductCodes = strFields(FLDID_V3_REQ_FUELPRODUCTCODES).Split(":"c)
                     Log(ApplicationLog.LogFileSeverity.LogFileSeverity_Debug1, String.Format("fuelProductCodes:'{0}'", fuelProductCodes))

@@ -1818,7 +1818,7 @@ Public Class PRClientSession
             End If
             If m_oFilterError.IsGeneralServerErrorCode(lErrorCode) Then
                 'General Server error code - do not send back to POS !
-                lNewErrorCode = 99999
+                lNewErrorCode = ERRNO_PAYROUTERGENERAL
             Else
                 lNewErrorCode = lErrorCode
             End If

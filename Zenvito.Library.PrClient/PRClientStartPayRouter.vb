@@ -164,13 +164,13 @@ Public Class PRClientStartPayRouter
             ' Level 2 encryption passes 0 to GenerateKey. Every other level passes 1.
             If aesCpt.GenerateKey(IIf(_session.Parameters.lEncryptionType = PRClientParms.PRPARMS_ENCRYPTION.PRPARMS_EC_LEVEL2, 0, 1), strSessionKey) <> 0 Then
                 m_strErrorMessage = aesCpt.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30053
+                m_lErrorCode = ERRNO_PRSESSION_GENSESSIONKEY
                 Exit Function
             End If
 
             If aesCpt.GenerateInitialisationVector(strIV) <> 0 Then
                 m_strErrorMessage = aesCpt.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30054
+                m_lErrorCode = ERRNO_PRSESSION_GENSESSIONIV
                 Exit Function
             End If
             GenerateSessionKeyAndIv = 0

@@ -268,7 +268,7 @@ Public Class PrClientStartTransaction
                     If prClientPedGratuityRequest.GratuityRequest(strCurrencyCode, lSaleAmount.ToString) Then
                         Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Error, "Error occurred calling _prClientPedGratuityRequest.GratuityRequest", 0, Nothing, -1)
                         m_strErrorMessage = prClientPedGratuityRequest.ErrorInformation.ErrorMessage
-                        m_lErrorCode = 30311
+                        m_lErrorCode = ERRNO_GRATUITY_REQUEST_ERROR
 
                         Dim OfflineCardRemoval As New PRClientRemoveCard With {.Session = _session}
                         OfflineCardRemoval.RemoveCard()
@@ -292,7 +292,7 @@ Public Class PrClientStartTransaction
                 If prClientPedDonationPrompt.DonationPrompt(strCurrencyCode, donationAmount.ToString(), charityName) Then
                     Common.ApplicationLog.Log(Common.ApplicationLog.LogFileSeverity.Error, "Error occurred calling prclientPedDonationPrompt.DonationPrompt", 0, Nothing, -1)
                     m_strErrorMessage = prClientPedDonationPrompt.ErrorInformation.ErrorMessage
-                    m_lErrorCode = 30311
+                    m_lErrorCode = ERRNO_DONATIONPROMPT_REQUEST_ERROR
 
                     Dim OfflineCardRemoval As New PRClientRemoveCard With {.Session = _session}
                     OfflineCardRemoval.RemoveCard()

@@ -95,7 +95,7 @@ Public Class PRClientTerminateClient
       ElseIf (hashGenerator.GenerateHash(Hash.HashType.HashSHA1, strPassword, strPassWordHash) <> 0) Then
         ' The hashing library's message is kept, but the code is always 30037.
         m_strErrorMessage = hashGenerator.ErrorInformation.ErrorMessage
-        m_lErrorCode = 30037  ' Could not hash
+        m_lErrorCode = ERRNO_PRLOGIN_PASSWORDHASH  ' Could not hash
 
       Else
         ' Build the payload for the end session request
@@ -197,7 +197,7 @@ Public Class PRClientTerminateClient
       If csv.BreakOutFields(asFields, nFldCnt, strPayLoad) <> 0 Then
         ' The raw payload is included in the message.
         m_strErrorMessage = "Error breaking out PayRouter End Session Payload Packet - " & strPayLoad
-        m_lErrorCode = 30075
+        m_lErrorCode = ERRNO_PRTERMCLIENT_BREAKOUTPACKET
         Exit Try
       End If
 

@@ -121,13 +121,13 @@ Public Class PRClientTransaction
                 ' must be earlier than 15.2. Either mismatch rejects the request with 30305 before
                 ' anything is sent.
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(97)
-                m_lErrorCode = 30305
+                m_lErrorCode = ERRNO_FUEL_FUELMISCONFIGURATION
                 'Check this this Dalratix terminal is not dealing offline with a fuel transaction
             ElseIf ((oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And _session.Parameters.bServerSideFuelProcessingEnabled And _session.InOfflineMode()) Then
                 ' Server-side fuel processing has no offline path, so a petrol card with that flag
                 ' on is refused with 30302 while offline.
                 m_strErrorMessage = LocalisationLibrary.GetLocalisedString(99)
-                m_lErrorCode = 30302
+                m_lErrorCode = ERRNO_FUEL_OFFLINENOTALLOWED
 
                 'If petrol auth
             ElseIf (oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And Not _session.Parameters.bServerSideFuelProcessingEnabled Then
@@ -728,7 +728,7 @@ LocalError:
 
                                 Case PRClientPinVerification.PRPINVERIFY_RESPONSECODE.PRPINVERIFY_RC_PINCANCELLED
                                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(112)
-                                    m_lErrorCode = 30250
+                                    m_lErrorCode = ERRNO_FUELCHECK_PINENTRYCANCELLED
                                     bError = True
 
                             End Select

@@ -41,10 +41,10 @@ Public Class PrClientConfigRequest
         ' Break out the incoming payload into it's individual fields
         payloadFields.BreakOutFields(fieldValues, fieldCount, payload)
         If fieldCount < RESPONSE_FIELDCOUNT Then
-            TPRClientLog.LogErrorCodeAndMsg(30301, "Invalid number of fields in EMV Config request packet")
+            TPRClientLog.LogErrorCodeAndMsg(ERRNO_CONFIGREQUEST__INVALIDFIELDCOUNT, "Invalid number of fields in EMV Config request packet")
             _errorInfo = New Common.ErrorInfo
             _errorInfo.ErrorMessage = "Invalid number of fields in EMV Config request packet"
-            _errorInfo.ErrorNumber = 30301
+            _errorInfo.ErrorNumber = ERRNO_CONFIGREQUEST__INVALIDFIELDCOUNT
         Else
             ' Pick up the response values
             _hwModel = CInt(fieldValues(FLDID_RSP_HWMODEL))

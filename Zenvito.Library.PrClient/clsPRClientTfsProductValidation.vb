@@ -46,7 +46,7 @@ Public Class PRClientTfsProductValidation
             ' 30287 is reported only when the list has no product with this code.
             If Not bFound Then
                 _errorInfo.ErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.Err_InvalidProductCode)
-                _errorInfo.ErrorNumber = 30287
+                _errorInfo.ErrorNumber = ERRNO_TFSVALIDPRODUCT_INVALIDPRODUCTCODE
             Else
                 lRetVal = FUNCTION_RETURN_SUCCESS
             End If
