@@ -285,7 +285,7 @@ Public Class PrClientBarcode
                 ' In Aptos mode at protocol version 27 or more, polling ends after the first
                 ' delivered batch. _scannerStarted stays True, so a later start sends nothing.
                 If _mode = Mode.Aptos Then
-                    If _session.Parameters.lPrProtocolVersion.Version >= 27 Then
+                    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
                         DisposeTimer()  ' Stop scan to POS Aptos
                     End If
                 End If
@@ -307,7 +307,7 @@ Public Class PrClientBarcode
         Dim requestFields() As String
         ' For example, an open-scan at version 27 builds [sessionId, "A" or "K"]. A read, a close,
         ' or any request below version 27 builds [sessionId] only.
-        If requestAction = START_SCANNER AndAlso _session.Parameters.lPrProtocolVersion.Version >= 27 Then
+        If requestAction = START_SCANNER AndAlso _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
             ReDim requestFields(OpenScanRequestCount.FieldCount_v60 - 1)
         Else
             ReDim requestFields(REQUEST_FIELDCOUNT - 1)
@@ -315,7 +315,7 @@ Public Class PrClientBarcode
 
         payload = ""
         requestFields(FLDID_REQ_SESSIONID) = _sessionId
-        If _session.Parameters.lPrProtocolVersion.Version >= 27 Then
+        If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
             If requestAction = START_SCANNER Then
                 If _mode = Mode.Aptos Then
                     requestFields(FLDID_REQ_SCANMODE) = "A" ' aptos send continuously

@@ -335,7 +335,7 @@ errorHandler:
                 lDataEntryType = m_lDataEntry
 
                 'Test the the card is allowed for a fuel purchase.
-                If ((m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < 27) Or (m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And (Not _session.Parameters.bServerSideFuelProcessingEnabled) And (_session.Parameters.lPrProtocolVersion.Version >= 27))) Then
+                If ((m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And _session.Parameters.bServerSideFuelProcessingEnabled And _session.Parameters.lPrProtocolVersion.Version < ProtocolVersion.SupportedVersions.v6_0) Or (m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL And (Not _session.Parameters.bServerSideFuelProcessingEnabled) And (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0))) Then
                     m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.errORITHMS_MISMATCH)
                     m_lErrorCode = ERRNO_FUEL_FUELMISCONFIGURATION
                     iReturnCode = FUNC_FAILURE
@@ -787,7 +787,7 @@ errorHandler:
             clsCSV = New CSVRecord
             strPacket = ""
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 13 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 ReDim astrFields(REQPKT_FLDID_PEDPTID)
                 iFieldCount = CardEnquiryRequestCount.FieldCount_v46
             Else
@@ -836,7 +836,7 @@ errorHandler:
                     astrFields(REQPKT_FLDID_CARDCLASS) = CC_SINGLEPURPOSE
             End Select
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 13 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                 astrFields(REQPKT_FLDID_CARDHOLDERTLV) = _session.GetCardHolderTlvData()
                 If Not _isTopupFinalSale Then
                     astrFields(REQPKT_FLDID_PEDAUTHDATA) = _session.GetPedAuthenticationData()
@@ -885,9 +885,9 @@ errorHandler:
         Try
             iReturnCode = FUNC_FAILURE
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 68 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_1 Then
                 iNoOfFieldsExpected = CardEnquiryResponseCount.FieldCount_v101
-            ElseIf Session.Parameters.lPrProtocolVersion.Version >= 27 Then
+            ElseIf Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
                 iNoOfFieldsExpected = CardEnquiryResponseCount.FieldCount_v60
             Else
                 iNoOfFieldsExpected = CardEnquiryResponseCount.FieldCount_v36
@@ -972,7 +972,7 @@ errorHandler:
                     m_strTrackData = astrFields(RSPPKT_FLDID_TRACKDATA)
 
                     'Get the data entry type of the fuel requirements
-                    If _session.Parameters.lPrProtocolVersion.Version >= 27 _
+                    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 _
                         And m_lCardClass = PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL _
                         And _session.Parameters.bServerSideFuelProcessingEnabled = True Then
 
@@ -996,7 +996,7 @@ errorHandler:
 
                     ' The registration comes in the response only from protocol 68 onward and only
                     ' for swiped cards.
-                    If _session.Parameters.lPrProtocolVersion.Version >= 68 _
+                    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v10_1 _
                       AndAlso m_lDataEntry = PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_SWIPED Then
 
                         m_strRegistration = astrFields(RSPPKT_FLDID_REGNUMBER)

@@ -198,10 +198,10 @@ Public Class PRClientCardToken
             oCSVRecord = New CSVRecord()
 
             'Select the correct field count according to the protocol 
-            If _session.Parameters().lPrProtocolVersion.Version >= 51 Then
+            If _session.Parameters().lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_4 Then
                 numberOfFields = CardtokenRequestFieldCount.FieldCount_v84
 
-            ElseIf _session.Parameters().lPrProtocolVersion.Version >= 24 Then
+            ElseIf _session.Parameters().lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_7 Then
                 numberOfFields = CardtokenRequestFieldCount.FieldCount_v57
 
             Else
@@ -225,14 +225,14 @@ Public Class PRClientCardToken
                     strFieldList(FLD_REQ_ACTION) = ACT_GETMIDDLEDIGITS
             End Select
 
-            If _session.Parameters().lPrProtocolVersion.Version >= 24 Then
+            If _session.Parameters().lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_7 Then
                 strFieldList(FLD_REQ_TLVDATA) = _session.GetCardHolderTlvData
                 strFieldList(FLD_REQ_SERIALNUMBER) = _session.GetpedSerialNumber
                 strFieldList(FLD_REQ_PTID) = _session.GetpedPtid
 
             End If
 
-            If _session.Parameters().lPrProtocolVersion.Version >= 51 Then
+            If _session.Parameters().lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_4 Then
                 ' Sent as the numeric enum value, not its name. Transaction features are always
                 ' "0".
                 strFieldList(FLD_REQ_DATAENTRYMETHOD) = CStr(CInt(dataEntryMethod))

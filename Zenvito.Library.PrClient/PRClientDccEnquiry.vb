@@ -379,13 +379,13 @@ ExitWithError:
 
             ' Version 40 or higher sends 13 fields (ids 0 to 12), 13 or higher sends 12 (0 to 11),
             ' 10 or higher sends 8 (0 to 7), and below that 7 (0 to 6).
-            If _session.Parameters.lPrProtocolVersion.Version >= 40 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 Then
                 fieldCount = DccEnquiryRequestFieldCount.FieldCount_v73
             Else
-                If _session.Parameters.lPrProtocolVersion.Version >= 13 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
                     fieldCount = DccEnquiryRequestFieldCount.FieldCount_v46
                 Else
-                    If _session.Parameters.lPrProtocolVersion.Version >= 10 Then
+                    If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3 Then
                         fieldCount = DccEnquiryRequestFieldCount.FieldCount_v43
                     Else
                         fieldCount = DccEnquiryRequestFieldCount.FieldCount_v36
@@ -460,12 +460,12 @@ ExitWithError:
 
             ' The card scheme id is only sent from version 10, as decimal text. The default of 0
             ' is sent as "0".
-            If (_session.Parameters.lPrProtocolVersion.Version >= 10) Then
+            If (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_3) Then
                 strFields(FLDID_REQ_CARDSCHEMEID) = CStr(m_lCardSchemeId)
             End If
 
             ' We have 3G capable card readers from October of 2016.
-            If _session.Parameters.lPrProtocolVersion.Version >= 13 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_6 Then
 
                 strFields(REQPKT_FLDID_CARDHOLDERTLV) = _session.GetCardHolderTlvData()
                 strFields(REQPKT_FLDID_PEDAUTHDATA) = _session.GetPedAuthenticationData()
@@ -475,7 +475,7 @@ ExitWithError:
             End If
 
             ' Customer present, the default, sends "P". Otherwise it sends "M".
-            If _session.Parameters.lPrProtocolVersion.Version >= 40 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 Then
                 strFields(REQPKT_FLDID_TRANSACTIONMODE) =
                     If(m_bCustomerPresent, "P", "M")
             End If
@@ -511,7 +511,7 @@ ExitWithError:
         Try
             ' The minimum is 11 fields from version 5, which adds extra DCC info at index 10.
             ' Below version 5 it is 10.
-            If _session.Parameters.lPrProtocolVersion.Version >= 5 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8 Then
                 fieldCount = DccEnquiryResponseFieldCount.FieldCount_v38
             Else
                 fieldCount = DccEnquiryResponseFieldCount.FieldCount_v36
@@ -580,17 +580,17 @@ ExitWithError:
 
             ' Each later field is read only from the protocol version that first sends it. Below
             ' that version, the member keeps its earlier value.
-            If (_session.Parameters.lPrProtocolVersion.Version >= 5) Then
+            If (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v3_8) Then
                 m_strExtraDccInfo = strFields(FLDID_RSP_EXTRADCCINFO)
             End If
 
             ' v11
-            If (_session.Parameters.lPrProtocolVersion.Version >= 11) Then
+            If (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_4) Then
                 m_lDCCDisplayOptions = TextUtils.ConvertToInt(strFields(FLDID_RSP_DCCDISPLAYOPTIONS))
             End If
 
             'Dcc Provider. Exchange rate value and DCC provider will live within PayRouter
-            If (_session.Parameters.lPrProtocolVersion.Version >= 39) Then
+            If (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_2) Then
                 m_strDCCProvider = strFields(FLDID_RSP_DCCPROVIDER)
                 m_strMarkupTrailerText = strFields(FLDID_RSP_MARKUPTRAILERTEXT)
                 m_lExchangeRateDisplayDecimals = TextUtils.ConvertToInt(strFields(FLDID_RSP_EXCHANGERATEDISPLAYDECIMALS))

@@ -268,7 +268,7 @@ Public Class PRClientDccPrompt
             Dim clsOutPayload As New Zenvito.Library.Common.CSVRecord()
 
             'get the correct field count Version specific
-            If Me.Session.Parameters.lSmProtocolVersion.Version >= 37 Then
+            If Me.Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_0 Then
 
                 lFieldCount = DccPromptRequestFieldCount.FieldCount_v70
             Else
@@ -307,7 +307,7 @@ Public Class PRClientDccPrompt
             strFields(FLDID_REQ_MARGIN) = m_strMargin
 
             ' The Version >= 37 fields are not present in Version < 37
-            If Me.Session.Parameters.lSmProtocolVersion.Version >= 37 Then
+            If Me.Session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_0 Then
 
                 ' Integer values are sent as their decimal text.
                 strFields(FLDID_REQ_DCCOPTIONS) = m_lDCCDisplayOptions

@@ -304,10 +304,10 @@ Public Class PRClientGiftCardAdmin
             ' These version thresholds size the array and must match the checks below that
             ' fill fields 6 to 10. Writing an index past the chosen size throws. For example,
             ' version 30 gives 9 fields, indices 0 to 8.
-            If _session.Parameters.lPrProtocolVersion.Version >= 48 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_1 Then
                 'Extra fields to support Card Expiry Date
                 fieldCount = GiftcardRequestFieldCount.FieldCount_v81
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= 22 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
                 fieldCount = GiftcardRequestFieldCount.FieldCount_v55
             Else
                 fieldCount = GiftcardRequestFieldCount.FieldCount_v36
@@ -345,14 +345,14 @@ Public Class PRClientGiftCardAdmin
             arrFields(FLDID_REQ_AMOUNT) = lAmount
             arrFields(FLDID_REQ_REFERENCETEXT) = strReferenceText
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 22 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
 
                 arrFields(FLDID_REQ_CARDHOLDERTLVDATA) = _session.GetCardHolderTlvData
                 arrFields(FLDID_REQ_SERIALNUMBER) = _session.GetpedSerialNumber
                 arrFields(FLDID_REQ_PTID) = _session.GetpedPtid
             End If
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 48 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_1 Then
                 arrFields(FLDID_REQ_EXPIRYDATE) = expiryDate
                 ' Requests always send PIN information empty. It is only read back from
                 ' responses.
@@ -391,7 +391,7 @@ Public Class PRClientGiftCardAdmin
             returnValue = FAIL
             csvRecord = New CSVRecord
 
-            If Session.Parameters.lPrProtocolVersion.Version >= 23 Then
+            If Session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                 'Added Pin Information
                 fieldsExpected = GiftcardResponseFieldCount.FieldCount_v56
             Else
@@ -426,7 +426,7 @@ Public Class PRClientGiftCardAdmin
                 _transactionReference = TextUtils.ConvertToInt(arrFields(FLDID_RSP_TRANSACTIONREFERENCE))
                 ' Replies before version 23 have only six fields, so field 6 is read only from
                 ' version 23.
-                If _session.Parameters.lPrProtocolVersion.Version >= 23 Then
+                If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
                     _merchantReferenceNumber = TextUtils.ConvertToInt(arrFields(FLDID_RSP_MERCHANTREFERENCENUMBER))
                 End If
 

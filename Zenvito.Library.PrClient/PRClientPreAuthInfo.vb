@@ -350,7 +350,7 @@ Public Class PRClientPreAuthInfo
             iRetVal = 1
 
             ' Payrouter Protocol version 8.7 supports this packet
-            If Not _session.Parameters.lPrProtocolVersion.Version >= 54 Then
+            If Not _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_7 Then
                 ' Below this protocol version nothing is built and strOutPayload is left as
                 ' the caller passed it.
                 m_strErrorMessage = "Preauth status request not supported for payrouter protocol version less than 8.7"

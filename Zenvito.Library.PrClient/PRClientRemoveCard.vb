@@ -134,7 +134,7 @@ Public Class PRClientRemoveCard
       Dim fCount As Integer
 
       fCount = 0
-      If _session.Parameters.lSmProtocolVersion.Version >= 39 Then
+      If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_2 Then
          fCount = 2
       Else
          fCount = 1
@@ -146,7 +146,7 @@ Public Class PRClientRemoveCard
       payload = ""
 
       astrFields(0) = CStr(_session.Parameters.lSmartManagerReaderIndex)
-      If _session.Parameters.lSmProtocolVersion.Version >= 39 Then
+      If _session.Parameters.lSmProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_2 Then
          If _session.RemoveCardStatus Then
             astrFields(1) = _session.Parameters.RemoveCardTransErrorMessage
          Else

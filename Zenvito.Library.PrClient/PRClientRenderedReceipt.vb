@@ -85,9 +85,9 @@ Public Class PRClientRenderedReceipt
          BuildPacket = 1
 
          datapkt = New CSVRecord
-         If _session.Parameters.lPrProtocolVersion.Version >= 23 Then
+         If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
             fCount = RequestFieldCount.FieldCount_v56
-         ElseIf _session.Parameters.lPrProtocolVersion.Version >= 21 Then
+         ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_4 Then
             fCount = RequestFieldCount.FieldCount_v54
          Else
             fCount = RequestFieldCount.FieldCount_v36
@@ -95,10 +95,10 @@ Public Class PRClientRenderedReceipt
 
          ReDim strary(fCount)
          strary(FLDID_REQ_TRANSREFNO) = CStr(transRefNo)
-         If _session.Parameters.lPrProtocolVersion.Version >= 21 Then
+         If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_4 Then
             strary(FLDID_REQ_UNIQUECLIENTREFERENCE) = uniqueClientReference
          End If
-         If _session.Parameters.lPrProtocolVersion.Version >= 23 Then
+         If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_6 Then
             ' The bitmap is sent as decimal text, for example "5".
             strary(FLDID_REQ_BITMAP) = CStr(rdBitmap)
          End If

@@ -953,16 +953,16 @@ Public Class PRClientReport
             '	N.B. The report payload is very variable in length.
 
             ' 2.1.0 19/07/05 L19 - introduced a constant rather than just hard-coding the check on version
-            If _session.Parameters.lPrProtocolVersion.Version >= 58 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v9_1 Then
                 ' The version thresholds 58, 53, 37 and 22 choose how many fields go into the
                 ' request. A new threshold needs both a new ReportRequestFieldCount member and a
                 ' matching guarded write below.
                 fieldCount = ReportRequestFieldCount.FieldCount_v91
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= 53 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_6 Then
                 fieldCount = ReportRequestFieldCount.FieldCount_v86
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= 37 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_0 Then
                 fieldCount = ReportRequestFieldCount.FieldCount_v70
-            ElseIf _session.Parameters.lPrProtocolVersion.Version >= 22 Then
+            ElseIf _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
                 fieldCount = ReportRequestFieldCount.FieldCount_v55
             Else
                 fieldCount = ReportRequestFieldCount.FieldCount_v36
@@ -1078,7 +1078,7 @@ Public Class PRClientReport
             End If
 
             ' 2.1.0 02/08/05 L83 - Add SC-GUI Loyalty Data to Repeat Online/Offline Auth Request 
-            If _session.Parameters.lPrProtocolVersion.Version >= 22 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v5_5 Then
                 ' CardHolder TLV data
                 strFields(26) = _session.GetCardHolderTlvData()
                 ' Indexes 26 to 28 exist only when at least 29 slots were allocated, which is what
@@ -1090,14 +1090,14 @@ Public Class PRClientReport
 
 
             ' Set the value of AdditionalConstraints
-            If _session.Parameters.lPrProtocolVersion.Version >= 37 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_0 Then
                 ' Index 29 fits only in the 30-or-more field packets chosen for version 37 and
                 ' later.
                 strFields(29) = _additionalConstraints
             End If
 
             ' Set the value of TransactionIdentifier
-            If _session.Parameters.lPrProtocolVersion.Version >= 53 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_6 Then
                 ' Index 30 fits only in the 31-or-more field packets chosen for version 53 and
                 ' later.
                 strFields(30) = _transactionIdentifier

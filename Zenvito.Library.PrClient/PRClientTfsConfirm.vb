@@ -230,7 +230,7 @@ Public Class PRClientTfsConfirm
             lReturnCode = COMMS_FAILURE
             Dim oCsvRecord As New CSVRecord
 
-            If _session.Parameters.lPrProtocolVersion.Version >= 16 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9 Then
                 iFieldCount = RequestFieldCount.FieldCount_v49
             Else
                 iFieldCount = RequestFieldCount.FieldCount_v48
@@ -250,7 +250,7 @@ Public Class PRClientTfsConfirm
 
             ' This must use the same version test as the count above. With the 3-field layout the
             ' array only reaches index 3, so writing index 4 would throw.
-            If (_session.Parameters.lPrProtocolVersion.Version >= 16) Then
+            If (_session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v4_9) Then
                 ' Numbers are stored as text in the string array, so a reference of 1234 becomes
                 ' "1234". The provider is sent as its enum number.
                 fieldArray(FLDID_REQ_TRANSACTIONREFERENCE) = m_lTransactionReference

@@ -97,7 +97,7 @@ Public Class PRClientTfsProductInfo
             _vatRateList = payLoadFields(2)
             ' At protocol 40 or higher the reply must carry a fourth field, but the count check
             ' above only ensures three.
-            If _session.Parameters.lPrProtocolVersion.Version >= 40 Then
+            If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v7_3 Then
                 _productCategoryList = payLoadFields(3)
             End If
 
