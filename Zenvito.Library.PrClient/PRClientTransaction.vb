@@ -72,7 +72,7 @@ Public Class PRClientTransaction
         Dim lPayRouterStandin As Long
         Dim oPayLoadPacket As TPRPayLoadPacket
         Dim oOfflineStatus As TPROfflineStatus
-        Dim sCurrentBatch As PRClientBatchNumber = New PRClientBatchNumber
+        Dim oBatchNumber As PRClientBatchNumber = New PRClientBatchNumber
 
         Try
             lReturnValue = RETURNCODE_FAILED
@@ -132,7 +132,7 @@ Public Class PRClientTransaction
                 'If petrol auth
             ElseIf (oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And Not _session.Parameters.bServerSideFuelProcessingEnabled Then
                 'Set client batch number
-                oTxInfo.ClientBatchNumber = sCurrentBatch.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
+                oTxInfo.ClientBatchNumber = oBatchNumber.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
                 ' Petrol cards are routed before the general offline check. They never reach
                 ' AuthOfflineTransaction from this method directly; PetrolAuthTransaction makes
                 ' its own offline decision.
@@ -141,13 +141,13 @@ Public Class PRClientTransaction
                 'If petrol auth - Dalratix way
             ElseIf (oTxInfo.lCardClass = PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL) And _session.Parameters.bServerSideFuelProcessingEnabled Then
                 'Set client batch number
-                oTxInfo.ClientBatchNumber = sCurrentBatch.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
+                oTxInfo.ClientBatchNumber = oBatchNumber.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
                 lReturnValue = PetrolServerAuthTransaction(oTxInfo)
 
                 ' Check if in offline mode, and do offline transaction if bypassing standin
             ElseIf (_session.InOfflineMode()) Then
                 'Set client batch number
-                oTxInfo.ClientBatchNumber = sCurrentBatch.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
+                oTxInfo.ClientBatchNumber = oBatchNumber.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
                 lReturnValue = AuthOfflineTransaction(oTxInfo)
 
             Else
@@ -161,7 +161,7 @@ Public Class PRClientTransaction
                 End If
 
                 'Set client batch number
-                oTxInfo.ClientBatchNumber = sCurrentBatch.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
+                oTxInfo.ClientBatchNumber = oBatchNumber.GetClientBatchNumber(_session.Parameters.strConfigFileLocation)
 
                 If oPayLoadPacket.BuildPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPAYLOADPACKET_PT_AUTHREQUEST, oTxInfo, strPayloadPacket, Nothing) <> RETURNCODE_SUCCEEDED Then
                     m_strErrorMessage = oPayLoadPacket.strErrorMessage
