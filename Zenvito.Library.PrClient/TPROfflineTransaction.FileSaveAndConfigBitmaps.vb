@@ -243,7 +243,7 @@ Partial Friend Class TPROfflineTransaction
         Dim lScheme As Integer
         Dim lEntryMode As Integer
         Dim lTransMode As Integer
-        Dim lContinueSearching As Boolean
+        Dim bFound As Boolean
 
         Try
 
@@ -278,7 +278,7 @@ Partial Friend Class TPROfflineTransaction
             End If
 
             ' find the first scheme-entrymode-transmode combination that matches
-            lContinueSearching = False
+            bFound = False
             lCounter = 0
             lCount = oCardConfig.GetRecordCount(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS)
             lEntryMode = GetDataEntryBitmapValue(oTxInfo.lDataEntry)
@@ -287,14 +287,14 @@ Partial Friend Class TPROfflineTransaction
             ' mode and transaction mode, so record order in the configuration matters and later
             ' matches are ignored. A scheme name of "*" matches any scheme, and scheme names are
             ' compared without regard to case.
-            While (Not lContinueSearching And lCounter < lCount)
+            While (Not bFound And lCounter < lCount)
 
                 If (VB6Wrapper.UCase(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_SCHEMENAME, lCounter)) = VB6Wrapper.UCase(oTxInfo.strScheme) Or
                     oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_SCHEMENAME, lCounter) = "*") And
                    (TextUtils.ConvertToInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_DATAENTRYBITMAP, lCounter)) And lEntryMode) <> 0 And
                    (TextUtils.ConvertToInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_TRANSMODEBITMAP, lCounter)) And lTransMode) <> 0 Then
 
-                    lContinueSearching = True
+                    bFound = True
                 Else
                     lCounter = lCounter + 1
                 End If
@@ -303,7 +303,7 @@ Partial Friend Class TPROfflineTransaction
 
             ' If no record matches, the bitmap holds only the card-type bits set above. That still
             ' counts as success.
-            If lContinueSearching Then
+            If bFound Then
 
                 lScheme = CInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_EXTRAFIELDS, lCounter))
 
