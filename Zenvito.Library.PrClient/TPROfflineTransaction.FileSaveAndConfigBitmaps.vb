@@ -240,7 +240,7 @@ Partial Friend Class TPROfflineTransaction
 
         Dim lCount As Integer
         Dim lCounter As Integer
-        Dim lScheme As Integer
+        Dim lConfigBitmap As Integer
         Dim lEntryMode As Integer
         Dim lTransMode As Integer
         Dim bFound As Boolean
@@ -258,14 +258,14 @@ Partial Friend Class TPROfflineTransaction
             If oTxInfo.lDataEntry = 0 Then
                 ' CInt throws on text that is not numeric. The catch block then turns this into
                 ' failure 1 with error code 30000.
-                lScheme = CInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CARDTYPE, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_CHECKSBITMAP, 0))
-                If (lScheme And 2) <> 0 Then
+                lConfigBitmap = CInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_CARDTYPE, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_CHECKSBITMAP, 0))
+                If (lConfigBitmap And 2) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 2
                 End If
-                If (lScheme And 4) <> 0 Then
+                If (lConfigBitmap And 4) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 32
                 End If
-                If (lScheme And 16) <> 0 Then
+                If (lConfigBitmap And 16) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 8
                 End If
 
@@ -305,48 +305,48 @@ Partial Friend Class TPROfflineTransaction
             ' counts as success.
             If bFound Then
 
-                lScheme = CInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_EXTRAFIELDS, lCounter))
+                lConfigBitmap = CInt(oCardConfig.GetFieldValue(TPRCardConfiguration.OFFLINECARDCONFIG_TABLES.OCFG_TBL_EXTRAFIELDS, TPRCardConfiguration.OFFLINECARDCONFIG_FIELDS.OCFG_FLD_EXTRAFIELDS, lCounter))
 
                 ' In each group the lower configuration bit wins when both are set. For example,
                 ' an extra-fields value of 3 gives only 256. Configuration bits 64, 128 and 16384
                 ' are never read.
-                If (lScheme And 1) <> 0 Then
+                If (lConfigBitmap And 1) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 256
-                ElseIf (lScheme And 2) <> 0 Then
+                ElseIf (lConfigBitmap And 2) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 512
                 End If
 
-                If (lScheme And 4) <> 0 Then
+                If (lConfigBitmap And 4) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 1024
-                ElseIf (lScheme And 8) <> 0 Then
+                ElseIf (lConfigBitmap And 8) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 2048
-                ElseIf (lScheme And 16) <> 0 Then
+                ElseIf (lConfigBitmap And 16) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 4096
-                ElseIf (lScheme And 32) <> 0 Then
+                ElseIf (lConfigBitmap And 32) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 8192
                 End If
 
-                If (lScheme And 256) <> 0 Then
+                If (lConfigBitmap And 256) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 16384
-                ElseIf (lScheme And 512) <> 0 Then
+                ElseIf (lConfigBitmap And 512) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 32768
                 End If
 
-                If (lScheme And 1024) <> 0 Then
+                If (lConfigBitmap And 1024) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 65536
-                ElseIf (lScheme And 2048) <> 0 Then
+                ElseIf (lConfigBitmap And 2048) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 131072
                 End If
 
-                If (lScheme And 4096) <> 0 Then
+                If (lConfigBitmap And 4096) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 262144
-                ElseIf (lScheme And 8192) <> 0 Then
+                ElseIf (lConfigBitmap And 8192) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 524288
                 End If
 
-                If (lScheme And 32768) <> 0 Then
+                If (lConfigBitmap And 32768) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 2097152
-                ElseIf (lScheme And 65536) <> 0 Then
+                ElseIf (lConfigBitmap And 65536) <> 0 Then
                     lDataFieldsBitmap = lDataFieldsBitmap Or 4194304
                 End If
 
