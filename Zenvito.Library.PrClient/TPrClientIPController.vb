@@ -15,7 +15,7 @@ Friend Class TPrClientIPController
   Private m_strFifthIP As String = ""
   Private m_strSixthIP As String = ""
   Private m_strSeventhIP As String = ""
-  Private m_strEightIP As String = ""
+  Private m_strEighthIP As String = ""
   Private m_strNinthIP As String = ""
   Private m_strTenthIP As String = ""
   Private m_lFirstPort As Integer
@@ -25,7 +25,7 @@ Friend Class TPrClientIPController
   Private m_lFifthPort As Integer
   Private m_lSixthPort As Integer
   Private m_lSeventhPort As Integer
-  Private m_lEightPort As Integer
+  Private m_lEighthPort As Integer
   Private m_lNinthPort As Integer
   Private m_lTenthPort As Integer
   Private m_bIPFallbackEnabled As Boolean
@@ -71,7 +71,7 @@ Friend Class TPrClientIPController
         m_strFifthIP = parameters.strIPAddress5
         m_strSixthIP = parameters.strIPAddress6
         m_strSeventhIP = parameters.strIPAddress7
-        m_strEightIP = parameters.strIPAddress8
+        m_strEighthIP = parameters.strIPAddress8
         m_strNinthIP = parameters.strIPAddress9
         m_strTenthIP = parameters.strIPAddress10
         m_lFirstPort = parameters.lPort1
@@ -81,7 +81,7 @@ Friend Class TPrClientIPController
         m_lFifthPort = parameters.lPort5
         m_lSixthPort = parameters.lPort6
         m_lSeventhPort = parameters.lPort7
-        m_lEightPort = parameters.lPort8
+        m_lEighthPort = parameters.lPort8
         m_lNinthPort = parameters.lPort9
         m_lTenthPort = parameters.lPort10
         m_strConfigFileLoc = strConfigFileLoc
@@ -123,9 +123,9 @@ Friend Class TPrClientIPController
           m_lSeventhPort = m_lFirstPort
         End If
 
-        If m_strEightIP = "" Then
-          m_strEightIP = m_strFirstIP
-          m_lEightPort = m_lFirstPort
+        If m_strEighthIP = "" Then
+          m_strEighthIP = m_strFirstIP
+          m_lEighthPort = m_lFirstPort
         End If
 
         If m_strNinthIP = "" Then
@@ -217,7 +217,7 @@ Friend Class TPrClientIPController
         m_strFifthIP = ""
         m_strSixthIP = ""
         m_strSeventhIP = ""
-        m_strEightIP = ""
+        m_strEighthIP = ""
         m_strNinthIP = ""
         m_strTenthIP = ""
         m_lFirstPort = 0
@@ -227,7 +227,7 @@ Friend Class TPrClientIPController
         m_lFifthPort = 0
         m_lSixthPort = 0
         m_lSeventhPort = 0
-        m_lEightPort = 0
+        m_lEighthPort = 0
         m_lNinthPort = 0
         m_lTenthPort = 0
         m_strIPAddressInUse = ""
@@ -305,7 +305,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress4 = m_strFifthIP
             oConnInfo.strIPAddress5 = m_strSixthIP
             oConnInfo.strIPAddress6 = m_strSeventhIP
-            oConnInfo.strIPAddress7 = m_strEightIP
+            oConnInfo.strIPAddress7 = m_strEighthIP
             oConnInfo.strIPAddress8 = m_strNinthIP
             oConnInfo.strIPAddress9 = m_strTenthIP
             oConnInfo.strIPAddress10 = m_strFirstIP
@@ -316,7 +316,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo4 = m_lFifthPort
             oConnInfo.lIPPortNo5 = m_lSixthPort
             oConnInfo.lIPPortNo6 = m_lSeventhPort
-            oConnInfo.lIPPortNo7 = m_lEightPort
+            oConnInfo.lIPPortNo7 = m_lEighthPort
             oConnInfo.lIPPortNo8 = m_lNinthPort
             oConnInfo.lIPPortNo9 = m_lTenthPort
             oConnInfo.lIPPortNo10 = m_lFirstPort
@@ -326,7 +326,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress3 = m_strFifthIP
             oConnInfo.strIPAddress4 = m_strSixthIP
             oConnInfo.strIPAddress5 = m_strSeventhIP
-            oConnInfo.strIPAddress6 = m_strEightIP
+            oConnInfo.strIPAddress6 = m_strEighthIP
             oConnInfo.strIPAddress7 = m_strNinthIP
             oConnInfo.strIPAddress8 = m_strTenthIP
             oConnInfo.strIPAddress9 = m_strFirstIP
@@ -337,7 +337,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo3 = m_lFifthPort
             oConnInfo.lIPPortNo4 = m_lSixthPort
             oConnInfo.lIPPortNo5 = m_lSeventhPort
-            oConnInfo.lIPPortNo6 = m_lEightPort
+            oConnInfo.lIPPortNo6 = m_lEighthPort
             oConnInfo.lIPPortNo7 = m_lNinthPort
             oConnInfo.lIPPortNo8 = m_lTenthPort
             oConnInfo.lIPPortNo9 = m_lFirstPort
@@ -347,7 +347,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress2 = m_strFifthIP
             oConnInfo.strIPAddress3 = m_strSixthIP
             oConnInfo.strIPAddress4 = m_strSeventhIP
-            oConnInfo.strIPAddress5 = m_strEightIP
+            oConnInfo.strIPAddress5 = m_strEighthIP
             oConnInfo.strIPAddress6 = m_strNinthIP
             oConnInfo.strIPAddress7 = m_strTenthIP
             oConnInfo.strIPAddress8 = m_strFirstIP
@@ -358,7 +358,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo2 = m_lFifthPort
             oConnInfo.lIPPortNo3 = m_lSixthPort
             oConnInfo.lIPPortNo4 = m_lSeventhPort
-            oConnInfo.lIPPortNo5 = m_lEightPort
+            oConnInfo.lIPPortNo5 = m_lEighthPort
             oConnInfo.lIPPortNo6 = m_lNinthPort
             oConnInfo.lIPPortNo7 = m_lTenthPort
             oConnInfo.lIPPortNo8 = m_lFirstPort
@@ -368,7 +368,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress1 = m_strFifthIP
             oConnInfo.strIPAddress2 = m_strSixthIP
             oConnInfo.strIPAddress3 = m_strSeventhIP
-            oConnInfo.strIPAddress4 = m_strEightIP
+            oConnInfo.strIPAddress4 = m_strEighthIP
             oConnInfo.strIPAddress5 = m_strNinthIP
             oConnInfo.strIPAddress6 = m_strTenthIP
             oConnInfo.strIPAddress7 = m_strFirstIP
@@ -379,7 +379,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo1 = m_lFifthPort
             oConnInfo.lIPPortNo2 = m_lSixthPort
             oConnInfo.lIPPortNo3 = m_lSeventhPort
-            oConnInfo.lIPPortNo4 = m_lEightPort
+            oConnInfo.lIPPortNo4 = m_lEighthPort
             oConnInfo.lIPPortNo5 = m_lNinthPort
             oConnInfo.lIPPortNo6 = m_lTenthPort
             oConnInfo.lIPPortNo7 = m_lFirstPort
@@ -389,7 +389,7 @@ Friend Class TPrClientIPController
           Case m_strSixthIP
             oConnInfo.strIPAddress1 = m_strSixthIP
             oConnInfo.strIPAddress2 = m_strSeventhIP
-            oConnInfo.strIPAddress3 = m_strEightIP
+            oConnInfo.strIPAddress3 = m_strEighthIP
             oConnInfo.strIPAddress4 = m_strNinthIP
             oConnInfo.strIPAddress5 = m_strTenthIP
             oConnInfo.strIPAddress6 = m_strFirstIP
@@ -400,7 +400,7 @@ Friend Class TPrClientIPController
 
             oConnInfo.lIPPortNo1 = m_lSixthPort
             oConnInfo.lIPPortNo2 = m_lSeventhPort
-            oConnInfo.lIPPortNo3 = m_lEightPort
+            oConnInfo.lIPPortNo3 = m_lEighthPort
             oConnInfo.lIPPortNo4 = m_lNinthPort
             oConnInfo.lIPPortNo5 = m_lTenthPort
             oConnInfo.lIPPortNo6 = m_lFirstPort
@@ -410,7 +410,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo10 = m_lFifthPort
           Case m_strSeventhIP
             oConnInfo.strIPAddress1 = m_strSeventhIP
-            oConnInfo.strIPAddress2 = m_strEightIP
+            oConnInfo.strIPAddress2 = m_strEighthIP
             oConnInfo.strIPAddress3 = m_strNinthIP
             oConnInfo.strIPAddress4 = m_strTenthIP
             oConnInfo.strIPAddress5 = m_strFirstIP
@@ -421,7 +421,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress10 = m_strSixthIP
 
             oConnInfo.lIPPortNo1 = m_lSeventhPort
-            oConnInfo.lIPPortNo2 = m_lEightPort
+            oConnInfo.lIPPortNo2 = m_lEighthPort
             oConnInfo.lIPPortNo3 = m_lNinthPort
             oConnInfo.lIPPortNo4 = m_lTenthPort
             oConnInfo.lIPPortNo5 = m_lFirstPort
@@ -430,8 +430,8 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo8 = m_lFourthPort
             oConnInfo.lIPPortNo9 = m_lFifthPort
             oConnInfo.lIPPortNo10 = m_lSixthPort
-          Case m_strEightIP
-            oConnInfo.strIPAddress1 = m_strEightIP
+          Case m_strEighthIP
+            oConnInfo.strIPAddress1 = m_strEighthIP
             oConnInfo.strIPAddress2 = m_strNinthIP
             oConnInfo.strIPAddress3 = m_strTenthIP
             oConnInfo.strIPAddress4 = m_strFirstIP
@@ -442,7 +442,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress9 = m_strSixthIP
             oConnInfo.strIPAddress10 = m_strSeventhIP
 
-            oConnInfo.lIPPortNo1 = m_lEightPort
+            oConnInfo.lIPPortNo1 = m_lEighthPort
             oConnInfo.lIPPortNo2 = m_lNinthPort
             oConnInfo.lIPPortNo3 = m_lTenthPort
             oConnInfo.lIPPortNo4 = m_lFirstPort
@@ -462,7 +462,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress7 = m_strFifthIP
             oConnInfo.strIPAddress8 = m_strSixthIP
             oConnInfo.strIPAddress9 = m_strSeventhIP
-            oConnInfo.strIPAddress10 = m_strEightIP
+            oConnInfo.strIPAddress10 = m_strEighthIP
 
             oConnInfo.lIPPortNo1 = m_lNinthPort
             oConnInfo.lIPPortNo2 = m_lTenthPort
@@ -473,7 +473,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo7 = m_lFifthPort
             oConnInfo.lIPPortNo8 = m_lSixthPort
             oConnInfo.lIPPortNo9 = m_lSeventhPort
-            oConnInfo.lIPPortNo10 = m_lEightPort
+            oConnInfo.lIPPortNo10 = m_lEighthPort
           Case m_strTenthIP
             oConnInfo.strIPAddress1 = m_strTenthIP
             oConnInfo.strIPAddress2 = m_strFirstIP
@@ -483,7 +483,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress6 = m_strFifthIP
             oConnInfo.strIPAddress7 = m_strSixthIP
             oConnInfo.strIPAddress8 = m_strSeventhIP
-            oConnInfo.strIPAddress9 = m_strEightIP
+            oConnInfo.strIPAddress9 = m_strEighthIP
             oConnInfo.strIPAddress10 = m_strNinthIP
 
             oConnInfo.lIPPortNo1 = m_lTenthPort
@@ -494,7 +494,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo6 = m_lFifthPort
             oConnInfo.lIPPortNo7 = m_lSixthPort
             oConnInfo.lIPPortNo8 = m_lSeventhPort
-            oConnInfo.lIPPortNo9 = m_lEightPort
+            oConnInfo.lIPPortNo9 = m_lEighthPort
             oConnInfo.lIPPortNo10 = m_lNinthPort
           Case Else
             ' The current fallback IP is not one of the alternate addresses
@@ -506,7 +506,7 @@ Friend Class TPrClientIPController
             oConnInfo.strIPAddress5 = m_strFifthIP
             oConnInfo.strIPAddress6 = m_strSixthIP
             oConnInfo.strIPAddress7 = m_strSeventhIP
-            oConnInfo.strIPAddress8 = m_strEightIP
+            oConnInfo.strIPAddress8 = m_strEighthIP
             oConnInfo.strIPAddress9 = m_strNinthIP
             oConnInfo.strIPAddress10 = m_strTenthIP
             oConnInfo.lIPPortNo1 = m_lFirstPort
@@ -516,7 +516,7 @@ Friend Class TPrClientIPController
             oConnInfo.lIPPortNo5 = m_lFifthPort
             oConnInfo.lIPPortNo6 = m_lSixthPort
             oConnInfo.lIPPortNo7 = m_lSeventhPort
-            oConnInfo.lIPPortNo8 = m_lEightPort
+            oConnInfo.lIPPortNo8 = m_lEighthPort
             oConnInfo.lIPPortNo9 = m_lNinthPort
             oConnInfo.lIPPortNo10 = m_lTenthPort
             ' Reset to default values
@@ -532,7 +532,7 @@ Friend Class TPrClientIPController
         oConnInfo.strIPAddress5 = m_strFifthIP
         oConnInfo.strIPAddress6 = m_strSixthIP
         oConnInfo.strIPAddress7 = m_strSeventhIP
-        oConnInfo.strIPAddress8 = m_strEightIP
+        oConnInfo.strIPAddress8 = m_strEighthIP
         oConnInfo.strIPAddress9 = m_strNinthIP
         oConnInfo.strIPAddress10 = m_strTenthIP
 
@@ -543,7 +543,7 @@ Friend Class TPrClientIPController
         oConnInfo.lIPPortNo5 = m_lFifthPort
         oConnInfo.lIPPortNo6 = m_lSixthPort
         oConnInfo.lIPPortNo7 = m_lSeventhPort
-        oConnInfo.lIPPortNo8 = m_lEightPort
+        oConnInfo.lIPPortNo8 = m_lEighthPort
         oConnInfo.lIPPortNo9 = m_lNinthPort
         oConnInfo.lIPPortNo10 = m_lTenthPort
         ' Reset to default values
