@@ -51,12 +51,12 @@ Class TPRTransactionFile
                 lTransactionOpenFileHandle = oFile.OpenFile(strFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.OpenForRead, 5)
                 If lTransactionOpenFileHandle <= 0 Then
                     m_strErrorMessage = "Failed opening transaction file " & strFileLocation & "PrClientOfflineTrans.csv " & oFile.ErrorInformation.ErrorMessage
-                    m_lErrorCode = 30113
+                    m_lErrorCode = ERRNO_TRANSFILE_FAILOPENFILE
                     bError = True
                 Else
                     If oFile.ReadLineFromFile(lTransactionOpenFileHandle, strRecord) <> 0 Then
                         m_strErrorMessage = "Failed reading transaction file header record"
-                        m_lErrorCode = 30114
+                        m_lErrorCode = ERRNO_TRANSFILE_FAILREADHEADER
                         bError = True
                     Else
 
@@ -74,12 +74,12 @@ Class TPRTransactionFile
                 lTemporaryOpenFileHandle = oFile.OpenFile(strFileLocation & FILENAME_TEMPORARY, FileSystem.OpenFileMode.OpenForAppend, 5)
                 If lTemporaryOpenFileHandle <= 0 Then
                     m_strErrorMessage = "Failed opening temporary transaction file"
-                    m_lErrorCode = 30115
+                    m_lErrorCode = ERRNO_TRANSFILE_FAILOPENTMPFILE
                     bError = True
                 Else
                     If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strNewHeaderRecord) <> 0 Then
                         m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strNewHeaderRecord
-                        m_lErrorCode = 30116
+                        m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                         bError = True
                     Else
 
@@ -88,13 +88,13 @@ Class TPRTransactionFile
                             For lCt = 1 To lTransactionCount
                                 If oFile.ReadLineFromFile(lTransactionOpenFileHandle, strRecord) <> 0 Then
                                     m_strErrorMessage = "Failed reading data from file " & strFileLocation & FILENAME_TRANSACTION
-                                    m_lErrorCode = 30117
+                                    m_lErrorCode = ERRNO_TRANSFILE_READDATAFILE
                                     bError = True
                                     Exit For
                                 End If
                                 If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strRecord) <> 0 Then
                                     m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strRecord
-                                    m_lErrorCode = 30116
+                                    m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                     bError = True
                                     Exit For
                                 End If
@@ -106,7 +106,7 @@ Class TPRTransactionFile
                                 strRecord = ""
                                 If oAes.Encrypt(Aes.AesEncrytionType.AesEncryptAsBase64String, AES_KEY, AES_VECTOR, strTransactionRecord, strRecord) <> 0 Then
                                     m_strErrorMessage = "Failed encrypting transaction record " & strTransactionRecord
-                                    m_lErrorCode = 30118
+                                    m_lErrorCode = ERRNO_TRANSFILE_ENCRYPTTRANS
                                     bError = True
                                 End If
                             Else
@@ -116,12 +116,12 @@ Class TPRTransactionFile
                             If bError = False Then
                                 If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strRecord) <> 0 Then
                                     m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strRecord
-                                    m_lErrorCode = 30116
+                                    m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                     bError = True
                                 Else
                                     If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strNewTransactionCountRecord) <> 0 Then
                                         m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strNewTransactionCountRecord
-                                        m_lErrorCode = 30116
+                                        m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                         bError = True
                                     End If
                                 End If
@@ -142,12 +142,12 @@ Class TPRTransactionFile
             If bError = False Then
                 If oFile.CopyFile(strFileLocation & FILENAME_TEMPORARY, strFileLocation & FILENAME_TRANSACTION, 5) <> 0 Then
                     m_strErrorMessage = "Failed copying temporary file to transaction file : " & strFileLocation & "PrClientOfflineTrans.tmp -> " & strFileLocation & FILENAME_TRANSACTION
-                    m_lErrorCode = 30119
+                    m_lErrorCode = ERRNO_TRANSFILE_COPYTMPTOTRANS
                 Else
                     If bBackupFile = True Then
                         If oFile.CopyFile(strFileLocation & FILENAME_TRANSACTION, strBackupFileLocation & FILENAME_TRANSACTION, 5) <> 0 Then
                             m_strErrorMessage = "Failed copying transactiuon file to backup location : " & strFileLocation & "PrClientOfflineTrans.csv -> " & strBackupFileLocation & FILENAME_TRANSACTION
-                            m_lErrorCode = 30120
+                            m_lErrorCode = ERRNO_TRANSFILE_COPYTRANSTOBACKUP
                         Else
                             lReturnValue = 0
                         End If
@@ -208,12 +208,12 @@ Class TPRTransactionFile
             lTransactionOpenFileHandle = oFile.OpenFile(strFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.OpenForRead, 5)
             If lTransactionOpenFileHandle <= 0 Then
                 m_strErrorMessage = "Failed opening transaction file " & strFileLocation & FILENAME_TRANSACTION & oFile.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30113
+                m_lErrorCode = ERRNO_TRANSFILE_FAILOPENFILE
                 bError = True
             Else
                 If oFile.ReadLineFromFile(lTransactionOpenFileHandle, strRecord) <> 0 Then
                     m_strErrorMessage = "Failed reading transaction file header record"
-                    m_lErrorCode = 30114
+                    m_lErrorCode = ERRNO_TRANSFILE_FAILREADHEADER
                     bError = True
                 Else
 
@@ -224,12 +224,12 @@ Class TPRTransactionFile
                     lTemporaryOpenFileHandle = oFile.OpenFile(strFileLocation & FILENAME_TEMPORARY, FileSystem.OpenFileMode.OpenForAppend, 5)
                     If lTemporaryOpenFileHandle <= 0 Then
                         m_strErrorMessage = "Failed opening transaction file " & strFileLocation & FILENAME_TEMPORARY & oFile.ErrorInformation.ErrorMessage
-                        m_lErrorCode = 30113
+                        m_lErrorCode = ERRNO_TRANSFILE_FAILOPENFILE
                         bError = True
                     Else
                         If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strNewHeaderRecord) <> 0 Then
                             m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strNewHeaderRecord
-                            m_lErrorCode = 30116
+                            m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                             bError = True
                         Else
 
@@ -241,14 +241,14 @@ Class TPRTransactionFile
                             Do While lCurrLine <= lTransactionCount And bError = False
                                 If oFile.ReadLineFromFile(lTransactionOpenFileHandle, strRecord) <> 0 Then
                                     m_strErrorMessage = "Failed reading data from file " & strFileLocation & FILENAME_TRANSACTION
-                                    m_lErrorCode = 30117
+                                    m_lErrorCode = ERRNO_TRANSFILE_READDATAFILE
                                     bError = True
                                 Else
                                     If lSearchEntryIndex < lNoTransactionsToDelete Then
                                         If lTransactionLocIds(lSearchEntryIndex) <> lCurrLine Then
                                             If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strRecord) <> 0 Then
                                                 m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strRecord
-                                                m_lErrorCode = 30116
+                                                m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                                 bError = True
                                             End If
                                         Else
@@ -257,7 +257,7 @@ Class TPRTransactionFile
                                     Else
                                         If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strRecord) <> 0 Then
                                             m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strRecord
-                                            m_lErrorCode = 30116
+                                            m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                             bError = True
                                         End If
                                     End If
@@ -268,7 +268,7 @@ Class TPRTransactionFile
                             If bError = False Then
                                 If oFile.WriteLineToFile(lTemporaryOpenFileHandle, strNewTransactionCountRecord) <> 0 Then
                                     m_strErrorMessage = "Failed writing data to file " & strFileLocation & "PrClientOfflineTrans.tmp " & strRecord
-                                    m_lErrorCode = 30116
+                                    m_lErrorCode = ERRNO_TRANSFILE_WRITEDATAFILE
                                     bError = True
                                 End If
                             End If
@@ -288,12 +288,12 @@ Class TPRTransactionFile
             If bError = False Then
                 If oFile.CopyFile(strFileLocation & FILENAME_TEMPORARY, strFileLocation & FILENAME_TRANSACTION, 5) <> 0 Then
                     m_strErrorMessage = "Failed copying temporary file to transaction file : " & strFileLocation & "PrClientOfflineTrans.tmp -> " & strFileLocation & FILENAME_TRANSACTION
-                    m_lErrorCode = 30119
+                    m_lErrorCode = ERRNO_TRANSFILE_COPYTMPTOTRANS
                 Else
                     If bBackupFile = True Then
                         If oFile.CopyFile(strFileLocation & FILENAME_TRANSACTION, strBackupFileLocation & FILENAME_TRANSACTION, 5) <> 0 Then
                             m_strErrorMessage = "Failed copying transactiuon file to backup location : " & strFileLocation & "PrClientOfflineTrans.csv -> " & strBackupFileLocation & FILENAME_TRANSACTION
-                            m_lErrorCode = 30120
+                            m_lErrorCode = ERRNO_TRANSFILE_COPYTRANSTOBACKUP
                         Else
                             lReturnValue = 0
                         End If
@@ -340,14 +340,14 @@ Class TPRTransactionFile
             m_lFileHandle = m_oFile.OpenFile(strFileLocation & FILENAME_TRANSACTION, FileSystem.OpenFileMode.OpenForRead, 5)
             If m_lFileHandle <= 0 Then
                 m_strErrorMessage = "Failed opening transaction file " & m_oFile.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30113
+                m_lErrorCode = ERRNO_TRANSFILE_FAILOPENFILE
                 Exit Function
             End If
 
             If bReadHeaderRecord = True Then
                 If m_oFile.ReadLineFromFile(m_lFileHandle, strRecord) <> 0 Then
                     m_strErrorMessage = "Failed reading data from file " & strFileLocation & "PrClientOfflineTrans.csv " & m_oFile.ErrorInformation.ErrorMessage
-                    m_lErrorCode = 30117
+                    m_lErrorCode = ERRNO_TRANSFILE_READDATAFILE
                     Exit Function
                 Else
                     lTransactionCount = GetTransactionCountFromHeader(strRecord)
@@ -372,14 +372,14 @@ Class TPRTransactionFile
             strTransactionRecord = 1
             If m_oFile.ReadLineFromFile(m_lFileHandle, strTransactionRecord) <> 0 Then
                 m_strErrorMessage = "Failed reading data from file PrClientOfflineTrans.csv"
-                m_lErrorCode = 30117
+                m_lErrorCode = ERRNO_TRANSFILE_READDATAFILE
                 Exit Function
             Else
                 If bDecrypt = True Then
                     oAes = New Aes
                     If oAes.Decrypt(Aes.AesEncrytionType.AesEncryptAsBase64String, AES_KEY, AES_VECTOR, strTransactionRecord, strTransactionRecord) <> 0 Then
                         m_strErrorMessage = "Failed decrypting transaction record"
-                        m_lErrorCode = 30121
+                        m_lErrorCode = ERRNO_TRANSFILE_DECRYPTTRANSREC
                         Exit Function
                     End If
                 End If
@@ -429,13 +429,13 @@ Class TPRTransactionFile
 
             If VB6Wrapper.Len(strFileLocation) = 0 Then
                 m_strErrorMessage = "Transaction file location is an empty string"
-                m_lErrorCode = 30108
+                m_lErrorCode = ERRNO_TRANSFILE_EMPTYFILELOC
                 bError = True
             Else
                 strFileLocation = FileSystem.ParsePath(strFileLocation)
                 If (bBackupFile And VB6Wrapper.Len(strBackupFileLocation) = 0) Then
                     m_strErrorMessage = "Backup transaction file location is an empty string"
-                    m_lErrorCode = 30109
+                    m_lErrorCode = ERRNO_TRANSFILE_EMPTYBACKUPFILELOC
                     bError = True
                 ElseIf (bBackupFile = True) Then
                     strBackupFileLocation = FileSystem.ParsePath(strBackupFileLocation)
@@ -444,13 +444,13 @@ Class TPRTransactionFile
                 If bError = False Then
                     If oFile.DoesFolderExist(strFileLocation) = False Then
                         m_strErrorMessage = "Transaction file location does not exist"
-                        m_lErrorCode = 30111
+                        m_lErrorCode = ERRNO_TRANSFILE_TRANSDIRNOTEXIST
                         bError = True
                     Else
                         If oFile.DoesFileExist(strFileLocation & FILENAME_TEMPORARY) = True Then
                             If oFile.DeleteFile(strFileLocation & FILENAME_TEMPORARY, 5) <> 0 Then
                                 m_strErrorMessage = "Error deleting temporary transaction file " & oFile.ErrorInformation.ErrorMessage
-                                m_lErrorCode = 30110
+                                m_lErrorCode = ERRNO_TRANSFILE_DELETETMPFILE
                                 bError = True
                             End If
                         End If
@@ -460,7 +460,7 @@ Class TPRTransactionFile
                         If bBackupFile = True Then
                             If oFile.DoesFolderExist(strBackupFileLocation) = False Then
                                 m_strErrorMessage = "Backup transaction file location does not exist"
-                                m_lErrorCode = 30112
+                                m_lErrorCode = ERRNO_TRANSFILE_BACKUPTRANSDIRNOTEXIST
                                 bError = True
                             End If
                         End If
