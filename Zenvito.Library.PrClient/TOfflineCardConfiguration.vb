@@ -106,7 +106,7 @@ Friend Class TOfflineCardConfiguration
             Dim fs As New FileSystem
             If Not fs.DoesFileExist(strConfigFileLoc + strConfigFileName + CONFIGFILE_EXTENSION) Then
                 m_strErrorMessage = "Card Configuration file does not exist"
-                m_lErrorCode = 30137
+                m_lErrorCode = ERRNO_CARDCONFIG_FILENOTEXIST
             Else
 
                 ' Loading through the reader applies these settings. The Using releases the
@@ -171,7 +171,7 @@ Friend Class TOfflineCardConfiguration
 
         Catch ex As Exception
             m_strErrorMessage = "Failed reading offline configuration file - " & ex.Message
-            m_lErrorCode = 30248
+            m_lErrorCode = ERRNO_OFFLINETX_READFILEFAILURE
             TPRClientLog.Logit(m_strErrorMessage, False)
         End Try
 

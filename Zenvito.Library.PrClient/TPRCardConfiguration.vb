@@ -1248,7 +1248,7 @@ Friend Class TPRCardConfiguration
             ' with the given alpha code wins.
             If GetIsoCurrencyCodeNumericAndExponent = 1 Then
                 Me.m_strErrorMessage = "Currency not found - " & strIsoCodeAlpha
-                Me.m_lErrorCode = 30144
+                Me.m_lErrorCode = ERRNO_CARDCONFIG_CURRNOTFOUND
             End If
         Catch ex As Exception
             Me.m_strErrorMessage = "TPRCardConfiguration.GetIsoCurrencyCodeNumericAndExponent() Failed - " & ex.Message

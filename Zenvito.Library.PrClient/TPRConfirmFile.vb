@@ -133,7 +133,7 @@ Friend Class TPRConfirmFile
                    lDestFile = oFileSys.OpenFile(m_strConfirmFileLocation & strTmpFilename, FileSystem.OpenFileMode.TEXT_WRITE, 5)
                    If (lDestFile <= 0) Then
                        m_strErrorMessage = "Failed opening temporary confirm transaction file"
-                       m_lErrorCode = 30186
+                       m_lErrorCode = ERRNO_CONFIRMFILE_FAILOPENTMPFILE
                        bError = True
                    Else
                        'Write the header record to the temporary file
@@ -610,13 +610,13 @@ Friend Class TPRConfirmFile
                    'Copy the temp file
                    If (oFileSys.CopyFile(m_strConfirmFileLocation & strTmpFilename, m_strConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                        m_strErrorMessage = "Failed copying temporary file to transaction file " & oFileSys.ErrorInformation.ErrorMessage
-                       m_lErrorCode = 30119
+                       m_lErrorCode = ERRNO_TRANSFILE_COPYTMPTOTRANS
 
                    ElseIf (m_bBackupConfirmFile = True) Then
                        'Should we backup the confirm file....
                        If (oFileSys.CopyFile(m_strConfirmFileLocation & FILENAME_TRANSACTION, m_strBackupConfirmFileLocation & FILENAME_TRANSACTION, 5) <> ERR_NO_ERROR) Then
                            m_strErrorMessage = "Failed copying transactiuon file to backup location " & oFileSys.ErrorInformation.ErrorMessage
-                           m_lErrorCode = 30120
+                           m_lErrorCode = ERRNO_TRANSFILE_COPYTRANSTOBACKUP
                        Else
                            ' confirm file updated on time
                            DeleteRecordsByRecordIndex = ERR_NO_ERROR

@@ -282,7 +282,7 @@ Partial Friend Class TPROfflineTransaction
                         ' asked for fallback to magstripe. This also overrides outcomes 3 and 5.
                         ' The outcome is 1, not 2.
                         Me.m_strErrorMessage = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.MSSC_FA_ERROR)
-                        Me.m_lErrorCode = 30303
+                        Me.m_lErrorCode = ERRNO_OFFLINE_FALLBACKNOTALLOWED
                         lOutcome = 1
                     End If
                 End If
@@ -436,7 +436,7 @@ Partial Friend Class TPROfflineTransaction
                 If Not oTransFile.DoesTransactionFileExist(_session.Parameters.strOfflineTransFileLocation) Then
                     'No transaction file exists in root?
                     Me.m_strErrorMessage = "Offline transaction file not found"
-                    Me.m_lErrorCode = 30194
+                    Me.m_lErrorCode = ERRNO_OFFLINETX_FILENOTFOUND
                 Else
                     'Open the file
                     If oTransFile.OpenTransactionFile(_session.Parameters.strOfflineTransFileLocation, True, lNumberOfRecordsInTransFile) <> 0 Then
@@ -508,7 +508,7 @@ Partial Friend Class TPROfflineTransaction
                         ' error from the failing step is kept and the result stays 1.
                         If Not bFailed And Not bTransactionFoundButAlreadyCancelled Then
                             Me.m_strErrorMessage = "Offline transaction not found in offline transaction file"
-                            Me.m_lErrorCode = 30195
+                            Me.m_lErrorCode = ERRNO_OFFLINETX_TRANSNOTFOUND
                         Else
                             If bTransactionFoundButAlreadyCancelled Then
                                 'We've foundthe transaction in the file, need to still cancel it

@@ -577,7 +577,7 @@ Partial Friend Class TPROfflineTransaction
             ' no error code.
             If VB6Wrapper.Len(strTempCurrencies) = 0 Then
                 m_strErrorMessage = "No currencies configured for this card scheme"
-                m_lErrorCode = 30123
+                m_lErrorCode = ERRNO_OFFLINETX_NOCURRENCIES
             Else
                 ' For each currency in the list of allowed currencies, build up a string containing the
                 ' ISO code and exponent pairs listed in the allowed currencies table
@@ -607,7 +607,7 @@ Partial Friend Class TPROfflineTransaction
                 ' check that there are allowed currencies for this scheme
                 If VB6Wrapper.Len(strAllowedCurrencies) = 0 Then
                     m_strErrorMessage = "No currencies configured for this card scheme"
-                    m_lErrorCode = 30123
+                    m_lErrorCode = ERRNO_OFFLINETX_NOCURRENCIES
                 Else
                     ' return successful
                     GetAllowedCurrencies = 0

@@ -275,7 +275,7 @@ Partial Friend Class TPROfflineTransaction
                                         lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_CARDCHECKS, TRANSACTION_STATE.TRANS_ST_TRANSCHECKS)
                                     Else
                                         m_strErrorMessage = "Unknown transaction state"
-                                        m_lErrorCode = 30135
+                                        m_lErrorCode = ERRNO_OFFLINETX_UNKNOWNTRANSSTATE
                                         lRetValue = 1
                                         lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_CARDCHECKS, TRANSACTION_STATE.TRANS_ST_ERROR)
                                     End If
@@ -301,7 +301,7 @@ Partial Friend Class TPROfflineTransaction
                                         lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_CARDCHECKS, TRANSACTION_STATE.TRANS_ST_TRANSCHECKS)
                                     Else
                                         m_strErrorMessage = "Unknown transaction state"
-                                        m_lErrorCode = 30135
+                                        m_lErrorCode = ERRNO_OFFLINETX_UNKNOWNTRANSSTATE
                                         lRetValue = 1
                                         lStateMachine = MoveToState(TRANSACTION_STATE.TRANS_ST_CARDCHECKS, TRANSACTION_STATE.TRANS_ST_ERROR)
                                     End If

@@ -102,7 +102,7 @@ Partial Friend Class TPROfflineTransaction
 
 				If bRet = False Then
 					m_strErrorMessage = "Failure. Check offline configuration file settings"
-					m_lErrorCode = 30122
+					m_lErrorCode = ERRNO_OFFLINETX_CONFIGFAILURE
 				End If
 			End If
 
@@ -121,7 +121,7 @@ Partial Friend Class TPROfflineTransaction
 
 					If Not (VB6Wrapper.Len(oTxInfo.strTransactionDate) = 8) Or Not VB6Wrapper.IsNumeric(oTxInfo.strTransactionDate) Then
 						m_strErrorMessage = "Invalid date field"
-						m_lErrorCode = 30124
+						m_lErrorCode = ERRNO_OFFLINETX_INVALIDDATE
 					Else
 						bRet = True
 					End If
@@ -138,7 +138,7 @@ Partial Friend Class TPROfflineTransaction
 				Else
 					If Not (VB6Wrapper.Len(oTxInfo.strTransactionTime) = 6) Or Not VB6Wrapper.IsNumeric(oTxInfo.strTransactionTime) Then
 						m_strErrorMessage = "Invalid time field"
-						m_lErrorCode = 30125
+						m_lErrorCode = ERRNO_OFFLINETX_INVALIDTIME
 					Else
 						bRet = True
 					End If
@@ -149,7 +149,7 @@ Partial Friend Class TPROfflineTransaction
 				bRet = False
 				If ((oTxInfo.lTransactionType < 1) Or (oTxInfo.lTransactionType > 10)) Then
 					m_strErrorMessage = "Invalid transaction type field"
-					m_lErrorCode = 30126
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDTRANSTYPE
 				Else
 					bRet = True
 				End If
@@ -159,7 +159,7 @@ Partial Friend Class TPROfflineTransaction
 				bRet = False
 				If ((oTxInfo.lDataEntry < 0) Or (oTxInfo.lDataEntry > 4)) Then
 					m_strErrorMessage = "Invalid data entry field"
-					m_lErrorCode = 30127
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDDATAENTRY
 				Else
 					bRet = True
 				End If
@@ -169,7 +169,7 @@ Partial Friend Class TPROfflineTransaction
 				bRet = False
 				If ((oTxInfo.lTransactionMode < 0) Or (oTxInfo.lTransactionMode > 3)) Then
 					m_strErrorMessage = "Invalid transaction mode field"
-					m_lErrorCode = 30128
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDTRANSMODE
 				Else
 					bRet = True
 				End If
@@ -179,7 +179,7 @@ Partial Friend Class TPROfflineTransaction
 				bRet = False
 				If ((oTxInfo.lForceOnline < 0) Or (oTxInfo.lForceOnline > 13)) Then
 					m_strErrorMessage = "Invalid force online field"
-					m_lErrorCode = 30129
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDFORCEONLINE
 				Else
 					bRet = True
 				End If
@@ -189,7 +189,7 @@ Partial Friend Class TPROfflineTransaction
 				bRet = False
 				If (VB6Wrapper.Len(oTxInfo.strISOCode) <> 3) Then
 					m_strErrorMessage = "Invalid currency code field"
-					m_lErrorCode = 30130
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDCURRCODE
 				Else
 					bRet = True
 				End If
@@ -203,10 +203,10 @@ Partial Friend Class TPROfflineTransaction
 					Case PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_SWC
 						If (ValidateAmountField(oTxInfo.strSaleAmount) = False) Then
 							m_strErrorMessage = "Invalid amount field value"
-							m_lErrorCode = 30131
+							m_lErrorCode = ERRNO_OFFLINETX_INVALIDSALEFIELD
 						ElseIf (ValidateAmountField(oTxInfo.strCashAmount) = False) Then
 							m_strErrorMessage = "Invalid cash field value"
-							m_lErrorCode = 30132
+							m_lErrorCode = ERRNO_OFFLINETX_INVALIDCASHFIELD
 						Else
 							bRet = True
 						End If
@@ -214,10 +214,10 @@ Partial Friend Class TPROfflineTransaction
 					Case PRClientTransInfo.PRTRANSINFO_TRANSTYPES.PRTRANSINFO_TT_CASHADV
 						If (TextUtils.ConvertToInt(oTxInfo.strSaleAmount) > 0) Then
 							m_strErrorMessage = "Invalid amount field value"
-							m_lErrorCode = 30131
+							m_lErrorCode = ERRNO_OFFLINETX_INVALIDSALEFIELD
 						ElseIf (ValidateAmountField(oTxInfo.strCashAmount) = False) Then
 							m_strErrorMessage = "Invalid cash field value"
-							m_lErrorCode = 30132
+							m_lErrorCode = ERRNO_OFFLINETX_INVALIDCASHFIELD
 						Else
 							bRet = True
 						End If
@@ -225,7 +225,7 @@ Partial Friend Class TPROfflineTransaction
 					Case Else
 						If (ValidateAmountField(oTxInfo.strSaleAmount) = False) Then
 							m_strErrorMessage = "Invalid amount field value"
-							m_lErrorCode = 30131
+							m_lErrorCode = ERRNO_OFFLINETX_INVALIDSALEFIELD
 						Else
 							bRet = True
 						End If
@@ -238,10 +238,10 @@ Partial Friend Class TPROfflineTransaction
 				' non-empty and numeric.
 				If ((oTxInfo.lCV2Status < 0) Or (oTxInfo.lCV2Status > 4)) Then
 					m_strErrorMessage = "Invalid CV2 status field"
-					m_lErrorCode = 30133
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDCV2STATUS
 				ElseIf ((oTxInfo.lCV2Status = PRClientTransInfo.PRTRANSINFO_CV2STATUS.PRTRANSINFO_CV2STATUS_PROVIDED) And ((VB6Wrapper.Len(oTxInfo.strCVV) = 0) Or (VB6Wrapper.IsNumeric(oTxInfo.strCVV) = False))) Then
 					m_strErrorMessage = "Invalid CV2 field value"
-					m_lErrorCode = 30134
+					m_lErrorCode = ERRNO_OFFLINETX_INVALIDCV2VALUE
 				Else
 					bRet = True
 				End If
