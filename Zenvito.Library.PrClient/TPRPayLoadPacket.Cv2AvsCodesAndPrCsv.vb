@@ -400,7 +400,7 @@ Partial Friend Class TPRPayLoadPacket
 
             If lRet <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Csv packet"
-                m_lErrorCode = 30093
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKPRCSV
             Else
                 ' Determine if it is a credit/debit
                 If lNumFlds = 49 Then

@@ -786,10 +786,10 @@ Partial Friend Class TPRPayLoadPacket
 
         If lReturnCode <> 0 Then
             m_strErrorMessage = "Error breaking out Smart Manager close card response packet"
-            m_lErrorCode = 30106
+            m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTCLOSECARD
         ElseIf lFieldCount < 35 Then
             m_strErrorMessage = "Invalid number of fields in Smart Manager contactess info response packet"
-            m_lErrorCode = 30298
+            m_lErrorCode = ERRNO_PRPAYLOADPACKET_CONTACTLESSINFOINVALIDNOFIELDS
         Else
             oTxInfo.strPan = strFields(0)
             oTxInfo.strTrack2Data = strFields(1)

@@ -276,7 +276,7 @@ Partial Friend Class TPRPayLoadPacket
 
                 Case Else
                     m_strErrorMessage = "Unknown transaction type"
-                    m_lErrorCode = 30058
+                    m_lErrorCode = ERRNO_PRPAYLOADPACKET_UNKNOWNTRANSTYPE
                 End Select
 
             Return lRes
@@ -311,14 +311,14 @@ Partial Friend Class TPRPayLoadPacket
             ' 30306, kept apart from the count check's 30307.
             If lRes <> PR_OK Then
                 m_strErrorMessage = "Error breaking out Petrol Product Info response packet"
-                m_lErrorCode = 30306
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTPETROLPRODUCTINFOKT
                 Return PR_FAIL
             End If
             ' Fields 0 to 4 are read below, so fewer than five fields are rejected before any
             ' indexing. Fields after the fifth are ignored.
             If lCount < 5 Then
                 m_strErrorMessage = "Too few fields in Petrol Product Info response packet"
-                m_lErrorCode = 30307
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_PETROLPRODUCTINFOKTTOOFEWFIELDS
 
                 Return PR_FAIL
             End If
@@ -458,7 +458,7 @@ Partial Friend Class TPRPayLoadPacket
 
                 Case Else
                     m_strErrorMessage = "Unknown transaction type"
-                    m_lErrorCode = 30058
+                    m_lErrorCode = ERRNO_PRPAYLOADPACKET_UNKNOWNTRANSTYPE
                 End Select
             Return lRes
 
@@ -490,7 +490,7 @@ Partial Friend Class TPRPayLoadPacket
             ' tell the two cases apart.
             If lRes <> PR_OK Then
                 m_strErrorMessage = "Error breaking out Terminal Instruction response packet"
-                m_lErrorCode = 30309
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTTERMINALINSTRUCTIONKT
                 Return PR_FAIL
             End If
 
@@ -498,7 +498,7 @@ Partial Friend Class TPRPayLoadPacket
             ' are ignored. A Nothing oTxInfo throws below and is reported as code 30000.
             If lCount < 2 Then
                 m_strErrorMessage = "Too few fields in Terminal Instruction response packet"
-                m_lErrorCode = 30310
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_TERMINALINSTRUCTIONKTTOOFEWFIELDS
                 Return PR_FAIL
             End If
 

@@ -361,7 +361,7 @@ Partial Friend Class TPRPayLoadPacket
             ' Build the CSV packet
             If oCSVProcessor.BuildPacket(arrFields, NumFields, strPacket) <> RC_SUCCESS Then
                 m_strErrorMessage = "Error building Smart Manager open card request packet"
-                m_lErrorCode = 30096
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDOPENCARD
             Else
                 BuildSmNotifyConfirmRequest = RC_SUCCESS
             End If

@@ -465,7 +465,7 @@ Partial Friend Class TPRPayLoadPacket
                 ' Build the Csv payload packet
                 If cCsv.BuildPacket(astrPayLoadFields, lNoOfSaveReqPayloadFlds, strPacket) <> 0 Then
                     m_strErrorMessage = "Error building PayRouter Save Request Payload Packet"
-                    m_lErrorCode = 30063
+                    m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDSAVEREQPKT
                 Else
                     '**********************************************************************************************************************
                     ' Assume success
@@ -513,10 +513,10 @@ Partial Friend Class TPRPayLoadPacket
             ' break out the save field and put in the transinfo object
             If cCsv.BreakOutFields(astrPayLoadFields, uNoOfPayLoadFields, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Save Response Payload Packet"
-                m_lErrorCode = 30064
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTSAVEPKT
             ElseIf uNoOfPayLoadFields < lMinNoOfPayLoadFieldsInResp Then
                 m_strErrorMessage = "Too few fields in PayRouter Save Response Payload Packet"
-                m_lErrorCode = 30065
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_SAVEPKTTOOFEWFIELDS
             Else
                 ' Surrounding spaces are trimmed before conversion; the other fields are stored as
                 ' received.
@@ -625,10 +625,10 @@ Partial Friend Class TPRPayLoadPacket
             ' break out the cancel response fields
             If cCsv.BreakOutFields(astrPayLoadFields, uNoOfPayLoadFields, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Cancel Response Payload Packet"
-                m_lErrorCode = 30066
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTCANCELPKT
             ElseIf uNoOfPayLoadFields < 3 Then
                 m_strErrorMessage = "Too few fields in PayRouter Cancel Response Payload Packet"
-                m_lErrorCode = 30067
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_CANCELPKTTOOFEWFIELDS
             Else
                 ' Authorisation source and response code
                 Select Case VB6Wrapper.UCase(astrPayLoadFields(0))

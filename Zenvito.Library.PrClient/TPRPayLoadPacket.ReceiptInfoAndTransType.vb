@@ -66,10 +66,10 @@ Partial Friend Class TPRPayLoadPacket
             ' Break out payload
             If oCSV.BreakOutFields(strFields, lNoOfFields, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter Save Response Payload Packet"
-                m_lErrorCode = 30064
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTSAVEPKT
             ElseIf lNoOfFields < iFieldsExpected Then
                 m_strErrorMessage = "Too few fields in PayRouter Receipt Info Response Payload Packet"
-                m_lErrorCode = 30094
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_RECEIPTINFOPKTTOOFEWFIELDS
             Else
 
                 oTxInfo.strTransactionDate = strFields(0)

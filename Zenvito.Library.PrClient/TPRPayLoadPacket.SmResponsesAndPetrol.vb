@@ -47,14 +47,14 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BreakOutFields(strFields, i, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error breaking out Smart Manager pre-online response packet"
-                m_lErrorCode = 30103
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTPREONLINE
 
             ElseIf i < lMinNumFields Then
 
                 ' Packets with more fields than required are accepted; the extra fields are
                 ' ignored.
                 m_strErrorMessage = "Invalid number of fields in Smart Manager pre-online response packet"
-                m_lErrorCode = 30104
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_PREONLINEINVALIDNOFIELDS
 
             Else
                 If VB6Wrapper.Len(strFields(15)) = 6 Then
@@ -142,12 +142,12 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BreakOutFields(strFields, i, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error breaking out Smart Manager close card response packet"
-                m_lErrorCode = 30106
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTCLOSECARD
 
             ElseIf i < 26 Then
 
                 m_strErrorMessage = "Invalid number of fields in Smart Manager close card response packet"
-                m_lErrorCode = 30107
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_CLOSECARDINVALIDNOFIELDS
 
             Else
 
@@ -300,7 +300,7 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BuildPacket(strFields, 26, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error building Petrol authorisation request packet"
-                m_lErrorCode = 30150
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDPETROLAUTHREQPKT
 
             Else
 
@@ -359,7 +359,7 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BuildPacket(strFields, 18, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error building Petrol authorisation request packet"
-                m_lErrorCode = 30150
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDPETROLAUTHREQPKT
 
             Else
 
@@ -394,12 +394,12 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BreakOutFields(strFields, i, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error breaking out Petrol authorisation response packet"
-                m_lErrorCode = 30151
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BREAKOUTPETROLAUTHPKT
 
             ElseIf i < 18 Then
 
                 m_strErrorMessage = "Too few fields in Petrol authorisation response packet"
-                m_lErrorCode = 30152
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_PETROLAUTHPKTTOOFEWFIELDS
 
             Else
 
@@ -621,7 +621,7 @@ Partial Friend Class TPRPayLoadPacket
                 If oCsv.BuildPacket(strFields, 34, strPacket) <> 0 Then
 
                     m_strErrorMessage = "Error building Petrol save request packet"
-                    m_lErrorCode = 30153
+                    m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDPETROLSAVEREQPKT
 
                 Else
 
@@ -690,7 +690,7 @@ Partial Friend Class TPRPayLoadPacket
             If oCsv.BuildPacket(strFields, 5, strPacket) <> 0 Then
 
                 m_strErrorMessage = "Error building Clear Fallback request packet"
-                m_lErrorCode = 30161
+                m_lErrorCode = ERRNO_PRPAYLOADPACKET_BUILDSMFALLBACKREQPKT
 
             Else
 
