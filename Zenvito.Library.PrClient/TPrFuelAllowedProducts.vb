@@ -34,7 +34,7 @@ Friend Class TPrFuelAllowedProducts
             If lLen < 5 Then
 
                 m_strErrorMessage = "Product list length is invalid"
-                m_lErrorCode = 30156
+                m_lErrorCode = ERRNO_PETROLPRODINFO_INVALIDLISTLEN
 
             Else
 
@@ -98,7 +98,7 @@ Friend Class TPrFuelAllowedProducts
                 If bEndOfList Then
 
                     m_strErrorMessage = "Product information string value is invalid"
-                    m_lErrorCode = 30260
+                    m_lErrorCode = ERRNO_FUEL_PRODUCTINFO
 
                 Else
                     lRetCode = 0

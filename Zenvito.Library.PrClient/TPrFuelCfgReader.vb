@@ -189,7 +189,7 @@ Friend Class TPrFuelCfgReader
         If m_lFileHandle <= 0 Then
           With m_oFile.ErrorInformation
             m_strErrorMessage = String.Format("Failed opening fuel configuration file [{0}] - {1}", strPath & strFileName, .ErrorMessage)
-            m_lErrorCode = 30218
+            m_lErrorCode = ERRNO_FUELFILE_CANTOPEN
           End With
         Else
           m_lFileType = lFileType
@@ -247,7 +247,7 @@ Friend Class TPrFuelCfgReader
 
         ElseIf m_oFile.ReadLineFromFile(m_lFileHandle, strRecord) <> 0 Then
           m_strErrorMessage = String.Format("Failed reading record from fule configuation file [{0}] - {1}", m_strFile, m_oFile.ErrorInformation.ErrorMessage)
-          m_lErrorCode = 30220
+          m_lErrorCode = ERRNO_FUELFILE_READRECORD
           blnFinished = True
 
         Else
@@ -258,14 +258,14 @@ Friend Class TPrFuelCfgReader
             If oCSVRecord.BreakOutFields(m_strFields, lFieldCnt, strRecord) <> 0 Then
               'Problem breaking out record
               m_strErrorMessage = "Failed breaking out fule configuration file record" & " [" & m_strFile & "] [" & strRecord & "] - " & oCSVRecord.ErrorInformation.ErrorMessage
-              m_lErrorCode = 30224
+              m_lErrorCode = ERRNO_FUELFILE_BREAKOUTRECORD
 
               blnFinished = True
 
             ElseIf _
             (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_CARDRANGE And lFieldCnt < FC_CARDRANGE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_FUELCARDTYPE And lFieldCnt < FC_FUELCARDTYPE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_CARDTYPE And lFieldCnt < FC_CARDTYPE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_SWIPECHECK And lFieldCnt < FC_SWIPECHECK) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_ACCOUNTCODE And lFieldCnt < FC_ACCOUNTCODE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_COUNTRYCODE And lFieldCnt < FC_COUNTRYCODE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_PRODUCTCODE And lFieldCnt < FC_PRODUCTCODE) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_PRODUCTS And lFieldCnt < FC_PRODUCTS) Or (m_lFileType = PRFUEL_CONFIGFILES.PRFUEL_CF_CARDSCHEME And lFieldCnt < FC_CARDSCHEME) Then
               m_strErrorMessage = "Invalid number of fields in fuel configuration record [" & m_strFile & "] [" & strRecord & "]"
-              m_lErrorCode = 30225
+              m_lErrorCode = ERRNO_FUELFILE_INVALIDFIELDCOUNT
 
               blnFinished = True
 

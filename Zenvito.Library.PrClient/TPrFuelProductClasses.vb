@@ -47,7 +47,7 @@ Friend Class TPrFuelProductInfo
             'basic length test
             If lLength < 4 Then
                 m_strErrorMessage = "Product list length is invalid"
-                m_lErrorCode = 30156
+                m_lErrorCode = ERRNO_PETROLPRODINFO_INVALIDLISTLEN
                 Return 1
             End If
 
@@ -101,7 +101,7 @@ Friend Class TPrFuelProductInfo
 
             If bEndProcess Then
                 m_strErrorMessage = "Product information string value is invalid"
-                m_lErrorCode = 30260
+                m_lErrorCode = ERRNO_FUEL_PRODUCTINFO
             Else
                 lReturn = 0
             End If

@@ -619,7 +619,7 @@ Friend Class TPrFuelcardChecks
                     If liProductCodes(liLoop2).strAllstarProductCode = "" Then
                         bInvalidProduct = True
                         m_strErrorMessage = "Product information string value is invalid"
-                        m_lErrorCode = 30260
+                        m_lErrorCode = ERRNO_FUEL_PRODUCTINFO
                     Else
                         'Add product to list
                         ReDim Preserve strAllstarProductCodes(lProductCodes)
@@ -808,7 +808,7 @@ Friend Class TPrFuelcardChecks
                                     ' empty registration test.
                                     If oTxInfo.strRegistrationNo = "" Then
                                         m_strErrorMessage = "Invalid registration"
-                                        m_lErrorCode = 30228
+                                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDREGISTRATION
                                         bNoCardType = True
                                     End If
                                 End If
@@ -818,7 +818,7 @@ Friend Class TPrFuelcardChecks
                                     ' An odometer reading of 0 counts as not entered.
                                     If oTxInfo.lOdometerReading = 0 Then
                                         m_strErrorMessage = "Invalid milage"
-                                        m_lErrorCode = 30229
+                                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDMILAGE
                                         bNoCardType = True
                                     End If
                                 End If
@@ -827,7 +827,7 @@ Friend Class TPrFuelcardChecks
                                 If (Not bNoCardType) And (lFuelChecksBitmap And PC_KEYEDREGNUMBER) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_KEYED) Then
                                     If (oTxInfo.strRegistrationNo = "") Then
                                         m_strErrorMessage = "Invalid registration"
-                                        m_lErrorCode = 30228
+                                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDREGISTRATION
                                         bNoCardType = True
                                     End If
                                 End If
@@ -852,7 +852,7 @@ Friend Class TPrFuelcardChecks
                                 If (Not bNoCardType) And (lFuelChecksBitmap And PC_SWIPEDMILEAGE) And (oTxInfo.lDataEntry = PRClientTransInfo.PRTRANSINFO_DATAENTRY.PRTRANSINFO_DE_SWIPED) Then
                                     If (oTxInfo.lOdometerReading = 0) Then
                                         m_strErrorMessage = "Invalid milage"
-                                        m_lErrorCode = 30229
+                                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDMILAGE
                                         bNoCardType = True
                                     End If
                                 End If
@@ -868,7 +868,7 @@ Friend Class TPrFuelcardChecks
                                     If ConvertToInt(Mid(oFuelCardTypeRec.GetFuelCardTypeField _
                                     (TPrFuelCfgReader.PRFUEL_FUELCARDTYPEFIELDS.PRFFUEL_FCT_FLD_ALLOWEDRELEASE), ConvertToInt(Mid(oTxInfo.strPan, iRelCodePos, 1)), 1)) = 0 Then
                                         m_strErrorMessage = "Invalid release code"
-                                        m_lErrorCode = 30230
+                                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDRELEASECODE
                                         bNoCardType = True
                                     End If
                                 End If
@@ -1888,7 +1888,7 @@ Friend Class TPrFuelcardChecks
 
                             Case -1
                                 m_strErrorMessage = "Invalid account code"
-                                m_lErrorCode = 30226
+                                m_lErrorCode = ERRNO_FUELCHECK_INVALIDACCOUNTCODE
                                 bEndOfFile = True
 
                             Case Else
@@ -1900,7 +1900,7 @@ Friend Class TPrFuelcardChecks
                                 ' with 30226, even if a later record would match.
                                 If lAccountLength = 0 Then
                                     m_strErrorMessage = "Invalid account code"
-                                    m_lErrorCode = 30226
+                                    m_lErrorCode = ERRNO_FUELCHECK_INVALIDACCOUNTCODE
                                     bEndOfFile = True
                                 Else
                                     If ConvertToInt(strAccountCode) = ConvertToInt(Mid(oTxInfo.strPan, ConvertToInt _
@@ -1968,7 +1968,7 @@ Friend Class TPrFuelcardChecks
 
                         Case -1
                             m_strErrorMessage = "Invalid account code"
-                            m_lErrorCode = 30226
+                            m_lErrorCode = ERRNO_FUELCHECK_INVALIDACCOUNTCODE
                             bEndOfFile = True
 
                         Case Else
@@ -1977,7 +1977,7 @@ Friend Class TPrFuelcardChecks
                                                                                     PRFUEL_AC_FLD_ACCOUNTCODE)
                             If strAccountCode.Length = 0 Then
                                 m_strErrorMessage = "Invalid account code"
-                                m_lErrorCode = 30226
+                                m_lErrorCode = ERRNO_FUELCHECK_INVALIDACCOUNTCODE
                                 bEndOfFile = True
                             Else
                                 ' With Option Strict Off the supplied string is converted to a
@@ -2062,7 +2062,7 @@ Friend Class TPrFuelcardChecks
                             ' A country missing from the file fails with 30227.
                             Case -1
                                 m_strErrorMessage = "Invalid country code"
-                                m_lErrorCode = 30227
+                                m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                                 bEndOfFile = True
 
                             Case Else
@@ -2095,14 +2095,14 @@ Friend Class TPrFuelcardChecks
                                     CheckCountryCode = 0 '  True
                                 Else
                                     m_strErrorMessage = "Invalid country code"
-                                    m_lErrorCode = 30227
+                                    m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                                 End If
                             Else
                                 If (iInterNumber = 1) Or (iInterNumber = 2) Or (iInterNumber = 5) Or (iInterNumber = 6) Then
                                     CheckCountryCode = 0 ' True
                                 Else
                                     m_strErrorMessage = "Invalid country code"
-                                    m_lErrorCode = 30227
+                                    m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                                 End If
                             End If
                         Else
@@ -2114,7 +2114,7 @@ Friend Class TPrFuelcardChecks
                                     CheckCountryCode = 0 '  True
                                 Else
                                     m_strErrorMessage = "Invalid country code"
-                                    m_lErrorCode = 30227
+                                    m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                                 End If
                             Else
                                 CheckCountryCode = 0 'True
@@ -2174,7 +2174,7 @@ Friend Class TPrFuelcardChecks
                         CheckInterChangeDesignator = 0 '   True
                     Else
                         m_strErrorMessage = "Invalid country code"
-                        m_lErrorCode = 30227
+                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                     End If
                 Else
                     If oTxInfo.lInternationalCard = PRClientTransInfo.PRTRANSINFO_INTERNATIONALCARD.
@@ -2182,7 +2182,7 @@ Friend Class TPrFuelcardChecks
                         CheckInterChangeDesignator = 0 '   True
                     Else
                         m_strErrorMessage = "Invalid country code"
-                        m_lErrorCode = 30227
+                        m_lErrorCode = ERRNO_FUELCHECK_INVALIDCOUNTRYCODE
                     End If
                 End If
             Else
