@@ -99,7 +99,7 @@ Friend Class TPRClientChipFuelRequirement
         ' present.
         If fieldCount < minFields Then
             _errorInfo.ErrorMessage = "Invalid number of fields in chip fuel requirement response packet"
-            _errorInfo.ErrorNumber = 30283
+            _errorInfo.ErrorNumber = ERRNO_SMCHIPFUELREQ_INVALIDFIELDSCOUNTRESPONSE
         Else
             ' Extract fields from the packet
             _validationData = fieldValues(ResponseFieldValidData)

@@ -100,7 +100,7 @@ Friend Class TPRClientComms
         ' Zero or negative attempts would skip the loop entirely, so this is reported as
         ' configuration error 30083 before any address is touched.
         If _connectionInfo.lConnectionAttempts <= 0 Then
-            ApplicationLog.Log(ApplicationLog.LogFileSeverity.SEVERITY_ERROR, "Connection Attempts configuration value is invalid", 30083, _errorInfo, -1)
+            ApplicationLog.Log(ApplicationLog.LogFileSeverity.SEVERITY_ERROR, "Connection Attempts configuration value is invalid", ERRNO_PRCONFIG_CONNECTIONATTEMPTS, _errorInfo, -1)
             Return sReturn
         End If
 

@@ -160,11 +160,11 @@ GetPublicKey_exit:
 
             If ocsv.BreakOutFields(strPayLoadFields, nCount, strPayLoad) <> 0 Then
                 m_strErrorMessage = "Failed breaking out public key response packet."
-                m_lErrorCode = 30201
+                m_lErrorCode = ERRNO_PRPUBLICKEY_BREAKOUTFIELDS
                 Exit Function
             ElseIf (version = ProtocolVersion.SupportedVersions.v3_3) And (nCount < 3) Or (version > 0 And nCount < 4) Then
                 m_strErrorMessage = "Invalid number of fields in public key response packet."
-                m_lErrorCode = 30202
+                m_lErrorCode = ERRNO_PRPUBLICKEY_INVALINUMFIELDS
                 Exit Function
             End If
 

@@ -61,7 +61,7 @@ Friend Class TPRClientSessionKey
                 ' A nonzero result from Encrypt means failure. The message comes from the Rsa
                 ' object, while the error code is fixed.
                 m_strErrorMessage = tRsa.ErrorInformation.ErrorMessage
-                m_lErrorCode = 30072
+                m_lErrorCode = ERRNO_PRSESSION_ENCRYPTKEY
                 Exit Function
             End If
 

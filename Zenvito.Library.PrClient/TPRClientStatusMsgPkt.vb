@@ -37,7 +37,7 @@ Friend Class TPRClientStatusMsgPkt
             ' Fewer than two fields fails with 30087. Any extra fields are ignored.
             If sFldCnt < FLD_COUNT Then
                 BreakOutPacket = 1
-                m_lErrorCode = 30087
+                m_lErrorCode = ERRNO_PRSTATUSMSG_INVALIDNOFIELDS
                 m_strErrorMessage = "Invalid number of fields in status message packet"
                 Exit Function
             End If

@@ -346,7 +346,7 @@ Friend Class TPRHeaderPkt
             ' i receives the number of fields found.
             If CSVRecord.BreakOutFields(strFields, i, strPacket) <> 0 Then
                 m_strErrorMessage = "Error breaking out PayRouter header packet - " & strPacket
-                m_lErrorCode = 30018
+                m_lErrorCode = ERRNO_PRHEADERPKT_BREAKOUTHDR
                 Exit Function
             Else
                 iNumberOfFields = i

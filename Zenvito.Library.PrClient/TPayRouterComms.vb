@@ -348,7 +348,7 @@ Friend Class TPayRouterComms
             If m_bBlockCommunications Then
                 StopClient = 1
                 m_strErrorMessage = "Cant stop client as communications with PayRouter are currently in progress"
-                m_lErrorCode = 30057
+                m_lErrorCode = ERRNO_PRCOMMS_CANTSTOPCLIENTNOW
             Else
 
                 StopIdleTimeMonitor()
@@ -394,7 +394,7 @@ Friend Class TPayRouterComms
                     Case 1
                         ' Code 30056 marks a read that found no data, and only those reads are
                         ' counted. Other errors with result 1 are ignored.
-                        If m_oComm.lErrorCode = 30056 Then
+                        If m_oComm.lErrorCode = ERRNO_PRCOMMS_READTIMEOUT Then
 
                             'Possible reset of PayRouter - wait for no data 3 times in a row before checking connection
                             m_lIdleTimeEmptyReadCntr = m_lIdleTimeEmptyReadCntr + 1
@@ -722,7 +722,7 @@ Friend Class TPayRouterComms
                                             If (m_oSmConnInfo.lMaxReadTimeout > 0) Then
                                                 If (Date.Now.CompareTo(dSMStartDateTime) > 0) Then
                                                     m_strErrorMessage = "Max serial or tcpip read time out has been reached"
-                                                    m_lErrorCode = 30259
+                                                    m_lErrorCode = ERRNO_TIMOUT_MAXREADTIMEOUT
                                                     lCommsState = PRCOMMS_COMMSSTATE.PRCOMMS_CS_SMERROR
                                                     TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                                                 End If
@@ -1146,7 +1146,7 @@ Friend Class TPayRouterComms
                             If (Date.Now.CompareTo(dSMStartDateTime) > 0) Then
                                 bDisconnect = True
                                 m_strErrorMessage = "Max serial or tcpip read time out has been reached"
-                                m_lErrorCode = 30259
+                                m_lErrorCode = ERRNO_TIMOUT_MAXREADTIMEOUT
                                 TPRClientLog.LogErrorCodeAndMsg(m_lErrorCode, m_strErrorMessage)
                                 SmSendAndReceive = 1
                             End If

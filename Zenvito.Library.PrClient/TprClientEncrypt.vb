@@ -249,7 +249,7 @@ Friend Class TPRClientEncrypt
 				'Extract Header
 				If cHeader.CheckForCSVHeader(strDecryptPkt, strOutHeader, strOutPayload, lPktParts) <> RTN_SUCCESS Then
 					m_strErrorMessage = "Unable to break out header from decrypted PayRouter Packet"
-					m_lErrorCode = 30069
+					m_lErrorCode = ERRNO_PRENCRYPT_BRAKHEADER
 				Else
 					BreakOutPacket = RTN_SUCCESS
 				End If

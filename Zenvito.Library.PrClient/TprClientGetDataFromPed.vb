@@ -57,7 +57,7 @@ Friend Class TPRClientGetDataFromPed
         ' 48, with error 30314. GetData then logs it.
         If type = DataType.CashbackAmount And CInt(_session.Parameters.lSmProtocolVersion.Version) < 48 Then
             _errorInfo.ErrorMessage = "Cashback prompt not supported for SmartManager protocol version less than 8.1"
-            _errorInfo.ErrorNumber = 30314
+            _errorInfo.ErrorNumber = ERRNO_GETDATAREQUEST_CASHBACKPROMPT
             Return rtn
         End If
 
@@ -100,7 +100,7 @@ Friend Class TPRClientGetDataFromPed
         ' than four fields the error is 30272 and ReadData stays empty.
         If numberOfFields < FieldCountResponse Then
             _errorInfo.ErrorMessage = "Invalid number of fields in get data response packet"
-            _errorInfo.ErrorNumber = 30272
+            _errorInfo.ErrorNumber = ERRNO_SMGETDATA_INVALIDFIELDSCOUNTRESPONSE
         Else
             _readData = propResponses(ResponseFieldData)
 			_session.SetPedSerialNumber(propResponses(ResponseFieldSerialNumber))
