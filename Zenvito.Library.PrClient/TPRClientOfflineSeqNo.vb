@@ -22,23 +22,23 @@ Friend Class TPRClientOfflineSeqNo
         Dim serialiser As New System.Xml.Serialization.XmlSerializer(GetType(TOfflineSeqNo))
         Dim reader As System.IO.TextReader
         Dim writer As System.IO.TextWriter
-        Dim logSettings As New TOfflineSeqNo
+        Dim seqNoSettings As New TOfflineSeqNo
 
         Try
 
             ' The folder is joined straight to the file name, so strConfigFileLoc needs its own
             ' trailing separator.
             reader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
-            logSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
+            seqNoSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
             reader.Close()
 
-            If (logSettings.StartSeqNo <= 0 Or logSettings.StartSeqNo > 9999999) Then logSettings.StartSeqNo = 1
-            If (logSettings.CurrentSeqNo <= 0 Or logSettings.CurrentSeqNo > 9999999) Then logSettings.CurrentSeqNo = 1
-            If (logSettings.MaxSeqNo < logSettings.StartSeqNo Or logSettings.MaxSeqNo < logSettings.CurrentSeqNo Or logSettings.MaxSeqNo > 9999999) Then logSettings.MaxSeqNo = 9999999
-            If (logSettings.CurrentSeqNo < logSettings.StartSeqNo) Or (logSettings.CurrentSeqNo > logSettings.MaxSeqNo) Then logSettings.CurrentSeqNo = logSettings.StartSeqNo
+            If (seqNoSettings.StartSeqNo <= 0 Or seqNoSettings.StartSeqNo > 9999999) Then seqNoSettings.StartSeqNo = 1
+            If (seqNoSettings.CurrentSeqNo <= 0 Or seqNoSettings.CurrentSeqNo > 9999999) Then seqNoSettings.CurrentSeqNo = 1
+            If (seqNoSettings.MaxSeqNo < seqNoSettings.StartSeqNo Or seqNoSettings.MaxSeqNo < seqNoSettings.CurrentSeqNo Or seqNoSettings.MaxSeqNo > 9999999) Then seqNoSettings.MaxSeqNo = 9999999
+            If (seqNoSettings.CurrentSeqNo < seqNoSettings.StartSeqNo) Or (seqNoSettings.CurrentSeqNo > seqNoSettings.MaxSeqNo) Then seqNoSettings.CurrentSeqNo = seqNoSettings.StartSeqNo
 
             writer = System.IO.File.CreateText(strConfigFileLoc & FILENAME_SEQNO)
-            serialiser.Serialize(writer, logSettings)
+            serialiser.Serialize(writer, seqNoSettings)
             reader.Close()
             writer.Close()
             serialiser = Nothing
@@ -57,8 +57,8 @@ Friend Class TPRClientOfflineSeqNo
 
         Try
             Using reader As System.IO.TextReader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
-                Dim logSettings As TOfflineSeqNo = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
-                GetOfflineSequenceNumber = logSettings.CurrentSeqNo
+                Dim seqNoSettings As TOfflineSeqNo = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
+                GetOfflineSequenceNumber = seqNoSettings.CurrentSeqNo
             End Using
             serialiser = Nothing
 
@@ -72,26 +72,26 @@ Friend Class TPRClientOfflineSeqNo
         Dim serialiser As New System.Xml.Serialization.XmlSerializer(GetType(TOfflineSeqNo))
         Dim reader As System.IO.TextReader
         Dim writer As System.IO.TextWriter
-        Dim logSettings As New TOfflineSeqNo
+        Dim seqNoSettings As New TOfflineSeqNo
 
         Try
             reader = System.IO.File.OpenText(strConfigFileLoc & FILENAME_SEQNO)
             Try
-                logSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
+                seqNoSettings = CType(serialiser.Deserialize(reader), TOfflineSeqNo)
             Finally
                 reader.Close()
             End Try
 
             ' Wraps back to StartSeqNo past MaxSeqNo. Example: Start 1, Max 9999999, Current
             ' 9999999 gives 1.
-            If (logSettings.CurrentSeqNo + 1) > logSettings.MaxSeqNo Then
-                logSettings.CurrentSeqNo = logSettings.StartSeqNo
+            If (seqNoSettings.CurrentSeqNo + 1) > seqNoSettings.MaxSeqNo Then
+                seqNoSettings.CurrentSeqNo = seqNoSettings.StartSeqNo
             Else
-                logSettings.CurrentSeqNo = (logSettings.CurrentSeqNo + 1)
+                seqNoSettings.CurrentSeqNo = (seqNoSettings.CurrentSeqNo + 1)
             End If
 
             writer = System.IO.File.CreateText(strConfigFileLoc & FILENAME_SEQNO)
-            serialiser.Serialize(writer, logSettings)
+            serialiser.Serialize(writer, seqNoSettings)
             writer.Close()
             serialiser = Nothing
 
