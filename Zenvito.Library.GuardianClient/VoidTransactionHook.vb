@@ -56,13 +56,13 @@ Public Class VoidTransactionHook
                 Return False
             End If
 
-            Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
 
             Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.TransactionReference = transactionReference
 
             ' Only a return code of 0 counts as success. Every other code reports false.
-            If tillInfo.ProcessVoidTransaction(transactionReference) = 0 Then
+            If processTrans.ProcessVoidTransaction(transactionReference) = 0 Then
                 Process = True
             End If
 
@@ -88,13 +88,13 @@ Public Class VoidTransactionHook
                 Return False
             End If
 
-            Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
             Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.TransactionReference = transactionReference
             transactionInfo.MerchantReferenceNumber = transactionRRN
             transactionInfo.CloudClientTransactionReferenceGuid = clientTransactionReference
 
-            If tillInfo.ProcessVoidTransaction(transactionReference, transactionRRN, clientTransactionReference) = 0 Then
+            If processTrans.ProcessVoidTransaction(transactionReference, transactionRRN, clientTransactionReference) = 0 Then
                 Process = True
             End If
 
@@ -156,11 +156,11 @@ Public Class VoidTransactionHook
                 Return False
             End If
 
-            Dim tillInfo As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As ProcessTransaction = New ProcessTransaction(tillInformation, _drive)
             Dim transactionInfo As TransactionData.TransactionInfo = New TransactionData.TransactionInfo()
             transactionInfo.MerchantReferenceNumber = transactionRRN
 
-            If tillInfo.ProcessVoidTransaction(transactionRRN, voidAssociatedPreauths) = 0 Then
+            If processTrans.ProcessVoidTransaction(transactionRRN, voidAssociatedPreauths) = 0 Then
                 Process = True
             End If
 
