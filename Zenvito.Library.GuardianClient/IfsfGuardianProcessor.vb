@@ -398,12 +398,12 @@ Friend Class IfsfGuardianProcessor
     Dim failure As Boolean = False
 
     Try
-      Dim readTimeOutInSeconds As DateTime = DateTime.Now.AddSeconds(300)
+      Dim readDeadline As DateTime = DateTime.Now.AddSeconds(300)
 
       ' Waits up to 300 seconds for one non-blank packet. Cancel, Retry and blank Success
       ' packets keep the loop going. An Error status, or a response that cannot be broken out,
       ' stops it at once and returns 1.
-      While readTimeOutInSeconds > DateTime.Now And Not success And Not failure
+      While readDeadline > DateTime.Now And Not success And Not failure
         Select Case _protocol.ReadPacket(packet)
           Case ProtocolReadPacketStatus.Error
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed reading reponse from server", 0, New ErrorInfo)
@@ -438,9 +438,9 @@ Friend Class IfsfGuardianProcessor
     Dim failure As Boolean = False
 
     Try
-      Dim readTimeOutInSeconds As DateTime = DateTime.Now.AddSeconds(300)
+      Dim readDeadline As DateTime = DateTime.Now.AddSeconds(300)
 
-      While readTimeOutInSeconds > DateTime.Now And Not success And Not failure
+      While readDeadline > DateTime.Now And Not success And Not failure
         Select Case _protocol.ReadPacket(packet)
           Case ProtocolReadPacketStatus.Error
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, "Failed reading reponse from server", 0, New ErrorInfo)
