@@ -64,8 +64,8 @@ Friend Class ProcessTaxfreeOperation
 
 			'Put in logging for IfsfAddin - needed for stored procedures - entering this through the registry and the Logging control
 			'screen does not appear to work
-			Dim autoGuardianClientConfigurationObj As AddinLog = New AddinLog()
-			autoGuardianClientConfigurationObj.StartLog(False)
+			Dim tmpLogger As AddinLog = New AddinLog()
+			tmpLogger.StartLog(False)
 
 			'Configure objects
 			_taxfreeOperation = New GuardianServer.TaxfreeOperation(_deviceRequestHandler, _configuration, _tillInformation, suppressCustomerReceiptPrinting)
@@ -82,8 +82,8 @@ Friend Class ProcessTaxfreeOperation
 			SetupTransaction()
 
 			'Do the work
-			Dim autoGuardianClientConfigurationObj As AddinLog = New AddinLog()
-			autoGuardianClientConfigurationObj.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TF_ISSUENEWFORM)
+			Dim tmpLogger As AddinLog = New AddinLog()
+			tmpLogger.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TF_ISSUENEWFORM)
 			returnCode = _taxfreeOperation.ProcessOperation(transactionInfo, GuardianServerUtils.TaxfreeOperation.ISSUE_NEW_FORM)
 
 			FinishTransaction()
@@ -92,11 +92,11 @@ Friend Class ProcessTaxfreeOperation
 			' Only 1 is logged as a failed operation. Every other return code is logged as
 			' completed.
 			If returnCode = 1 Then
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, False)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, False)
 			Else
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, True)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, True)
 			End If
-			autoGuardianClientConfigurationObj = Nothing
+			tmpLogger = Nothing
 		Catch ex As Exception
 			'Note that individual Exceptions should already have been logged at their point of thrown
 		End Try
@@ -116,18 +116,18 @@ Friend Class ProcessTaxfreeOperation
 			SetupTransaction()
 
 			'Do the work
-			Dim autoGuardianClientConfigurationObj As AddinLog = New AddinLog()
-			autoGuardianClientConfigurationObj.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_VOIDFORM)
+			Dim tmpLogger As AddinLog = New AddinLog()
+			tmpLogger.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_VOIDFORM)
 			returnCode = _taxfreeOperation.ProcessOperation(transactionInfo, GuardianServerUtils.TaxfreeOperation.VOID_FORM)
 
 			FinishTransaction()
 
 			If returnCode = 1 Then
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, False)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, False)
 			Else
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, True)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, True)
 			End If
-			autoGuardianClientConfigurationObj = Nothing
+			tmpLogger = Nothing
 		Catch ex As Exception
 			'Note that individual Exceptions should already have been logged at their point of thrown
 		End Try
@@ -146,18 +146,18 @@ Friend Class ProcessTaxfreeOperation
 			SetupTransaction()
 
 			'Do the work
-			Dim autoGuardianClientConfigurationObj As AddinLog = New AddinLog()
-			autoGuardianClientConfigurationObj.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_REPRINTFORM)
+			Dim tmpLogger As AddinLog = New AddinLog()
+			tmpLogger.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_REPRINTFORM)
 			returnCode = _taxfreeOperation.ProcessOperation(transactionInfo, GuardianServerUtils.TaxfreeOperation.REPRINT_FORM)
 
 			FinishTransaction()
 
 			If returnCode = 1 Then
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, False)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, False)
 			Else
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, True)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, True)
 			End If
-			autoGuardianClientConfigurationObj = Nothing
+			tmpLogger = Nothing
 		Catch ex As Exception
 			'Note that individual Exceptions should already have been logged at their point of thrown
 		End Try
@@ -176,18 +176,18 @@ Friend Class ProcessTaxfreeOperation
 			SetupTransaction()
 
 			'Do the work
-			Dim autoGuardianClientConfigurationObj As AddinLog = New AddinLog()
-			autoGuardianClientConfigurationObj.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_ANYOPERATION)
+			Dim tmpLogger As AddinLog = New AddinLog()
+			tmpLogger.LogTaxfreeStartOperation(transactionInfo, TaxfreeHook.TAXFREEHOOK_OPERATION.INT_TT_ANYOPERATION)
 			returnCode = _taxfreeOperation.ProcessOperation(transactionInfo, GuardianServerUtils.TaxfreeOperation.ANY_OPERATION)
 
 			FinishTransaction()
 
 			If returnCode = 1 Then
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, False)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, False)
 			Else
-				autoGuardianClientConfigurationObj.LogTaxfreeEndOperation(transactionInfo, True)
+				tmpLogger.LogTaxfreeEndOperation(transactionInfo, True)
 			End If
-			autoGuardianClientConfigurationObj = Nothing
+			tmpLogger = Nothing
 		Catch ex As Exception
 			'Note that individual Exceptions should already have been logged at their point of thrown
 		End Try
