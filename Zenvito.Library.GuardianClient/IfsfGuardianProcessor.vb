@@ -528,7 +528,7 @@ Friend Class IfsfGuardianProcessor
 
   End Function
 
-  Private Function SocketRead(ByRef bytesSent As String, ByRef protocol As XmlProtocol) As Integer
+  Private Function SocketRead(ByRef packet As String, ByRef protocol As XmlProtocol) As Integer
     Dim retVal As Integer = 1
     Dim resp As Integer = 0
     Dim success As Boolean = False
@@ -537,9 +537,9 @@ Friend Class IfsfGuardianProcessor
     ' Any other status, or 0 with a blank packet, reads again, and this method sets no time
     ' limit.
     While success = False
-      resp = protocol.ReadPacket(bytesSent)
+      resp = protocol.ReadPacket(packet)
 
-      If resp = 0 AndAlso bytesSent.Trim() <> "" Then
+      If resp = 0 AndAlso packet.Trim() <> "" Then
         retVal = 0
         success = True
       ElseIf resp = 1 Or resp = 2 Then
