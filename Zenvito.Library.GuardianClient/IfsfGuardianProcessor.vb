@@ -539,11 +539,11 @@ Friend Class IfsfGuardianProcessor
     While success = False
       resp = protocol.ReadPacket(packet)
 
-      If resp = 0 AndAlso packet.Trim() <> "" Then
+      If resp = ProtocolReadPacketStatus.Success AndAlso packet.Trim() <> "" Then
         retVal = 0
         success = True
-      ElseIf resp = 1 Or resp = 2 Then
-        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, String.Format("protocol.ReadPacket returned 'Return : {0} on {1}'", resp, IIf(resp = 1, "error", "cancel")))
+      ElseIf resp = ProtocolReadPacketStatus.Error Or resp = ProtocolReadPacketStatus.Cancel Then
+        ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, String.Format("protocol.ReadPacket returned 'Return : {0} on {1}'", resp, IIf(resp = ProtocolReadPacketStatus.Error, "error", "cancel")))
         success = True
       End If
     End While
