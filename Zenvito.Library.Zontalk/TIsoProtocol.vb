@@ -225,7 +225,7 @@ Error_Renamed:
         'DESC: Reads characters in from the port and puts them into strData.
 
         On Error GoTo Error_Renamed
-        Dim lThisTime As Double
+        Dim datTimeOut As Double
         Dim bSingleByteRcvd As Boolean
         Dim bComplete As Boolean
 
@@ -262,8 +262,8 @@ Error_Renamed:
                 End If
             End If
         Else
-            lThisTime = Now.AddSeconds(lCharTimeout).ToOADate()
-            Do Until bSingleByteRcvd Or bComplete Or Now.ToOADate() > lThisTime
+            datTimeOut = Now.AddSeconds(lCharTimeout).ToOADate()
+            Do Until bSingleByteRcvd Or bComplete Or Now.ToOADate() > datTimeOut
                 If m_oComm.ReadCharacter(strData) <> 0 Then
                     m_strErrorMessage = m_oComm.strErrorMessage
                     m_lErrorCode = m_oComm.lErrorCode
