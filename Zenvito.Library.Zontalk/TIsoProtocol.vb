@@ -226,20 +226,20 @@ Error_Renamed:
 
         On Error GoTo Error_Renamed
         Dim datTimeOut As Double
-        Dim bSingleByteRcvd As Boolean
+        Dim bReadError As Boolean
         Dim bComplete As Boolean
 
         ReadArbitraryData = 1
         strData = ""
 
         bComplete = False
-        bSingleByteRcvd = False
+        bReadError = False
         ' A zero timeout means a single poll with no waiting.
         If lCharTimeout = 0 Then
             If m_oComm.ReadCharacter(strData) <> 0 Then
                 m_strErrorMessage = m_oComm.strErrorMessage
                 m_lErrorCode = m_oComm.lErrorCode
-                bSingleByteRcvd = True
+                bReadError = True
             Else
                 If Len(strData) > 0 Then
                     If bReturnOnAnyChar Then
@@ -263,11 +263,11 @@ Error_Renamed:
             End If
         Else
             datTimeOut = Now.AddSeconds(lCharTimeout).ToOADate()
-            Do Until bSingleByteRcvd Or bComplete Or Now.ToOADate() > datTimeOut
+            Do Until bReadError Or bComplete Or Now.ToOADate() > datTimeOut
                 If m_oComm.ReadCharacter(strData) <> 0 Then
                     m_strErrorMessage = m_oComm.strErrorMessage
                     m_lErrorCode = m_oComm.lErrorCode
-                    bSingleByteRcvd = True
+                    bReadError = True
                 Else
                     If Len(strData) > 0 Then
                         If bReturnOnAnyChar Then
@@ -289,9 +289,9 @@ Error_Renamed:
             Loop
         End If
 
-        ' bSingleByteRcvd is set on a comm read error. In that case the comm's error fields are
+        ' bReadError is set on a comm read error. In that case the comm's error fields are
         ' kept and the return stays 1.
-        If Not bSingleByteRcvd And Not bComplete Then
+        If Not bReadError And Not bComplete Then
             m_strErrorMessage = "Timed out reading ISO packet"
             m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
             Exit Function
