@@ -120,7 +120,7 @@ Error_Renamed:
         Dim bAckRcvd As Boolean
         Dim bNakRcvd As Boolean
         Dim datTimeOut As Double
-        Dim bPacketReceived As Boolean
+        Dim bStopSending As Boolean
         Dim strTemp As String
         Dim strData2 As String
         Dim i As Integer
@@ -149,19 +149,19 @@ Error_Renamed:
 
 
         'Send the packet and wait for ACK
-        bPacketReceived = False
+        bStopSending = False
         bAckRcvd = False
         i = 1
-        ' bPacketReceived is the stop flag; it is also set on write errors and timeouts. Only a
+        ' bStopSending is the stop flag; it is also set on write errors and timeouts. Only a
         ' NAK counts as an attempt and causes a resend.
-        Do While Not bPacketReceived And Not bAckRcvd
+        Do While Not bStopSending And Not bAckRcvd
             If i <= m_lPacketSendAttempts Then
 
                 'Send the command
                 If m_oComm.WriteData(strPacket) <> 0 Then
                     m_strErrorMessage = m_oComm.strErrorMessage
                     m_lErrorCode = m_oComm.lErrorCode
-                    bPacketReceived = True
+                    bStopSending = True
                 Else
                     'Log the command
                     m_oLog.LogPacket(False, True, strPacket, m_bServer)
@@ -172,19 +172,19 @@ Error_Renamed:
                     Else
                         datTimeOut = Now.AddSeconds(m_lCharTimeout).ToOADate()
                         bNakRcvd = False
-                        Do Until Now.ToOADate() > datTimeOut Or bNakRcvd Or bPacketReceived
+                        Do Until Now.ToOADate() > datTimeOut Or bNakRcvd Or bStopSending
                             strData2 = ""
                             If m_oComm.ReadCharacter(strData2) <> 0 Then
                                 m_strErrorMessage = m_oComm.strErrorMessage
                                 m_lErrorCode = m_oComm.lErrorCode
-                                bPacketReceived = True
+                                bStopSending = True
                             Else
                                 If Len(strData2) > 0 Then
                                     m_oLog.LogPacket(False, False, strData2, m_bServer)
                                     Select Case Mid(strData2, 1, 1)
                                         Case Chr(ACK)
                                             bAckRcvd = True
-                                            bPacketReceived = True
+                                            bStopSending = True
                                             SendPacket = 0
                                         ' With m_lPacketSendAttempts = 3, the third NAK makes i =
                                         ' 4, and the next pass stops with return 1.
@@ -201,16 +201,16 @@ Error_Renamed:
                     End If
                     ' No reply within the timeout ends the send; after a NAK the outer loop sends
                     ' again.
-                    If Not bAckRcvd And Not bNakRcvd And Not bPacketReceived Then
+                    If Not bAckRcvd And Not bNakRcvd And Not bStopSending Then
                         m_strErrorMessage = "Timed out reading ISO packet"
                         m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
-                        bPacketReceived = True
+                        bStopSending = True
                     End If
                 End If
             Else
                 m_strErrorMessage = "Timed out reading ISO packet"
                 m_lErrorCode = ERRNO_ISOCOMMS_READTIMEOUT
-                bPacketReceived = True
+                bStopSending = True
             End If
         Loop
         Exit Function
