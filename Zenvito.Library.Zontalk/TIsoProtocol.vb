@@ -366,23 +366,23 @@ Error_Renamed:
         On Error GoTo Error_Renamed
         Dim strDataString As String
         Dim datTimeOut As Double
-        Dim bTimedOut As Boolean
+        Dim bStopWaiting As Boolean
 
         ' The ENQ wait is fixed at 10 seconds and ignores m_lEnqTimeout.
         datTimeOut = Now.AddSeconds(10).ToOADate()
 
         'Wait for 10 seconds for ENQ
         WaitForEnq = 1
-        bTimedOut = False
-        ' bTimedOut stops the loop on success as well as on a read error. The return value already
+        bStopWaiting = False
+        ' bStopWaiting stops the loop on success as well as on a read error. The return value already
         ' tells them apart.
-        Do While Now.ToOADate() <= datTimeOut And Not bTimedOut
+        Do While Now.ToOADate() <= datTimeOut And Not bStopWaiting
             System.Windows.Forms.Application.DoEvents()
             strDataString = ""
             If m_oComm.ReadData(strDataString) <> 0 Then
                 m_strErrorMessage = m_oComm.strErrorMessage
                 m_lErrorCode = m_oComm.lErrorCode
-                bTimedOut = True
+                bStopWaiting = True
             Else
                 If Len(strDataString) > 0 Then
                     m_oLog.LogPacket(True, False, strDataString, m_bServer)
@@ -390,14 +390,14 @@ Error_Renamed:
                     ' logged.
                     If InStr(strDataString, Chr(ENQ)) > 0 Then
                         WaitForEnq = 0
-                        bTimedOut = True
+                        bStopWaiting = True
                     End If
                 End If
             End If
         Loop
 
         'Return
-        If bTimedOut Then
+        If bStopWaiting Then
             Exit Function
         Else
             m_strErrorMessage = "Failed reading ENQ character"
