@@ -1082,24 +1082,24 @@ Public Class MainGuardianConfiguration
 
     Private Function CreateScheduledTMSTask() As Integer
         Dim result As Integer = 1
-        Dim taskTime As Integer = 0
+        Dim taskHour As Integer = 0
         Dim taskMinute As Integer = 0
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, "Creating scheduled TMS Task")
         Try
 
             Select Case _configClass.ServerConfig.TMSTaskWindow
                 Case TMSCallTimes.elevenToOne
-                    taskTime = 23
+                    taskHour = 23
                 Case TMSCallTimes.oneToThree
-                    taskTime = 1
+                    taskHour = 1
                 Case TMSCallTimes.threeToFive
-                    taskTime = 3
+                    taskHour = 3
             End Select
 
             taskMinute = New Random().Next(1, 119)
 
             Dim timenow As DateTime = DateTime.Now()
-            Dim taskStart As New DateTime(timenow.Year, timenow.Month, timenow.Day, taskTime, 0, 0, 0)
+            Dim taskStart As New DateTime(timenow.Year, timenow.Month, timenow.Day, taskHour, 0, 0, 0)
             taskStart = taskStart.AddMinutes(taskMinute)
 
 
