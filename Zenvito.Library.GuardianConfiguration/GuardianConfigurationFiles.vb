@@ -917,11 +917,11 @@ Public Class GuardianConfigurationFiles
             Select Case configClass.ServerConfig.TMSTaskWindow
                 ' Any other TMSTaskWindow value leaves taskHour at 0, so the task starts between
                 ' 00:01 and 01:58.
-                Case 1
+                Case GuardianConfigConstants.TMSCallTimes.elevenToOne
                     taskHour = 23
-                Case 2
+                Case GuardianConfigConstants.TMSCallTimes.oneToThree
                     taskHour = 1
-                Case 3
+                Case GuardianConfigConstants.TMSCallTimes.threeToFive
                     taskHour = 3
             End Select
 
