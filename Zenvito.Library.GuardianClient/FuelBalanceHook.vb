@@ -41,10 +41,10 @@ Public Class FuelBalanceHook
 
         Try
 
-            Dim ftTransaction As New ProcessTransaction(tillInformation, _drive)
+            Dim processTrans As New ProcessTransaction(tillInformation, _drive)
 
             Dim balanceInfo As New FuelBalanceInfo
-            If Not ftTransaction.ProcessFuelBalance(balanceInfo) = 0 Then
+            If Not processTrans.ProcessFuelBalance(balanceInfo) = 0 Then
                 Return Result
             End If
 
