@@ -633,11 +633,11 @@ Public Class MainGuardianConfiguration
             _customClientConfig.XSDLocation = _configClass.ClientConfig.XsdLocation
             Dim printerType As String = ""
             Select Case _configClass.ClientConfig.PrinterType
-                Case 2
+                Case PrinterTypes.Direct
                     printerType = "Print Direct Serial"
-                Case 1
+                Case PrinterTypes.OPOS
                     printerType = "OPOS Printer"
-                Case 0
+                Case PrinterTypes.Windows
                     printerType = "Windows Printer"
             End Select
             _customClientConfig.PrinterType = printerType
@@ -1004,14 +1004,14 @@ Public Class MainGuardianConfiguration
             _configClass.ClientConfig.XsdLocation = _customClientConfig.XSDLocation
 
             ' Text that matches no case saves as 0, the Windows printer.
-            printerType = 0
+            printerType = PrinterTypes.Windows
             Select Case _customClientConfig.PrinterType
                 Case "Print Direct Serial"
-                    printerType = 2
+                    printerType = PrinterTypes.Direct
                 Case "OPOS Printer"
-                    printerType = 1
+                    printerType = PrinterTypes.OPOS
                 Case "Windows Printer"
-                    printerType = 0
+                    printerType = PrinterTypes.Windows
             End Select
 
             _configClass.ClientConfig.PrinterType = printerType
