@@ -55,14 +55,14 @@ Public Class GuardianClientUtils
 
         Try
             Select Case _guardianConfig.ClientConfig.PrinterType
-                Case 0
+                Case PrinterTypes.Windows
                     Dim params As New Printer.WindowsPrinterParameters
                     params.PrinterName = _guardianConfig.ClientConfig.WindowsPrinterName
                     params.FontName = _guardianConfig.ClientConfig.WindowsPrinterFontName
                     params.FontSize = _guardianConfig.ClientConfig.WindowsFontSize
                     params.FontBold = _guardianConfig.ClientConfig.WindowsFontBold
                     _oPrinter = New Printer.WindowsPrinter(params)
-                Case 1
+                Case PrinterTypes.OPOS
                     ' A non-RMS till gets a new OPOS printer object. An RMS till reuses
                     ' rmsPrinterObject from the caller, so PrinterObject is Nothing if the
                     ' caller left that argument out.
