@@ -784,18 +784,18 @@ Public Class TTmsEnquiryPacket
     Public Sub SubstituteTerminalId(ByVal strTerminalId As String, ByRef strPacket As String)
 
         Dim lFieldCount As Short
-        Dim strCards() As String = {}
+        Dim strFields() As String = {}
 
         On Error GoTo CatchAllError
 
         Dim oCSVRecord As New Common.CSVRecord
         Dim oPadExtract As New PadExtract
 
-        Call oCSVRecord.BreakOutFields(strCards, lFieldCount, strPacket)
+        Call oCSVRecord.BreakOutFields(strFields, lFieldCount, strPacket)
         ' If the packet has no field at index 8, the assignment raises. The handler then exits and
         ' strPacket is returned unchanged.
-        strCards(8) = strTerminalId
-        Call oCSVRecord.BuildPacket(strCards, lFieldCount, strPacket)
+        strFields(8) = strTerminalId
+        Call oCSVRecord.BuildPacket(strFields, lFieldCount, strPacket)
 
 CatchAllError:
         Exit Sub
@@ -805,18 +805,18 @@ CatchAllError:
     Public Sub SubstituteApplicationId(ByVal strApplicationID As String, ByRef strPacket As String)
 
         Dim lFieldCount As Short
-        Dim strCards() As String = {}
+        Dim strFields() As String = {}
 
         On Error GoTo CatchAllError
 
         Dim oCSVRecord As New Common.CSVRecord
         Dim oPadExtract As New PadExtract
 
-        Call oCSVRecord.BreakOutFields(strCards, lFieldCount, strPacket)
+        Call oCSVRecord.BreakOutFields(strFields, lFieldCount, strPacket)
         ' If the packet has no field at index 10, the assignment raises. The handler then exits
         ' and strPacket is returned unchanged.
-        strCards(10) = strApplicationID
-        Call oCSVRecord.BuildPacket(strCards, lFieldCount, strPacket)
+        strFields(10) = strApplicationID
+        Call oCSVRecord.BuildPacket(strFields, lFieldCount, strPacket)
 
 CatchAllError:
         Exit Sub
@@ -826,18 +826,18 @@ CatchAllError:
     Public Function IsErrorPacket(ByVal strPacket As String) As Boolean
 
         Dim lFieldCount As Short
-        Dim strCards() As String = {}
+        Dim strFields() As String = {}
 
         IsErrorPacket = False
         Dim oCSVRecord As New Common.CSVRecord
-        Call oCSVRecord.BreakOutFields(strCards, lFieldCount, strPacket)
+        Call oCSVRecord.BreakOutFields(strFields, lFieldCount, strPacket)
 
         ' In an error packet, index 2 holds "E" and index 8 holds the message. m_strErrorMessage
         ' is set only for error packets and otherwise keeps its previous value.
         If lFieldCount >= 3 Then
-            If strCards(2) = "E" Then
+            If strFields(2) = "E" Then
                 IsErrorPacket = True
-                If UBound(strCards) >= 8 Then m_strErrorMessage = strCards(8)
+                If UBound(strFields) >= 8 Then m_strErrorMessage = strFields(8)
             End If
         End If
 
