@@ -1,6 +1,12 @@
 namespace Sellaro.IPC
 {
+    using Sellaro.IPC.Messages;
+    using System;
+    using System.Collections.Generic;
     using System.IO.MemoryMappedFiles;
+    using System.Linq;
+    using System.Reflection;
+    using System.Runtime.Serialization;
     using System.Runtime.Serialization.Formatters.Binary;
 
     internal static class MemoryMappedFileExtensions
@@ -10,7 +16,7 @@ namespace Sellaro.IPC
             using (var sharedMemoryLoadedStream = sharedMemory.CreateViewStream(0, bufferSize))
             {
                 sharedMemoryLoadedStream.Position = 0;
-                return new BinaryFormatter().Deserialize(sharedMemoryLoadedStream);
+                return new BinaryFormatter { Binder = new IpcMessageBinder() }.Deserialize(sharedMemoryLoadedStream);
             }
         }
 
@@ -20,6 +26,27 @@ namespace Sellaro.IPC
             {
                 memoryMappedViewStream.Position = 0;
                 new BinaryFormatter().Serialize(memoryMappedViewStream, obj);
+            }
+        }
+
+        /// <summary>
+        /// Lets through only message types and the declared field types of the types already let through
+        /// </summary>
+        private sealed class IpcMessageBinder : SerializationBinder
+        {
+            private readonly HashSet<Type> _memberTypes = new HashSet<Type>();
+
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                var type = Type.GetType(typeName + ", " + assemblyName);
+                if (type == null || !typeof(IpcMessage).IsAssignableFrom(type) && !this._memberTypes.Contains(type))
+                    throw new SerializationException("Not an IPC message or member type: " + typeName);
+
+                foreach (var field in FormatterServices.GetSerializableMembers(type).Cast<FieldInfo>())
+                    for (var memberType = field.FieldType; memberType != null; memberType = memberType.GetElementType())
+                        this._memberTypes.Add(memberType);
+
+                return type;
             }
         }
     }
