@@ -1111,7 +1111,7 @@ Public Class CommandLineUtility
         End If
         'if we are to use payrouter archive registry for db info, let's do it now
         If GetTransactionDatabaseParameterValue(CommandLineDatabaseParameter.UsePayRouterArchiveReg) = "1" Then
-            dbConnectionInfo = (New PayRouterDbConnectionInfo).GetArchiveDatabaseConnectionInfo(GetDatabaseParameterValue(CommandLineDatabaseParameter.PayRouterServiceName))
+            dbConnectionInfo = (New PayRouterDbConnectionInfo).GetArchiveDatabaseConnectionInfo(GetTransactionDatabaseParameterValue(CommandLineDatabaseParameter.PayRouterServiceName))
             Return dbConnectionInfo
         End If
 
@@ -1174,7 +1174,7 @@ Public Class CommandLineUtility
 
         'if we are to use payrouter archive registry for db info, let's do it now
         If GetAPMDatabaseParameterValue(CommandLineDatabaseParameter.UsePayRouterArchiveReg) = "1" Then
-            dbConnectionInfo = (New PayRouterDbConnectionInfo).GetArchiveDatabaseConnectionInfo(GetDatabaseParameterValue(CommandLineDatabaseParameter.PayRouterServiceName))
+            dbConnectionInfo = (New PayRouterDbConnectionInfo).GetArchiveDatabaseConnectionInfo(GetAPMDatabaseParameterValue(CommandLineDatabaseParameter.PayRouterServiceName))
             Return dbConnectionInfo
         End If
 

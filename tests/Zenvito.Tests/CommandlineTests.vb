@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 Imports Xunit
 Imports Zenvito.Library.Commandline
 Imports Zenvito.Library.Database
@@ -87,6 +88,29 @@ Public Class CommandlineTests
         unknown.SetParameterValues("tool -dbprovider mysql")
         Assert.Equal(1, unknown.ValidateParameterValues())
         Assert.Null(unknown.GetDatabaseConnectionInfo())
+    End Sub
+
+    ' Each database's archive switch takes the service name given with that database's own switch.
+    <Fact>
+    Public Sub ArchiveRegistrySwitchesReadTheirOwnServiceName()
+        Dim service As String = "zt" & Guid.NewGuid().ToString("N").Substring(0, 12)
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\" & service & "\Parameters")
+            key.SetValue("archivedbprovider", "odbc")
+            key.SetValue("archivedbconnectionstring", "DSN=payrouter")
+        End Using
+        Try
+            Dim transaction As New CommandLineUtility("Tool", "A tool", "1.0")
+            transaction.AddTransactionDatabaseParameters(True)
+            transaction.SetParameterValues("tool -usetransactionpayrouterarchiveregistry -transactionpayrouterservicename " & service)
+            Assert.Equal("DSN=payrouter", transaction.GetTransactionDatabaseConnectionInfo()?.ConnectionString)
+
+            Dim apm As New CommandLineUtility("Tool", "A tool", "1.0")
+            apm.AddAPMDatabaseParameters(True)
+            apm.SetParameterValues("tool -useapmpayrouterarchiveregistry -apmpayrouterservicename " & service)
+            Assert.Equal("DSN=payrouter", apm.GetAPMDatabaseConnectionInfo()?.ConnectionString)
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree("SYSTEM\CurrentControlSet\Services\" & service)
+        End Try
     End Sub
 
 End Class
