@@ -82,8 +82,8 @@ CatchAllError:
         m_oDeviceParameters = New Communications.SerialDeviceParameters()
         m_oDeviceParameters.ComPort = oConnInfo.strComPort
         m_oDeviceParameters.BaudRate = oConnInfo.lBaudRate
-        ' A parity, data-bit or flow-control value matching no case leaves that setting at the
-        ' default of a new SerialDeviceParameters.
+        ' A parity, data-bit, stop-bit or flow-control value matching no case leaves that setting
+        ' at the default of a new SerialDeviceParameters.
         Select Case oConnInfo.lParity
             Case TConnectionInfo.CONNECTIONINFO_SERIALPARITY.CONNECTIONINFO_SP_EVEN
                 m_oDeviceParameters.Parity = Communications.SerialDeviceParameters.SerialParity.Even
@@ -107,6 +107,14 @@ CatchAllError:
                 m_oDeviceParameters.Databits = Communications.SerialDeviceParameters.SerialDataBits.SevenDataBits
             Case TConnectionInfo.CONNECTIONINFO_DATABITS.CONNECTIONINFO_DB_8DATABITS
                 m_oDeviceParameters.Databits = Communications.SerialDeviceParameters.SerialDataBits.EightDataBits
+        End Select
+        Select Case oConnInfo.lStopbit
+            Case TConnectionInfo.CONNECTIONINFO_STOPBIT.CONNECTIONINFO_SB_15STOPBITS
+                m_oDeviceParameters.Stopbit = Communications.SerialDeviceParameters.SerialStopBit.StopBit15
+            Case TConnectionInfo.CONNECTIONINFO_STOPBIT.CONNECTIONINFO_SB_1STOPBIT
+                m_oDeviceParameters.Stopbit = Communications.SerialDeviceParameters.SerialStopBit.StopBit1
+            Case TConnectionInfo.CONNECTIONINFO_STOPBIT.CONNECTIONINFO_SB_2STOPBITS
+                m_oDeviceParameters.Stopbit = Communications.SerialDeviceParameters.SerialStopBit.StopBit2
         End Select
         Select Case oConnInfo.lFlowControl
             Case TConnectionInfo.CONNECTIONINFO_FLOWCONTROL.CONNECTIONINFO_FC_DTRDSR

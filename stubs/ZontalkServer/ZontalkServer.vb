@@ -59,6 +59,8 @@ Public Class ZontalkServer
         Catch ex As SocketException
             ' Stopped
         Catch ex As ObjectDisposedException
+        Catch ex As InvalidOperationException
+            ' Stopped before the first accept
         End Try
     End Sub
 

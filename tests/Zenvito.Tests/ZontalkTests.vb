@@ -2,6 +2,7 @@ Imports System.Data.Odbc
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports System.Xml.Serialization
 Imports Xunit
 Imports Zenvito.Library.Common
@@ -206,6 +207,40 @@ Public Class ZontalkTests
             Assert.Equal((entryId, 8), (found.Single().EntryId, found.Single().DownloadId))
         Finally
             DeleteDownloads()
+        End Try
+    End Sub
+
+    <DllImport("libc")> Private Shared Function posix_openpt(flags As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function grantpt(fd As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function unlockpt(fd As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function ptsname(fd As Integer) As IntPtr
+    End Function
+    <DllImport("libc")> Private Shared Function tcgetattr(fd As Integer, termios As Byte()) As Integer
+    End Function
+    <DllImport("libc")> Private Shared Function close(fd As Integer) As Integer
+    End Function
+
+    ' The terminal's stop bits reach the port: a pseudo-terminal stands in for the COM port and
+    ' its c_cflag shows CSTOPB (&H40) for two stop bits. It takes the line settings, then the open
+    ' stops at its missing modem lines, so Connect itself fails here.
+    <Theory>
+    <InlineData(TConnectionInfo.CONNECTIONINFO_STOPBIT.CONNECTIONINFO_SB_1STOPBIT, False)>
+    <InlineData(TConnectionInfo.CONNECTIONINFO_STOPBIT.CONNECTIONINFO_SB_2STOPBITS, True)>
+    Public Sub SerialLinkOpensThePortWithTheConfiguredStopBits(stopBits As TConnectionInfo.CONNECTIONINFO_STOPBIT, twoStopBits As Boolean)
+        Dim master As Integer = posix_openpt(&H102) ' O_RDWR Or O_NOCTTY
+        Try
+            Assert.True(master >= 0 AndAlso grantpt(master) = 0 AndAlso unlockpt(master) = 0)
+            Dim link As New TSerialComms
+            link.Connect(New TConnectionInfo With {.strComPort = Marshal.PtrToStringAnsi(ptsname(master)), .lBaudRate = 9600, .lStopbit = stopBits,
+                .lDatabits = TConnectionInfo.CONNECTIONINFO_DATABITS.CONNECTIONINFO_DB_8DATABITS, .lConnectionAttempts = 1, .lConnectTimeout = 1}, New TPRClientLog)
+            Dim termios(63) As Byte
+            Assert.Equal(0, tcgetattr(master, termios))
+            Assert.Equal(twoStopBits, (BitConverter.ToUInt32(termios, 8) And &H40UI) <> 0)
+        Finally
+            close(master)
         End Try
     End Sub
 
