@@ -159,10 +159,8 @@ Public Class Hash
 
             ' Copy the unmanaged memory into a managed array
             Marshal.Copy(securePasswordPointer, securePasswordBytes, 0, securePasswordLength)
-            ' SHA-1 and MD5 here hash ASCII bytes, where each non-ASCII character becomes '?'. The
-            ' SHA-256 and SHA-512 branches below re-encode the same characters as UTF-8, as the
-            ' String overload does, so for non-ASCII text the algorithms see different bytes.
-            binaryData = Encoding.ASCII.GetBytes(securePasswordBytes)
+            ' SHA-1 and MD5 hash the UTF-8 bytes, as the String overload does.
+            binaryData = Encoding.UTF8.GetBytes(securePasswordBytes)
 
             If hashingMethod = HashType.Sha1Hash Then
                Using sha1Provider As SHA1CryptoServiceProvider = New SHA1CryptoServiceProvider()

@@ -74,6 +74,23 @@ Public Class EncryptionTests
       Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", output)
    End Sub
 
+   <Theory>
+   <InlineData(Hash.HashType.SHA1)>
+   <InlineData(Hash.HashType.HT_MD5)>
+   Public Sub HashOfASecurePasswordMatchesTheStringOverloadForAccentedText(method As Hash.HashType)
+      Dim hasher As New Hash
+      Dim expected As String = "", output As String = "", other As String = ""
+      Using password As New Security.SecureString, changed As New Security.SecureString
+         For Each c As Char In "Café£1" : password.AppendChar(c) : Next
+         For Each c As Char In "Cafè€1" : changed.AppendChar(c) : Next
+         Assert.Equal(0, hasher.GenerateHash(method, "Café£1", expected))
+         Assert.Equal(0, hasher.GenerateHash(method, password, output))
+         Assert.Equal(0, hasher.GenerateHash(method, changed, other))
+      End Using
+      Assert.Equal(expected, output)
+      Assert.NotEqual(output, other)
+   End Sub
+
    <Fact>
    Public Sub VisibleCharacterEncodesAndDecodesEveryPrintableCharacter()
       Dim cipher As New VisibleCharacter
