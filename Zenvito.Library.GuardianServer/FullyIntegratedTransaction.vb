@@ -820,7 +820,8 @@ Public Class FullyIntegratedTransaction
                     End If
 
                     ' Check address digits data entry requirement
-                    If (transactionInfo.GetDataFieldRequirement(TransactionInfo.DataFields.ADDRESS_DIGITS) <> TransactionInfo.DataFieldRequirement.NOT_REQUIRED _
+                    If (abortTransaction = False _
+                            AndAlso transactionInfo.GetDataFieldRequirement(TransactionInfo.DataFields.ADDRESS_DIGITS) <> TransactionInfo.DataFieldRequirement.NOT_REQUIRED _
                             AndAlso transactionInfo.TransType <> TransactionInfo.TransactionType.TRAN_REFUND _
                             AndAlso transactionInfo.TransType <> TransactionInfo.TransactionType.TRAN_CHQREFIDENT _
                             AndAlso transactionInfo.TransType <> TransactionInfo.TransactionType.TRAN_PSSREFUND) Then

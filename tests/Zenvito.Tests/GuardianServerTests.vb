@@ -569,6 +569,29 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
+    Public Sub FailedCv2EntryIsNotClearedByTheAddressDigitsPrompt()
+        Dim testCase As String = Path.Combine(_till.Drive, "Cv2AndAddress")
+        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>",
+            "</CardScheme><DataFieldRequirements><Cv2Number>MANDATORY</Cv2Number><AddressDigits>MANDATORY</AddressDigits></DataFieldRequirements>"))
+        Dim asked As New List(Of String)
+        Dim handler As GuardianServerUtils.HandleDeviceRequest =
+            Function(ByRef request As RequestDetails) As RequestDetails
+                asked.Add(request.Message)
+                request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
+                request.ReturnValue = "12"
+                request.Success = Not request.Message.Contains("CV2")
+                request.RequestSuccessfullySent = True
+                Return request
+            End Function
+        _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
+        _server.StartTCPListener()
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, testCase)
+        Assert.Contains(asked, Function(message) message.Contains("CV2"))
+        Assert.DoesNotContain(asked, Function(message) message.Contains("ADDRESS DIGITS"))
+        Assert.Equal(RequestResultType.Failure, response.OverallResult)
+    End Sub
+
+    <Fact>
     Public Sub ReceiptIsPrintedOnTheTillBelowItsMessageLine()
         _till.SetConfig("ServerConfig/PrintReceipts", "16")
         StartServer()
