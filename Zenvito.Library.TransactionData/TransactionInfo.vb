@@ -1862,13 +1862,13 @@ Public Class TransactionInfo
                 Case DataFields.ExpiryDate
                     If requirement = DataFieldRequirement.DatafieldRequired Then
 
-                        ' Required bits are combined with Or, so a repeated call leaves the mask
-                        ' unchanged.
+                        ' Required and optional bits are combined with Or, so a repeated call
+                        ' leaves the mask unchanged.
                         _dataFieldRequirements = _dataFieldRequirements Or ExpiryDateRequired
 
                     Else
 
-                        _dataFieldRequirements += ExpiryDateOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or ExpiryDateOptional
 
                     End If
 
@@ -1879,7 +1879,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += StartDateOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or StartDateOptional
 
                     End If
 
@@ -1890,7 +1890,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += IssueNumberOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or IssueNumberOptional
 
                     End If
 
@@ -1901,7 +1901,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += Cv2NumberOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or Cv2NumberOptional
 
                     End If
 
@@ -1912,7 +1912,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += PostalCodeOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or PostalCodeOptional
 
                     End If
 
@@ -1923,7 +1923,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += AddressDigitsOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or AddressDigitsOptional
 
                     End If
 
@@ -1934,7 +1934,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += ReferenceText1Optional
+                        _dataFieldRequirements = _dataFieldRequirements Or ReferenceText1Optional
 
                     End If
 
@@ -1945,7 +1945,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += ReferenceText2Optional
+                        _dataFieldRequirements = _dataFieldRequirements Or ReferenceText2Optional
 
                     End If
 
@@ -1956,7 +1956,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += ReferenceText3Optional
+                        _dataFieldRequirements = _dataFieldRequirements Or ReferenceText3Optional
 
                     End If
 
@@ -1967,7 +1967,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += ReferenceText4Optional
+                        _dataFieldRequirements = _dataFieldRequirements Or ReferenceText4Optional
 
                     End If
 
@@ -1978,7 +1978,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += RegistrationNumberOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or RegistrationNumberOptional
 
                     End If
 
@@ -1989,7 +1989,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += OdometerOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or OdometerOptional
 
                     End If
 
@@ -2000,7 +2000,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += IdentityOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or IdentityOptional
 
                     End If
 
@@ -2011,7 +2011,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += InterchangeDesignatorOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or InterchangeDesignatorOptional
 
                     End If
 
@@ -2022,7 +2022,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += VehicleCodeOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or VehicleCodeOptional
 
                     End If
 
@@ -2033,7 +2033,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += DriverCodeOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or DriverCodeOptional
 
                     End If
 
@@ -2044,7 +2044,7 @@ Public Class TransactionInfo
 
                     Else
 
-                        _dataFieldRequirements += ProductRestrictionOptional
+                        _dataFieldRequirements = _dataFieldRequirements Or ProductRestrictionOptional
 
                     End If
 
@@ -2145,13 +2145,13 @@ Public Class TransactionInfo
         Select Case index
 
             Case 1
-                _dataFieldRequirements += ReferenceText1NumericOnly
+                _dataFieldRequirements = _dataFieldRequirements Or ReferenceText1NumericOnly
             Case 2
-                _dataFieldRequirements += ReferenceText2NumericOnly
+                _dataFieldRequirements = _dataFieldRequirements Or ReferenceText2NumericOnly
             Case 3
-                _dataFieldRequirements += ReferenceText3NumericOnly
+                _dataFieldRequirements = _dataFieldRequirements Or ReferenceText3NumericOnly
             Case 4
-                _dataFieldRequirements += ReferenceText4NumericOnly
+                _dataFieldRequirements = _dataFieldRequirements Or ReferenceText4NumericOnly
 
         End Select
 

@@ -77,6 +77,21 @@ Public Class TransactionDataTests
     End Sub
 
     <Fact>
+    Public Sub FieldFlagsSetTwiceKeepTheirOwnBitOnly()
+        Dim txn As New TransactionInfo
+        For Each field As TransactionInfo.DataFields In {TransactionInfo.DataFields.ExpiryDate, TransactionInfo.DataFields.ExpiryDate, TransactionInfo.DataFields.ProductRestriction, TransactionInfo.DataFields.ProductRestriction}
+            txn.AddDataFieldRequirement(field, TransactionInfo.DataFieldRequirement.Optional)
+        Next
+        txn.SetReferenceTextAsNumeric(4)
+        txn.SetReferenceTextAsNumeric(4)
+        Assert.Equal(TransactionInfo.DataFieldRequirement.Optional, txn.GetDataFieldRequirement(TransactionInfo.DataFields.ExpiryDate))
+        Assert.Equal(TransactionInfo.DataFieldRequirement.NotUsed, txn.GetDataFieldRequirement(TransactionInfo.DataFields.StartDate))
+        Assert.Equal(TransactionInfo.DataFieldRequirement.Optional, txn.GetDataFieldRequirement(TransactionInfo.DataFields.ProductRestriction))
+        Assert.True(txn.IsReferenceTextFieldNumericOnly(4))
+        Assert.Equal(TransactionInfo.DataFieldRequirement.NotUsed, txn.GetDataFieldRequirement(TransactionInfo.DataFields.RegistrationNumber))
+    End Sub
+
+    <Fact>
     Public Sub ReceiptRulesShowTheExpiryDateOnTheMerchantCopyOnly()
         Dim txn = NewSale("EUR", 2, "1250")
         Assert.Contains("**** **** **** 1111                26/12", Build(ReceiptGenerator.ReceiptFormat.TextFormat, txn, True))
