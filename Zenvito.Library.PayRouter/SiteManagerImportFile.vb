@@ -851,8 +851,8 @@ Public Class SiteManagerImportFile
 
         Else
 
-            ' Merchants are processed in order, and the loop stops at the first one whose client
-            ' or terminal lookup fails.
+            ' Merchants are processed in order, and the loop stops at the first one whose merchant
+            ' number, client or terminal lookup fails.
             Do While (Not endRecordLoop And ctr < _recordCount)
                 ' These fields are Nothing in a new element. They must be "" before the lookups
                 ' below, which test Length and append to them.
@@ -860,7 +860,7 @@ Public Class SiteManagerImportFile
                 _records(ctr).companyId = ""
                 _records(ctr).cardSchemeNames = ""
 
-                If (GetMerchantNumbers(database, dbConnectionInfo, ctr) < SUCCESS) Then
+                If (GetMerchantNumbers(database, dbConnectionInfo, ctr) <> SUCCESS) Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERROR, "Failed getting merchant numbers", 0, _errorInfo)
                     endRecordLoop = True

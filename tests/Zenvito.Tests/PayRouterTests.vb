@@ -282,6 +282,13 @@ Public Class PayRouterDatabaseToolsTests
     End Sub
 
     <Fact>
+    Public Sub SiteManagerExportStopsAtAMerchantWithoutAcquirerNumbers()
+        Execute("DELETE FROM AcquirerIds_T WHERE AcquirerIdId = ?", 2801)
+        Assert.Equal(1, New SiteManagerImportFile().CreateFile(_db, 6, "PR028M", "PR028C", _folder))
+        Assert.Empty(Directory.GetFiles(_folder, "PREXPORT_*.csv"))
+    End Sub
+
+    <Fact>
     Public Sub LockedClientIsUnlockedWithANewChecksum()
         Dim unlock As New UnlockPRClient
         Assert.Equal(0, unlock.GetClientstoUnlock(_db, "PR028M", "PR028C"))
