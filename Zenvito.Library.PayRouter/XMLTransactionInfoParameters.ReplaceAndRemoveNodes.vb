@@ -81,8 +81,8 @@ Partial Public Class XMLTransactionInfoParameters
     End Function
 
     ''' <summary>
-    ''' Loads the file directly, bypassing the cache, so a later save of a cached copy restores
-    ''' the removed entries.
+    ''' Loads the file directly, bypassing the cache, and drops the cached copy once the file is
+    ''' saved, so the next Add or Replace loads the file without the removed entries.
     ''' </summary>
     Public Sub RemoveChildNodes(ByVal pathAndFile As String, ByVal rootName As String)
         Dim xmlDocument As XmlDocument
@@ -98,6 +98,7 @@ Partial Public Class XMLTransactionInfoParameters
                 rootNode.RemoveAll()
             End If
             xmlDocument.Save(pathAndFile)
+            _fileXmlDocumentDict.Remove(pathAndFile)
         End If
 
     End Sub

@@ -19,7 +19,8 @@ Partial Public Class XMLTransactionInfoParameters
     ''' <summary>
     ''' Holds one parsed document per path string. It is filled on first use by any Add or
     ''' Replace method. Later calls edit and save this in-memory copy and reread the file only
-    ''' after CreateXmlFileForTransactionInfoParameters has written it afresh.
+    ''' after CreateXmlFileForTransactionInfoParameters has written it afresh or RemoveChildNodes
+    ''' has saved it.
     ''' Changes made to the file by anything else after the first load are overwritten by the
     ''' next Save. Paths are compared as exact strings, so two spellings of the same file get
     ''' two separate documents.

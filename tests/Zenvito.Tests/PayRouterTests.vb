@@ -148,6 +148,19 @@ Public Class PayRouterTests
         Assert.Equal(2, Directory.GetFiles(records, "trace.log*_*.xml").Length)
     End Sub
 
+    <Fact>
+    Public Sub NodesRemovedFromTheLogStayRemovedAfterTheNextCall()
+        Dim log As String = _folder & "calls.xml"
+        Dim parameters As New XMLTransactionInfoParameters
+        parameters.CreateXmlFileForTransactionInfoParameters(log)
+        parameters.AddMethodReturnCodeNode(log, "First", MethodReturnCodes.MethodReturnCode.Success)
+        parameters.RemoveChildNodes(log, "Test_results")
+        parameters.AddMethodReturnCodeNode(log, "Second", MethodReturnCodes.MethodReturnCode.Success)
+        Dim xml As New XmlDocument
+        xml.Load(log)
+        Assert.Equal({"Second"}, xml.DocumentElement.ChildNodes.Cast(Of XmlNode)().Select(Function(node) node.Name))
+    End Sub
+
 End Class
 
 Public Class PayRouterRulesTests
