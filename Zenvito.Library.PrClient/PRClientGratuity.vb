@@ -239,7 +239,7 @@ Public Class PRClientGratuity
                End If
 
                'Create the packet fields to be sent in the payload
-               If (oCSVRecord.BuildPacket(strFieldData, REQPKT_FLDCNT, strPacket) <> 0) Then
+               If (oCSVRecord.BuildPacket(strFieldData, nFieldCount, strPacket) <> 0) Then
                    m_strErrorMessage = "Error building PayRouter Gratuity Payload Packet"
                    m_lErrorCode = ERRNO_PRGRATUITY_BUILDPAYLOAD
                Else

@@ -183,6 +183,23 @@ Public Class PrClientTests
         Assert.Equal("TK00A1B2C3D4E5F6", info.strToken)
     End Sub
 
+    ' From 5.6 a gratuity request carries the merchant reference number as its sixth field.
+    <Fact>
+    Public Sub GratuitySendsTheMerchantReferenceFromV56()
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L",
+            {Packet("5.7", "L", "A,20250101,120000,0,0,0,R,0,0")}, {Packet("5.7", "G", "Tip accepted,A")}))
+        Dim session As PRClientSession = StartSession(peer.Port, "5.7", False)
+        SignIn(session)
+        session.Parameters.lGratuityTimeout = 5
+        Dim tip As New PRClientGratuity With {.Session = session, .strTransactionClientID = ClientId, .lTransactionRefNo = 7,
+            .strGratuityAmount = "150", .strTransactionAmount = "1250", .strAuthCode = "123456", .MerchantReferenceNumber = 42}
+        Dim result As Integer = tip.Gratuity()
+        session.StopClient()
+        peer.Stop()
+        Assert.True(0 = result, tip.lErrorCode & " " & tip.strErrorMessage)
+        Assert.Equal({"G", "42"}, {Fields(peer.Received(1))(2), Fields(peer.Received(1))(8 + 5)})
+    End Sub
+
     <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
