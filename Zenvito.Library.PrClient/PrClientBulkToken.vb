@@ -98,7 +98,7 @@ Public Class PrClientBulkToken
             'Log critical error
             '
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Severe_Error, "Null value(s) passed", 0, _errorInfo, -1)
-            Exit Function
+            Return lStatus
         End If
 
         ' Each check leaves the Try with _errorInfo filled, so the logging step after End Try

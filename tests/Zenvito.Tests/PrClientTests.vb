@@ -200,6 +200,12 @@ Public Class PrClientTests
         Assert.Equal({"G", "42"}, {Fields(peer.Received(1))(2), Fields(peer.Received(1))(8 + 5)})
     End Sub
 
+    ' An empty card number list requests nothing and is no success.
+    <Fact>
+    Public Sub BulkTokensForNoCardsFail()
+        Assert.Equal(1, New PrClientBulkToken(Nothing).GetBulkTokens(New String() {}))
+    End Sub
+
     <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
