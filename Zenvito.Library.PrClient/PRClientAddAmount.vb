@@ -65,7 +65,7 @@ Public Class PRClientAddAmount
 				m_strErrorMessage = oHdrPrc.strErrorMessage
 				m_lErrorCode = oHdrPrc.lErrorCode
 			Else
-                If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_REVERSETRANSACTION, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
+                If _session.SendAndReceive(TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMADDAMOUNT, TPayRouterComms.PRCOMMS_TIMEOUT.PRCOMMS_TIMEOUT_SMGENERAL, _
                    strPacket & strPayload, strReturnedPacket, strReturnedPayload, True, Nothing) <> 0 Then
 
 					m_strErrorMessage = _session.strErrorMessage
