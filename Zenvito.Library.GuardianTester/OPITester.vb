@@ -207,6 +207,7 @@ Public Class OPITester
         End If
 
         _responseFromServer = _reader.ReadToEnd()
+        hostResponseCode = CStr(ValidateOracleResponsePacket(_responseFromServer))
 
         Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.Debug, _responseFromServer, 0, Nothing, -1)
 
@@ -229,7 +230,7 @@ Public Class OPITester
         'Set the exit code 
         If convertedResult = 0 Then
             If hostResponseCode = "1" Then
-                Environment.ExitCode = ValidateOracleResponsePacket(_responseFromServer)
+                Environment.ExitCode = CInt(hostResponseCode)
                 Me.TxtResultStatus.Text = Environment.ExitCode.ToString + " = Error"
             Else
                 Environment.ExitCode = 0

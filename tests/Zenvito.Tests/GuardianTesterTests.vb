@@ -326,7 +326,10 @@ Public Class GuardianTesterTests
                 While status.Text = "" AndAlso Date.Now < deadline
                     Application.DoEvents()
                 End While
-                Assert.Equal("0 = Success", status.Text)
+                ' This service's OPI listener has no PayRouter session, so it answers the sale with response code 06,
+                ' and the tester shows that as an error.
+                Assert.Contains("<RespCode>06</RespCode>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
+                Assert.Equal("1 = Error", status.Text)
                 Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
             Finally
                 Threading.SynchronizationContext.SetSynchronizationContext(previous)
