@@ -2218,6 +2218,7 @@ Public Class FullyIntegratedTransaction
                 Case TransactionInfo.DataFields.FUEL_PRODUCT_RESTRICTION
                     ' for scan case, get only numeric digit
                     transactionInfo.ProductRestriction = TextUtils.ExtractUpToNonNumericChar(requestDetails.ReturnValue)
+                    returnCode = True
 
                 Case TransactionInfo.DataFields.REFERENCE_1
                     transactionInfo.ReferenceText1 = requestDetails.ReturnValue

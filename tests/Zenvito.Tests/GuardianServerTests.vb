@@ -592,6 +592,28 @@ Public Class GuardianServerTests
     End Sub
 
     <Fact>
+    Public Sub ProductRestrictionEnteredAtItsPromptLetsThePurchaseGoOn()
+        Dim testCase As String = Path.Combine(_till.Drive, "ProductRestriction")
+        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>",
+            "</CardScheme><DataFieldRequirements><ProductRestriction>MANDATORY</ProductRestriction></DataFieldRequirements>"))
+        Dim asked As New List(Of String)
+        Dim handler As GuardianServerUtils.HandleDeviceRequest =
+            Function(ByRef request As RequestDetails) As RequestDetails
+                asked.Add(request.Message)
+                request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
+                request.ReturnValue = "3"
+                request.Success = True
+                request.RequestSuccessfullySent = True
+                Return request
+            End Function
+        _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
+        _server.StartTCPListener()
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, testCase)
+        Assert.Contains(asked, Function(message) message.Contains("PRODUCT RESTRICTION"))
+        Assert.Equal(RequestResultType.Success, response.OverallResult)
+    End Sub
+
+    <Fact>
     Public Sub ReceiptIsPrintedOnTheTillBelowItsMessageLine()
         _till.SetConfig("ServerConfig/PrintReceipts", "16")
         StartServer()
