@@ -1220,7 +1220,7 @@ Public Class WindowsServices
     End Function
     ''' <summary>
     ''' Changes the start mode through WMI ChangeStartMode, whose returnValue is 0 on success.
-    ''' When the current mode already equals startMode no call is made and the result stays 1.
+    ''' When the current mode already equals startMode no call is made and the result is 0.
     ''' </summary>
     Public Function ChangeServiceStartMode(ByVal computerName As String, ByVal serviceName As String, ByVal startMode As String) As Integer
         Dim rtrn As Integer = 1
@@ -1229,7 +1229,7 @@ Public Class WindowsServices
         Dim objOutParams As ManagementBaseObject
         Dim iStatus As Integer
         Dim objectPath As String
-        objectPath = ""
+        objectPath = String.Format("\\{0}\root\CIMV2:Win32_Service.Name='{1}'", computerName, serviceName)
 
         Try
             objService = New ManagementObject(New ManagementPath(objectPath))
@@ -1243,6 +1243,8 @@ Public Class WindowsServices
                 Else
                     rtrn = 0
                 End If
+            Else
+                rtrn = 0
             End If
 
         Catch ex As System.Exception
