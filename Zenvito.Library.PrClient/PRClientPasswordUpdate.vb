@@ -72,7 +72,9 @@ Public Class PRClientPasswordUpdate
                 ' The array bound is length - 1, which gives exactly length elements. An empty
                 ' password gives an empty array, and no characters are copied.
                 Dim buffer(length - 1) As Char
-                Marshal.Copy(Marshal.SecureStringToBSTR(strCurrentSecPass), buffer, 0, length)
+                Dim bstrPass As IntPtr = Marshal.SecureStringToBSTR(strCurrentSecPass)
+                Marshal.Copy(bstrPass, buffer, 0, length)
+                Marshal.ZeroFreeBSTR(bstrPass)
 
                 strCurPass = New String(buffer)
 
@@ -82,7 +84,9 @@ Public Class PRClientPasswordUpdate
                 ReDim buffer(length - 1)
                 ' ReDim without Preserve creates a new array sized to the new password, so no
                 ' characters from the current password remain in it.
-                Marshal.Copy(Marshal.SecureStringToBSTR(strNewSecPass), buffer, 0, length)
+                bstrPass = Marshal.SecureStringToBSTR(strNewSecPass)
+                Marshal.Copy(bstrPass, buffer, 0, length)
+                Marshal.ZeroFreeBSTR(bstrPass)
 
                 ' The payload holds the new password first, then a comma, then the current
                 ' one. For new "abc" and current "xyz" it is "abc,xyz", which is seven
