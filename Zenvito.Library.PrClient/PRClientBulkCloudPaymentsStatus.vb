@@ -222,6 +222,8 @@ Public Class PRClientBulkCloudPaymentsStatus
             _errorInfo = New ErrorInfo
             _errorInfo.ErrorMessage = "PRClientUpdatePayment.UpdatePayment() Failed - " & ex.Message
             _errorInfo.ErrorNumber = ERRNO_GENERAL_TRAPPEDERROR
+            TPRClientLog.LogErrorCodeAndMsg(_errorInfo.ErrorNumber, _errorInfo.ErrorMessage)
+            BulkCloudPaymentsStatus = 1
         End Try
     End Function
 

@@ -206,6 +206,18 @@ Public Class PrClientTests
         Assert.Equal(1, New PrClientBulkToken(Nothing).GetBulkTokens(New String() {}))
     End Sub
 
+    ' A bulk cloud payments request that could not be made is no success.
+    <Fact>
+    Public Sub BulkCloudPaymentsStatusWithoutItsPaymentInfoFails()
+        Dim peer As New Peer(Function(r) {Packet("3.6", "L", "A,20250101,120000,0,0")})
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        SignIn(session)
+        Dim result As Integer = New PRClientBulkCloudPaymentsStatus With {.Session = session}.BulkCloudPaymentsStatus(Nothing)
+        session.StopClient()
+        peer.Stop()
+        Assert.Equal(1, result)
+    End Sub
+
     <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
