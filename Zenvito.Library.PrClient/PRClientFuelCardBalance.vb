@@ -344,6 +344,8 @@ Public Class PRClientFuelCardBalance
                     m_lResponseCode = PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_INSUFFICIENTFUNDS
                 Case RC_INVALID_PIN
                     m_lResponseCode = PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_INVALID_PIN
+                Case RC_CARDNOTSUPPORTED
+                    m_lResponseCode = PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_CARDNOTSUPPORTED
                 Case Else
                     m_lResponseCode = PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_DECLINED
             End Select

@@ -218,6 +218,22 @@ Public Class PrClientTests
         Assert.Equal(1, result)
     End Sub
 
+    ' PayRouter's "D" to a fuel card balance enquiry is card not supported, not a decline.
+    <Fact>
+    Public Sub FuelCardBalanceTellsACardNotSupported()
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L",
+            {Packet("3.6", "L", "A,20250101,120000,0,0")}, {Packet("3.6", "g", "D,0,0,,,7,0")}))
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        SignIn(session)
+        session.Parameters.lGiftCardAdminTimeout = 5
+        Dim balance As New PRClientFuelCardBalance With {.Session = session}
+        Dim result As Integer = balance.FuelCardBalance(GoodCard, "GBP", "3012")
+        session.StopClient()
+        peer.Stop()
+        Assert.True(0 = result, balance.lErrorCode & " " & balance.strErrorMessage)
+        Assert.Equal(PRClientFuelCardBalance.PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_CARDNOTSUPPORTED, balance.lResponseCode)
+    End Sub
+
     <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
