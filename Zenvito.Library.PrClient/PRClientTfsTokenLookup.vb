@@ -18,8 +18,8 @@ Public Class PRClientTfsTokenLookup
     Private _tokenType As PRClientTfsSave.PRTFSSAVE_TOKENTYPE
     Private _tokenValue As String = ""              ' Token to be validated
     ''' <summary>
-    ''' Set only by BreakoutPayload, and only when field 0 of the reply is "A". Nothing in this
-    ''' class sets it back to False.
+    ''' Cleared by each ValidateToken call and set only by BreakoutPayload, when field 0 of the
+    ''' reply is "A".
     ''' </summary>
     Private _successfulValidation As Boolean = False
 
@@ -83,7 +83,7 @@ Public Class PRClientTfsTokenLookup
                 _errorInfo.ErrorMessage = "Invalid number of fields in tf token lookup response packet"
                 _errorInfo.ErrorNumber = ERRNO_TFTOKENLOOKUP_INVALIDFIELDCOUNT
             Else
-                ' Only field 0 is examined. Any value other than "A" leaves the flag unchanged.
+                ' Only field 0 is examined. Any value other than "A" leaves the flag False.
                 If fieldList(0) = "A" Then
                     _successfulValidation = True
                 End If
@@ -107,6 +107,7 @@ Public Class PRClientTfsTokenLookup
         Dim recvPktBuf As String = ""
         Dim strReplyPayload As String = ""
         Dim strErrorMsg As String = ""
+        _successfulValidation = False
         Try
             pHdr = New TPRHeaderPkt(_session)
             If _session Is Nothing Then

@@ -234,6 +234,26 @@ Public Class PrClientTests
         Assert.Equal(PRClientFuelCardBalance.PRFUELCARD_RESPONSECODE.PRFUELCARD_RC_CARDNOTSUPPORTED, balance.lResponseCode)
     End Sub
 
+    ' A token rejected after an accepted one, on the same lookup, is not valid.
+    <Fact>
+    Public Sub TfsTokenLookupRejectsAfterAnAcceptedToken()
+        Dim answers As New Queue(Of String)({"A,0", "R,0"})
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L",
+            {Packet("3.6", "L", "A,20250101,120000,0,0")}, {Packet("3.6", "[", answers.Dequeue())}))
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        SignIn(session)
+        session.Parameters.lTfsTimeout = 5
+        Dim lookup As New PRClientTfsTokenLookup With {.Session = session, .TokenValue = "T1"}
+        Assert.Equal(0, lookup.ValidateToken())
+        Assert.True(lookup.SuccessfulValidation)
+        lookup.TokenValue = "T2"
+        Dim result As Integer = lookup.ValidateToken()
+        session.StopClient()
+        peer.Stop()
+        Assert.Equal(0, result)
+        Assert.False(lookup.SuccessfulValidation)
+    End Sub
+
     <Fact>
     Public Sub SqlServiceResponseHashCoversTheFieldsOfItsVersion()
         Dim sha1 As String = ""
