@@ -493,8 +493,9 @@ Public Class DirectPrinter
         Return "True"
     End Function
     ''' <summary>
-    ''' CODE128 is delegated and returns "". Other types pack digit pairs into code set C and return
-    ''' "True". Six digits give 3 characters and a length byte of 5.
+    ''' CODE128 is delegated and returns "". Other types pack digit pairs into code set C, send any
+    ''' other character in code set B in its place, and return "True". Six digits give 3 characters
+    ''' and a length byte of 5.
     ''' </summary>
     Private Function GetBarCodeString(ByVal barcodeID As Zenvito.Library.Printer.PrinterConstants.BarcodeType, ByVal formNumber As String) As String
         Dim responseStr As String = ""
@@ -550,10 +551,12 @@ Public Class DirectPrinter
                 End If
 
                 For Each line In lineList
-                    barCodeStringAscii &= Chr(line)
+                    ' A digit group is packed into code set C; any other character is sent in
+                    ' code set B in its place, then code set C is taken up again.
+                    barCodeStringAscii &= If(Char.IsNumber(line, 0), Chr(line), "{B" & line & "{C")
                 Next
 
-                ' The length counts "{C" plus the packed characters.
+                ' The length counts "{C" plus the packed characters and code set changes.
                 strData &= Chr(barCodeStringAscii.Length + 2) & "{" & "C"
                 strData &= barCodeStringAscii
                 Me.Print(strData)

@@ -76,6 +76,28 @@ Public Class PrinterTests
     End Sub
 
     <Fact>
+    Public Sub DirectPrinterPrintsAGlobalBlueBarcodeWithLettersAndTheRestOfTheReceipt()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim device As New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = CType(listener.LocalEndpoint, IPEndPoint).Port}, Nothing)
+        device.Configure()
+        Assert.Equal(0, device.Connect())
+        Using peer As TcpClient = listener.AcceptTcpClient()
+            Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue}
+            Dim printer As New DirectPrinter(params, False)
+            GetType(DirectPrinter).GetField("_device", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, device)
+            Assert.Equal(0, printer.Print(New String() {"<BC>AB12</BC>", "Thank you"}))
+            printer.Close()
+
+            Dim sent As String = New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
+            ' The letters go in code set B in their place, the digit pair 12 in code set C.
+            Assert.Contains(ChrW(29) & "kI" & ChrW(13) & "{C{BA{C{BB{C" & ChrW(12), sent)
+            Assert.Contains("Thank you" & vbLf, sent)
+        End Using
+        listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub OposPrinterDrivesTheOposControl()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "zt-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
