@@ -322,7 +322,7 @@ Public Class OposPrinter
 
     ''' <summary>
     ''' Follows the OPOS order of open, claim, then enable. Claiming is skipped when ClaimDevice is
-    ''' False or the device is already claimed.
+    ''' False or the device is already claimed. A failing OPOS open result code returns 1.
     ''' </summary>
     Public Function Open() As Integer Implements IPrinter.Open
         Dim returnValue As Integer = 1
@@ -344,6 +344,10 @@ Public Class OposPrinter
             Else
                 ApplicationLog.Log(ApplicationLog.LogFileSeverity.Info, TextUtils.Concatenate("DeviceName=", _parameters.DeviceName, "", "", "", "", "", "", "", "", "", "", "", "", ""), 0, Nothing, -1)
                 ret = _parameters.PrinterObject.open(_parameters.DeviceName)
+                If ret <> 0 Then
+                    ApplicationLog.Log(ApplicationLog.LogFileSeverity.ERR, "Failed opening the printer, ResultCode=" & ret, 0, _errorInfo, -1)
+                    Return returnValue
+                End If
 
                 If _parameters.ClaimDevice Then
                     If _parameters.PrinterObject.claimed = False Then
