@@ -117,7 +117,8 @@ Public Class PTSerialConfig
     End Sub
 
     Private Sub Cancel_Click(eventSender As Object, eventArgs As EventArgs) Handles cmdCancel.Click
-        ' Closes without writing anything, so the profile keeps its earlier values.
+        ' Closes without writing anything more; fields that a failed OK had already set keep
+        ' their new values.
         Me.Close()
     End Sub
 
@@ -128,8 +129,8 @@ Public Class PTSerialConfig
                 Me.Profile.ServerComPort = Convert.ToString(cboPort.SelectedValue)
                 Me.Profile.ServerBaudRate = Convert.ToInt32(cboBaudRate.SelectedValue)
                 ' Enum.Parse takes the key's text as a member name or a number. An empty selection
-                ' gives "", which throws. The catch only logs, so the dialog stays open and the
-                ' server fields set above keep their new values.
+                ' gives "", which throws. The catch logs it and tells the user, the dialog stays
+                ' open and the server fields set above keep their new values.
                 Me.Profile.ServerParity = CType(System.Enum.Parse(GetType(SerialDeviceParameters.SerialParity), Convert.ToString(cboParity.SelectedValue)), SerialDeviceParameters.SerialParity)
                 Me.Profile.ServerDatabits = CType(System.Enum.Parse(GetType(SerialDeviceParameters.SerialDataBits), Convert.ToString(cboDatabits.SelectedValue)), SerialDeviceParameters.SerialDataBits)
                 Me.Profile.ServerStopbit = CType(System.Enum.Parse(GetType(SerialDeviceParameters.SerialStopBit), Convert.ToString(cboStopbit.SelectedValue)), SerialDeviceParameters.SerialStopBit)
@@ -149,6 +150,7 @@ Public Class PTSerialConfig
             Me.Close()
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Fatal, ex.ToString(), 0, Nothing, -1)
+            MsgBox("Failed saving serial settings." & vbNewLine & ex.Message, vbOKOnly Or vbExclamation)
         End Try
     End Sub
 

@@ -96,6 +96,18 @@ Public Class ZontalkWinappTests
     End Sub
 
     <Fact>
+    Public Sub SerialSettingsWithoutADataBitsChoiceTellTheUser()
+        Using form As New PTSerialConfig(_lookups, New ZontalkProfile, True), answerer As New MessageBoxAnswerer
+            form.Show()
+            ' No selection, as .NET leaves it for a profile whose data bits are not among the choices.
+            form.cboDatabits.SelectedIndex = -1
+            form.cmdOK.PerformClick()
+            Assert.StartsWith("Failed saving serial settings.", answerer.Messages.Single())
+            Assert.True(form.Visible)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TmsEnquiryProfileMadeInTheScreenFetchesOnlyWhatChanged()
         Directory.CreateDirectory(Path.Combine(_folder, "served", "LIB"))
         File.WriteAllText(Path.Combine(_folder, "served", "LIB", "lib.dat"), "component")
