@@ -344,12 +344,13 @@ Error_Renamed:
 
         On Error GoTo Error_Renamed
 
-        ' A nonzero WriteData result only sets strErrorMessage and lErrorCode; the return is 1
-        ' only when an exception is raised.
+        ' A nonzero WriteData result, like an exception, returns 1 with strErrorMessage and
+        ' lErrorCode set.
         SendArbitraryData = 0
         If m_oComm.WriteData(strData) <> 0 Then
             m_strErrorMessage = m_oComm.strErrorMessage
             m_lErrorCode = m_oComm.lErrorCode
+            SendArbitraryData = 1
             Exit Function
         Else
             m_oLog.LogPacket(False, True, strData, m_bServer)

@@ -244,6 +244,26 @@ Public Class ZontalkTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A port whose every write fails, as a closed or unplugged port's does.
+    ''' </summary>
+    Private NotInheritable Class FailingPort
+        Public ReadOnly Property strErrorMessage As String = "Port is closed"
+        Public ReadOnly Property lErrorCode As Integer = 5
+
+        Public Function WriteData(data As String) As Integer
+            Return 1
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub DataThatThePortFailsToWriteIsNotReportedSent()
+        Dim iso As New TIsoProtocol
+        Assert.Equal(0, iso.InitialiseObject(New FailingPort, New TPRClientLog, TIsoProtocol.ISO_CHECKSUMTYPE.ISO_CT_LRC, 10, 10, 1, 2, 1, 1, False, False))
+        Assert.Equal(1, iso.SendArbitraryData("data"))
+        Assert.Equal(("Port is closed", 5), (iso.strErrorMessage, iso.lErrorCode))
+    End Sub
+
     Private Shared Sub DeleteDownloads()
         Using connection As New OdbcConnection("DSN=payrouter;UID=zenvito;PWD=zenvito"), command As New OdbcCommand("DELETE FROM Downloads_T WHERE TMSTerminalID = ?", connection)
             command.Parameters.AddWithValue("p0", "ZT010")
