@@ -296,7 +296,7 @@ Partial Public Class ZontalkConfig
         cmdApply.Enabled = True
     End Sub
 
-    Private Sub DlType_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub DlType_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cboDlType.SelectedIndexChanged
         cmdApply.Enabled = True
     End Sub
 

@@ -108,6 +108,17 @@ Public Class ZontalkWinappTests
     End Sub
 
     <Fact>
+    Public Sub DownloadTypeChangedAfterASaveCanBeSavedAgain()
+        Using form As New ZontalkConfig("PROFILE_2", _lookups)
+            form.Show()
+            Click(form, form.cmdApply)
+            Assert.False(form.cmdApply.Enabled)
+            form.cboDlType.SelectedIndex = 1 - form.cboDlType.SelectedIndex
+            Assert.True(form.cmdApply.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TmsEnquiryProfileMadeInTheScreenFetchesOnlyWhatChanged()
         Directory.CreateDirectory(Path.Combine(_folder, "served", "LIB"))
         File.WriteAllText(Path.Combine(_folder, "served", "LIB", "lib.dat"), "component")
