@@ -481,9 +481,9 @@ Public Class DirectPrinter
         End If
 
         For Each line In lineList
-            ' Each one- or two-digit group becomes the character of that value, e.g. "12" becomes
-            ' Chr(12). An odd trailing digit stands alone, so "123" gives Chr(12) and Chr(3).
-            barCodeStringAscii &= Chr(line)
+            ' Each two-digit group becomes the character of that value, e.g. "12" becomes
+            ' Chr(12). An odd trailing digit goes in code set B, so "123" gives Chr(12), "{B3".
+            barCodeStringAscii &= If(line.Length = 2, Chr(line), "{B" & line)
         Next
         strData &= Chr(4 + originalbarCode.Length + barCodeStringAscii.Length) & "{" & "A"
 
@@ -551,9 +551,9 @@ Public Class DirectPrinter
                 End If
 
                 For Each line In lineList
-                    ' A digit group is packed into code set C; any other character is sent in
-                    ' code set B in its place, then code set C is taken up again.
-                    barCodeStringAscii &= If(Char.IsNumber(line, 0), Chr(line), "{B" & line & "{C")
+                    ' A digit pair is packed into code set C; a lone digit or any other character
+                    ' is sent in code set B in its place, then code set C is taken up again.
+                    barCodeStringAscii &= If(line.Length = 2, Chr(line), "{B" & line & "{C")
                 Next
 
                 ' The length counts "{C" plus the packed characters and code set changes.

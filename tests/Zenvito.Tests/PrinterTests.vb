@@ -57,15 +57,15 @@ Public Class PrinterTests
             Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.CODE128, .NewLinesBeforePaperCut = 1}
             Dim printer As New DirectPrinter(params, False)
             GetType(DirectPrinter).GetField("_device", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, device)
-            Assert.Equal(0, printer.Print(New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>1234</BC>", "<TearOff>"}))
+            Assert.Equal(0, printer.Print(New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>12345</BC>", "<TearOff>"}))
             printer.Close()
 
             Dim sent As String = New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
             Assert.StartsWith(Esc & "@", sent)
             Assert.Contains(Esc & "a1Receipt" & vbLf, sent)
             Assert.Contains(Esc & "E" & ChrW(1) & "Total" & vbLf, sent)
-            ' CODE128: GS k 73, the length, code set A for the letters (none) and C for the digit pairs 12 34.
-            Assert.Contains(ChrW(29) & "kI" & ChrW(6) & "{A{C" & ChrW(12) & ChrW(34), sent)
+            ' CODE128: GS k 73, the length, code set A for the letters (none), C for the digit pairs 12 34 and B for the last 5.
+            Assert.Contains(ChrW(29) & "kI" & ChrW(9) & "{A{C" & ChrW(12) & ChrW(34) & "{B5", sent)
             Dim cut As String = params.PaperCutSequence
             Assert.Contains(cut, sent)
             ' After the cut only the resets follow (init, normal text, line spacing; then font and spacing defaults).
@@ -86,12 +86,12 @@ Public Class PrinterTests
             Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue}
             Dim printer As New DirectPrinter(params, False)
             GetType(DirectPrinter).GetField("_device", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, device)
-            Assert.Equal(0, printer.Print(New String() {"<BC>AB12</BC>", "Thank you"}))
+            Assert.Equal(0, printer.Print(New String() {"<BC>AB123</BC>", "Thank you"}))
             printer.Close()
 
             Dim sent As String = New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
-            ' The letters go in code set B in their place, the digit pair 12 in code set C.
-            Assert.Contains(ChrW(29) & "kI" & ChrW(13) & "{C{BA{C{BB{C" & ChrW(12), sent)
+            ' The letters and the lone last digit go in code set B in their place, the digit pair 12 in code set C.
+            Assert.Contains(ChrW(29) & "kI" & ChrW(18) & "{C{BA{C{BB{C" & ChrW(12) & "{B3{C", sent)
             Assert.Contains("Thank you" & vbLf, sent)
         End Using
         listener.Stop()
