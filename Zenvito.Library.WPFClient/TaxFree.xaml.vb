@@ -644,11 +644,13 @@ Partial Public Class TaxFree
         End If
 
         ' Only digits go through ProcessNumericKeyPress, which is given DecimalPlaces and
-        ' InputMaxLength. Other keys are left to the TextBox.
+        ' InputMaxLength, and are marked handled so the TextBox does not insert them again.
+        ' Other keys are left to the TextBox.
         If isNumberKey Then
             currentText = txtEntry.Text
             Call WPFConstants.ProcessNumericKeyPress("BUTTON" + keyText, Me._request.DecimalPlaces, Me._request.InputMaxLength, currentText, txtEntry.SelectionStart)
             txtEntry.Text = currentText
+            e.Handled = True
         End If
     End Sub
 
