@@ -254,13 +254,14 @@ Public Module WPFConstants
 
         End If
 
-        ' Val reads only the leading numeric part. An amount reduced to zero, such as "0.00",
-        ' is blanked so the field shows nothing rather than zero.
+        ' Val reads only the leading numeric part and knows only "." as the decimal point, so the
+        ' culture's separator is turned into "." first. An amount reduced to zero, such as "0.00", is
+        ' blanked so the field shows nothing rather than zero.
         If noDecimals = False Then
 
             ' If empty string or zero, set to empty string
 
-            If (returnedString.Length = 0) OrElse (Val(returnedString) = 0) Then
+            If (returnedString.Length = 0) OrElse (Val(returnedString.Replace(Localisation.LocalisationLibrary.GetDecimalSeparator(), ".")) = 0) Then
                 returnedString = ""
                 Exit Sub
             End If

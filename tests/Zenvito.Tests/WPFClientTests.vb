@@ -30,6 +30,18 @@ Public Class WPFClientTests
     End Sub
 
     <Fact>
+    Public Sub DeleteKeepsAnAmountBelowOneWhereTheDecimalSeparatorIsAComma()
+        Zenvito.Library.Localisation.LocalisationLibrary.IntialiseLibrary("de-DE")
+        Try
+            Dim amount As String = "1,20"
+            WPFConstants.ProcessDeleteKey(amount, 2, 0)
+            Assert.Equal("0,12", amount)
+        Finally
+            Zenvito.Library.Localisation.LocalisationLibrary.IntialiseLibrary("en-IE")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WithoutDecimalsDigitsAreKeptAsTypedUpToTheMaximumLength()
         Dim number As String = ""
         For Each key As String In {"Button0", "Button7", "Button3", "Button9"}
