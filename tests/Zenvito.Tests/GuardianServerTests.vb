@@ -570,22 +570,8 @@ Public Class GuardianServerTests
 
     <Fact>
     Public Sub FailedCv2EntryIsNotClearedByTheAddressDigitsPrompt()
-        Dim testCase As String = Path.Combine(_till.Drive, "Cv2AndAddress")
-        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>",
-            "</CardScheme><DataFieldRequirements><Cv2Number>MANDATORY</Cv2Number><AddressDigits>MANDATORY</AddressDigits></DataFieldRequirements>"))
         Dim asked As New List(Of String)
-        Dim handler As GuardianServerUtils.HandleDeviceRequest =
-            Function(ByRef request As RequestDetails) As RequestDetails
-                asked.Add(request.Message)
-                request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
-                request.ReturnValue = "12"
-                request.Success = Not request.Message.Contains("CV2")
-                request.RequestSuccessfullySent = True
-                Return request
-            End Function
-        _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
-        _server.StartTCPListener()
-        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, testCase)
+        Dim response As CardServiceResponse = PurchaseEnteringData("<Cv2Number>MANDATORY</Cv2Number><AddressDigits>MANDATORY</AddressDigits>", "CV2", asked)
         Assert.Contains(asked, Function(message) message.Contains("CV2"))
         Assert.DoesNotContain(asked, Function(message) message.Contains("ADDRESS DIGITS"))
         Assert.Equal(RequestResultType.Failure, response.OverallResult)
@@ -593,25 +579,33 @@ Public Class GuardianServerTests
 
     <Fact>
     Public Sub ProductRestrictionEnteredAtItsPromptLetsThePurchaseGoOn()
-        Dim testCase As String = Path.Combine(_till.Drive, "ProductRestriction")
-        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>",
-            "</CardScheme><DataFieldRequirements><ProductRestriction>MANDATORY</ProductRestriction></DataFieldRequirements>"))
         Dim asked As New List(Of String)
+        Dim response As CardServiceResponse = PurchaseEnteringData("<ProductRestriction>MANDATORY</ProductRestriction>", "", asked)
+        Assert.Contains(asked, Function(message) message.Contains("PRODUCT RESTRICTION"))
+        Assert.Equal(RequestResultType.Success, response.OverallResult)
+    End Sub
+
+    ''' <summary>
+    ''' A purchase whose card enquiry asks for the given data fields. The till answers each prompt with 12, and the
+    ''' entry fails at the prompt whose text holds failedPrompt (at none when it is "").
+    ''' </summary>
+    Private Function PurchaseEnteringData(requirements As String, failedPrompt As String, asked As List(Of String)) As CardServiceResponse
+        Dim testCase As String = Path.Combine(_till.Drive, "DataEntry")
+        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>",
+            "</CardScheme><DataFieldRequirements>" & requirements & "</DataFieldRequirements>"))
         Dim handler As GuardianServerUtils.HandleDeviceRequest =
             Function(ByRef request As RequestDetails) As RequestDetails
                 asked.Add(request.Message)
                 request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
-                request.ReturnValue = "3"
-                request.Success = True
+                request.ReturnValue = "12"
+                request.Success = failedPrompt = "" OrElse Not request.Message.Contains(failedPrompt)
                 request.RequestSuccessfullySent = True
                 Return request
             End Function
         _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
         _server.StartTCPListener()
-        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, testCase)
-        Assert.Contains(asked, Function(message) message.Contains("PRODUCT RESTRICTION"))
-        Assert.Equal(RequestResultType.Success, response.OverallResult)
-    End Sub
+        Return _till.Card(CardRequestType.Purchase, 10D, testCase)
+    End Function
 
     <Fact>
     Public Sub ReceiptIsPrintedOnTheTillBelowItsMessageLine()

@@ -44,57 +44,48 @@ Public Class PrinterTests
         Assert.Empty(ActionsOf(interpreter, line))
     End Sub
 
-    <Fact>
-    Public Sub DirectPrinterSendsEscPosForCentreBoldBarcodeAndCut()
-        ' Open makes a serial Device, and Mono's SerialPort cannot open a pty (it sets DTR/RTS),
-        ' so the printer is given a Device on a loopback socket in its place.
+    ''' <summary>
+    ''' Prints the lines and returns the bytes that reached the device. Open makes a serial Device, and Mono's
+    ''' SerialPort cannot open a pty (it sets DTR/RTS), so the printer is given a Device on a loopback socket in its place.
+    ''' </summary>
+    Private Shared Function PrintOverLoopback(params As DirectPrinterParameters, lines As String()) As String
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim device As New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = CType(listener.LocalEndpoint, IPEndPoint).Port}, Nothing)
         device.Configure()
         Assert.Equal(0, device.Connect())
         Using peer As TcpClient = listener.AcceptTcpClient()
-            Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.CODE128, .NewLinesBeforePaperCut = 1}
             Dim printer As New DirectPrinter(params, False)
             GetType(DirectPrinter).GetField("_device", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, device)
-            Assert.Equal(0, printer.Print(New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>12345</BC>", "<TearOff>"}))
+            Assert.Equal(0, printer.Print(lines))
             printer.Close()
-
-            Dim sent As String = New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
-            Assert.StartsWith(Esc & "@", sent)
-            Assert.Contains(Esc & "a1Receipt" & vbLf, sent)
-            Assert.Contains(Esc & "E" & ChrW(1) & "Total" & vbLf, sent)
-            ' CODE128: GS k 73, the length, code set A for the letters (none), C for the digit pairs 12 34 and B for the last 5.
-            Assert.Contains(ChrW(29) & "kI" & ChrW(9) & "{A{C" & ChrW(12) & ChrW(34) & "{B5", sent)
-            Dim cut As String = params.PaperCutSequence
-            Assert.Contains(cut, sent)
-            ' After the cut only the resets follow (init, normal text, line spacing; then font and spacing defaults).
-            Dim reset As String = Esc & "@" & Esc & "!" & ChrW(1) & Esc & "3" & vbLf
-            Assert.Equal(reset & vbLf & reset & Esc & "!" & ChrW(0) & Esc & "2", sent.Substring(sent.IndexOf(cut) + cut.Length))
+            listener.Stop()
+            Return New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
         End Using
-        listener.Stop()
+    End Function
+
+    <Fact>
+    Public Sub DirectPrinterSendsEscPosForCentreBoldBarcodeAndCut()
+        Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.CODE128, .NewLinesBeforePaperCut = 1}
+        Dim sent As String = PrintOverLoopback(params, New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>12345</BC>", "<TearOff>"})
+        Assert.StartsWith(Esc & "@", sent)
+        Assert.Contains(Esc & "a1Receipt" & vbLf, sent)
+        Assert.Contains(Esc & "E" & ChrW(1) & "Total" & vbLf, sent)
+        ' CODE128: GS k 73, the length, code set A for the letters (none), C for the digit pairs 12 34 and B for the last 5.
+        Assert.Contains(ChrW(29) & "kI" & ChrW(9) & "{A{C" & ChrW(12) & ChrW(34) & "{B5", sent)
+        Dim cut As String = params.PaperCutSequence
+        Assert.Contains(cut, sent)
+        ' After the cut only the resets follow (init, normal text, line spacing; then font and spacing defaults).
+        Dim reset As String = Esc & "@" & Esc & "!" & ChrW(1) & Esc & "3" & vbLf
+        Assert.Equal(reset & vbLf & reset & Esc & "!" & ChrW(0) & Esc & "2", sent.Substring(sent.IndexOf(cut) + cut.Length))
     End Sub
 
     <Fact>
     Public Sub DirectPrinterPrintsAGlobalBlueBarcodeWithLettersAndTheRestOfTheReceipt()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim device As New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = CType(listener.LocalEndpoint, IPEndPoint).Port}, Nothing)
-        device.Configure()
-        Assert.Equal(0, device.Connect())
-        Using peer As TcpClient = listener.AcceptTcpClient()
-            Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue}
-            Dim printer As New DirectPrinter(params, False)
-            GetType(DirectPrinter).GetField("_device", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(printer, device)
-            Assert.Equal(0, printer.Print(New String() {"<BC>AB123</BC>", "Thank you"}))
-            printer.Close()
-
-            Dim sent As String = New StreamReader(peer.GetStream(), Encoding.GetEncoding(28591)).ReadToEnd()
-            ' The letters and the lone last digit go in code set B in their place, the digit pair 12 in code set C.
-            Assert.Contains(ChrW(29) & "kI" & ChrW(18) & "{C{BA{C{BB{C" & ChrW(12) & "{B3{C", sent)
-            Assert.Contains("Thank you" & vbLf, sent)
-        End Using
-        listener.Stop()
+        Dim sent As String = PrintOverLoopback(New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.GlobalBlue}, New String() {"<BC>AB123</BC>", "Thank you"})
+        ' The letters and the lone last digit go in code set B in their place, the digit pair 12 in code set C.
+        Assert.Contains(ChrW(29) & "kI" & ChrW(18) & "{C{BA{C{BB{C" & ChrW(12) & "{B3{C", sent)
+        Assert.Contains("Thank you" & vbLf, sent)
     End Sub
 
     <Fact>
