@@ -734,7 +734,7 @@ Partial Friend Class TPRPayLoadPacket
             Select Case lIntCard
 
                 Case PRClientTransInfo.PRTRANSINFO_INTERNATIONALCARD.PRTRANSINFO_IC_NATIONAL
-                    GetInternationalCardIDStr = "I"
+                    GetInternationalCardIDStr = "N"
                 Case PRClientTransInfo.PRTRANSINFO_INTERNATIONALCARD.PRTRANSINFO_IC_INTERNATIONAL
                     GetInternationalCardIDStr = "I"
                 Case Else

@@ -284,6 +284,24 @@ Public Class PrClientTests
         Assert.Equal("P", Fields(peer.Received(1))(8 + 7))
     End Sub
 
+    ' A petrol authorisation for a national card asks for national capture: "N" in payload field 18.
+    <Fact>
+    Public Sub PetrolAuthAsksForNationalCaptureOfANationalCard()
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L", {Packet("3.6", "L", "A,20250101,120000,0,0")}, {Packet("3.6", "E", "refused")}))
+        Dim session As PRClientSession = StartSession(peer.Port, "3.6", False)
+        SignIn(session)
+        session.Parameters.bFuelProcessingEnabled = True
+        session.Parameters.bIgnoreFuelChecks = True
+        session.Parameters.lAuthTransactionTimeout = 5
+        Dim tx As PRClientTransInfo = KeyedSale(GoodCard, "3012", "1000")
+        tx.lCardClass = PRClientTransInfo.PRTRANSINFO_CARDCLASS.PRTRANSINFO_CC_PETROL
+        tx.lInternationalCard = PRClientTransInfo.PRTRANSINFO_INTERNATIONALCARD.PRTRANSINFO_IC_NATIONAL
+        Call New PRClientTransaction With {.Session = session}.AuthTransaction(tx)
+        session.StopClient()
+        peer.Stop()
+        Assert.Equal("N", Fields(peer.Received(1))(8 + 18))
+    End Sub
+
     ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
     ' offline up to 50.00, 100.00 at most, voice referral allowed above 50.00. PANs are stored
     ' under PayRouter's RSA key.
