@@ -96,10 +96,14 @@ Public Class PRClientAddAmount
 
 						ElseIf oHdrPrc.lPacketType = TPRHeaderPkt.PRHEADERPKT_PACKETTYPE.PRHDRPKT_PT_SMADDAMOUNT Then
 							'Got the expected packet
-                            oPayLoadPrc.BreakOutPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPAYLOADPACKET_PT_EMVADDAMOUNTRESPONSE, oTxInfo, strReturnedPayload, oExtraInfo)
-                            ' Only this branch returns 0. Error, terminate and unexpected packets
-                            ' keep the return value at 1.
-                            lReturnValue = 0
+                            If oPayLoadPrc.BreakOutPacket(TPRPayLoadPacket.PRPAYLOADPACKET_PACKETTYPE.PRPAYLOADPACKET_PT_EMVADDAMOUNTRESPONSE, oTxInfo, strReturnedPayload, oExtraInfo) <> 0 Then
+                                m_strErrorMessage = oPayLoadPrc.strErrorMessage
+                                m_lErrorCode = oPayLoadPrc.lErrorCode
+                            Else
+                                ' Only a reply that breaks out returns 0. Error, terminate and
+                                ' unexpected packets keep the return value at 1.
+                                lReturnValue = 0
+                            End If
 
 						Else
 							'Got some other packet. Connection could now be out of synch

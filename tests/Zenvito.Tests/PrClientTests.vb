@@ -28,14 +28,14 @@ Public Class PrClientTests
     End Sub
 
     ' PrclientConfig.xml pointing at a local port, and the session started with it.
-    Private Function StartSession(port As Integer, version As String, forceOffline As Boolean, Optional sections As String = "") As PRClientSession
+    Private Function StartSession(port As Integer, version As String, forceOffline As Boolean, Optional sections As String = "", Optional smartManagerPort As Integer = 0) As PRClientSession
         File.WriteAllText(_folder & "PrclientConfig.xml",
             "<PRCLIENTCONFIGURATION><OPERATINGMODE><Mode>0</Mode></OPERATINGMODE>" &
             "<TCPIPCOMMUNICATIONS><IPAddress1>127.0.0.1</IPAddress1><PortNo1>" & port & "</PortNo1></TCPIPCOMMUNICATIONS>" &
             "<TIMEOUTSANDATTEMPTS><ConnectTimeout>5</ConnectTimeout><ConnectAttempts>1</ConnectAttempts><LoginTimeout>5</LoginTimeout><LogoutTimeout>5</LogoutTimeout></TIMEOUTSANDATTEMPTS>" &
             "<SMARTMANAGER><InternalComms>TRUE</InternalComms><OfflineModeEnabled>TRUE</OfflineModeEnabled>" &
             "<ConfigFileLocation>" & _folder & "</ConfigFileLocation><TransFileLocation>" & _folder & "</TransFileLocation>" &
-            "<EncryptTransFile>FALSE</EncryptTransFile></SMARTMANAGER>" &
+            "<EncryptTransFile>FALSE</EncryptTransFile><IPAddress>127.0.0.1</IPAddress><PortNo>" & smartManagerPort & "</PortNo><ConnectionAttempts>1</ConnectionAttempts><ConnectionTimeout>5</ConnectionTimeout></SMARTMANAGER>" &
             "<PROTOCOLVERSION><UseConfiguredPRProtocolVersion>TRUE</UseConfiguredPRProtocolVersion><PayRouterVersion>" & version & "</PayRouterVersion></PROTOCOLVERSION>" &
             sections & "</PRCLIENTCONFIGURATION>")
         Dim parms As New PRClientParms
@@ -300,6 +300,20 @@ Public Class PrClientTests
         session.StopClient()
         peer.Stop()
         Assert.Equal("N", Fields(peer.Received(1))(8 + 18))
+    End Sub
+
+    ' An add-amount reply whose payload cannot be read is no success.
+    <Fact>
+    Public Sub AddAmountWithAnUnreadableReplyFails()
+        Dim smartManager As New Peer(Function(r) {Packet("3.6", "a", "K")})
+        Dim session As PRClientSession = StartSession(1, "3.6", True, smartManagerPort:=smartManager.Port)
+        session.Parameters.lSmartManagerGeneralTimeout = 5
+        Dim addAmount As New PRClientAddAmount With {.Session = session}
+        Dim result As Integer = addAmount.PerformAddAmountRequest(KeyedSale(GoodCard, "3012", "1000"))
+        session.StopClient()
+        smartManager.Stop()
+        Assert.Equal(1, result)
+        Assert.Equal(30101, addAmount.lErrorCode)
     End Sub
 
     ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
