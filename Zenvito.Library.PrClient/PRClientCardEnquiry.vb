@@ -1742,7 +1742,7 @@ errorHandler:
     ''' both card number and track.
     ''' </summary>
     Private Function FuelCardEnquiry(strCardNumber As String, strTrackData As String, lDataEntryType As PRCARDENQUIRY_DATAENTRY) As Integer
-        Dim iReturnCode As Integer, objTrans As TPrFuelcardChecks, objTransInfo As PRClientTransInfo, iRequirements As Integer
+        Dim iReturnCode As Integer, objTrans As TPrFuelcardChecks, objTransInfo As PRClientTransInfo, iRequirements As Int64
         Dim bBunkerCard As Boolean, bInternationalCard As Boolean
         Dim objObscure As New TObscureTrackData, strObscuredTrack As String = "", strLogCardNumber As String = ""
 
@@ -1829,7 +1829,7 @@ errorHandler:
         End Get
     End Property
 
-    Public ReadOnly Property lDataFields() As Integer
+    Public ReadOnly Property lDataFields() As Int64
         Get
             lDataFields = m_lDataFields
         End Get

@@ -316,6 +316,26 @@ Public Class PrClientTests
         Assert.Equal(30101, addAmount.lErrorCode)
     End Sub
 
+    ' A fuel card enquiry whose fuel checks ask for the client reference (bit 33) reads back its data fields.
+    <Fact>
+    Public Sub FuelCardEnquiryKeepsTheRequirementsAboveBit31()
+        Dim reply() As String = Enumerable.Repeat("", 26).ToArray()
+        reply(0) = "1" : reply(1) = "0" : reply(2) = GoodCard : reply(6) = "P" : reply(16) = "K" : reply(21) = "32768"
+        Dim peer As New Peer(Function(r) If(Fields(r)(2) = "L",
+            {Packet("6.0", "L", "A,20250101,120000,0,0,0,R,0,0,0")}, {Packet("6.0", "C", String.Join(",", reply))}))
+        Dim session As PRClientSession = StartSession(peer.Port, "6.0", False)
+        SignIn(session)
+        session.Parameters.bServerSideFuelProcessingEnabled = True
+        session.Parameters.lCardEnquiryTimeout = 5
+        Dim enquiry As New PRClientCardEnquiry With {.Session = session, .GetEntryOnPed = False}
+        Dim result As Integer = enquiry.CardEnquiry(PRClientCardEnquiry.PRCARDENQUIRY_TRANSACTIONMODE.PRCARDENQUIRY_TM_CUSTOMERPRESENT, GoodCard, "",
+            PRClientCardEnquiry.PRCARDENQUIRY_DATAENTRY.PRCARDENQUIRY_DE_KEYED, PRClientCardEnquiry.PRCARDENQUIRY_CARDCLASS.PRCARDENQUIRY_CC_PETROL)
+        session.StopClient()
+        peer.Stop()
+        Assert.True(0 = result, enquiry.lErrorCode & " " & enquiry.strErrorMessage)
+        Assert.Equal(8589934592L, enquiry.lDataFields)
+    End Sub
+
     ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
     ' offline up to 50.00, 100.00 at most, voice referral allowed above 50.00. PANs are stored
     ' under PayRouter's RSA key.
