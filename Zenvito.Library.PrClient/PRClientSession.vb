@@ -775,6 +775,7 @@ Public Class PRClientSession
 
     Friend Function GenerateEncryptionKeyFile(ByVal strMerchantId As String, ByVal strClientId As String, ByVal strActivationCode As String) As Integer
         Try
+            GenerateEncryptionKeyFile = CommsResult.PRRES_FAILURE
             'get communications object into a state for activation
             Dim oKeyFile As TPrEncryptionKeyFile
             'always try to obtain key in secure mode

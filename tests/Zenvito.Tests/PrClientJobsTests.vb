@@ -324,6 +324,19 @@ Public Class PrClientJobsTests
         Assert.Equal("<PRKeyFile />", File.ReadAllText(_folder & "prkeyfile.xml"))
     End Sub
 
+    ' Key generation that cannot reach the switch is no success.
+    <Fact>
+    Public Sub KeyGenerationWithoutTheSwitchFails()
+        File.WriteAllText(_folder & "prkeyfile.xml", "<PRKeyFile />")
+        Dim parms As PRClientParms = Config(True)
+        _switch.Stop()
+        Try
+            Assert.NotEqual(0, New PRClientSession().GenerateEncryptionKeyFile(parms, "1001", "1", "ACT-1"))
+        Finally
+            _switch.Start()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub GiftCardAdminTellsWhyTheSwitchCouldNotBeReached()
         Dim session As PRClientSession = LogIn(Config(False))
