@@ -551,7 +551,7 @@ Public Class PRClientTransactionLimits
 		End Get
 	End Property
 
-	Private ReadOnly Property lMaxTransactionAmount() As Integer
+	Public ReadOnly Property lMaxTransactionAmount() As Integer
 		Get
 			lMaxTransactionAmount = m_lMaxTransactionAmount
 		End Get
