@@ -28,7 +28,8 @@ Friend Class TPrConfirmPacket
     'Request packet fields
     Private Const FLDCNT_REQ As Short = 18
     ''' <summary>
-    ''' The confirm-file layout has 28 fields, indexes 0 to FLDID_REQ_EMVAIP (27).
+    ''' The confirm-file layout has 28 fields, indexes 0 to FLDID_REQ_EMVAIP (27), and from protocol
+    ''' 8.3 two more (FLDID_REQ_FILE_UNIQUECLIENTREFERENCE and FLDID_REQ_FILE_TRANSACTIONFEATURES).
     ''' </summary>
     Private Const FLDCNT_REQ_CONFIRMFILE As Short = 28
     Private Const FLDID_REQ_CLIENT As Short = 0
@@ -66,6 +67,13 @@ Friend Class TPrConfirmPacket
     Private Const FLDID_REQ_EMVAPPVERSION As Short = 25
     Private Const FLDID_REQ_EMVATC As Short = 26
     Private Const FLDID_REQ_EMVAIP As Short = 27
+
+    ''' <summary>
+    ''' In the confirm-file layout 22 and 23 hold EMV data, so from protocol 8.3 the client sequence
+    ''' number and transaction features follow its EMV data at 28 and 29.
+    ''' </summary>
+    Private Const FLDID_REQ_FILE_UNIQUECLIENTREFERENCE As Short = 28
+    Private Const FLDID_REQ_FILE_TRANSACTIONFEATURES As Short = 29
 
     ''' <summary>
     ''' Response indexes 0 to 2 are required. The EMV block from index 3 onward is optional.
@@ -405,8 +413,10 @@ Friend Class TPrConfirmPacket
 
                 'This is Protocol V5.0 data
                 If [Session].Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v8_3 Then
-                    strReqFields(FLDID_REQ_UNIQUECLIENTREFERENCE) = m_oTxInfo.strClientSequenceNumber
-                    strReqFields(FLDID_REQ_TRANSACTIONFEATURES) = m_oTxInfo.TransactionFeatures
+                    ReDim Preserve strReqFields(FLDID_REQ_FILE_TRANSACTIONFEATURES)
+                    lNumOfFields = FLDID_REQ_FILE_TRANSACTIONFEATURES + 1
+                    strReqFields(FLDID_REQ_FILE_UNIQUECLIENTREFERENCE) = m_oTxInfo.strClientSequenceNumber
+                    strReqFields(FLDID_REQ_FILE_TRANSACTIONFEATURES) = m_oTxInfo.TransactionFeatures
                 End If
             End If
 
@@ -496,14 +506,17 @@ Friend Class TPrConfirmPacket
             If lNumOfFields > FLDID_REQ_EMVIACDEFAULT Then m_oTxInfo.strEmvIacDefault = strReqFields(FLDID_REQ_EMVIACDEFAULT)
             If lNumOfFields > FLDID_REQ_EMVDFNAME Then m_oTxInfo.strEmvDfName = strReqFields(FLDID_REQ_EMVDFNAME)
 
-            ' Indexes 22 to 27 are read as confirm-file EMV data whenever the packet is long
-            ' enough.
-            If lNumOfFields > FLDID_REQ_EMVCRYPTOAMT Then m_oTxInfo.strEmvCryptogramAmount = strReqFields(FLDID_REQ_EMVCRYPTOAMT)
-            If lNumOfFields > FLDID_REQ_EMVTERMTRANSDATE Then m_oTxInfo.strEmvTerminalTransDate = strReqFields(FLDID_REQ_EMVTERMTRANSDATE)
-            If lNumOfFields > FLDID_REQ_EMVUNPREDICTNO Then m_oTxInfo.strEmvUnpredictableNumber = strReqFields(FLDID_REQ_EMVUNPREDICTNO)
-            If lNumOfFields > FLDID_REQ_EMVAPPVERSION Then m_oTxInfo.strEmvAppVersion = strReqFields(FLDID_REQ_EMVAPPVERSION)
-            If lNumOfFields > FLDID_REQ_EMVATC Then m_oTxInfo.strEmvAtc = strReqFields(FLDID_REQ_EMVATC)
-            If lNumOfFields > FLDID_REQ_EMVAIP Then m_oTxInfo.strEmvAip = strReqFields(FLDID_REQ_EMVAIP)
+            ' Indexes 22 to 27 are read as confirm-file EMV data only from the confirm-file
+            ' layout, the one of at least 28 fields. A shorter packet has the protocol V5.0 data at
+            ' 22 and 23.
+            If lNumOfFields >= FLDCNT_REQ_CONFIRMFILE Then
+                m_oTxInfo.strEmvCryptogramAmount = strReqFields(FLDID_REQ_EMVCRYPTOAMT)
+                m_oTxInfo.strEmvTerminalTransDate = strReqFields(FLDID_REQ_EMVTERMTRANSDATE)
+                m_oTxInfo.strEmvUnpredictableNumber = strReqFields(FLDID_REQ_EMVUNPREDICTNO)
+                m_oTxInfo.strEmvAppVersion = strReqFields(FLDID_REQ_EMVAPPVERSION)
+                m_oTxInfo.strEmvAtc = strReqFields(FLDID_REQ_EMVATC)
+                m_oTxInfo.strEmvAip = strReqFields(FLDID_REQ_EMVAIP)
+            End If
 
             'This is Protocol V1.4 data
             If lNumOfFields > FLDID_REQ_EMVISSUERSCRIPTRESULT Then m_oTxInfo.strEmvissuerScriptResult = strReqFields(FLDID_REQ_EMVISSUERSCRIPTRESULT)
@@ -514,8 +527,13 @@ Friend Class TPrConfirmPacket
             'This is Protocol V2.6 data
             If lNumOfFields > FLDID_REQ_CUSTVERIFICATION Then m_oTxInfo.lCustomerVerification = TPRPayLoadPacket.GetCvmTypeId(strReqFields(FLDID_REQ_CUSTVERIFICATION))
             'This is Protocol V5.0 data
-            If lNumOfFields > FLDID_REQ_UNIQUECLIENTREFERENCE Then m_oTxInfo.strClientSequenceNumber = strReqFields(FLDID_REQ_UNIQUECLIENTREFERENCE)
-            If lNumOfFields > FLDID_REQ_TRANSACTIONFEATURES Then m_oTxInfo.TransactionFeatures = strReqFields(FLDID_REQ_TRANSACTIONFEATURES)
+            If lNumOfFields < FLDCNT_REQ_CONFIRMFILE Then
+                If lNumOfFields > FLDID_REQ_UNIQUECLIENTREFERENCE Then m_oTxInfo.strClientSequenceNumber = strReqFields(FLDID_REQ_UNIQUECLIENTREFERENCE)
+                If lNumOfFields > FLDID_REQ_TRANSACTIONFEATURES Then m_oTxInfo.TransactionFeatures = strReqFields(FLDID_REQ_TRANSACTIONFEATURES)
+            Else
+                If lNumOfFields > FLDID_REQ_FILE_UNIQUECLIENTREFERENCE Then m_oTxInfo.strClientSequenceNumber = strReqFields(FLDID_REQ_FILE_UNIQUECLIENTREFERENCE)
+                If lNumOfFields > FLDID_REQ_FILE_TRANSACTIONFEATURES Then m_oTxInfo.TransactionFeatures = strReqFields(FLDID_REQ_FILE_TRANSACTIONFEATURES)
+            End If
 
             BreakOutRequestPacket = SUCCESS
             Exit Function

@@ -336,6 +336,27 @@ Public Class PrClientTests
         Assert.Equal(8589934592L, enquiry.lDataFields)
     End Sub
 
+    ' From 8.3 a confirm request carries the client sequence number and features at 22 and 23; a
+    ' confirm-file record keeps its EMV amount and date there and so carries them after its EMV data.
+    <Fact>
+    Public Sub ConfirmRequestsKeepTheSequenceNumberApartFromTheEmvData()
+        Dim session As PRClientSession = StartSession(1, "8.3", True)
+        Dim confirmPacket As Type = GetType(PRClientSession).Assembly.GetType("Zenvito.Library.PrClient.TPrConfirmPacket")
+        For Each confirmFile As Boolean In {False, True}
+            Dim built As Object = Activator.CreateInstance(confirmPacket, session)
+            built.oTxInfo = New PRClientTransInfo With {.strEmvCryptogramAmount = "1250", .strEmvTerminalTransDate = "250101",
+                .strClientSequenceNumber = "S7", .TransactionFeatures = "F1"}
+            Dim request As String = ""
+            Assert.Equal(0, built.BuildRequestPacket(request, confirmFile, False))
+            Dim read As Object = Activator.CreateInstance(confirmPacket, session)
+            Dim info As New PRClientTransInfo
+            read.oTxInfo = info
+            Assert.Equal(0, read.BreakOutRequestPacket(request))
+            Assert.Equal({If(confirmFile, "1250", ""), If(confirmFile, "250101", ""), "S7", "F1"},
+                {info.strEmvCryptogramAmount, info.strEmvTerminalTransDate, info.strClientSequenceNumber, info.TransactionFeatures})
+        Next
+    End Sub
+
     ' The merchant's offline card configuration: Visa cards, Luhn and expiry checked, approved
     ' offline up to 50.00, 100.00 at most, voice referral allowed above 50.00. PANs are stored
     ' under PayRouter's RSA key.
