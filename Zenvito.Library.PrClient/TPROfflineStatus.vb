@@ -44,6 +44,7 @@ Friend Class TPROfflineStatus
                 serializer = Nothing
             End If
 		Catch e As Exception
+			Throw
 		End Try
 		
 	End Sub
@@ -117,8 +118,7 @@ Friend Class TPROfflineStatus
             cardConfig.ReadConfiguration(_session.Parameters.strOfflineConfigFileLocation, True, _session.GetCurrentMerchantID, _session.GetCurrentClientID)
 
             Call cardConfig.GetMaxOfflineLimits(lMaxOfflineValue, lMaxOfflineNoTransactions, lMaxOfflineDuration)
-            ' A missing file is reset to zeros. Read errors are swallowed, leaving the previous
-            ' counters.
+            ' A missing file is reset to zeros. A file that cannot be read fails the check.
             Call GetCurrentSettings(strConfigFileLocation)
 
 			' A limit of zero or less disables that check.

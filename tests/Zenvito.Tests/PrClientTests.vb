@@ -429,6 +429,15 @@ Public Class PrClientTests
     End Sub
 
     <Fact>
+    Public Sub OfflineSaleIsRefusedWhenItsRunningTotalsCannotBeKept()
+        Dim transaction As PRClientTransaction = StartOffline()
+        ' Totals that cannot be read leave the offline limits unchecked.
+        File.WriteAllText(_folder & "offlinestatus.xml", "not xml")
+        Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "100")))
+        Assert.Equal(30000, transaction.lErrorCode)
+    End Sub
+
+    <Fact>
     Public Sub OfflineReferralIsConfirmedWithTheVoiceAuthCode()
         Dim transaction As PRClientTransaction = StartOffline()
         Dim referred As PRClientTransInfo = KeyedSale(GoodCard, "3012", "6000")
