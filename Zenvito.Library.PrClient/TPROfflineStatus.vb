@@ -57,8 +57,8 @@ Friend Class TPROfflineStatus
         Dim offlineStatus As New TOfflineStatus
 
 		Try
-            ' The file must already exist. Otherwise the exception is swallowed and nothing is
-            ' saved.
+            ' The file must already exist. Otherwise nothing is saved and the exception goes to
+            ' the caller.
             reader = File.OpenText(strConfigFileLocation & STATUS_FILE)
             offlineStatus = CType(serializer.Deserialize(reader), TOfflineStatus)
             reader.Close()
@@ -74,6 +74,7 @@ Friend Class TPROfflineStatus
             writer.Close()
             serializer = Nothing
         Catch e As Exception
+            Throw
         End Try
 
     End Sub

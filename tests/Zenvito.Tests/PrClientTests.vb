@@ -435,6 +435,13 @@ Public Class PrClientTests
         File.WriteAllText(_folder & "offlinestatus.xml", "not xml")
         Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "100")))
         Assert.Equal(30000, transaction.lErrorCode)
+        ' Totals that can be read but not written would not grow with the sale.
+        File.Delete(_folder & "offlinestatus.xml")
+        Assert.Equal(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "100")))
+        Using reader As New FileStream(_folder & "offlinestatus.xml", FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.NotEqual(0, transaction.AuthTransaction(KeyedSale(GoodCard, "3012", "100")))
+        End Using
+        Assert.Equal(30000, transaction.lErrorCode)
     End Sub
 
     <Fact>
