@@ -54,7 +54,7 @@ Friend Class SocketGuardianProcessor
         _transInfo = New TransactionData.TransactionInfo
 
         'Create a Card Service Request
-        PrepareCardServiceRequest(_tillInfo, transInfo, customerReceiptDisabled)
+        If PrepareCardServiceRequest(_tillInfo, transInfo, customerReceiptDisabled) <> 0 Then Return 1
 
         ' Send it and read the server's card service response into transInfo, as
         ' IfsfGuardianProcessor does; the caller reads the result from its state.
@@ -246,8 +246,8 @@ Friend Class SocketGuardianProcessor
     End Function
 
     ''' <summary>
-    ''' Serialises a CardServiceRequest into _deserializedXML for SendData. The amounts arrive in
-    ''' minor units and are sent in major units.
+    ''' Serialises a CardServiceRequest into _deserializedXML for SendData: 0 once it is serialised.
+    ''' The amounts arrive in minor units and are sent in major units.
     ''' </summary>
     Private Function PrepareCardServiceRequest(ByRef tillInfo As TransactionData.TillInformation, ByRef transInfo As TransactionData.TransactionInfo, customerReceiptDisabled As Boolean) As Integer
         Dim retVal As Integer = 1
@@ -301,12 +301,12 @@ Friend Class SocketGuardianProcessor
             End If
 
             'Serialise the object as an XML string
-            _ifsfUtils.CreateXMLFromObject(_cardRequest, "CardRequest")
+            retVal = _ifsfUtils.CreateXMLFromObject(_cardRequest, "CardRequest")
 
             _deserializedXML = _ifsfUtils.ResponseXML.Trim
 
         Catch ex As Exception
-
+            ApplicationLog.LogException(ex, 0)
         End Try
 
         Return retVal

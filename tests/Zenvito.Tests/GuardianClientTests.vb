@@ -259,6 +259,23 @@ Public Class GuardianClientTests
         End Try
     End Sub
 
+    ' The processor of the client's screens in IFSF mode, against the server: a sale whose product
+    ' litres are not a number is refused at once, with nothing sent.
+    <Fact>
+    Public Sub SocketProcessorRefusesASaleWhoseProductCannotBeRead()
+        Dim config As GuardianConfig = Nothing
+        GuardianConfigConstants.LoadGuardianConfig(config, _drive)
+        Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
+        Dim processor As Object = Activator.CreateInstance(processorType, {New Zenvito.Library.GuardianServer.GuardianServerUtils.HandleDeviceRequest(AddressOf HandleRequest), New Zenvito.Library.TransactionData.TillInformation, config})
+        Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
+        sale.FuelProductInfo.AddSingleTransactionProduct("1", 1250, "ten")
+
+        Dim run = Threading.Tasks.Task.Run(Function() CInt(processorType.GetMethod("ProcessTransaction").Invoke(processor, {sale, False})))
+        Assert.True(run.Wait(30000))
+        Assert.Equal(1, run.Result)
+        Assert.Empty(_handled)
+    End Sub
+
     ''' <summary>Sends one DeviceRequest as the server does and reads the client's DeviceResponse.</summary>
     Private Shared Function Exchange(port As Integer, type As DeviceRequestType, target As DeviceType, command As CommandType?, ParamArray lines() As String) As DeviceResponse
         Dim request As New DeviceRequest With {.RequestType = type, .ApplicationSender = "GuardianServer", .WorkstationID = "1", .RequestID = "1",
