@@ -75,7 +75,7 @@ Public Class ClientIFSFHandler
     End Sub
 
     ''' <summary>
-    ''' Blocks the caller until a non-blank packet has been read.
+    ''' Blocks the caller until a non-blank packet has been read or a read has failed.
     ''' </summary>
     Public Sub StartReading()
         ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "IFSFHandler Start Reading", 0, Nothing, -1)
@@ -84,10 +84,12 @@ Public Class ClientIFSFHandler
 
     Private Sub SocketRead()
         Dim packet As String = ""
-        ' Read errors and blank packets keep the loop going. The first non-blank packet ends it
-        ' whether or not it deserializes, so each StartReading handles at most one request.
+        ' Timeouts and blank packets keep the loop going; a read error (the connection is gone)
+        ' ends it. The first non-blank packet ends it whether or not it deserializes, so each
+        ' StartReading handles at most one request.
         While _readFinished = False
-            If _protocol.ReadPacket(packet) = ErrorCodes.OK Then
+            Dim status As Integer = _protocol.ReadPacket(packet)
+            If status = ErrorCodes.OK Then
                 If packet.Trim <> "" Then
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Received Data from " & _protocol.ConnInfo, 0, Nothing, -1)
                     If GetObjectfromXML(packet, packet) = ErrorCodes.OK Then
@@ -97,6 +99,8 @@ Public Class ClientIFSFHandler
                     ' return without reading.
                     _readFinished = True
                 End If
+            ElseIf status = ProtocolReadPacketStatus.Error Then
+                _readFinished = True
             End If
         End While
         ' Lets pending Windows Forms messages be processed before returning to the caller.

@@ -276,6 +276,21 @@ Public Class GuardianClientTests
         Assert.Empty(_handled)
     End Sub
 
+    <Fact>
+    Public Sub ClientIFSFHandlerStopsReadingFromAConnectionThatIsClosed()
+        Dim port As Integer = FreePort()
+        Dim server As New TcpListener(IPAddress.Loopback, port)
+        server.Start()
+        Dim device As New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = port}, Nothing)
+        device.Configure()
+        device.Connect()
+        device.Disconnect()
+        Dim handler As New ClientIFSFHandler(New ClientIFSFParameters With {.ReadPacketTimeout = 3000}, device, AddressOf HandleRequest)
+
+        Assert.True(Threading.Tasks.Task.Run(AddressOf handler.StartReading).Wait(10000))
+        server.Stop()
+    End Sub
+
     ''' <summary>Sends one DeviceRequest as the server does and reads the client's DeviceResponse.</summary>
     Private Shared Function Exchange(port As Integer, type As DeviceRequestType, target As DeviceType, command As CommandType?, ParamArray lines() As String) As DeviceResponse
         Dim request As New DeviceRequest With {.RequestType = type, .ApplicationSender = "GuardianServer", .WorkstationID = "1", .RequestID = "1",
