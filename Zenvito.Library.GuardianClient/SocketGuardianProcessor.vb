@@ -386,7 +386,7 @@ Friend Class SocketGuardianProcessor
 
     ''' <summary>
     ''' Blocks until a non-empty packet arrives; any non-empty packet ends the transaction. A packet
-    ''' is the only exit from the loop apart from an exception.
+    ''' or a failed read (the connection is gone) ends the loop, and so does an exception.
     ''' </summary>
     Private Function StartReading(ByRef inData As String) As Integer
         Dim retValue As Integer = 1
@@ -397,13 +397,14 @@ Friend Class SocketGuardianProcessor
 
             While receivedEOT = False
 
-                If _protocol.ReadPacket(inData) = 0 Then
+                Dim status As Integer = _protocol.ReadPacket(inData)
+                If status = 0 OrElse status = ProtocolReadPacketStatus.Error Then
 
-                    If inData.Trim <> "" Then
+                    If status <> 0 OrElse inData.Trim <> "" Then
                         receivedEOT = True
-                        retValue = 0
+                        retValue = status
                         ' The server connection and the prompt listener both close once the final
-                        ' response is in.
+                        ' response is in or the read has failed.
                         _device.Disconnect()
                         'Stop the Listener
                         _socketListener.StopServer()
