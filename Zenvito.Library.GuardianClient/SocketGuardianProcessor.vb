@@ -218,8 +218,9 @@ Friend Class SocketGuardianProcessor
     End Function
 
     ''' <summary>
-    ''' Sends a login ServiceRequest and blocks until a non-empty reply is read. Returns 0 if a
-    ''' reply arrived, 1 otherwise. Needs _protocol, so it must only run after a successful connect.
+    ''' Sends a login ServiceRequest and blocks until a non-empty reply is read or a read fails.
+    ''' Returns 0 if a reply arrived, 1 otherwise. Needs _protocol, so it must only run after a
+    ''' successful connect.
     ''' </summary>
     Private Function VerifyConnection() As Integer
         Dim request As New ServiceRequest
@@ -513,7 +514,8 @@ Friend Class SocketGuardianProcessor
     End Function
 
     ''' <summary>
-    ''' Any non-empty packet counts as a successful reply; its content is not inspected.
+    ''' Any non-empty packet counts as a successful reply; its content is not inspected. A failed
+    ''' read (the connection is gone) ends the wait with 1.
     ''' </summary>
     Private Function ReadServiceResponse() As Integer
         Dim retValue As Integer = 1
@@ -524,12 +526,13 @@ Friend Class SocketGuardianProcessor
 
             While receivedEOT = False
 
-                If _protocol.ReadPacket(inmsg) = 0 Then
+                Dim status As Integer = _protocol.ReadPacket(inmsg)
+                If status = 0 OrElse status = ProtocolReadPacketStatus.Error Then
 
-                    If inmsg.Trim <> "" Then
+                    If status <> 0 OrElse inmsg.Trim <> "" Then
                         receivedEOT = True
 
-                        retValue = 0
+                        retValue = status
                     End If
 
                 End If
