@@ -881,9 +881,9 @@ VB_ErrorHandler:
             iSecond = m_iSecond
         End Get
     End Property
-    ReadOnly Property strReserved() As Short
+    ReadOnly Property strReserved() As String
         Get
-            strReserved = CShort(m_strReserved)
+            strReserved = m_strReserved
         End Get
     End Property
     Property strFilename() As String

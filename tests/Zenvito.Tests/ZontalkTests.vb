@@ -166,6 +166,7 @@ Public Class ZontalkTests
         packet.BuildOpenFilePacket(text, "file.bin", True, 1000)
         Assert.Equal(0, packet.BreakOutPacket(text))
         Assert.Equal(("file.bin", 1000, TZontalkPacket.ZONTALK_FILETYPE.ZONTALK_FT_CODE), (packet.strFilename, packet.lFileSize, packet.lFileType))
+        Assert.Equal("XXXXXXXX", packet.strReserved)
 
         packet.BuildWriteDataToFilePacket(text, "abc", 70000)
         Assert.Equal(0, packet.BreakOutPacket(text))
