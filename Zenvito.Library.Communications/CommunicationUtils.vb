@@ -70,9 +70,9 @@ Public Class CommunicationUtils
 
 
     ''' <summary>
-    ''' Returns PASS when the whole buffer reads without an exception. Because a handler is
-    ''' attached, schema errors go to SchemaValidationHandler instead of throwing, so only malformed
-    ''' XML gives FAIL.
+    ''' Returns PASS when the whole buffer reads without an exception and without a schema error.
+    ''' Because a handler is attached, schema errors go to SchemaValidationHandler instead of
+    ''' throwing; they are also noted, so malformed XML and a schema error both give FAIL.
     ''' </summary>
     Public Shared Function ValidateXML_old(buffer As String, schemaLocation As String, schemaName As String) As Integer
         Dim retVal As Integer = FAIL
@@ -86,6 +86,8 @@ Public Class CommunicationUtils
         ' and "CardRequest" give "schemas/CardRequest.xsd".
         settings.Schemas.Add(Nothing, schemaLocation & schemaName & ".xsd")
         AddHandler settings.ValidationEventHandler, AddressOf SchemaValidationHandler
+        Dim schemaError As Boolean = False
+        AddHandler settings.ValidationEventHandler, Sub(sender, e) schemaError = schemaError OrElse e.Severity = XmlSeverityType.Error
 
         Dim bufferReader As New StringReader(buffer.ToString)
         Dim validator As XmlReader = XmlReader.Create(New StringReader(buffer), settings)
@@ -93,7 +95,7 @@ Public Class CommunicationUtils
         Try
             While validator.Read()
             End While
-            retVal = PASS
+            If Not schemaError Then retVal = PASS
         Catch e As Exception
             ApplicationLog.LogException(e, 0, New ErrorInfo)
         End Try
@@ -102,8 +104,8 @@ Public Class CommunicationUtils
     End Function
 
     ''' <summary>
-    ''' Like the method above, but it fails early when the .xsd file is missing, parses with a
-    ''' default namespace context, and also fails on a schema error.
+    ''' Like the method above, but it fails early when the .xsd file is missing and parses with a
+    ''' default namespace context.
     ''' </summary>
     Public Shared Function ValidateXML(buffer As String, schemaLocation As String, schemaName As String) As Integer
         Dim retVal As Integer = FAIL

@@ -218,4 +218,12 @@ Public Class CommunicationsTests
         End Try
     End Sub
 
+    ' A well-formed message that breaks its schema fails the older validation too.
+    <Fact>
+    Public Sub SchemaErrorFailsTheOlderValidation()
+        Dim folder As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas") & IO.Path.DirectorySeparatorChar
+        Dim bogus As String = "<ServiceRequest xmlns=""http://www.nrf-arts.org/IXRetail/namespace"" RequestType=""Bogus"" />"
+        Assert.Equal(1, CommunicationUtils.ValidateXML_old(bogus, folder, "ServiceRequest"))
+    End Sub
+
 End Class
