@@ -39,6 +39,9 @@ Public Module WPFConstants
 
             ' Remove all decimal separators and direct currency separators
             ' ------------------------------------------------------------
+            ' The digits from the caret on are counted first, so a backspace finds the caret's
+            ' digit among the stripped digits.
+            Dim digitsFromCaret As Integer = Mid(textboxValuePassed, selectionStart + 1).Replace(systemDecimalSeparator, "").Length
             textboxValuePassed = textboxValuePassed.Replace(systemDecimalSeparator, "")
 
             ' Process only if a number
@@ -67,9 +70,9 @@ Public Module WPFConstants
                     ' Backspace pressed
                     ' -----------------
 
-                    If selectionStart > 0 And selectionStart < builder.Length Then
+                    If selectionStart > 0 And digitsFromCaret > 0 And digitsFromCaret <= builder.Length Then
                         ' remove selected char
-                        builder = builder.Remove(selectionStart, 1)
+                        builder = builder.Remove(builder.Length - digitsFromCaret, 1)
                     Else
 
                         ' Remove the last character

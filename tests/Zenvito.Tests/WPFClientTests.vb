@@ -61,6 +61,9 @@ Public Class WPFClientTests
         Assert.Equal("", WPFConstants.ExpFormat(2, "abc", "7", 10, False, 0))
         ' Backspace inside the number removes the digit at the cursor.
         Assert.Equal("1.35", WPFConstants.ExpFormat(2, "12.35", "BS", 10, False, 1))
+        ' After the decimal separator too, also where the leading 0 is stripped.
+        Assert.Equal("1.25", WPFConstants.ExpFormat(2, "12.35", "BS", 10, False, 3))
+        Assert.Equal("0.05", WPFConstants.ExpFormat(2, "0.15", "BS", 10, False, 2))
     End Sub
 
 End Class
