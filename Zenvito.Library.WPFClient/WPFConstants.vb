@@ -29,10 +29,10 @@ Public Module WPFConstants
 
             ' FORCE INPUT TO SET LENGTH
             ' -------------------------
-            If textboxValuePassed.Length >= maximumLength Then
+            If textboxValuePassed.Length >= maximumLength And key <> "BS" Then
                 ' The limit is checked before separators are stripped, so the separator counts
                 ' toward it. With a limit of 10, "1234567.89" is returned unchanged and the
-                ' key is dropped.
+                ' key is dropped; a backspace still shortens it.
                 sExpFormat = textboxValuePassed.ToString()
                 Return sExpFormat
             End If

@@ -23,6 +23,10 @@ Public Class WPFClientTests
 
         WPFConstants.ProcessDeleteKey(amount, 2, 0)
         Assert.Equal("1.20", amount)
+        ' A field typed up to its limit of 10 can still be shortened.
+        amount = "1234567.89"
+        WPFConstants.ProcessDeleteKey(amount, 2, 0)
+        Assert.Equal("123456.78", amount)
         ' Down to zero the field is blanked.
         amount = "0.05"
         WPFConstants.ProcessDeleteKey(amount, 2, 0)
