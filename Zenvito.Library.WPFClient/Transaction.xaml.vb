@@ -170,8 +170,8 @@ Public Class MainWindow
             Topmost = True
         End If
 
-        ' This runs on every activation, so the four captions set here replace any override
-        ' captions from Loaded whenever the window is activated again.
+        ' This runs on every activation; OK and Re-enter keep the request's override captions,
+        ' which Loaded sets.
         GetLocalisationStrings()
 
         WindowState = WindowState.Normal
@@ -1322,9 +1322,9 @@ end_of_function:
     Private Sub GetLocalisationStrings()
 
         ButtonCancel.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintCancelButton)
-        ButtonYes.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintOkButton)
+        If _request.OverrideYesCaption.Trim = "" Then ButtonYes.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintOkButton)
         ButtonKeyCard.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintKeyCardButton)
-        ButtonNo.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintReEnterButton)
+        If _request.OverrideNoCaption.Trim = "" Then ButtonNo.Content = LocalisationLibrary.GetLocalisedString(LocalisationLibrary.MessageStrings.PrintReEnterButton)
 
 
     End Sub
