@@ -181,6 +181,7 @@ Public Class DirectPrinter
                             strDataToSend &= Chr(10)
                             strDataToSend &= receiptLine
                             Me.Print(strDataToSend)
+                            receiptLine = ""
 
                             'Increase delay before paper cut
                             Thread.Sleep(1000)

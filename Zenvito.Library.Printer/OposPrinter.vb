@@ -143,6 +143,7 @@ Public Class OposPrinter
                             printData = printData & _parameters.GetNewlineString
                             printData = printData & printLine
                             Me.Print(printData)
+                            printLine = ""
                             ' Blocks the calling thread for one second between the last text and
                             ' the feed.
                             System.Threading.Thread.Sleep(1000)

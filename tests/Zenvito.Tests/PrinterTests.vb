@@ -67,7 +67,7 @@ Public Class PrinterTests
     <Fact>
     Public Sub DirectPrinterSendsEscPosForCentreBoldBarcodeAndCut()
         Dim params As New DirectPrinterParameters With {.BarcodeType = PrinterConstants.BarcodeType.CODE128, .NewLinesBeforePaperCut = 1}
-        Dim sent As String = PrintOverLoopback(params, New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>12345</BC>", "<TearOff>"})
+        Dim sent As String = PrintOverLoopback(params, New String() {"<C>Receipt</C>", "<B>Total</B>", "<BC>12345</BC>", "Thank you<TearOff>"})
         Assert.StartsWith(Esc & "@", sent)
         Assert.Contains(Esc & "a1Receipt" & vbLf, sent)
         Assert.Contains(Esc & "E" & ChrW(1) & "Total" & vbLf, sent)
@@ -75,7 +75,8 @@ Public Class PrinterTests
         Assert.Contains(ChrW(29) & "kI" & ChrW(9) & "{A{C" & ChrW(12) & ChrW(34) & "{B5", sent)
         Dim cut As String = params.PaperCutSequence
         Assert.Contains(cut, sent)
-        ' After the cut only the resets follow (init, normal text, line spacing; then font and spacing defaults).
+        Assert.Contains(vbLf & "Thank you", sent)
+        ' The cut line is printed before the cut only: after it only the resets follow (init, normal text, line spacing; then font and spacing defaults).
         Dim reset As String = Esc & "@" & Esc & "!" & ChrW(1) & Esc & "3" & vbLf
         Assert.Equal(reset & vbLf & reset & Esc & "!" & ChrW(0) & Esc & "2", sent.Substring(sent.IndexOf(cut) + cut.Length))
     End Sub
@@ -97,7 +98,7 @@ Public Class PrinterTests
         Dim printer As New OposPrinter(params)
 
         Assert.Equal(0, printer.Open())
-        Assert.Equal(0, printer.Print(New String() {"<B>Total</B>", "<BC>1234</BC>"}))
+        Assert.Equal(0, printer.Print(New String() {"<B>Total</B>", "<BC>1234</BC>", "Thank you<TearOff>"}))
         Assert.Equal(0, printer.Cutpaper())
         Assert.Equal(0, printer.Close())
 
@@ -105,6 +106,9 @@ Public Class PrinterTests
         Assert.Contains(Esc & "|bCTotal", text)
         Assert.Contains("[BARCODE 106 0x0] 1234", text)
         Assert.EndsWith("[CUT 100%]" & vbLf, text)
+        ' The cut line is printed once, before the first cut.
+        Assert.Contains("Thank you", text)
+        Assert.DoesNotContain("Thank you", text.Substring(text.IndexOf("[CUT")))
     End Sub
 
     <Fact>
