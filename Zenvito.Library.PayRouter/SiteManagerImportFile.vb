@@ -108,6 +108,8 @@ Public Class SiteManagerImportFile
 
             recordText = DefaultRecord
             recordText = recordText.Replace("PRMID", _records(ctr).merchantName)
+            ' Commas are stripped from the full name too, which also stands in for an empty address.
+            _records(ctr).merchantFullName = _records(ctr).merchantFullName.Replace(",", "")
             recordText = recordText.Replace("MERCHNAME", _records(ctr).merchantFullName)
             ' Commas are stripped before the 50-character cut, so removed commas do not count
             ' towards the limit. For example, a 60-character address with 4 commas becomes 56

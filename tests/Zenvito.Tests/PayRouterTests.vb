@@ -295,6 +295,14 @@ Public Class PayRouterDatabaseToolsTests
     End Sub
 
     <Fact>
+    Public Sub SiteManagerExportDropsTheCommasOfAMerchantNameUsedForAnEmptyAddress()
+        Execute("UPDATE Merchants_T SET MerchantFullName = ?, MerchantAddress = ? WHERE MerchantId = ?", "PR028 Merchant, Ltd", ",", 28001)
+        Assert.Equal(0, New SiteManagerImportFile().CreateFile(_db, 6, "PR028M", "PR028C", _folder))
+        Assert.StartsWith("AUM,TEMPLATEMERCHANT,TEMPLATECLIENT,PR028M,PR028 Merchant Ltd,PR028 Merchant Ltd,,,PR028C,1,",
+                          File.ReadAllLines(Directory.GetFiles(_folder, "PREXPORT_*.csv").Single())(1))
+    End Sub
+
+    <Fact>
     Public Sub SiteManagerExportStopsAtAMerchantWithoutAcquirerNumbers()
         Execute("DELETE FROM AcquirerIds_T WHERE AcquirerIdId = ?", 2801)
         Assert.Equal(1, New SiteManagerImportFile().CreateFile(_db, 6, "PR028M", "PR028C", _folder))
