@@ -64,6 +64,7 @@ Partial Public Class XMLTransactionInfoParameters
         Dim dccDisplayOptions As String = ""
         Dim dccRateDisplayDecimals As String = ""
         Dim dccMarkupTrailerText As String = ""
+        Dim dccCurrencyName As String = ""
         Dim tokenCardAction As String = ""
         Dim allowedCurrencyCount As String = ""
         Dim nodeFound As XmlNode = Nothing
@@ -345,12 +346,11 @@ Partial Public Class XMLTransactionInfoParameters
                                                                             If (NodeFoundReadContent(parentNode2, "DccRateDisplayDecimals", dccRateDisplayDecimals)) Then
                                                                                 If TextUtils.IsNumeric(dccRateDisplayDecimals) Then
                                                                                     If (NodeFoundReadContent(parentNode2, "DccMarkupTrailerText", dccMarkupTrailerText)) Then
-                                                                                        ' currencyName is not read from DccFields. It still
-                                                                                        ' holds the CurrencyName of the last allowed
-                                                                                        ' currency read in the AllowedCurrency loop above,
-                                                                                        ' or an empty string when that loop read none, so
-                                                                                        ' the loop must stay ahead of this block.
-                                                                                        transactionInfo.AddDccInformation(exchangeRate, dccNarrative, dccReceiptTrailor, dccCurrencyCode, currencyName, CInt(dccCurrencyExponent), dccRateSourceTimeStamp, dccRateSource, CInt(dccDisplayOptions), CInt(dccRateDisplayDecimals), dccMarkupTrailerText)
+                                                                                        ' The name is DccFields' DccCurrencyName, as
+                                                                                        ' AddTransactionInfoNode writes it; without that
+                                                                                        ' element it is empty.
+                                                                                        NodeFoundReadContent(parentNode2, "DccCurrencyName", dccCurrencyName)
+                                                                                        transactionInfo.AddDccInformation(exchangeRate, dccNarrative, dccReceiptTrailor, dccCurrencyCode, dccCurrencyName, CInt(dccCurrencyExponent), dccRateSourceTimeStamp, dccRateSource, CInt(dccDisplayOptions), CInt(dccRateDisplayDecimals), dccMarkupTrailerText)
                                                                                     End If
                                                                                 Else
                                                                                     parseResult = XMLTransactionInfoParameters.PARSEFILETYPE.DATA_NOT_INTEGER

@@ -161,6 +161,22 @@ Public Class PayRouterTests
         Assert.Equal({"Second"}, xml.DocumentElement.ChildNodes.Cast(Of XmlNode)().Select(Function(node) node.Name))
     End Sub
 
+    <Fact>
+    Public Sub DccCurrencyNameIsReadFromTheDccFieldsOfTheSimulatorConfig()
+        File.WriteAllText(_folder & "simulator.xml", "<Simulator_config><Sale><AllowedCurrencyCount>1</AllowedCurrencyCount>" &
+            "<AllowedCurrency Id=""0""><IsoCurrencyCode>GBP</IsoCurrencyCode><CurrencyName>Pound</CurrencyName><CurrencyExponent>2</CurrencyExponent></AllowedCurrency>" &
+            "<DccAllowed>True</DccAllowed><DccFields><DccAmount>1500</DccAmount><DccCurrencyCode>USD</DccCurrencyCode><DccCurrencyExponent>2</DccCurrencyExponent>" &
+            "<DccCurrencyName>US Dollar</DccCurrencyName><ExchangeRate>1.25</ExchangeRate><DccMargin>3</DccMargin><DccReceiptTrailor>T</DccReceiptTrailor>" &
+            "<DccNarrative>N</DccNarrative><DccRateSourceTimeStamp>20240101</DccRateSourceTimeStamp><DccRateSource>S</DccRateSource><DccDisplayOptions>0</DccDisplayOptions>" &
+            "<DccRateDisplayDecimals>4</DccRateDisplayDecimals><DccMarkupTrailerText>M</DccMarkupTrailerText></DccFields></Sale></Simulator_config>")
+        Dim parameters As New XMLTransactionInfoParameters
+        Dim transaction As TransactionInfo = KeyedSale("1200")
+        Assert.Equal(XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_OK, parameters.SetSimulatorConfig(_folder & "simulator.xml"))
+        Assert.Equal(XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_OK, parameters.UpdateSectorParameters(transaction, Nothing, "Sale"))
+        Assert.Equal("USD", transaction.GetDccFieldValue(TransactionInfo.DccFields.DccCurencyCode))
+        Assert.Equal("US Dollar", transaction.GetDccFieldValue(TransactionInfo.DccFields.DccCurrencyName))
+    End Sub
+
 End Class
 
 Public Class PayRouterRulesTests
