@@ -168,6 +168,9 @@ Public Class OPITester
                 MessageBox.Show(Trim(Replace(Strings.Left(errMsg, prefixLength), vbCrLf, "")), "Exception", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
+
+        'Enable the btn again unless the request is being processed
+        Me.BtnProcessOpiXml.Visible = Not Me.BackgroundProcessOpiWorker.IsBusy
     End Sub
     Private Sub BackgroundProcessOpiWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundProcessOpiWorker.DoWork
         Dim errInfo As ErrorInfo

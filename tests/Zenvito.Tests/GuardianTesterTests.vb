@@ -337,6 +337,22 @@ Public Class GuardianTesterTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OpiTesterOffersItsButtonAgainAfterABadRequest()
+        Using form As New OPITester, answerer As New MessageBoxAnswerer
+            form.InitialiseClassVariables("", "not a url", "<TransactionRequest><SequenceNo>000001</SequenceNo>")
+            form.Show()
+            Dim button As Button = Find(Of Button)(form, "BtnProcessOpiXml")
+            ' Malformed XML, then a well-formed request to an endpoint that is no URL: each is told and may be tried again.
+            Click(form, "BtnProcessOpiXml_Click")
+            Assert.True(button.Visible)
+            Find(Of RichTextBox)(form, "RichTxtOpiXmlInput").Text = "<?xml version=""1.0""?><TransactionRequest><SequenceNo>000001</SequenceNo></TransactionRequest>"
+            Click(form, "BtnProcessOpiXml_Click")
+            Assert.True(button.Visible)
+            Assert.Equal(2, answerer.Messages.Count)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' Hands the form's background workers' results to the form's own thread, which the test pumps, as Application.Run's
     ''' context does in 018. Mono's WindowsFormsSynchronizationContext hands them to the thread that made the process's
