@@ -106,7 +106,7 @@ Public Class OPITester
 
     Private Sub BtnProcessOpiXml_Click(sender As Object, e As EventArgs) Handles BtnProcessOpiXml.Click
         Dim opiEndPoint As String = TxtOpiEndPoint.Text
-        Dim result As Integer = 1
+        Dim result As Integer = 0
         Dim errInfo As New ErrorInfo
 
         _requestPacket = Replace(Replace(RichTxtOpiXmlInput.Text, vbTab, ""), vbLf, "")

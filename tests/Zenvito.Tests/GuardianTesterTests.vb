@@ -349,7 +349,10 @@ Public Class GuardianTesterTests
             Find(Of RichTextBox)(form, "RichTxtOpiXmlInput").Text = "<?xml version=""1.0""?><TransactionRequest><SequenceNo>000001</SequenceNo></TransactionRequest>"
             Click(form, "BtnProcessOpiXml_Click")
             Assert.True(button.Visible)
-            Assert.Equal(2, answerer.Messages.Count)
+            ' Without the transaction time set, the request is still sent.
+            Find(Of CheckBox)(form, "CheckBoxSetTransTime").Checked = False
+            Click(form, "BtnProcessOpiXml_Click")
+            Assert.Equal(3, answerer.Messages.Count)
         End Using
     End Sub
 
