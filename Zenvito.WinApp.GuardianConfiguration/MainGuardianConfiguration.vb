@@ -335,6 +335,9 @@ Public Class MainGuardianConfiguration
             End If
         Catch ex As Exception
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Error, ex.Message)
+            MsgBox("Configuration failed." & vbCrLf & ex.Message)
+            btnCancel.Enabled = True
+            btnOk.Enabled = True
         End Try
 
     End Sub
