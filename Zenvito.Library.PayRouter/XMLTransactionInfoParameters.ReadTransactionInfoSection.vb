@@ -356,7 +356,7 @@ Partial Public Class XMLTransactionInfoParameters
                         End If
                         _MarkupTrailer = xmlSubNode.SelectSingleNode("DccMarkupTrailerText").InnerText
                         'having got all the values parsed out, set the info container...
-                        transactionInfo.AddDccInformation(_ccExchangeRate, _dccNarrative, _ccReceiptTrailor, _ccCurrencyCode, _ccCurrencyName, _ccExponent,
+                        transactionInfo.AddDccInformation(_ccExchangeRate, _dccNarrative, _ccReceiptTrailor, _ccCurrencyCode, xmlSubNode.SelectSingleNode("DccCurrencyName").InnerText, _ccExponent,
                                     _dccRateSourceTimeStamp, _dccRateSource, _DisplayOptions, _RateDisplayDecimals, _MarkupTrailer)
                     End If
 

@@ -175,6 +175,12 @@ Public Class PayRouterTests
         Assert.Equal(XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_OK, parameters.UpdateSectorParameters(transaction, Nothing, "Sale"))
         Assert.Equal("USD", transaction.GetDccFieldValue(TransactionInfo.DccFields.DccCurencyCode))
         Assert.Equal("US Dollar", transaction.GetDccFieldValue(TransactionInfo.DccFields.DccCurrencyName))
+        ' The transaction log keeps it: a step written and read back has the same DCC name.
+        parameters.CreateXmlFileForTransactionInfoParameters(_folder & "log.xml")
+        parameters.AddTransactionInfoNode(_folder & "log.xml", "Sale", transaction, New ErrorInfo, MethodReturnCodes.MethodReturnCode.Success)
+        Dim readBack As New TransactionInfo
+        Assert.Equal(XMLTransactionInfoParameters.PARSEFILETYPE.PARSE_OK, parameters.ReadTransactionInfoSection(_folder & "log.xml", "Test_results", "Sale", readBack))
+        Assert.Equal("US Dollar", readBack.GetDccFieldValue(TransactionInfo.DccFields.DccCurrencyName))
     End Sub
 
 End Class
