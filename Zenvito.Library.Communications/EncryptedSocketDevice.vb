@@ -266,8 +266,8 @@ Partial Public Class EncryptedSocketDevice
                     ' A 5 ms timeout makes this probe read return quickly when no data is pending,
                     ' so a timeout still counts as intact if Connected is True.
                     _socket.ReceiveTimeout = 5 'Millisec.
-                    _socket.Client.Receive(buf, 0, buf.Length, SocketFlags.Peek)
-                    result = _socket.Connected
+                    ' A peek that finds no byte means the other end has closed the connection.
+                    result = _socket.Client.Receive(buf, 0, buf.Length, SocketFlags.Peek) > 0 And _socket.Connected
                 Catch ex As SocketException
                     If ex.ErrorCode = 10060 Then '10060 = connection timeout
                         result = _socket.Connected

@@ -188,8 +188,9 @@ Friend Class SocketDevice
                 ' The buffer is too small to read the data. Thus forcing a SocketException. According to MSDN Socket.Receive() throws the error WSAEMSGSIZE (10040) on such occations
                 _socket.Receive(buffer, 0, SocketFlags.None)
                 ' Socket.Connected reflects only the most recent operation, so the probe refreshes
-                ' it before it is read.
-                isConnected = _socket.Connected
+                ' it before it is read. A closed connection leaves it True, but reads as readable
+                ' with nothing to read.
+                isConnected = _socket.Connected And Not (_socket.Poll(0, SelectMode.SelectRead) And _socket.Available = 0)
             Catch localSocketException
                 ' 10060 is WSAETIMEDOUT: no data arrived within 5 ms, which alone does not mean
                 ' the link is down. Any exception other than SocketException leaves the result

@@ -284,7 +284,7 @@ Public Class GuardianClientTests
         Dim device As New Device(New SocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = port}, Nothing)
         device.Configure()
         device.Connect()
-        device.Disconnect()
+        server.AcceptTcpClient().Close()
         Dim handler As New ClientIFSFHandler(New ClientIFSFParameters With {.ReadPacketTimeout = 3000}, device, AddressOf HandleRequest)
 
         Assert.True(Threading.Tasks.Task.Run(AddressOf handler.StartReading).Wait(10000))
