@@ -276,6 +276,31 @@ Public Class GuardianClientTests
         Assert.Empty(_handled)
     End Sub
 
+    ' A server that takes the card request and closes the connection without an answer fails the
+    ' sale instead of leaving it waiting for ever.
+    <Fact>
+    Public Sub SocketProcessorFailsASaleWhoseServerClosesTheConnection()
+        Dim config As GuardianConfig = Nothing
+        GuardianConfigConstants.LoadGuardianConfig(config, _drive)
+        Dim server As New TcpListener(IPAddress.Loopback, FreePort())
+        server.Start()
+        config.ClientConfig.ServerPort = CType(server.LocalEndpoint, IPEndPoint).Port
+        Dim closer = Threading.Tasks.Task.Run(Sub()
+                                                  Using client As TcpClient = server.AcceptTcpClient()
+                                                      client.GetStream().Read(New Byte(8191) {}, 0, 8192)
+                                                  End Using
+                                              End Sub)
+        Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
+        Dim processor As Object = Activator.CreateInstance(processorType, {New Zenvito.Library.GuardianServer.GuardianServerUtils.HandleDeviceRequest(AddressOf HandleRequest), New Zenvito.Library.TransactionData.TillInformation, config})
+        Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
+
+        Dim run = Threading.Tasks.Task.Run(Function() CInt(processorType.GetMethod("ProcessTransaction").Invoke(processor, {sale, False})))
+        Assert.True(run.Wait(30000))
+        Assert.Equal(1, run.Result)
+        Assert.True(closer.IsCompleted)
+        server.Stop()
+    End Sub
+
     <Fact>
     Public Sub ClientIFSFHandlerStopsReadingFromAConnectionThatIsClosed()
         Dim port As Integer = FreePort()
