@@ -265,14 +265,10 @@ Public Class GuardianClientTests
     Public Sub SocketProcessorRefusesASaleWhoseProductCannotBeRead()
         Dim config As GuardianConfig = Nothing
         GuardianConfigConstants.LoadGuardianConfig(config, _drive)
-        Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
-        Dim processor As Object = Activator.CreateInstance(processorType, {New Zenvito.Library.GuardianServer.GuardianServerUtils.HandleDeviceRequest(AddressOf HandleRequest), New Zenvito.Library.TransactionData.TillInformation, config})
         Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
         sale.FuelProductInfo.AddSingleTransactionProduct("1", 1250, "ten")
 
-        Dim run = Threading.Tasks.Task.Run(Function() CInt(processorType.GetMethod("ProcessTransaction").Invoke(processor, {sale, False})))
-        Assert.True(run.Wait(30000))
-        Assert.Equal(1, run.Result)
+        Assert.Equal(1, RunSocketProcessor(config, sale))
         Assert.Empty(_handled)
     End Sub
 
@@ -290,16 +286,21 @@ Public Class GuardianClientTests
                                                       client.GetStream().Read(New Byte(8191) {}, 0, 8192)
                                                   End Using
                                               End Sub)
-        Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
-        Dim processor As Object = Activator.CreateInstance(processorType, {New Zenvito.Library.GuardianServer.GuardianServerUtils.HandleDeviceRequest(AddressOf HandleRequest), New Zenvito.Library.TransactionData.TillInformation, config})
         Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
 
-        Dim run = Threading.Tasks.Task.Run(Function() CInt(processorType.GetMethod("ProcessTransaction").Invoke(processor, {sale, False})))
-        Assert.True(run.Wait(30000))
-        Assert.Equal(1, run.Result)
+        Assert.Equal(1, RunSocketProcessor(config, sale))
         Assert.True(closer.IsCompleted)
         server.Stop()
     End Sub
+
+    ' Runs a sale through the client's socket processor, which must end within 30 s.
+    Private Function RunSocketProcessor(config As GuardianConfig, sale As Zenvito.Library.TransactionData.TransactionInfo) As Integer
+        Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
+        Dim processor As Object = Activator.CreateInstance(processorType, {New Zenvito.Library.GuardianServer.GuardianServerUtils.HandleDeviceRequest(AddressOf HandleRequest), New Zenvito.Library.TransactionData.TillInformation, config})
+        Dim run = Threading.Tasks.Task.Run(Function() CInt(processorType.GetMethod("ProcessTransaction").Invoke(processor, {sale, False})))
+        Assert.True(run.Wait(30000))
+        Return run.Result
+    End Function
 
     <Fact>
     Public Sub ClientIFSFHandlerStopsReadingFromAConnectionThatIsClosed()
