@@ -88,9 +88,9 @@ namespace Sellaro.IPC
 
         public void Stop()
         {
+            StopPinging();
             Send(new EndpointShuttingDownMessage());
             this._messageEngine.Stop();
-            StopPinging();
         }
 
         private void OnConnectedChanged()
