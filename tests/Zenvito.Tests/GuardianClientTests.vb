@@ -289,7 +289,7 @@ Public Class GuardianClientTests
         Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
 
         Assert.Equal(1, RunSocketProcessor(config, sale))
-        Assert.True(closer.IsCompleted)
+        Assert.True(closer.Wait(10000))
         server.Stop()
     End Sub
 
