@@ -63,9 +63,10 @@ Friend Class IfsfGuardianProcessor
   Private Function StartDeviceRequestListener() As Integer
     'starts a thread to listen for devicerequest messages from the server
     _deviceRequestListener = New System.Threading.Thread(AddressOf OnStartDeviceRequesterListener)
-    ' Returns without waiting for the server to start. The listener is created and started on
-    ' the new thread, and this always returns 0.
+    ' The listener is created and started on the new thread, which is waited for, so the server's
+    ' device requests find it and the read that follows can stop it. This always returns 0.
     _deviceRequestListener.Start()
+    _deviceRequestListener.Join()
 
     Return 0
   End Function
@@ -74,7 +75,7 @@ Friend Class IfsfGuardianProcessor
     Dim retVal As Integer = 0
 
     ' The listener is created on its own thread in OnStartDeviceRequesterListener. It can still
-    ' be Nothing here if that thread has not run yet or threw before creating it.
+    ' be Nothing here if that thread threw before creating it.
     If Not _socketListener Is Nothing Then
       _socketListener.StopServer()
     End If

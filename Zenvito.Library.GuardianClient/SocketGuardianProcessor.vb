@@ -560,6 +560,9 @@ Friend Class SocketGuardianProcessor
         'Start the client Listener
         _listenerThread = New Threading.Thread(AddressOf StartTCPListener)
         _listenerThread.Start()
+        ' The listener is up before the request goes out: the server's prompts come in on it, and
+        ' StartReading stops it.
+        _listenerThread.Join()
 
         Return retVal
     End Function
