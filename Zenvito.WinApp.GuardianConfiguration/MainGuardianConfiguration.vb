@@ -549,9 +549,9 @@ Public Class MainGuardianConfiguration
             _customServerConfig.ChipAndPinPort = _configClass.ServerConfig.ChipAndPinPort
             _customServerConfig.GuardianListenerPort = _configClass.ServerConfig.GuardianListenerPort
 
-            ' Provider 0 is shown with its label so the grid and the save path above agree. Saving
+            ' Provider 0, or none, is shown with its label so the grid and the save path above agree. Saving
             ' cuts the label back to "0".
-            _customServerConfig.TaxfreeProvider = IIf(CInt(_configClass.ServerConfig.TaxfreeProvider) = 0, "0 - No Taxfree", _configClass.ServerConfig.TaxfreeProvider)
+            _customServerConfig.TaxfreeProvider = IIf(Val(_configClass.ServerConfig.TaxfreeProvider) = 0, "0 - No Taxfree", _configClass.ServerConfig.TaxfreeProvider)
             _customServerConfig.TaxfreeMerchantID = _configClass.ServerConfig.TaxfreeMerchantID
             _customServerConfig.TaxfreeClientID = _configClass.ServerConfig.TaxfreeClientID
             _customServerConfig.TaxFreeProductFileLocation = _configClass.ServerConfig.TaxFreeProductFileLocation
@@ -887,9 +887,8 @@ Public Class MainGuardianConfiguration
             _configClass.ServerConfig.ObscureCardNumberInOfflineMode = _customServerConfig.ObscureCardNumberInOfflineMode
             _configClass.ServerConfig.MakeReceiptsAvailabletoClient = _customServerConfig.MakeReceiptsAvailabletoClient
             ' Only the first character of the provider is stored, so "0 - No Taxfree" becomes "0"
-            ' and "3 - Something" becomes "3". An empty value makes Substring throw. The Catch
-            ' below then logs it and every field mapped after this line keeps its old value.
-            _configClass.ServerConfig.TaxfreeProvider = IIf(Len(_customServerConfig.TaxfreeProvider) = 1, _customServerConfig.TaxfreeProvider, _customServerConfig.TaxfreeProvider.Substring(0, 1))
+            ' and "3 - Something" becomes "3". An empty value is stored empty, which counts as 0.
+            _configClass.ServerConfig.TaxfreeProvider = Strings.Left(_customServerConfig.TaxfreeProvider, 1)
             _configClass.ServerConfig.TaxfreeMerchantID = _customServerConfig.TaxfreeMerchantID
             _configClass.ServerConfig.TaxfreeClientID = _customServerConfig.TaxfreeClientID
             _configClass.ServerConfig.TaxFreeProductFileLocation = _customServerConfig.TaxFreeProductFileLocation

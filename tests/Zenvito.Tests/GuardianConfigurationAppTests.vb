@@ -220,6 +220,28 @@ Public Class GuardianConfigurationAppTests
         Next
     End Sub
 
+    Private Shared Sub ClearTheTaxfreeProviderAndFinish()
+        OpenForm()
+        Dim server = Grid(Of CustomServerConfig)("ServerConfig")
+        Dim shown As String = server.TaxfreeProvider & ";" & server.EcommIntegrationMode
+        server.TaxfreeProvider = ""
+        server.ReferralHandling = "Referral handling on PED"
+        Click("btnOk")
+        Report(shown)
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyTaxfreeProviderIsShownAndSavedWithTheFieldsAfterIt()
+        Dim drive As String = NewDrive()
+        Dim file As String = ConfigFile(drive, "GuardianConfig.xml")
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("<TaxfreeProvider>0<", "<TaxfreeProvider><").Replace("<EcommIntegrationMode>DIRECT<", "<EcommIntegrationMode>PI<"))
+
+        Assert.Equal("0 - No Taxfree;Pi", RunForm(drive, AddressOf ClearTheTaxfreeProviderAndFinish).Split("|"c)(0))
+        Dim written As String = IO.File.ReadAllText(file)
+        Assert.Contains("<ReferralHandling>ON_PED<", written)
+        Assert.Contains("<EcommIntegrationMode>PI<", written)
+    End Sub
+
     Private Shared Sub RunTmsCallNow()
         OpenForm()
         DirectCast(_form.Controls.Find("tabConfig", True)(0), TabControl).SelectedIndex = 4
