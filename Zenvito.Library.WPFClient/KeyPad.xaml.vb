@@ -294,9 +294,10 @@ Partial Public Class AlphaKeyPad
         If _guardianConfig.ClientConfig.ButtonColor <> "" Then
 
 
-            ' ButtonColor must be a string ColorConverter accepts, such as a colour name or
-            ' #AARRGGBB; a failed conversion is not caught here.
-            oButtonColor = ColorConverter.ConvertFromString(_guardianConfig.ClientConfig.ButtonColor)
+            ' ButtonColor must be a system colour name, such as Control, or a string ColorConverter
+            ' accepts, such as a colour name or #AARRGGBB; a failed conversion is not caught here.
+            Dim known As System.Drawing.Color = System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor)
+            oButtonColor = If(known.IsSystemColor, System.Windows.Media.Color.FromArgb(known.A, known.R, known.G, known.B), ColorConverter.ConvertFromString(_guardianConfig.ClientConfig.ButtonColor))
 
             ' Buttons are styled here because the visual tree exists only after loading.
             For Each btn As Button In FindVisualChildren(Of Button)(Me)

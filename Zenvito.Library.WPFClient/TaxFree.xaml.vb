@@ -353,7 +353,7 @@ Partial Public Class TaxFree
         If _guardianConfig.ClientConfig.ButtonColor <> "" Then
             buttonBackColour = System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor)
             If buttonBackColour.IsKnownColor() = True Then
-                mediaColour = ColorConverter.ConvertFromString(_guardianConfig.ClientConfig.ButtonColor)
+                mediaColour = System.Windows.Media.Color.FromArgb(buttonBackColour.A, buttonBackColour.R, buttonBackColour.G, buttonBackColour.B)
                 ' Every Button in the visual tree is restyled, including the keypad digits, Del
                 ' and ABC.
                 For Each btn In Me.FindVisualChildren(Of Button)(Me)
