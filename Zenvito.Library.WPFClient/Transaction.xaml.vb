@@ -454,10 +454,11 @@ Public Class MainWindow
         Dim colour As System.Windows.Media.Color
 
         If _guardianConfig.ClientConfig.ButtonColor <> "" Then
-            ' Only names that System.Drawing knows as colours pass, e.g. Red. A hex value such
+            ' Only names that System.Drawing knows as colours pass, e.g. Red or Control. A hex value such
             ' as #FF0000 is not a known colour name and leaves the buttons unchanged.
             If System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor).IsKnownColor Then
-                colour = System.Windows.Media.ColorConverter.ConvertFromString(_guardianConfig.ClientConfig.ButtonColor)
+                Dim known As System.Drawing.Color = System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor)
+                colour = System.Windows.Media.Color.FromArgb(known.A, known.R, known.G, known.B)
                 ' FindVisualChildren walks the whole visual tree, so the keypad digits and the
                 ' ABC button change as well as the side buttons.
                 For Each btn In FindVisualChildren(Of System.Windows.Controls.Button)(Me)
@@ -709,8 +710,8 @@ end_of_function:
     End Sub
 
     ''' <summary>
-    ''' Hides the entry area while the alphabetic keypad is open. Only CancelClicked restores
-    ''' it. Any other close is treated as OK and goes through ButtonYes_Click, so the length
+    ''' Hides the entry area while the alphabetic keypad is open and shows it again after. Any
+    ''' close but CancelClicked is treated as OK and goes through ButtonYes_Click, so the length
     ''' rules apply to the returned text.
     ''' </summary>
     Private Sub AlphaKeyPad_Click_1(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles AlphaKeyPad.Click
@@ -743,6 +744,8 @@ end_of_function:
             alphaKeyPadForm = Nothing
         Else
             alphaKeyPadForm = Nothing
+            InputGrid.Visibility = Windows.Visibility.Visible
+            txtEntry.Visibility = Windows.Visibility.Visible
             ButtonYes_Click(Me, New RoutedEventArgs)
         End If
 
