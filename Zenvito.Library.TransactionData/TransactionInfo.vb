@@ -2807,7 +2807,7 @@ Abort:
                 ' DCC is validated only once DccAccepted is set. A DCC currency, an exchange rate
                 ' in decimal form and a DCC amount must all be present. The DCC amount's content
                 ' is not checked.
-                If _dccCurrency.isoCurrencyCode.Length = 0 Then
+                If String.IsNullOrEmpty(_dccCurrency.isoCurrencyCode) Then
 
                     ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warnings, "Dcc not allowed for this transaction", 0, _errorInfo)
                     failedValidation = True

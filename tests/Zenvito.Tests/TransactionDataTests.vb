@@ -141,4 +141,13 @@ Public Class TransactionDataTests
         Assert.Contains("&nbsp;14/12/26</td>", html)
     End Sub
 
+    <Fact>
+    Public Sub AnAcceptedDccSaleWithNoDccValuesFailsValidation()
+        Dim txn = NewSale("EUR", 2, "1250")
+        txn.AddTransactionType(TransactionInfo.TransactionType.Sale)
+        Assert.Equal(0, txn.ValidateObject(True))
+        txn.DccAccepted = True
+        Assert.Equal(1, txn.ValidateObject(True))
+    End Sub
+
 End Class
