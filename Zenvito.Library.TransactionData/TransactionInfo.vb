@@ -1839,7 +1839,7 @@ Public Class TransactionInfo
                     ' Example: amount 12000 with 1500 (15.00%) gives 12000 * 1500 / 10000 = 1800,
                     ' leaving an admin fee of 2400 - 1800 = 600. Because the field is overwritten,
                     ' a second call in this mode reads the amount 1800 as a percentage.
-                    Dim nRefundAmount As Double = (TextUtils.ConvertToInt(_transactionAmount) * TextUtils.ConvertToInt(_taxFreeRefundAmount)) / 10000
+                    Dim nRefundAmount As Double = (CDbl(TextUtils.ConvertToInt(_transactionAmount)) * TextUtils.ConvertToInt(_taxFreeRefundAmount)) / 10000
                     _taxFreeRefundAmount = TextUtils.ConvertToInt(CStr(nRefundAmount)).ToString
                     _taxFreeAdminFee = CStr(vatAmount - TextUtils.ConvertToInt(_taxFreeRefundAmount))
 

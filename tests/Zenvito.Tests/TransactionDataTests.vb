@@ -150,4 +150,16 @@ Public Class TransactionDataTests
         Assert.Equal(1, txn.ValidateObject(True))
     End Sub
 
+    <Fact>
+    Public Sub APercentageTaxfreeRefundOnALargeAmountGivesTheRefundAndAdminFee()
+        Dim txn = NewSale("EUR", 2, "5000000")
+        txn.TaxFreeVatRate = "2000"
+        txn.TaxFreeRefundCalculationType = TransactionInfo.TaxFreeRefundCalcType.CalcTypeRefundAmoutPercentage
+        txn.TaxFreeRefundAmount = "1500"
+        txn.CalculateTaxFreeAmounts()
+        Assert.Equal("1000000", txn.TaxFreeVatAmount)
+        Assert.Equal("750000", txn.TaxFreeRefundAmount)
+        Assert.Equal("250000", txn.TaxFreeAdminFee)
+    End Sub
+
 End Class
