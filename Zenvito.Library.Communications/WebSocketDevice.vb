@@ -20,6 +20,8 @@ Public Class WebSocketDevice
   Private _markedForDeletion As Boolean = False
   Private _isListenerDevice As Boolean = False
   Private _communicationsLog As CommunicationsLog
+  Private _pendingReceive As System.Threading.Tasks.Task(Of System.Net.WebSockets.WebSocketReceiveResult)
+  Private _pendingBuffer As ArraySegment(Of Byte)
 
   Public Sub New(ByVal connectionInfo As WebSocketDeviceParameters)
 
@@ -214,18 +216,29 @@ Public Class WebSocketDevice
     Dim BlockSize As Object = 50
 
 
-    Dim cts As Object = New CancellationTokenSource
-    cts.CancelAfter(_connectionInfo.ConnectTimeout)
-
     Try
 
       Dim receiveStatus As System.Threading.Tasks.Task(Of System.Net.WebSockets.WebSocketReceiveResult)
       Do
 
         Dim receiveBuffer As New ArraySegment(Of Byte)(receivedData, totalBytesReceived, BlockSize)
-        ' Reading in from the websocket. 
-        receiveStatus = _webSocket.ReceiveAsync(receiveBuffer, cts.Token)
-        receiveStatus.Wait()
+        ' Reading in from the websocket. A receive still pending from an earlier read is waited on again,
+        ' with the buffer it reads into, because cancelling a receive would abort the websocket.
+        If (_pendingReceive Is Nothing) Then
+          receiveStatus = _webSocket.ReceiveAsync(receiveBuffer, CancellationToken.None)
+        Else
+          receiveStatus = _pendingReceive
+          receiveBuffer = _pendingBuffer
+          receivedData = receiveBuffer.Array
+          totalBytesReceived = receiveBuffer.Offset
+          _pendingReceive = Nothing
+        End If
+
+        If (Not receiveStatus.Wait(_connectionInfo.ConnectTimeout)) Then
+          _pendingReceive = receiveStatus
+          _pendingBuffer = receiveBuffer
+          Return result
+        End If
 
         totalBytesReceived += receiveStatus.Result.Count
 

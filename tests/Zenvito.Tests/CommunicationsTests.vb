@@ -226,4 +226,36 @@ Public Class CommunicationsTests
         Assert.Equal(1, CommunicationUtils.ValidateXML_old(bogus, folder, "ServiceRequest"))
     End Sub
 
+    ' A read or flush with no message in time leaves the websocket open, and a later message is read.
+    <Fact>
+    Public Sub AnIdleWebSocketReadLeavesTheConnectionOpen()
+        Dim peer As New TcpListener(IPAddress.Loopback, 0)
+        peer.Start()
+        Dim socket As New WebSockets.ClientWebSocket
+        Dim connecting As Task = socket.ConnectAsync(New Uri("ws://127.0.0.1:" & CType(peer.LocalEndpoint, IPEndPoint).Port & "/"), CancellationToken.None)
+        Using server As TcpClient = peer.AcceptTcpClient()
+            Dim stream As NetworkStream = server.GetStream()
+            Dim request As New Text.StringBuilder
+            While Not request.ToString().EndsWith(vbCrLf & vbCrLf)
+                request.Append(ChrW(stream.ReadByte()))
+            End While
+            Dim key As String = Text.RegularExpressions.Regex.Match(request.ToString(), "Sec-WebSocket-Key: *(\S+)", Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(1).Value
+            Dim accept As String = Convert.ToBase64String(System.Security.Cryptography.SHA1.Create().ComputeHash(Text.Encoding.ASCII.GetBytes(key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
+            Dim answer() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf & "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & accept & vbCrLf & vbCrLf)
+            stream.Write(answer, 0, answer.Length)
+            connecting.Wait(5000)
+
+            Dim device As New WebSocketDevice(New WebSocketDeviceParameters With {.ListenerDevice = True, .Socket = socket, .ConnectTimeout = 200})
+            Assert.Equal(0, device.Connect())
+            device.FlushInputBuffer(True)
+            Assert.Equal(WebSockets.WebSocketState.Open, socket.State)
+            stream.Write(New Byte() {&H81, 2, 72, 73}, 0, 4)
+            Assert.Equal(0, device.Receive())
+            Dim data() As Byte = Nothing
+            Assert.Equal(0, device.ReadFromInputBuffer(data, 2))
+            Assert.Equal(New Byte() {72, 73}, data)
+        End Using
+        peer.Stop()
+    End Sub
+
 End Class
