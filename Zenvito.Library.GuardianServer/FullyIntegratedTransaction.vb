@@ -2519,8 +2519,8 @@ Public Class FullyIntegratedTransaction
             End If
 
             If promptCashback Then
-                ' The loop ends only once an amount within the limit, or a zero amount, has been
-                ' accepted from a sent request.
+                ' The loop ends once an amount within the limit, or a zero amount, has been
+                ' accepted from a sent request, or when a request could not be sent.
                 While Not amountEntered
                     Select Case Me._configuration.ServerConfig.CashbackEnabled
                         Case GuardianConfigConstants.CASHBACKENTRY.ENQUEUE
@@ -2550,8 +2550,7 @@ Public Class FullyIntegratedTransaction
                                     End If
                                 End If
                                 ' Reached both for a valid amount and for a zero or empty entry.
-                                ' The loop repeats only after an over-limit amount or a request
-                                ' that was not sent.
+                                ' The loop repeats only after an over-limit amount.
                                 amountEntered = True
                                 returnCode = True
                             End If
@@ -2615,6 +2614,7 @@ Public Class FullyIntegratedTransaction
                                 returnCode = True
                             End If
                     End Select
+                    If Not requestDetails.RequestSuccessfullySent Then Exit While
                 End While
             Else
                 ' Customer doesn't want cashback, go to payment

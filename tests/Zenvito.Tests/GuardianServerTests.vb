@@ -585,6 +585,31 @@ Public Class GuardianServerTests
         Assert.Equal(RequestResultType.Success, response.OverallResult)
     End Sub
 
+    ' A till that is gone when the cashback amount is to be asked for fails the purchase instead of
+    ' being asked again and again; a second ask is answered (no cashback), so a loop still ends.
+    <Fact>
+    Public Sub CashbackAmountThatCannotBeAskedForFailsThePurchase()
+        Dim testCase As String = Path.Combine(_till.Drive, "Cashback")
+        File.WriteAllText(testCase & ".xml", File.ReadAllText(GuardianTill.TestCase("Approve")).Replace("</CardScheme>", "</CardScheme><AllowedTransactionTypes>65</AllowedTransactionTypes>"))
+        _till.SetConfig("ServerConfig/CashbackEnabled", "FIXED_NO_CENT")
+        Dim asked As Integer = 0
+        Dim handler As GuardianServerUtils.HandleDeviceRequest =
+            Function(ByRef request As RequestDetails) As RequestDetails
+                Dim cashback As Boolean = request.DataEntryType = RequestDetails.RequestDetailsDataEntryType.DE_CASHBACK
+                If cashback Then asked += 1
+                request.QuestionResponse = RequestConstants.SecurityAnswerResponse.Yes
+                request.Success = True
+                request.RequestSuccessfullySent = Not cashback OrElse asked > 1
+                Return request
+            End Function
+        _server = New GuardianServer(_till.LoadConfig(), handler) With {.IsIntegratedListener = True}
+        _server.StartTCPListener()
+
+        Dim response As CardServiceResponse = _till.Card(CardRequestType.Purchase, 10D, testCase, seconds:=30)
+        Assert.Equal(1, asked)
+        Assert.Equal(RequestResultType.Failure, response.OverallResult)
+    End Sub
+
     ''' <summary>
     ''' A purchase whose card enquiry asks for the given data fields. The till answers each prompt with 12, and the
     ''' entry fails at the prompt whose text holds failedPrompt (at none when it is "").
