@@ -132,6 +132,8 @@ Friend Class SocketGuardianProcessor
         ' _protocol is only created when Connect succeeds.
         If Not _device.Connected Then
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Warning, "Could not connect to [IP " & _ipAddress & ": Port Number " & _portNumber & "]", 0)
+            'Stop the Listener
+            _socketListener.StopServer()
             Return 1
         End If
 
@@ -561,7 +563,7 @@ Friend Class SocketGuardianProcessor
         _listenerThread = New Threading.Thread(AddressOf StartTCPListener)
         _listenerThread.Start()
         ' The listener is up before the request goes out: the server's prompts come in on it, and
-        ' StartReading stops it.
+        ' StartReading, or SendRequest when the connect fails, stops it.
         _listenerThread.Join()
 
         Return retVal

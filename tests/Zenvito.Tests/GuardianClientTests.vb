@@ -293,6 +293,20 @@ Public Class GuardianClientTests
         server.Stop()
     End Sub
 
+    ' A sale whose server cannot be reached fails and frees the prompt listener's port for the next one.
+    <Fact>
+    Public Sub SocketProcessorFailsASaleWhoseServerIsNotListeningAndFreesItsListenerPort()
+        Dim config As GuardianConfig = Nothing
+        GuardianConfigConstants.LoadGuardianConfig(config, _drive)
+        config.ClientConfig.ServerPort = FreePort()
+        Dim sale As New Zenvito.Library.TransactionData.TransactionInfo With {.TransType = Zenvito.Library.TransactionData.TransactionInfo.TransactionType.Sale, .TransactionAmount = "1250"}
+
+        Assert.Equal(1, RunSocketProcessor(config, sale))
+        Dim listener As New TcpListener(IPAddress.Any, config.ClientConfig.ListenerPort)
+        listener.Start()
+        listener.Stop()
+    End Sub
+
     ' Runs a sale through the client's socket processor, which must end within 30 s.
     Private Function RunSocketProcessor(config As GuardianConfig, sale As Zenvito.Library.TransactionData.TransactionInfo) As Integer
         Dim processorType As Type = GetType(TransactionHook).Assembly.GetType("Zenvito.Library.GuardianClient.SocketGuardianProcessor")
