@@ -104,7 +104,7 @@ Public Class PrClientBarcode
 
     Public Function RestartScanner() As Integer
         Dim result As Integer = READ_FAILURE
-        If _scannerStarted = True Then
+        If _scannerStarted = True AndAlso _barcodeTimer IsNot Nothing Then
             result = READ_SUCCESS
             Return result
         End If
@@ -113,6 +113,7 @@ Public Class PrClientBarcode
                 "Failed Restarting Scanner", 0, _errorInfo, -1)
         Else
             ApplicationLog.Log(ApplicationLog.LogFileSeverity.Information, "Barcode Scanner Restarted.. Reading Barcodes", 0, Nothing, -1)
+            _stopScanner = False
             _barcodeTimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf ReadBarcodes), _
                                                    Nothing, _
                                                    0, _
@@ -283,7 +284,8 @@ Public Class PrClientBarcode
             If readSuccess Then
                 _listBarcodeCallBack.Invoke(barcodeList, READ_SUCCESS)
                 ' In Aptos mode at protocol version 27 or more, polling ends after the first
-                ' delivered batch. _scannerStarted stays True, so a later start sends nothing.
+                ' delivered batch. _scannerStarted stays True, so a later StartScanner sends nothing;
+                ' RestartScanner polls again.
                 If _mode = Mode.Aptos Then
                     If _session.Parameters.lPrProtocolVersion.Version >= ProtocolVersion.SupportedVersions.v6_0 Then
                         DisposeTimer()  ' Stop scan to POS Aptos

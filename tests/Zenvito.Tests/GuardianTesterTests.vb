@@ -192,15 +192,26 @@ Public Class GuardianTesterTests
                     ({"txtMerchantId", "1001"}), ({"txtClientId", "1"}), ({"txtPassword", "secret"}), ({"txtSessionId", "S1"})}
                 Find(Of TextBox)(form, field(0)).Text = field(1)
             Next
-            Click(form, "cmdStart_Click")
-            _service.Switch.Settings.Barcodes.Enqueue("5012345678900")
             Dim read As ListBox = Find(Of ListBox)(form, "lstBarcodes")
-            Dim deadline As Date = Date.Now.AddSeconds(10)
-            While Not read.Items.Contains("5012345678900") AndAlso Date.Now < deadline
-                Application.DoEvents()
-            End While
+            Dim scan = Sub(barcode As String)
+                           _service.Switch.Settings.Barcodes.Enqueue(barcode)
+                           Dim deadline As Date = Date.Now.AddSeconds(10)
+                           While Not read.Items.Contains(barcode) AndAlso Date.Now < deadline
+                               Application.DoEvents()
+                           End While
+                           ' Read by the polling, not handed over later by the stop.
+                           Assert.Contains(barcode, read.Items.Cast(Of String)())
+                       End Sub
+            Click(form, "cmdStart_Click")
+            scan("5012345678900")
+            ' The batch ends the polling (Aptos mode), as a stop does: each restart polls again.
+            Click(form, "cmdRestart_Click")
+            scan("4006381333931")
             Click(form, "cmdStop_Click")
-            Assert.Equal({"StartScanner=0", "5012345678900"}, read.Items.Cast(Of String)().ToArray())
+            Click(form, "cmdRestart_Click")
+            scan("9780201379624")
+            Click(form, "cmdStop_Click")
+            Assert.Equal({"StartScanner=0", "5012345678900", "RestartScanner=0", "4006381333931", "RestartScanner=0", "9780201379624"}, read.Items.Cast(Of String)().ToArray())
             Click(form, "cmdClose_Click")
         End Using
     End Sub
