@@ -383,6 +383,7 @@ Public Class PrClientBarcode
         Return result
     End Function
     Private Sub DisposeTimer()
+        If _barcodeTimer Is Nothing Then Exit Sub
         _barcodeTimer.Change(System.Threading.Timeout.Infinite, _
                                            System.Threading.Timeout.Infinite)
         _barcodeTimer.Dispose()
