@@ -151,9 +151,8 @@ Public Class OPITester
                 Call ApplicationLog.Log(ApplicationLog.LogFileSeverity.Normal, TextUtils.Concatenate("EndPoint - ", opiEndPoint, "", "", "", "", "", "", "", "", "", "", "", "", ""), 0, Nothing, -1)
 
                 'Call the OPI processing asynchronous task
-                If Not Me.BackgroundProgresIndicatorWorker.IsBusy AndAlso
-                   Not Me.BackgroundProcessOpiWorker.IsBusy Then
-                    Me.BackgroundProgresIndicatorWorker.RunWorkerAsync()
+                If Not Me.BackgroundProcessOpiWorker.IsBusy Then
+                    If Not Me.BackgroundProgresIndicatorWorker.IsBusy Then Me.BackgroundProgresIndicatorWorker.RunWorkerAsync()
                     Me.BackgroundProcessOpiWorker.RunWorkerAsync()
                 End If
 

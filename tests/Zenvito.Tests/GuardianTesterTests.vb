@@ -349,6 +349,32 @@ Public Class GuardianTesterTests
     End Sub
 
     <Fact>
+    Public Sub OpiTesterProcessesAgainAsSoonAsAResultShows()
+        Using form As New OPITester
+            form.InitialiseClassVariables("", _service.OpiUrl, "<?xml version=""1.0"" encoding=""UTF-8""?><TransactionRequest><SequenceNo>000002</SequenceNo>" &
+                "<TransType>01</TransType><TransAmount>1000</TransAmount><TransCurrency>978</TransCurrency><SiteId>1</SiteId><WSNo>1</WSNo></TransactionRequest>")
+            form.Show()
+            Dim previous As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+            Threading.SynchronizationContext.SetSynchronizationContext(New FormContext(form))
+            Try
+                Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
+                ' The second run starts while the first run's progress indicator is still winding down.
+                For Each run As Integer In {1, 2}
+                    Click(form, "BtnProcessOpiXml_Click")
+                    Dim deadline As Date = Date.Now.AddSeconds(60)
+                    While status.Text = "" AndAlso Date.Now < deadline
+                        Application.DoEvents()
+                    End While
+                    Assert.Equal("1 = Error", status.Text)
+                Next
+                Assert.Contains("<SequenceNo>000002</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(previous)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OpiTesterOffersItsButtonAgainAfterABadRequest()
         Using form As New OPITester, answerer As New MessageBoxAnswerer
             form.InitialiseClassVariables("", "not a url", "<TransactionRequest><SequenceNo>000001</SequenceNo>")
