@@ -274,7 +274,7 @@ Public Class OPITester
             xml.LoadXml(xmlPacket)
             'Display the declaration in red 
             richTextbox.ForeColor = Color.Red
-            richTextbox.Text = xml.FirstChild.OuterXml + vbLf
+            richTextbox.Text = If(TypeOf xml.FirstChild Is XmlDeclaration, xml.FirstChild.OuterXml + vbLf, "")
             'Display root element 
             richTextbox.Select(richTextbox.TextLength, 0)
             richTextbox.SelectionColor = Color.Blue

@@ -375,6 +375,17 @@ Public Class GuardianTesterTests
     End Sub
 
     <Fact>
+    Public Sub OpiTesterShowsARequestWithoutDeclarationOnce()
+        Using form As New OPITester
+            form.InitialiseClassVariables("", _service.OpiUrl, "<TransactionRequest><SequenceNo>000003</SequenceNo></TransactionRequest>")
+            form.Show()
+            Click(form, "BtnRichFormat_Click")
+            Assert.Equal("<TransactionRequest>" & vbLf & vbTab & "<SequenceNo>000003</SequenceNo>" & vbLf & "</TransactionRequest>",
+                         Find(Of RichTextBox)(form, "RichTxtOpiXmlInput").Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OpiTesterOffersItsButtonAgainAfterABadRequest()
         Using form As New OPITester, answerer As New MessageBoxAnswerer
             form.InitialiseClassVariables("", "not a url", "<TransactionRequest><SequenceNo>000001</SequenceNo>")
