@@ -331,43 +331,20 @@ Public Class GuardianTesterTests
             Dim previous As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
             Threading.SynchronizationContext.SetSynchronizationContext(New FormContext(form))
             Try
-                Click(form, "BtnProcessOpiXml_Click")
                 Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
-                Dim deadline As Date = Date.Now.AddSeconds(60)
-                While status.Text = "" AndAlso Date.Now < deadline
-                    Application.DoEvents()
-                End While
-                ' This service's OPI listener has no PayRouter session, so it answers the sale with response code 06,
-                ' and the tester shows that as an error.
-                Assert.Contains("<RespCode>06</RespCode>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
-                Assert.Equal("1 = Error", status.Text)
-                Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
-            Finally
-                Threading.SynchronizationContext.SetSynchronizationContext(previous)
-            End Try
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub OpiTesterProcessesAgainAsSoonAsAResultShows()
-        Using form As New OPITester
-            form.InitialiseClassVariables("", _service.OpiUrl, "<?xml version=""1.0"" encoding=""UTF-8""?><TransactionRequest><SequenceNo>000002</SequenceNo>" &
-                "<TransType>01</TransType><TransAmount>1000</TransAmount><TransCurrency>978</TransCurrency><SiteId>1</SiteId><WSNo>1</WSNo></TransactionRequest>")
-            form.Show()
-            Dim previous As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
-            Threading.SynchronizationContext.SetSynchronizationContext(New FormContext(form))
-            Try
-                Dim status As TextBox = Find(Of TextBox)(form, "TxtResultStatus")
-                ' The second run starts while the first run's progress indicator is still winding down.
+                ' The second run starts as soon as the first shows, while its progress indicator is still winding down.
                 For Each run As Integer In {1, 2}
                     Click(form, "BtnProcessOpiXml_Click")
                     Dim deadline As Date = Date.Now.AddSeconds(60)
                     While status.Text = "" AndAlso Date.Now < deadline
                         Application.DoEvents()
                     End While
+                    ' This service's OPI listener has no PayRouter session, so it answers the sale with response code 06,
+                    ' and the tester shows that as an error.
+                    Assert.Contains("<RespCode>06</RespCode>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
                     Assert.Equal("1 = Error", status.Text)
+                    Assert.Contains("<SequenceNo>000001</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
                 Next
-                Assert.Contains("<SequenceNo>000002</SequenceNo>", Find(Of RichTextBox)(form, "RichTxtOpiXmlResult").Text)
             Finally
                 Threading.SynchronizationContext.SetSynchronizationContext(previous)
             End Try
