@@ -71,9 +71,9 @@ Public Class WebSocketDevice
     ' make sure the remote IP address has been set 
     _connectionInfo.RemoteIpAddress = address.ToString()
 
-    ' make a new URI object containing the websocket URI. 
+    ' make a new URI object containing the websocket URI. ToString gives only a display string.
 
-    Dim websocketURI As New Uri(_connectionInfo.ToString())
+    Dim websocketURI As Uri = New UriBuilder(If(_connectionInfo.Encrypted, "wss", "ws"), _connectionInfo.RemoteIpAddress, _connectionInfo.RemotePortNumber).Uri
 
     ' make a new cancellation token. We'll need this for the websocket call [Yes this is the preferred way of doing this]
     Dim cts As Object = New CancellationTokenSource

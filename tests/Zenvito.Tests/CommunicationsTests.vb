@@ -226,14 +226,18 @@ Public Class CommunicationsTests
         Assert.Equal(1, CommunicationUtils.ValidateXML_old(bogus, folder, "ServiceRequest"))
     End Sub
 
-    ' A read or flush with no message in time leaves the websocket open, and a later message is read.
+    ' A device connects by its address and port; a read or flush with no message in time leaves the websocket open, and a later message is read.
     <Fact>
     Public Sub AnIdleWebSocketReadLeavesTheConnectionOpen()
         Dim peer As New TcpListener(IPAddress.Loopback, 0)
         peer.Start()
-        Dim socket As New WebSockets.ClientWebSocket
-        Dim connecting As Task = socket.ConnectAsync(New Uri("ws://127.0.0.1:" & CType(peer.LocalEndpoint, IPEndPoint).Port & "/"), CancellationToken.None)
-        Using server As TcpClient = peer.AcceptTcpClient()
+        Dim device As New WebSocketDevice(New WebSocketDeviceParameters With {.RemoteIpAddress = "127.0.0.1", .RemotePortNumber = CType(peer.LocalEndpoint, IPEndPoint).Port,
+                                                                          .ConnectionAttempts = 1, .ConnectTimeout = 2000, .ReadAttempts = 1, .CheckForConnectionBreak = True})
+        Dim connecting As Task(Of Integer) = Task.Run(Function() device.Connect())
+        Dim accepting As Task(Of TcpClient) = peer.AcceptTcpClientAsync()
+        ' A device that cannot connect ends before the peer is reached.
+        Assert.Equal(0, Task.WaitAny(accepting, connecting))
+        Using server As TcpClient = accepting.Result
             Dim stream As NetworkStream = server.GetStream()
             Dim request As New Text.StringBuilder
             While Not request.ToString().EndsWith(vbCrLf & vbCrLf)
@@ -243,12 +247,9 @@ Public Class CommunicationsTests
             Dim accept As String = Convert.ToBase64String(System.Security.Cryptography.SHA1.Create().ComputeHash(Text.Encoding.ASCII.GetBytes(key & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
             Dim answer() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf & "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & accept & vbCrLf & vbCrLf)
             stream.Write(answer, 0, answer.Length)
-            connecting.Wait(5000)
+            Assert.Equal(0, connecting.Result)
 
-            Dim device As New WebSocketDevice(New WebSocketDeviceParameters With {.ListenerDevice = True, .Socket = socket, .ConnectTimeout = 200})
-            Assert.Equal(0, device.Connect())
             device.FlushInputBuffer(True)
-            Assert.Equal(WebSockets.WebSocketState.Open, socket.State)
             stream.Write(New Byte() {&H81, 2, 72, 73}, 0, 4)
             Assert.Equal(0, device.Receive())
             Dim data() As Byte = Nothing
