@@ -456,8 +456,8 @@ Public Class MainWindow
         If _guardianConfig.ClientConfig.ButtonColor <> "" Then
             ' Only names that System.Drawing knows as colours pass, e.g. Red or Control. A hex value such
             ' as #FF0000 is not a known colour name and leaves the buttons unchanged.
-            If System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor).IsKnownColor Then
-                Dim known As System.Drawing.Color = System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor)
+            Dim known As System.Drawing.Color = System.Drawing.Color.FromName(_guardianConfig.ClientConfig.ButtonColor)
+            If known.IsKnownColor Then
                 colour = System.Windows.Media.Color.FromArgb(known.A, known.R, known.G, known.B)
                 ' FindVisualChildren walks the whole visual tree, so the keypad digits and the
                 ' ABC button change as well as the side buttons.
